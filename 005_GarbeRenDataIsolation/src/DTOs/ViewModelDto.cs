@@ -1,0 +1,8 @@
+namespace GarbeRen.DataIsolation.DTOs
+{
+	public class ViewModelDto
+	{
+		public string SourceViewName { get; set; }
+		public string OptSetCode { get; set; }
+	}
+}

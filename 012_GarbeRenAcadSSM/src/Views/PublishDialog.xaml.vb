@@ -1,0 +1,8 @@
+Imports System.Windows
+
+Namespace Views
+    Partial Public Class PublishDialog
+        Inherits Window
+
+    End Class
+End Namespace

@@ -1,0 +1,6 @@
+namespace GarbeRen.Revit
+{
+    public static partial class AutoDimTools
+    {
+    }
+}

@@ -1,0 +1,19 @@
+namespace GarbeRen.Revit.QcOptionSets.Services;
+
+using System.Collections.Generic;
+using GarbeRen.Common.Models;
+
+/// <summary>
+/// Abstraction over the store that persists QC option sets between sessions.
+/// </summary>
+public interface IQcOptionSetDataService
+{
+    /// <summary>
+    /// Returns every stored QC option set; the view model seeds its collection from this once, in
+    /// its constructor.
+    /// </summary>
+    IReadOnlyList<QcOptionSetItem> GetAll();
+    void Delete(string uuid);
+    void Delete(IEnumerable<QcOptionSetItem> items);
+    void Upsert(QcOptionSetItem item);
+}

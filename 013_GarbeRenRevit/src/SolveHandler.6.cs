@@ -1,0 +1,8 @@
+using Autodesk.Revit.UI;
+
+namespace GarbeRen.Revit
+{
+    public partial class SolveHandler : IExternalEventHandler
+    {
+    }
+}

@@ -1,0 +1,6 @@
+namespace GarbeRen.Revit
+{
+    public sealed partial class SolveTools
+    {
+    }
+}

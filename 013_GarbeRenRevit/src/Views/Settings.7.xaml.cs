@@ -1,0 +1,5 @@
+namespace GarbeRen.Revit.Views;
+
+public partial class Settings
+{
+}

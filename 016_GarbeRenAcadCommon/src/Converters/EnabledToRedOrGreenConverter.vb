@@ -1,0 +1,22 @@
+Imports System.Windows.Data
+Imports System.Windows.Media
+Imports System.Globalization
+
+Namespace Converters
+    Public Class EnabledToRedOrGreenConverter
+        Implements IValueConverter
+
+        Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
+            ' Red only when value is False; True or anything else shows green.
+            If (value = False) Then
+                Return Brushes.Red
+            Else
+                Return Brushes.Green
+            End If
+        End Function
+
+        Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
+            Return Nothing
+        End Function
+    End Class
+End Namespace

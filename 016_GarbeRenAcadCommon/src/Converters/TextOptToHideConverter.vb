@@ -1,0 +1,30 @@
+Imports System.Globalization
+Imports System.Windows
+Imports System.Windows.Data
+Imports GarbeRen.Acad.Common.Models
+
+Namespace Converters
+    Public Class TextOptToHideConverter
+        Implements IValueConverter
+
+        ''' <summary>
+        ''' Visible when there are no conditions or when the first condition has no Rule. Only
+        ''' Conditions(0) is checked, and TextOptToShowConverter returns the opposite.
+        ''' </summary>
+        Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
+            Dim [to] As TextOpt = DirectCast(value, TextOpt)
+            If [to].Conditions.Count > 0 Then
+                If String.IsNullOrEmpty([to].Conditions(0).Rule) Then
+                    Return Visibility.Visible
+                Else
+                    Return Visibility.Collapsed
+                End If
+            Else
+                Return Visibility.Visible
+            End If
+        End Function
+        Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
+            Return Nothing
+        End Function
+    End Class
+End Namespace

@@ -1,0 +1,33 @@
+Imports System.Windows
+
+Namespace Models
+    ''' <summary>
+    ''' A named category with a check state, for lists where the user picks which categories to use.
+    ''' Both values start as False and Nothing.
+    ''' </summary>
+    Public Class CategoryModel
+        Inherits DependencyObject
+
+        Public Shared IsCheckedProperty As DependencyProperty = DependencyProperty.Register("IsChecked", GetType(Boolean), GetType(CategoryModel))
+
+        Public Shared NameProperty As DependencyProperty = DependencyProperty.Register("Name", GetType(String), GetType(CategoryModel))
+
+        Public Property IsChecked As Boolean
+            Get
+                Return GetValue(IsCheckedProperty)
+            End Get
+            Set(ByVal value As Boolean)
+                SetValue(IsCheckedProperty, value)
+            End Set
+        End Property
+
+        Public Property Name As String
+            Get
+                Return GetValue(NameProperty)
+            End Get
+            Set(ByVal value As String)
+                SetValue(NameProperty, value)
+            End Set
+        End Property
+    End Class
+End Namespace
