@@ -5,7 +5,7 @@ using System.IO;
 using System.Xml.Linq;
 using GarbeRen.DataIsolation.Interfaces;
 using GarbeRen.DataIsolation.DTOs;
-using GarbeRen.DataIsolation.Enums;
+using static GarbeRen.DataIsolation.Enums;
 
 namespace GarbeRen.DataIsolation.DAOs
 {

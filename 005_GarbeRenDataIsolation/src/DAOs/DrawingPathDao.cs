@@ -54,7 +54,7 @@ namespace GarbeRen.DataIsolation.DAOs
             {
                 throw new ArgumentNullException(nameof(optSels), "OptSels cannot be null.");
             }
-            if (!garbeRenXmlService.ValRootElem(garberenXmlPath, "Drawings", specificName: true))
+            if (!garbeRenXmlService.ValRootElem(garberenXmlPath, "Drawings", create: true))
                 return null;
 
             XDocument xDoc = garbeRenXmlService.GetXdoc(garberenXmlPath);
@@ -123,7 +123,7 @@ namespace GarbeRen.DataIsolation.DAOs
         /// </summary>
         public IList<OptSelDto> GetDwgOptSels(string dwgPath)
         {
-            if (!garbeRenXmlService.ValRootElem(garberenXmlPath, "Drawings", specificName: false))
+            if (!garbeRenXmlService.ValRootElem(garberenXmlPath, "Drawings", create: false))
                 return null;
 
             XDocument xDoc = garbeRenXmlService.GetXdoc(garberenXmlPath);
@@ -161,7 +161,7 @@ namespace GarbeRen.DataIsolation.DAOs
         /// </summary>
         public IList<OptSetDto> GetDwgOptSets(string dwgPath)
         {
-            if (!garbeRenXmlService.ValRootElem(garberenXmlPath, "Drawings", specificName: false))
+            if (!garbeRenXmlService.ValRootElem(garberenXmlPath, "Drawings", create: false))
                 return null;
 
             XDocument xDoc = garbeRenXmlService.GetXdoc(garberenXmlPath);
@@ -198,7 +198,7 @@ namespace GarbeRen.DataIsolation.DAOs
         /// </summary>
         public bool SaveDwgOptSels(string dwgPath, IList<OptSelDto> optSels)
         {
-            if (!garbeRenXmlService.ValRootElem(garberenXmlPath, "Drawings", specificName: false))
+            if (!garbeRenXmlService.ValRootElem(garberenXmlPath, "Drawings", create: false))
                 return false;
 
             XDocument xDoc = garbeRenXmlService.GetXdoc(garberenXmlPath);
@@ -256,7 +256,7 @@ namespace GarbeRen.DataIsolation.DAOs
                 throw new ArgumentNullException(nameof(optSets), "OptSets cannot be null.");
             }
 
-            if (!garbeRenXmlService.ValRootElem(garberenXmlPath, "Drawings", specificName: false))
+            if (!garbeRenXmlService.ValRootElem(garberenXmlPath, "Drawings", create: false))
                 return false;
 
             XDocument xDoc = garbeRenXmlService.GetXdoc(garberenXmlPath);
@@ -312,7 +312,7 @@ namespace GarbeRen.DataIsolation.DAOs
         /// </summary>
         public bool GetDwg(string dwgPath)
         {
-            if (!garbeRenXmlService.ValRootElem(garberenXmlPath, "Drawings", specificName: false))
+            if (!garbeRenXmlService.ValRootElem(garberenXmlPath, "Drawings", create: false))
                 return false;
 
             XDocument xDoc = garbeRenXmlService.GetXdoc(garberenXmlPath);

@@ -35,7 +35,7 @@ namespace GarbeRen.DataIsolation.DAOs
         {
             FileInfo garberenInfo = new FileInfo(garberenXmlPath);
             var results = new List<DirectoryInfo>();
-            if (garbeRenXmlService.ValRootElem(garberenXmlPath, rootElemName, specificName: false))
+            if (garbeRenXmlService.ValRootElem(garberenXmlPath, rootElemName, create: false))
             {
                 XDocument doc = garbeRenXmlService.GetXdoc(garberenXmlPath);
                 // Every child is read regardless of its element name; only the FolderPath
@@ -67,7 +67,7 @@ namespace GarbeRen.DataIsolation.DAOs
             // The file must exist before validation, which may add the root element because
             // specificName is true.
             garbeRenXmlService.CreateNewFileIfDontExist(garberenXmlPath);
-            if (!garbeRenXmlService.ValRootElem(garberenXmlPath, rootElemName, specificName: true))
+            if (!garbeRenXmlService.ValRootElem(garberenXmlPath, rootElemName, create: true))
                 return;
 
             XDocument doc = garbeRenXmlService.GetXdoc(garberenXmlPath);

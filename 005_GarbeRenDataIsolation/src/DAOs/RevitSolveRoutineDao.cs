@@ -30,7 +30,7 @@ namespace GarbeRen.DataIsolation.DAOs
             // The check runs with includeupdate true here, so adding is the only call that asks
             // for the SolveRoutines node to be brought up to date; if it still fails, the routine
             // is dropped with no error.
-            if (!garbeRenXmlService.ValRootElem(garberenXmlPath, "SolveRoutines", includeupdate: true)) return;
+            if (!garbeRenXmlService.ValRootElem(garberenXmlPath, "SolveRoutines", create: true)) return;
             XDocument xdoc = garbeRenXmlService.GetXdoc(garberenXmlPath);
 
             XElement xelem = new XElement("SolveRoutine");
@@ -50,7 +50,7 @@ namespace GarbeRen.DataIsolation.DAOs
 
         public void DeleteSolveRoutine(RevitSolveRoutineDto sr)
         {
-            if (!garbeRenXmlService.ValRootElem(garberenXmlPath, "SolveRoutines", includeupdate: false)) return;
+            if (!garbeRenXmlService.ValRootElem(garberenXmlPath, "SolveRoutines", create: false)) return;
             XDocument xdoc = garbeRenXmlService.GetXdoc(garberenXmlPath);
             // Matching is by string equality on GUID; when several rows share a GUID, only the
             // first in document order is removed.
@@ -67,7 +67,7 @@ namespace GarbeRen.DataIsolation.DAOs
         /// </summary>
         public void EditSolveRoutine(RevitSolveRoutineDto sr, string id)
         {
-            if (!garbeRenXmlService.ValRootElem(garberenXmlPath, "SolveRoutines", includeupdate: false)) return;
+            if (!garbeRenXmlService.ValRootElem(garberenXmlPath, "SolveRoutines", create: false)) return;
             XDocument xdoc = garbeRenXmlService.GetXdoc(garberenXmlPath);
             List<XElement> xeleml = xdoc.Root.Element("SolveRoutines").Elements().Where(xelem => (string)xelem.Attribute("GUID") == id).ToList();
             if (xeleml.Count < 1) return;
@@ -100,7 +100,7 @@ namespace GarbeRen.DataIsolation.DAOs
         public IList<RevitSolveRoutineDto> GetSolveRoutines()
         {
             List<RevitSolveRoutineDto> srl = new List<RevitSolveRoutineDto>();
-            if (!garbeRenXmlService.ValRootElem(garberenXmlPath, "SolveRoutines", includeupdate: false)) return srl;
+            if (!garbeRenXmlService.ValRootElem(garberenXmlPath, "SolveRoutines", create: false)) return srl;
 
             XDocument xdoc = garbeRenXmlService.GetXdoc(garberenXmlPath);
             var xelems = xdoc.Root.Element("SolveRoutines").Elements();

@@ -206,7 +206,7 @@ public class GarbeRenXmlService : IGarbeRenXmlService
     /// Returns true if the section exists or was just added and saved with no backup. Any load or
     /// save error gives false.
     /// </summary>
-    public bool ValRootElem(string filePath, string rootElemName, bool create)
+    public bool ValRootElem(string filePath, string rootElemName, bool create = false)
     {
         try
         {

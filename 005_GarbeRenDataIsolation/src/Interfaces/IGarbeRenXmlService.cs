@@ -17,7 +17,7 @@ public interface IGarbeRenXmlService
 	/// <summary>
 	/// create decides whether a missing root element is added instead of only reported.
 	/// </summary>
-	bool ValRootElem(string filePath, string rootElemName, bool create);
+	bool ValRootElem(string filePath, string rootElemName, bool create = false);
 	bool ValRootElem(XDocument xdoc, string rootElemName);
 	string GetRootAttribute(string filePath, string attrName);
 	void CreateNewFileIfDontExist(string filePath);
