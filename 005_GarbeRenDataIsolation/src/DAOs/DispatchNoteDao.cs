@@ -308,9 +308,7 @@ namespace GarbeRen.DataIsolation.DAOs
             xelmRoot.Add(new XAttribute("ExportFBX", dn.ExportFBX));
             xelmRoot.Add(new XAttribute("ExportIFC", dn.ExportIFC));
             xelmRoot.Add(new XAttribute("ExportXray", dn.ExportXray));
-            // This attribute is written as "ClouModel", not "CloudModel", so readers looking for
-            // CloudModel will not find it.
-            xelmRoot.Add(new XAttribute("ClouModel", dn.CloudModel));
+            xelmRoot.Add(new XAttribute("CloudModel", dn.CloudModel));
 
             // MirrorPlan starts false and turns true only if an options line reads "mirror",
             // ignoring case and surrounding spaces; the DTO's own MirrorPlan is not used.

@@ -65,7 +65,7 @@ namespace GarbeRen.DataIsolation.DAOs
         public void SaveLotExcludeFolders(IList<DirectoryInfo> excludeFolders)
         {
             // The file must exist before validation, which may add the root element because
-            // specificName is true.
+            // create is true.
             garbeRenXmlService.CreateNewFileIfDontExist(garberenXmlPath);
             if (!garbeRenXmlService.ValRootElem(garberenXmlPath, rootElemName, create: true))
                 return;

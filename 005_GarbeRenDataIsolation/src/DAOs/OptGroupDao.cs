@@ -649,14 +649,12 @@ namespace GarbeRen.DataIsolation.DAOs
 
                 foreach (XElement xOptSel in xOptGroup.Element("OptSels").Elements())
                 {
-                    // Each option's parent is set to the og argument, not to the new group built
-                    // from the file.
                     OptSelDto xOptSelDto = new OptSelDto(
                         xOptSel.Attribute("Code")?.Value,
                         xOptSel.Attribute("Name")?.Value,
                         xOptSel.Attribute("Rule")?.Value,
                         xOptSel.Attribute("Abbr")?.Value,
-                        bool.Parse(xOptSel.Attribute("IsDefault")?.Value), og);
+                        bool.Parse(xOptSel.Attribute("IsDefault")?.Value), xOptGroupDto);
 
                     if (xOptSel.Attribute("Number") != null)
                     {

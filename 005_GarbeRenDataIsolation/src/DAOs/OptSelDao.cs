@@ -119,7 +119,7 @@ namespace GarbeRen.DataIsolation.DAOs
             // MultiSel and RequireSel must be present and read "true" or "false" in any case;
             // bool.Parse throws on a missing or other value.
             var og = new OptGroupDto(
-                xg.Element("Sort")?.Value,
+                xg.Attribute("Sort")?.Value,
                 xg.Attribute("Name")?.Value,
                 xg.Attribute("Rule")?.Value,
                 bool.Parse(xg.Attribute("MultiSel")?.Value),
@@ -439,7 +439,7 @@ namespace GarbeRen.DataIsolation.DAOs
                         {
                             // osog creation
                             OptGroupDto og = new(
-                                xg.Element("Sort")?.Value,
+                                xg.Attribute("Sort")?.Value,
                                 xg.Attribute("Name")?.Value,
                                 xg.Attribute("Rule")?.Value,
                                 bool.Parse(xg.Attribute("MultiSel")?.Value),
@@ -518,7 +518,7 @@ namespace GarbeRen.DataIsolation.DAOs
                         {
                             // osog creation
                             OptGroupDto og = new(
-                                xg.Element("Sort")?.Value,
+                                xg.Attribute("Sort")?.Value,
                                 xg.Attribute("Name")?.Value,
                                 xg.Attribute("Rule")?.Value,
                                 bool.Parse(xg.Attribute("MultiSel")?.Value),
@@ -598,7 +598,7 @@ namespace GarbeRen.DataIsolation.DAOs
                         {
                             // osog creation
                             OptGroupDto og = new(
-                                xg.Element("Sort")?.Value,
+                                xg.Attribute("Sort")?.Value,
                                 xg.Attribute("Name")?.Value,
                                 xg.Attribute("Rule")?.Value,
                                 bool.Parse(xg.Attribute("MultiSel")?.Value),
@@ -686,7 +686,7 @@ namespace GarbeRen.DataIsolation.DAOs
             {
                 // osog creation
                 OptGroupDto og = new(
-                    xg.Element("Sort")?.Value,
+                    xg.Attribute("Sort")?.Value,
                     xg.Attribute("Name")?.Value,
                     xg.Attribute("Rule")?.Value,
                     bool.Parse(xg.Attribute("MultiSel")?.Value),
@@ -743,7 +743,7 @@ namespace GarbeRen.DataIsolation.DAOs
                     {
                         // osog creation
                         OptGroupDto og = new(
-                            xg.Element("Sort")?.Value,
+                            xg.Attribute("Sort")?.Value,
                             xg.Attribute("Name")?.Value,
                             xg.Attribute("Rule")?.Value,
                             bool.Parse(xg.Attribute("MultiSel")?.Value),
@@ -829,7 +829,7 @@ namespace GarbeRen.DataIsolation.DAOs
             {
                 // osog creation
                 OptGroupDto og = new(
-                    xg.Element("Sort")?.Value,
+                    xg.Attribute("Sort")?.Value,
                     xg.Attribute("Name")?.Value,
                     xg.Attribute("Rule")?.Value,
                     bool.Parse(xg.Attribute("MultiSel")?.Value),

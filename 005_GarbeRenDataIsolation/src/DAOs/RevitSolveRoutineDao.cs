@@ -27,7 +27,7 @@ namespace GarbeRen.DataIsolation.DAOs
 
         public void AddSolveRoutine(RevitSolveRoutineDto sr)
         {
-            // The check runs with includeupdate true here, so adding is the only call that asks
+            // The check runs with create true here, so adding is the only call that asks
             // for the SolveRoutines node to be brought up to date; if it still fails, the routine
             // is dropped with no error.
             if (!garbeRenXmlService.ValRootElem(garberenXmlPath, "SolveRoutines", create: true)) return;

@@ -98,7 +98,7 @@ namespace GarbeRen.DataIsolation.DAOs
             xOutput.Add(new XElement("PDF", solveLot.OutputPDF));
             // The fixed file name is removed so that only the folder is stored; GetJob appends it
             // again. The Replace is case-sensitive and matches anywhere in the path.
-            xOutput.Add(new XElement("PullLocation", solveLot.GarbeRenFile.Replace(@"\garberen.xml", "")));
+            xOutput.Add(new XElement("PullLocation", solveLot.GarbeRenFile.Replace(Path.DirectorySeparatorChar + "garberen.xml", "")));
 
             xjob.Add(xOutput);
 
@@ -135,7 +135,7 @@ namespace GarbeRen.DataIsolation.DAOs
                 ExportXray = ((bool?)xjob.Attribute("ExportXray")).GetValueOrDefault(),
                 CloudModel = ((bool?)xjob.Attribute("CloudModel")).GetValueOrDefault(),
                 Mirror = (bool)xjob.Attribute("MirrorPlan"),
-                CollectDetails = (bool)xjob.Attribute("CollectDetails")
+                CollectDetails = ((bool?)xjob.Attribute("CollectDetails")).GetValueOrDefault()
             };
 
             solveLot.IsRevitProject = isRevit;
