@@ -184,11 +184,11 @@ public class ApsCloudClientTests : IDisposable
     [Fact]
     public void ExpiredToken_IsRefused_UntilRefreshed_AndASpentRefreshTokenSignsOut()
     {
-        StartCloud(tokenLifetimeSeconds: 1);
+        StartCloud(tokenLifetimeSeconds: 2);
         SignIn();
         var tokenHandler = new TokenHandler();
         var first = TokenHandler.CurrentToken;
-        Thread.Sleep(1200);
+        Thread.Sleep(2100);
 
         Assert.False(tokenHandler.IsTokenActive());
         Assert.Null(_dm.GetHubs(Token));

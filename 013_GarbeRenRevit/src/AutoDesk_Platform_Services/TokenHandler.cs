@@ -40,9 +40,9 @@ public class TokenHandler
     public bool IsTokenActive() => CurrentToken != null && DateTime.UtcNow < _expiresAtUtc;
 
     /// <summary>
-    /// Does nothing without a refresh token. When the service refuses the refresh token the user is
-    /// signed out (CurrentToken becomes null) and must sign in again; when the service can't be
-    /// reached the old token stays.
+    /// Does nothing without a refresh token. When the service refuses the refresh token (a 4xx
+    /// answer) the user is signed out (CurrentToken becomes null) and must sign in again; when the
+    /// service can't be reached or fails, the old token stays.
     /// </summary>
     public void RefreshToken()
     {
@@ -59,7 +59,7 @@ public class TokenHandler
 
         if (token != null)
             CurrentToken = token;
-        else if (status != 0)
+        else if ((int)status >= 400 && (int)status < 500)
             DisableToken();
     }
 
