@@ -83,6 +83,12 @@ Module Program
             If dllAssemblyBinding Is Nothing Then
                 ' Try without namespace for dll.config if the above selection fails
                 dllAssemblyBinding = dllConfigDoc.SelectSingleNode("//assemblyBinding")
+                If dllAssemblyBinding IsNot Nothing Then
+                    ' Re-read its entries in the binding namespace, which the selections below and Acad.exe.config use.
+                    Dim nsDoc As New XmlDocument(dllConfigDoc.NameTable)
+                    nsDoc.LoadXml($"<assemblyBinding xmlns=""urn:schemas-microsoft-com:asm.v1"">{dllAssemblyBinding.InnerXml}</assemblyBinding>")
+                    dllAssemblyBinding = nsDoc.DocumentElement
+                End If
             End If
             If dllAssemblyBinding Is Nothing Then
                 Console.WriteLine("No assemblyBinding node found in dll.config")
