@@ -1,6 +1,6 @@
 using System.Collections.Generic;
 using Ent = Pipeline.Shared.DataTypes.Entities;
-using ZENRERO = ZENRERO.Pipeline.SharedLib;
+using SharedLib = ZENRERO.Pipeline.SharedLib;
 
 namespace PipelineShell.Helpers
 {
@@ -10,10 +10,10 @@ namespace PipelineShell.Helpers
         /// Copies the account fields, including the password fields, onto pUser field by field,
         /// then adds a new SharedPermission for each source permission.
         /// </summary>
-        internal static void CopyData(this ZENRERO.SharedUserAccount pUser, Ent.UserAccount user)
+        internal static void CopyData(this SharedLib.SharedUserAccount pUser, Ent.UserAccount user)
         {
             if (pUser == null)
-                pUser = new ZENRERO.SharedUserAccount();
+                pUser = new SharedLib.SharedUserAccount();
 
             // With no source account, nothing is copied and the target keeps its current values.
             if (user == null)
@@ -48,14 +48,14 @@ namespace PipelineShell.Helpers
             // New permissions are added after any already in the list rather than replacing them,
             // so calling this twice on the same account lists each permission twice.
             if (pUser.Permissions == null)
-                pUser.Permissions = new List<ZENRERO.SharedPermission>();
+                pUser.Permissions = new List<SharedLib.SharedPermission>();
             // A null permission list on the source adds nothing, but the target still ends with a
             // non-null list.
             if (user.Permissions != null)
             {
                 foreach (Ent.Permission p in user.Permissions)
                 {
-                    ZENRERO.SharedPermission sp = new ZENRERO.SharedPermission();
+                    SharedLib.SharedPermission sp = new SharedLib.SharedPermission();
                     sp.CopyData(p);
                     pUser.Permissions.Add(sp);
                 }
