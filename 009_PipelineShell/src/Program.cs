@@ -36,13 +36,16 @@ namespace PipelineShell
             if (string.IsNullOrEmpty(pipeName))
                 return (int)ExitCode.Failure;
 
+            NamedPipeServerStream nextPipeServer = null;
             while (true)
             {
-                using (NamedPipeServerStream pipeServer = new NamedPipeServerStream(pipeName, PipeDirection.InOut))
+                using (NamedPipeServerStream pipeServer = nextPipeServer ?? new NamedPipeServerStream(pipeName, PipeDirection.InOut, 2))
                 {
                     Console.WriteLine("Waiting for client connection...");
 
                     pipeServer.WaitForConnection();
+                    // The next instance opens before this one closes, so a client that comes in between waits for it instead of being dropped.
+                    nextPipeServer = new NamedPipeServerStream(pipeName, PipeDirection.InOut, 2);
                     Console.WriteLine("Client connected.");
 
                     StreamReader reader = null;
