@@ -58,8 +58,9 @@ namespace PipelineIntegrator
             if (_process != null)
             {
                 // Kills the helper but keeps the reference; the next GetResponse sees HasExited
-                // and starts a new one.
+                // (once the kill has taken effect, hence the wait) and starts a new one.
                 _process.Kill();
+                _process.WaitForExit();
             }
         }
 
