@@ -201,9 +201,9 @@ namespace ZENRERO.Pipeline.SharedLib
     }
 
     /// <summary>
-    /// A user account with its profile and permissions.
+    /// A user account with its profile (inherited, as in the entities) and permissions.
     /// </summary>
-    public class SharedUserAccount
+    public class SharedUserAccount : SharedUserProfile
     {
         public string UserId { get; set; }
         public string UserName { get; set; }
@@ -212,23 +212,6 @@ namespace ZENRERO.Pipeline.SharedLib
         public string Email { get; set; }
         public string Message { get; set; }
         public string CurrentPassword { get; set; }
-        public string FirstName { get; set; }
-        public string LastName { get; set; }
-        public string Phone { get; set; }
-        public string Ext { get; set; }
-        public string Cell { get; set; }
-        public string Fax { get; set; }
-        public string Address1 { get; set; }
-        public string Address2 { get; set; }
-        public string City { get; set; }
-        public string State { get; set; }
-        public string Zip { get; set; }
-        public string Prefix { get; set; }
-        public string Suffix { get; set; }
-        public string CobuyerFirstName { get; set; }
-        public string CobuyerLastName { get; set; }
-        public string CobuyerPrefix { get; set; }
-        public string CobuyerSuffix { get; set; }
         public List<SharedPermission> Permissions { get; set; }
     }
 
