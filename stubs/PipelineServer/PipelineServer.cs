@@ -60,16 +60,23 @@ namespace PipelineServer
                     lock (_lock)
                         (status, body) = Answer(context.Request, requestBody);
                 }
-                catch (JsonException ex)
+                catch (Exception ex)
                 {
-                    (status, body) = (400, JsonConvert.SerializeObject(ex.Message));
+                    (status, body) = (ex is JsonException ? 400 : 500, JsonConvert.SerializeObject(ex.Message));
                 }
-                var bytes = Encoding.UTF8.GetBytes(body ?? "");
-                context.Response.StatusCode = status;
-                context.Response.ContentType = "application/json; charset=utf-8";
-                context.Response.ContentLength64 = bytes.Length;
-                context.Response.OutputStream.Write(bytes, 0, bytes.Length);
-                context.Response.Close();
+                try
+                {
+                    var bytes = Encoding.UTF8.GetBytes(body ?? "");
+                    context.Response.StatusCode = status;
+                    context.Response.ContentType = "application/json; charset=utf-8";
+                    context.Response.ContentLength64 = bytes.Length;
+                    context.Response.OutputStream.Write(bytes, 0, bytes.Length);
+                    context.Response.Close();
+                }
+                catch (Exception ex) when (ex is IOException || ex is HttpListenerException)
+                {
+                    // The client went away before the answer.
+                }
             }
         }
 
