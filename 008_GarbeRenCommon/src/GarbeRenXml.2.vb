@@ -9,7 +9,7 @@ Imports System.Xml.XPath
 Partial Public Module GarbeRenXml
 
     ''' <summary>
-    ''' Removes every OptSet whose Name and Abbr both match an entry in ostList, ignoring case, and
+    ''' Removes every OptSet whose Name and Code both match an entry in ostList, ignoring case, and
     ''' saves once at the end. Returns False on any exception, in which case nothing is written.
     ''' </summary>
     Public Function DelOptSets(path As String, ostList As List(Of OptSet)) As Boolean
@@ -25,7 +25,7 @@ Partial Public Module GarbeRenXml
                 ' ToList is needed: removing elements while the lazy query is still enumerating
                 ' them would break the iteration. Every matching duplicate is removed, not just
                 ' the first.
-                Dim osList = (From xelem In xdoc.Root.Element("OptSets").Elements("OptSet") Where xelem.Attribute("Name").Value.ToLower = sk.Name.ToLower AndAlso xelem.Attribute("Abbr").Value.ToLower = sk.Abbr.ToLower).ToList
+                Dim osList = (From xelem In xdoc.Root.Element("OptSets").Elements("OptSet") Where xelem.Attribute("Name").Value.ToLower = sk.Name.ToLower AndAlso xelem.Attribute("Code").Value.ToLower = sk.Code.ToLower).ToList
 
                 For Each xe In osList
                     xe.Remove()

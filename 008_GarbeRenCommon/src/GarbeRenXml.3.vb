@@ -152,7 +152,7 @@ Partial Public Module GarbeRenXml
             Dim xdoc As XDocument = XDocument.Load(path)
             ' Unlike the group lookups, the name comparison here does not lower-case either
             ' side. Only the first matching group is used.
-            Dim xelems = From xelem In xdoc.Root.Element("OptPackageGroups").Elements("OptPackageGroup") Where xelem.Attribute("Name").Value = opg.PackageGroupName
+            Dim xelems = From xelem In xdoc.Root.Element("OptPackageGroups").Elements("OptPackageGroup") Where xelem.Attribute("Name").Value = opg.Name
             If xelems.Count > 0 Then
                 Dim optPackageGroup As New OptPackageGroup(xelems(0).Attribute("Sort").Value, xelems(0).Attribute("Name").Value, xelems(0).Attribute("MultiSel").Value, xelems(0).Attribute("RequireSel").Value, xelems(0).Attribute("Color").Value, Nothing)
                 Dim optPackages As New ObservableCollection(Of OptPackage)

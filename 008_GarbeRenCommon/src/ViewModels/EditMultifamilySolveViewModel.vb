@@ -54,7 +54,7 @@ Namespace ViewModels
             ByVal closeAction As Action(Of Boolean),
             ByVal resizeAction As Action(Of WindowSize),
             ByVal solveData As MultiFamilySolveData,
-            Optional ByVal msgBoxService As Helpers.IMessageBoxService = Nothing)
+            Optional ByVal msgBoxService As IMessageBoxService = Nothing)
             MyBase.New(checkIsMetric, closeAction, resizeAction, msgBoxService)
             If solveData Is Nothing Then Throw New ArgumentNullException("solveData")
             ' At least one unit is required, because tab building indexes Units by position.

@@ -353,7 +353,7 @@ Namespace ViewModels
             vm.CanScrollRight = True
 
             If vm IsNot Nothing Then
-                For Each tab In vm.Tabs
+                For Each tab As TabViewModel In vm.Tabs
                     tab.IsSelected = (tab Is vm.SelectedTab)
                 Next
 
@@ -606,7 +606,7 @@ Namespace ViewModels
         Private Sub ShowHamburgerMenuCommand_Execute()
             Dim contextMenu As New ContextMenu()
 
-            For Each tab In Tabs
+            For Each tab As TabViewModel In Tabs
                 Dim menuItem As New MenuItem() With {
                     .Header = tab.Header,
                     .IsCheckable = True,
@@ -916,7 +916,7 @@ Namespace ViewModels
 
             Dim unitCollection As New ObservableCollection(Of UnitTabViewModel)
 
-            For Each tab In Tabs
+            For Each tab As TabViewModel In Tabs
 
                 If TypeOf tab.Content Is UnitTabContent Then
                     Dim unitTab = DirectCast(tab.Content, UnitTabContent)
@@ -934,7 +934,7 @@ Namespace ViewModels
 
         Private Sub SaveTemplateFile()
             Dim generalVM As GeneralTabViewModel = Nothing
-            For Each tab In Tabs
+            For Each tab As TabViewModel In Tabs
                 If TypeOf tab.Content Is GeneralTabContent Then
                     Dim generalTab = DirectCast(tab.Content, GeneralTabContent)
                     Dim vm = DirectCast(generalTab.DataContext, GeneralTabViewModel)

@@ -236,7 +236,7 @@ Namespace ViewModels
             If vm Is Nothing Then Return
 
             ' Update IsSelected property for each tab
-            For Each tab In vm.Tabs
+            For Each tab As TabViewModel In vm.Tabs
                 tab.IsSelected = (tab Is vm.SelectedTab)
                 ' Every review tab gets its option list rebuilt, not only the selected one.
                 Dim reviewTabVM = TryCast(TryCast(tab.Content, ReviewTabContent)?.DataContext, ReviewTabViewModel)
@@ -299,7 +299,7 @@ Namespace ViewModels
         Private Sub ShowHamburgerMenuCommand_Execute()
             Dim contextMenu As New ContextMenu()
 
-            For Each tab In Tabs
+            For Each tab As TabViewModel In Tabs
                 Dim menuItem As New MenuItem With {.Header = tab.Header, .IsCheckable = True, .IsChecked = (tab Is SelectedTab)}
                 ' The lambda captures this iteration's tab, so each item selects its own tab.
                 AddHandler menuItem.Click, Sub(s, ev) Me.SelectedTab = tab
