@@ -1,14 +1,53 @@
 // Stand-in for the few types of WPF's PresentationFramework that GarbeRen.Common's non-window code
-// (models, option rules, the queue) names, so that code runs under Mono, which has no WPF. Windows
-// themselves are not provided: they cannot run here.
-namespace System.Windows.Controls
+// (models, option rules, the queue, the licence tools) names, so that code runs under Mono, which has
+// no WPF. Nothing is drawn: a window here cannot be shown, and ShowDialog says so.
+namespace System.Windows
 {
-    /// <summary>A check box: its data and tag, checked or not (EvalSelections reads a sender's DataContext and Tag).</summary>
-    public class CheckBox
+    public class FrameworkElement : DependencyObject
     {
         public object DataContext { get; set; }
         public object Tag { get; set; }
+    }
+
+    public class Window : Controls.ContentControl
+    {
+        public string Title { get; set; }
+
+        public bool? ShowDialog() => throw new InvalidOperationException("WPF windows cannot be shown here.");
+    }
+}
+
+namespace System.Windows.Controls
+{
+    public class Control : FrameworkElement { }
+
+    public class ContentControl : Control
+    {
+        public object Content { get; set; }
+    }
+}
+
+namespace System.Windows.Controls.Primitives
+{
+    public class ButtonBase : ContentControl { }
+
+    public class ToggleButton : ButtonBase
+    {
         public bool? IsChecked { get; set; }
+    }
+}
+
+namespace System.Windows.Controls
+{
+    public class CheckBox : Primitives.ToggleButton { }
+}
+
+namespace System.Windows.Interop
+{
+    public sealed class WindowInteropHelper
+    {
+        public WindowInteropHelper(Window window) { }
+        public IntPtr Owner { get; set; }
     }
 }
 
@@ -17,5 +56,22 @@ namespace System.Windows.Documents
     /// <summary>A sequence of fixed documents (a solve item's printed sheets).</summary>
     public class FixedDocumentSequence
     {
+    }
+}
+
+namespace System.Windows
+{
+    public enum MessageBoxButton { OK = 0, OKCancel = 1, YesNoCancel = 3, YesNo = 4 }
+    public enum MessageBoxImage { None = 0, Hand = 16, Error = 16, Stop = 16, Question = 32, Exclamation = 48, Warning = 48, Asterisk = 64, Information = 64 }
+    public enum MessageBoxResult { None = 0, OK = 1, Cancel = 2, Yes = 6, No = 7 }
+
+    /// <summary>No message box can be shown here: Show throws, carrying the text.</summary>
+    public static class MessageBox
+    {
+        public static MessageBoxResult Show(string messageBoxText) =>
+            throw new InvalidOperationException("WPF message boxes cannot be shown here: " + messageBoxText);
+
+        public static MessageBoxResult Show(string messageBoxText, string caption, MessageBoxButton button, MessageBoxImage icon) =>
+            Show(messageBoxText);
     }
 }

@@ -20,7 +20,10 @@ Public Class QueueTests
 
     Private Sub AddNote(code As String, priority As JobPriority)
         Dim ost = GarbeRenXml.GetOptSets(spec).First()
-        ost.Code = code
+        If ost.Code <> code Then
+            ost.Code = code
+            GarbeRenXml.AddOptSet(spec, ost)
+        End If
         Dim files = New List(Of FileModel) From {New FileModel With {.FilePath = Path.Combine(Path.GetDirectoryName(spec), "Plans", "plan.dwg")}}
         DispatchTools.CreateMasterSetDispatchNote(spec, queue.FullName, ost, files, False, priority)
     End Sub

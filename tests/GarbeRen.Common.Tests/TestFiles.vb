@@ -2,6 +2,10 @@ Imports System.IO
 Imports GarbeRen.Common
 Imports GarbeRen.Common.Models
 
+' GarbeRenXml keeps one shared set of data-access objects, bound to one file at a time, as the
+' add-ins use it from their single UI thread: the tests run one at a time.
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
 Friend Module TestFiles
     ''' <summary>A new empty folder under the temp folder.</summary>
     Function NewDir() As String

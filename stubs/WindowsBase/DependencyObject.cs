@@ -1,0 +1,86 @@
+// Stand-in for WPF's dependency properties (WindowsBase: DependencyObject, DependencyProperty,
+// PropertyMetadata, PropertyChangedCallback, DependencyPropertyChangedEventArgs) for runs under
+// Mono, whose own WindowsBase refuses null for a property of a reference type. Values are kept per
+// object; an unset property reads its metadata default, else the type's default; a change calls the
+// property's callback.
+using System.Collections.Generic;
+
+namespace System.Windows
+{
+    public delegate void PropertyChangedCallback(DependencyObject d, DependencyPropertyChangedEventArgs e);
+
+    public class PropertyMetadata
+    {
+        public PropertyMetadata() { }
+        public PropertyMetadata(object defaultValue) { DefaultValue = defaultValue; }
+        public PropertyMetadata(PropertyChangedCallback propertyChangedCallback) { PropertyChangedCallback = propertyChangedCallback; }
+        public PropertyMetadata(object defaultValue, PropertyChangedCallback propertyChangedCallback)
+        {
+            DefaultValue = defaultValue;
+            PropertyChangedCallback = propertyChangedCallback;
+        }
+        public object DefaultValue { get; set; }
+        public PropertyChangedCallback PropertyChangedCallback { get; set; }
+    }
+
+    public sealed class DependencyProperty
+    {
+        private DependencyProperty(string name, Type propertyType, Type ownerType, PropertyMetadata metadata)
+        {
+            Name = name;
+            PropertyType = propertyType;
+            OwnerType = ownerType;
+            DefaultMetadata = metadata ?? new PropertyMetadata();
+            if (DefaultMetadata.DefaultValue == null && propertyType.IsValueType)
+                DefaultMetadata.DefaultValue = Activator.CreateInstance(propertyType);
+        }
+
+        public string Name { get; }
+        public Type PropertyType { get; }
+        public Type OwnerType { get; }
+        public PropertyMetadata DefaultMetadata { get; }
+
+        public static DependencyProperty Register(string name, Type propertyType, Type ownerType) =>
+            new DependencyProperty(name, propertyType, ownerType, null);
+
+        public static DependencyProperty Register(string name, Type propertyType, Type ownerType, PropertyMetadata typeMetadata) =>
+            new DependencyProperty(name, propertyType, ownerType, typeMetadata);
+
+        public override string ToString() => Name;
+    }
+
+    public sealed class DependencyPropertyChangedEventArgs
+    {
+        public DependencyPropertyChangedEventArgs(DependencyProperty property, object oldValue, object newValue)
+        {
+            Property = property;
+            OldValue = oldValue;
+            NewValue = newValue;
+        }
+        public DependencyProperty Property { get; }
+        public object OldValue { get; }
+        public object NewValue { get; }
+    }
+
+    public class DependencyObject
+    {
+        private readonly Dictionary<DependencyProperty, object> values = new Dictionary<DependencyProperty, object>();
+
+        public object GetValue(DependencyProperty dp) =>
+            values.TryGetValue(dp, out var v) ? v : dp.DefaultMetadata.DefaultValue;
+
+        public void SetValue(DependencyProperty dp, object value)
+        {
+            if (value != null && !dp.PropertyType.IsInstanceOfType(value))
+                throw new ArgumentException($"'{value}' is not a valid value for property '{dp.Name}'.");
+            if (value == null && dp.PropertyType.IsValueType && Nullable.GetUnderlyingType(dp.PropertyType) == null)
+                throw new ArgumentException($"null is not a valid value for property '{dp.Name}'.");
+            var old = GetValue(dp);
+            values[dp] = value;
+            if (!Equals(old, value))
+                dp.DefaultMetadata.PropertyChangedCallback?.Invoke(this, new DependencyPropertyChangedEventArgs(dp, old, value));
+        }
+
+        public void ClearValue(DependencyProperty dp) => values.Remove(dp);
+    }
+}
