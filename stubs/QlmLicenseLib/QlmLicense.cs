@@ -119,20 +119,16 @@ namespace QlmLicenseLib
             response = new XElement("QuickLicenseManager", new XElement("error", Refusal)).ToString();
         }
 
-        /// <summary>Reads an activation response: a license element with a computer key means success, an error element means refusal.</summary>
+        /// <summary>Reads an activation response. No server grants a licence here, so it never succeeds: the message is the response's error.</summary>
         public bool ParseResults(string response, ref ILicenseInfo license, out string message)
         {
             message = Refusal;
-            if (string.IsNullOrEmpty(response)) return false;
-            var root = XElement.Parse(response);
-            var error = root.Element("error");
-            if (error != null) { message = error.Value; return false; }
-            var key = root.Element("computerKey")?.Value;
-            if (string.IsNullOrEmpty(key)) return false;
-            license = license ?? new LicenseInfo();
-            license.ComputerKey = key;
-            message = "";
-            return true;
+            if (!string.IsNullOrEmpty(response))
+            {
+                var error = XElement.Parse(response).Element("error");
+                if (error != null) message = error.Value;
+            }
+            return false;
         }
 
         /// <summary>No server answers: the latest version is unknown (empty), with no link or notes.</summary>
