@@ -8,7 +8,7 @@ namespace Autodesk.Revit.UI
 	/// <summary>
 	/// Wraps a native context menu creator; disposing releases that wrapper.
 	/// </summary>
-	internal class IContextMenuCreatorProxy : IContextMenuCreator, IDisposable
+	internal partial class IContextMenuCreatorProxy : IContextMenuCreator, IDisposable
 	{
 		private IContextMenuCreatorNativeWrapper m_proxy;
 

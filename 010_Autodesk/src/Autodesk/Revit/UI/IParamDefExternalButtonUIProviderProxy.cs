@@ -7,7 +7,7 @@ namespace Autodesk.Revit.UI;
 /// Holds a native button-provider wrapper itself rather than deriving from the external-server
 /// proxy base, and owns its disposal.
 /// </summary>
-internal class IParamDefExternalButtonUIProviderProxy : IParamDefExternalButtonUIProvider, IDisposable
+internal partial class IParamDefExternalButtonUIProviderProxy : IParamDefExternalButtonUIProvider, IDisposable
 {
     private IParamDefExternalButtonUIProviderNativeWrapper m_proxy;
 

@@ -12,7 +12,7 @@ namespace Autodesk.Revit.UI
   * PreviewHwndHost
   * wraps MFC calls for a View preview
   */
-  class PreviewHwndHost : HwndHost
+  partial class PreviewHwndHost : HwndHost
   {
     protected override void DestroyWindowCore(HandleRef hwnd)
     {

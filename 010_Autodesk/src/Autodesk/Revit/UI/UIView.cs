@@ -7,7 +7,7 @@ namespace Autodesk.Revit.UI
   /// <summary>
   /// Wraps a view proxy; Dispose releases it, and finalization leaves the proxy alone.
   /// </summary>
-  public class UIView : IDisposable
+  public partial class UIView : IDisposable
   {
     internal UIViewProxy m_proxy;
 

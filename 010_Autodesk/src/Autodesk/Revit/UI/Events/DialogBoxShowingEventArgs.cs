@@ -5,7 +5,7 @@ using Autodesk.Revit.Proxy.UI.Events;
 namespace Autodesk.Revit.UI.Events;
 
 /// <summary>Passes data to the handler for the Revit DialogBoxShowing event before the operation is done.</summary>
-public class DialogBoxShowingEventArgs : RevitAPIPreEventArgs
+public partial class DialogBoxShowingEventArgs : RevitAPIPreEventArgs
 {
     /// <summary>
     /// A proxy that is not a DialogBoxShowingEventArgsProxy reaches the base as null.

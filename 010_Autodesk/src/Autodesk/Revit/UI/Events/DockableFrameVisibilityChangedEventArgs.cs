@@ -6,7 +6,7 @@ namespace Autodesk.Revit.UI.Events;
 /// <summary>
 /// Derives from the single-event base, unlike the pre and post document events in this namespace.
 /// </summary>
-public class DockableFrameVisibilityChangedEventArgs : RevitAPISingleEventArgs
+public partial class DockableFrameVisibilityChangedEventArgs : RevitAPISingleEventArgs
 {
   /// <summary>
   /// The "as" cast turns any other proxy type into null before the base sees it.

@@ -6,7 +6,7 @@ namespace Autodesk.Revit.UI.Events;
 /// <summary>
 /// Post-document base, paired with ViewActivatingEventArgs on the pre-document base.
 /// </summary>
-public class ViewActivatedEventArgs : RevitAPIPostDocEventArgs
+public partial class ViewActivatedEventArgs : RevitAPIPostDocEventArgs
 {
   internal ViewActivatedEventArgs(object proxy)
     : base(proxy as ViewActivatedEventArgsProxy)

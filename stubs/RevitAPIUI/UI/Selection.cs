@@ -1,0 +1,50 @@
+// Stand-in for the Revit UI API (RevitAPIUI.dll): Autodesk.Revit.UI.Selection. The selection of a
+// UIDocument is kept as a set of element ids. No user is there to pick: the Pick calls act as if the
+// user cancelled (Autodesk.Revit.Exceptions.OperationCanceledException), as Revit does on Esc.
+using System.Collections.Generic;
+using System.Linq;
+using Autodesk.Revit.DB;
+
+namespace Autodesk.Revit.UI.Selection
+{
+    public enum ObjectType { Nothing = 0, Element = 1, PointOnElement = 2, Edge = 3, Face = 4, LinkedElement = 5, Subelement = 6 }
+
+    public enum ObjectSnapTypes { None = 0, Endpoints = 1, Midpoints = 2, Nearest = 4, WorkPlaneGrid = 8, Intersections = 16, Centers = 32, Perpendicular = 64, Tangents = 128, Quadrants = 256, Points = 512, CenterMarks = 1024 }
+
+    public interface ISelectionFilter
+    {
+        bool AllowElement(Element elem);
+        bool AllowReference(Reference reference, XYZ position);
+    }
+
+    public class Selection
+    {
+        private readonly UIDocument owner;
+        private List<ElementId> ids = new List<ElementId>();
+
+        internal Selection(UIDocument owner) { this.owner = owner; }
+        /// <summary>Made by 010's converters from a host proxy; no document behind it here.</summary>
+        internal Selection(object proxy) : this(proxy as UIDocument) { }
+
+        public ICollection<ElementId> GetElementIds() => ids.Where(id => owner.Document.GetElement(id) != null).ToList();
+        public void SetElementIds(ICollection<ElementId> elementIds) { ids = elementIds.ToList(); }
+        public IList<Reference> GetReferences() => GetElementIds().Select(id => new Reference(owner.Document.GetElement(id))).ToList();
+        public void SetReferences(IList<Reference> references) { ids = references.Select(r => r.ElementId).ToList(); }
+
+        private static T Cancelled<T>() => throw new Autodesk.Revit.Exceptions.OperationCanceledException();
+
+        public Reference PickObject(ObjectType objectType) => Cancelled<Reference>();
+        public Reference PickObject(ObjectType objectType, string statusPrompt) => Cancelled<Reference>();
+        public Reference PickObject(ObjectType objectType, ISelectionFilter selectionFilter) => Cancelled<Reference>();
+        public Reference PickObject(ObjectType objectType, ISelectionFilter selectionFilter, string statusPrompt) => Cancelled<Reference>();
+        public IList<Reference> PickObjects(ObjectType objectType) => Cancelled<IList<Reference>>();
+        public IList<Reference> PickObjects(ObjectType objectType, string statusPrompt) => Cancelled<IList<Reference>>();
+        public IList<Reference> PickObjects(ObjectType objectType, ISelectionFilter selectionFilter) => Cancelled<IList<Reference>>();
+        public IList<Reference> PickObjects(ObjectType objectType, ISelectionFilter selectionFilter, string statusPrompt) => Cancelled<IList<Reference>>();
+        public IList<Element> PickElementsByRectangle() => Cancelled<IList<Element>>();
+        public IList<Element> PickElementsByRectangle(ISelectionFilter selectionFilter, string statusPrompt) => Cancelled<IList<Element>>();
+        public XYZ PickPoint() => Cancelled<XYZ>();
+        public XYZ PickPoint(string statusPrompt) => Cancelled<XYZ>();
+        public XYZ PickPoint(ObjectSnapTypes snapSettings, string statusPrompt) => Cancelled<XYZ>();
+    }
+}
