@@ -27,13 +27,10 @@ namespace Autodesk.Windows
     public class RibbonCommandItem : RibbonItem
     {
         public object CommandParameter { get; set; }
-        public System.Windows.Input.ICommand CommandHandler { get; set; }
     }
 
     public class RibbonButton : RibbonCommandItem
     {
-        public bool ShowText { get; set; } = true;
-        public bool ShowImage { get; set; } = true;
     }
 
     public class RibbonToggleButton : RibbonButton

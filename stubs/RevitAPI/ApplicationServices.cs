@@ -19,12 +19,9 @@ namespace Autodesk.Revit.ApplicationServices
         public string Username { get; set; } = Environment.UserName;
         public string VersionName => "Autodesk Revit 2025";
         public string VersionNumber => "2025";
-        public string SubVersionNumber => "2025.0";
         public string VersionBuild => "25.0.0.0";
         public ProductType Product => ProductType.Revit;
-        public LanguageType Language => LanguageType.English_USA;
         public double ShortCurveTolerance => 1.0 / 256.0;
-        public double VertexTolerance => 0.0005;
         public string RecordingJournalFilename { get; set; } = "";
         public bool IsValidObject => true;
 
@@ -111,7 +108,6 @@ namespace Autodesk.Revit.ApplicationServices
     }
 
     public enum ProductType { Revit, MEP, Structure, Architecture, LT }
-    public enum LanguageType { English_USA, German, Spanish, French, Italian, Dutch, Chinese_Simplified, Chinese_Traditional, Japanese, Korean, Russian, Czech, Polish, Hungarian, Brazilian_Portuguese, English_GB, Unknown }
 }
 
 namespace Autodesk.Revit.DB.Events
@@ -123,7 +119,6 @@ namespace Autodesk.Revit.DB.Events
         public RevitEventArgs() { }
         protected internal RevitEventArgs(object proxy) { this.proxy = proxy; }
         internal object getProxy() => proxy;
-        public bool Cancellable => this is RevitAPIPreEventArgs;
     }
 
     public class RevitAPIEventArgs : RevitEventArgs

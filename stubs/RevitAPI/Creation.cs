@@ -79,8 +79,6 @@ namespace Autodesk.Revit.DB.Architecture
     public class RoomTag : IndependentTag
     {
         public Room Room { get; set; }
-        public bool IsOrphaned => Room == null;
-        public bool IsInRoom => Room != null;
         public bool AreAnyLinesBrokenForRoomTag() => false;
     }
 }

@@ -39,17 +39,13 @@ namespace Autodesk.Revit.DB
         public BuiltInCategory BuiltInCategory { get; }
         public CategoryType CategoryType { get; }
         public Category Parent { get; }
-        public bool IsCuttable => CategoryType == CategoryType.Model;
-        public bool AllowsBoundParameters => true;
         public Color LineColor { get; set; } = new Color(0, 0, 0);
         public CategoryNameMap SubCategories => new CategoryNameMap(subCategories);
         public bool IsValid => true;
 
         private readonly Dictionary<GraphicsStyleType, int> lineWeights = new Dictionary<GraphicsStyleType, int>();
         private readonly Dictionary<GraphicsStyleType, ElementId> linePatterns = new Dictionary<GraphicsStyleType, ElementId>();
-        public int? GetLineWeight(GraphicsStyleType graphicsStyleType) => lineWeights.TryGetValue(graphicsStyleType, out var w) ? w : (int?)null;
         public void SetLineWeight(int lineWeight, GraphicsStyleType graphicsStyleType) { lineWeights[graphicsStyleType] = lineWeight; }
-        public ElementId GetLinePatternId(GraphicsStyleType graphicsStyleType) => linePatterns.TryGetValue(graphicsStyleType, out var p) ? p : ElementId.InvalidElementId;
         public void SetLinePatternId(ElementId linePatternId, GraphicsStyleType graphicsStyleType) { linePatterns[graphicsStyleType] = linePatternId; }
 
         public GraphicsStyle GetGraphicsStyle(GraphicsStyleType graphicsStyleType)
@@ -72,8 +68,6 @@ namespace Autodesk.Revit.DB
         public static Category GetCategory(Document document, BuiltInCategory categoryId) => document.GetOrAddCategory(categoryId);
         public static Category GetCategory(Document document, ElementId categoryId) =>
             categoryId == null || categoryId == ElementId.InvalidElementId ? null : document.GetOrAddCategory((BuiltInCategory)categoryId.Value);
-        public static bool IsBuiltInCategory(ElementId categoryId) => categoryId != null && Enum.IsDefined(typeof(BuiltInCategory), (int)categoryId.Value);
-        public static BuiltInCategory GetBuiltInCategory(ElementId categoryId) => (BuiltInCategory)categoryId.Value;
 
         public override bool Equals(object obj) => obj is Category c && c.Id == Id;
         public override int GetHashCode() => Id.GetHashCode();

@@ -19,7 +19,6 @@ namespace Autodesk.Revit.DB
         public Document Document { get; internal set; }
         public ElementId Id { get; internal set; } = ElementId.InvalidElementId;
         public string UniqueId { get; internal set; } = "";
-        public Guid VersionGuid { get; } = Guid.NewGuid();
         public virtual string Name { get => name; set => name = value ?? ""; }
         /// <summary>Set by the host (or the creating call); null for elements without a category.</summary>
         public Category Category { get; set; }
@@ -29,11 +28,7 @@ namespace Autodesk.Revit.DB
         public ElementId GroupId { get; set; } = ElementId.InvalidElementId;
         public ElementId LevelId { get; set; } = ElementId.InvalidElementId;
         public WorksetId WorksetId { get; set; } = WorksetId.InvalidWorksetId;
-        public ElementId AssemblyInstanceId { get; set; } = ElementId.InvalidElementId;
-        public ElementId CreatedPhaseId { get; set; } = ElementId.InvalidElementId;
-        public ElementId DesignOption_Id { get; set; } = ElementId.InvalidElementId;
         public DesignOption DesignOption { get; set; }
-        public bool ViewSpecific => OwnerViewId != ElementId.InvalidElementId;
         public Location Location { get; set; }
         /// <summary>The element's box in model space; null when it has none.</summary>
         public BoundingBoxXYZ BoundingBox { get; set; }
@@ -47,7 +42,6 @@ namespace Autodesk.Revit.DB
         public Parameter get_Parameter(BuiltInParameter parameterId) => parameters.FirstOrDefault(p => p.Id.Value == (long)parameterId);
         public Parameter get_Parameter(Guid guid) => parameters.FirstOrDefault(p => p.GUID == guid);
         public Parameter get_Parameter(Definition definition) => parameters.FirstOrDefault(p => ReferenceEquals(p.Definition, definition) || p.Definition.Name == definition?.Name);
-        public Parameter GetParameter(ForgeTypeId parameterTypeId) => parameters.FirstOrDefault(p => p.Definition.ParameterTypeId == parameterTypeId);
         public Parameter LookupParameter(string name) => parameters.FirstOrDefault(p => p.Definition.Name == name);
         public IList<Parameter> GetParameters(string name) => parameters.Where(p => p.Definition.Name == name).ToList();
         public IList<Parameter> GetOrderedParameters() => parameters.ToList();
@@ -64,13 +58,13 @@ namespace Autodesk.Revit.DB
         }
 
         public ElementId GetTypeId() => TypeId;
-        public virtual void ChangeTypeId(ElementId typeId) { TypeId = typeId; }
+        /// <summary>Gives the element another type; returns the element's id.</summary>
+        public ElementId ChangeTypeId(ElementId typeId) { TypeId = typeId; return Id; }
         public static ICollection<ElementId> ChangeTypeId(Document document, ICollection<ElementId> elementIds, ElementId typeId)
         {
             foreach (var id in elementIds) document.GetElement(id)?.ChangeTypeId(typeId);
             return elementIds;
         }
-        public bool CanHaveTypeAssigned() => true;
         public ICollection<ElementId> GetValidTypes() => new List<ElementId>();
         public IList<ElementId> GetDependentElements(ElementFilter filter) =>
             Document.Elements.Where(e => e != this && (e.OwnerViewId == Id || e.GroupId == Id || e.HostInternal == this) && (filter == null || filter.PassesElement(e))).Select(e => e.Id).ToList();
@@ -80,8 +74,6 @@ namespace Autodesk.Revit.DB
         public bool IsExternalFileReference() => ExternalFileReference != null;
         public ExternalFileReference GetExternalFileReference() => ExternalFileReference;
         internal ExternalFileReference ExternalFileReference { get; set; }
-        public IList<ElementId> GetMaterialIds(bool returnPaintMaterials) => new List<ElementId>();
-        public IList<ElementId> GetMonitoredLinkElementIds() => new List<ElementId>();
 
         // Extensible storage: the element keeps a copy of one entity per schema.
         public Entity GetEntity(Schema schema)
@@ -95,7 +87,6 @@ namespace Autodesk.Revit.DB
             entities[entity.SchemaGUID] = entity.Copy();
         }
         public bool DeleteEntity(Schema schema) => schema != null && entities.Remove(schema.GUID);
-        public IList<Guid> GetEntitySchemaGuids() => entities.Keys.ToList();
         internal bool HasEntity(Guid schemaGuid) => entities.ContainsKey(schemaGuid);
 
         /// <summary>A copy of this element (parameters and entities included) that belongs to no document yet.</summary>
@@ -115,8 +106,6 @@ namespace Autodesk.Revit.DB
     public class ElementType : Element
     {
         public virtual string FamilyName { get; set; } = "";
-        public bool CanBeDeleted => true;
-        public bool CanBeRenamed => true;
         public ICollection<ElementId> GetSimilarTypes() =>
             Document.Elements.Where(e => e != this && e.GetType() == GetType()).Select(e => e.Id).ToList();
         public virtual ElementType Duplicate(string name)
@@ -125,7 +114,6 @@ namespace Autodesk.Revit.DB
             copy.Name = name;
             return Document.AddElement(copy);
         }
-        public bool IsSimilarType(ElementId typeId) => GetSimilarTypes().Contains(typeId);
     }
 
     /// <summary>One value of an element: its definition, storage type and value.</summary>
@@ -147,8 +135,6 @@ namespace Autodesk.Revit.DB
         public bool IsShared => GUID != Guid.Empty;
         public Guid GUID { get; set; }
         public bool HasValue => hasValue;
-        public bool UserModifiable => !IsReadOnly;
-        public bool IsInformational => false;
         public ForgeTypeId GetUnitTypeId() => UnitTypeId.Feet;
 
         internal Parameter CopyFor(Element owner)
@@ -226,7 +212,6 @@ namespace Autodesk.Revit.DB
     {
         protected Definition(string name) { Name = name ?? ""; }
         public string Name { get; }
-        public ForgeTypeId ParameterTypeId { get; set; } = new ForgeTypeId();
         public ForgeTypeId GetDataType() => DataType;
         public ForgeTypeId DataType { get; set; } = new ForgeTypeId();
         public ForgeTypeId GetGroupTypeId() => new ForgeTypeId();

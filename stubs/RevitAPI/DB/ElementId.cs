@@ -76,7 +76,6 @@ namespace Autodesk.Revit.DB
         public AddInId(Guid val) { GUID = val; }
         public Guid GUID { get; }
         public Guid GetGUID() => GUID;
-        public string GetAddInName() => "";
     }
 
     public class UpdaterId

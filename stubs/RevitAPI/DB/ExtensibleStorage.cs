@@ -45,10 +45,6 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
         {
             lock (registry) return registry.TryGetValue(guid, out var s) ? s : null;
         }
-        public static IList<Schema> ListSchemas()
-        {
-            lock (registry) return registry.Values.ToList();
-        }
         internal static void Register(Schema schema)
         {
             lock (registry)
@@ -56,10 +52,6 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
                 if (registry.ContainsKey(schema.GUID)) throw new RevitArgumentException("A schema with this GUID already exists.");
                 registry[schema.GUID] = schema;
             }
-        }
-        public static void EraseSchemaAndAllEntities(Schema schema)
-        {
-            lock (registry) registry.Remove(schema.GUID);
         }
         public void Dispose() { }
     }
@@ -80,13 +72,10 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
         public SchemaBuilder SetSchemaName(string schemaName) { name = schemaName ?? ""; return this; }
         public SchemaBuilder SetReadAccessLevel(AccessLevel level) { read = level; return this; }
         public SchemaBuilder SetWriteAccessLevel(AccessLevel level) { write = level; return this; }
-        public SchemaBuilder SetVendorId(string id) { vendorId = id ?? ""; return this; }
         public SchemaBuilder SetDocumentation(string text) { documentation = text ?? ""; return this; }
-        public SchemaBuilder SetApplicationGUID(Guid g) { applicationGuid = g; return this; }
 
         public FieldBuilder AddSimpleField(string fieldName, Type fieldType) => Add(new FieldBuilder(fieldName, ContainerType.Simple, null, fieldType));
         public FieldBuilder AddArrayField(string fieldName, Type fieldType) => Add(new FieldBuilder(fieldName, ContainerType.Array, null, fieldType));
-        public FieldBuilder AddMapField(string fieldName, Type keyType, Type valueType) => Add(new FieldBuilder(fieldName, ContainerType.Map, keyType, valueType));
 
         private FieldBuilder Add(FieldBuilder fb)
         {
@@ -126,7 +115,6 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
         public FieldBuilder SetSpec(ForgeTypeId specTypeId) { Spec = specTypeId ?? new ForgeTypeId(); return this; }
         public FieldBuilder SetSubSchemaGUID(Guid guid) { SubSchemaGuid = guid; return this; }
         public FieldBuilder SetDocumentation(string text) { Documentation = text ?? ""; return this; }
-        public bool NeedsUnits() => ValueType == typeof(double) || ValueType == typeof(float) || ValueType == typeof(XYZ) || ValueType == typeof(UV);
         internal Field Build(Schema s) => new Field(s, Name, Container, KeyType, ValueType, Spec, SubSchemaGuid, Documentation);
         public void Dispose() { }
     }
@@ -148,12 +136,9 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
         public Type KeyType { get; }
         public Type ValueType { get; }
         public Guid SubSchemaGUID { get; }
-        public Schema SubSchema => Schema.Lookup(SubSchemaGUID);
         public string Documentation { get; }
         public bool IsValidObject => true;
         public ForgeTypeId GetSpecTypeId() => spec;
-        public bool HasUnits => !spec.Empty();
-        public bool CompatibleUnit(ForgeTypeId unitTypeId) => true;
 
         /// <summary>The .NET type Get/Set take for this field: T, IList&lt;T&gt; or IDictionary&lt;K,T&gt;.</summary>
         internal Type AccessType =>

@@ -47,28 +47,10 @@ namespace Autodesk.Revit.DB
         public FilteredElementCollector OfCategoryId(ElementId categoryId) => Where(e => e.Category != null && e.Category.Id == categoryId);
         public FilteredElementCollector WhereElementIsElementType() => Where(e => e is ElementType);
         public FilteredElementCollector WhereElementIsNotElementType() => Where(e => !(e is ElementType));
-        public FilteredElementCollector WhereElementIsViewIndependent() => Where(e => e.OwnerViewId == ElementId.InvalidElementId);
         public FilteredElementCollector WherePasses(ElementFilter filter) => Where(filter.PassesElement);
-        public FilteredElementCollector Excluding(ICollection<ElementId> idsToExclude) => Where(e => !idsToExclude.Contains(e.Id));
-        public FilteredElementCollector OwnedByView(ElementId viewId) => Where(e => e.OwnerViewId == viewId);
-        public FilteredElementCollector UnionWith(FilteredElementCollector other)
-        {
-            var mine = Items.ToList();
-            var union = mine.Concat(other.Items.Where(e => !mine.Contains(e))).ToList();
-            filters.Clear();
-            return new FilteredElementCollector(doc, union.Select(e => e.Id).ToList());
-        }
-        public FilteredElementCollector IntersectWith(FilteredElementCollector other)
-        {
-            var theirs = other.Items.ToList();
-            return Where(theirs.Contains);
-        }
 
         public IList<Element> ToElements() => Items.ToList();
         public ICollection<ElementId> ToElementIds() => Items.Select(e => e.Id).ToList();
-        public Element FirstElement() => Items.FirstOrDefault();
-        public ElementId FirstElementId() => Items.FirstOrDefault()?.Id ?? ElementId.InvalidElementId;
-        public int GetElementCount() => Items.Count();
         public IEnumerator<Element> GetEnumerator() => Items.GetEnumerator();
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
         public void Dispose() { }
@@ -99,7 +81,6 @@ namespace Autodesk.Revit.DB
     {
         protected readonly IList<ElementFilter> filters;
         protected ElementLogicalFilter(IList<ElementFilter> filters) { this.filters = filters; }
-        public IList<ElementFilter> GetFilters() => filters;
     }
 
     public class ElementCategoryFilter : ElementQuickFilter
@@ -253,9 +234,6 @@ namespace Autodesk.Revit.DB
     }
     public class FilterNumericEquals : FilterNumericRuleEvaluator { internal override bool Evaluate(int c) => c == 0; }
     public class FilterNumericGreater : FilterNumericRuleEvaluator { internal override bool Evaluate(int c) => c > 0; }
-    public class FilterNumericGreaterOrEqual : FilterNumericRuleEvaluator { internal override bool Evaluate(int c) => c >= 0; }
-    public class FilterNumericLess : FilterNumericRuleEvaluator { internal override bool Evaluate(int c) => c < 0; }
-    public class FilterNumericLessOrEqual : FilterNumericRuleEvaluator { internal override bool Evaluate(int c) => c <= 0; }
 
     public class FilterElementIdRule : FilterRule
     {
@@ -294,12 +272,9 @@ namespace Autodesk.Revit.DB
         private readonly Document doc;
         private readonly List<WorksetFilter> filters = new List<WorksetFilter>();
         public FilteredWorksetCollector(Document document) { doc = document; }
-        public FilteredWorksetCollector OfKind(WorksetKind kind) { filters.Add(new WorksetKindFilter(kind)); return this; }
         public FilteredWorksetCollector WherePasses(WorksetFilter filter) { filters.Add(filter); return this; }
         private IEnumerable<Workset> Items => doc.GetWorksetTable().All.Where(w => filters.All(f => f.Passes(w)));
         public IList<Workset> ToWorksets() => Items.ToList();
-        public ICollection<WorksetId> ToWorksetIds() => Items.Select(w => w.Id).ToList();
-        public Workset FirstWorkset() => Items.FirstOrDefault();
         public FilteredWorksetIterator GetWorksetIterator() => new FilteredWorksetIterator(Items.ToList());
         public IEnumerator<Workset> GetEnumerator() => Items.GetEnumerator();
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();

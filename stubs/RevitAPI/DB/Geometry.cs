@@ -25,7 +25,6 @@ namespace Autodesk.Revit.DB
 
         public double GetLength() => Math.Sqrt(X * X + Y * Y + Z * Z);
         public bool IsZeroLength() => GetLength() < 1e-9;
-        public bool IsUnitLength() => Math.Abs(GetLength() - 1.0) < 1e-9;
         public XYZ Normalize() { var l = GetLength(); return l < 1e-9 ? Zero : new XYZ(X / l, Y / l, Z / l); }
         public XYZ Add(XYZ source) => new XYZ(X + source.X, Y + source.Y, Z + source.Z);
         public XYZ Subtract(XYZ source) => new XYZ(X - source.X, Y - source.Y, Z - source.Z);
@@ -36,11 +35,6 @@ namespace Autodesk.Revit.DB
         public XYZ CrossProduct(XYZ source) => new XYZ(Y * source.Z - Z * source.Y, Z * source.X - X * source.Z, X * source.Y - Y * source.X);
         public double TripleProduct(XYZ middle, XYZ right) => DotProduct(middle.CrossProduct(right));
         public double DistanceTo(XYZ source) => Subtract(source).GetLength();
-        public double AngleTo(XYZ source)
-        {
-            var d = GetLength() * source.GetLength();
-            return d < 1e-12 ? 0 : Math.Acos(Math.Max(-1, Math.Min(1, DotProduct(source) / d)));
-        }
         public bool IsAlmostEqualTo(XYZ source) => IsAlmostEqualTo(source, 1e-9);
         public bool IsAlmostEqualTo(XYZ source, double tolerance) =>
             Math.Abs(X - source.X) <= tolerance && Math.Abs(Y - source.Y) <= tolerance && Math.Abs(Z - source.Z) <= tolerance;
@@ -78,8 +72,6 @@ namespace Autodesk.Revit.DB
         public XYZ BasisZ { get; set; }
         public XYZ Origin { get; set; }
         public bool IsIdentity => BasisX.IsAlmostEqualTo(XYZ.BasisX) && BasisY.IsAlmostEqualTo(XYZ.BasisY) && BasisZ.IsAlmostEqualTo(XYZ.BasisZ) && Origin.IsAlmostEqualTo(XYZ.Zero);
-        public bool IsTranslation => BasisX.IsAlmostEqualTo(XYZ.BasisX) && BasisY.IsAlmostEqualTo(XYZ.BasisY) && BasisZ.IsAlmostEqualTo(XYZ.BasisZ);
-        public double Determinant => BasisX.TripleProduct(BasisY, BasisZ);
         public double Scale => BasisX.GetLength();
 
         public static Transform CreateTranslation(XYZ vector) => new Transform(XYZ.BasisX, XYZ.BasisY, XYZ.BasisZ, vector);
@@ -133,8 +125,6 @@ namespace Autodesk.Revit.DB
             }
         }
 
-        public bool AlmostEqual(Transform right) =>
-            BasisX.IsAlmostEqualTo(right.BasisX) && BasisY.IsAlmostEqualTo(right.BasisY) && BasisZ.IsAlmostEqualTo(right.BasisZ) && Origin.IsAlmostEqualTo(right.Origin);
     }
 
     public class BoundingBoxXYZ : APIObject
@@ -144,10 +134,6 @@ namespace Autodesk.Revit.DB
         public XYZ Max { get; set; } = XYZ.Zero;
         public Transform Transform { get; set; } = Transform.Identity;
         public bool Enabled { get; set; } = true;
-        public bool get_MinEnabled(int dimension) => true;
-        public bool get_MaxEnabled(int dimension) => true;
-        public void set_MinEnabled(int dimension, bool enabled) { }
-        public void set_MaxEnabled(int dimension, bool enabled) { }
         internal BoundingBoxXYZ Copy() => new BoundingBoxXYZ { Min = Min, Max = Max, Transform = new Transform(Transform), Enabled = Enabled };
     }
 
@@ -165,27 +151,20 @@ namespace Autodesk.Revit.DB
         public Outline(Outline other) : this(other.MinimumPoint, other.MaximumPoint) { }
         public XYZ MinimumPoint { get; set; }
         public XYZ MaximumPoint { get; set; }
+        public double GetDiagonalLength() => MinimumPoint.DistanceTo(MaximumPoint);
         public bool IsEmpty => MinimumPoint.X > MaximumPoint.X || MinimumPoint.Y > MaximumPoint.Y || MinimumPoint.Z > MaximumPoint.Z;
         public bool Contains(XYZ point, double tolerance) =>
             point.X >= MinimumPoint.X - tolerance && point.X <= MaximumPoint.X + tolerance &&
             point.Y >= MinimumPoint.Y - tolerance && point.Y <= MaximumPoint.Y + tolerance &&
             point.Z >= MinimumPoint.Z - tolerance && point.Z <= MaximumPoint.Z + tolerance;
-        public bool ContainsOtherOutline(Outline other, double tolerance) => Contains(other.MinimumPoint, tolerance) && Contains(other.MaximumPoint, tolerance);
         public bool Intersects(Outline other, double tolerance) =>
             MinimumPoint.X <= other.MaximumPoint.X + tolerance && other.MinimumPoint.X <= MaximumPoint.X + tolerance &&
             MinimumPoint.Y <= other.MaximumPoint.Y + tolerance && other.MinimumPoint.Y <= MaximumPoint.Y + tolerance &&
             MinimumPoint.Z <= other.MaximumPoint.Z + tolerance && other.MinimumPoint.Z <= MaximumPoint.Z + tolerance;
-        public void AddPoint(XYZ point)
-        {
-            MinimumPoint = new XYZ(Math.Min(MinimumPoint.X, point.X), Math.Min(MinimumPoint.Y, point.Y), Math.Min(MinimumPoint.Z, point.Z));
-            MaximumPoint = new XYZ(Math.Max(MaximumPoint.X, point.X), Math.Max(MaximumPoint.Y, point.Y), Math.Max(MaximumPoint.Z, point.Z));
-        }
     }
 
     public class GeometryObject : APIObject
     {
-        public ElementId GraphicsStyleId { get; set; } = ElementId.InvalidElementId;
-        public bool IsElementGeometry => true;
     }
 
     public class Plane : GeometryObject
@@ -205,10 +184,6 @@ namespace Autodesk.Revit.DB
             var y = n.CrossProduct(x).Normalize();
             return new Plane(origin, x, y, n);
         }
-        public static Plane CreateByOriginAndBasis(XYZ origin, XYZ basisX, XYZ basisY) =>
-            new Plane(origin, basisX.Normalize(), basisY.Normalize(), basisX.CrossProduct(basisY).Normalize());
-        public static Plane CreateByThreePoints(XYZ a, XYZ b, XYZ c) =>
-            CreateByNormalAndOrigin((b - a).CrossProduct(c - a), a);
 
         public void Project(XYZ point, out UV uv, out double distance)
         {
@@ -224,11 +199,9 @@ namespace Autodesk.Revit.DB
         public bool IsBound { get; protected set; } = true;
         public Reference Reference { get; internal set; }
         public abstract double Length { get; }
-        public double ApproximateLength => Length;
         public XYZ GetEndPoint(int index) =>
             IsBound ? (index == 0 ? p0 : index == 1 ? p1 : throw new Autodesk.Revit.Exceptions.ArgumentOutOfRangeException(nameof(index)))
                     : throw new Autodesk.Revit.Exceptions.InvalidOperationException("The curve is unbound.");
-        public Reference GetEndPointReference(int index) => Reference;
         public abstract XYZ Evaluate(double parameter, bool normalized);
         public abstract Curve CreateTransformed(Transform transform);
         public abstract IList<XYZ> Tessellate();
@@ -296,11 +269,6 @@ namespace Autodesk.Revit.DB
         public override Curve CreateTransformed(Transform t) =>
             IsBound ? CreateBound(t.OfPoint(p0), t.OfPoint(p1)) : CreateUnbound(t.OfPoint(origin), t.OfVector(direction));
         public override IList<XYZ> Tessellate() => new List<XYZ> { p0, p1 };
-        public void MakeBound(double startParameter, double endParameter)
-        {
-            p0 = origin + direction * startParameter; p1 = origin + direction * endParameter; IsBound = true;
-        }
-        public void MakeUnbound() { IsBound = false; }
     }
 
     public class Arc : Curve
@@ -401,7 +369,6 @@ namespace Autodesk.Revit.DB
     public class IntersectionResult : APIObject
     {
         public XYZ XYZPoint { get; set; }
-        public UV UVPoint { get; set; }
         public double Parameter { get; set; }
         public double Distance { get; set; }
     }
@@ -449,7 +416,6 @@ namespace Autodesk.Revit.DB
         public GeometryElement(IEnumerable<GeometryObject> objects) { items.AddRange(objects); }
         public IEnumerator<GeometryObject> GetEnumerator() => items.GetEnumerator();
         IEnumerator IEnumerable.GetEnumerator() => items.GetEnumerator();
-        public GeometryElement GetTransformed(Transform transform) => this;
     }
 
     public class GeometryInstance : GeometryObject
@@ -458,7 +424,6 @@ namespace Autodesk.Revit.DB
         public GeometryInstance(GeometryElement symbolGeometry, Transform transform) { this.symbolGeometry = symbolGeometry; Transform = transform; }
         public Transform Transform { get; }
         public GeometryElement GetInstanceGeometry() => symbolGeometry;
-        public GeometryElement GetSymbolGeometry() => symbolGeometry;
     }
 
     public class Edge : GeometryObject
@@ -469,19 +434,34 @@ namespace Autodesk.Revit.DB
         public Reference Reference => curve.Reference;
     }
 
-    public class EdgeArray : List<Edge> { public int Size => Count; }
-    public class EdgeArrayArray : List<EdgeArray> { public int Size => Count; }
+    public class EdgeArray : IEnumerable
+    {
+        private readonly List<Edge> items = new List<Edge>();
+        public int Size => items.Count;
+        public bool IsEmpty => items.Count == 0;
+        public void Append(Edge item) => items.Add(item);
+        public Edge get_Item(int index) => items[index];
+        [System.Runtime.CompilerServices.IndexerName("Items")]
+        public Edge this[int index] => items[index];
+        public IEnumerator GetEnumerator() => items.GetEnumerator();
+    }
+
+    public class EdgeArrayArray : IEnumerable
+    {
+        private readonly List<EdgeArray> items = new List<EdgeArray>();
+        public int Size => items.Count;
+        public bool IsEmpty => items.Count == 0;
+        public void Append(EdgeArray item) => items.Add(item);
+        public EdgeArray get_Item(int index) => items[index];
+        [System.Runtime.CompilerServices.IndexerName("Items")]
+        public EdgeArray this[int index] => items[index];
+        public IEnumerator GetEnumerator() => items.GetEnumerator();
+    }
 
     public class Face : GeometryObject
     {
         public EdgeArrayArray EdgeLoops { get; } = new EdgeArrayArray();
         public Reference Reference { get; set; }
-    }
-
-    public class PlanarFace : Face
-    {
-        public XYZ FaceNormal { get; set; } = XYZ.BasisZ;
-        public XYZ Origin { get; set; } = XYZ.Zero;
     }
 
     public class Options : APIObject

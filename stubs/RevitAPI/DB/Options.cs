@@ -13,19 +13,14 @@ namespace Autodesk.Revit.DB
         private WorksharingSaveAsOptions worksharing;
         public bool OverwriteExistingFile { get; set; }
         public bool Compact { get; set; }
-        public int MaximumBackups { get; set; } = 3;
         public ElementId PreviewViewId { get; set; } = ElementId.InvalidElementId;
         public void SetWorksharingOptions(WorksharingSaveAsOptions options) { worksharing = options; }
-        public WorksharingSaveAsOptions GetWorksharingOptions() => worksharing;
     }
 
     public class WorksharingSaveAsOptions
     {
         public bool SaveAsCentral { get; set; }
-        public bool ClearTransmitted { get; set; }
-        public SimpleWorksetConfiguration OpenWorksetsDefault { get; set; }
     }
-    public enum SimpleWorksetConfiguration { AllWorksets, AllEditable, LastViewed, AskUserToSpecify }
 
     public class SaveOptions
     {
@@ -37,11 +32,6 @@ namespace Autodesk.Revit.DB
     {
         private WorksetConfiguration worksets = new WorksetConfiguration();
         public DetachFromCentralOption DetachFromCentralOption { get; set; } = DetachFromCentralOption.DoNotDetach;
-        public bool Audit { get; set; }
-        public bool AllowOpeningLocalByWrongUser { get; set; }
-        public bool IgnoreExtensibleStorageSchemaConflict { get; set; }
-        public void SetOpenWorksetsConfiguration(WorksetConfiguration config) { worksets = config; }
-        public WorksetConfiguration GetOpenWorksetsConfiguration() => worksets;
     }
 
     public interface IOpenFromCloudCallback
@@ -53,17 +43,9 @@ namespace Autodesk.Revit.DB
     {
         public LineScaling LineScaling { get; set; } = LineScaling.ViewScale;
         public bool MergedViews { get; set; }
-        public bool SharedCoords { get; set; }
-        public ExportUnit TargetUnit { get; set; }
         public ACADVersion FileVersion { get; set; }
-        public bool HideScopeBox { get; set; }
-        public bool HideReferencePlane { get; set; }
-        public bool HideUnreferenceViewTags { get; set; }
-        public bool ExportOfSolids { get; set; }
         public static DWGExportOptions GetPredefinedOptions(Document document, string setupName) =>
             (document.GetElement(ExportDWGSettingsLookup.Find(document, setupName)) as ExportDWGSettings)?.GetDWGExportOptions() ?? (string.IsNullOrEmpty(setupName) ? new DWGExportOptions() : null);
-        public static IList<string> GetPredefinedSetupNames(Document document) =>
-            new FilteredElementCollector(document).OfClass(typeof(ExportDWGSettings)).Select(e => e.Name).ToList();
     }
 
     internal static class ExportDWGSettingsLookup
@@ -72,7 +54,6 @@ namespace Autodesk.Revit.DB
             new FilteredElementCollector(doc).OfClass(typeof(ExportDWGSettings)).FirstOrDefault(e => e.Name == name)?.Id ?? ElementId.InvalidElementId;
     }
 
-    public enum ExportUnit { Default, Inch, Foot, Millimeter, Centimeter, Meter }
     public enum ACADVersion { Default, R2007, R2010, R2013, R2018 }
 
     public class DWFExportOptions { public bool MergedViews { get; set; } }
@@ -85,7 +66,6 @@ namespace Autodesk.Revit.DB
         public IFCVersion FileVersion { get; set; } = IFCVersion.IFC2x2;
         public int SpaceBoundaryLevel { get; set; }
         public bool WallAndColumnSplitting { get; set; }
-        public bool ExportBaseQuantities { get; set; }
         public ElementId FilterViewId { get; set; } = ElementId.InvalidElementId;
         public void AddOption(string name, string value) { options[name] = value; }
     }
@@ -128,24 +108,16 @@ namespace Autodesk.Revit.DB
         private RelinquishOptions relinquish = new RelinquishOptions(true);
         public string Comment { get; set; } = "";
         public bool Compact { get; set; }
-        public bool SaveLocalBefore { get; set; } = true;
-        public bool SaveLocalAfter { get; set; } = true;
         public void SetRelinquishOptions(RelinquishOptions options) { relinquish = options; }
-        public RelinquishOptions GetRelinquishOptions() => relinquish;
     }
 
     public static class WorksharingUtils
     {
         public static RelinquishedItems RelinquishOwnership(Document document, RelinquishOptions generalCategories, TransactWithCentralOptions options) => new RelinquishedItems();
-        public static string GetWorksharingTooltipInfo_User(Document document, ElementId elementId) => "";
-        public static CheckoutStatus GetCheckoutStatus(Document document, ElementId elementId) => CheckoutStatus.OwnedByNobody;
     }
     public class RelinquishedItems
     {
-        public ICollection<ElementId> RelinquishedElements { get; } = new List<ElementId>();
-        public ICollection<WorksetId> RelinquishedWorksets { get; } = new List<WorksetId>();
     }
-    public enum CheckoutStatus { OwnedByCurrentUser, OwnedByOtherUser, NotOwned, OwnedByNobody }
 
     /// <summary>A path to a model: a file path, or a cloud path made of region, project and model GUIDs.</summary>
     public class ModelPath
@@ -157,7 +129,6 @@ namespace Autodesk.Revit.DB
         internal Guid ModelGuid { get; }
         public string Region { get; } = "";
         public bool CloudPath { get; }
-        public bool ServerPath => false;
         public bool Empty => UserVisiblePath.Length == 0;
         public Guid GetModelGUID() => ModelGuid;
         public Guid GetProjectGUID() => ProjectGuid;
@@ -173,11 +144,9 @@ namespace Autodesk.Revit.DB
     public static class ModelPathUtils
     {
         public static string CloudRegionUS => "US";
-        public static string CloudRegionEMEA => "EMEA";
         public static string ConvertModelPathToUserVisiblePath(ModelPath path) => path?.UserVisiblePath ?? "";
         public static ModelPath ConvertUserVisiblePathToModelPath(string strPath) => new FilePath(strPath);
         public static ModelPath ConvertCloudGUIDsToCloudPath(string region, Guid projectGuid, Guid modelGuid) => new ModelPath(region, projectGuid, modelGuid);
-        public static bool IsValidUserVisibleFullServerPath(string strPath) => false;
     }
 
     public class ElementSet : IEnumerable
@@ -230,15 +199,12 @@ namespace Autodesk.Revit.DB
         public UpdaterData(Document document, ICollection<ElementId> addedElementIds) { doc = document; added = addedElementIds; }
         public Document GetDocument() => doc;
         public ICollection<ElementId> GetAddedElementIds() => added;
-        public ICollection<ElementId> GetModifiedElementIds() => new List<ElementId>();
-        public ICollection<ElementId> GetDeletedElementIds() => new List<ElementId>();
     }
 
     public class ChangeType
     {
         private ChangeType() { }
         internal static ChangeType Addition { get; } = new ChangeType();
-        public static ChangeType ConcatenateChangeTypes(ChangeType a, ChangeType b) => new ChangeType();
     }
 
     public static class UpdaterRegistry
@@ -256,7 +222,6 @@ namespace Autodesk.Revit.DB
         public static void RegisterUpdater(IUpdater updater, Document document, bool isOptional) => RegisterUpdater(updater, isOptional);
         public static void UnregisterUpdater(UpdaterId id) { updaters.Remove(id); triggers.Remove(id); }
         public static void UnregisterUpdater(UpdaterId id, Document document) => UnregisterUpdater(id);
-        public static bool IsUpdaterRegistered(UpdaterId id) => updaters.ContainsKey(id);
         public static void AddTrigger(UpdaterId id, ElementFilter filter, ChangeType change)
         {
             if (!triggers.TryGetValue(id, out var l)) triggers[id] = l = new List<ElementFilter>();
@@ -264,6 +229,5 @@ namespace Autodesk.Revit.DB
         }
         public static void AddTrigger(UpdaterId id, Document document, ElementFilter filter, ChangeType change) => AddTrigger(id, filter, change);
         public static void RemoveDocumentTriggers(UpdaterId id, Document document) { triggers.Remove(id); }
-        public static void RemoveAllTriggers(UpdaterId id) { triggers.Remove(id); }
     }
 }

@@ -29,8 +29,6 @@ namespace Autodesk.Revit.DB
             return new Reference(e.Id, representation);
         }
 
-        public Reference CreateLinkReference(RevitLinkInstance linkInstance) => this;
-        public Reference CreateReferenceInLink() => this;
         public bool EqualTo(Reference other) => other != null && other.stable == stable;
     }
 

@@ -107,7 +107,6 @@ namespace Autodesk.Revit.DB
         public TransactionGroup(Document document, string name) { Name = name ?? ""; }
         public string Name { get; set; }
         public bool IsValidObject => true;
-        public bool IsFailureHandlingForcedModal { get; set; }
         public TransactionStatus GetStatus() => status;
         public bool HasStarted() => status != TransactionStatus.Uninitialized;
         public bool HasEnded() => status == TransactionStatus.Committed || status == TransactionStatus.RolledBack;
@@ -128,11 +127,7 @@ namespace Autodesk.Revit.DB
         internal bool ForcedModalHandling { get; private set; } = true;
         internal bool DelayedMiniWarnings { get; private set; }
         public FailureHandlingOptions SetFailuresPreprocessor(IFailuresPreprocessor preprocessor) { Preprocessor = preprocessor; return this; }
-        public IFailuresPreprocessor GetFailuresPreprocessor() => Preprocessor;
         public FailureHandlingOptions SetClearAfterRollback(bool clearAfterRollback) { ClearAfterRollback = clearAfterRollback; return this; }
-        public bool GetClearAfterRollback() => ClearAfterRollback;
-        public FailureHandlingOptions SetForcedModalHandling(bool forcedModal) { ForcedModalHandling = forcedModal; return this; }
-        public FailureHandlingOptions SetDelayedMiniWarnings(bool delayed) { DelayedMiniWarnings = delayed; return this; }
         public void Dispose() { }
     }
 
@@ -154,7 +149,6 @@ namespace Autodesk.Revit.DB
         }
 
         public Document GetDocument() => doc;
-        public string GetTransactionName() => "";
         public IList<FailureMessageAccessor> GetFailureMessages() => messages.Select(m => new FailureMessageAccessor(m)).ToList();
         public IList<FailureMessageAccessor> GetFailureMessages(FailureSeverity severity) => messages.Where(m => m.GetSeverity() == severity).Select(m => new FailureMessageAccessor(m)).ToList();
         public FailureSeverity GetSeverity() => messages.Count == 0 ? FailureSeverity.None : messages.Max(m => m.GetSeverity());
@@ -178,10 +172,8 @@ namespace Autodesk.Revit.DB
         public string GetDescriptionText() => Message.GetDescriptionText();
         public FailureDefinitionId GetFailureDefinitionId() => Message.GetFailureDefinitionId();
         public ICollection<ElementId> GetFailingElementIds() => Message.GetFailingElements();
-        public ICollection<ElementId> GetAdditionalElementIds() => Message.GetAdditionalElements();
         public bool HasResolutions() => Message.HasResolutions();
         public bool HasResolutionOfType(FailureResolutionType type) => Message.resolutions.Contains(type);
-        public FailureResolutionType GetCurrentResolutionType() => currentResolution;
         public void SetCurrentResolutionType(FailureResolutionType type) { currentResolution = type; }
         public string GetDefaultResolutionCaption() => Message.GetDefaultResolutionCaption();
         public FailureMessage CloneFailureMessage() => Message.Clone();
@@ -202,14 +194,9 @@ namespace Autodesk.Revit.DB
 
         public FailureDefinitionId GetFailureDefinitionId() => id;
         public FailureSeverity GetSeverity() => severity;
-        public FailureMessage SetSeverity(FailureSeverity s) { severity = s; return this; }
         public string GetDescriptionText() => description;
-        public FailureMessage SetDescriptionText(string text) { description = text ?? ""; return this; }
         public ICollection<ElementId> GetFailingElements() => failing;
-        public FailureMessage SetFailingElements(ICollection<ElementId> ids) { failing = ids; return this; }
-        public FailureMessage SetFailingElement(ElementId id) { failing = new List<ElementId> { id }; return this; }
         public ICollection<ElementId> GetAdditionalElements() => additional;
-        public FailureMessage SetAdditionalElements(ICollection<ElementId> ids) { additional = ids; return this; }
         public bool HasResolutions() => resolutions.Count > 0;
         public string GetDefaultResolutionCaption() => resolutions.Count > 0 ? resolutions[0].ToString() : "";
         internal FailureMessage Clone()

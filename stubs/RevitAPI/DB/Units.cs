@@ -27,7 +27,10 @@ namespace Autodesk.Revit.DB
         public static ForgeTypeId Angle { get; } = new ForgeTypeId("autodesk.spec.aec:angle-2.0.0");
         public static ForgeTypeId Number { get; } = new ForgeTypeId("autodesk.spec:spec.float64-2.0.0");
         public static ForgeTypeId Custom { get; } = new ForgeTypeId("autodesk.spec:custom-1.0.0");
-        public static ForgeTypeId Boolean { get; } = new ForgeTypeId("autodesk.spec:spec.bool-1.0.0");
+        public static class Boolean
+        {
+            public static ForgeTypeId YesNo { get; } = new ForgeTypeId("autodesk.spec:spec.bool-1.0.0");
+        }
         public static ForgeTypeId String { get; } = new ForgeTypeId("autodesk.spec:spec.string-2.0.0");
         public static ForgeTypeId Int { get; } = new ForgeTypeId("autodesk.spec:spec.int64-2.0.0");
     }
@@ -35,7 +38,6 @@ namespace Autodesk.Revit.DB
     public static class GroupTypeId
     {
         public static ForgeTypeId Data { get; } = new ForgeTypeId("autodesk.parameter.group:data-1.0.0");
-        public static ForgeTypeId IdentityData { get; } = new ForgeTypeId("autodesk.parameter.group:identityData-1.0.0");
         public static ForgeTypeId Constraints { get; } = new ForgeTypeId("autodesk.parameter.group:constraints-1.0.0");
         public static ForgeTypeId Text { get; } = new ForgeTypeId("autodesk.parameter.group:text-1.0.0");
     }
@@ -64,7 +66,6 @@ namespace Autodesk.Revit.DB
         public static double ConvertFromInternalUnits(double value, ForgeTypeId unitTypeId) => value / Factor(unitTypeId);
         public static double Convert(double value, ForgeTypeId currentUnitTypeId, ForgeTypeId desiredUnitTypeId) =>
             value * Factor(currentUnitTypeId) / Factor(desiredUnitTypeId);
-        public static string GetTypeCatalogStringForUnit(ForgeTypeId unitTypeId) => unitTypeId.TypeId;
     }
 
     public class FormatOptions
@@ -72,11 +73,8 @@ namespace Autodesk.Revit.DB
         private ForgeTypeId unit;
         public FormatOptions(ForgeTypeId unitTypeId) { unit = unitTypeId; }
         public FormatOptions(ForgeTypeId unitTypeId, double accuracy) { unit = unitTypeId; Accuracy = accuracy; }
-        public bool UseDefault { get; set; }
         public double Accuracy { get; set; } = 1.0 / 256.0;
         public ForgeTypeId GetUnitTypeId() => unit;
-        public void SetUnitTypeId(ForgeTypeId unitTypeId) { unit = unitTypeId; }
-        public ForgeTypeId GetSymbolTypeId() => new ForgeTypeId();
     }
 
     /// <summary>A document's display units: one FormatOptions per spec, from the unit system.</summary>
@@ -91,7 +89,6 @@ namespace Autodesk.Revit.DB
         }
         public FormatOptions GetFormatOptions(ForgeTypeId specTypeId) =>
             options.TryGetValue(specTypeId, out var fo) ? fo : new FormatOptions(UnitTypeId.General);
-        public void SetFormatOptions(ForgeTypeId specTypeId, FormatOptions formatOptions) { options[specTypeId] = formatOptions; }
     }
 
     public static class UnitFormatUtils
@@ -133,7 +130,5 @@ namespace Autodesk.Revit.DB
         public static string GetLabelForGroup(ForgeTypeId groupTypeId) => groupTypeId?.TypeId ?? "";
         public static string GetLabelFor(BuiltInParameter parameter) => parameter.ToString();
         public static string GetLabelFor(BuiltInCategory category) => category.ToString();
-        public static string GetLabelForUnit(ForgeTypeId unitTypeId) => unitTypeId?.TypeId ?? "";
-        public static string GetLabelForSpec(ForgeTypeId specTypeId) => specTypeId?.TypeId ?? "";
     }
 }

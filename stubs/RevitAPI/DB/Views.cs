@@ -39,24 +39,19 @@ namespace Autodesk.Revit.DB
         public BoundingBoxUV Outline { get; set; } = new BoundingBoxUV(0, 0, 1, 1);
         public ViewDetailLevel DetailLevel { get; set; } = ViewDetailLevel.Medium;
         public DisplayStyle DisplayStyle { get; set; } = DisplayStyle.Wireframe;
-        public ViewDiscipline Discipline { get; set; } = ViewDiscipline.Architectural;
         public ElementId PrimaryViewId { get; internal set; } = ElementId.InvalidElementId;
 
-        public ElementId GetPrimaryViewId() => PrimaryViewId;
         public ICollection<ElementId> GetDependentViewIds() =>
             Document.Elements.OfType<View>().Where(v => v.PrimaryViewId == Id).Select(v => v.Id).ToList();
         public bool AreGraphicsOverridesAllowed() => !IsTemplate || true;
-        public bool CanBePrinted => !IsTemplate;
 
         public void HideElements(ICollection<ElementId> elementIdSet) { foreach (var id in elementIdSet) hidden.Add(id); }
         public void UnhideElements(ICollection<ElementId> elementIdSet) { foreach (var id in elementIdSet) hidden.Remove(id); }
         internal bool IsElementHidden(ElementId id) => hidden.Contains(id);
-        public bool IsElementVisibleInTemporaryViewMode(TemporaryViewMode mode, ElementId id) => !hidden.Contains(id);
 
         public void SetElementOverrides(ElementId elementId, OverrideGraphicSettings overrideGraphicSettings) { overrides[elementId] = overrideGraphicSettings; }
         public OverrideGraphicSettings GetElementOverrides(ElementId elementId) => overrides.TryGetValue(elementId, out var o) ? o : new OverrideGraphicSettings();
 
-        public bool CanViewBeDuplicated(ViewDuplicateOption duplicateOption) => !IsTemplate && ViewType != ViewType.ProjectBrowser && ViewType != ViewType.SystemBrowser;
 
         /// <summary>Copies the view (parameters included) under a new name; a dependent copy keeps this view as its primary.</summary>
         public ElementId Duplicate(ViewDuplicateOption duplicateOption)
@@ -83,11 +78,7 @@ namespace Autodesk.Revit.DB
             return copy.Id;
         }
 
-        public void ApplyViewTemplateParameters(View viewTemplate) { }
-        public ElementId CreateViewTemplate() => Duplicate(ViewDuplicateOption.Duplicate);
     }
-
-    public enum TemporaryViewMode { TemporaryHideIsolate, RevealHiddenElements, WorksharingDisplay }
 
     public class ViewPlan : View
     {
@@ -129,9 +120,6 @@ namespace Autodesk.Revit.DB
         private readonly Dictionary<PlanViewPlane, ElementId> levels = new Dictionary<PlanViewPlane, ElementId>();
         private readonly Dictionary<PlanViewPlane, double> offsets = new Dictionary<PlanViewPlane, double>();
         public static ElementId Current => new ElementId(-2L);
-        public static ElementId LevelAbove => new ElementId(-3L);
-        public static ElementId LevelBelow => new ElementId(-4L);
-        public static ElementId Unlimited => new ElementId(-5L);
         public ElementId GetLevelId(PlanViewPlane planViewPlane) => levels.TryGetValue(planViewPlane, out var id) ? id : ElementId.InvalidElementId;
         public void SetLevelId(PlanViewPlane planViewPlane, ElementId levelId) { levels[planViewPlane] = levelId; }
         public double GetOffset(PlanViewPlane planViewPlane) => offsets.TryGetValue(planViewPlane, out var o) ? o : 0.0;
@@ -141,18 +129,11 @@ namespace Autodesk.Revit.DB
     public class ViewSection : View
     {
         public ViewSection() { ViewType = ViewType.Section; }
-        public static ViewSection CreateSection(Document document, ElementId viewFamilyTypeId, BoundingBoxXYZ sectionBox) =>
-            document.AddElement(new ViewSection { TypeId = viewFamilyTypeId, CropBox = sectionBox.Copy(), Name = "Section" }, BuiltInCategory.OST_Views);
     }
 
     public class View3D : View
     {
         public View3D() { ViewType = ViewType.ThreeD; }
-        public bool IsSectionBoxActive { get; set; }
-        public BoundingBoxXYZ GetSectionBox() => CropBox.Copy();
-        public void SetSectionBox(BoundingBoxXYZ box) { CropBox = box.Copy(); IsSectionBoxActive = true; }
-        public static View3D CreateIsometric(Document document, ElementId viewFamilyTypeId) =>
-            document.AddElement(new View3D { TypeId = viewFamilyTypeId, Name = "{3D}" }, BuiltInCategory.OST_Views);
     }
 
     public class ViewDrafting : View
@@ -171,8 +152,8 @@ namespace Autodesk.Revit.DB
     public class ScheduleDefinition
     {
         public ElementId CategoryId { get; set; } = ElementId.InvalidElementId;
-        public bool IsKeySchedule { get; set; }
-        public int GetFieldCount() => 0;
+        public bool IncludeLinkedFiles { get; set; }
+        public bool CanIncludeLinkedFiles() => true;
     }
 
     public class ViewSheet : View
@@ -183,7 +164,6 @@ namespace Autodesk.Revit.DB
             get => get_Parameter(BuiltInParameter.SHEET_NUMBER).AsString();
             set => get_Parameter(BuiltInParameter.SHEET_NUMBER).SetRaw(value);
         }
-        public bool IsPlaceholder { get; set; }
 
         public ISet<ElementId> GetAllPlacedViews() => new HashSet<ElementId>(Viewports.Select(v => v.ViewId));
         public ICollection<ElementId> GetAllViewports() => Viewports.Select(v => v.Id).ToList();
@@ -198,7 +178,6 @@ namespace Autodesk.Revit.DB
                 document.AddElement(new FamilyInstance { TypeId = titleBlockTypeId, OwnerViewId = s.Id }, BuiltInCategory.OST_TitleBlocks);
             return s;
         }
-        public static ViewSheet CreatePlaceholder(Document document) { var s = Create(document, ElementId.InvalidElementId); s.IsPlaceholder = true; return s; }
     }
 
     public class Viewport : Element
@@ -259,8 +238,15 @@ namespace Autodesk.Revit.DB
     /// <summary>A named, printable set of views.</summary>
     public class ViewSheetSet : Element, IViewSheetSet
     {
+        private IList<View> ordered;
         public ViewSet Views { get; set; } = new ViewSet();
-        public IList<ElementId> OrderedViewList { get; set; } = new List<ElementId>();
+        /// <summary>The views in print order: as set, else the set's views in the order they were added.</summary>
+        public IList<View> OrderedViewList
+        {
+            get => ordered ?? Views.Cast<View>().ToList();
+            set => ordered = value?.ToList();
+        }
+        public bool IsAutomatic { get; set; } = true;
     }
 
     public class ViewSet : IEnumerable
@@ -319,9 +305,6 @@ namespace Autodesk.Revit.DB
         internal PrintManager(Document doc) { this.doc = doc; ViewSheetSetting = new ViewSheetSetting(doc); }
         public PrintRange PrintRange { get; set; } = PrintRange.Current;
         public ViewSheetSetting ViewSheetSetting { get; }
-        public bool PrintToFile { get; set; }
-        public string PrintToFileName { get; set; } = "";
-        public bool SubmitPrint() => true;
         public void Apply() { }
     }
 
@@ -343,5 +326,7 @@ namespace Autodesk.Revit.DB
     public interface IViewSheetSet
     {
         ViewSet Views { get; set; }
+        IList<View> OrderedViewList { get; set; }
+        bool IsAutomatic { get; set; }
     }
 }

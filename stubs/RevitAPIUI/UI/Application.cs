@@ -80,7 +80,6 @@ namespace Autodesk.Revit.UI
         public ControlledApplication ControlledApplication { get; }
         public AddInId ActiveAddInId { get; set; }
         public IntPtr MainWindowHandle => IntPtr.Zero;
-        public bool IsLateAddinLoading => false;
 
         public event EventHandler<IdlingEventArgs> Idling { add => UIHost.Idling += value; remove => UIHost.Idling -= value; }
         public event EventHandler<DialogBoxShowingEventArgs> DialogBoxShowing { add => UIHost.DialogBoxShowing += value; remove => UIHost.DialogBoxShowing -= value; }
@@ -103,7 +102,6 @@ namespace Autodesk.Revit.UI
             provider.SetupDockablePane(data);
             UIHost.Panes[id.Guid] = new DockablePane(id, title, data);
         }
-        public static bool IsDockablePaneRegistered(DockablePaneId id) => UIHost.Panes.ContainsKey(id.Guid);
         public DockablePane GetDockablePane(DockablePaneId id) => UIApplication.FindPane(id);
     }
 
@@ -156,7 +154,6 @@ namespace Autodesk.Revit.UI
 
         /// <summary>Records the command; no host command runs here.</summary>
         public void PostCommand(RevitCommandId commandId) => UIHost.PostedCommands.Add(commandId);
-        public bool CanPostCommand(RevitCommandId commandId) => commandId != null;
 
         public void CreateRibbonTab(string tabName) => CreateTab(tabName);
         public RibbonPanel CreateRibbonPanel(string panelName) => CreatePanel(Tab.AddIns, panelName);
@@ -248,7 +245,6 @@ namespace Autodesk.Revit.UI
             get => Document.ActiveView;
             set => Application.RaiseViewActivated(value);
         }
-        public View ActiveGraphicalView => Document.ActiveView;
 
         public void RefreshActiveView() { }
         public void UpdateAllOpenViews() { }
@@ -288,7 +284,6 @@ namespace Autodesk.Revit.UI
 
         public static ExternalEvent Create(IExternalEventHandler handler) =>
             new ExternalEvent(handler ?? throw new Autodesk.Revit.Exceptions.ArgumentException("The handler is null.", "handler"));
-        public static ExternalEvent CreateJournalable(IExternalEventHandler handler) => Create(handler);
 
         public bool IsPending => UIHost.Pending.Contains(this);
 
@@ -321,8 +316,6 @@ namespace Autodesk.Revit.UI
         internal RevitCommandId(object proxy) : this("", 0) { }
         public string Name { get; }
         public int Id { get; }
-        public bool CanHaveBinding => true;
-        public bool HasBinding => false;
         public static RevitCommandId LookupPostableCommandId(PostableCommand postableCommand) => new RevitCommandId("ID_" + postableCommand, (int)postableCommand);
         public static RevitCommandId LookupCommandId(string name) => string.IsNullOrEmpty(name) ? null : new RevitCommandId(name, name.GetHashCode());
     }
@@ -337,9 +330,6 @@ namespace Autodesk.Revit.UI
         public DockablePaneState(DockablePaneState other) { DockPosition = other.DockPosition; TabBehind = other.TabBehind; }
         public DockPosition DockPosition { get; set; } = DockPosition.Tabbed;
         public DockablePaneId TabBehind { get; set; }
-        public System.Windows.Rect FloatingRectangle { get; set; }
-        public int MinimumWidth { get; set; }
-        public int MinimumHeight { get; set; }
     }
 
     /// <summary>A registered pane; showing or hiding it raises DockableFrameVisibilityChanged.</summary>
@@ -366,8 +356,6 @@ namespace Autodesk.Revit.UI
             shown = value;
             UIHost.DockableFrameVisibilityChanged?.Invoke(this, new DockableFrameVisibilityChangedEventArgs(new DockableFrameVisibilityChangedEventArgsProxy { PaneId = Id, DockableFrameShown = value }));
         }
-        public static bool PaneExists(DockablePaneId id) => UIHost.Panes.ContainsKey(id.Guid);
-        public static bool PaneIsRegistered(DockablePaneId id) => UIHost.Panes.ContainsKey(id.Guid);
         public void Dispose() { }
     }
 
@@ -378,7 +366,6 @@ namespace Autodesk.Revit.UI
         public ContextualHelp(ContextualHelpType helpType, string helpPath) { HelpType = helpType; HelpPath = helpPath; }
         public ContextualHelpType HelpType { get; set; }
         public string HelpPath { get; set; }
-        public string HelpTopicUrl { get; set; }
         public void Launch() { }
     }
 

@@ -28,8 +28,6 @@ namespace Autodesk.Revit.UI.Selection
 
         public ICollection<ElementId> GetElementIds() => ids.Where(id => owner.Document.GetElement(id) != null).ToList();
         public void SetElementIds(ICollection<ElementId> elementIds) { ids = elementIds.ToList(); }
-        public IList<Reference> GetReferences() => GetElementIds().Select(id => new Reference(owner.Document.GetElement(id))).ToList();
-        public void SetReferences(IList<Reference> references) { ids = references.Select(r => r.ElementId).ToList(); }
 
         private static T Cancelled<T>() => throw new Autodesk.Revit.Exceptions.OperationCanceledException();
 

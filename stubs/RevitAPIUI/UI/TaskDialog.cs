@@ -26,15 +26,9 @@ namespace Autodesk.Revit.UI
         public string Title { get; set; }
         public string MainInstruction { get; set; } = "";
         public string MainContent { get; set; } = "";
-        public string ExpandedContent { get; set; } = "";
-        public string FooterText { get; set; } = "";
-        public string VerificationText { get; set; } = "";
-        public bool AllowCancellation { get; set; } = true;
-        public bool TitleAutoPrefix { get; set; } = true;
         public TaskDialogCommonButtons CommonButtons { get; set; } = TaskDialogCommonButtons.None;
         public TaskDialogResult DefaultButton { get; set; } = TaskDialogResult.None;
         public TaskDialogIcon MainIcon { get; set; } = TaskDialogIcon.TaskDialogIconNone;
-        public bool WasVerificationChecked() => false;
 
         public void AddCommandLink(TaskDialogCommandLinkId id, string mainContent) => AddCommandLink(id, mainContent, "");
         public void AddCommandLink(TaskDialogCommandLinkId id, string mainContent, string supportingContent) => links.Add((id, mainContent, supportingContent));
