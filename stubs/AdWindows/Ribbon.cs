@@ -17,8 +17,10 @@ namespace Autodesk.Windows
         public string GroupName { get; set; }
         public string Description { get; set; }
         public object ToolTip { get; set; }
-        public ImageSource Image { get; set; }
-        public ImageSource LargeImage { get; set; }
+        // Images are kept as object so that this class loads where WPF (PresentationCore) is missing, as under Mono.
+        private object image, largeImage;
+        public ImageSource Image { get => (ImageSource)image; set => image = value; }
+        public ImageSource LargeImage { get => (ImageSource)largeImage; set => largeImage = value; }
         public bool IsEnabled { get; set; } = true;
         public bool IsVisible { get; set; } = true;
         public object Tag { get; set; }

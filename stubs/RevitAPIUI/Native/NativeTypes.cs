@@ -1146,7 +1146,7 @@ namespace ProjectBrowserUtils
 
 namespace RevitAPIHelper
 {
-    internal class __NamespaceAnchor { }
+    internal static class NamespaceMarker { }  // 010 imports this namespace
 }
 
 namespace SlogData
@@ -1232,7 +1232,7 @@ namespace au
 
 namespace autodesk.Revit.UI.Macros
 {
-    internal class __NamespaceAnchor { }
+    internal static class NamespaceMarker { }  // 010 imports this namespace
 }
 
 namespace aw
@@ -1282,7 +1282,6 @@ namespace bk
     internal class __clr_placement_new_t
     {
     }
-    internal class __NamespaceAnchor { }
 }
 
 namespace bp

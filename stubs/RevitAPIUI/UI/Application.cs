@@ -152,6 +152,14 @@ namespace Autodesk.Revit.UI
         internal static DockablePane FindPane(DockablePaneId id) =>
             UIHost.Panes.TryGetValue(id.Guid, out var p) ? p : throw new Autodesk.Revit.Exceptions.InvalidOperationException("The pane is not registered.");
 
+        /// <summary>Host hook for running an add-in command, as Revit does when its button is pressed.</summary>
+        public Result RunCommand(IExternalCommand command, out string message)
+        {
+            message = "";
+            var data = new ExternalCommandData { Application = this, View = ActiveUIDocument?.ActiveView, JournalData = new Dictionary<string, string>() };
+            return command.Execute(data, ref message, new ElementSet());
+        }
+
         /// <summary>Records the command; no host command runs here.</summary>
         public void PostCommand(RevitCommandId commandId) => UIHost.PostedCommands.Add(commandId);
 
@@ -175,7 +183,8 @@ namespace Autodesk.Revit.UI
             var doc = view.Document;
             var previous = doc.ActiveView;
             doc.ActiveView = view;
-            UIHost.ViewActivated?.Invoke(this, new ViewActivatedEventArgs(new ViewActivatedEventArgsProxy { Document = doc, CurrentActiveView = view, PreviousActiveView = previous }));
+            var args = new ViewActivatedEventArgs(new ViewActivatedEventArgsProxy { Document = doc, CurrentActiveView = view, PreviousActiveView = previous }) { Document = doc };
+            UIHost.ViewActivated?.Invoke(this, args);
         }
 
         // The ribbon: tabs by id, each with its panels by name.

@@ -45,7 +45,9 @@ namespace Autodesk.Revit.UI
         public string ItemText { get => m_item.Text as string; set => setItemText(value); }
         public string ToolTip { get => m_item.ToolTip as string; set => m_item.ToolTip = value; }
         public string LongDescription { get => m_item.Description; set => m_item.Description = value; }
-        public ImageSource ToolTipImage { get; set; }
+        // Images are kept as object so that these classes load where WPF (PresentationCore) is missing, as under Mono.
+        private object toolTipImage;
+        public ImageSource ToolTipImage { get => (ImageSource)toolTipImage; set => toolTipImage = value; }
         public bool Enabled { get => m_item.IsEnabled; set => m_item.IsEnabled = value; }
         public bool Visible { get => m_item.IsVisible; set => m_item.IsVisible = value; }
         public RibbonItemType ItemType => m_ItemType;
@@ -70,8 +72,9 @@ namespace Autodesk.Revit.UI
         public string Name => getProxyAsItemDataProxy().Name;
         public string Text { get; set; }
         public string ToolTip { get; set; }
-        public ImageSource Image { get; set; }
-        public ImageSource LargeImage { get; set; }
+        private object image, largeImage;
+        public ImageSource Image { get => (ImageSource)image; set => image = value; }
+        public ImageSource LargeImage { get => (ImageSource)largeImage; set => largeImage = value; }
     }
 
     public class PushButtonData : ButtonData
@@ -132,9 +135,7 @@ namespace Autodesk.Revit.UI
                 var availability = (IExternalCommandAvailability)Activator.CreateInstance(asm.GetType(availabilityClassName, true));
                 if (!availability.IsCommandAvailable(application, new CategorySet())) return Result.Cancelled;
             }
-            var command = (IExternalCommand)Activator.CreateInstance(asm.GetType(className, true));
-            var data = new ExternalCommandData { Application = application, View = application.ActiveUIDocument?.ActiveView, JournalData = new Dictionary<string, string>() };
-            return command.Execute(data, ref message, new ElementSet());
+            return application.RunCommand((IExternalCommand)Activator.CreateInstance(asm.GetType(className, true)), out message);
         }
 
         internal void Apply(PushButtonData data)
