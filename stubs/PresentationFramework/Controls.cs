@@ -1,6 +1,7 @@
 // Stand-in for the few types of WPF's PresentationFramework that GarbeRen.Common's non-window code
-// (models, option rules, the queue, the licence tools) names, so that code runs under Mono, which has
-// no WPF. Nothing is drawn: a window here cannot be shown, and ShowDialog says so.
+// (models, option rules, the queue, the licence tools) and the dispatch window's fields name, so that
+// code runs under Mono, which has no WPF. Nothing is drawn: a window here cannot be shown, and
+// ShowDialog says so.
 namespace System.Windows
 {
     public class FrameworkElement : DependencyObject
@@ -25,6 +26,8 @@ namespace System.Windows.Controls
     {
         public object Content { get; set; }
     }
+
+    public class UserControl : ContentControl { }
 }
 
 namespace System.Windows.Controls.Primitives

@@ -166,10 +166,10 @@ Public Class DispatchWindow
         frm.NotifyEmailAddress = My.MySettings.Default.DefaultNotifyEmailAddress
         frm.JobLocation = My.MySettings.Default.DefaultJobLocation
         frm.DispatchQueue = My.MySettings.Default.DispatchQueueFolder
-        ' Jobs from this tool always go to the server queue at lot priority 2, and the user can
+        ' Jobs from this tool always go to the server queue at normal priority, and the user can
         ' change them in the dialog.
         frm.SolveOnServer = True
-        frm.JobPriority = JobPriority.LotPriority2
+        frm.JobPriority = JobPriority.Normal
         Dim wResult = frm.ShowDialog().GetValueOrDefault(False)
         If wResult Then
 
@@ -178,21 +178,21 @@ Public Class DispatchWindow
                 ' Any failure while writing the note, including a missing file, is only logged as
                 ' a warning with the job details; the user sees no error, and the notice email
                 ' below is still attempted.
-                If Not IO.File.Exists(frm.DispatchQueue & "\\garberen.dispatch.note." & frm.JobId & ".xml") Then Throw New Exception("Dispatch note was not created successfully.")
+                If Not IO.File.Exists(frm.DispatchQueue & "\garberen.dispatch.note." & frm.JobId & ".xml") Then Throw New Exception("Dispatch note was not created successfully.")
             Catch ex As Exception
                 Logger.LogWarning(ex)
                 Logger.LogTrace("Issue happens. Dispatch note creation", New Dictionary(Of String, String) From {
                     {"JobId", frm.JobId.ToString()},
                     {"JobName", frm.JobName},
                     {"JobNumber", frm.JobNumber.ToString()},
-                    {"JobType", JobType.LotPlan1.ToString()},
+                    {"JobType", JobType.Lot.ToString()},
                     {"ExportFBX", frm.ExportFBX.ToString()},
                     {"ExportIFC", frm.ExportIFC.ToString()},
                     {"ExportXray", frm.ExportXray.ToString()},
                     {"CloudModel", frm.CloudModel.ToString()},
                     {"MirrorPlan", frm.Mirror.ToString()},
                     {"CollectDetails", frm.CollectDetails.ToString()},
-                    {"PullLocation", frm.GarbeRenFile.Replace("\\garberen.xml", "")},
+                    {"PullLocation", frm.GarbeRenFile.Replace("\garberen.xml", "")},
                     {"OutputDWF", frm.OutputDWF.ToString()},
                     {"OutputDWFx", frm.OutputDWFx.ToString()},
                     {"OutputPDF", frm.OutputPDF.ToString()},
