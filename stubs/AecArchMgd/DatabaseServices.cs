@@ -53,7 +53,13 @@ namespace Autodesk.Aec.Arch.DatabaseServices
     [Serializable] public class SlabStyle : DictionaryRecord { }
     public class DictionarySlabStyle : AecDictionary { public DictionarySlabStyle(Database database) : base(database, "AEC_SLAB_STYLES") { } }
 
-    [Serializable] public class RoofSlab : Slab { }
+    [Serializable]
+    public class RoofSlab : Slab
+    {
+        public Vector3d ExteriorNormal { get; set; } = Vector3d.ZAxis;
+        /// <summary>The plane of the slab's top face.</summary>
+        public Plane ExteriorPlane => new Plane(Location + new Vector3d(0, 0, Thickness), ExteriorNormal);
+    }
     [Serializable] public class RoofSlabStyle : DictionaryRecord { }
     public class DictionaryRoofSlabStyle : AecDictionary { public DictionaryRoofSlabStyle(Database database) : base(database, "AEC_ROOFSLAB_STYLES") { } }
 

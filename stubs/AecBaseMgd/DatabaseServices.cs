@@ -19,9 +19,10 @@ namespace Autodesk.Aec.DatabaseServices
         public Point3d Location { get; set; }
         public Matrix3d Ecs { get; set; } = Matrix3d.Identity;
         public double Rotation { get; set; }
-        public bool IsAnchored { get; private set; }
-        public void ReleaseAnchor() { IsAnchored = false; }
-        public void SetAnchor(ObjectId anchorId) { IsAnchored = true; }
+        public ObjectId AnchorId { get; private set; }
+        public bool IsAnchored => !AnchorId.IsNull;
+        public void ReleaseAnchor() { AnchorId = ObjectId.Null; }
+        public void SetAnchor(ObjectId anchorId) { AnchorId = anchorId; }
         public override Extents3d? Bounds => new Extents3d(Location, Location + new Vector3d(Length2, Width2, Height2));
         protected virtual double Length2 => 0;
         protected virtual double Width2 => 0;
@@ -80,6 +81,9 @@ namespace Autodesk.Aec.DatabaseServices
     [Serializable] public class MultiViewBlockDefinition : DictionaryRecord { }
     public class DictionaryMultiViewBlockDefinition : AecDictionary { public DictionaryMultiViewBlockDefinition(Database database) : base(database, "AEC_MVBLOCK_DEFS") { } }
 
+    [Serializable] public class Section2dStyle : DictionaryRecord { }
+    public class DictionarySection2dStyle : AecDictionary { public DictionarySection2dStyle(Database database) : base(database, "AEC_2D_SECTION_STYLES") { } }
+
     [Serializable] public class MassElementStyle : DictionaryRecord { }
     public class DictionaryMassElementStyle : AecDictionary { public DictionaryMassElementStyle(Database database) : base(database, "AEC_MASS_ELEM_STYLES") { } }
 
@@ -107,6 +111,7 @@ namespace Autodesk.Aec.DatabaseServices
     [Serializable]
     public class Section2d : Geo
     {
+        public Vector3d Normal { get; set; } = Vector3d.ZAxis;
         public ObjectId SectionId { get; set; }
         public void Refresh() { }
     }

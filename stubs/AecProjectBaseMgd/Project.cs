@@ -10,10 +10,11 @@ using Autodesk.AutoCAD.DatabaseServices;
 
 namespace Autodesk.Aec.Project
 {
+    /// <summary>Category of a project file; Elements, Systems (constructs) and Views are 1 to 3.</summary>
     public enum FileCategory
     {
-        None = 0, Construct, Element, View, Sheet, Section, Building, XOption, Systems, Elements, Views, Sheets, SheetBase,
-        Model, MaterialFile, Imports, DrawingFile, ViewFile
+        None = 0, Elements = 1, Systems = 2, Views = 3, Sheets = 4,
+        Construct, Element, View, Sheet, Section, Building, XOption, SheetBase, Model, MaterialFile, Imports, DrawingFile, ViewFile
     }
 
     public sealed class ProjectFileName
@@ -48,33 +49,82 @@ namespace Autodesk.Aec.Project
 
     public class ProjectConfiguration
     {
+        private readonly Project _p;
+        internal ProjectConfiguration(Project p) { _p = p; }
+        private string Loc(string category) => _p.GetFullPath(category) + Path.DirectorySeparatorChar;
+        public string ProjectLocation => _p.Root + Path.DirectorySeparatorChar;
+        public string ProjectFilePath => _p.FileName;
+        public string ElementLocation => Loc(_p.ElementCategory);
+        public string ConstructLocation => Loc(_p.SystemCategory);
+        public string ViewLocation => Loc(_p.ViewCategory);
+        public string SheetLocation => Loc(_p.SheetCategory);
+        public string PalettesLocation => Loc("Palettes");
         public List<ProjectLevel> Levels { get; } = new List<ProjectLevel>();
         public List<ProjectDivision> Divisions { get; } = new List<ProjectDivision>();
     }
 
-    /// <summary>A drawing of a project.</summary>
+    /// <summary>A drawing of a project: its category (folder relative to the project) and file name.</summary>
     public class ProjectFile
     {
+        private string _fullPath;
         public ProjectFile() { }
+        public ProjectFile(Project project) { Project = project; }
+        internal static ProjectFile For(Project project, string fullPath) =>
+            project.GetCategory(fullPath) == FileCategory.Views ? new ProjectView(project, fullPath) : new ProjectFile(project, fullPath);
         internal ProjectFile(Project project, string fullPath)
         {
             Project = project;
-            DrawingFullPath = Path.GetFullPath(fullPath);
-            Category = project.GetCategory(fullPath);
-            FileCategory = project.CategoryOf(Category);
+            _fullPath = Path.GetFullPath(fullPath);
+            Category = project.GetCategoryRelativeToProject(Path.GetDirectoryName(_fullPath));
+            FileName = Path.GetFileName(fullPath);
         }
         public Project Project { get; }
-        public string DrawingFullPath { get; set; } = "";
-        public string FileName => Path.GetFileNameWithoutExtension(DrawingFullPath);
-        public string Name => FileName;
+        /// <summary>File name with its extension.</summary>
+        public string FileName { get; set; } = "";
+        public string Name => Path.GetFileNameWithoutExtension(FileName);
         public string Description { get; set; } = "";
         public string Category { get; set; } = "";
-        public FileCategory FileCategory { get; set; }
-        public string DrawingLogicalPath => string.IsNullOrEmpty(Category) ? FileName : Category + "\\" + FileName;
+        public FileCategory FileCategory => Project?.CategoryOf(Category) ?? FileCategory.None;
+        public string DrawingFullPath
+        {
+            get
+            {
+                if (_fullPath != null && string.Equals(Path.GetFileName(_fullPath), FileName, StringComparison.OrdinalIgnoreCase)) return _fullPath;
+                var name = Path.HasExtension(FileName) ? FileName : FileName + ".dwg";
+                return Path.Combine(Project?.GetFullPath(Category) ?? "", name);
+            }
+            set => _fullPath = value;
+        }
+        /// <summary>The category below its top category folder ("" for a file directly in it).</summary>
+        public string RelativeCategory
+        {
+            get { var i = Category.IndexOf('\\'); return i < 0 ? "" : Category.Substring(i + 1); }
+        }
+        public bool IsCategory => false;
+        /// <summary>The drawing's companion XML file.</summary>
+        public string FileFullPath => Path.ChangeExtension(DrawingFullPath, ".xml");
+        /// <summary>Path of the drawing relative to a folder, with backslashes.</summary>
+        public string GetRelativePath(string basePath, bool includeFileName = true)
+        {
+            var from = new Uri(Path.GetFullPath(basePath).TrimEnd(Path.DirectorySeparatorChar) + Path.DirectorySeparatorChar);
+            var rel = Uri.UnescapeDataString(from.MakeRelativeUri(new Uri(DrawingFullPath)).ToString()).Replace('/', '\\');
+            return rel;
+        }
+        public string DrawingLogicalPath => string.IsNullOrEmpty(Category) ? Name : Category + "\\" + Name;
         public string CategoryFullPath => Project == null ? Path.GetDirectoryName(DrawingFullPath) : Project.GetFullPath(Category);
         public bool IsOpened => Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.Cast<Autodesk.AutoCAD.ApplicationServices.Document>()
             .Any(d => string.Equals(d.Name, DrawingFullPath, StringComparison.OrdinalIgnoreCase));
         public override string ToString() => DrawingLogicalPath;
+    }
+
+    public enum ViewType { General = 0, Detail = 1, Section = 2, Elevation = 3, Longitudinal = 4, Cross = 5 }
+
+    /// <summary>A drawing of the Views category.</summary>
+    public class ProjectView : ProjectFile
+    {
+        public ProjectView(Project project) : base(project) { }
+        internal ProjectView(Project project, string fullPath) : base(project, fullPath) { }
+        public ViewType ViewType { get; set; } = ViewType.General;
     }
 
     /// <summary>An open project: its folder, category folders and drawings.</summary>
@@ -98,7 +148,8 @@ namespace Autodesk.Aec.Project
         public string Name => Path.GetFileNameWithoutExtension(FileName);
         public string Number { get; set; } = "";
         public string Description { get; set; } = "";
-        public ProjectConfiguration Configuration { get; } = new ProjectConfiguration();
+        private ProjectConfiguration _config;
+        public ProjectConfiguration Configuration => _config ?? (_config = new ProjectConfiguration(this));
         public string ConstructCategory => GetCategoryString(FileCategory.Construct);
         public string SystemCategory => GetCategoryString(FileCategory.Systems);
         public string ElementCategory => GetCategoryString(FileCategory.Element);
@@ -108,31 +159,42 @@ namespace Autodesk.Aec.Project
         public string GetCategoryString(FileCategory category) => Folders.FirstOrDefault(f => f.cat == category).folder ?? "";
         internal FileCategory CategoryOf(string category)
         {
-            var top = (category ?? "").Split('\\', '/')[0];
+            var top = (category ?? "").TrimStart('.', '\\', '/').Split('\\', '/')[0];
             switch (top.ToLowerInvariant())
             {
-                case "constructs": return FileCategory.Construct;
-                case "elements": return FileCategory.Element;
-                case "views": return FileCategory.View;
-                case "sheets": return FileCategory.Sheet;
+                case "constructs": return FileCategory.Systems;
+                case "elements": return FileCategory.Elements;
+                case "views": return FileCategory.Views;
+                case "sheets": return FileCategory.Sheets;
                 default: return FileCategory.None;
             }
         }
-
-        /// <summary>Full path of a category (a path relative to the project folder).</summary>
-        public string GetFullPath(string category) =>
-            string.IsNullOrEmpty(category) ? Root : Path.GetFullPath(Path.Combine(Root, category.Replace('\\', Path.DirectorySeparatorChar).TrimStart(Path.DirectorySeparatorChar)));
-
-        /// <summary>The category (relative path) of a folder under the project.</summary>
-        public string GetCategoryRelativePath(string fullPath)
+        private string Relative(string path)
         {
-            var full = Path.GetFullPath(fullPath).TrimEnd(Path.DirectorySeparatorChar);
+            if (!Path.IsPathRooted(path)) return path.Replace('/', '\\').TrimStart('.', '\\');
+            var full = Path.GetFullPath(path).TrimEnd(Path.DirectorySeparatorChar);
             var root = Root.TrimEnd(Path.DirectorySeparatorChar);
             if (!full.StartsWith(root, StringComparison.OrdinalIgnoreCase)) return "";
             return full.Substring(root.Length).TrimStart(Path.DirectorySeparatorChar).Replace(Path.DirectorySeparatorChar, '\\');
         }
-        /// <summary>The category of a drawing (its folder relative to the project).</summary>
-        public string GetCategory(string fileName) => GetCategoryRelativePath(Path.GetDirectoryName(Path.GetFullPath(fileName)));
+        /// <summary>Folder of a path relative to the project folder ("Elements\\Sub").</summary>
+        internal string GetCategoryRelativeToProject(string path) => Relative(path);
+
+        /// <summary>Full path of a category (a path relative to the project folder).</summary>
+        public string GetFullPath(string category) =>
+            string.IsNullOrEmpty(category) ? Root
+            : Path.IsPathRooted(category) ? Path.GetFullPath(category)
+            : Path.GetFullPath(Path.Combine(Root, category.Replace('\\', Path.DirectorySeparatorChar).TrimStart(Path.DirectorySeparatorChar)));
+
+        /// <summary>A path (full, or relative to the project) relative to its top category folder: "...\\Elements\\A\\B" gives "A\\B".</summary>
+        public string GetCategoryRelativePath(string path)
+        {
+            var rel = Relative(path);
+            var i = rel.IndexOf('\\');
+            return i < 0 ? "" : rel.Substring(i + 1);
+        }
+        /// <summary>The top category of a path (full, or relative to the project).</summary>
+        public FileCategory GetCategory(string path) => CategoryOf(Relative(path));
 
         public bool CategoryExists(string category) => Directory.Exists(GetFullPath(category));
         public void AddCategory(string category) => Directory.CreateDirectory(GetFullPath(category));
@@ -141,15 +203,22 @@ namespace Autodesk.Aec.Project
         public bool FileBelongToProject(string fileName)
         {
             var full = Path.GetFullPath(fileName);
-            return full.StartsWith(Root + Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase)
-                   && CategoryOf(GetCategory(full)) != FileCategory.None;
+            return full.StartsWith(Root + Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) && GetCategory(full) != FileCategory.None;
         }
         public bool FileBelongToProject(Database db) => db != null && !string.IsNullOrEmpty(db.Filename) && FileBelongToProject(db.Filename);
 
+        /// <summary>A drawing of the project, by full path or by path relative to the project folder; Nothing if there is none.</summary>
         public ProjectFile GetFile(string fileName)
         {
-            if (string.IsNullOrEmpty(fileName) || !FileBelongToProject(fileName) || !File.Exists(fileName)) return null;
-            return new ProjectFile(this, fileName);
+            if (string.IsNullOrEmpty(fileName)) return null;
+            var full = Path.IsPathRooted(fileName) ? fileName : ResolveDrawing(fileName);
+            if (!FileBelongToProject(full) || !File.Exists(full)) return null;
+            return ProjectFile.For(this, full);
+        }
+        private string ResolveDrawing(string relative)
+        {
+            var full = GetFullPath(relative);
+            return Path.HasExtension(full) ? full : full + ".dwg";
         }
         public ProjectFile GetFile(Database db) => db == null ? null : GetFile(db.Filename);
 
@@ -158,8 +227,8 @@ namespace Autodesk.Aec.Project
 
         public ProjectFile[] GetFiles(FileCategory category) => GetFiles(GetCategoryString(category), true);
         public ProjectFile[] GetFiles(string category, bool includeSubCategories) =>
-            Drawings(GetFullPath(category), includeSubCategories).Select(f => new ProjectFile(this, f)).ToArray();
-        public ProjectFile[] GetAllFiles() =>
+            Drawings(GetFullPath(category), includeSubCategories).Select(f => ProjectFile.For(this, f)).ToArray();
+        public ProjectFile[] GetAllFiles(bool includeXrefs = true) =>
             new[] { "Constructs", "Elements", "Views", "Sheets" }.SelectMany(c => GetFiles(c, true)).ToArray();
         public ProjectFile[] GetSheets(bool includeSubCategories) => GetFiles(GetCategoryString(FileCategory.Sheet), includeSubCategories);
 
@@ -169,7 +238,19 @@ namespace Autodesk.Aec.Project
             Directory.CreateDirectory(dir);
             var target = Path.Combine(dir, Path.GetFileName(sourceFile));
             if (!string.Equals(Path.GetFullPath(sourceFile), target, StringComparison.OrdinalIgnoreCase)) File.Copy(sourceFile, target, true);
-            return new ProjectFile(this, target);
+            return ProjectFile.For(this, target);
+        }
+        /// <summary>Copies a drawing (paths relative to the project folder); false when the source is missing.</summary>
+        public bool CopyFile(string sourceFile, string destinationFile, string newName, bool overwrite)
+        {
+            var src = ResolveDrawing(sourceFile);
+            var dst = ResolveDrawing(destinationFile);
+            if (!File.Exists(src) || (File.Exists(dst) && !overwrite)) return false;
+            Directory.CreateDirectory(Path.GetDirectoryName(dst));
+            File.Copy(src, dst, true);
+            var xml = Path.ChangeExtension(src, ".xml");
+            if (File.Exists(xml)) File.Copy(xml, Path.ChangeExtension(dst, ".xml"), true);
+            return true;
         }
         public ProjectFile CopyFile(ProjectFile source, string category, string newName)
         {
@@ -177,14 +258,34 @@ namespace Autodesk.Aec.Project
             Directory.CreateDirectory(dir);
             var target = Path.Combine(dir, (string.IsNullOrEmpty(newName) ? source.FileName : newName) + ".dwg");
             File.Copy(source.DrawingFullPath, target, true);
-            return new ProjectFile(this, target);
+            return ProjectFile.For(this, target);
         }
-        public ProjectFile CopyFile(string sourceFile, string category, string newName) => CopyFile(new ProjectFile(this, sourceFile), category, newName);
-        public void RemoveFile(ProjectFile file) { if (File.Exists(file.DrawingFullPath)) File.Delete(file.DrawingFullPath); }
-        public void RemoveSheet(string category, string name)
+        public bool RemoveFile(ProjectFile file) => Delete(file.DrawingFullPath);
+        private static bool Delete(string dwg)
         {
-            var f = Path.Combine(GetFullPath(category), name + ".dwg");
-            if (File.Exists(f)) File.Delete(f);
+            if (!File.Exists(dwg)) return false;
+            File.Delete(dwg);
+            var xml = Path.ChangeExtension(dwg, ".xml");
+            if (File.Exists(xml)) File.Delete(xml);
+            return true;
+        }
+        public bool RemoveSheet(string category, string name) => Delete(Path.Combine(GetFullPath(category), name + ".dwg"));
+        public bool RemoveConstruct(string category, string name) => Delete(Path.Combine(GetFullPath(category), name + ".dwg"));
+        /// <summary>Renames a drawing and its XML file (old and new paths relative to the project, without extension).</summary>
+        public bool RenameFile(string oldRelativePath, string newRelativePath, string newName)
+        {
+            var src = GetFullPath(oldRelativePath); var dst = GetFullPath(newRelativePath);
+            bool moved = false;
+            foreach (var ext in new[] { ".dwg", ".xml" })
+                if (File.Exists(src + ext) && !File.Exists(dst + ext)) { File.Move(src + ext, dst + ext); moved = true; }
+            return moved;
+        }
+        public bool RenameSubcategory(string oldCategory, string newCategory)
+        {
+            var src = GetFullPath(oldCategory); var dst = GetFullPath(newCategory);
+            if (!Directory.Exists(src) || Directory.Exists(dst)) return false;
+            Directory.Move(src, dst);
+            return true;
         }
         public void Refresh() { }
         public void Save() { }
@@ -209,6 +310,11 @@ namespace Autodesk.Aec.Project
             CurrentProjectChanged?.Invoke(this, EventArgs.Empty);
         }
         public void CloseCurrentProject() => SetCurrentProject(null);
+        public void CloseProject(Project project, bool save)
+        {
+            if (project == null) return;
+            _open.Remove(project.FileName);
+        }
 
         public Project OpenProject(OpenMode mode, string projectFileName) => OpenProject(mode, projectFileName, false);
         public Project OpenProject(OpenMode mode, string projectFileName, bool setAsCurrent)

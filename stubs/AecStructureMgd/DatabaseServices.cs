@@ -12,6 +12,7 @@ namespace Autodesk.Aec.Structural.DatabaseServices
     {
         public Point3d StartPoint { get => Location; set => Location = value; }
         public Point3d EndPoint { get; set; }
+        public void Set(Point3d startPoint, Point3d endPoint) { StartPoint = startPoint; EndPoint = endPoint; }
         public override Extents3d? Bounds { get { var e = new Extents3d(StartPoint, StartPoint); e.AddPoint(EndPoint); return e; } }
         protected override void Transform(Matrix3d m) { EndPoint = m.Transform(EndPoint); base.Transform(m); }
     }

@@ -169,6 +169,14 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public ObjectId Dimstyle { get => _dimstyle; set => _dimstyle = value; }
         public ObjectId MLeaderstyle { get => _cmleaderStyle; set => _cmleaderStyle = value; }
         public ObjectId CurrentSpaceId => _currentSpace;
+        private ObjectId _currentLayout;
+        internal ObjectId CurrentLayoutId => _currentLayout.IsNull ? ((BlockTableRecord)PaperSpaceId.Object).LayoutId : _currentLayout;
+        internal void SetCurrentLayout(Layout layout)
+        {
+            TileMode = layout.LayoutName == "Model";
+            _currentLayout = layout.ObjectId;
+            _currentSpace = TileMode ? ModelSpaceId : layout.BlockTableRecordId;
+        }
         public ObjectId PaperSpaceVportId => ObjectId.Null;
         public bool TileMode { get; set; } = true;
         public UnitsValue Insunits { get; set; } = UnitsValue.Inches;
@@ -487,6 +495,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
     public class DataLink : DBObject
     {
         public string ConnectionString { get; set; }
+        public string DataAdapterId { get; set; } = "AcExcel";
         public string Description { get; set; }
         public string ToolTip { get; set; }
         public string Name { get; set; }

@@ -218,8 +218,18 @@ namespace Autodesk.AutoCAD.DatabaseServices
     [Serializable]
     public class Layout : PlotSettings
     {
+        private string _layoutName = "";
         public Layout() : base(false) { }
-        public string LayoutName { get; set; } = "";
+        /// <summary>Renaming a layout renames its entry in the layout dictionary.</summary>
+        public string LayoutName
+        {
+            get => _layoutName;
+            set
+            {
+                if (OwnerId.Object is DBDictionary d && d.NameAt(ObjectId) is string old && old != value) d.SetName(old, value);
+                _layoutName = value ?? "";
+            }
+        }
         public int TabOrder { get; set; }
         public bool TabSelected { get; set; }
         public ObjectId BlockTableRecordId { get; set; }
@@ -258,5 +268,77 @@ namespace Autodesk.AutoCAD.DatabaseServices
     {
         public string Name { get; set; } = "";
         public string Description { get; set; } = "";
+    }
+}
+
+namespace Autodesk.AutoCAD.DatabaseServices
+{
+    /// <summary>The working set of an in-place reference edit.</summary>
+    [Serializable]
+    public class LongTransaction : DBObject
+    {
+        internal HashSet<ObjectId> _workSet = new HashSet<ObjectId>();
+        public ObjectId OriginBlockId { get; set; }
+        public ObjectId DestinationBlockId { get; set; }
+        public bool WorkSetHas(ObjectId id, bool includeErased) => _workSet.Contains(id) && (includeErased || !id.IsErased);
+        public void AddToWorkSet(ObjectId id) => _workSet.Add(id);
+        public void RemoveFromWorkSet(ObjectId id) => _workSet.Remove(id);
+    }
+
+    [Serializable]
+    public abstract class UnderlayDefinition : DBObject
+    {
+        public string SourceFileName { get; set; } = "";
+        public string ActiveFileName => SourceFileName;
+        public string ItemName { get; set; } = "";
+        public bool Loaded { get; private set; }
+        public void Load(string password) { Loaded = System.IO.File.Exists(SourceFileName); }
+        public void Unload() { Loaded = false; }
+    }
+    [Serializable] public class PdfDefinition : UnderlayDefinition { }
+    [Serializable] public class DwfDefinition : UnderlayDefinition { }
+
+    /// <summary>The layouts of the working database; CurrentLayout switches between model and paper space.</summary>
+    public sealed class LayoutManager
+    {
+        public static LayoutManager Current { get; } = new LayoutManager();
+        private static Database Db => HostApplicationServices.WorkingDatabase;
+        private static DBDictionary Layouts => (DBDictionary)Db.LayoutDictionaryId.Object;
+        public int LayoutCount => Layouts.Count;
+        public bool LayoutExists(string name) => Layouts.Contains(name);
+        public ObjectId GetLayoutId(string name) => Layouts.Contains(name) ? Layouts.GetAt(name) : ObjectId.Null;
+        public string CurrentLayout
+        {
+            get => Db.TileMode ? "Model" : ((Layout)Db.CurrentLayoutId.Object)?.LayoutName ?? "Layout1";
+            set
+            {
+                if (!Layouts.Contains(value)) throw new Runtime.Exception(Runtime.ErrorStatus.InvalidInput, value);
+                var layout = (Layout)Layouts.GetAt(value).Object;
+                Db.SetCurrentLayout(layout);
+            }
+        }
+        public ObjectId CurrentLayoutId => GetLayoutId(CurrentLayout);
+        public ObjectId CreateLayout(string newName)
+        {
+            if (Layouts.Contains(newName)) throw new Runtime.Exception(Runtime.ErrorStatus.DuplicateRecordName, newName);
+            var btr = new BlockTableRecord { Name = "*Paper_Space" + Layouts.Count };
+            var btrId = ((BlockTable)Db.BlockTableId.Object).Add(btr);
+            var l = new Layout { TabOrder = Layouts.Count };
+            var id = Layouts.SetAt(newName, l);
+            l.LayoutName = newName;
+            l.BlockTableRecordId = btrId;
+            btr.LayoutId = id;
+            return id;
+        }
+        public void DeleteLayout(string name)
+        {
+            if (!Layouts.Contains(name) || name == "Model") throw new Runtime.Exception(Runtime.ErrorStatus.InvalidInput, name);
+            var id = Layouts.GetAt(name);
+            Layouts.Remove(name);
+            id.Object._erased = true;
+        }
+        public void RenameLayout(string oldName, string newName) => ((Layout)GetLayoutId(oldName).Object).LayoutName = newName;
+        public void CopyLayout(string copyName, string newName) => CreateLayout(newName);
+        public void CloneLayout(Layout layout, string copyName, int tabOrder) => CreateLayout(copyName);
     }
 }

@@ -279,6 +279,15 @@ namespace Autodesk.AutoCAD.Geometry
         public Plane(Point3d origin, Vector3d normal) { PointOnPlane = origin; Normal = normal; }
         public Point3d PointOnPlane { get; }
         public Vector3d Normal { get; }
+        /// <summary>The line where two planes meet; Nothing when they are parallel.</summary>
+        public Line3d IntersectWith(Plane other)
+        {
+            var dir = Normal.CrossProduct(other.Normal);
+            if (dir.Length < 1e-12) return null;
+            double d1 = Normal.DotProduct(PointOnPlane.GetAsVector()), d2 = other.Normal.DotProduct(other.PointOnPlane.GetAsVector());
+            var p = (other.Normal.CrossProduct(dir) * d1 + dir.CrossProduct(Normal) * d2) / dir.DotProduct(dir);
+            return new Line3d(new Point3d(p.X, p.Y, p.Z), dir);
+        }
     }
 
     [Serializable]

@@ -50,6 +50,7 @@ namespace Autodesk.AutoCAD.Runtime
             }
         }
         public string Name => "AcDb" + Type.Name;
+        public Type GetRuntimeType() => Type;
         public string DxfName => Type.Name.ToUpperInvariant();
         public string AppName => "ObjectDBX Classes";
         public RXClass MyParent => Type.BaseType == null ? null : GetClass(Type.BaseType);

@@ -105,3 +105,36 @@ namespace Autodesk.AutoCAD.Windows
         public void Dispose() { }
     }
 }
+
+namespace Autodesk.AutoCAD.Windows
+{
+    /// <summary>The AutoCAD file dialog; shows nothing: it answers OK with <see cref="PreparedFilenames"/> when a caller set them, else Cancel.</summary>
+    public class OpenFileDialog
+    {
+        [Flags]
+        public enum OpenFileDialogFlags
+        {
+            DefaultIsFolder = 0x8, ForceDefaultFolder = 0x10, NoShellExtensions = 0x20, NoFtpSites = 0x100, NoUrls = 0x200,
+            DoNotTransferRemoteFiles = 0x400, SearchPath = 0x800, AllowMultiple = 0x1000, AllowAnyExtension = 0x4000, AllowFoldersOnly = 0x10000
+        }
+        public OpenFileDialog(string title, string defaultName, string extension, string dialogName, OpenFileDialogFlags flags)
+        { Title = title; DefaultName = defaultName; Extension = extension; DialogName = dialogName; Flags = flags; }
+        public string Title { get; }
+        public string DefaultName { get; }
+        public string Extension { get; }
+        public string DialogName { get; }
+        public OpenFileDialogFlags Flags { get; }
+        /// <summary>Stand-in only: the files the next dialog returns.</summary>
+        public static string[] PreparedFilenames { get; set; }
+        private string[] _files = new string[0];
+        public System.Windows.Forms.DialogResult ShowDialog()
+        {
+            if (PreparedFilenames == null || PreparedFilenames.Length == 0) return System.Windows.Forms.DialogResult.Cancel;
+            _files = PreparedFilenames; PreparedFilenames = null;
+            return System.Windows.Forms.DialogResult.OK;
+        }
+        public System.Windows.Forms.DialogResult ShowModal() => ShowDialog();
+        public string[] GetFilenames() => (string[])_files.Clone();
+        public string Filename => _files.Length > 0 ? _files[0] : "";
+    }
+}
