@@ -76,12 +76,12 @@ namespace Autodesk.Aec.Project
             Project = project;
             _fullPath = Path.GetFullPath(fullPath);
             Category = project.GetCategoryRelativeToProject(Path.GetDirectoryName(_fullPath));
-            FileName = Path.GetFileName(fullPath);
+            FileName = Path.GetFileNameWithoutExtension(fullPath);
         }
         public Project Project { get; }
-        /// <summary>File name with its extension.</summary>
+        /// <summary>File name without its extension.</summary>
         public string FileName { get; set; } = "";
-        public string Name => Path.GetFileNameWithoutExtension(FileName);
+        public string Name => FileName;
         public string Description { get; set; } = "";
         public string Category { get; set; } = "";
         public FileCategory FileCategory => Project?.CategoryOf(Category) ?? FileCategory.None;
@@ -89,9 +89,8 @@ namespace Autodesk.Aec.Project
         {
             get
             {
-                if (_fullPath != null && string.Equals(Path.GetFileName(_fullPath), FileName, StringComparison.OrdinalIgnoreCase)) return _fullPath;
-                var name = Path.HasExtension(FileName) ? FileName : FileName + ".dwg";
-                return Path.Combine(Project?.GetFullPath(Category) ?? "", name);
+                if (_fullPath != null && string.Equals(Path.GetFileNameWithoutExtension(_fullPath), FileName, StringComparison.OrdinalIgnoreCase)) return _fullPath;
+                return Path.Combine(Project?.GetFullPath(Category) ?? "", Project.WithDwg(FileName));
             }
             set => _fullPath = value;
         }
@@ -215,11 +214,8 @@ namespace Autodesk.Aec.Project
             if (!FileBelongToProject(full) || !File.Exists(full)) return null;
             return ProjectFile.For(this, full);
         }
-        private string ResolveDrawing(string relative)
-        {
-            var full = GetFullPath(relative);
-            return Path.HasExtension(full) ? full : full + ".dwg";
-        }
+        internal static string WithDwg(string path) => path.EndsWith(".dwg", StringComparison.OrdinalIgnoreCase) ? path : path + ".dwg";
+        private string ResolveDrawing(string relative) => WithDwg(GetFullPath(relative));
         public ProjectFile GetFile(Database db) => db == null ? null : GetFile(db.Filename);
 
         private IEnumerable<string> Drawings(string dir, bool sub) =>
@@ -256,7 +252,7 @@ namespace Autodesk.Aec.Project
         {
             var dir = GetFullPath(category);
             Directory.CreateDirectory(dir);
-            var target = Path.Combine(dir, (string.IsNullOrEmpty(newName) ? source.FileName : newName) + ".dwg");
+            var target = Path.Combine(dir, WithDwg(string.IsNullOrEmpty(newName) ? source.FileName : newName));
             File.Copy(source.DrawingFullPath, target, true);
             return ProjectFile.For(this, target);
         }

@@ -90,6 +90,8 @@ namespace Autodesk.AutoCAD.DatabaseServices
             _tableStyleDict = nod.SetAt("ACAD_TABLESTYLE", new DBDictionary());
             _mlineStyleDict = nod.SetAt("ACAD_MLINESTYLE", new DBDictionary());
 
+            foreach (var vs in new[] { "2dWireframe", "Wireframe", "Hidden", "Realistic", "Conceptual", "Shaded", "Shades of Gray", "Sketchy", "X-Ray" })
+                ((DBDictionary)_visualStyleDict.Object).SetAt(vs, new DBVisualStyle { Name = vs });
             var lt = (SymbolTable)_linetypeTable.Object;
             ByBlockLinetype = lt.Add(new LinetypeTableRecord { Name = "ByBlock" });
             ByLayerLinetype = lt.Add(new LinetypeTableRecord { Name = "ByLayer" });

@@ -238,7 +238,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public virtual void Erase(bool erasing)
         {
             if (_db == null) throw new AcException(ErrorStatus.NotInDatabase);
-            if (_erased == erasing) { if (erasing) throw new AcException(ErrorStatus.WasErased); return; }
+            if (_erased == erasing) return;
             _erased = erasing;
             if (erasing) Erased?.Invoke(this, EventArgs.Empty);
         }
