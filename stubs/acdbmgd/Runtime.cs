@@ -101,7 +101,8 @@ namespace Autodesk.AutoCAD.Runtime
         public ErrorStatus ErrorStatus { get; }
         public Exception() : base("eGeneral") { }
         public Exception(ErrorStatus status) : base("e" + status) { ErrorStatus = status; }
-        public Exception(ErrorStatus status, string message) : base(message) { ErrorStatus = status; }
+        /// <summary>The message is "e" and the status name, as AutoCAD gives it; the detail is kept in Data["Detail"].</summary>
+        public Exception(ErrorStatus status, string detail) : base("e" + status) { ErrorStatus = status; Data["Detail"] = detail; }
         public Exception(string message) : base(message) { }
         public Exception(string message, System.Exception inner) : base(message, inner) { }
     }
