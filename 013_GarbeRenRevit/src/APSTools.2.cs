@@ -19,6 +19,7 @@ using System.Linq;
 using System.Text;
 using System.Text.RegularExpressions;
 using System.Windows;
+using FileSystem = System.IO.Abstractions.FileSystem;
 
 namespace GarbeRen.Revit
 {

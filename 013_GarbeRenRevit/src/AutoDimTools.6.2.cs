@@ -12,7 +12,7 @@ using GarbeRen.Revit.Models;
 using GarbeRen.Startup;
 
 namespace GarbeRen.Revit;
-public static partial class AutoDimTools {
+public sealed partial class AutoDimTools {
     public class ExtAutoDimDefaults {
         public AutoDimSpacing Spacing;
         public DimensionType WallType, OpeningType, InteriorType;

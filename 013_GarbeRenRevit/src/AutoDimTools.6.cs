@@ -1,6 +1,6 @@
 namespace GarbeRen.Revit
 {
-    public static partial class AutoDimTools
+    public sealed partial class AutoDimTools
     {
     }
 }

@@ -9,6 +9,7 @@ using Microsoft.VisualBasic.CompilerServices;
 using System;
 using System.Collections.Generic;
 using System.Windows;
+using ObjectType = Autodesk.Revit.UI.Selection.ObjectType;
 
 namespace GarbeRen.Revit
 {

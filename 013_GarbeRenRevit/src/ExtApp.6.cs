@@ -92,7 +92,7 @@ public partial class ExtApp : IExternalApplication
 
     public ViewSectionMarker ViewSectionMarker;
 
-    public ServerMonitor ServerMonitor;
+    public Views.ServerMonitor ServerMonitor;
 
     public EditDetailBubble EditDetailBubble;
 

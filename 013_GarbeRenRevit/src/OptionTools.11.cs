@@ -15,7 +15,7 @@ namespace GarbeRen.Revit
     /// <summary>
     /// This holds the Option-related methods for the Revit part of the application.
     /// </summary>
-    public static class OptionTools
+    public static partial class OptionTools
     {
         /// <summary>
         /// Returns the view elements whose scope box parameter refers to the given Scope Box element Id.

@@ -13,7 +13,7 @@ using System.Collections.Generic;
 
 namespace GarbeRen.Revit;
 
-public sealed partial class OptionTools
+public static partial class OptionTools
 {
     /// <summary>
     /// Groups elements by text options: each element lands in exactly one returned TextOpt, in

@@ -17,7 +17,7 @@ using Microsoft.VisualBasic.CompilerServices;
 
 namespace GarbeRen.Revit
 {
-    public sealed partial class OptionTools
+    public static partial class OptionTools
     {
     }
 }

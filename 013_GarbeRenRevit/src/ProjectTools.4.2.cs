@@ -18,7 +18,7 @@ namespace GarbeRen.Revit
     /// <summary>
     /// Functions pertaining to entire project or project files.
     /// </summary>
-    public static partial class ProjectTools
+    public sealed partial class ProjectTools
     {
         #region LotFrame
         /// <summary>

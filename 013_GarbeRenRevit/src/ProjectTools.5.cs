@@ -13,7 +13,7 @@ namespace GarbeRen.Revit;
 /// <summary>
 /// Revit API utility methods.
 /// </summary>
-public static partial class ProjectTools
+public sealed partial class ProjectTools
 {
     #region Private Methods
 

@@ -1,6 +1,6 @@
 namespace GarbeRen.Revit
 {
-    public static partial class SolveTools
+    public sealed partial class SolveTools
     {
     }
 }

@@ -27,7 +27,7 @@ using Path = System.IO.Path;
 
 namespace GarbeRen.Revit;
 
-public static partial class SolveTools
+public sealed partial class SolveTools
 {
 	public static async Task SolveEachProjectFile(UIApplication pUIApp, UIApplication pUIAppSource, Document doc, SolveLotDto dto, string jobFileName, DirectoryInfo jobDir, List<RevitProjectFile> projectFiles, List<OptSel> optSels, bool printPlanRoom, bool printSheetRoom, bool printLegend, string outputName, string outputLocation, bool suppressBackgroundSolve, SolveMultipleProjectsProgress progress, List<string> additionalXrayFiles, bool mirrorExec, APSFolder folder, DispatchNote note, List<string> Proc4Errors)
 	{

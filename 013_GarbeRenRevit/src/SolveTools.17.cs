@@ -29,7 +29,7 @@ namespace GarbeRen.Revit;
 /// <summary>
 /// A set of tools for the GarbeRen solver. 
 /// </summary>
-public static partial class SolveTools
+public sealed partial class SolveTools
 {
     private static ExternalEvent _continueAfterCommandEvent;
 

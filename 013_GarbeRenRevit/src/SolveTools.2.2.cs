@@ -24,7 +24,7 @@ using GarbeRen.DataIsolation.Models;
 
 namespace GarbeRen.Revit
 {
-	public static partial class SolveTools
+	public sealed partial class SolveTools
 	{
 
         /// <summary>

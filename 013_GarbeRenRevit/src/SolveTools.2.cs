@@ -17,7 +17,7 @@ using GarbeRen.DataIsolation.EntityDao;
 namespace GarbeRen.Revit
 {
 
-    public static partial class SolveTools
+    public sealed partial class SolveTools
     {
 
         public static void ReverseSolveInPlace(UIApplication uiapp, Document doc, string msg)

@@ -10,7 +10,7 @@ using System.Linq;
 
 namespace GarbeRen.Revit
 {
-    public static partial class SolveTools
+    public sealed partial class SolveTools
     {
         /// <summary>
         /// Fills each option's Elems from the primary solve view, then deletes each box's unpinned

@@ -1,6 +1,6 @@
 namespace GarbeRen.Revit;
 
-public static partial class SolveTools {
+public sealed partial class SolveTools {
     /// <summary>
     /// Runs only for lot jobs. Each distinct local source file that exists is opened attached,
     /// synchronized, closed, then reopened detached and closed again. Cloud models are never

@@ -13,7 +13,7 @@ using System.Windows;
 
 namespace GarbeRen.Revit
 {
-    public static partial class SolveTools
+    public sealed partial class SolveTools
     {
         /// <summary>
         /// Runs the whole partial solve inside one Transaction and SubTransaction. Exceptions are

@@ -13,6 +13,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Windows.Interop;
+using Application = Autodesk.Revit.ApplicationServices.Application;
 
 namespace GarbeRen.Revit.Commands;
 

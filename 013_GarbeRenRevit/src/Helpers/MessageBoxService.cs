@@ -2,6 +2,7 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Media;
 using GarbeRen.Revit.Helpers;
+using Color = System.Windows.Media.Color;
 
 namespace GarbeRen.Revit.Helpers
 {

@@ -1,4 +1,5 @@
 using GarbeRen.Common.Models;
+using Microsoft.VisualBasic.CompilerServices;
 
 namespace GarbeRen.Revit.Models;
 

@@ -1,4 +1,5 @@
 using System.Collections.ObjectModel;
+using Microsoft.VisualBasic.CompilerServices;
 
 namespace GarbeRen.Revit.Models;
 

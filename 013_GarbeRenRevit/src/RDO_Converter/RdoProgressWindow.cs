@@ -5,6 +5,7 @@ using System.Windows.Controls;
 using System.Windows.Controls.Primitives;
 using System.Windows.Media;
 using System.Windows.Threading;
+using Color = System.Windows.Media.Color;
 
 namespace GarbeRen.Revit.RDO_Converter
 {

@@ -13,6 +13,7 @@ using System.Runtime.CompilerServices;
 using GarbeRen.Revit.Helpers;
 using System.Windows;
 using System.Windows.Media;
+using ObjectType = Autodesk.Revit.UI.Selection.ObjectType;
 
 namespace GarbeRen.Revit.ViewModels
 {

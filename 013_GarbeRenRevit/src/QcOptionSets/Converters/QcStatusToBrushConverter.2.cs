@@ -3,6 +3,7 @@ using System.Globalization;
 using System.Windows.Data;
 using System.Windows.Media;
 using GarbeRen.Common.Models;
+using Color = System.Windows.Media.Color;
 
 namespace GarbeRen.Revit.QcOptionSets.Converters
 {
