@@ -92,8 +92,8 @@ namespace GarbeRen.Revit
             IsForbidden = e.StatusCode == System.Net.HttpStatusCode.Forbidden;
             IsNotFound = e.StatusCode == System.Net.HttpStatusCode.NotFound;
             IsConflict = e.StatusCode == System.Net.HttpStatusCode.Conflict;
-            IsLocked = e.StatusCode == System.Net.HttpStatusCode.Locked;
-            IsReachRateLimit = e.StatusCode == System.Net.HttpStatusCode.TooManyRequests;
+            IsLocked = e.StatusCode == (System.Net.HttpStatusCode)423;
+            IsReachRateLimit = e.StatusCode == (System.Net.HttpStatusCode)429;
             IsApiTemporaryError = e.StatusCode == System.Net.HttpStatusCode.InternalServerError;
             IsApiDownOrUpgrade = e.StatusCode == System.Net.HttpStatusCode.BadGateway;
             IsInvalidInput = e.StatusCode == System.Net.HttpStatusCode.BadRequest;

@@ -5,10 +5,7 @@ using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
 using Autodesk.Revit.UI.Selection;
 using GarbeRen.Common;
-using GarbeRen.Common.Enums;
-using GarbeRen.Common.Extensions;
 using GarbeRen.Common.Models;
-using GarbeRen.Revit.Extensions;
 using GarbeRen.Revit.Helpers;
 using GarbeRen.Revit.Models;
 using Microsoft.VisualBasic;
@@ -53,15 +50,15 @@ public sealed partial class AutoDimTools
         var exteriorWallHideDims = ConverterUnit.FromDisplayToInchesString(
             vm.ExtWallAutoDimHideDims.UserInputTypeString, doc.DisplayUnitSystem,
             UnitTypeId.Millimeters
-        ).Split(",");
+        ).Split(',');
         var exOpgHideDims = ConverterUnit.FromDisplayToInchesString(
             vm.ExtOpgAutoDimHideDims.UserInputTypeString, doc.DisplayUnitSystem,
             UnitTypeId.Millimeters
-        ).Split(",");
+        ).Split(',');
         var intHideDims = ConverterUnit.FromDisplayToInchesString(
             vm.IntAutoDimHideDims.UserInputTypeString, doc.DisplayUnitSystem,
             UnitTypeId.Millimeters
-        ).Split(",");
+        ).Split(',');
         double min = 0;
         double max = 0;
         double fmin = 0;

@@ -2,8 +2,6 @@ using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.ExtensibleStorage;
 using Autodesk.Revit.UI;
 using Autodesk.Revit.UI.Selection;
-using GarbeRen.Common.Enum;
-using GarbeRen.Common.Model;
 using GarbeRen.DataIsolation;
 using GarbeRen.DataIsolation.DTOs;
 using GarbeRen.DataIsolation.Interfaces;
@@ -220,7 +218,7 @@ namespace GarbeRen.Revit
         InteriorDimensionManager.EnsureInteriorAutoDimViewModelInitialized(doc, viewModel, dimType, defSettings, assigned, defRel);
         // The hide-dimensions input is converted back to inches and split on commas, giving one
         // entry per value.
-        string[] hideDimsInput = ConverterUnit.FromDisplayToInchesString(viewModel.IntAutoDimHideDims.UserInputTypeString, doc.DisplayUnitSystem, UnitTypeId.Millimeters).Split(",");
+        string[] hideDimsInput = ConverterUnit.FromDisplayToInchesString(viewModel.IntAutoDimHideDims.UserInputTypeString, doc.DisplayUnitSystem, UnitTypeId.Millimeters).Split(',');
         IntAutoDimWallModeResolver.EnsureValidIntAutoDimWallMode(viewModel, intAutoDimWallModeMode);
         
         List<WallModel> wallList = new List<WallModel>();

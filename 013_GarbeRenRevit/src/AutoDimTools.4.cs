@@ -6,7 +6,6 @@ using Autodesk.Revit.DB;
 using Microsoft.VisualBasic.CompilerServices;
 using GarbeRen.DataIsolation;
 using GarbeRen.DataIsolation.Interfaces;
-using GarbeRen.EntityScheming;
 
 namespace GarbeRen.Revit;
 

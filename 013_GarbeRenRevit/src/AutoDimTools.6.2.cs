@@ -9,7 +9,6 @@ using Autodesk.Revit.UI.Selection;
 using GarbeRen.DataIsolation.DTOs;
 using GarbeRen.DataIsolation.Interfaces;
 using GarbeRen.Revit.Models;
-using GarbeRen.Startup;
 
 namespace GarbeRen.Revit;
 public sealed partial class AutoDimTools {

@@ -331,7 +331,7 @@ namespace GarbeRen.Revit
                 {
                     // Each hide value is either a plain length in inches or one or more
                     // comparisons joined by "and", all of which must hold.
-                    string[] array = HideValues[num2].ToLower().Split("and", StringSplitOptions.None);
+                    string[] array = HideValues[num2].ToLower().Split(new[] { "and" }, StringSplitOptions.None);
                     bool flag3 = array.Count<string>() <= 1 && array[0].Contains("<") == false && array[0].Contains(">") == false && array[0].Contains("=") == false;
                     if (flag3)
                     {
@@ -690,7 +690,7 @@ namespace GarbeRen.Revit
                 DimExtOpgRelocate = true;
                 try
                 {
-                    var extOPGFactors = ExtOpgRelocateDims.Split(",", StringSplitOptions.None);
+                    var extOPGFactors = ExtOpgRelocateDims.Split(',');
                     ExtOpgRelocateWidthFactor = extOPGFactors[0].Trim(',').Trim();
                     // With no comma, the index throws after the width has been set, so "1.5" gives
                     // width "1.5" and height "1".
@@ -711,7 +711,7 @@ namespace GarbeRen.Revit
                 DimExtWallRelocate = true;
                 try
                 {
-                    var extWallFactors = ExtWallRelocateDims.Split(",", StringSplitOptions.None);
+                    var extWallFactors = ExtWallRelocateDims.Split(',');
                     ExtWallRelocateWidthFactor = extWallFactors[0].Trim(',').Trim();
                     ExtWallRelocateHeightFactor = extWallFactors[1].Trim(',').Trim();
                 }

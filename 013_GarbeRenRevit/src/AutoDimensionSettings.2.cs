@@ -329,7 +329,7 @@ namespace GarbeRen.Revit
                     // The stored format is "width,height", as written by
                     // SaveAutoDimensionSettings; for example "1.5,2" gives width "1.5" and height
                     // "2".
-                    string[] strFactors = strExtWallAutoDimRelocateFactors.Split(",");
+                    string[] strFactors = strExtWallAutoDimRelocateFactors.Split(',');
 
                     v.ExtWallAutoDimRelocateWidthFactor = strFactors[0];
                     // Only the first two comma-separated parts are read; a stored value with no
@@ -367,7 +367,7 @@ namespace GarbeRen.Revit
                     // The stored format is "width,height", as written by
                     // SaveAutoDimensionSettings; for example "0.5,1" gives width "0.5" and height
                     // "1".
-                    string[] strFactors = strExtOpgAutoDimRelocateFactors.Split(",");
+                    string[] strFactors = strExtOpgAutoDimRelocateFactors.Split(',');
 
                     v.ExtOpgAutoDimRelocateWidthFactor = strFactors[0];
                     // Only the first two comma-separated parts are read; a stored value with no

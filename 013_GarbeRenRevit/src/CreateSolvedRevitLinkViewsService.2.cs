@@ -12,7 +12,6 @@ using System.Windows.Media.Effects;
 using GarbeRen.Common.Models;
 using GarbeRen.DataIsolation.DTOs;
 using GarbeRen.DataIsolation.Interfaces;
-using EntityDao;
 
 namespace GarbeRen.Revit
 {

@@ -1,10 +1,8 @@
 using Autodesk.Revit.DB;
 using GarbeRen.DataIsolation.DTOs;
 using GarbeRen.DataIsolation.Interfaces;
-using GarbeRen.Revit.DB;
 using GarbeRen.Revit.Models;
 using GarbeRen.Revit.Views;
-using Internal.Utility;
 using GarbeRen.Common;
 using System;
 using System.Collections.Generic;
@@ -17,7 +15,6 @@ using UIDocument = Autodesk.Revit.UI.UIDocument;
 using UIApplication = Autodesk.Revit.UI.UIApplication;
 using Autodesk.Revit.UI;
 using Autodesk.Revit.DB.Architecture;
-using GarbeRen.Revit.Models.Validations;
 
 namespace GarbeRen.Revit;
 

@@ -1,7 +1,6 @@
 using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
 using GarbeRen.Common;
-using GarbeRen.Common.Logger;
 using GarbeRen.Common.Models;
 using GarbeRen.Revit.Models;
 using Newtonsoft.Json;

@@ -1,5 +1,4 @@
 using Autodesk.Revit.UI;
-using GarbeRen.Common.Dto;
 using GarbeRen.Revit.Commands;
 
 namespace GarbeRen.Revit

@@ -1095,15 +1095,15 @@ namespace GarbeRen.Revit
                     // licence object. Any exception it raises is handled by the catch below, so a
                     // failed query only means there is no banner.
                     string latestFullVersion = qLicense.GetLatestVersion(string.Empty, qLicense.ProductID, qLicense.MajorVersion, qLicense.MinorVersion, out s1, out s3, out releaseDate);
-                    string[] ss2 = s2.Split(".");
+                    string[] ss2 = s2.Split('.');
                     // The latest-version string is handled as a '/'-separated list of
                     // major.minor.patch entries, such as "5.3.0 / 6.0.1". Each entry is trimmed of
                     // the spaces around the separators before it is split on dots.
-                    string[] lm = latestFullVersion.Split("/");
+                    string[] lm = latestFullVersion.Split('/');
                     foreach (string s in lm)
                     {
                         var onePast = s.Trim();
-                        string[] lmPart = onePast.Split(".");
+                        string[] lmPart = onePast.Split('.');
                         // The installed version and every examined entry need at least three
                         // numeric parts. A shorter or non-numeric entry throws here, which ends
                         // the whole check through the catch below, and no banner is shown.

@@ -9,8 +9,6 @@ using System.Collections.Generic;
 using System.Linq;
 using GarbeRen.Common;
 using System.Windows.Interop;
-using GarbeRen.DataIsolation.DIModels;
-using GarbeRen.DataIsolation.Exceptions;
 using GarbeRen.Revit.ViewModels;
 using System.Windows;
 

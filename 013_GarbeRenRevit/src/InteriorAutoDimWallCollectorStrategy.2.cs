@@ -1,6 +1,5 @@
 using System.Collections.Generic;
 using GarbeRen.Revit.Models;
-using ZENRERO.Pipeline;
 using Autodesk.Revit.DB;
 
 namespace GarbeRen.Revit

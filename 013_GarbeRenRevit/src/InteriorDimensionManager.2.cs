@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using Autodesk.Revit.DB;
 using GarbeRen.Revit.Models;
-using ZENRERO.Pipeline;
 
 namespace GarbeRen.Revit
 {

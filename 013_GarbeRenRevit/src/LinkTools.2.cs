@@ -3,7 +3,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using Autodesk.Revit.DB;
-using GarbeRen.Common.Controllers;
 using GarbeRen.Common.Models;
 using GarbeRen.DataIsolation;
 using GarbeRen.DataIsolation.DTOs;

@@ -4,8 +4,6 @@ using Autodesk.Revit.Exceptions;
 using Autodesk.Revit.UI;
 using GarbeRen.Common.Models;
 using GarbeRen.Revit.Models;
-using GarbeRen.Revit.Models.Collections;
-using DRABETIX.PCON.Shared;
 using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;

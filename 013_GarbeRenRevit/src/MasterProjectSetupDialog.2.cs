@@ -5,7 +5,6 @@ using System.Windows;
 using System.Windows.Controls;
 using Autodesk.Revit.DB;
 using GarbeRen.Revit.Helpers;
-using static GarbeRen.Revit.Helpers.LoggingHelper;
 
 namespace GarbeRen.Revit
 {

@@ -5,7 +5,6 @@ using GarbeRen.DataIsolation.DTOs;
 using GarbeRen.DataIsolation.Interfaces;
 using GarbeRen.Revit.Models;
 using GarbeRen.Revit.Views;
-using GarbeRen.Revit.Views.LSViews;
 using System;
 using System.Collections;
 using System.Collections.Generic;

@@ -6,7 +6,6 @@ using Autodesk.Revit.DB.Electrical;
 using Autodesk.Revit.DB.Mechanical;
 using Autodesk.Revit.DB.Plumbing;
 using Autodesk.Revit.Exceptions;
-using GarbeRen.Common.Core.Extensions;
 using GarbeRen.DataIsolation;
 using GarbeRen.Revit.Models;
 

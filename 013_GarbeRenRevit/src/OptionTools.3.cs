@@ -6,7 +6,6 @@ using GarbeRen.DataIsolation;
 using GarbeRen.DataIsolation.DTOs;
 using GarbeRen.DataIsolation.Interfaces;
 using GarbeRen.Revit.Models;
-using GarbeRen.Revit.UI.PoolFiltering;
 using System;
 using System.Collections.Generic;
 using System.Linq;

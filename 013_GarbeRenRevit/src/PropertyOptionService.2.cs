@@ -69,7 +69,7 @@ namespace GarbeRen.Revit
 
                     // A leading '@' means the value is an offset added to the current value. For
                     // example, current 10 and "@2" gives 12, all in internal units.
-                    if (cond.OptValue.StartsWith('@'))
+                    if (cond.OptValue.StartsWith("@"))
                     {
                         // Read before the write below, because that write overwrites the value.
                         double valOrig = opt.Elem.get_Parameter((BuiltInParameter)cond.ParameterId.Value).AsDouble(); //Value of Parameter Before updating wiith Offset

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
-using GarbeRen.Revit.Converter.Methods;
 using Microsoft.VisualBasic.CompilerServices;
 
 namespace GarbeRen.Revit;

@@ -7,7 +7,6 @@ using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
 using GarbeRen.DataIsolation.Interfaces;
 using GarbeRen.Logging;
-using GarbeRen.Revit.Root.Helpers;
 using GarbeRen.Revit.Models;
 using GarbeRen.Revit.Views;
 

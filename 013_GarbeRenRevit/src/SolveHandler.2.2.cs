@@ -5,7 +5,6 @@
   using System.Linq;
   using System.Runtime.CompilerServices;
   using System.Windows;
-  using GarbeRen.Base;
   using GarbeRen.Common;
   using GarbeRen.Common.Models;
   using GarbeRen.Common.ViewModels;
@@ -14,8 +13,6 @@
   using Autodesk.Revit.DB;
   using Autodesk.Revit.Exceptions;
   using Autodesk.Revit.UI;
-  using DataIsolation;
-  using GarbeRen.Revit.Operations;
   using Microsoft.VisualBasic;
   using Microsoft.VisualBasic.CompilerServices;
   

@@ -14,8 +14,6 @@ using GarbeRen.Common;
 using GarbeRen.Common.Models;
 using GarbeRen.DataIsolation;
 using GarbeRen.DataIsolation.Interfaces;
-using GarbeRen.DataIsolation.RevitDao;
-using GarbeRen.Revit.Controls;
 using GarbeRen.Revit.Models;
 using GarbeRen.Revit.Views;
 using GarbeRen.Logging;

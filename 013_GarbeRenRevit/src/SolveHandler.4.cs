@@ -5,7 +5,6 @@ using GarbeRen.Common.Models;
 using GarbeRen.Common.ViewModels;
 using GarbeRen.Revit.AutoDesk_Platform_Services;
 using GarbeRen.Revit.Models;
-using GarbeRen.Revit.Properties;
 using GarbeRen.Revit.Views;
 using Microsoft.VisualBasic;
 using System;

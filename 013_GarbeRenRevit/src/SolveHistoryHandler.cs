@@ -11,7 +11,7 @@ using System.Linq;
 using System.Windows;
 using GarbeRen.Revit.Models;
 using GarbeRen.Revit.Views;
-using static GarbeRen.Revit.Tools.GarbeRenDefaults;
+using static GarbeRen.Revit.GarbeRenDefaults;
 using System.IO;
 using GarbeRen.DataIsolation.DTOs;
 using static GarbeRen.Revit.Models.FailureMessageModel;

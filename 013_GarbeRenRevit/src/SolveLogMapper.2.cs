@@ -4,7 +4,6 @@ using GarbeRen.DataIsolation.DTOs;
 using GarbeRen.DataIsolation.Helpers;
 using GarbeRen.DataIsolation.Interfaces;
 using GarbeRen.Revit.Models;
-using GarbeRen.Revit.RevitModels;
 using Microsoft.VisualBasic.CompilerServices;
 using System;
 

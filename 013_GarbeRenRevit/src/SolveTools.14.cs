@@ -6,7 +6,6 @@ using Autodesk.Revit.UI;
 using Autodesk.Revit.UI.Events;
 using GarbeRen.Common;
 using GarbeRen.Common.Models;
-using GarbeRen.Common.Revit.Models;
 using GarbeRen.DataIsolation.DTOs;
 using GarbeRen.Revit.AutoDesk_Platform_Services.Models;
 using GarbeRen.Revit.Models;

@@ -12,14 +12,11 @@ using Autodesk.Revit.DB.ExtensibleStorage;
 using GarbeRen.Common.Models;
 using System.IO.Compression;
 using Autodesk.Revit.Exceptions;
-using GarbeRen.Revit.Extensions;
 using GarbeRen.Revit.Models;
 using GarbeRen.Revit.Commands;
 using GarbeRen.DataIsolation;
 using GarbeRen.DataIsolation.DTOs;
 using GarbeRen.DataIsolation.Interfaces;
-using GarbeRen.DataIsolation.Facades;
-using GarbeRen.Common.Services;
 using GarbeRen.DataIsolation.Models;
 
 namespace GarbeRen.Revit

@@ -3,7 +3,6 @@ using GarbeRen.Common;
 using GarbeRen.Common.Models;
 using GarbeRen.DataIsolation.DTOs;
 using GarbeRen.DataIsolation.Interfaces;
-using GarbeRen.DataIsolation.Services;
 using GarbeRen.Revit.Models;
 using GarbeRen.Revit.Views;
 using Microsoft.VisualBasic;
@@ -114,7 +113,7 @@ namespace GarbeRen.Revit
 					dWGExportOptions2.MergedViews = true;
 					List<ElementId> list4 = new List<ElementId>();
 					list4.Add(list3[0]);
-					string[] array = esw.Title.Split(":");
+					string[] array = esw.Title.Split(':');
 					// The part after the first colon in the title is used. A title without a colon
 					// makes array[1] throw, and the catch below then skips this sheet's DWG and
 					// XML while the loop continues.

@@ -242,8 +242,8 @@ namespace GarbeRen.Revit
                                 // any further segments are ignored. A path with no slash makes
                                 // index 1 throw, and the catch below reports that as a routine
                                 // failure.
-                                string modName = solveRoutine.RoutinePath.Split("/")[0];
-                                string macroName = solveRoutine.RoutinePath.Split("/")[1];
+                                string modName = solveRoutine.RoutinePath.Split('/')[0];
+                                string macroName = solveRoutine.RoutinePath.Split('/')[1];
 
                                 // Only the first module whose name matches exactly is used. If no
                                 // module matches, or the macro is not found in it, no failure

@@ -3,7 +3,6 @@ using GarbeRen.Common.Models;
 using Autodesk.Revit.DB;
 using GarbeRen.Revit.Models;
 using Autodesk.Revit.UI;
-using GarbeRen.Revit.Services.Opts;
 using Microsoft.VisualBasic.CompilerServices;
 using GarbeRen.Revit.Helpers;
 using GarbeRen.DataIsolation;

@@ -1,7 +1,7 @@
 using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.ExtensibleStorage;
 using Autodesk.Revit.UI;
-using GarbeRen.Common.Tools;
+using static GarbeRen.Common.Tools;
 using GarbeRen.DataIsolation.DTOs;
 using GarbeRen.Revit.Commands;
 using GarbeRen.Revit.Models;

@@ -294,7 +294,7 @@ namespace GarbeRen.Revit
             Logger.LogDebug($"{nameof(UpgradeProjectHandler)}.{nameof(ExportReport)}", null);
             // Nothing is written when the folder does not exist (as with an empty path) or when no
             // files were processed.
-            if (!Path.Exists(selectedPath) || solveLogs.Count == 0)
+            if (!(File.Exists(selectedPath) || Directory.Exists(selectedPath)) || solveLogs.Count == 0)
                 return;
             var fileNumber = 1;
             foreach (var solveLog in solveLogs)

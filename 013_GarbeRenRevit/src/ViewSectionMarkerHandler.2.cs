@@ -7,7 +7,6 @@ using GarbeRen.Revit.Models;
 using GarbeRen.Revit.Views;
 using System.Collections.ObjectModel;
 using System.Windows;
-using GarbeRen.Revit.Views.Settings;
 
 namespace GarbeRen.Revit;
 

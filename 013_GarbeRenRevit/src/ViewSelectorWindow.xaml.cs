@@ -1,4 +1,3 @@
-using GarbeRen.Revit.Common;
 using GarbeRen.Revit.ViewModels;
 using System;
 using System.Windows;

@@ -33,7 +33,7 @@ public sealed class VillageGridCodec
     {
         Logger.LogDebug($"{nameof(VillageGridCodec)}.{nameof(EncodeSettings)}");
 
-        return string.Join('|', new[]
+        return string.Join("|", new[]
         {
             xOffset.ToString("R", CultureInfo.InvariantCulture),
             yOffset.ToString("R", CultureInfo.InvariantCulture),
@@ -79,7 +79,7 @@ public sealed class VillageGridCodec
             {
                 var placeParts = new List<string>();
                 foreach (var p in q.Placements)
-                    placeParts.Add(string.Join('~', new[]
+                    placeParts.Add(string.Join("~", new[]
                     {
                         EncodeField(p.RuleCode),
                         EncodeField(p.DisplayName),
@@ -102,10 +102,10 @@ public sealed class VillageGridCodec
                 // read.
                 qParts.Add(q.Placements.Count.ToString());
                 qParts.AddRange(placeParts);
-                records.Add(string.Join<string>('|', qParts));
+                records.Add(string.Join<string>("|", qParts));
             }
 
-        return string.Join<string>(';', records);
+        return string.Join<string>(";", records);
     }
 
     public static List<QuadrantRecord> DecodeQuadrants(string data)

@@ -7,7 +7,6 @@ using GarbeRen.Revit.Models;
 
 using System;
 
-using GarbeRen.Common.Helper;
 using GarbeRen.Revit.Views;
 
 using Autodesk.Revit.UI.Selection;

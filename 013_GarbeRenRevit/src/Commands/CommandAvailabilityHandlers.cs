@@ -1,6 +1,5 @@
 using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
-using GarbeRen.Models;
 using System;
 using System.Linq;
 

@@ -2,17 +2,12 @@ using Autodesk.Revit.Attributes;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
 using GarbeRen.Common.Views;
-using GarbeRen.Common.Views.BackwardCompatibility;
 using System;
 using System.Reflection;
 using System.Windows;
 using System.Diagnostics;
 
 using GarbeRen.Revit.AutoDesk_Platform_Services;
-using GarbeRen.Services.Autodesk_PlatformServices.BIM360;
-using GarbeRen.Services.Autodesk_PlatformServices.Data_Management.Model;
-using GarbeRen.Common.Views.Options;
-using GarbeRen.Services.Autodesk_PlatformServices.Data_Management.TreeView;
 
 namespace GarbeRen.Revit.Commands
 {

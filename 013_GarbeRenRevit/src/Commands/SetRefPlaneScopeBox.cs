@@ -5,7 +5,6 @@ using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.Electrical;
 using Autodesk.Revit.UI;
 
-using GarbeRen.Common.Helper;
 using GarbeRen.Revit.Models;
 
 namespace GarbeRen.Revit.Commands;

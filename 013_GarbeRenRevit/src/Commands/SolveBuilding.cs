@@ -6,10 +6,8 @@ using Autodesk.Revit.ApplicationServices;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.UI.Selection;
 
-using GarbeRen.Common.Helper;
 using GarbeRen.Revit.Models;
 using GarbeRen.Revit.Views;
-using GarbeRen.Common.Repository;
 
 namespace GarbeRen.Revit.Commands;
 

@@ -8,14 +8,11 @@ using Autodesk.Revit.UI;
 using GarbeRen.Common;
 using GarbeRen.Common.Helpers;
 using GarbeRen.Common.Models;
-using GarbeRen.Common.Models.LspRemote;
-using GarbeRen.Common.Tools;
+using static GarbeRen.Common.Tools;
 using GarbeRen.Common.Views;
 using GarbeRen.PostHog;
-using GarbeRen.PostHog.Config;
 using GarbeRen.Revit.AutoDesk_Platform_Services;
 using GarbeRen.Revit.Models;
-using ZENRERO.Pipeline;
 using Path = System.IO.Path;
 
 namespace GarbeRen.Revit.Commands

@@ -10,9 +10,8 @@ using GarbeRen.Revit.Models;
 using GarbeRen.PostHog;
 using GarbeRen.Common;
 using GarbeRen.Common.Models;
-using GarbeRen.Common.Services;
 using GarbeRen.Revit.Services;
-using GarbeRen.Common.Tools;
+using static GarbeRen.Common.Tools;
 using GarbeRen.Common.Helpers;
 
 namespace GarbeRen.Revit.Commands

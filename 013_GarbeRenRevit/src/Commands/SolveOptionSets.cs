@@ -7,9 +7,6 @@ using Autodesk.Revit.Attributes;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
 using GarbeRen.Common.Models;
-using ZENRERO.Pipeline;
-using ZENRERO.Revit.BricsCAD.Services;
-using GarbeRen.Common.Services;
 using GarbeRen.Revit.Services;   
 
 namespace GarbeRen.Revit.Commands

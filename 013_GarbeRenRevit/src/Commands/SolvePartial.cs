@@ -9,14 +9,11 @@ using Autodesk.Revit.UI;
 using Autodesk.Revit.UI.Selection;
 using GarbeRen.Common;
 using GarbeRen.Common.Models;
-using GarbeRen.Common.Services;
 using GarbeRen.PostHog;
 using GarbeRen.Revit.Models;
 using Microsoft.VisualBasic;
 using Autodesk.Revit.DB.Visual;
 using System.Windows.Interop;
-using ZENRERO.Pipeline;
-using ZENRERO.Revit.BricsCAD.Services;
 
 namespace GarbeRen.Revit.Commands
 {

@@ -6,7 +6,6 @@ using GarbeRen.Revit;
 using GarbeRen.Revit.Helpers;
 using GarbeRen.Revit.ViewModels;
 using Autodesk.Revit.DB;
-using DataProxy;
 
 namespace GarbeRen.Revit.Models;
 

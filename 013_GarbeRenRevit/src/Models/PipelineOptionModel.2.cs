@@ -1,7 +1,6 @@
 using GarbeRen.Common;
 using GarbeRen.Common.Models;
 using GarbeRen.Revit.ViewModels;
-using ZENRERO.Revit.PipelineAPI;
 using System;
 using System.Collections.ObjectModel;
 using System.ComponentModel;

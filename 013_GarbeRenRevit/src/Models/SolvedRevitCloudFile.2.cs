@@ -69,7 +69,7 @@ namespace GarbeRen.Revit.Models
             {
                 SetValue(NameProperty, value);
 
-                string[] parts = value.Split("/");
+                string[] parts = value.Split('/');
 
                 NameOnly = parts[parts.Length - 1];
             }

@@ -2,7 +2,6 @@
 
 using GarbeRen.Common.Views;
 using GarbeRen.Revit.Helpers;
-using GarbeRen.Revit.Properties;
 using System.Windows;
 
 namespace GarbeRen.Revit.ViewModels

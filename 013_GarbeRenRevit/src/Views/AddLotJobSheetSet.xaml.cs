@@ -1,7 +1,6 @@
 using Autodesk.Revit.DB;
 using GarbeRen.Common.Models;
 using GarbeRen.Common.Views;
-using GarbeRen.Revit.Events;
 using GarbeRen.Revit.Helpers;
 using GarbeRen.Revit.Models;
 using System.Collections.ObjectModel;

@@ -1,7 +1,6 @@
 using Autodesk.Revit.DB;
 using System.Windows;
 
-using GarbeRen.Common.Logger;
 using GarbeRen.Common.Views;
 using System.Threading;
 

@@ -1,6 +1,5 @@
 using GarbeRen.Common.Models;
 using GarbeRen.DataIsolation;
-using GarbeRen.DataIsolation.Common;
 using GarbeRen.DataIsolation.DTOs;
 using GarbeRen.Logging;
 using GarbeRen.Revit.Helpers;

@@ -1,5 +1,4 @@
 using System;
-using GarbeRen.Revit.Resources;
 using GarbeRen.Revit.Helpers;
 using System.IO;
 using System.IO.Abstractions;
@@ -8,9 +7,7 @@ using System.Windows.Input;
 using System.Windows.Controls;
 using GarbeRen.Common;
 using static GarbeRen.Common.GarbeRenXml;
-using ZENRERO.LoggerWrapperLib;
 using System.Windows.Forms;
-using GarbeRen.Common.Logging;
 
 namespace GarbeRen.Revit.Views
 {

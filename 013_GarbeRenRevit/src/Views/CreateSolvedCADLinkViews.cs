@@ -1,8 +1,6 @@
 using Autodesk.Revit.DB;
 using GarbeRen.Common;
 using GarbeRen.Common.Models;
-using GarbeRen.Revit.Dao;
-using GarbeRen.Revit.Dao.Factories;
 using GarbeRen.Revit.Models;
 using Microsoft.VisualBasic.CompilerServices;
 using System.CodeDom.Compiler;

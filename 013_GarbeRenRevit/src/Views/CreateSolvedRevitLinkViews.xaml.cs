@@ -10,7 +10,6 @@ using System.Windows.Input;
 using GarbeRen.Common;
 using GarbeRen.Common.Models;
 using GarbeRen.Revit.Helpers;
-using GarbeRen.Revit.IO;
 using GarbeRen.Revit.Models;
 using Autodesk.Revit.DB;
 using SchemaProvider = GarbeRen.DataIsolation.SchemaProvider;

@@ -2,7 +2,6 @@ using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
 using Autodesk.Revit.UI.Selection;
 using GarbeRen.Common.Models;
-using GarbeRen.Revit.Enums;
 using GarbeRen.Revit.Helpers;
 using GarbeRen.Revit.Models;
 using System;

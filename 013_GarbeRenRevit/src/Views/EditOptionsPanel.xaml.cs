@@ -6,7 +6,6 @@ using GarbeRen.Revit.Helpers;
 using GarbeRen.Revit.ViewModels;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
-using Settings;
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -21,8 +20,6 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Input;
 using System.Windows.Markup;
-using ZENRERO.Core.Helpers;
-using LogImplementation;
 using GarbeRen.Common.Views;
 using IO = System.IO;
 

@@ -6,7 +6,6 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Input;
 using Autodesk.Revit.DB;
-using Common;
 using GarbeRen.Common.Helpers;
 using GarbeRen.Common.Models;
 using GarbeRen.Revit.Helpers;

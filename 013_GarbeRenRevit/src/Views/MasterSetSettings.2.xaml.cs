@@ -6,7 +6,6 @@ using GarbeRen.Logging;
 using GarbeRen.Revit.Commands;
 using GarbeRen.Revit.Helpers;
 using GarbeRen.Revit.Models;
-using GarbeRen.Revit.Utilities;
 using GarbeRen.Revit.Views;
 using System;
 using System.Collections.Generic;

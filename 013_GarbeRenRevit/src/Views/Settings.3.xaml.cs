@@ -12,7 +12,6 @@ using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
 using GarbeRen.Common.Models;
 using GarbeRen.Logging;
-using GarbeRen.Revit.Handlers;
 using GarbeRen.Revit.Helpers;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;

@@ -1,9 +1,7 @@
 #pragma warning disable CA1416
 using GarbeRen.Common;
-using GarbeRen.Revit.Attrs;
 using GarbeRen.Revit.AutoDesk_Platform_Services;
 using GarbeRen.Revit.AutoDesk_Platform_Services.Models;
-using GarbeRen.Revit.Dialogs;
 using GarbeRen.Revit.Helpers;
 using GarbeRen.Revit.Models;
 using GarbeRen.Revit.ViewModels;
@@ -18,8 +16,6 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Input;
 using WpfAnimatedGif;
-using EventLog = GarbeRen.Logging.EventLog;
-using EventType = GarbeRen.Logging.EventType;
 using MessageBox = System.Windows.MessageBox;
 using PCon.Pipeline.Dtos.Options;
 using PCon.Pipeline.Dtos.LotOps;

@@ -1,9 +1,7 @@
 using GarbeRen.Common;
 using GarbeRen.Common.Models;
-using GarbeRen.Revit.Client;
 using GarbeRen.Revit.Models;
 using GarbeRen.Revit.Helpers;
-using GarbeRen.Revit.Properties;
 using Autodesk.Revit.DB;
 using Microsoft.Win32;
 using Newtonsoft.Json;
@@ -25,7 +23,6 @@ using Autodesk.Revit.UI.Events;
 using Autodesk.Windows;
 using WinForms = System.Windows.Forms;
 using System.IO.Compression;
-using GarbeRen.Revit.Clients;
 using Autodesk.Revit.Exceptions;
 using static GarbeRen.Common.SettingTools;
 using Binding = System.Windows.Data.Binding;
@@ -34,9 +31,7 @@ using MessageBox = System.Windows.MessageBox;
 using System.Windows.Automation.Peers;
 using System.Windows.Interop;
 using System.Windows.Media.Animation;
-using static GarbeRen.Revit.Clients.GarberenHubClient;
 using static Autodesk.Revit.DB.ProjectInfo;
-using GarbeRen.Revit.Dialogs;
 using System.Security.Cryptography;
 using System.Runtime.CompilerServices;
 

@@ -9,7 +9,6 @@ using System.Windows.Controls;
 using Autodesk.Revit.UI;
 using GarbeRen.Common;
 using GarbeRen.Revit.Models;
-using GarbeRen.Revit.View3DMiniMap;
 using GarbeRen.Revit.ViewModels;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;

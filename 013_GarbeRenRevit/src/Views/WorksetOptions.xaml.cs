@@ -16,7 +16,6 @@ using System.Windows.Forms;
 using System.Windows.Input;
 using System.Windows.Shapes;
 using System.Windows.Threading;
-using static GarbeRen.Revit.RevitRequestClass;
 using Autodesk.Revit.UI;
 using Autodesk.Revit.DB.Visual;
 using Autodesk.Revit.DB.Electrical;

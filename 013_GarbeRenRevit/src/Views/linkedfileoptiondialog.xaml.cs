@@ -10,7 +10,6 @@ using Microsoft.VisualBasic.CompilerServices;
 
 using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
-using GarbeRen.Common.Schema;
 using System.Windows.Controls;
 using GarbeRen.Revit.Helpers;
 using GarbeRen.Revit.Models;

@@ -1,6 +1,5 @@
 using GarbeRen.Revit.EditLinkedProject.ViewModels;
 using GarbeRen.Revit.EditLinkedProject.Views;
-using GarbeRen.Revit.Views.Utils;
 
 namespace GarbeRen.Revit.EditLinkedProject.Commands;
 

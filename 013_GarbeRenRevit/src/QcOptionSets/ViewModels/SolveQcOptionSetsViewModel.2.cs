@@ -160,7 +160,7 @@ public class SolveQcOptionSetsViewModel : DependencyObject
     {
         // Only dataService is checked; optGroups may be null, and the add command relies on it
         // through the null-forgiving operator.
-        ArgumentNullException.ThrowIfNull(dataService);
+        if (dataService == null) throw new ArgumentNullException(nameof(dataService));
         _optGroups = optGroups;
         _dataService = dataService;
 
