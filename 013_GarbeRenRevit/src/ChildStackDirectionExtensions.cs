@@ -68,7 +68,7 @@ namespace GarbeRen.Revit
         ///
         /// RETURNS: The corresponding label string.
         /// </summary>
-        public static string ToLabel(ChildStackDirection direction)
+        public static string ToLabel(this ChildStackDirection direction)
         {
             Logger.LogDebug($"{nameof(ChildStackDirectionExtensions)}.{nameof(ToLabel)}", null);
 

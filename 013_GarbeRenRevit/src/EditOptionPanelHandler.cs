@@ -20,6 +20,7 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Interop;
 using Visibility = System.Windows.Visibility;
+using GarbeRen.Common.Utilities;
 
 namespace GarbeRen.Revit
 {

@@ -29,7 +29,7 @@ namespace GarbeRen.Revit
         /// RETURNS: The corresponding label string, or the enum's own name
         /// as a fallback for any value this extension does not recognize.
         /// </summary>
-        public static string ToLabel(QuadrantPosition position)
+        public static string ToLabel(this QuadrantPosition position)
         {
             Logger.LogDebug($"{nameof(QuadrantPositionExtensions)}.{nameof(ToLabel)}", null);
 

@@ -1,3 +1,5 @@
+using GarbeRen.Common.Models;
+
 namespace GarbeRen.Revit;
 
 public sealed partial class SolveTools {

@@ -16,6 +16,7 @@ using System.Windows.Media;
 using Control = System.Windows.Controls.Control;
 using MessageBox = System.Windows.MessageBox;
 using Window = System.Windows.Window;
+using GarbeRen.Common.Utilities;
 
 namespace GarbeRen.Revit.Views;
 

@@ -18,6 +18,7 @@ using System.Windows.Input;
 using System.Xml.Linq;
 using System.Xml;
 using System.IO;
+using GarbeRen.Common.Models;
 
 namespace GarbeRen.Revit.Views;
 

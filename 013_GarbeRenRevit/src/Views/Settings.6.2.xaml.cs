@@ -28,6 +28,14 @@ using static GarbeRen.Common.SettingTools;
 using Binding = System.Windows.Data.Binding;
 using KeyEventArgs = System.Windows.Input.KeyEventArgs;
 using MessageBox = System.Windows.MessageBox;
+using Button = System.Windows.Controls.Button;
+using CheckBox = System.Windows.Controls.CheckBox;
+using Control = System.Windows.Controls.Control;
+using DataGrid = System.Windows.Controls.DataGrid;
+using ListBox = System.Windows.Controls.ListBox;
+using Orientation = System.Windows.Controls.Orientation;
+using TabControl = System.Windows.Controls.TabControl;
+using TreeView = System.Windows.Controls.TreeView;
 using System.Windows.Automation.Peers;
 using System.Windows.Interop;
 using System.Windows.Media.Animation;
@@ -199,6 +207,135 @@ namespace GarbeRen.Revit.Views
                     e.Handled = !Int32.TryParse(e.Text, out result);
                 }
             }
+        }
+
+        /// <summary>
+        /// The window is built in code. Sheet-set double-clicks are handled per row through the row
+        /// style, so headers and empty space do not trigger them.
+        /// </summary>
+        public void InitializeComponent()
+        {
+            Closed += Window_Closed;
+
+            // Views
+            var maxObjectExtentsTextBox = new System.Windows.Controls.TextBox();
+            maxObjectExtentsTextBox.PreviewTextInput += TextBox_PreviewTextInput;
+            var maxObjectExtentsTextBox2 = new System.Windows.Controls.TextBox();
+            maxObjectExtentsTextBox2.PreviewTextInput += TextBox_PreviewTextInput;
+
+            dgExport3DViews = new DataGrid();
+            dgExport3DViews.SetBinding(ItemsControl.ItemsSourceProperty, new System.Windows.Data.Binding(nameof(Export3DViews)));
+
+            var viewsPanel = new StackPanel();
+            viewsPanel.Children.Add(maxObjectExtentsTextBox);
+            viewsPanel.Children.Add(maxObjectExtentsTextBox2);
+            viewsPanel.Children.Add(dgExport3DViews);
+
+            // Project files
+            dgProjectFiles = new DataGrid();
+            dgProjectFiles.SetBinding(ItemsControl.ItemsSourceProperty, new System.Windows.Data.Binding(nameof(ProjectFiles)));
+            dgProjectFiles.MouseDoubleClick += ProjectFiles_MouseDoubleClick;
+
+            // Solve routines
+            dgSolveRoutines = new DataGrid();
+            dgSolveRoutines.SetBinding(ItemsControl.ItemsSourceProperty, new System.Windows.Data.Binding(nameof(SolveRoutines)));
+            dgSolveRoutines.MouseDoubleClick += SolveRoutines_MouseDoubleClick;
+
+            // Project details
+            tvProjectDetails = new TreeView();
+            tvProjectDetails.SetBinding(ItemsControl.ItemsSourceProperty, new System.Windows.Data.Binding(nameof(ProjectDetails)));
+            var checkAllMenuItem = new System.Windows.Controls.MenuItem { Header = "Check All" };
+            checkAllMenuItem.Click += CheckAllProjectDetails_Click;
+            var uncheckAllMenuItem = new System.Windows.Controls.MenuItem { Header = "Uncheck All" };
+            uncheckAllMenuItem.Click += UncheckAllProjectDetails_Click;
+            var projectDetailsMenu = new System.Windows.Controls.ContextMenu();
+            projectDetailsMenu.Items.Add(checkAllMenuItem);
+            projectDetailsMenu.Items.Add(uncheckAllMenuItem);
+            tvProjectDetails.ContextMenu = projectDetailsMenu;
+
+            // Sheet sets
+            dgLotJobSheetSets = new DataGrid();
+            var sheetSetRowStyle = new Style(typeof(DataGridRow));
+            sheetSetRowStyle.Setters.Add(new EventSetter(Control.MouseDoubleClickEvent, new MouseButtonEventHandler(dgLotJobSheetSets_MouseDoubleClick)));
+            dgLotJobSheetSets.RowStyle = sheetSetRowStyle;
+
+            // Backups
+            cbSolveBackupRVTFile = new CheckBox();
+            cbSolveBackupRVTFile.Checked += (s, args) => CheckLotBackupRVTFileChecked();
+            cbSolveBackupRVTFile.Unchecked += (s, args) => CheckLotBackupRVTFileChecked();
+            lbLotExcludeFilesAndFolders = new ListBox();
+
+            cbPostSolveAll = new CheckBox();
+            cbPostSolveAll.Checked += (s, args) => CheckSelectedPostLotJobChecked();
+            cbPostSolveAll.Unchecked += (s, args) => CheckSelectedPostLotJobChecked();
+            cbPostSolveBackupRVTFile = new CheckBox();
+            cbPostSolveBackupRVTFile.Checked += (s, args) => CheckPostLotBackupRVTFileChecked();
+            cbPostSolveBackupRVTFile.Unchecked += (s, args) => CheckPostLotBackupRVTFileChecked();
+            lbPostLotExcludeFilesAndFolders = new ListBox();
+            cbPostBackupSolveProjFile = new CheckBox();
+            cbPostSolvedXMLFile = new CheckBox();
+            cbUseXray = new CheckBox();
+            cbVersionLimit = new CheckBox();
+
+            var backupPanel = new StackPanel();
+            backupPanel.Children.Add(cbSolveBackupRVTFile);
+            backupPanel.Children.Add(lbLotExcludeFilesAndFolders);
+            backupPanel.Children.Add(cbPostSolveAll);
+            backupPanel.Children.Add(cbPostSolveBackupRVTFile);
+            backupPanel.Children.Add(lbPostLotExcludeFilesAndFolders);
+            backupPanel.Children.Add(cbPostBackupSolveProjFile);
+            backupPanel.Children.Add(cbPostSolvedXMLFile);
+            backupPanel.Children.Add(cbUseXray);
+            backupPanel.Children.Add(cbVersionLimit);
+
+            // QC
+            cboQcViewSheetSet = new System.Windows.Controls.ComboBox();
+            cboQcViewSheetSet.SetBinding(ItemsControl.ItemsSourceProperty, new System.Windows.Data.Binding(nameof(QcViewSheetSetList)));
+            cboQcExportPDFSettings = new System.Windows.Controls.ComboBox();
+            cboQcExportPDFSettings.SetBinding(ItemsControl.ItemsSourceProperty, new System.Windows.Data.Binding(nameof(QcExportPDFSettingsList)));
+
+            var qcPanel = new StackPanel();
+            qcPanel.Children.Add(cboQcViewSheetSet);
+            qcPanel.Children.Add(cboQcExportPDFSettings);
+
+            // General
+            var dispatchQueueButton = new Button { Content = "Dispatch Queue" };
+            dispatchQueueButton.Click += DispatchQueue_Click;
+            var defaultJobLocationButton = new Button { Content = "Default Job Location" };
+            defaultJobLocationButton.Click += DefaultJobLocation_Click;
+            var xrayDatabaseButton = new Button { Content = "X-Ray Database" };
+            xrayDatabaseButton.Click += XrayDatabase_Click;
+
+            var generalPanel = new StackPanel();
+            generalPanel.Children.Add(dispatchQueueButton);
+            generalPanel.Children.Add(defaultJobLocationButton);
+            generalPanel.Children.Add(xrayDatabaseButton);
+
+            tabs = new TabControl();
+            tabs.Items.Add(new TabItem { Header = "Views", Content = viewsPanel });
+            tabs.Items.Add(new TabItem { Header = "Project Files", Content = dgProjectFiles });
+            tabs.Items.Add(new TabItem { Header = "Solve Routines", Content = dgSolveRoutines });
+            tabs.Items.Add(new TabItem { Header = "Project Details", Content = tvProjectDetails });
+            tabs.Items.Add(new TabItem { Header = "Sheet Sets", Content = dgLotJobSheetSets });
+            tabs.Items.Add(new TabItem { Header = "Backup", Content = backupPanel });
+            tabs.Items.Add(new TabItem { Header = "QC", Content = qcPanel });
+            tabs.Items.Add(new TabItem { Header = "General", Content = generalPanel });
+
+            var okButton = new Button { Content = "OK" };
+            okButton.Click += Ok_Click;
+            var cancelButton = new Button { Content = "Cancel" };
+            cancelButton.Click += Cancel_Click;
+
+            var buttonPanel = new StackPanel { Orientation = Orientation.Horizontal };
+            buttonPanel.Children.Add(okButton);
+            buttonPanel.Children.Add(cancelButton);
+
+            var root = new DockPanel();
+            DockPanel.SetDock(buttonPanel, Dock.Bottom);
+            root.Children.Add(buttonPanel);
+            root.Children.Add(tabs);
+
+            Content = root;
         }
     }
 }

@@ -1,3 +1,5 @@
+using GarbeRen.Common.Models;
+
 namespace GarbeRen.Revit.Views
 {
     using System;
