@@ -116,9 +116,9 @@ namespace GarbeRen.Revit
             {
                 // These are static or instance holders that later dialogs and settings lookups
                 // read. A failure leaves them unset and only reports the message.
-                GarbeRen.Common.GarbeRenXml.garbeRenXmlStateService = new Services.GarbeRenXmlStateService();
-                this.optionSetFileDao = new DataAccess.OptionSetFileDao();
-                SettingTools.appSetting = new DataAccess.AppSettingDao();
+                GarbeRen.Common.GarbeRenXml.garbeRenXmlStateService = new GarbeRenXmlStateService();
+                this.optionSetFileDao = new OptionSetFileDao();
+                SettingTools.appSetting = new AppSettingDao();
             }
             catch (Exception ex)
             {
