@@ -15,6 +15,7 @@
   using Autodesk.Revit.UI;
   using Microsoft.VisualBasic;
   using Microsoft.VisualBasic.CompilerServices;
+  using GarbeRen.Revit.ViewModels;
   
   namespace GarbeRen.Revit;
 

@@ -11,6 +11,7 @@ using GarbeRen.DataIsolation;
 using GarbeRen.DataIsolation.Interfaces;
 using GarbeRen.Revit.AutoDesk_Platform_Services;
 using GarbeRen.Revit.Models;
+using GarbeRen.Revit.ViewModels;
 
 namespace GarbeRen.Revit
 {

@@ -1,4 +1,5 @@
 using GarbeRen.Common.Models;
+using GarbeRen.Revit.Models;
 
 namespace GarbeRen.Revit;
 

@@ -1,4 +1,6 @@
 using GarbeRen.Revit.ViewModels;
+using System.Windows.Controls;
+using GarbeRen.Revit.Models;
 
 namespace GarbeRen.Revit.Views;
 
