@@ -9,10 +9,9 @@ using Autodesk.Revit.UI.Selection;
 using GarbeRen.DataIsolation.DTOs;
 using GarbeRen.DataIsolation.Interfaces;
 using GarbeRen.Revit.Models;
-using GarbeRen.Startup;
 
 namespace GarbeRen.Revit;
-public static partial class AutoDimTools {
+public sealed partial class AutoDimTools {
     public class ExtAutoDimDefaults {
         public AutoDimSpacing Spacing;
         public DimensionType WallType, OpeningType, InteriorType;

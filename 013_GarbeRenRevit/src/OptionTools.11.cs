@@ -6,7 +6,6 @@ using Autodesk.Revit.DB.Electrical;
 using Autodesk.Revit.DB.Mechanical;
 using Autodesk.Revit.DB.Plumbing;
 using Autodesk.Revit.Exceptions;
-using GarbeRen.Common.Core.Extensions;
 using GarbeRen.DataIsolation;
 using GarbeRen.Revit.Models;
 
@@ -15,7 +14,7 @@ namespace GarbeRen.Revit
     /// <summary>
     /// This holds the Option-related methods for the Revit part of the application.
     /// </summary>
-    public static class OptionTools
+    public static partial class OptionTools
     {
         /// <summary>
         /// Returns the view elements whose scope box parameter refers to the given Scope Box element Id.

@@ -6,7 +6,6 @@ using Autodesk.Revit.UI;
 using Autodesk.Revit.UI.Events;
 using GarbeRen.Common;
 using GarbeRen.Common.Models;
-using GarbeRen.Common.Revit.Models;
 using GarbeRen.DataIsolation.DTOs;
 using GarbeRen.Revit.AutoDesk_Platform_Services.Models;
 using GarbeRen.Revit.Models;
@@ -27,7 +26,7 @@ using Path = System.IO.Path;
 
 namespace GarbeRen.Revit;
 
-public static partial class SolveTools
+public sealed partial class SolveTools
 {
 	public static async Task SolveEachProjectFile(UIApplication pUIApp, UIApplication pUIAppSource, Document doc, SolveLotDto dto, string jobFileName, DirectoryInfo jobDir, List<RevitProjectFile> projectFiles, List<OptSel> optSels, bool printPlanRoom, bool printSheetRoom, bool printLegend, string outputName, string outputLocation, bool suppressBackgroundSolve, SolveMultipleProjectsProgress progress, List<string> additionalXrayFiles, bool mirrorExec, APSFolder folder, DispatchNote note, List<string> Proc4Errors)
 	{

@@ -1,7 +1,7 @@
 using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.ExtensibleStorage;
 using Autodesk.Revit.UI;
-using GarbeRen.Common.Tools;
+using static GarbeRen.Common.Tools;
 using GarbeRen.DataIsolation.DTOs;
 using GarbeRen.Revit.Commands;
 using GarbeRen.Revit.Models;
@@ -13,7 +13,7 @@ using System.Windows;
 
 namespace GarbeRen.Revit
 {
-    public static partial class SolveTools
+    public sealed partial class SolveTools
     {
         /// <summary>
         /// Runs the whole partial solve inside one Transaction and SubTransaction. Exceptions are

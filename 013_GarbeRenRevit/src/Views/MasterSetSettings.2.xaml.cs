@@ -6,7 +6,6 @@ using GarbeRen.Logging;
 using GarbeRen.Revit.Commands;
 using GarbeRen.Revit.Helpers;
 using GarbeRen.Revit.Models;
-using GarbeRen.Revit.Utilities;
 using GarbeRen.Revit.Views;
 using System;
 using System.Collections.Generic;
@@ -19,6 +18,7 @@ using System.Windows.Input;
 using System.Xml.Linq;
 using System.Xml;
 using System.IO;
+using GarbeRen.Common.Models;
 
 namespace GarbeRen.Revit.Views;
 
