@@ -2,6 +2,7 @@ using System.IO;
 using System.Linq;
 using System.Windows.Media;
 using GarbeRen.DataIsolation;
+using GarbeRen.DataIsolation.DAOs;
 using GarbeRen.DataIsolation.DTOs;
 using Xunit;
 
@@ -55,6 +56,18 @@ public class OptionDaoTests
         Assert.True(p.Sets.DelOptSet(new OptSetDto("a.b", "")));
         Assert.Empty(p.Sets.GetOptSets());
         Assert.False(p.Sets.DelOptSet(new OptSetDto("a.b", "")));
+    }
+
+    [Fact]
+    public void BulkOptionSetsMissingFromTheProjectAreFound()
+    {
+        using var p = new Project();
+        p.AddGroup("EL", "1", "ELA");
+        var bulk = new BulkOptionSetDao(p.Xml, p.Service);
+        Assert.True(bulk.CheckOptionNotExistInProject(new OptSetDto("A", "")));
+        p.Sets.AddOptSet(new OptSetDto("A", "Set A") { Description = "" });
+        Assert.False(bulk.CheckOptionNotExistInProject(new OptSetDto("a", "")));
+        Assert.True(bulk.CheckOptionNotExistInProject(new OptSetDto("B", "")));
     }
 
     [Fact]
