@@ -15,7 +15,7 @@ public class ElementDao : IElementDao
 {
 	private readonly Element element;
 
-	public ElementDao(Element element)
+	internal ElementDao(Element element)
 	{
 		this.element = element ?? throw new ArgumentNullException(nameof(element));
 	}
