@@ -10,3 +10,6 @@ global using System.Threading.Tasks;
 global using System.Windows;
 global using Autodesk.Revit.DB;
 global using Autodesk.Revit.UI;
+global using GarbeRen.DataIsolation;
+global using GarbeRen.DataIsolation.Fields;
+global using EntityDao = GarbeRen.DataIsolation.EntityDao;
