@@ -105,7 +105,7 @@ Partial Public Module DwgTools
             For Each opt In GetAllTextOpts(Nothing, ErrorsOnly, db)
                 ' A Nothing ObjIds labels every option in the drawing. Otherwise each option costs
                 ' a full scan of ObjIds.
-                If ObjIds Is Nothing OrElse ObjIds.Where(Function(id) id = opt.Ent).Count > 0 Then
+                If ObjIds Is Nothing OrElse ObjIds.Where(Function(id) id = opt.Ent.ObjectId).Count > 0 Then
                     ' The option is re-read from the entity in the working database, and only its
                     ' Ent is taken from the enumeration.
                     Dim textOpt As TextOpt = GetTextOpt(opt.Ent, HostApplicationServices.WorkingDatabase)
@@ -275,7 +275,7 @@ Partial Public Module DwgTools
             'Add consolidated opts
             Dim uniqueOpts As New List(Of PropertyOpt)
             For Each popt In GetAllPropertyOpts(Nothing, ErrorsOnly, db)
-                If ObjIds Is Nothing OrElse ObjIds.Where(Function(id) id = popt.Ent).Count > 0 Then
+                If ObjIds Is Nothing OrElse ObjIds.Where(Function(id) id = popt.Ent.ObjectId).Count > 0 Then
                     Dim propOpt As PropertyOpt = GetPropertyOpt(popt.Ent, HostApplicationServices.WorkingDatabase)
                     ' Merges duplicates the same way as the text options above.
                     Dim dupOpt As PropertyOpt = propOpt.FindDuplicate(uniqueOpts, True, ps, Nothing)

@@ -56,7 +56,7 @@ Partial Public Module DwgTools
                     For Each opt In allLocationOpts
                         ' Each option is matched against the whole list, so the cost grows as
                         ' options times ids.
-                        If ObjIds Is Nothing OrElse ObjIds.Where(Function(x) x = opt.BlockObjectId).Count > 0 Then ' only add those on the list
+                        If ObjIds Is Nothing OrElse ObjIds.Where(Function(x) x = opt.Ent.ObjectId).Count > 0 Then ' only add those on the list
                             AddLocationOptLabel(opt, ms, tr, LabelLayerId, ArcLinetypeL2R, ArcLinetypeR2L, ErrorsOnly, HostApplicationServices.WorkingDatabase)
                             ' Colours are reset after each option, so the next option starts
                             ' from the defaults.

@@ -44,7 +44,7 @@ Partial Public Module DwgTools
 
     End Sub
     Public Function CreateLayer(LayerName As String, LayerColor As Integer, _
-                            LineTypeName As String, IsPlottable As Boolean, Optional db As Database = Nothing) As ObjectId
+                            Optional LineTypeName As String = "", Optional IsPlottable As Boolean = False, Optional db As Database = Nothing) As ObjectId
 
         LogService._logger.LogInformation($"{NameOf(DwgTools)}.{NameOf(CreateLayer)} START")
 

@@ -291,7 +291,7 @@ Partial Public Module DwgTools
 			For Each opt In GetAllObjectOpts(Nothing, ErrorsOnly, db)
 				Dim optEnt = opt.Ent
 				' This is a linear search of ObjIds for each option.
-				If ObjIds Is Nothing OrElse ObjIds.Where(Function(w) w = optEnt).Count > 0 Then
+				If ObjIds Is Nothing OrElse ObjIds.Where(Function(w) w = optEnt.ObjectId).Count > 0 Then
 					Dim oo = GetObjectOpt(optEnt, HostApplicationServices.WorkingDatabase)
 					Dim dup = oo.FindDuplicate(ObjectOpts, True, ProjSettings)
 					If dup Is Nothing Then

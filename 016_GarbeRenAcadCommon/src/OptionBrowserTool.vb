@@ -587,7 +587,7 @@ Public Module OptionBrowserTool
             v.PropertyOpts = New ObservableCollection(Of PropertyOpt)(sortedByClass)
 
             If Application.ShowModalWindow(v) Then
-                Return v.SelPropOpt
+                Return v.SelPropertyOpt
             End If
         End If
 

@@ -21,11 +21,11 @@ Public Module ServerTools
         Dim dispatchQueue As New DirectoryInfo(GarbeRenDefaults.GetAcadSetting(GarbeRenDefaults.ServerSectionName, GarbeRenDefaults.DispatchQueueFolderSettingName))
         Dim priority As GlobalPriority
         Try
-            ' A missing or non-numeric setting falls back to Normal priority.
+            ' A missing or non-numeric setting falls back to no priority.
             priority = CInt(GarbeRenDefaults.GetAcadSetting(GarbeRenDefaults.ServerSectionName, GarbeRenDefaults.GlobalPrioritySettingName))
         Catch ex As Exception
             LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}")
-            priority = GlobalPriority.Normal
+            priority = GlobalPriority.No_priority
         End Try
 
         If dispatchQueue.Exists Then
@@ -82,7 +82,7 @@ Public Module ServerTools
             End Try
 
             ' Returns Nothing when no job is waiting, and then this tick does nothing more.
-            Dim note As DispatchNote = DispatchTools.GetNextDispatchNote(ServerType.GarbeRen, dispatchQueue, priority)
+            Dim note As DispatchNote = DispatchTools.GetNextDispatchNote(ServerType.AutoCAD, dispatchQueue, priority)
 
             If note IsNot Nothing Then
                 Try
@@ -93,7 +93,7 @@ Public Module ServerTools
                         ' path.
                         If psServer.ucServer IsNot Nothing Then psServer.ucServer.IsProcessing = True
 
-                        If note.JobType = JobType.LotJob Then
+                        If note.JobType = JobType.Lot Then
                             Dim outputFiles As List(Of String) = SolveTools.SolveLotJob(note)
 
                             ' The reset is only scheduled here and happens on a later idle
@@ -136,10 +136,10 @@ Public Module ServerTools
                             Catch ex As Exception
                                 LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}")
                             End Try
-                        ElseIf note.JobType = JobType.MasterLotJob Then
+                        ElseIf note.JobType = JobType.MasterSet Then
                             ' Master jobs send no completion email.
                             SolveTools.SolveMasterJob(note)
-                        ElseIf note.JobType = JobType.PublishJob Then
+                        ElseIf note.JobType = JobType.PublishAcad Then
                             ' Publishing runs with more than one document open, so blank
                             ' documents are added until the count is at least two.
                             While Application.DocumentManager.Count <= 1

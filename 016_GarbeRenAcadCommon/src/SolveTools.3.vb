@@ -89,7 +89,7 @@ Partial Public Module SolveTools
             End If
         Next
 
-        Dim bldcat As String = prj.GetCategoryString(pf.FileCategory) + "\" + GarbeRenDefaults.OptionSetsCategory + "\" + si.OptSet.Code
+        Dim bldcat As String = prj.GetCategoryString(pf.FileCategory) + "\" + GarbeRen.Common.GarbeRenDefaults.OptionSetsCategory + "\" + si.OptSet.Code
 
         Dim bldfn As String = fon & "-" + si.OptSet.Code
 
@@ -191,7 +191,7 @@ Partial Public Module SolveTools
                             ' References already pointing into an option-set folder are detached
                             ' so that the source never links to another set's copies. Detaching
                             ' sets k, so the copy is saved even if nothing else changes.
-                            If xbr.PathName.IndexOf(GarbeRenDefaults.OptionSetsCategory + "\") >= 0 Then
+                            If xbr.PathName.IndexOf(GarbeRen.Common.GarbeRenDefaults.OptionSetsCategory + "\") >= 0 Then
                                 xbids.Add(xbr.ObjectId)
                             End If
 
@@ -239,9 +239,9 @@ Partial Public Module SolveTools
                             ' A link to a solved output is turned back into its unsolved source by
                             ' dropping the solved folder and the solved suffix before ".dwg". That
                             ' source is then mapped to its option-set copy.
-                            If xrfp.IndexOf(GarbeRenDefaults.SolvedCategory.ToLower & "\") >= 0 Then
-                                xrfp = Replace(xrfp, GarbeRenDefaults.SolvedCategory.ToLower & "\", "")
-                                xrfp = Replace(xrfp, GarbeRenDefaults.SolvedExtension.ToLower & ".dwg", ".dwg")
+                            If xrfp.IndexOf(GarbeRen.Common.GarbeRenDefaults.SolvedCategory.ToLower & "\") >= 0 Then
+                                xrfp = Replace(xrfp, GarbeRen.Common.GarbeRenDefaults.SolvedCategory.ToLower & "\", "")
+                                xrfp = Replace(xrfp, GarbeRen.Common.GarbeRenDefaults.SolvedExtension.ToLower & ".dwg", ".dwg")
                             End If
 
                             Dim cat As Integer = prj.GetCategory(xrfp)
@@ -259,7 +259,7 @@ Partial Public Module SolveTools
                                 ' This target follows the same layout as the copy made above:
                                 ' category\OptionSets\code\subfolder, with the file name plus
                                 ' "-code", e.g. "Plan" with set "A1" gives "Plan-A1".
-                                ncp = ncp + "\" + GarbeRenDefaults.OptionSetsCategory + "\" + si.OptSet.Code
+                                ncp = ncp + "\" + GarbeRen.Common.GarbeRenDefaults.OptionSetsCategory + "\" + si.OptSet.Code
 
                                 If Not (String.IsNullOrEmpty(pcatp)) Then
                                     ncp &= "\" + pcatp
@@ -326,9 +326,9 @@ Partial Public Module SolveTools
 
                                 Dim xfp As String = System.IO.Path.GetFullPath(System.IO.Path.Combine(pf.CategoryFullPath, xlsp)).ToLower
 
-                                If xfp.IndexOf(GarbeRenDefaults.SolvedCategory.ToLower & "\") >= 0 Then
-                                    xfp = Replace(xfp, GarbeRenDefaults.SolvedCategory.ToLower & "\", "")
-                                    xfp = Replace(xfp, GarbeRenDefaults.SolvedExtension.ToLower & xle, xle)
+                                If xfp.IndexOf(GarbeRen.Common.GarbeRenDefaults.SolvedCategory.ToLower & "\") >= 0 Then
+                                    xfp = Replace(xfp, GarbeRen.Common.GarbeRenDefaults.SolvedCategory.ToLower & "\", "")
+                                    xfp = Replace(xfp, GarbeRen.Common.GarbeRenDefaults.SolvedExtension.ToLower & xle, xle)
                                 End If
 
                                 Dim cat As Integer = prj.GetCategory(xfp)
@@ -339,7 +339,7 @@ Partial Public Module SolveTools
                                     pcatp = pcatp.TrimEnd("\")
 
                                     Dim ncp As String = prj.GetCategoryString(cat)
-                                    ncp = ncp + "\" + GarbeRenDefaults.OptionSetsCategory + "\" + si.OptSet.Code
+                                    ncp = ncp + "\" + GarbeRen.Common.GarbeRenDefaults.OptionSetsCategory + "\" + si.OptSet.Code
 
                                     If Not (String.IsNullOrEmpty(pcatp)) Then
                                         ncp &= "\" + pcatp

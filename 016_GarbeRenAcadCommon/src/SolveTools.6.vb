@@ -34,7 +34,7 @@ Partial Public Module SolveTools
 
             'PO can be of 4 types:
             'True, false, stretch or copy
-            Dim KeepCond = po.Conditions.FirstOrDefault(Function(pc) pc.IsTrue)
+            Dim KeepCond = po.Conditions.FirstOrDefault(Function(pc) GarbeRen.Common.OptionRule.SolveRule(OptSels, pc.Rule))
             Dim hasCondTrueOpt As Boolean = KeepCond IsNot Nothing
 
             GetKeywordFromUser(showProgression, "6.Solve True Poly Options")
@@ -109,7 +109,7 @@ Partial Public Module SolveTools
             ' clones.
             If po.Polyline?.IsErased = True Then Continue For
             Dim addCopiedEntityInsideOPtionOrPoly As Boolean = False
-            For Each copyCond In po.Conditions.Where(Function(pc) pc.IsCopy)
+            For Each copyCond In po.Conditions.Where(Function(pc) GarbeRen.Common.OptionRule.SolveRule(OptSels, pc.Rule))
                 addCopiedEntityInsideOPtionOrPoly = True
 
                 GetKeywordFromUser(showProgression, "5.Solve Copy Options")

@@ -159,7 +159,7 @@ Partial Public Module SolveTools
                 ' "Plan-A|Walls" then maps to lyrname "Plan|Walls", its base layer.
                 Dim solvedname As String = ""
                 If ost Is Nothing Then
-                    solvedname = GarbeRenDefaults.SolvedExtension & "|" 'permanent architectural layer used for solutions
+                    solvedname = GarbeRen.Common.GarbeRenDefaults.SolvedExtension & "|" 'permanent architectural layer used for solutions
                 Else
                     solvedname = "-" & ost.Code & "|" 'optset replaces architectural solved layers set in project settings
                 End If
@@ -246,7 +246,7 @@ Partial Public Module SolveTools
                 Dim LayerTableRecord As LayerTableRecord = tr.GetObject(LayerTableRecordId, OpenMode.ForRead)
                 Dim solvedname As String = ""
                 If ost Is Nothing Then
-                    solvedname = GarbeRenDefaults.SolvedExtension & "|" 'permanent architectural layer used for solutions
+                    solvedname = GarbeRen.Common.GarbeRenDefaults.SolvedExtension & "|" 'permanent architectural layer used for solutions
                 Else
                     solvedname = "-" & ost.Code & "|" 'optset replaces architectural solved layers set in project settings
                 End If
@@ -260,7 +260,7 @@ Partial Public Module SolveTools
                     ' This maps the layer to the permanent solved-layer name, so a table
                     ' captured from a drawing with solved layers still matches an option-set
                     ' layer. With ost Nothing, snam is the name unchanged.
-                    Dim snam As String = LayerTableRecord.Name.Replace(solvedname, GarbeRenDefaults.SolvedExtension & "|")
+                    Dim snam As String = LayerTableRecord.Name.Replace(solvedname, GarbeRen.Common.GarbeRenDefaults.SolvedExtension & "|")
                     For Each dr As DataRow In ldt.Rows
                         ' There are three ways to match: the base name, the solved name or the
                         ' exact name, all compared case-insensitively. The first row that

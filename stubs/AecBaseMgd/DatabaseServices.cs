@@ -65,7 +65,7 @@ namespace Autodesk.Aec.DatabaseServices
             get
             {
                 var d = Dict(false);
-                return d == null ? new ObjectIdCollection() : new ObjectIdCollection(d.Select(e => e.Value).ToArray());
+                return d == null ? new ObjectIdCollection() : new ObjectIdCollection(d.Cast<DBDictionaryEntry>().Select(e => e.Value).ToArray());
             }
         }
         public bool Has(string name) => Dict(false)?.Contains(name) ?? false;

@@ -380,7 +380,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
             {
                 c.CreateExtensionDictionary();
                 var cext = (DBDictionary)c.ExtensionDictionary.Object;
-                foreach (var entry in ext) cext.SetAt(entry.Key, entry.Value.Object.DeepClone(cext, mapping, false));
+                foreach (DBDictionaryEntry entry in ext) cext.SetAt(entry.Key, entry.Value.Object.DeepClone(cext, mapping, false));
             }
         }
 

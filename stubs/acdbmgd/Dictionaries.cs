@@ -88,7 +88,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
 
     /// <summary>Named entries (case-insensitive, kept in key order), each owning a database object.</summary>
     [Serializable]
-    public class DBDictionary : DBObject, IEnumerable<DBDictionaryEntry>, IOwner
+    public class DBDictionary : DBObject, IEnumerable, IOwner
     {
         internal SortedDictionary<string, ObjectId> _entries = new SortedDictionary<string, ObjectId>(StringComparer.OrdinalIgnoreCase);
 
@@ -130,9 +130,10 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public int Count => _entries.Count(kv => !kv.Value.IsErased);
         public bool TreatElementsAsHard { get; set; }
         public DictionaryMergeStyle MergeStyle { get; set; }
-        public IEnumerator<DBDictionaryEntry> GetEnumerator() =>
+        // As in AutoCAD, the dictionary is a non-generic IEnumerable of DBDictionaryEntry, so LINQ's
+        // Contains is no candidate beside the dictionary's own.
+        public IEnumerator GetEnumerator() =>
             _entries.Where(kv => !kv.Value.IsErased).Select(kv => new DBDictionaryEntry(kv.Key, kv.Value)).ToList().GetEnumerator();
-        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
         public override DBObject DeepClone(DBObject owner, IdMapping idMap, bool isPrimary)
         {
             var c = (DBDictionary)base.DeepClone(owner, idMap, isPrimary);

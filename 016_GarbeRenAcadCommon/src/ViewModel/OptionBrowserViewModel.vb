@@ -625,8 +625,8 @@ Namespace ViewModel
                     ' of RelativeCategory.
                     If Not (prjFile.IsCategory) Then
                         Dim prefixFolder As String = prjFile.RelativeCategory.Split("\")(0)
-                        If prefixFolder = GarbeRenDefaults.SolvedCategory Then Continue For
-                        If prefixFolder = GarbeRenDefaults.OptionSetsCategory Then Continue For
+                        If prefixFolder = GarbeRen.Common.GarbeRenDefaults.SolvedCategory Then Continue For
+                        If prefixFolder = GarbeRen.Common.GarbeRenDefaults.OptionSetsCategory Then Continue For
                         Dim prjFileModel As FileModel = Nothing
                         ' FilePath is stored relative to the project file, and the drawing filters
                         ' and IncludeDrawing compare against this form.

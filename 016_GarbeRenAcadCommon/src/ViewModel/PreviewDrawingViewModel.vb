@@ -1,5 +1,6 @@
 Imports System.Windows
 Imports Autodesk.AutoCAD.ApplicationServices
+Imports Application = Autodesk.AutoCAD.ApplicationServices.Application
 Imports Autodesk.AutoCAD.EditorInput
 Imports GarbeRen.Acad.Common.Helpers
 Imports GarbeRen.Acad.Common.Models

@@ -30,7 +30,7 @@ Public Class SolveDrawing
         ' This exposes the named child control through a dependency property so bindings can reach
         ' it. It runs after the settings path has been handed to that control.
         SelOptsControl = ucSelOpts
-        SelOptsControl.Platform = GarbeRenPlatform.ACAD
+        SelOptsControl.Platform = GarbeRenPlatform.AutoCAD
 
         ' The window is its own binding source, so the XAML command bindings resolve to the
         ' properties below.

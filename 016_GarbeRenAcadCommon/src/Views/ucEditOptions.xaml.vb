@@ -71,7 +71,7 @@ Namespace Views
 
                 If File.Exists(ucEditOptionsViewModel.lspecFile) Then
                     Dim lsDoc As XDocument = XDocument.Load(ucEditOptionsViewModel.lspecFile)
-                    OptGroups = GarbeRenXml.GetOptGroups(lsDoc)
+                    OptGroups = GarbeRenXml.GetOptGroups(ucEditOptionsViewModel.lspecFile, Nothing, lsDoc)
                     OptSets = GarbeRenXml.GetOptSets(lsDoc)
 
                     tvOptions_Checked(Nothing, Nothing)
@@ -87,7 +87,7 @@ Namespace Views
         ''' </summary>
         Private Sub tvOptions_Checked(sender As Object, e As RoutedEventArgs)
             _logger.LogInformation($"{NameOf(ucEditOptions)}.{NameOf(tvOptions_Checked)} START")
-            EvalSelections.EvalOptions(sender, OptGroups)
+            EvalSelections.EvalOptions(sender, OptGroups, False)
 
             _logger.LogInformation($"{NameOf(ucEditOptions)}.{NameOf(tvOptions_Checked)} END")
         End Sub
@@ -297,7 +297,7 @@ Namespace Views
 
         Public ReadOnly Property DeleteOptCommand As ICommand
             Get
-                Return New RelayCommand(AddressOf DeleteOptCommand_Execute, AddressOf ucEditOptionsViewModel.DeleteOpt_CanExecute)
+                Return New RelayCommand(AddressOf DeleteOptCommand_Execute, AddressOf DeleteOptCommand_CanExecute)
             End Get
         End Property
 

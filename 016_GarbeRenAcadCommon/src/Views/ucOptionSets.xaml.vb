@@ -96,13 +96,13 @@ Public Class ucOptionSets
             lspecFile = apj.DirectoryName & "\garberen.xml"
             If IO.File.Exists(lspecFile) Then
                 Dim lspecXml As XDocument = XDocument.Load(lspecFile)
-                OptGroups = GarbeRenXml.GetOptGroups(lspecXml)
+                OptGroups = GarbeRenXml.GetOptGroups(lspecFile, Nothing, lspecXml)
                 OptSets = GarbeRenXml.GetOptSets(lspecXml)
 
                 ' The path is set on the tree root before the tree is built, so the root carries
                 ' the current file during the build.
                 OptSetsGrouped.lspecFile = lspecFile
-                OptSetsGrouped.BuildOptSetTree(OptSets.ToList, OptSetGroups.ToList)
+                OptSetsGrouped.BuildOptSetTree(OptSets.ToList, OptSetGroups.ToList, False)
             End If
         End If
         _logger.LogInformation($"{NameOf(ucOptionSets)}.{NameOf(RefreshAll)} END")
@@ -116,7 +116,7 @@ Public Class ucOptionSets
         _logger.LogInformation($"{NameOf(ucOptionSets)}.{NameOf(ReloadOptSets)} START")
         Dim lspecXml As XDocument = XDocument.Load(lspecFile)
         OptSets = GarbeRenXml.GetOptSets(lspecXml)
-        OptSetsGrouped.BuildOptSetTree(OptSets.ToList, OptSetGroups.ToList)
+        OptSetsGrouped.BuildOptSetTree(OptSets.ToList, OptSetGroups.ToList, False)
         _logger.LogInformation($"{NameOf(ucOptionSets)}.{NameOf(ReloadOptSets)} END")
     End Sub
 
@@ -148,7 +148,7 @@ Public Class ucOptionSets
             wnd.lspecFile = lspecFile
             wnd.OriginalOptSet = New OptSet
             wnd.tmpOptSet = New OptSet
-            wnd.OptGroups = GarbeRenXml.GetOptGroups(lspecXml, Nothing, True)
+            wnd.OptGroups = GarbeRenXml.GetOptGroups(lspecFile, Nothing, lspecXml, True)
             _logger.LogDebug($"{NameOf(AddOptSet)}", New Dictionary(Of String, String) From {
                 {NameOf(lspecFile), lspecFile},
                 {NameOf(wnd.OriginalOptSet) & ".Code", wnd.OriginalOptSet.Code},
@@ -193,7 +193,7 @@ Public Class ucOptionSets
             Dim tmpOptSet As New OptSet(ost.Code, ost.Name)
             tmpOptSet.Description = ost.Description
             wnd.tmpOptSet = tmpOptSet
-            wnd.OptGroups = GarbeRenXml.GetOptGroups(lspecXml, ost.OptSels.ToList, True)
+            wnd.OptGroups = GarbeRenXml.GetOptGroups(lspecFile, ost.OptSels.ToList, lspecXml, True)
             _logger.LogDebug($"{NameOf(CopyOptSet)}", New Dictionary(Of String, String) From {
                 {NameOf(lspecFile), lspecFile},
                 {NameOf(wnd.OriginalOptSet) & ".Code", wnd.OriginalOptSet.Code},
@@ -229,7 +229,7 @@ Public Class ucOptionSets
             Dim tmpOptSet As New OptSet(ost.Code, ost.Name)
             tmpOptSet.Description = ost.Description
             wnd.tmpOptSet = tmpOptSet
-            wnd.OptGroups = GarbeRenXml.GetOptGroups(lspecXml, ost.OptSels.ToList, True)
+            wnd.OptGroups = GarbeRenXml.GetOptGroups(lspecFile, ost.OptSels.ToList, lspecXml, True)
             _logger.LogDebug($"{NameOf(EditOptSet)}", New Dictionary(Of String, String) From {
                 {NameOf(lspecFile), lspecFile},
                 {NameOf(wnd.OriginalOptSet) & ".Code", wnd.OriginalOptSet.Code},
@@ -346,7 +346,7 @@ Public Class ucOptionSets
             MsgBox("No active Project found.") : Exit Sub
         End If
         ' In remove mode the offered options are narrowed to those some selected set actually has.
-        Dim BatchOvrdWnd As New BatchAddEditOptSet(lspecFile, ostList, BatchOptionType.Edit, False, RemoveOpt)
+        Dim BatchOvrdWnd As New BatchAddEditOptSet(lspecFile, ostList, BatchOptionType.BatchEditAddRemoveOption, False, RemoveOpt)
         If RemoveOpt Then
             LimitOptSelList(BatchOvrdWnd.OptSels, ostList)
         End If
@@ -415,7 +415,7 @@ Public Class ucOptionSets
             Next
 
             ReloadOptSets()
-            BatchOvrdWnd.ShowCompletionMessage()
+            BatchOvrdWnd.ShowCompletionMessage(True)
             ProjectTools.ShowWarningAboutRepathQueueItems(rpq)
             If BatchOvrdWnd.RePath Then pm_ATC.Stop()
             WindowsApplication.RemoveMessageFilter(appFilter)
@@ -570,7 +570,7 @@ Public Class ucOptionSets
     ''' </summary>
     Private Sub BatchCopyAddRemoveOption(ostList As List(Of OptSet), RemoveOpt As Boolean)
         _logger.LogInformation($"{NameOf(ucOptionSets)}.{NameOf(BatchCopyAddRemoveOption)} START")
-        Dim BatchCopyWnd As New BatchAddEditOptSet(lspecFile, ostList, BatchOptionType.Copy, , RemoveOpt)
+        Dim BatchCopyWnd As New BatchAddEditOptSet(lspecFile, ostList, BatchOptionType.BatchCopyAddRemoveOption, False, RemoveOpt)
         If RemoveOpt Then
             LimitOptSelList(BatchCopyWnd.OptSels, ostList)
         End If
@@ -661,7 +661,7 @@ Public Class ucOptionSets
         Dim lspecXml As XDocument = XDocument.Load(lspecFile)
         Dim wnd As New AddOptSetWizard(False)
         wnd.lspecFile = lspecFile
-        wnd.tmpOptGroups = GarbeRenXml.GetOptGroups(lspecXml, Nothing, True)
+        wnd.tmpOptGroups = GarbeRenXml.GetOptGroups(lspecFile, Nothing, lspecXml, True)
         wnd.ShowDialog()
         ReloadOptSets()
         wnd.DataContext = Nothing
