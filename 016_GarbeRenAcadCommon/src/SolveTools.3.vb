@@ -41,7 +41,7 @@ Partial Public Module SolveTools
         Dim ogset As New List(Of GarbeRen.Common.Models.OptSel)
         For Each osel In opts
             If Not (String.IsNullOrEmpty(osel.OptGroup.Code)) Then
-                Dim sel = ogset.Where(Function(o) o.OptGroup.Code = osel.OptGroup.Code)
+                Dim sel = ogset.Where(Function(o) o.Code = osel.OptGroup.Code)
                 If sel.Count < 1 Then
                     ogset.Add(New OptSel(osel.OptGroup.Code, "", False))
                 End If

@@ -11,6 +11,7 @@ namespace System.Windows.Media
         public byte A, R, G, B;
 
         public static Color FromArgb(byte a, byte r, byte g, byte b) => new Color { A = a, R = r, G = g, B = b };
+        public static Color FromRgb(byte r, byte g, byte b) => FromArgb(255, r, g, b);
 
         public override string ToString() => $"#{A:X2}{R:X2}{G:X2}{B:X2}";
     }
