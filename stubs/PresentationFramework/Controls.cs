@@ -1,13 +1,21 @@
 // Stand-in for the few types of WPF's PresentationFramework that GarbeRen.Common's non-window code
-// (models, option rules, the queue, the licence tools) and the dispatch window's fields name, so that
-// code runs under Mono, which has no WPF. Nothing is drawn: a window here cannot be shown, and
-// ShowDialog says so.
+// (models, option rules, the queue, the licence tools), the dispatch window's fields and the AutoCAD
+// side's models name, so that code runs under Mono, which has no WPF. Nothing is drawn: a window here
+// cannot be shown, and ShowDialog says so.
 namespace System.Windows
 {
     public class FrameworkElement : DependencyObject
     {
         public object DataContext { get; set; }
         public object Tag { get; set; }
+    }
+
+    /// <summary>Property metadata with a change callback, as the AutoCAD side's models register it.</summary>
+    public class FrameworkPropertyMetadata : PropertyMetadata
+    {
+        public FrameworkPropertyMetadata() { }
+        public FrameworkPropertyMetadata(object defaultValue) : base(defaultValue) { }
+        public FrameworkPropertyMetadata(PropertyChangedCallback propertyChangedCallback) : base(propertyChangedCallback) { }
     }
 
     public class Window : Controls.ContentControl

@@ -35,6 +35,8 @@ namespace Autodesk.AutoCAD.DatabaseServices
             if (value == null) throw new AcException(ErrorStatus.NullObjectPointer);
             if (Database == null) throw new AcException(ErrorStatus.NoDatabase);
             if (Has(value.Name)) throw new AcException(ErrorStatus.DuplicateRecordName, value.Name);
+            // A new layer draws with Continuous until given another line type, as in AutoCAD.
+            if (value is LayerTableRecord layer && layer.LinetypeObjectId.IsNull) layer.LinetypeObjectId = Database.ContinuousLinetype;
             var id = Database.AddObject(value, ObjectId);
             _records.Add(id);
             return id;

@@ -71,6 +71,8 @@ Friend Module TestDrawings
         ps.CenterLabelMaxObjectExtents = 10
         ps.GroupLabelsMaxObjectDistance = 10
         GarbeRenXml.SaveProjectSettings(spec, ps)
+        ' AutoCAD always has a drawing open; commands report to its command line.
+        Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.Add("")
         Return spec
     End Function
 
