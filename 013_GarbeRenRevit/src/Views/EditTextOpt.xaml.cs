@@ -6,7 +6,6 @@ using Microsoft.VisualBasic.CompilerServices;
 using GarbeRen.Common.Models;
 using GarbeRen.Revit.Helpers;
 using GarbeRen.Revit.Models;
-using static GarbeRen.Common.GlobalMembers;
 
 namespace GarbeRen.Revit.Views
 {

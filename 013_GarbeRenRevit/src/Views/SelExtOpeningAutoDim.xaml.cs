@@ -121,7 +121,7 @@ namespace GarbeRen.Revit.Views
         {
             get
             {
-                return new Helpers.RelayCommand(OkCommand_Execute, OkCommand_CanExecute);
+                return new RelayCommand(OkCommand_Execute, OkCommand_CanExecute);
             }
         }
 
@@ -140,7 +140,7 @@ namespace GarbeRen.Revit.Views
         {
             get
             {
-                return new Helpers.RelayCommand(CancelCommand_Execute, CancelCommand_CanExecute);
+                return new RelayCommand(CancelCommand_Execute, CancelCommand_CanExecute);
             }
         }
 
@@ -159,7 +159,7 @@ namespace GarbeRen.Revit.Views
         {
             get
             {
-                return new Helpers.RelayCommand(DeleteCommand_Execute, DeleteCommand_CanExecute);
+                return new RelayCommand(DeleteCommand_Execute, DeleteCommand_CanExecute);
             }
         }
 

@@ -21,7 +21,7 @@ namespace GarbeRen.Revit.Views
         }
         
         public static readonly DependencyProperty SelElemCountProperty =
-        DependencyProperty.Register("SelEntCount", typeof(int), typeof(SelIntAutoDimWallOverride));
+        DependencyProperty.Register("SelElemCount", typeof(int), typeof(SelIntAutoDimWallOverride));
         public int SelElemCount
         {
             get { return (int)GetValue(SelElemCountProperty); }
@@ -123,7 +123,7 @@ namespace GarbeRen.Revit.Views
         {
             get
             {
-                return new Helpers.RelayCommand(OkCommand_Execute, OkCommand_CanExecute);
+                return new RelayCommand(OkCommand_Execute, OkCommand_CanExecute);
             }
         }
 
@@ -142,7 +142,7 @@ namespace GarbeRen.Revit.Views
         {
             get
             {
-                return new Helpers.RelayCommand(CancelCommand_Execute, CancelCommand_CanExecute);
+                return new RelayCommand(CancelCommand_Execute, CancelCommand_CanExecute);
             }
         }
 
@@ -161,7 +161,7 @@ namespace GarbeRen.Revit.Views
         {
             get
             {
-                return new Helpers.RelayCommand(DeleteCommand_Execute, DeleteCommand_CanExecute);
+                return new RelayCommand(DeleteCommand_Execute, DeleteCommand_CanExecute);
             }
         }
 

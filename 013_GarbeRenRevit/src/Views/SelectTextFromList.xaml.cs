@@ -30,7 +30,7 @@ namespace GarbeRen.Revit.Views
         {
             get
             {
-                return new Helpers.RelayCommand(OkCommand_Execute, OkCommand_CanExecute);
+                return new RelayCommand(OkCommand_Execute, OkCommand_CanExecute);
             }
         }
 
@@ -51,7 +51,7 @@ namespace GarbeRen.Revit.Views
         {
             get
             {
-                return new Helpers.RelayCommand(CancelCommand_Execute, CancelCommand_CanExecute);
+                return new RelayCommand(CancelCommand_Execute, CancelCommand_CanExecute);
             }
         }
 
