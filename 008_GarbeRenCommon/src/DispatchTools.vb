@@ -796,7 +796,7 @@ Public Module DispatchTools
                 Return dn
 
 
-            ElseIf JobTypeK = GarbeRen.Common.JobType.MasterSet Then
+            ElseIf JobTypeK = GarbeRen.Common.JobType.MasterSet OrElse JobTypeK = GarbeRen.Common.JobType.QcMasterSet Then
 
                 Dim dn As New DispatchNote
                 dn.JobId = JobId
@@ -910,9 +910,28 @@ Public Module DispatchTools
 
                 Return dn
 
+            ElseIf JobTypeK = GarbeRen.Common.JobType.Multifamily Then
+
+                ' The Revit add-in reads a multifamily note's units from the file itself.
+                Dim dn As New DispatchNote
+                dn.JobId = JobId
+                dn.JobName = JobName
+                dn.JobType = JobTypeK
+                dn.JobPriority = JobPriorityK
+                dn.Source = JobSourceK
+                dn.IsRevitJob = IsRevitJob
+                dn.DispatchNoteFile = fiDispatchNote
+                dn.NotifyEmailAddress = NotifyEmailAddress
+                dn.NumFailed = NumFailed
+                dn.FailureMessages = New ObservableCollection(Of FailureMessage)(FailMsgs)
+                dn.CreatedBy = CreatedBy
+                dn.DateCreated = fiDispatchNote.CreationTime.ToString("G")
+
+                Return dn
+
             End If
 
-            ' Job types other than Lot, MasterSet and PublishAcad are not returned.
+            ' Job types other than Lot, MasterSet, QcMasterSet, Multifamily and PublishAcad are not returned.
             Return Nothing
 
         Catch ex As Exception

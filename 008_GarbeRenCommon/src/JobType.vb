@@ -5,4 +5,7 @@ Public Enum JobType
     Lot = 1
     PublishAcad = 2
     MasterSet = 3
+    ' The Revit add-in's QC option-set and multifamily jobs, numbered as in GarbeRen.DataIsolation's JobType.
+    QcMasterSet = 4
+    Multifamily = 5
 End Enum

@@ -18,6 +18,7 @@ using System.Linq;
 using System.Text;
 using System.Windows;
 using static GarbeRen.Revit.ViewModels.DetailSettingsViewModel;
+using FailureMessage = GarbeRen.Common.Models.FailureMessage;
 
 namespace GarbeRen.Revit
 {

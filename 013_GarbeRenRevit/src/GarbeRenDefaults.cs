@@ -16,7 +16,7 @@ namespace GarbeRen.Revit
     /// Resolves the project's settings, user and solve-history file paths and the local processing
     /// folders. The path getters report failure as an empty string rather than by throwing.
     /// </summary>
-    public static class GarbeRenDefaults
+    public static partial class GarbeRenDefaults
     {
         public const string CloudProcessingFolderName = "GarbeRen.CloudProcessing";
         public const string TempStorageFolderName = "TempStorage";

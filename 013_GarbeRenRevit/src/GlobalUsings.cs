@@ -13,3 +13,5 @@ global using Autodesk.Revit.UI;
 global using GarbeRen.DataIsolation;
 global using GarbeRen.DataIsolation.Fields;
 global using EntityDao = GarbeRen.DataIsolation.EntityDao;
+// 008's (GarbeRen.Common.Helpers) command class, which the add-in names plainly.
+global using RelayCommand = GarbeRen.Common.Helpers.RelayCommand;

@@ -169,7 +169,7 @@ public class IdleSolveGuard
 
                 // Lot-solve and doc-review jobs report the folder of their GarbeRen file; other
                 // jobs report their job directory, or an empty string if they have none.
-                if (dn.JobType == JobType.LotSolve || dn.JobType == JobType.DocReview)
+                if (dn.JobType == JobType.Lot || dn.JobType == JobType.PublishAcad)
                     jobFolder = dn.GarbeRenFile.Directory.FullName;
                 else if (dn.JobDirectory is not null)
                     jobFolder = dn.JobDirectory.FullName;

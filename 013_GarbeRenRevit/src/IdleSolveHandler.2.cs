@@ -58,7 +58,7 @@ public class IdleSolveHandler : IExternalEventHandler
         GlobalPriority globalPriority;
         try
         {
-            // A missing or non-numeric setting throws here and falls back to Idle priority rather
+            // A missing or non-numeric setting throws here and falls back to no priority rather
             // than aborting the pass.
             globalPriority = (GlobalPriority)Conversions.ToInteger(
                 SettingTools.GetAppSetting(nameof(GarbeRenConstants.GlobalPriority)));
@@ -66,7 +66,7 @@ public class IdleSolveHandler : IExternalEventHandler
         catch (Exception ex)
         {
             Exception e = ex;
-            globalPriority = GlobalPriority.Idle;
+            globalPriority = GlobalPriority.No_priority;
         }
 
         if (IdleSolveGuard.IsInvalidDispatchDirectory(dispatchQueueDir))
@@ -88,7 +88,7 @@ public class IdleSolveHandler : IExternalEventHandler
         // Stale server entries are pruned before picking a job, so the next note is chosen from
         // live servers only.
         GarbeRen.Common.Models.Server.DeleteInactiveServers(dispatchQueueDir, 1);
-        DispatchNote? nextDispacthNote = DispatchTools.GetNextDispatchNote(ServerType.Remote, dispatchQueueDir, globalPriority);
+        DispatchNote? nextDispacthNote = DispatchTools.GetNextDispatchNote(ServerType.Revit, dispatchQueueDir, globalPriority);
 
         if (IdleSolveGuard.IsNoDispatchNote(nextDispacthNote))
         {
@@ -154,10 +154,10 @@ public class IdleSolveHandler : IExternalEventHandler
         Logger.LogDebug($"{nameof(IdleSolveHandler)}.{nameof(GetSolveJobStrategy)}");
         return dn.JobType switch
         {
-            JobType.SomeLots => new IdlingLotSolveJobStrategy(),
+            JobType.Lot => new IdlingLotSolveJobStrategy(),
             JobType.MasterSet => new IdlingMasterSetSolveJobStrategy(uiapp, doc),
             JobType.QcMasterSet => new IdlingQcMasterSetSolveJobStrategy(uiapp, doc),
-            JobType.MultiFamily => new IdlingMultifamilySolveJobStrategy(uiapp, doc),
+            JobType.Multifamily => new IdlingMultifamilySolveJobStrategy(uiapp, doc),
             _ => throw new NotSupportedException($"JobType {dn.JobType} is not supported.")
         };
     }

@@ -12,6 +12,7 @@ using GarbeRen.Revit.AutoDesk_Platform_Services;
 using GarbeRen.DataIsolation.Interfaces;
 using GarbeRen.DataIsolation.DTOs;
 using GarbeRen.DataIsolation.DAOs;
+using FailureMessage = GarbeRen.Common.Models.FailureMessage;
 
 namespace GarbeRen.Revit
 {
@@ -52,13 +53,13 @@ namespace GarbeRen.Revit
             OptSet? ost;
             // QC jobs look up their option set in the QC option-set store. All other jobs use the
             // regular store.
-            if (dn.JobType == JobType.QcJob)
+            if (dn.JobType == JobType.QcMasterSet)
                 ost = GarbeRenXml.GetQcOptionSetItem(lspecfile!, new QcOptionSetItem(dn.JobName!, ""));
             else
                 ost = GarbeRenXml.GetOptSet(lspecfile!, new OptSet(dn.JobName!, ""));
             if (ost is null)
                 throw new InvalidOperationException(
-                    $"Option set '{dn.JobName}' not found in the {(dn.JobType == JobType.QcJob ? "<QcOptSets>" : "<OptSets>")} store.");
+                    $"Option set '{dn.JobName}' not found in the {(dn.JobType == JobType.QcMasterSet ? "<QcOptSets>" : "<OptSets>")} store.");
             // The option set is marked as selected before the solve context is built from it.
             ost.IsSelected = true;
 

@@ -2,6 +2,7 @@ using Autodesk.Revit.DB;
 using GarbeRen.Common.Models;
 using GarbeRen.Revit.Models;
 using System;
+using FailureMessage = GarbeRen.Common.Models.FailureMessage;
 
 namespace GarbeRen.Revit
 {

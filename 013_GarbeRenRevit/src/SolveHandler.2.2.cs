@@ -16,6 +16,7 @@
   using Microsoft.VisualBasic;
   using Microsoft.VisualBasic.CompilerServices;
   using GarbeRen.Revit.ViewModels;
+  using FailureMessage = GarbeRen.Common.Models.FailureMessage;
   
   namespace GarbeRen.Revit;
 

@@ -21,6 +21,7 @@ using GarbeRen.Revit.Helpers;
 using PCON.Revit;
 using PCON.SharedLib;
 using Newtonsoft.Json;
+using FailureMessage = GarbeRen.Common.Models.FailureMessage;
 namespace GarbeRen.Revit
 {
   public partial class SolveHandler : Autodesk.Revit.UI.IExternalEventHandler

@@ -12,6 +12,7 @@ using GarbeRen.DataIsolation.Interfaces;
 using GarbeRen.Revit.AutoDesk_Platform_Services;
 using GarbeRen.Revit.Models;
 using GarbeRen.Revit.ViewModels;
+using FailureMessage = GarbeRen.Common.Models.FailureMessage;
 
 namespace GarbeRen.Revit
 {

@@ -11,6 +11,7 @@ using GarbeRen.Common.ViewModels;
 using GarbeRen.Revit.Models;
 using GarbeRen.Revit.ViewModels;
 using GarbeRen.Revit.Views;
+using FailureMessage = GarbeRen.Common.Models.FailureMessage;
 
 namespace GarbeRen.Revit
 {

@@ -300,14 +300,14 @@ namespace GarbeRen.Revit
 
                 var dispatchNote = new DispatchNoteDto();
                 dispatchNote.IsRevitJob = true;
-                dispatchNote.Source = JobSource.Revit;
+                dispatchNote.Source = Enums.JobSource.GarbeRen;
                 dispatchNote.JobId = jobId;
                 dispatchNote.JobName = ost.Code;
-                dispatchNote.JobType = isQcSolve ? JobType.SolveQualityControl : JobType.SolveOptionSets;
+                dispatchNote.JobType = isQcSolve ? Enums.JobType.QcMasterSet : Enums.JobType.MasterSet;
                 // The priority is converted by enum name, so the view's value must have a name
                 // that also exists in JobPriority. Otherwise Enum.Parse throws and no further
                 // notes are written.
-                dispatchNote.JobPriority = (JobPriority)Enum.Parse(typeof(JobPriority), v.JobPriority.ToString());
+                dispatchNote.JobPriority = (Enums.JobPriority)Enum.Parse(typeof(Enums.JobPriority), v.JobPriority.ToString());
                 dispatchNote.ExportFBX = v.ExportFBX;
                 dispatchNote.ExportIFC = v.ExportIFC;
                 dispatchNote.ExportXray = !isQcSolve && v.ExportXray;

@@ -21,6 +21,7 @@ using GarbeRen.Revit.AutoDesk_Platform_Services;
 using Microsoft.VisualBasic.CompilerServices;
 using System.IO.Compression;
 using Duende.IdentityModel.Client;
+using FailureMessage = GarbeRen.Common.Models.FailureMessage;
 
 namespace GarbeRen.Revit
 {

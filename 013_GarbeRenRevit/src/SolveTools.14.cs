@@ -23,6 +23,7 @@ using Microsoft.VisualBasic.Devices;
 using ApplicationException = System.ApplicationException;
 using Constants = Microsoft.VisualBasic.Constants;
 using Path = System.IO.Path;
+using FailureMessage = GarbeRen.Common.Models.FailureMessage;
 
 namespace GarbeRen.Revit;
 

@@ -15,6 +15,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Xml.Linq;
+using FailureMessage = GarbeRen.Common.Models.FailureMessage;
 namespace GarbeRen.Revit
 {
 	public sealed partial class SolveTools

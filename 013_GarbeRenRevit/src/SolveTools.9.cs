@@ -22,6 +22,7 @@ using System.Runtime.CompilerServices;
 using System.Text;
 using System.Windows;
 using System.Windows.Threading;
+using FailureMessage = GarbeRen.Common.Models.FailureMessage;
 
 namespace GarbeRen.Revit
 {

@@ -8,6 +8,7 @@ using GarbeRen.DataIsolation.DTOs;
 using GarbeRen.DataIsolation.Interfaces;
 using Microsoft.VisualBasic.CompilerServices;
 using OptionRule = GarbeRen.Common.OptionRule;
+using FailureMessage = GarbeRen.Common.Models.FailureMessage;
 
 namespace GarbeRen.Revit;
 

@@ -61,12 +61,12 @@ public class EditSettings : IExternalCommand
             try
             {
                 // A missing or non-numeric stored value throws, and the priority falls back to
-                // Normal. A number outside the enum is accepted as it is.
+                // No_priority. A number outside the enum is accepted as it is.
                 settingsView.SelGlobalPriority = (GlobalPriority)Convert.ToInt32(SettingTools.GetAppSetting("GlobalPriority"));
             }
             catch (Exception ex)
             {
-                settingsView.SelGlobalPriority = GlobalPriority.Normal;
+                settingsView.SelGlobalPriority = GlobalPriority.No_priority;
             }
             #endregion
 

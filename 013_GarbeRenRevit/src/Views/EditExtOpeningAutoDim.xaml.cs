@@ -187,7 +187,7 @@ namespace GarbeRen.Revit.Views
         {
             get
             {
-                return new Helpers.RelayCommand(
+                return new RelayCommand(
                     o => AddCondCommand_Execute(), AddCondCommand_CanExecute);
             }
         }
@@ -217,7 +217,7 @@ namespace GarbeRen.Revit.Views
         {
             get
             {
-                return new Helpers.RelayCommand(
+                return new RelayCommand(
                     o => DelCondCommand_Execute((ExtOpeningAutoDimCond)o), DelCondCommand_CanExecute);
             }
         }
@@ -242,7 +242,7 @@ namespace GarbeRen.Revit.Views
         {
             get
             {
-                return new Helpers.RelayCommand(
+                return new RelayCommand(
                     o => SaveCommand_Execute(), o => SaveCommand_CanExecute());
             }
         }
@@ -385,7 +385,7 @@ namespace GarbeRen.Revit.Views
         {
             get
             {
-                return new Helpers.RelayCommand(
+                return new RelayCommand(
                     o => CloseCommand_Execute(), o => CloseCommand_CanExecute());
             }
         }

@@ -211,7 +211,7 @@ namespace GarbeRen.Revit.Views
             get
             {
                 // CanExecute always returns true.
-                return new GarbeRen.Revit.Helpers.RelayCommand((a) => AddCondCommand_Execute(), AddCondCommand_CanExecute);
+                return new RelayCommand((a) => AddCondCommand_Execute(), AddCondCommand_CanExecute);
             }
         }
 
@@ -245,7 +245,7 @@ namespace GarbeRen.Revit.Views
             {
                 // The parameter is EditOpt.SelCond from the XAML binding. CanExecute checks only
                 // the count, not whether a condition is selected.
-                return new GarbeRen.Revit.Helpers.RelayCommand((a) => DelCondCommand_Execute(a as PropertyOptCond), DelCondCommand_CanExecute);
+                return new RelayCommand((a) => DelCondCommand_Execute(a as PropertyOptCond), DelCondCommand_CanExecute);
             }
         }
 
@@ -274,7 +274,7 @@ namespace GarbeRen.Revit.Views
         {
             get
             {
-                return new GarbeRen.Revit.Helpers.RelayCommand((a) => SaveCommand_Execute(), (a) => SaveCommand_CanExecute());
+                return new RelayCommand((a) => SaveCommand_Execute(), (a) => SaveCommand_CanExecute());
             }
         }
 
@@ -475,7 +475,7 @@ namespace GarbeRen.Revit.Views
         {
             get
             {
-                return new GarbeRen.Revit.Helpers.RelayCommand((a) => CloseCommand_Execute(), (a) => CloseCommand_CanExecute());
+                return new RelayCommand((a) => CloseCommand_Execute(), (a) => CloseCommand_CanExecute());
             }
         }
 

@@ -135,7 +135,7 @@ public partial class EditRevitLinks : System.Windows.Window
     {
         get
         {
-            return new GarbeRen.Revit.Helpers.RelayCommand((Action<object>) ((a0) => this.OkCommand_Execute(a0)), (Predicate<object>) ((a0) => this.OkCommand_CanExecute(a0)));
+            return new RelayCommand((Action<object>) ((a0) => this.OkCommand_Execute(a0)), (Predicate<object>) ((a0) => this.OkCommand_CanExecute(a0)));
         }
     }
 
@@ -204,7 +204,7 @@ public partial class EditRevitLinks : System.Windows.Window
     {
         get
         {
-            return new GarbeRen.Revit.Helpers.RelayCommand((Action<object>) ((a0) => this.CancelCommand_Execute(a0)), (Predicate<object>) ((a0) => this.CancelCommand_CanExecute(a0)));
+            return new RelayCommand((Action<object>) ((a0) => this.CancelCommand_Execute(a0)), (Predicate<object>) ((a0) => this.CancelCommand_CanExecute(a0)));
         }
     }
 

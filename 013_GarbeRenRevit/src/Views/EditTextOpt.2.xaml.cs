@@ -169,7 +169,7 @@ namespace GarbeRen.Revit.Views{
 
 #region AddCondCommand
 		
-		public ICommand AddCondCommand => new GarbeRen.Revit.Helpers.RelayCommand((a0) => AddCondCommand_Execute(), a0 => AddCondCommand_CanExecute(a0));
+		public ICommand AddCondCommand => new RelayCommand((a0) => AddCondCommand_Execute(), a0 => AddCondCommand_CanExecute(a0));
 		
 		private bool AddCondCommand_CanExecute(object obj) {
 			return true;
@@ -185,7 +185,7 @@ namespace GarbeRen.Revit.Views{
 #endregion
 #region DelCondCommand
 		
-		public ICommand DelCondCommand => new GarbeRen.Revit.Helpers.RelayCommand((a0) => DelCondCommand_Execute((TextOptCond)a0), a0 => DelCondCommand_CanExecute(a0));
+		public ICommand DelCondCommand => new RelayCommand((a0) => DelCondCommand_Execute((TextOptCond)a0), a0 => DelCondCommand_CanExecute(a0));
 		
 		private bool DelCondCommand_CanExecute(object obj) {
 			if (EditOpt.Conditions.Count > 0) {
@@ -203,7 +203,7 @@ namespace GarbeRen.Revit.Views{
 #endregion
 #region SaveCommand
 		
-		public ICommand SaveCommand => new GarbeRen.Revit.Helpers.RelayCommand((a0) => SaveCommand_Execute(), a0 => SaveCommand_CanExecute());
+		public ICommand SaveCommand => new RelayCommand((a0) => SaveCommand_Execute(), a0 => SaveCommand_CanExecute());
 		
 		private bool SaveCommand_CanExecute() {
 			if (EditOpt.Conditions.Count < 1 && OriginalOpt.Conditions.Count == 1 && string.IsNullOrEmpty(OriginalOpt.Conditions[0].Rule)) {
@@ -290,7 +290,7 @@ namespace GarbeRen.Revit.Views{
 #endregion
 #region CloseCommand
 		
-		public ICommand CloseCommand => new GarbeRen.Revit.Helpers.RelayCommand((a0) => CloseCommand_Execute(), a0 => CloseCommand_CanExecute());
+		public ICommand CloseCommand => new RelayCommand((a0) => CloseCommand_Execute(), a0 => CloseCommand_CanExecute());
 		
 		private bool CloseCommand_CanExecute() {
 			return true;

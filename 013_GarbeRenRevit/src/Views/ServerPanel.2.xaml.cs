@@ -306,7 +306,7 @@ public partial class ServerPanel : IDockablePaneProvider
     {
         // A new RelayCommand is built on every get; the binding reads it once, so this is not
         // repeated.
-        get => new Helpers.RelayCommand(new Action<object>(StartServerCommand_Execute), new Predicate<object>(StartServerCommand_CanExecute));
+        get => new RelayCommand(new Action<object>(StartServerCommand_Execute), new Predicate<object>(StartServerCommand_CanExecute));
     }
 
     private bool StartServerCommand_CanExecute(object obj)
@@ -348,7 +348,7 @@ public partial class ServerPanel : IDockablePaneProvider
             // exists for the server from its first moment.
             DispatchTools.GetServerSessionDispatchDir(di, true);
 
-            ExtApp.thisApp.Server = Server.Create(new DirectoryInfo(DispatchQueue), ServerType.DataIsolationRevit);
+            ExtApp.thisApp.Server = Server.Create(new DirectoryInfo(DispatchQueue), ServerType.Revit);
 
             m_Handler!.request = ServerPanelRequest.StartServer;
             m_ExEvent!.Raise();

@@ -379,7 +379,7 @@ namespace GarbeRen.Revit.Views
         {
             get
             {
-                return new GarbeRen.Revit.Helpers.RelayCommand(AddPostLotExcludeFileCommand_Execute, AddPostLotExcludeFileCommand_CanExecute);
+                return new RelayCommand(AddPostLotExcludeFileCommand_Execute, AddPostLotExcludeFileCommand_CanExecute);
             }
         }
 
@@ -502,7 +502,7 @@ namespace GarbeRen.Revit.Views
         {
             get
             {
-                return new GarbeRen.Revit.Helpers.RelayCommand(AddPostLotExcludeFolderCommand_Execute, AddPostLotExcludeFolderCommand_CanExecute);
+                return new RelayCommand(AddPostLotExcludeFolderCommand_Execute, AddPostLotExcludeFolderCommand_CanExecute);
             }
         }
 
@@ -608,7 +608,7 @@ namespace GarbeRen.Revit.Views
         {
             get
             {
-                return new GarbeRen.Revit.Helpers.RelayCommand(RemovePostLotExcludeFilesAndFoldersCommand_Execute, RemovePostLotExcludeFilesAndFoldersCommand_CanExecute);
+                return new RelayCommand(RemovePostLotExcludeFilesAndFoldersCommand_Execute, RemovePostLotExcludeFilesAndFoldersCommand_CanExecute);
             }
         }
 

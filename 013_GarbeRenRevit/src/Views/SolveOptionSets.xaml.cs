@@ -175,8 +175,8 @@ namespace GarbeRen.Revit.Views
 			ShowAllSourceViews = true;
 			ShowAllOptSets = true;
 			IsUserCheck = true;
-			// MEDIUM is the priority whenever neither High nor Low is checked.
-			JobPriority = JobPriority.MEDIUM;
+			// Normal is the priority whenever neither High nor Low is checked.
+			JobPriority = JobPriority.Normal;
 			// All bindings in the XAML, including the priority command parameters, resolve against
 			// this window.
 			DataContext = this;
@@ -1063,7 +1063,7 @@ namespace GarbeRen.Revit.Views
         /// </summary>
         public ICommand CheckHighCommand => new RelayCommand(CheckHighCommand_Execute, CheckHighCommand_CanExecute);
         /// <summary>
-        /// Apart from answering, this clears the High box and resets the priority to MEDIUM
+        /// Apart from answering, this clears the High box and resets the priority to Normal
         /// whenever there is no dispatch queue or server solving is off. Turning off Solve On
         /// Server therefore drops a chosen priority on the next requery.
         /// </summary>
@@ -1081,7 +1081,7 @@ namespace GarbeRen.Revit.Views
                 Logger.LogWarning(e);
             }
 			PriorityHigh = false;
-            JobPriority = JobPriority.MEDIUM;
+            JobPriority = JobPriority.Normal;
             return false;
         }
 
@@ -1094,11 +1094,11 @@ namespace GarbeRen.Revit.Views
             SolveOptionSets ctrl = (SolveOptionSets)obj;
             if (ctrl.PriorityHigh)
             {
-                ctrl.JobPriority = JobPriority.HIGH;
-                // High and Low exclude each other; unchecking either one leaves MEDIUM.
+                ctrl.JobPriority = JobPriority.High;
+                // High and Low exclude each other; unchecking either one leaves Normal.
                 ctrl.PriorityLow = false;
             }
-            else if (ctrl.PriorityHigh == false) ctrl.JobPriority = JobPriority.MEDIUM;
+            else if (ctrl.PriorityHigh == false) ctrl.JobPriority = JobPriority.Normal;
         }
 
         /// <summary >
@@ -1120,7 +1120,7 @@ namespace GarbeRen.Revit.Views
 			// Same reset as for High: Low is cleared whenever server solving is unavailable or
 			// off.
 			PriorityLow = false;
-            JobPriority = JobPriority.MEDIUM;
+            JobPriority = JobPriority.Normal;
             return false;
         }
 
@@ -1132,10 +1132,10 @@ namespace GarbeRen.Revit.Views
             SolveOptionSets ctrl = (SolveOptionSets)obj;
 			if (ctrl.PriorityLow)
 			{
-				ctrl.JobPriority = JobPriority.LOW;
+				ctrl.JobPriority = JobPriority.Low;
 				ctrl.PriorityHigh = false;
 			}
-			else if (ctrl.PriorityLow == false) ctrl.JobPriority = JobPriority.MEDIUM;
+			else if (ctrl.PriorityLow == false) ctrl.JobPriority = JobPriority.Normal;
 		}
 		#endregion
 	}
