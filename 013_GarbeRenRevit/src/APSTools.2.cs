@@ -20,6 +20,7 @@ using System.Text;
 using System.Text.RegularExpressions;
 using System.Windows;
 using FileSystem = System.IO.Abstractions.FileSystem;
+using GarbeRen.Common.Interfaces;
 
 namespace GarbeRen.Revit
 {

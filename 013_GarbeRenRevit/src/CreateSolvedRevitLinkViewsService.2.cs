@@ -6,7 +6,6 @@ using System.Linq;
 using System.Collections.Generic;
 using System;
 using v = GarbeRen.Revit.Views;
-using m = GarbeRen.Revit.Models;
 using System.Windows.Interop;
 using System.Windows.Media.Effects;
 using GarbeRen.Common.Models;
@@ -15,6 +14,9 @@ using GarbeRen.DataIsolation.Interfaces;
 
 namespace GarbeRen.Revit
 {
+    // Inside the namespace: the Revit UI assembly has a global namespace named m.
+    using m = GarbeRen.Revit.Models;
+
     public class CreateSolvedRevitLinkViewsService
     {
         public Document doc;

@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.IO;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.Structure;
-using GarbeRen.Common.GarbeRenXml;
+using static GarbeRen.Common.GarbeRenXml;
 using GarbeRen.Common;
 using GarbeRen.Common.Models;
 using GarbeRen.Revit.Models;

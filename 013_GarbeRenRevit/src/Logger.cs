@@ -2,6 +2,7 @@ using GarbeRen.Logging;
 using GarbeRen.Revit.Helpers;
 using System;
 using System.Collections.Generic;
+using GarbeRen.Common.Interfaces;
 
 namespace GarbeRen.Revit
 {

@@ -7,7 +7,7 @@ using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.Plumbing;
 
 using GarbeRen.Common;
-using GarbeRen.Common.GarbeRenXml;
+using static GarbeRen.Common.GarbeRenXml;
 using GarbeRen.Common.Models;
 using GarbeRen.DataIsolation.Interfaces;
 using GarbeRen.Revit.Models;

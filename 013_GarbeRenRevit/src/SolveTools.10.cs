@@ -4,7 +4,7 @@ using System.Diagnostics;
 using System.Linq;
 using System.Threading.Tasks;
 using GarbeRen.Common;
-using GarbeRen.Common.GarbeRenXml;
+using static GarbeRen.Common.GarbeRenXml;
 using GarbeRen.Common.Models;
 using Autodesk.Revit.DB;
 using Autodesk.Revit;

@@ -16,6 +16,7 @@ using System.IO;
 using System.Linq;
 using System.Xml.Linq;
 using FailureMessage = GarbeRen.Common.Models.FailureMessage;
+using Settings = GarbeRen.Revit.Views.Settings;
 namespace GarbeRen.Revit
 {
 	public sealed partial class SolveTools

@@ -1,5 +1,6 @@
 using GarbeRen.Common.Models;
 using GarbeRen.Revit.Models;
+using GarbeRen.Common;
 
 namespace GarbeRen.Revit;
 

@@ -14,6 +14,7 @@ using System.IO;
 using System.Linq;
 using System.Windows.Interop;
 using Application = Autodesk.Revit.ApplicationServices.Application;
+using Settings = GarbeRen.Revit.Views.Settings;
 
 namespace GarbeRen.Revit.Commands;
 

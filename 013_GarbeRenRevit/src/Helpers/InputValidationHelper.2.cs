@@ -2,6 +2,7 @@ using System;
 using System.Windows.Controls;
 using System.Windows.Input;
 using GarbeRen.DataIsolation.Interfaces;
+using TextBox = System.Windows.Controls.TextBox;
 
 namespace GarbeRen.Revit.Helpers;
 

@@ -3,6 +3,7 @@ using System.Windows.Controls;
 using System.Windows.Media;
 using GarbeRen.Revit.Helpers;
 using Color = System.Windows.Media.Color;
+using GarbeRen.Common.Interfaces;
 
 namespace GarbeRen.Revit.Helpers
 {

@@ -1,5 +1,5 @@
 using GarbeRen.Common;
-using GarbeRen.Common.GarbeRenXml;
+using static GarbeRen.Common.GarbeRenXml;
 using GarbeRen.Common.Models;
 using GarbeRen.DataIsolation.DTOs;
 using GarbeRen.DataIsolation.Helpers;

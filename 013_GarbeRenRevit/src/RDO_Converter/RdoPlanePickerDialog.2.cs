@@ -8,6 +8,7 @@ using System.Windows.Media;
 using Grid = System.Windows.Controls.Grid;
 using HorizontalAlignment = System.Windows.HorizontalAlignment;
 using Orientation = System.Windows.Controls.Orientation;
+using ComboBox = System.Windows.Controls.ComboBox;
 
 namespace GarbeRen.Revit.RDO_Converter;
 

@@ -6,6 +6,8 @@ using System.Windows.Controls;
 using System.Windows.Controls.Primitives;
 using System.Windows.Interop;
 using Microsoft.Win32;
+using FileDialog = Microsoft.Win32.FileDialog;
+using Grid = System.Windows.Controls.Grid;
 
 namespace GarbeRen.Revit.RDO_Converter
 {

@@ -7,6 +7,7 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Input;
 using GarbeRen.Revit.Models;
+using TextBox = System.Windows.Controls.TextBox;
 namespace GarbeRen.Revit.Views
 {
     [global::Microsoft.VisualBasic.CompilerServices.DesignerGenerated()]

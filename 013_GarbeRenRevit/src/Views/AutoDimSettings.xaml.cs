@@ -16,6 +16,7 @@ using System.Reflection;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Input;
+using ComboBox = System.Windows.Controls.ComboBox;
 
 namespace GarbeRen.Revit.Views
 {

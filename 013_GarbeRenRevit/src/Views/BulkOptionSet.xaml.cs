@@ -17,6 +17,7 @@ using Control = System.Windows.Controls.Control;
 using MessageBox = System.Windows.MessageBox;
 using Window = System.Windows.Window;
 using GarbeRen.Common.Utilities;
+using ToggleButton = System.Windows.Controls.Primitives.ToggleButton;
 
 namespace GarbeRen.Revit.Views;
 

@@ -19,6 +19,7 @@ using System.Xml.Linq;
 using System.Xml;
 using System.IO;
 using GarbeRen.Common.Models;
+using ToggleButton = System.Windows.Controls.Primitives.ToggleButton;
 
 namespace GarbeRen.Revit.Views;
 

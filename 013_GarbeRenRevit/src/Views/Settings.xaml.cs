@@ -9,6 +9,7 @@ using System.IO;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Markup;
+using ComboBox = System.Windows.Controls.ComboBox;
 
 namespace GarbeRen.Revit.Views;
 

@@ -20,6 +20,8 @@ namespace GarbeRen.Revit.Views
     using System.Windows.Controls;
     using System.Collections.ObjectModel;
     using System.Windows.Input;
+    using Logger = GarbeRen.Revit.Logger;
+    using GarbeRenDefaults = GarbeRen.Revit.GarbeRenDefaults;
 
     [DesignerGenerated()]
     public partial class SolveProject : System.Windows.Window

@@ -21,6 +21,7 @@ namespace GarbeRen.Revit.Views
     using Autodesk.Revit.UI;
     using GarbeRen.Common.Views;
     using GarbeRen.Revit.Helpers;
+    using Logger = GarbeRen.Revit.Logger;
 
     [DesignerGenerated()]
     public partial class SolveProjectProgress : System.Windows.Window

@@ -14,6 +14,7 @@ using GarbeRen.Common.Views;
 using GarbeRen.Revit.Helpers;
 using GarbeRen.Revit.QcOptionSets.Services;
 using Microsoft.VisualBasic.CompilerServices;
+using GarbeRen.Common.Interfaces;
 
 namespace GarbeRen.Revit.QcOptionSets.ViewModels
 {
