@@ -196,4 +196,18 @@ Partial Public Module GarbeRenXml
     End Function
 #End Region
 
+#Region "Solve history"
+    ''' <summary>
+    ''' Adds one run to the solve history file at path; the shared history DAO is bound to that
+    ''' file first, as GarbeRenXml.Data.vb binds the project-file DAOs.
+    ''' </summary>
+    Public Sub UpdateSolveHistory(path As String, slg As SolveLogRevitDto)
+        If garbeRenXmlStateService IsNot Nothing Then garbeRenXmlStateService.InitializeSolveHistoryXmlDataAccess(path)
+        If Not IsBoundTo(solveHistoryDao, path) Then
+            solveHistoryDao = New DataIsolation.DAOs.SolveHistoryRevitDao(path, XmlService())
+        End If
+        solveHistoryDao.UpdateSolveHistory(slg)
+    End Sub
+#End Region
+
 End Module

@@ -224,7 +224,7 @@ namespace GarbeRen.Revit
             var InvalidPipelineOptsCode = new ObservableCollection<PipelineOptionModel>();
             // The specification file must be initialised before any option is added or edited
             // below.
-            GarbeRenXmlStateService.InitializeGarbeRenXmlDataAccess(path);
+            garbeRenXmlStateService.InitializeGarbeRenXmlDataAccess(path);
 
             // The checked options are copied into a list first, so changes to the dialog's
             // collection during processing cannot break the loop.

@@ -246,7 +246,7 @@ namespace GarbeRen.Revit.Models
             try
             {
                 //initialize solve history xml
-                GarbeRenXmlStateService.InitializeSolveHistoryXmlDataAccess(_path);
+                garbeRenXmlStateService.InitializeSolveHistoryXmlDataAccess(_path);
 
                 //map solvelog to data object to submit to solve history
                 var logItem = new SolveLogRevitDto(SolveType.ToString())
@@ -291,7 +291,7 @@ namespace GarbeRen.Revit.Models
                 }
 
                 //update solve history
-                GarbeRenXmlStateService.UpdateSolveHistory(_path, logItem);
+                GarbeRenXml.UpdateSolveHistory(_path, logItem);
             }
             catch (Exception e) { Logger.LogWarning(e); }
         }
