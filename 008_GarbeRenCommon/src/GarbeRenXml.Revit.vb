@@ -1,4 +1,6 @@
+Imports System.Collections.ObjectModel
 Imports System.IO
+Imports System.Xml.Linq
 Imports GarbeRen.Common.Models
 Imports GarbeRen.DataIsolation.DTOs
 
@@ -208,6 +210,18 @@ Partial Public Module GarbeRenXml
         End If
         solveHistoryDao.UpdateSolveHistory(slg)
     End Sub
+#End Region
+
+#Region "Option sets of a loaded file"
+    ''' <summary>The option sets of an already loaded garberen.xml, sorted by code.</summary>
+    Public Function GetOptSets(xdoc As XDocument) As ObservableCollection(Of OptSet)
+        Dim svc = XmlService()
+        Dim links As New DataIsolation.DAOs.OptionLinkDao("", svc)
+        Dim groups As New DataIsolation.DAOs.OptGroupDao("", links, svc)
+        Dim sels As New DataIsolation.DAOs.OptSelDao("", links, groups, svc)
+        Dim mapper As New OptSetMapper()
+        Return New ObservableCollection(Of OptSet)(New DataIsolation.DAOs.OptSetDao("", sels, svc).GetOptSets(xdoc).Select(Function(d) mapper.MapToDomain(d)))
+    End Function
 #End Region
 
 End Module

@@ -4,6 +4,7 @@ using System.Threading.Tasks;
 using Autodesk.Revit.UI;
 using GarbeRen.Common.Models;
 using GarbeRen.Logging;
+using GarbeRen.Common;
 
 namespace GarbeRen.Revit
 {

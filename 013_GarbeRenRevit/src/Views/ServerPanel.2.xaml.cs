@@ -132,7 +132,7 @@ public partial class ServerPanel : IDockablePaneProvider
         // GlobalPriority is set to an empty dictionary before the shared one, so the property
         // changes value even if it already held that same instance.
         GlobalPriority = [];
-        GlobalPriority = DispatchTools.DictGlobalPriority;
+        GlobalPriority = (Dictionary<GlobalPriority, string>)DispatchTools.DictGlobalPriority;
 
         DataContext = this;
     }

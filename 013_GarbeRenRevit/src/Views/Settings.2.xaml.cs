@@ -209,7 +209,7 @@ namespace GarbeRen.Revit.Views
 
                 // Get primary solve view
                 SolveViews = new ObservableCollection<ViewModel>(SettingTools.GetSolveViews(doc, false));
-                Element el = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.PrimarySolveViewSchema());
+                Element el = doc.GetElement(SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.PrimarySolveViewSchema()));
 
                 // Matches by UniqueId with a binary, case-sensitive comparison.
                 IEnumerable<ViewModel> result = SolveViews.Where(object0 => Operators.CompareString(object0.View.UniqueId, el.UniqueId, false) == 0);

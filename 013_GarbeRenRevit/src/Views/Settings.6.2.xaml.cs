@@ -24,7 +24,7 @@ using Autodesk.Windows;
 using WinForms = System.Windows.Forms;
 using System.IO.Compression;
 using Autodesk.Revit.Exceptions;
-using static GarbeRen.Common.SettingTools;
+using static GarbeRen.Revit.SettingTools;
 using Binding = System.Windows.Data.Binding;
 using KeyEventArgs = System.Windows.Input.KeyEventArgs;
 using MessageBox = System.Windows.MessageBox;
