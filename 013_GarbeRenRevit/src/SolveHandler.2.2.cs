@@ -123,7 +123,7 @@
             // copy.
             if (linkedFile.EndsWith(GarbeRenDefaults.SolvedExtension))
                 linkedFile = linkedFile.Substring(0, linkedFile.LastIndexOf(GarbeRenDefaults.SolvedExtension));
-            var resolvedFiles = allProjectFiles.Where(rpf => RevitProjectFile.IsResolved(linkedFile, rpf));
+            var resolvedFiles = allProjectFiles.Where(rpf => rpf.FileName == linkedFile);
             // Links that match no project file in the configuration are left untouched.
             if (resolvedFiles.Count() == 0)
                 return;
@@ -416,7 +416,7 @@
             string mletoupUnitModelPath = ModelPathUtils.ConvertModelPathToUserVisiblePath((rlt.GetExternalFileReference().GetAbsolutePath()));
             // Only links whose path matches a backup entry among the configuration files are
             // reloaded.
-            var backupFiles = allProjectFiles.Where(rpf => RevitProjectFile.IsBackup(mletoupUnitModelPath, rpf));
+            var backupFiles = allProjectFiles.Where(rpf => mletoupUnitModelPath.Contains(rpf.FileName));
             if (backupFiles.Count() == 0)
                 return;
             // Attempt to reload the unloaded link 

@@ -598,7 +598,7 @@ namespace GarbeRen.Revit
                 string externalPath = ModelPathUtils.ConvertModelPathToUserVisiblePath(linkType.GetExternalFileReference().GetAbsolutePath());
                 // Links are matched on file name alone. A link to a same-named file in any folder
                 // is unloaded too.
-                if (allProjectFiles.Where(x => string.Equals(Path.GetFileName(x.FilePath), Path.GetFileName(externalPath), StringComparison.OrdinalIgnoreCase)).Count() > 0)
+                if (allProjectFiles.Where(x => string.Equals(Path.GetFileName(x.SolvedFilePath), Path.GetFileName(externalPath), StringComparison.OrdinalIgnoreCase)).Count() > 0)
                 {
                     linkType.Unload(null);
                 }

@@ -395,10 +395,10 @@ namespace GarbeRen.Revit
                 // Local models match by file name without extension or folder, so files with the
                 // same name in different folders all match.
                 IEnumerable<RevitProjectFile> revitProjects = SelProjFiles.Where(p => Path.GetFileNameWithoutExtension(p.FileName) == Path.GetFileNameWithoutExtension(docPath));
-                // Cloud models instead match only on an exact LocalSolvedFilePath, which replaces
+                // Cloud models instead match only on an exact SolvedFilePath, which replaces
                 // the name match.
                 if (doc.IsModelInCloud)
-                    revitProjects = SelProjFiles.Where(p => p.LocalSolvedFilePath == docPath);
+                    revitProjects = SelProjFiles.Where(p => p.SolvedFilePath == docPath);
                 if (revitProjects.Any())
                     bShouldSave = true;
 

@@ -210,8 +210,8 @@ Public Class EditOptSet
         ' AndAlso binds tighter than OrElse. The lookup runs when the original code was non-empty
         ' and changed, or when the original name is empty.
         If Not String.IsNullOrEmpty(Me.OriginalOptSet.Code) AndAlso Me.OriginalOptSet.Code <> Me.tmpOptSet.Code OrElse String.IsNullOrEmpty(Me.OriginalOptSet.Name) Then
-            ' A non-Nothing result is treated as an existing option set with this code.
-            If Not GarbeRenXml.GetOptSet(Me.lspecFile, Me.tmpOptSet, True) Is Nothing Then
+            ' A non-Nothing result (or DuplicateCodeCheck, when set) means the code is taken.
+            If If(DuplicateCodeCheck IsNot Nothing, DuplicateCodeCheck(Me.tmpOptSet), GarbeRenXml.GetOptSet(Me.lspecFile, Me.tmpOptSet, True) IsNot Nothing) Then
                 ' The message shows each underscore doubled, e.g. code "A_B_C" is shown as
                 ' "A__B__C". Split always returns at least one element, so code(0) exists.
                 Dim code() As String = Me.tmpOptSet.Code.Split("_"c)

@@ -710,9 +710,9 @@ namespace GarbeRen.Revit.Views
             // HideFrontOverallRuleString
             if (!string.IsNullOrEmpty(AutoDimSpacing.HideFrontOverallRule))
             {
-                // ValidRule returns null for an accepted rule; any non-null tuple is treated as
+                // ValidRule returns null for an accepted rule; any non-null part is treated as
                 // invalid.
-                Tuple<int, int> err = new OptRule(lspecFile, AutoDimSpacing.HideFrontOverallRule).ValidRule(lspecFile);
+                RulePart err = new OptRule(lspecFile, AutoDimSpacing.HideFrontOverallRule).ValidRule(lspecFile);
                 if (err != null)
                 {
                     ErrorMessage = $"Invalid option rule for Hide Exterior Overall @Front.";
@@ -723,7 +723,7 @@ namespace GarbeRen.Revit.Views
             // HideBackOverallRuleString
             if (!string.IsNullOrEmpty(AutoDimSpacing.HideBackOverallRule))
             {
-                Tuple<int, int> err = new OptRule(lspecFile, AutoDimSpacing.HideBackOverallRule).ValidRule(lspecFile);
+                RulePart err = new OptRule(lspecFile, AutoDimSpacing.HideBackOverallRule).ValidRule(lspecFile);
                 if (err != null)
                 {
                     ErrorMessage = $"Invalid option rule for Hide Exterior Overall @Back.";
@@ -734,7 +734,7 @@ namespace GarbeRen.Revit.Views
             // HideLeftOverallRuleString
             if (!string.IsNullOrEmpty(AutoDimSpacing.HideLeftOverallRule))
             {
-                Tuple<int, int> err = new OptRule(lspecFile, AutoDimSpacing.HideLeftOverallRule).ValidRule(lspecFile);
+                RulePart err = new OptRule(lspecFile, AutoDimSpacing.HideLeftOverallRule).ValidRule(lspecFile);
                 if (err != null)
                 {
                     ErrorMessage = $"Invalid option rule for Hide Exterior Overall @Left.";
@@ -745,7 +745,7 @@ namespace GarbeRen.Revit.Views
             // HideRightOverallRuleString
             if (!string.IsNullOrEmpty(AutoDimSpacing.HideRightOverallRule))
             {
-                Tuple<int, int> err = new OptRule(lspecFile, AutoDimSpacing.HideRightOverallRule).ValidRule(lspecFile);
+                RulePart err = new OptRule(lspecFile, AutoDimSpacing.HideRightOverallRule).ValidRule(lspecFile);
                 if (err != null)
                 {
                     ErrorMessage = $"Invalid option rule for Hide Exterior Overall @Right.";

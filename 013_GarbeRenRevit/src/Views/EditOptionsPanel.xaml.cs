@@ -736,7 +736,7 @@ namespace GarbeRen.Revit.Views
         {
             Logger.LogDebug($"{GetType().Name}.{System.Reflection.MethodBase.GetCurrentMethod().Name}");
 
-            BatchAddEditOptSet frmBatchOptSet = new BatchAddEditOptSet(lspecFile, ostList, BatchOptionType.copyAddRemove, true, false);
+            BatchAddEditOptSet frmBatchOptSet = new BatchAddEditOptSet(lspecFile, ostList, BatchOptionType.BatchCopyAddRemoveOption, true, false);
 
             if (frmBatchOptSet.ShowDialog() == true)
             {
@@ -751,7 +751,7 @@ namespace GarbeRen.Revit.Views
         {
             Logger.LogDebug($"{GetType().Name}.{System.Reflection.MethodBase.GetCurrentMethod().Name}");
 
-            BatchAddEditOptSet frmBatchOptSet = new BatchAddEditOptSet(lspecFile, ostList, BatchOptionType.editAddRemove, true, false);
+            BatchAddEditOptSet frmBatchOptSet = new BatchAddEditOptSet(lspecFile, ostList, BatchOptionType.BatchEditAddRemoveOption, true, false);
 
             if (frmBatchOptSet.ShowDialog() == true)
             {
