@@ -14,7 +14,6 @@ using Dynamo.Applications;
 using GarbeRen.Common;
 using GarbeRen.Common.Models;
 using GarbeRen.Revit.Models;
-using GarbeRen.DataIsolation.Daos;
 
 namespace GarbeRen.Revit
 {

@@ -6,7 +6,6 @@ using System.Linq;
 using LSWinForms = System.Windows.Forms;
 using Autodesk.Revit.DB;
 using GarbeRen.Common.Models;
-using LSDB = GarbeRen.Common.Database;
 using System.IO;
 using System.Diagnostics;
 using Autodesk.Revit.DB.ExtensibleStorage;

@@ -1,7 +1,6 @@
 using System.Windows;
 using GarbeRen.DataIsolation;
 using GarbeRen.DataIsolation.DTOs;
-using GarbeRen.DataIsolation.Factories;
 using GarbeRen.Revit;
 using GarbeRen.Revit.Helpers;
 using GarbeRen.Revit.ViewModels;

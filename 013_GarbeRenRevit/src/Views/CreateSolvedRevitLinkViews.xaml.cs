@@ -12,7 +12,7 @@ using GarbeRen.Common.Models;
 using GarbeRen.Revit.Helpers;
 using GarbeRen.Revit.Models;
 using Autodesk.Revit.DB;
-using SchemaProvider = GarbeRen.DataIsolation.SchemaProvider;
+using SchemaProvider = GarbeRen.Revit.SchemaProvider;
 using ElementDaoFactory = GarbeRen.DataIsolation.ElementDaoFactory;
 using GarbeRen.DataIsolation.DTOs;
 using GarbeRen.DataIsolation.Interfaces;

@@ -12,8 +12,9 @@ public interface IQcOptionSetDataService
     /// Returns every stored QC option set; the view model seeds its collection from this once, in
     /// its constructor.
     /// </summary>
-    IReadOnlyList<QcOptionSetItem> GetAll();
-    void Delete(string uuid);
-    void Delete(IEnumerable<QcOptionSetItem> items);
-    void Upsert(QcOptionSetItem item);
+    List<QcOptionSetItem> GetAll();
+    bool Add(QcOptionSetItem item);
+    bool Edit(QcOptionSetItem oldItem, QcOptionSetItem newItem);
+    bool Delete(QcOptionSetItem item);
+    bool SaveStatus(QcOptionSetItem item);
 }
