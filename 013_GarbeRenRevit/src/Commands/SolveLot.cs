@@ -32,7 +32,7 @@ namespace GarbeRen.Revit.Commands
 
 				var lspecFile = GarbeRenDefaults.GetGarbeRenXML(doc);
 
-				var wndSolveProject = new GarbeRen.Common.Views.SolveLot(mirror: false, isRevit: true);
+				var wndSolveProject = new GarbeRen.Common.Views.SolveLot(_IsDispatch: false, _IsRevitProject: true);
 				// Authorization here is just whether a token is present.
 				wndSolveProject.IsAuthorized = TokenHandler.CurrentToken != null;
 				wndSolveProject.DispatchQueue = SettingTools.GetAppSetting("DispatchQueueFolder");

@@ -341,7 +341,7 @@ public class ManuallyUploadCloudModelViewModel : DependencyObject
 
         // The tree is rebuilt from snapshot lists, so later edits to OptSets or OptSetGroups do
         // not show until this runs again.
-        OptSetsGrouped.BuildOptSetTree(OptSets.ToList(), OptSetGroups.ToList());
+        OptSetsGrouped.BuildOptSetTree(OptSets.ToList(), OptSetGroups.ToList(), false);
     }
 
     private void AddDefaultOptGroupToSetGroups()

@@ -245,7 +245,7 @@ namespace GarbeRen.Revit.Views
 
             // The sender and the whole group collection go to EvalSelections, so the selection
             // rules are re-evaluated across all groups on each change.
-            EvalSelections.EvalOptions(sender, OptGroups);
+            EvalSelections.EvalOptions(sender, OptGroups, false);
         }
 
         private void tvOptions_MouseDoubleClick(object sender, MouseButtonEventArgs e)

@@ -86,8 +86,8 @@ namespace GarbeRen.Revit.QcOptionSets.Services
                     selectableFp = combo.Where(os => !os.IncludeAllOptSets).ToList();
 
                 var item = new QcOptionSetItem(
-                    code: string.Join("-", selectableFp.Where(os => !string.IsNullOrEmpty(os.Code)).Select(os => os.Code)),
-                    name: string.Join(", ", selectableFp.Where(os => !string.IsNullOrEmpty(os.Name)).Select(os => os.Name)));
+                    cd: string.Join("-", selectableFp.Where(os => !string.IsNullOrEmpty(os.Code)).Select(os => os.Code)),
+                    nm: string.Join(", ", selectableFp.Where(os => !string.IsNullOrEmpty(os.Name)).Select(os => os.Name)));
                 // OptSels keeps the whole non-global combination, even when the code is built from
                 // the fingerprint alone.
                 item.OptSels = new ObservableCollection<OptSel>(combo.Where(os => !os.IncludeAllOptSets));
