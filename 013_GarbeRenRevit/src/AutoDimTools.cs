@@ -185,7 +185,7 @@ namespace GarbeRen.Revit
                 // On failure, w and h keep whatever values the caller passed in.
                 ProjectData.SetProjectError(ex);
                 Exception ex2 = ex;
-                Logger.LogWarning(ex2, null);
+                Logger.LogWarning(ex2);
                 ProjectData.ClearProjectError();
             }
         }
@@ -291,7 +291,7 @@ namespace GarbeRen.Revit
                     {
                         ProjectData.SetProjectError(ex4);
                         Exception ex5 = ex4;
-                        Logger.LogWarning(ex5, null);
+                        Logger.LogWarning(ex5);
                         ProjectData.ClearProjectError();
                     }
                 }
@@ -300,7 +300,7 @@ namespace GarbeRen.Revit
             {
                 ProjectData.SetProjectError(ex2);
                 Exception ex3 = ex2;
-                Logger.LogWarning(ex3, null);
+                Logger.LogWarning(ex3);
                 ProjectData.ClearProjectError();
             }
         }
@@ -462,7 +462,7 @@ namespace GarbeRen.Revit
             {
                 ProjectData.SetProjectError(ex);
                 Exception ex2 = ex;
-                Logger.LogWarning(ex2, null);
+                Logger.LogWarning(ex2);
                 ProjectData.ClearProjectError();
             }
         }
@@ -602,7 +602,7 @@ namespace GarbeRen.Revit
                 {
                     ProjectData.SetProjectError(ex);
                     Exception ex2 = ex;
-                    Logger.LogInfo(string.Format("Error when trying to retrieve view {0}. Error: {1}", viewPlan.Id, ex2.Message), null);
+                    Logger.LogInfo(string.Format("Error when trying to retrieve view {0}. Error: {1}", viewPlan.Id, ex2.Message));
                     ProjectData.ClearProjectError();
                     continue;
                 }

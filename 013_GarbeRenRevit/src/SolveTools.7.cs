@@ -182,7 +182,7 @@ public sealed partial class SolveTools
         }
 
         var failures = new List<FailureMessage>();
-        Common.Tools.CopyJobFolder(sourcePath, tempPath, excludedFolders, ref failures, excludedFiles, lspecfile, true, null, false);
+        Common.Tools.CopyJobFolder(sourcePath, tempPath, excludedFolders, ref failures, excludedFiles, lspecfile, true, null);
 
         // From here on lspecfile points at the copy in the temp folder, so later reads and saves
         // never touch the source garberen.xml.
