@@ -29,8 +29,8 @@ namespace GarbeRen.Revit
             
             var builder = new SchemaBuilder(new Guid(dto.Guid));
 
-            builder.SetReadAccessLevel(dto.ReadAccessLevel);
-            builder.SetWriteAccessLevel(dto.WriteAccessLevel);
+            builder.SetReadAccessLevel((AccessLevel)dto.ReadAccessLevel);
+            builder.SetWriteAccessLevel((AccessLevel)dto.WriteAccessLevel);
             builder.SetSchemaName(dto.Name);
             dto.Fields.ForEach(fieldDto => {
                 FieldBuilder fieldBuilder;
@@ -92,8 +92,8 @@ namespace GarbeRen.Revit
             var schemaDto = new SchemaDto(domain.GUID.ToString())
             {
                 Name = domain.SchemaName,
-                ReadAccessLevel = domain.ReadAccessLevel,
-                WriteAccessLevel = domain.WriteAccessLevel
+                ReadAccessLevel = (AccessLevelDto)domain.ReadAccessLevel,
+                WriteAccessLevel = (AccessLevelDto)domain.WriteAccessLevel
             };
 
             domain.ListFields().ToList().ForEach(field => {
