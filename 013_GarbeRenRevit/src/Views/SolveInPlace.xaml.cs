@@ -327,7 +327,7 @@ namespace GarbeRen.Revit.Views
               if (string.IsNullOrEmpty(current.Rule))
                 current.IsEnabled = true;
               else
-                current.IsEnabled = OptionRule.SolveRule((IEnumerable<OptSel>) optSelList, current.Rule);
+                current.IsEnabled = OptionRule.SolveRule(optSelList, current.Rule);
             }
             else
               current.IsEnabled = false;
