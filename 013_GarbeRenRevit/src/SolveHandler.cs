@@ -11,6 +11,7 @@ using GarbeRen.Common.ViewModels;
 using GarbeRen.Revit.Models;
 using GarbeRen.Revit.ViewModels;
 using GarbeRen.Revit.Views;
+using FailureMessage = GarbeRen.Common.Models.FailureMessage;
 
 namespace GarbeRen.Revit
 {
@@ -597,7 +598,7 @@ namespace GarbeRen.Revit
                 string externalPath = ModelPathUtils.ConvertModelPathToUserVisiblePath(linkType.GetExternalFileReference().GetAbsolutePath());
                 // Links are matched on file name alone. A link to a same-named file in any folder
                 // is unloaded too.
-                if (allProjectFiles.Where(x => string.Equals(Path.GetFileName(x.FilePath), Path.GetFileName(externalPath), StringComparison.OrdinalIgnoreCase)).Count() > 0)
+                if (allProjectFiles.Where(x => string.Equals(Path.GetFileName(x.SolvedFilePath), Path.GetFileName(externalPath), StringComparison.OrdinalIgnoreCase)).Count() > 0)
                 {
                     linkType.Unload(null);
                 }

@@ -6,7 +6,6 @@ using System.Linq;
 using LSWinForms = System.Windows.Forms;
 using Autodesk.Revit.DB;
 using GarbeRen.Common.Models;
-using LSDB = GarbeRen.Common.Database;
 using System.IO;
 using System.Diagnostics;
 using Autodesk.Revit.DB.ExtensibleStorage;
@@ -21,6 +20,7 @@ using GarbeRen.Revit.AutoDesk_Platform_Services;
 using Microsoft.VisualBasic.CompilerServices;
 using System.IO.Compression;
 using Duende.IdentityModel.Client;
+using FailureMessage = GarbeRen.Common.Models.FailureMessage;
 
 namespace GarbeRen.Revit
 {

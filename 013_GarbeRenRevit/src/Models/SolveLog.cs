@@ -1,5 +1,5 @@
 using GarbeRen.Common;
-using GarbeRen.Common.GarbeRenXml;
+using static GarbeRen.Common.GarbeRenXml;
 using GarbeRen.Common.Models;
 using GarbeRen.DataIsolation.DTOs;
 using GarbeRen.DataIsolation.Helpers;
@@ -8,6 +8,7 @@ using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.Globalization;
 using System.Windows;
+using FailureMessage = GarbeRen.Common.Models.FailureMessage;
 
 namespace GarbeRen.Revit.Models
 {
@@ -245,7 +246,7 @@ namespace GarbeRen.Revit.Models
             try
             {
                 //initialize solve history xml
-                GarbeRenXmlStateService.InitializeSolveHistoryXmlDataAccess(_path);
+                garbeRenXmlStateService.InitializeSolveHistoryXmlDataAccess(_path);
 
                 //map solvelog to data object to submit to solve history
                 var logItem = new SolveLogRevitDto(SolveType.ToString())
@@ -290,7 +291,7 @@ namespace GarbeRen.Revit.Models
                 }
 
                 //update solve history
-                GarbeRenXmlStateService.UpdateSolveHistory(_path, logItem);
+                GarbeRenXml.UpdateSolveHistory(_path, logItem);
             }
             catch (Exception e) { Logger.LogWarning(e); }
         }

@@ -245,7 +245,7 @@ namespace GarbeRen.Revit.Views
 
             // The sender and the whole group collection go to EvalSelections, so the selection
             // rules are re-evaluated across all groups on each change.
-            EvalSelections.EvalOptions(sender, OptGroups);
+            EvalSelections.EvalOptions(sender, OptGroups, false);
         }
 
         private void tvOptions_MouseDoubleClick(object sender, MouseButtonEventArgs e)
@@ -736,7 +736,7 @@ namespace GarbeRen.Revit.Views
         {
             Logger.LogDebug($"{GetType().Name}.{System.Reflection.MethodBase.GetCurrentMethod().Name}");
 
-            BatchAddEditOptSet frmBatchOptSet = new BatchAddEditOptSet(lspecFile, ostList, BatchOptionType.copyAddRemove, true, false);
+            BatchAddEditOptSet frmBatchOptSet = new BatchAddEditOptSet(lspecFile, ostList, BatchOptionType.BatchCopyAddRemoveOption, true, false);
 
             if (frmBatchOptSet.ShowDialog() == true)
             {
@@ -751,7 +751,7 @@ namespace GarbeRen.Revit.Views
         {
             Logger.LogDebug($"{GetType().Name}.{System.Reflection.MethodBase.GetCurrentMethod().Name}");
 
-            BatchAddEditOptSet frmBatchOptSet = new BatchAddEditOptSet(lspecFile, ostList, BatchOptionType.editAddRemove, true, false);
+            BatchAddEditOptSet frmBatchOptSet = new BatchAddEditOptSet(lspecFile, ostList, BatchOptionType.BatchEditAddRemoveOption, true, false);
 
             if (frmBatchOptSet.ShowDialog() == true)
             {
