@@ -138,35 +138,6 @@ Partial Public Module GarbeRenXml
     End Function
 #End Region
 
-#Region "Option links"
-    ''' <summary>The link to linkPath, with the option groups that file holds.</summary>
-    Public Function GetOptionLink(path As String, linkPath As String) As OptionLink
-        UseFile(path)
-        Return New OptionLinkMapper().MapToDomain(optionLinkDao.GetOptionLink(linkPath))
-    End Function
-
-    ''' <summary>Writes a new, empty option file at linkPath and returns the link to it.</summary>
-    Public Function CreateNewOptionLinkFile(linkPath As String) As OptionLink
-        Return New OptionLinkMapper().MapToDomain(New DataIsolation.DAOs.OptionLinkDao(linkPath, XmlService()).CreateNewOptionLinkFile(linkPath))
-    End Function
-
-    Public Function AddOptionLink(path As String, ol As OptionLink) As Boolean
-        UseFile(path)
-        Return optionLinkDao.AddOptionLink(New OptionLinkMapper().MapToDto(ol))
-    End Function
-
-    Public Function EditOptionLink(path As String, ol As OptionLink, tol As OptionLink) As Boolean
-        UseFile(path)
-        Dim mapper As New OptionLinkMapper()
-        Return optionLinkDao.EditOptionLink(mapper.MapToDto(ol), mapper.MapToDto(tol))
-    End Function
-
-    Public Function DelOptionLink(path As String, ol As OptionLink) As Boolean
-        UseFile(path)
-        Return optionLinkDao.DeleteOptionLink(New OptionLinkMapper().MapToDto(ol))
-    End Function
-#End Region
-
 #Region "Project details, exclusions, detail settings, QC option sets"
     Public Sub SaveProjectDetails(path As String, fileName As String, cats As IEnumerable(Of ProjectDetailsCategory))
         UseFile(path)
@@ -210,18 +181,6 @@ Partial Public Module GarbeRenXml
         End If
         solveHistoryDao.UpdateSolveHistory(slg)
     End Sub
-#End Region
-
-#Region "Option sets of a loaded file"
-    ''' <summary>The option sets of an already loaded garberen.xml, sorted by code.</summary>
-    Public Function GetOptSets(xdoc As XDocument) As ObservableCollection(Of OptSet)
-        Dim svc = XmlService()
-        Dim links As New DataIsolation.DAOs.OptionLinkDao("", svc)
-        Dim groups As New DataIsolation.DAOs.OptGroupDao("", links, svc)
-        Dim sels As New DataIsolation.DAOs.OptSelDao("", links, groups, svc)
-        Dim mapper As New OptSetMapper()
-        Return New ObservableCollection(Of OptSet)(New DataIsolation.DAOs.OptSetDao("", sels, svc).GetOptSets(xdoc).Select(Function(d) mapper.MapToDomain(d)))
-    End Function
 #End Region
 
 End Module
