@@ -280,6 +280,14 @@ Partial Public Module GarbeRenXml
     Public Sub SaveUserMirrorSel(userPath As String, mirror As Boolean)
         UserData(userPath).SaveUserMirrorSel(mirror)
     End Sub
+
+    Public Function GetUserShowProgressionSel(userPath As String) As Boolean
+        Return UserData(userPath).GetUserShowProgressionSel()
+    End Function
+
+    Public Sub SaveUserShowProgressionSel(userPath As String, showProgression As Boolean)
+        UserData(userPath).SaveUserShowProgressionSel(showProgression)
+    End Sub
 #End Region
 
 #Region "Project and lot settings"

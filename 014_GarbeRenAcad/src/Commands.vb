@@ -489,10 +489,10 @@ Public Class Commands
             GarbeRen.Logging.LogService._logger.LogEvent("Label - On All")
 
             ' Deleting before adding means repeated runs leave a single set of labels.
-            DwgTools.DeleteAllOptionLabels(toggle:=True)
+            DwgTools.DeleteAllOptionLabels(DelTitles:=True)
             ' UsePickSet keeps objects selected before the command as the pickfirst set, so they
             ' can be passed on here.
-            DwgTools.AddAllOptionLabels(selectedObjectIds:=UserInput.GetSelectedObjectIds())
+            DwgTools.AddAllOptionLabels(ObjIds:=UserInput.GetSelectedObjectIds())
 
             DocumentManager.MdiActiveDocument.Editor.Regen()
         Catch ex As System.Exception
@@ -507,7 +507,7 @@ Public Class Commands
             GarbeRen.Logging.LogService._logger.LogEvent("Label - Off All")
 
             ' No Regen follows here, unlike the commands that add labels.
-            DwgTools.DeleteAllOptionLabels(toggle:=False)
+            DwgTools.DeleteAllOptionLabels(DelTitles:=False)
         Catch ex As System.Exception
             MyPlugin.thisApp.LogCriticalException("Unhandled exception in tortetorDeleteAllOptionLabels", ex)
         End Try
@@ -520,7 +520,7 @@ Public Class Commands
             GarbeRen.Logging.LogService._logger.LogEvent("Label - On Object")
 
             DwgTools.DeleteOptionLabels(GarbeRenDefaults.ObjectOptionLabelDictName)
-            DwgTools.AddAllObjectOptLabels(selectedObjectIds:=UserInput.GetSelectedObjectIds())
+            DwgTools.AddAllObjectOptLabels(ObjIds:=UserInput.GetSelectedObjectIds())
 
             DocumentManager.MdiActiveDocument.Editor.Regen()
         Catch ex As System.Exception
@@ -625,7 +625,7 @@ Public Class Commands
             ' runs leave one set.
             DwgTools.DeleteOptionLabels(GarbeRenDefaults.PolyOptionLabelDictName)
             DwgTools.DeleteOptionLabels(GarbeRenDefaults.PolyOptionTitleDictName)
-            DwgTools.AddAllPolyOptLabels(selectedObjectIds:=UserInput.GetSelectedObjectIds())
+            DwgTools.AddAllPolyOptLabels(ObjIds:=UserInput.GetSelectedObjectIds())
 
             DocumentManager.MdiActiveDocument.Editor.Regen()
         Catch ex As System.Exception
@@ -1097,7 +1097,7 @@ Public Class Commands
             Dim mtextFilter As SelectionFilter = New SelectionFilter(mtexts)
 
             While True
-                Dim ents As List(Of Autodesk.AutoCAD.DatabaseServices.Entity) = UserInput.SelectEntities(filter:=mtextFilter)
+                Dim ents As List(Of Autodesk.AutoCAD.DatabaseServices.Entity) = UserInput.SelectEntities(SelFilter:=mtextFilter)
 
                 If ents IsNot Nothing AndAlso ents.Count >= 1 Then
                     If ents.Count > 1 Then
@@ -1236,7 +1236,7 @@ Public Class Commands
             Dim fi = New System.IO.FileInfo(Project.ProjectBaseServices.Service.ProjectManager.CurrentProjectFileName.Path)
 
             '' Hide option labels
-            DwgTools.DeleteAllOptionLabels(toggle:=True)
+            DwgTools.DeleteAllOptionLabels(DelTitles:=True)
 
             Dim sourceObjectOpt As Common.Models.ObjectOpt = Nothing
             Dim sourcePropertyOpt As Common.Models.PropertyOpt = Nothing
@@ -1282,7 +1282,7 @@ Public Class Commands
             End If
 
             Dim fi = New System.IO.FileInfo(Project.ProjectBaseServices.Service.ProjectManager.CurrentProjectFileName.Path)
-            Dim ents As List(Of Autodesk.AutoCAD.DatabaseServices.Entity) = UserInput.SelectEntities(showNothingSelectedMsg:=True)
+            Dim ents As List(Of Autodesk.AutoCAD.DatabaseServices.Entity) = UserInput.SelectEntities()
             If ents Is Nothing OrElse ents.Count < 1 Then Exit Sub
 
             '' For each entity, remove all options
@@ -1296,7 +1296,7 @@ Public Class Commands
             Next
 
             '' Remove all option labels
-            DwgTools.DeleteAllOptionLabels(toggle:=True)
+            DwgTools.DeleteAllOptionLabels(DelTitles:=True)
 
             System.Windows.MessageBox.Show("Option data removed from selected objects.", "GarbeRen", MessageBoxButton.OK, MessageBoxImage.Information)
 
@@ -1333,7 +1333,7 @@ Public Class Commands
             GarbeRen.Logging.LogService._logger.LogEvent("Label - On Location")
 
             DwgTools.DeleteOptionLabels(GarbeRenDefaults.LocationOptionLabelDictName)
-            DwgTools.AddAllLocationOptLabels(selectedObjectIds:=UserInput.GetSelectedObjectIds())
+            DwgTools.AddAllLocationOptLabels(ObjIds:=UserInput.GetSelectedObjectIds())
 
             DocumentManager.MdiActiveDocument.Editor.Regen()
         Catch ex As System.Exception
@@ -1360,7 +1360,7 @@ Public Class Commands
             GarbeRen.Logging.LogService._logger.LogEvent("Label - On Property")
 
             DwgTools.DeleteOptionLabels(GarbeRenDefaults.PropertyOptionLabelDictName)
-            DwgTools.AddAllPropertyOptLabels(selectedObjectIds:=UserInput.GetSelectedObjectIds())
+            DwgTools.AddAllPropertyOptLabels(ObjIds:=UserInput.GetSelectedObjectIds())
 
             DocumentManager.MdiActiveDocument.Editor.Regen()
         Catch ex As System.Exception
@@ -1387,7 +1387,7 @@ Public Class Commands
             GarbeRen.Logging.LogService._logger.LogEvent("Label - On Text")
 
             DwgTools.DeleteOptionLabels(GarbeRenDefaults.TextOptionLabelDictName)
-            DwgTools.AddAllTextOptLabels(selectedObjectIds:=UserInput.GetSelectedObjectIds())
+            DwgTools.AddAllTextOptLabels(ObjIds:=UserInput.GetSelectedObjectIds())
 
             DocumentManager.MdiActiveDocument.Editor.Regen()
         Catch ex As System.Exception
@@ -1413,9 +1413,9 @@ Public Class Commands
 
             GarbeRen.Logging.LogService._logger.LogEvent("Label - On Errors")
 
-            DwgTools.DeleteAllOptionLabels(toggle:=True)
+            DwgTools.DeleteAllOptionLabels(DelTitles:=True)
             ' Same as tortetorAddAllOptionLabels, with addErrors set.
-            DwgTools.AddAllOptionLabels(selectedObjectIds:=UserInput.GetSelectedObjectIds(), addErrors:=True)
+            DwgTools.AddAllOptionLabels(ObjIds:=UserInput.GetSelectedObjectIds(), ErrorsOnly:=True)
 
             DocumentManager.MdiActiveDocument.Editor.Regen()
         Catch ex As System.Exception
@@ -1530,11 +1530,11 @@ Public Class Commands
             End If
 
             ' Defaults come from the AutoCAD settings under ServerSectionName, and priority starts
-            ' at Medium.
+            ' at Normal.
             dlg.JobLocation = GarbeRenDefaults.GetAcadSetting(GarbeRenDefaults.ServerSectionName, GarbeRenDefaults.DefaultJobLocationSettingName)
             dlg.DispatchQueue = GarbeRenDefaults.GetAcadSetting(GarbeRenDefaults.ServerSectionName, GarbeRenDefaults.DispatchQueueFolderSettingName)
             dlg.NotifyEmailAddress = GarbeRenDefaults.GetAcadSetting(GarbeRenDefaults.ServerSectionName, GarbeRenDefaults.DefaultNotifyEmailAddressSettingName)
-            dlg.JobPriority = GarbeRen.Common.JobPriority.Medium
+            dlg.JobPriority = GarbeRen.Common.JobPriority.Normal
 
             '' Process dialog logic 
             If Core.Application.ShowModalWindow(dlg) Then
@@ -2028,7 +2028,7 @@ Public Class Commands
 
             GarbeRen.Logging.LogService._logger.LogEvent("Solve - Poly Preview")
 
-            ProcessPolyPreviewDrawing(GarbeRen.Acad.Common.Enums.PreviewMode.PreviewOption)
+            ProcessPolyPreviewDrawing(GarbeRen.Acad.Common.Enums.PreviewMode.PreviewAll)
 
         Catch ex As System.Exception
             MyPlugin.thisApp.LogCriticalException("Unhandled exception in tortetorPolyPreviewDrawing", ex)
@@ -2073,7 +2073,7 @@ Public Class Commands
 
                         Dim listPolylineSelected As List(Of Polyline) = New List(Of Polyline)
                         Select Case mode
-                            Case GarbeRen.Acad.Common.Enums.PreviewMode.PreviewOption
+                            Case GarbeRen.Acad.Common.Enums.PreviewMode.PreviewAll
                                 ' In option mode no polylines are picked. listPolylineSelected
                                 ' stays empty and the options chosen in the dialog drive the
                                 ' preview.
@@ -2086,13 +2086,13 @@ Public Class Commands
                                 If Not System.IO.File.Exists(dlg.lspecFile) Then
                                     ' A missing garberen.xml is created here only after an
                                     ' existence check, using CreateNewFile.
-                                    GarbeRen.Common.GarbeRenXml.CreateNewFile(dlg.lspecFile)
+                                    GarbeRen.Common.GarbeRenXml.CreateNewFileIfDontExist(dlg.lspecFile)
                                 End If
 
-                                Dim listXrefs As List(Of GarbeRen.Common.Models.FileModel) = ProjectTools.GetXrefs(dlg.lspecFile, HostApplicationServices.WorkingDatabase, prj).ToList(Of GarbeRen.Common.Models.FileModel)()
+                                Dim listXrefs As List(Of GarbeRen.Common.Models.FileModel) = ProjectTools.GetXrefs(dlg.lspecFile, HostApplicationServices.WorkingDatabase, prj).ToList()
                                 ' Every listed file is selected by default for a preview.
-                                dlg.Xrefs = ProjectTools.GetProjectFiles(dlg.lspecFile, fi.FullName, True, True, ProjectTools.GetXrefs(dlg.lspecFile, HostApplicationServices.WorkingDatabase, prj).ToList(Of GarbeRen.Common.Models.FileModel)())
-                                dlg.Xrefs.SelAllFiles()
+                                dlg.Xrefs = ProjectTools.GetProjectFiles(dlg.lspecFile, fi.FullName, True, True, ProjectTools.GetXrefs(dlg.lspecFile, HostApplicationServices.WorkingDatabase, prj).ToList())
+                                dlg.Xrefs.SelAllFiles(True)
 
                                 If Core.Application.ShowModalWindow(dlg) Then
                                     '' Collect selected option packages
@@ -2176,7 +2176,7 @@ Public Class Commands
         Using docLock As Autodesk.AutoCAD.ApplicationServices.DocumentLock = DocumentManager.MdiActiveDocument.LockDocument
             ' Each step that changes the drawing takes its own document lock, for the same
             ' Session-context reason as the save above.
-            DwgTools.DeleteAllOptionLabels(toggle:=True)
+            DwgTools.DeleteAllOptionLabels(DelTitles:=True)
         End Using
 
         Dim rtnObj As Boolean

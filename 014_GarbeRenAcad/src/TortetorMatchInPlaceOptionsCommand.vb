@@ -89,9 +89,9 @@ Public Class TortetorMatchInPlaceOptionsCommand
         LogService._logger.LogDebug($"{NameOf(TortetorMatchInPlaceOptionsCommand)}.{NameOf(DeleteUnmatchedOptionLabels)}", Nothing)
 
         ' Labels are removed for each option kind the user chose not to match.
-        If Not v.MatchObjectOpt Then DwgTools.DeleteOptionLabels(CStr(GarbeRenDefaults.ObjectOptionLabelDictName), Nothing, Nothing)
-        If Not v.MatchPropertyOpt Then DwgTools.DeleteOptionLabels(CStr(GarbeRenDefaults.PropertyOptionLabelDictName), Nothing, Nothing)
-        If Not v.MatchTextOpt Then DwgTools.DeleteOptionLabels(CStr(GarbeRenDefaults.TextOptionLabelDictName), Nothing, Nothing)
+        If Not v.MatchObjectOpt Then DwgTools.DeleteOptionLabels(CStr(GarbeRen.Acad.Common.GarbeRenDefaults.ObjectOptionLabelDictName), Nothing, Nothing)
+        If Not v.MatchPropertyOpt Then DwgTools.DeleteOptionLabels(CStr(GarbeRen.Acad.Common.GarbeRenDefaults.PropertyOptionLabelDictName), Nothing, Nothing)
+        If Not v.MatchTextOpt Then DwgTools.DeleteOptionLabels(CStr(GarbeRen.Acad.Common.GarbeRenDefaults.TextOptionLabelDictName), Nothing, Nothing)
     End Sub
 
     Public Sub MatchOptionsToDestinationEntities(v As Views.MatchInPlaceOptions, entSrc As Entity, mObjectOpt As ObjectOpt, mPropertyOpt As PropertyOpt, mTextOpt As TextOpt)

@@ -53,8 +53,8 @@ Public Class TortetorSettingsCommand
         Dim v As New Settings
         v.lspecFile = lspecfile
         v.OriginalProjectSettings = ps
-        v.CenterLabelMaxObjectExtents = New UnitViewModel(DisplayUnit.FeetDecimal)
-        v.GroupLabelsMaxObjectDistance = New UnitViewModel(DisplayUnit.FeetDecimal)
+        v.CenterLabelMaxObjectExtents = New UnitViewModel(DisplayUnit.IMPERIAL)
+        v.GroupLabelsMaxObjectDistance = New UnitViewModel(DisplayUnit.IMPERIAL)
         v.IsRotatedPlan = ps.IsRotatedPlan
         Dim tmpProjSets As New ProjectSettings(ps.IsRotatedPlan, ps.CenterLabelMaxObjectExtents, ps.GroupLabelsMaxObjectDistance, True, "", True)
         ' Distances are stored in feet and converted here into the display unit for the project's
@@ -62,7 +62,7 @@ Public Class TortetorSettingsCommand
         v.CenterLabelMaxObjectExtents.UserInputValue = ConverterUnitUtils.FromFeetToDisplayValue(ps.CenterLabelMaxObjectExtents, ConverterUnitUtils.GetProjectUnit(), v.CenterLabelMaxObjectExtents.UnitType)
         v.GroupLabelsMaxObjectDistance.UserInputValue = ConverterUnitUtils.FromFeetToDisplayValue(ps.GroupLabelsMaxObjectDistance, ConverterUnitUtils.GetProjectUnit(), v.CenterLabelMaxObjectExtents.UnitType)
         ' The hint is set only for decimal-feet projects. Other units leave it unset.
-        If ConverterUnitUtils.GetProjectUnit() = DisplayUnit.FeetDecimal Then
+        If ConverterUnitUtils.GetProjectUnit() = DisplayUnit.IMPERIAL Then
             v.CenterLabelMaxObjectExtents.Hint = "Enter values in decimal feet without the feet symbol."
             v.GroupLabelsMaxObjectDistance.Hint = v.CenterLabelMaxObjectExtents.Hint
         End If

@@ -34,7 +34,7 @@ Public Class TortetorSolveDrawingCommand
         ' VB parses "a = b = False" as "(a = b) = False", so this means "a <> b". Only the first
         ' folder of the relative category counts, so any drawing under the solved or option-sets
         ' folders is rejected.
-        If pf.RelativeCategory.Split("\")(0) = GarbeRenDefaults.SolvedCategory = False AndAlso pf.RelativeCategory.Split("\")(0) = GarbeRenDefaults.OptionSetsCategory = False Then
+        If pf.RelativeCategory.Split("\")(0) = GarbeRen.Common.GarbeRenDefaults.SolvedCategory = False AndAlso pf.RelativeCategory.Split("\")(0) = GarbeRen.Common.GarbeRenDefaults.OptionSetsCategory = False Then
             'save file first if needed
             SaveDrawingIfNeeded(db)
 
@@ -43,7 +43,7 @@ Public Class TortetorSolveDrawingCommand
             If File.Exists(v.lspecFile) Then
                 'do nothing
             Else
-                GarbeRenXml.CreateNewFile(v.lspecFile)
+                GarbeRenXml.CreateNewFileIfDontExist(v.lspecFile)
             End If
 
             Dim Xrefs As List(Of FileModel) = ProjectTools.GetXrefs(v.lspecFile, HostApplicationServices.WorkingDatabase, prj).ToList
@@ -112,7 +112,7 @@ Public Class TortetorSolveDrawingCommand
         For Each x As FileModel In xrefFiles
             ' Example: category path "P\Plans" and name "A1" give "P\Plans\" & SolvedCategory &
             ' "\A1" & SolvedExtension & ".dwg". The comparison below ignores case.
-            Dim solvedfilepath As String = prj.GetFullPath(x.Category) & "\" & GarbeRenDefaults.SolvedCategory & "\" & x.Name & GarbeRenDefaults.SolvedExtension & ".dwg"
+            Dim solvedfilepath As String = prj.GetFullPath(x.Category) & "\" & GarbeRen.Common.GarbeRenDefaults.SolvedCategory & "\" & x.Name & GarbeRen.Common.GarbeRenDefaults.SolvedExtension & ".dwg"
             For Each doc As Document In Application.DocumentManager
                 If doc.Name.ToLower = solvedfilepath.ToLower Then
                     doc.CloseAndSave(doc.Name)

@@ -88,7 +88,7 @@ Public Class TortetorSolveProjectCommand
         ' category counts as output and is skipped.
         Dim split As String() = fileTmp.RelativeCategory.Split("\"c)
         Dim TopCat As String = split(0)
-        If TopCat = GarbeRenDefaults.SolvedCategory OrElse TopCat = GarbeRenDefaults.OptionSetsCategory Then
+        If TopCat = GarbeRen.Common.GarbeRenDefaults.SolvedCategory OrElse TopCat = GarbeRen.Common.GarbeRenDefaults.OptionSetsCategory Then
             Return False
         End If
         Return True
@@ -122,7 +122,7 @@ Public Class TortetorSolveProjectCommand
         For Each Xref In XrefFiles
             ' This path must be built exactly as in PromptCloseOpenSolveFiles; otherwise the
             ' files the user was asked about would not be matched here.
-            SolveFile = prj.GetFullPath(Xref.Category) & "\" & GarbeRenDefaults.SolvedCategory & "\" & Xref.Name & GarbeRenDefaults.SolvedExtension & ".dwg"
+            SolveFile = prj.GetFullPath(Xref.Category) & "\" & GarbeRen.Common.GarbeRenDefaults.SolvedCategory & "\" & Xref.Name & GarbeRen.Common.GarbeRenDefaults.SolvedExtension & ".dwg"
             Try
                 For Each doc As Document In Application.DocumentManager
                     'ToLower() is required, as it failed to close because of different case.

@@ -1,8 +1,10 @@
 Namespace Models
 ''' <summary>
-''' Command names used as flags; PolyPreview is the only member.
+''' Command names used as flags; only PolyPreview makes IsCommandAvailable consult the preview.
 ''' </summary>
 Public Enum CommandInActive
     PolyPreview
+    None
+    GarbeRenSettings
 End Enum
 End Namespace
