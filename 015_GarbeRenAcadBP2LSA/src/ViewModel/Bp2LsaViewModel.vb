@@ -973,14 +973,14 @@ Namespace ViewModel
                     ' Upgrades the object already opened in this transaction, so the color can be
                     ' set through the reference held in PolyOpt.
                     tr.GetObject(po.Polyline.ObjectId, OpenMode.ForWrite)
-                    CType(po.Polyline, Entity).Color = GarbeRenDefaults.NeverBoxColor
+                    CType(po.Polyline, Entity).Color = GarbeRen.Acad.Common.GarbeRenDefaults.NeverBoxColor
 
                     Dim listAllInside As List(Of Entity) = DwgTools.GetAllInsidePline(po.Polyline, Nothing, db)
                     For Each itemEnt As Entity In listAllInside
                         ' Entities inside the box that are not migrated boxes keep their color.
                         If listPolyBox.Any(Function(poly) poly.Polyline = itemEnt) Then
                             tr.GetObject(itemEnt.ObjectId, OpenMode.ForWrite)
-                            itemEnt.Color = GarbeRenDefaults.NeverBoxColor
+                            itemEnt.Color = GarbeRen.Acad.Common.GarbeRenDefaults.NeverBoxColor
                         End If
                     Next
                 End If
@@ -1038,13 +1038,13 @@ Namespace ViewModel
                 countSingleOption += 1
 
                 'create OptionDict
-                If dictWrite.Contains(GarbeRenDefaults.ObjectOptDictName) Then
-                    dictWrite.Remove(dictWrite.GetAt(GarbeRenDefaults.ObjectOptDictName))
+                If dictWrite.Contains(GarbeRen.Acad.Common.GarbeRenDefaults.ObjectOptDictName) Then
+                    dictWrite.Remove(dictWrite.GetAt(GarbeRen.Acad.Common.GarbeRenDefaults.ObjectOptDictName))
                 End If
                 Dim dict As New DBDictionary
                 ' Entries of the new dictionary are held by hard references.
                 dict.TreatElementsAsHard = True
-                dictWrite.SetAt(GarbeRenDefaults.ObjectOptDictName, dict)
+                dictWrite.SetAt(GarbeRen.Acad.Common.GarbeRenDefaults.ObjectOptDictName, dict)
                 tr.AddNewlyCreatedDBObject(dict, True)
                 tr.GetObject(dict.ObjectId, OpenMode.ForWrite)
 
@@ -1069,7 +1069,7 @@ Namespace ViewModel
                 End If
 
                 xrecObjectOptionRead.Data = resbufObjectOptionRead
-                dict.SetAt(GarbeRenDefaults.ObjectOptXrecName, xrecObjectOptionRead)
+                dict.SetAt(GarbeRen.Acad.Common.GarbeRenDefaults.ObjectOptXrecName, xrecObjectOptionRead)
                 tr.AddNewlyCreatedDBObject(xrecObjectOptionRead, True)
 
             End If
@@ -1132,13 +1132,13 @@ Namespace ViewModel
             If (PropOptCondition.Count > 0) Then
                 countStyleOption += 1
 
-                If dictWrite.Contains(GarbeRenDefaults.PropertyOptDictName) Then
-                    dictWrite.Remove(dictWrite.GetAt(GarbeRenDefaults.PropertyOptDictName))
+                If dictWrite.Contains(GarbeRen.Acad.Common.GarbeRenDefaults.PropertyOptDictName) Then
+                    dictWrite.Remove(dictWrite.GetAt(GarbeRen.Acad.Common.GarbeRenDefaults.PropertyOptDictName))
                 End If
 
                 Dim dict As New DBDictionary
                 dict.TreatElementsAsHard = True
-                dictWrite.SetAt(GarbeRenDefaults.PropertyOptDictName, dict)
+                dictWrite.SetAt(GarbeRen.Acad.Common.GarbeRenDefaults.PropertyOptDictName, dict)
                 tr.AddNewlyCreatedDBObject(dict, True)
                 tr.GetObject(dict.ObjectId, OpenMode.ForWrite)
 
@@ -1216,7 +1216,7 @@ Namespace ViewModel
 
                     xrecPropertyOptionRead.Data = resbufPropertyOptionRead
                     ' Condition xrecords are keyed with the name plus 1, 2, 3 in condition order.
-                    dict.SetAt(GarbeRenDefaults.PropertyOptConditionXrecName & i, xrecPropertyOptionRead)
+                    dict.SetAt(GarbeRen.Acad.Common.GarbeRenDefaults.PropertyOptConditionXrecName & i, xrecPropertyOptionRead)
                     tr.AddNewlyCreatedDBObject(xrecPropertyOptionRead, True)
 
                     i = i + 1
@@ -1277,14 +1277,14 @@ Namespace ViewModel
                 Try
                     ' GetBlockId and CreateBlockId run their own transactions nested in the
                     ' caller's. A nested commit is still undone if the outer transaction aborts.
-                    Dim DatumBlockId As ObjectId = GetBlockId(GarbeRenDefaults.DatumBlockName, db)
+                    Dim DatumBlockId As ObjectId = GetBlockId(GarbeRen.Acad.Common.GarbeRenDefaults.DatumBlockName, db)
                     If DatumBlockId.IsNull Then
-                        DatumBlockId = CreateBlockId(GarbeRenDefaults.DatumBlockName, db)
+                        DatumBlockId = CreateBlockId(GarbeRen.Acad.Common.GarbeRenDefaults.DatumBlockName, db)
                     End If
 
-                    Dim OptionDatumLayerId As ObjectId = DwgTools.GetLayerId(db, GarbeRenDefaults.OptionDatumLayerName)
+                    Dim OptionDatumLayerId As ObjectId = DwgTools.GetLayerId(db, GarbeRen.Acad.Common.GarbeRenDefaults.OptionDatumLayerName)
                     If OptionDatumLayerId.IsNull Then
-                        OptionDatumLayerId = DwgTools.CreateLayer(GarbeRenDefaults.OptionDatumLayerName, GarbeRenDefaults.OptionDatumLayerColor.ColorIndex, "", False, db)
+                        OptionDatumLayerId = DwgTools.CreateLayer(GarbeRen.Acad.Common.GarbeRenDefaults.OptionDatumLayerName, GarbeRen.Acad.Common.GarbeRenDefaults.OptionDatumLayerColor.ColorIndex, "", False, db)
                     End If
 
                     Dim originDatum As BlockReference = tr.GetObject(DwgTools.GetObjectIdByHandle(xrecBoxOptionRead.Data.AsArray.ElementAt(1).Value, db), OpenMode.ForRead)
@@ -1338,21 +1338,21 @@ Namespace ViewModel
                 countBoxOption += 1
                 listPolyBox.Add(PolyOption)
 
-                Dim OptionPolyLayerId As ObjectId = DwgTools.GetLayerId(db, GarbeRenDefaults.PolyOptLayerName)
+                Dim OptionPolyLayerId As ObjectId = DwgTools.GetLayerId(db, GarbeRen.Acad.Common.GarbeRenDefaults.PolyOptLayerName)
                 If Not OptionPolyLayerId.IsValid Then
-                    OptionPolyLayerId = DwgTools.CreateLayer(GarbeRenDefaults.PolyOptLayerName, GarbeRenDefaults.PolyOptLayerColor.ColorIndex, "", False, db)
+                    OptionPolyLayerId = DwgTools.CreateLayer(GarbeRen.Acad.Common.GarbeRenDefaults.PolyOptLayerName, GarbeRen.Acad.Common.GarbeRenDefaults.PolyOptLayerColor.ColorIndex, "", False, db)
                 End If
 
                 tr.GetObject(ent.ObjectId, OpenMode.ForWrite)
                 ent.LayerId = OptionPolyLayerId
 
-                If dictWrite.Contains(GarbeRenDefaults.PolyOptDictName) Then
-                    dictWrite.Remove(dictWrite.GetAt(GarbeRenDefaults.PolyOptDictName))
+                If dictWrite.Contains(GarbeRen.Acad.Common.GarbeRenDefaults.PolyOptDictName) Then
+                    dictWrite.Remove(dictWrite.GetAt(GarbeRen.Acad.Common.GarbeRenDefaults.PolyOptDictName))
                 End If
 
                 Dim dict As New DBDictionary
                 dict.TreatElementsAsHard = True
-                dictWrite.SetAt(GarbeRenDefaults.PolyOptDictName, dict)
+                dictWrite.SetAt(GarbeRen.Acad.Common.GarbeRenDefaults.PolyOptDictName, dict)
                 tr.AddNewlyCreatedDBObject(dict, True)
                 tr.GetObject(dict.ObjectId, OpenMode.ForWrite)
 
@@ -1365,7 +1365,7 @@ Namespace ViewModel
                     New TypedValue(290, PolyOption.IsCopy)})
 
                 xrecPolyOptionRead.Data = resbufPolyOptionRead
-                dict.SetAt(GarbeRenDefaults.PolyOptCommonXrecName, xrecPolyOptionRead)
+                dict.SetAt(GarbeRen.Acad.Common.GarbeRenDefaults.PolyOptCommonXrecName, xrecPolyOptionRead)
                 tr.AddNewlyCreatedDBObject(xrecPolyOptionRead, True)
 
                 Dim i As Integer = 1
@@ -1386,7 +1386,7 @@ Namespace ViewModel
                     End If
 
                     xrecPoly.Data = resPoly
-                    dict.SetAt(GarbeRenDefaults.PolyOptConditionXrecName & i, xrecPoly)
+                    dict.SetAt(GarbeRen.Acad.Common.GarbeRenDefaults.PolyOptConditionXrecName & i, xrecPoly)
                     tr.AddNewlyCreatedDBObject(xrecPoly, True)
                     i += 1
 
