@@ -133,7 +133,7 @@ Public Class Commands
                     ' its extension.
                     pcDlg.PublishLocation = aecProjectFile.DirectoryName
                     pcDlg.PublishName = Path.GetFileNameWithoutExtension(aecProjectFile.Name)
-                    pcDlg.NotifyEmailAddress = GarbeRenDefaults.GetAcadSetting(GarbeRenDefaults.ServerSectionName, GarbeRenDefaults.DefaultNotifyEmailAddressSettingName)
+                    pcDlg.NotifyEmailAddress = GarbeRen.Acad.Common.GarbeRenDefaults.GetAcadSetting(GarbeRen.Acad.Common.GarbeRenDefaults.ServerSectionName, GarbeRen.Acad.Common.GarbeRenDefaults.DefaultNotifyEmailAddressSettingName)
                     If Autodesk.AutoCAD.ApplicationServices.Core.Application.ShowModalWindow(pcDlg) Then
 
                         'determine DSD plot type from OutputOptions dialog
@@ -156,7 +156,7 @@ Public Class Commands
                         If pcDlg.PublishOnServer = True Then
 
                             'create dispatch queue if needed
-                            Dim GarbeRenDispatchQueueFilder As String = GarbeRenDefaults.GetAcadSetting(GarbeRenDefaults.ServerSectionName, GarbeRenDefaults.DispatchQueueFolderSettingName)
+                            Dim GarbeRenDispatchQueueFilder As String = GarbeRen.Acad.Common.GarbeRenDefaults.GetAcadSetting(GarbeRen.Acad.Common.GarbeRenDefaults.ServerSectionName, GarbeRen.Acad.Common.GarbeRenDefaults.DispatchQueueFolderSettingName)
                             Dim dispatchFolder As DirectoryInfo = New DirectoryInfo(GarbeRenDispatchQueueFilder)
                             If dispatchFolder.Exists = False Then dispatchFolder.Create()
 
@@ -169,7 +169,7 @@ Public Class Commands
                             dispatchNote.Add(New XAttribute("Source", "GarbeRen"))
                             dispatchNote.Add(New XAttribute("JobId", jobId))
                             dispatchNote.Add(New XAttribute("JobName", pcDlg.PublishName))
-                            dispatchNote.Add(New XAttribute("JobType", GarbeRen.Common.JobType.PlotJobType.ToString()))
+                            dispatchNote.Add(New XAttribute("JobType", GarbeRen.Common.JobType.PublishAcad.ToString()))
                             dispatchNote.Add(New XAttribute("NotifyEmailAddress", pcDlg.NotifyEmailAddress))
 
                             Dim outputNode As XElement = New XElement("Output")
@@ -350,7 +350,7 @@ Public Class Commands
                     If pcDlg.PublishOnServer = True Then
 
                         'create dispatch queue if needed
-                        Dim GarbeRenDispatchQueueFilder As String = GarbeRenDefaults.GetAcadSetting(GarbeRenDefaults.ServerSectionName, GarbeRenDefaults.DispatchQueueFolderSettingName)
+                        Dim GarbeRenDispatchQueueFilder As String = GarbeRen.Acad.Common.GarbeRenDefaults.GetAcadSetting(GarbeRen.Acad.Common.GarbeRenDefaults.ServerSectionName, GarbeRen.Acad.Common.GarbeRenDefaults.DispatchQueueFolderSettingName)
                         Dim dispatchFolder As DirectoryInfo = New DirectoryInfo(GarbeRenDispatchQueueFilder)
                         If dispatchFolder.Exists = False Then dispatchFolder.Create()
 
@@ -361,7 +361,7 @@ Public Class Commands
                         dispatchNote.Add(New XAttribute("Source", "GarbeRen"))
                         dispatchNote.Add(New XAttribute("JobId", jobId))
                         dispatchNote.Add(New XAttribute("JobName", pcDlg.PublishName))
-                        dispatchNote.Add(New XAttribute("JobType", GarbeRen.Common.JobType.PlotJobType.ToString()))
+                        dispatchNote.Add(New XAttribute("JobType", GarbeRen.Common.JobType.PublishAcad.ToString()))
                         dispatchNote.Add(New XAttribute("NotifyEmailAddress", pcDlg.NotifyEmailAddress))
 
                         Dim outputNode As XElement = New XElement("Output")

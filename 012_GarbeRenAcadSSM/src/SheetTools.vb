@@ -232,7 +232,7 @@ Public Module SheetTools
                                                         ' "A1". TrimStart strips any mix of '.' and '\'
                                                         ' characters, so both "..\..\" and ".\" disappear
                                                         ' completely.
-                                                        If optSetPathName.IndexOf(GarbeRenDefaults.OptionSetsCategory & "\") >= 0 Then
+                                                        If optSetPathName.IndexOf(GarbeRen.Common.GarbeRenDefaults.OptionSetsCategory & "\") >= 0 Then
                                                             '  Normalize the optSetPathName for some quirks
                                                             '  Get rid of the ./ or other leading ".\" crap
                                                             optSetPathName = optSetPathName.TrimStart(".", "\")
@@ -247,9 +247,9 @@ Public Module SheetTools
                                                             ' only the first.
                                                             Dim optSetCategory As FileCategory = prj.GetCategory(optSetPathName)
                                                             '  Force paths starting at root like MDS style paths for valid XML lookups
-                                                            optSetPathName = optSetPathName.Substring(optSetPathName.IndexOf(GarbeRenDefaults.OptionSetsCategory & "\", 0))
+                                                            optSetPathName = optSetPathName.Substring(optSetPathName.IndexOf(GarbeRen.Common.GarbeRenDefaults.OptionSetsCategory & "\", 0))
                                                             '  Remove Fully-qualified path here so we can compare match strings correctly
-                                                            optSetPathName = Replace(optSetPathName, GarbeRenDefaults.OptionSetsCategory & "\", "")
+                                                            optSetPathName = Replace(optSetPathName, GarbeRen.Common.GarbeRenDefaults.OptionSetsCategory & "\", "")
                                                             'Pre-look up the OptSet in GarbeRen.xml
                                                             Dim optSetCode As String = optSetPathName.Split("\")(0)
                                                             ' The first path segment after the category folder
@@ -480,15 +480,15 @@ Public Module SheetTools
                                 ' The path is normalised the same way as in RecursiveGetSheets.
                                 ' Taking OptionSetsCategory as OPT, "..\..\OPT\A1\Wall-A1.dwg"
                                 ' reaches the steps below as "A1\Wall-A1.dwg" with the code "A1".
-                                If optSetPathName.IndexOf(GarbeRenDefaults.OptionSetsCategory & "\") >= 0 Then
+                                If optSetPathName.IndexOf(GarbeRen.Common.GarbeRenDefaults.OptionSetsCategory & "\") >= 0 Then
                                     '  Normalize the optSetPathName for some quirks
                                     '  Get rid of the ./ or other leading ".\" crap
                                     optSetPathName = optSetPathName.TrimStart(".", "\")
                                     Dim optSetCategory As FileCategory = prj.GetCategory(optSetPathName)
                                     '  Force paths starting at root like MDS style paths for valid XML lookups
-                                    optSetPathName = optSetPathName.Substring(optSetPathName.IndexOf(GarbeRenDefaults.OptionSetsCategory & "\", 0))
+                                    optSetPathName = optSetPathName.Substring(optSetPathName.IndexOf(GarbeRen.Common.GarbeRenDefaults.OptionSetsCategory & "\", 0))
                                     '  Remove Fully-qualified path here so we can compare match strings correctly
-                                    optSetPathName = Replace(optSetPathName, GarbeRenDefaults.OptionSetsCategory & "\", "")
+                                    optSetPathName = Replace(optSetPathName, GarbeRen.Common.GarbeRenDefaults.OptionSetsCategory & "\", "")
                                     'Pre-look up the OptSet in GarbeRen.xml
                                     Dim optSetCode As String = optSetPathName.Split("\")(0)
                                     Dim optSet As New OptSet With {.Code = optSetCode}
@@ -869,7 +869,7 @@ Public Module SheetTools
         'no find functions with changes have the same problem
 
         'Expected value if Solve Operation is within the OPTIONSET Category
-        If Not brec.PathName.Contains(GarbeRenDefaults.OptionSetsCategory) AndAlso Not brec.PathName.Contains(GarbeRenDefaults.SolvedCategory) Then
+        If Not brec.PathName.Contains(GarbeRen.Common.GarbeRenDefaults.OptionSetsCategory) AndAlso Not brec.PathName.Contains(GarbeRen.Common.GarbeRenDefaults.SolvedCategory) Then
             Exit Sub
         End If
 
@@ -1686,7 +1686,7 @@ Public Module SheetTools
                                         If Not mergedOptSet Is Nothing Then
                                             findOptSet.Add(tempOptSet)
                                             'if used Flip, Flop. as part of OptSel improve it to be used with mirrored View transformations...
-                                            If Left(tempOptSet.Code, Len(GarbeRenDefaults.PrefixMirrorOptionSet)) = GarbeRenDefaults.PrefixMirrorOptionSet Then mergedOptSet.Code = GarbeRenDefaults.PrefixMirrorOptionSet & mergedOptSet.Code
+                                            If Left(tempOptSet.Code, Len(GarbeRen.Common.GarbeRenDefaults.PrefixMirrorOptionSet)) = GarbeRen.Common.GarbeRenDefaults.PrefixMirrorOptionSet Then mergedOptSet.Code = GarbeRen.Common.GarbeRenDefaults.PrefixMirrorOptionSet & mergedOptSet.Code
                                             ' When the original code starts with the mirror
                                             ' prefix, the merged set's code is given the same
                                             ' prefix.
@@ -2046,7 +2046,7 @@ Public Module SheetTools
                         ' to the merged code.
                         listFindOptSets.Add(tempOptSet)
                         'if used Flip, Flop. as part of OptSel improve it to be used with mirrored View transformations...
-                        If Left(tempOptSet.Code, Len(GarbeRenDefaults.PrefixMirrorOptionSet)) = GarbeRenDefaults.PrefixMirrorOptionSet Then mergedOptSet.Code = GarbeRenDefaults.PrefixMirrorOptionSet & mergedOptSet.Code
+                        If Left(tempOptSet.Code, Len(GarbeRen.Common.GarbeRenDefaults.PrefixMirrorOptionSet)) = GarbeRen.Common.GarbeRenDefaults.PrefixMirrorOptionSet Then mergedOptSet.Code = GarbeRen.Common.GarbeRenDefaults.PrefixMirrorOptionSet & mergedOptSet.Code
                         listReplaceOptSets.Add(mergedOptSet)
                     End If
                 End If

@@ -7,14 +7,14 @@ Namespace Converters
     Implements IValueConverter
 
     Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
-      ' Decimal parts get 75, FixedText and UserEntry get 50, and any other part type falls back
+      ' OptSel parts get 75, Neg and Oper get 50, and any other part type falls back
       ' to 25; the values are returned as Integer.
       Dim s = CType(CType(value, RulePartType), RulePartType)
-      If s = RulePartType.Decimal Then
+      If s = RulePartType.OptSel Then
         Return 75
-      ElseIf s = RulePartType.FixedText Then
+      ElseIf s = RulePartType.Neg Then
         Return 50
-      ElseIf s = RulePartType.UserEntry Then
+      ElseIf s = RulePartType.Oper Then
         Return 50
       Else
         Return 25

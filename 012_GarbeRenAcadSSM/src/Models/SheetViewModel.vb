@@ -213,7 +213,7 @@ Namespace Models
       IsLoading = False
     End Sub
 
-    Public Sub New(v As ACSMCOMPONENTSLib.IAcSmSheetViews)
+    Public Sub New(v As ACSMCOMPONENTSLib.IAcSmSheetView)
       IsLoading = True
       View = v
       ' ViewId and ViewTitle are read once here and do not follow later changes to the view's

@@ -211,7 +211,7 @@ Namespace Views
             Me.Sheets = New ObservableCollection(Of SheetModel)(_sheets)
             ' This setting is read once, when the dialog opens. A change made while the dialog is
             ' open is not seen.
-            Me.DispatchQueue = GarbeRenDefaults.GetAcadSetting(GarbeRenDefaults.ServerSectionName, GarbeRenDefaults.DispatchQueueFolderSettingName)
+            Me.DispatchQueue = GarbeRen.Acad.Common.GarbeRenDefaults.GetAcadSetting(GarbeRen.Acad.Common.GarbeRenDefaults.ServerSectionName, GarbeRen.Acad.Common.GarbeRenDefaults.DispatchQueueFolderSettingName)
             Me.DataContext = Me
         End Sub
 

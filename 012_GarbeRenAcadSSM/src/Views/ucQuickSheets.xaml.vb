@@ -128,7 +128,7 @@ Partial Public Class ucQuickSheets
         coll.Add(sh)
         ' Called before DeleteSheets, the same as in the batch delete path.
         DwgTools.EnsureActiveDocument()
-        SheetTools.DeleteSheets(coll, True)
+        SheetTools.DeleteSheets(Of SheetModel)(coll, True)
         ' The project is refreshed before the tree is rebuilt here. The clone and paste paths
         ' rebuild the tree first and refresh the project after.
         ProjectTools.RefreshActiveProject()
@@ -324,7 +324,7 @@ Partial Public Class ucQuickSheets
         ' For example, three checked sheets give "Delete (3) sheets?".
         If MessageBox.Show("Delete (" + CStr(coll.Count) + ") sheets?", "Delete Sheets?", MessageBoxButton.YesNo, MessageBoxImage.Question) <> MessageBoxResult.Yes Then Return
         DwgTools.EnsureActiveDocument()
-        SheetTools.DeleteSheets(coll, True)
+        SheetTools.DeleteSheets(Of SheetModel)(coll, True)
         ProjectTools.RefreshActiveProject()
         RefreshAll(False)
     End Sub
@@ -395,7 +395,7 @@ Partial Public Class ucQuickSheets
             Dim repl As New List(Of OptSet)
             repl.Add(bpOptSet.SelReplaceOptSet)
             ''do the replace
-            SheetTools.FindeReplaceSheetOptSet(find, repl, Sheets.GetSelectedSheets, True, "", "")
+            SheetTools.FindeReplaceSheetOptSet(Of SheetModel)(find, repl, Sheets.GetSelectedSheets, True, "", "")
 
             RefreshAll(False)
         End If
@@ -467,7 +467,7 @@ Partial Public Class ucQuickSheets
             Next
             ' The selection is read again here, after the dialog closed, not reused from before it
             ' opened.
-            SheetTools.FindeReplaceSheetOptSet(find, repl, Sheets.GetSelectedSheets, True, "", "")
+            SheetTools.FindeReplaceSheetOptSet(Of SheetModel)(find, repl, Sheets.GetSelectedSheets, True, "", "")
             RefreshAll(False)
         End If
     End Sub
@@ -497,7 +497,7 @@ Partial Public Class ucQuickSheets
             ' The single sheet is wrapped in a list to reuse the batch text replace.
             Dim sheetList As New List(Of SheetModel)({sh})
             ' The tree is not rebuilt after a text replace.
-            SheetTools.FindReplaceSheetText(bp.tbFind.Text, bp.tbReplace.Text, sheetList, True)
+            SheetTools.FindReplaceSheetText(Of SheetModel)(bp.tbFind.Text, bp.tbReplace.Text, sheetList, True)
         End If
     End Sub
 
@@ -524,7 +524,7 @@ Partial Public Class ucQuickSheets
         Dim ret = acApp.ShowModalWindow(bp)
         If ret Then
             ' The selection is read after the dialog closes.
-            SheetTools.FindReplaceSheetText(bp.tbFind.Text, bp.tbReplace.Text, Sheets.GetSelectedSheets, True)
+            SheetTools.FindReplaceSheetText(Of SheetModel)(bp.tbFind.Text, bp.tbReplace.Text, Sheets.GetSelectedSheets, True)
 
         End If
     End Sub
