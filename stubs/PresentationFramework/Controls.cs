@@ -23,6 +23,7 @@ namespace System.Windows
         public string Title { get; set; }
 
         public bool? ShowDialog() => throw new InvalidOperationException("WPF windows cannot be shown here.");
+        public void Show() => throw new InvalidOperationException("WPF windows cannot be shown here.");
     }
 }
 
@@ -84,5 +85,7 @@ namespace System.Windows
 
         public static MessageBoxResult Show(string messageBoxText, string caption, MessageBoxButton button, MessageBoxImage icon) =>
             Show(messageBoxText);
+
+        public static MessageBoxResult Show(string messageBoxText, string caption, MessageBoxButton button) => Show(messageBoxText);
     }
 }
