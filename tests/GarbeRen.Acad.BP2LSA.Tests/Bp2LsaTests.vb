@@ -12,15 +12,9 @@ Imports Xunit
 Public Class Bp2LsaTests
 
     Shared Sub New()
-        Dim settings As New Dictionary(Of String, String) From {
-            {"Logging:Debug:Enabled", "false"},
-            {"Logging:FileLogging:LogFilePath", Path.Combine(Path.GetTempPath(), "garberen-bp2lsa-tests", "log.txt")},
-            {"Logging:LocalFileLevel:Information", "false"}, {"Logging:LocalFileLevel:Warning", "true"},
-            {"Logging:LocalFileLevel:Err", "true"}, {"Logging:LocalFileLevel:Critical", "true"},
-            {"Logging:LocalFileLevel:Debug", "false"}, {"Logging:LocalFileLevel:Trace", "false"},
-            {"Logging:ApplicationInsightsLevel:Information", "false"}
-        }
-        LogService.Initialize(New ConfigurationBuilder().AddInMemoryCollection(settings).Build(), "Tests", "GarbeRen for AutoCAD", "1.0", "AutoCAD Architecture", "24.3")
+        Dim config = New ConfigurationBuilder().SetBasePath(AppDomain.CurrentDomain.BaseDirectory).AddJsonFile("appsettings.json").Build()
+        config("Logging:FileLogging:LogFilePath") = Path.Combine(Path.GetTempPath(), "garberen-bp2lsa-tests", "log.txt")
+        LogService.Initialize(config, "Tests", "GarbeRen for AutoCAD", "1.0", "AutoCAD Architecture", "24.3")
     End Sub
 
     ''' <summary>
