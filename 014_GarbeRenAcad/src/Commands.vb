@@ -2085,7 +2085,7 @@ Public Class Commands
                                 dlg.lspecFile = lspecFile
                                 If Not System.IO.File.Exists(dlg.lspecFile) Then
                                     ' A missing garberen.xml is created here only after an
-                                    ' existence check, using CreateNewFile.
+                                    ' existence check, using CreateNewFileIfDontExist.
                                     GarbeRen.Common.GarbeRenXml.CreateNewFileIfDontExist(dlg.lspecFile)
                                 End If
 
