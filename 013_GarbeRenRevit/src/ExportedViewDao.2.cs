@@ -50,7 +50,7 @@ public class ExportedViewDao : IExportedViewDao {
         foreach (var parm in v.Parameters) {
             // ElementId parameters are never written, so the reader never gets them back and the
             // comparison cannot include them.
-            if (parm.StorageType == Autodesk.Revit.DB.StorageType.ElementId) {
+            if (parm.StorageType == (int)Autodesk.Revit.DB.StorageType.ElementId) {
                 continue;
             }
 

@@ -14,7 +14,7 @@ using GarbeRen.Revit.Models;
 using PCON.Revit.API.ScanningEngine;
 using PCON.Revit.DeltaComparison;
 using PCON.Revit.External_Event_Handlers;
-using PCON.Pipeline.SharedLib;
+using ZENRERO.Pipeline.SharedLib;
 
 using static GarbeRen.DataIsolation.Fields.FieldFactory;
 

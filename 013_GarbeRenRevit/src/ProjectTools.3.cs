@@ -5,7 +5,7 @@ using GarbeRen.DataIsolation.DTOs;
 using GarbeRen.DataIsolation.Interfaces;
 using GarbeRen.Revit.Models;
 using Microsoft.VisualBasic;
-using ZENRERO.Revit.API;
+using PCON.Revit.API;
 using System;
 using System.Collections;
 using System.Collections.Generic;

@@ -845,11 +845,10 @@ namespace GarbeRen.Revit
         {
             Logger.LogDebug($"{nameof(SchemaProvider)}.{nameof(PipelineAssetSchema)}");
 
-            // Unlike every other member, this call names MySchemas through ZENRERO.Revit. The
-            // unqualified MySchemas used elsewhere is resolved from namespace GarbeRen.Revit and
-            // this file's usings. Dropping the qualifier would let ordinary name lookup choose the
-            // class instead.
-            var schema = ZENRERO.Revit.MySchemas.PipelineAssetSchema();
+            // Unlike every other member, this layout is the Pipeline Connect add-in's (PCON.Revit),
+            // not this add-in's MySchemas: that add-in writes it when a project is linked to a
+            // Pipeline asset. The qualifier keeps name lookup from choosing GarbeRen.Revit.MySchemas.
+            var schema = PCON.Revit.MySchemas.PipelineAssetSchema();
             return schemaMapper.MapToDto(schema);
         }
         

@@ -19,7 +19,6 @@ using GarbeRen.Revit.Views;
 using GarbeRen.Logging;
 using GarbeRen.Revit.Helpers;
 using PCON.Revit;
-using PCON.SharedLib;
 using Newtonsoft.Json;
 namespace GarbeRen.Revit
 {

@@ -32,7 +32,6 @@ using System.Windows;
 using System.Windows.Media.Media3D;
 using Newtonsoft.Json.Serialization;
 using Microsoft.VisualBasic.ApplicationServices;
-using DynamoRevitDS;
 using System.CodeDom;
 
 namespace GarbeRen.Revit

@@ -1,6 +1,5 @@
 using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
-using DynamoRevitDS;
 using GarbeRen.Common;
 using GarbeRen.Common.Models;
 using GarbeRen.DataIsolation.DTOs;

@@ -1,5 +1,5 @@
 using Autodesk.Revit.DB;
-using PCON.Pipeline.SharedLib;
+using ZENRERO.Pipeline.SharedLib;
 using GarbeRen.Common.Models;
 using PCON.Revit;
 using GarbeRen.Revit.Helpers;
@@ -8,7 +8,6 @@ using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.Linq;
-using PCON.Revit.PipelineAPI;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Input;

@@ -17,8 +17,6 @@ using System.Windows.Controls;
 using System.Windows.Input;
 using WpfAnimatedGif;
 using MessageBox = System.Windows.MessageBox;
-using PCon.Pipeline.Dtos.Options;
-using PCon.Pipeline.Dtos.LotOps;
 using System.Security.Cryptography;
 using Autodesk.Windows;
 using Autodesk.Revit.UI;
