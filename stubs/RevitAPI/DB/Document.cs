@@ -92,6 +92,15 @@ namespace Autodesk.Revit.DB
             return removed;
         }
 
+        /// <summary>Element types that no element of the document is of (optionally only in the given categories).</summary>
+        public ISet<ElementId> GetUnusedElements(ISet<ElementId> categories)
+        {
+            var used = new HashSet<ElementId>(Elements.Where(e => !(e is ElementType)).Select(e => e.GetTypeId()).Where(t => t != null));
+            return new HashSet<ElementId>(Elements.OfType<ElementType>()
+                .Where(t => !used.Contains(t.Id) && (categories == null || categories.Count == 0 || (t.Category != null && categories.Contains(t.Category.Id))))
+                .Select(t => t.Id));
+        }
+
         public ICollection<ElementId> Delete(ICollection<ElementId> elementIds)
         {
             var removed = new List<ElementId>();
