@@ -38,7 +38,7 @@ public partial class ExtApp : IExternalApplication
 
     public ServerPanel ServerPanel;
 
-    public Server Server;
+    public GarbeRen.Common.Models.Server Server;
 
     public ProgressBarDialog ProgressDialog;
 
@@ -90,7 +90,7 @@ public partial class ExtApp : IExternalApplication
 
     public EditIntAutoDimWallOverride EditIntAutoDimWallOverride;
 
-    public ViewSectionMarker ViewSectionMarker;
+    public Views.ViewSectionMarker ViewSectionMarker;
 
     public Views.ServerMonitor ServerMonitor;
 
@@ -100,7 +100,7 @@ public partial class ExtApp : IExternalApplication
 
     public ReviewDetailAssociations ReviewDetailAssociations;
 
-    public DetailBrowser DetailBrowser;
+    public Views.DetailBrowser DetailBrowser;
 
     public SolveInPlacePartialView SolveInPlacePartialView;
 

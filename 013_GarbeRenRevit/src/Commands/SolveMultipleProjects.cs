@@ -38,7 +38,7 @@ public class SolveMultipleProjects : IExternalCommand
 
             // The dialog starts in multi-project mode; the project list, stored settings and saved
             // selections are loaded into it before it is shown.
-            var fSolve = new SolveProject(maindoc);
+            var fSolve = new Views.SolveProject(maindoc, ProjectTools.GetOptionRuleErrorCount(maindoc, garberenfile));
 
             fSolve.lspecFile = garberenfile;
             fSolve.ShowProjectFiles = true;

@@ -92,6 +92,21 @@ namespace Autodesk.Revit.DB
             return removed;
         }
 
+        /// <summary>
+        /// Links a CAD file: a CAD link type for the file (one per file) and an import instance of it, owned by
+        /// the view when the options ask for this view only.
+        /// </summary>
+        public bool Link(string file, DWGImportOptions options, View pDBView, out ElementId elementId)
+        {
+            var name = System.IO.Path.GetFileName(file);
+            var type = Elements.OfType<CADLinkType>().FirstOrDefault(t => t.Name == name) ?? AddElement(new CADLinkType { Name = name });
+            type.LoadFrom(file);
+            var instance = AddElement(new ImportInstance { TypeId = type.Id, IsLinked = true, Name = name });
+            if (options != null && options.ThisViewOnly && pDBView != null) instance.OwnerViewId = pDBView.Id;
+            elementId = instance.Id;
+            return true;
+        }
+
         /// <summary>Element types that no element of the document is of (optionally only in the given categories).</summary>
         public ISet<ElementId> GetUnusedElements(ISet<ElementId> categories)
         {
