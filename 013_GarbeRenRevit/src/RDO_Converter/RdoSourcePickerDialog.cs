@@ -184,7 +184,7 @@ namespace GarbeRen.Revit.RDO_Converter
         {
             Logger.LogDebug($"RdoSourcePickerDialog.AddFile_Click");
             OpenFileDialog openDlg = new OpenFileDialog();
-            ((CommonItemDialog)openDlg).Title = "Select Source Revit File";
+            ((FileDialog)openDlg).Title = "Select Source Revit File";
             ((FileDialog)openDlg).Filter = "Revit Files (*.rvt)|*.rvt";
             ((FileDialog)openDlg).CheckFileExists = true;
             openDlg.Multiselect = true;

@@ -1,6 +1,7 @@
 using GarbeRen.Common.Models;
 using GarbeRen.Revit.Helpers;
 using GarbeRen.Revit.Views;
+using ReviewTabContent = GarbeRen.Common.Views.ReviewTabContent;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 using System;

@@ -482,7 +482,7 @@ public partial class EditLinkedFileOpt
             EditLinkedFiledOptHandler UpdateExecHandler = Proxy.EditOpt.m_Handler;
             ExternalEvent UpdateExec = Proxy.EditOpt.m_ExEvent;
 
-            ISelectionFilter elemFilter = new GarbeRen.Revit.Helpers.SelObjectOptionFilter();
+            ISelectionFilter elemFilter = new GarbeRen.Revit.SelObjectOptionFilter();
             Reference myRef = uidoc.Selection.PickObject(Autodesk.Revit.UI.Selection.ObjectType.Element,
                                                         elemFilter,
                                                         "Select Object to Add/Edit Linked File Option");

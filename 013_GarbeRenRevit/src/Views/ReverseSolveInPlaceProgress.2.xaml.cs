@@ -112,7 +112,7 @@ namespace GarbeRen.Revit.Views
         }
         private void CloseCommand_Execute()
         {
-            modMain.Logger.LogDebug($"{nameof(ReverseSolveInPlaceProgress)}." + $"{nameof(CloseCommand_Execute)}");
+            Logger.LogDebug($"{nameof(ReverseSolveInPlaceProgress)}." + $"{nameof(CloseCommand_Execute)}");
             Close();
         }
 

@@ -33,7 +33,7 @@ namespace GarbeRen.Revit.Views
         /// </summary>
         private void ButtonBase_OnClick(object sender, RoutedEventArgs e)
         {
-            modMain.Logger.LogDebug($"{nameof(ReviewDetailAssociations)}." + $"{nameof(ButtonBase_OnClick)}");
+            Logger.LogDebug($"{nameof(ReviewDetailAssociations)}." + $"{nameof(ButtonBase_OnClick)}");
             ReviewDetailAssociationsViewModel vm = DataContext as ReviewDetailAssociationsViewModel;
             CheckBox checkBox = (CheckBox)sender;
             if (checkBox.DataContext is ViewPortModel)

@@ -16,7 +16,7 @@ namespace GarbeRen.Revit.Views
     {
         private void tbRule_LostFocus(object sender, RoutedEventArgs e)
         {
-            modMain.Logger.LogDebug($"{nameof(ScopeBoxOptCtrl)}.{nameof(tbRule_LostFocus)}");
+            Logger.LogDebug($"{nameof(ScopeBoxOptCtrl)}.{nameof(tbRule_LostFocus)}");
         }
         /// <summary>
         /// Takes dynamic because callers pass either the control's DataContext or a single
@@ -24,7 +24,7 @@ namespace GarbeRen.Revit.Views
         /// </summary>
         private void RefreshLabels(dynamic sboc)
         {
-            modMain.Logger.LogDebug($"{nameof(ScopeBoxOptCtrl)}." + $"{nameof(RefreshLabels)}");
+            Logger.LogDebug($"{nameof(ScopeBoxOptCtrl)}." + $"{nameof(RefreshLabels)}");
             // In a modal dialog Revit cannot run the external event until the dialog closes, so
             // the labels are refreshed only in modeless mode.
             if (!(Window.GetWindow(this) as EditScopeBoxOpt).IsModalDialog)
@@ -48,7 +48,7 @@ namespace GarbeRen.Revit.Views
         }
         private void RuleBuilderCommand_Execute(ScopeBoxOptCond sboc)
         {
-            modMain.Logger.LogDebug($"{nameof(ScopeBoxOptCtrl)}." + $"{nameof(RuleBuilderCommand_Execute)}");
+            Logger.LogDebug($"{nameof(ScopeBoxOptCtrl)}." + $"{nameof(RuleBuilderCommand_Execute)}");
             var m_lspec = (Window.GetWindow(this) as EditScopeBoxOpt).lspecFile;
 
             GarbeRen.Common.Views.RuleBuilder ruleBuilder = new GarbeRen.Common.Views.RuleBuilder(m_lspec);
@@ -77,7 +77,7 @@ namespace GarbeRen.Revit.Views
         }
         private void SetOriginCommand_Execute(ScopeBoxOptCond sboc)
         {
-            modMain.Logger.LogDebug($"{nameof(ScopeBoxOptCtrl)}." + $"{nameof(SetOriginCommand_Execute)}");
+            Logger.LogDebug($"{nameof(ScopeBoxOptCtrl)}." + $"{nameof(SetOriginCommand_Execute)}");
             // Picking planes needs Revit selection, which a modal dialog blocks, so the command is
             // refused with a message instead.
             if ((Window.GetWindow(this) as EditScopeBoxOpt).IsModalDialog) { MessageBox.Show("Function not available in current edit mode.", "GarbeRen", MessageBoxButton.OK, MessageBoxImage.Exclamation); return; }
@@ -96,7 +96,7 @@ namespace GarbeRen.Revit.Views
         }
         private void SetDestinationCommand_Execute(ScopeBoxOptCond sboc)
         {
-            modMain.Logger.LogDebug($"{nameof(ScopeBoxOptCtrl)}." + $"{nameof(SetDestinationCommand_Execute)}");
+            Logger.LogDebug($"{nameof(ScopeBoxOptCtrl)}." + $"{nameof(SetDestinationCommand_Execute)}");
             if ((Window.GetWindow(this) as EditScopeBoxOpt).IsModalDialog) { MessageBox.Show("Function not available in current edit mode.", "GarbeRen", MessageBoxButton.OK, MessageBoxImage.Exclamation); return; }
 
             ExtApp.thisApp.EditScopeBoxOpt.WaitingForRevit = true;
@@ -120,13 +120,13 @@ namespace GarbeRen.Revit.Views
             }
             catch (Exception ex)
             {
-                modMain.Logger.LogWarning(ex);
+                Logger.LogWarning(ex);
                 return false;
             }
         }
         private void ResetOriginCommand_Execute(ScopeBoxOptCond sboc)
         {
-            modMain.Logger.LogDebug($"{nameof(ScopeBoxOptCtrl)}." + $"{nameof(ResetOriginCommand_Execute)}");
+            Logger.LogDebug($"{nameof(ScopeBoxOptCtrl)}." + $"{nameof(ResetOriginCommand_Execute)}");
             if ((Window.GetWindow(this) as EditScopeBoxOpt).IsModalDialog) { MessageBox.Show("Function not available in current edit mode.", "GarbeRen", MessageBoxButton.OK, MessageBoxImage.Exclamation); return; }
 
             // Both planes and the flag are cleared together so FromPlanesSet never reports true
@@ -148,13 +148,13 @@ namespace GarbeRen.Revit.Views
             }
             catch (Exception ex)
             {
-                modMain.Logger.LogWarning(ex);
+                Logger.LogWarning(ex);
                 return false;
             }
         }
         private void ResetDestinationCommand_Execute(ScopeBoxOptCond sboc)
         {
-            modMain.Logger.LogDebug($"{nameof(ScopeBoxOptCtrl)}." + $"{nameof(ResetDestinationCommand_Execute)}");
+            Logger.LogDebug($"{nameof(ScopeBoxOptCtrl)}." + $"{nameof(ResetDestinationCommand_Execute)}");
             if ((Window.GetWindow(this) as EditScopeBoxOpt).IsModalDialog) { MessageBox.Show("Function not available in current edit mode.", "GarbeRen", MessageBoxButton.OK, MessageBoxImage.Exclamation); return; }
 
             // Mirrors the origin reset for the destination side; ToPlanesSet is cleared so the
