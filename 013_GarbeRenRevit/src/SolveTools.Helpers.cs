@@ -1,6 +1,8 @@
 using GarbeRen.Common.Models;
 using GarbeRen.Revit.Models;
 using GarbeRen.Common;
+using GarbeRen.Revit.AutoDesk_Platform_Services.Models;
+using Autodesk.Revit.UI.Events;
 
 namespace GarbeRen.Revit;
 
