@@ -101,13 +101,13 @@ Public Class EditOptionLink
 
         If TypeOf obj Is OptGroup Then
 
-            EditOptionTools.EditOptGroup(DirectCast(obj, OptGroup), OptionLinkFile, False)
+            EditOptionTools.EditOptGroup(DirectCast(obj, OptGroup), OptionLinkFile, isRevit)
 
         ElseIf TypeOf obj Is OptSel Then
 
             Dim o As OptSel = DirectCast(obj, OptSel)
 
-            Dim o_edit As OptSel = EditOptionTools.EditOptSel(o, OptionLinkFile, False)
+            Dim o_edit As OptSel = EditOptionTools.EditOptSel(o, OptionLinkFile, isRevit)
 
             ' Renames reach the specification file only when one was given. The constructor's
             ' empty default skips this whole block. Only a change to Code, Name or Abbr counts as
@@ -147,7 +147,7 @@ Public Class EditOptionLink
     End Function
 
     Private Sub AddOptGroupCommand_Execute(ByVal obj As Object)
-        EditOptionTools.AddOptGroup(OptionLinkFile, False)
+        EditOptionTools.AddOptGroup(OptionLinkFile, isRevit)
         RefreshAll()
     End Sub
 
@@ -179,7 +179,7 @@ Public Class EditOptionLink
             og = DirectCast(obj, OptSel).OptGroup
         End If
 
-        EditOptionTools.AddOptSel(og, OptionLinkFile, False)
+        EditOptionTools.AddOptSel(og, OptionLinkFile, isRevit)
         RefreshAll()
     End Sub
 
@@ -223,9 +223,9 @@ Public Class EditOptionLink
 
     Private Sub CopyOptCommand_Execute(ByVal obj As Object)
         If TypeOf obj Is OptGroup Then
-            EditOptionTools.CopyOptGroup(DirectCast(obj, OptGroup), OptionLinkFile, False)
+            EditOptionTools.CopyOptGroup(DirectCast(obj, OptGroup), OptionLinkFile, isRevit)
         ElseIf TypeOf obj Is OptSel Then
-            EditOptionTools.CopyOptSel(DirectCast(obj, OptSel), OptionLinkFile, False)
+            EditOptionTools.CopyOptSel(DirectCast(obj, OptSel), OptionLinkFile, isRevit)
         End If
         RefreshAll()
     End Sub

@@ -28,7 +28,7 @@ namespace GarbeRen.Revit
     /// Static helpers around the cloud document service. All state here is static, so the error
     /// flags describe only the most recent request made through these helpers.
     /// </summary>
-    public static class APSTools
+    public static partial class APSTools
     {
         /// <summary>
         /// The error flags below are set by HandleResponseError and cleared by ResetResponseError.

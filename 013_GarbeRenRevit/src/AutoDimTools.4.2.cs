@@ -22,7 +22,7 @@ namespace GarbeRen.Revit
         /// <summary>
         /// get all autodims
         /// </summary>
-        public static List<ExtOpeningAutoDim> GetExtOpeningAutoDims(Document doc, List<Element> elems, View v = null)
+        public static List<ExtOpeningAutoDim> GetExtOpeningAutoDims(Document doc, List<Element> elems = null, View v = null)
         {
             Logger.LogDebug($"{nameof(AutoDimTools)}.{nameof(GetExtOpeningAutoDims)}");
             var extOpeningAutoDimSchema = SchemaProvider.ExtOpeningAutoDimSchema();

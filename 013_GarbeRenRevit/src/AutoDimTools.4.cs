@@ -6,6 +6,7 @@ using Autodesk.Revit.DB;
 using Microsoft.VisualBasic.CompilerServices;
 using GarbeRen.DataIsolation;
 using GarbeRen.DataIsolation.Interfaces;
+using Schema = GarbeRen.DataIsolation.DTOs.SchemaDto;
 using GarbeRen.Revit.Models;
 
 namespace GarbeRen.Revit;

@@ -8,6 +8,7 @@ using System;
 using v = GarbeRen.Revit.Views;
 using System.Windows.Interop;
 using System.Windows.Media.Effects;
+using GarbeRen.DataIsolation.EntityDao;
 using GarbeRen.Common.Models;
 using GarbeRen.DataIsolation.DTOs;
 using GarbeRen.DataIsolation.Interfaces;

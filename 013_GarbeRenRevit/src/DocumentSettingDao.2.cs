@@ -120,7 +120,7 @@ public class DocumentSettingDao : IDocumentSettingDao
             // example, "C:\\m\\Tower.rvt" with the link named "Tower.rvt" is kept.
             if (rlf.OriginalFilePath.Contains(rlf.RevitLinkType.Name)) {
                 IEntityDao tempEntity = EntityDao.EntityDaoFactory.CreateFromDao(entityCondition);
-                conditions.Add(tempEntity.WrappedObject);
+                conditions.Add((Entity)tempEntity.WrappedObject);
             }
 
             IEntityDao entity = EntityDao.EntityDaoFactory.CreateFromSchema(schema);
@@ -212,7 +212,7 @@ public class DocumentSettingDao : IDocumentSettingDao
                 entityCondition.Set<string>("FileAddress", ilf.OriginalFilePath);
                 entityCondition.Set<string>("NewFileAddress", ilf.NewFilePath);
 
-                conditions.Add(entityCondition.WrappedObject);
+                conditions.Add((Entity)entityCondition.WrappedObject);
                 
                 IEntityDao entity = EntityDao.EntityDaoFactory.CreateFromSchema(schema);
                 entity.Set<IList<Entity>>("Conditions", conditions);
@@ -252,7 +252,7 @@ public class DocumentSettingDao : IDocumentSettingDao
                 entityCondition.Set<string>("Rule", clf.Rules);
                 entityCondition.Set<string>("FileAddress", clf.OriginalFilePath);
                 entityCondition.Set<string>("NewFileAddress", clf.NewFilePath);
-                conditions.Add(entityCondition.WrappedObject);
+                conditions.Add((Entity)entityCondition.WrappedObject);
 
                 IEntityDao entity = EntityDao.EntityDaoFactory.CreateFromSchema(schema);
                 entity.Set<IList<Entity>>("Conditions", conditions);
@@ -291,7 +291,7 @@ public class DocumentSettingDao : IDocumentSettingDao
                                 tempEntity.Clear("FileAddress");
                                 tempEntity.Clear("NewFileAddress");
 
-                                conditions.Remove(tempEntity.WrappedObject);
+                                conditions.Remove((Entity)tempEntity.WrappedObject);
                                 entity.Set<IList<Entity>>("Conditions", conditions);
                                 ElementDaoFactory.Create(CADLinkedFiles.CADLinkType).SetEntity(entity);
                                 // Stop after the first match. The conditions list was changed

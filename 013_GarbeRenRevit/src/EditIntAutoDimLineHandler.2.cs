@@ -13,7 +13,7 @@ namespace GarbeRen.Revit;
 /// Saves and refreshes labels for one interior dimension line on behalf of the EditIntAutoDimLine
 /// dialog.
 /// </summary>
-public class EditIntAutoDimLineHandler : IExternalEventHandler
+public partial class EditIntAutoDimLineHandler : IExternalEventHandler
 {
 
     public EditIntAutoDimLineRequest request;

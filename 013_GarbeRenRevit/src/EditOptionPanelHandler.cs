@@ -79,7 +79,7 @@ namespace GarbeRen.Revit
                     // as many entries as OldOptSets. With an empty OldOptSets the loop does
                     // nothing, but the dialog still opens with a total of 0 and the completion
                     // message is still shown.
-                    for (var i = 0, loopTo = OldOptSets.Count - 1; i <= loopTo; i++)
+                    for (int i = 0, loopTo = OldOptSets.Count - 1; i <= loopTo; i++)
                     {
                         OptSet? oldOptSet = OldOptSets[i];
                         OptSet? newOptSet = NewOptSets[i];

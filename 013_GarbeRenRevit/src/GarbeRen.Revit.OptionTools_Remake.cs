@@ -2,6 +2,7 @@ using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.ExtensibleStorage;
 using GarbeRen.Common.Models;
 using GarbeRen.DataIsolation.Interfaces;
+using Schema = GarbeRen.DataIsolation.DTOs.SchemaDto;
 using GarbeRen.Revit.Models;
 using System;
 using System.Collections.Generic;
@@ -15,7 +16,7 @@ namespace GarbeRen.Revit
     {
         // #scopebox #condition
         // Get scope box options related to a specific view or all views
-        public static List<ScopeBoxOpt> GetScopeBoxOptions(Document doc, List<Element> elems, View? v = null, List<OptSel>? OptSels = null, bool OnlyTrue = false, bool OnlyFalse = false)
+        public static List<ScopeBoxOpt> GetScopeBoxOptions(Document doc, List<Element> elems = null, View? v = null, List<OptSel>? OptSels = null, bool OnlyTrue = false, bool OnlyFalse = false)
         {
             Logger.LogDebug(string.Format("{0}.{1}", "OptionTools", "GetScopeBoxOptions"));
             Schema sbOptSchem = SchemaProvider.ScopeBoxOptionSchema();
@@ -23,7 +24,7 @@ namespace GarbeRen.Revit
             List<Element> scopeBoxes = (v != null ? new FilteredElementCollector(doc, v.Id) : new FilteredElementCollector(doc))
                 .OfCategory(BuiltInCategory.OST_VolumeOfInterest)
                 .Select(elem => new { elem, Dao = (IElementDao)ElementDaoFactory.Create(elem) })
-                .Where(a => a.Dao.IsValid())
+                .Where(a => a.Dao.GetEntity(sbOptSchem).IsValid())
                 .Select(a => a.elem)
                 .ToList();
 

@@ -180,7 +180,7 @@ namespace GarbeRen.Revit
                         using (var transIFCUpdate = new Transaction(doc, "Solve Project"))
                         {
                             transIFCUpdate.Start();
-                            rlInst.RevitLinkType.UpdateFromIFC(doc, lfoc.NewFilePath, newFilePathLocal, false);
+                            RevitLinkType.UpdateFromIFC(doc, lfoc.NewFilePath, newFilePathLocal, false);
                             transIFCUpdate.Commit();
                         }
                         rlInst.RevitLinkType.LoadFrom(ModelPathUtils.ConvertUserVisiblePathToModelPath(newFilePathLocal),

@@ -112,7 +112,7 @@ namespace GarbeRen.Revit {
         /// carries a valid object-option entity. When elems is null or empty every such element is
         /// kept; otherwise only those whose Id matches one in elems.
         /// </summary>
-        public static List<ObjectOpt> GetObjectOptions(Document doc, List<Element> elems, View? v = null) {
+        public static List<ObjectOpt> GetObjectOptions(Document doc, List<Element> elems = null, View? v = null) {
             Logger.LogDebug($"{nameof(OptionTools)}.{nameof(GetObjectOptions)}");
             SchemaDto objectOptionSchema = SchemaProvider.ObjectOptionSchema();
             List<ObjectOpt> objOptsClean = new List<ObjectOpt>();

@@ -20,7 +20,7 @@ public static partial class OptionTools
     /// view. A null or empty elems list means no element filter. Elements whose entity yields no
     /// conditions are left out.
     /// </summary>
-    public static List<TransformOpt> GetTransformOptions(Document doc, List<Element> elems, View v = null)
+    public static List<TransformOpt> GetTransformOptions(Document doc, List<Element> elems = null, View v = null)
     {
         Logger.LogDebug($"{nameof(OptionTools)}.{nameof(GetTransformOptions)}");
 
@@ -151,7 +151,7 @@ public static partial class OptionTools
     /// Revit link types come first in the result, then CAD link types. The view-scoped collectors
     /// limit both kinds to what the view contains.
     /// </summary>
-    public static List<LinkedFileOpt> GetLinkedFileOptions(Document doc, List<Element> elems, View v = null)
+    public static List<LinkedFileOpt> GetLinkedFileOptions(Document doc, List<Element> elems = null, View v = null)
     {
         Logger.LogDebug($"{nameof(OptionTools)}.{nameof(GetLinkedFileOptions)}");
 
@@ -342,7 +342,7 @@ public static partial class OptionTools
     /// The mode decides how groups are treated. ExcludeGroups skips Group elements, and GroupsOnly
     /// skips everything that is not a Group. The mode filter runs before the element filter.
     /// </summary>
-    public static List<PropertyOpt> GetPropertyOptions(Document doc, PropertyOptionCollectMode PropOptMode, List<Element> elems, View v = null)
+    public static List<PropertyOpt> GetPropertyOptions(Document doc, PropertyOptionCollectMode PropOptMode = PropertyOptionCollectMode.All, List<Element> elems = null, View v = null)
     {
         Logger.LogDebug($"{nameof(OptionTools)}.{nameof(GetPropertyOptions)}");
 

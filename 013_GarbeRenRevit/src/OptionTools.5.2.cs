@@ -13,7 +13,7 @@ namespace GarbeRen.Revit
     public static partial class OptionTools
     {
         #region    Text Options
-        public static List<TextOpt> GetTextOptions(Document doc, List<Element> elems, View v = null)
+        public static List<TextOpt> GetTextOptions(Document doc, List<Element> elems = null, View v = null)
         {
             Logger.LogDebug($"{nameof(OptionTools)}.{nameof(GetTextOptions)}");
             SchemaDto schema = SchemaProvider.TextOptionSchema();

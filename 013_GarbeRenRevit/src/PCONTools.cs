@@ -232,8 +232,8 @@ namespace GarbeRen.Revit
             {
                 // The description is validated as the option's name, and the pipeline option's
                 // Name is validated as its code.
-                var isNameValid = pom.PipelineStructuralOptionModel.PipelineOpt.Description.IsValidName(false);
-                var isCodeValid = pom.PipelineStructuralOptionModel.PipelineOpt.Name.IsValidName(false);
+                var isNameValid = Common.Tools.IsValidName(pom.PipelineStructuralOptionModel.PipelineOpt.Description, false);
+                var isCodeValid = Common.Tools.IsValidName(pom.PipelineStructuralOptionModel.PipelineOpt.Name, false);
 
                 // A code with a space is rejected even when it passes the general name check.
                 if (pom.PipelineStructuralOptionModel.PipelineOpt.Name.Contains(" "))

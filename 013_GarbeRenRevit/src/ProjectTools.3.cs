@@ -200,7 +200,7 @@ public sealed partial class ProjectTools
                 var worksetRule = worksetOption.Get<string>("Rule");
                 // Options whose id matches no workset are ignored. If several worksets match, only
                 // the first gets the rule.
-                var workset = ret.Where(x => x.UniqueId == worksetId);
+                var workset = ret.Where(x => x.Workset.Id.IntegerValue == worksetId);
                 if (workset.Count() > 0)
                     workset.ElementAtOrDefault(0).Rule = worksetRule;
             }

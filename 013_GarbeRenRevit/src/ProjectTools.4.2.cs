@@ -77,7 +77,7 @@ namespace GarbeRen.Revit
                     {
                         // The stored parameter id is treated as a built-in parameter of the
                         // option's element. If the element lacks it, that counts as an error.
-                        Parameter para = prop.Elem.get_Parameter((BuiltInParameter)(cond.ParameterId));
+                        Parameter para = prop.Elem.get_Parameter((BuiltInParameter)(cond.ParameterId.Value));
                         if (para == null)
                             err = checked(err + 1);
                         else

@@ -2251,9 +2251,9 @@ namespace GarbeRen.Revit
                 List<string> existingViewParamNames = isFacadeSource ? CollectFacadeViewParamNames(srcDoc) : null;
 
                 RdoPickerDialog dlg = new RdoPickerDialog(
-                    srcDoc, allDesignOptions, isFirstSource: true,
-                    isFacadeSource: isFacadeSource, existingViewParamNames: existingViewParamNames,
-                    masterColumns: masterColumns);
+                    srcDoc, allDesignOptions, showGapFields: true,
+                    isFacadeSource: isFacadeSource, fxViewParamNames: existingViewParamNames,
+                    appendColumns: masterColumns);
                 dlg.Title = $"GarbeRen — {srcPath}";
                 WindowInteropHelper dlgHelper = new WindowInteropHelper(dlg);
                 dlgHelper.Owner = _uiapp.MainWindowHandle;

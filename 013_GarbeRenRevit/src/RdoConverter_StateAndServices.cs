@@ -202,7 +202,7 @@ namespace GarbeRen.Revit
 	//  RdoScopeBoxManager — Scope Box reassignment
 	// ═══════════════════════════════════════════════════════════════════
 
-	internal static class RdoScopeBoxManager
+	internal static partial class RdoScopeBoxManager
 	{
 		/// <summary>
 		/// Check each scope box for a ScopeBoxOption EDS entity — if one of its

@@ -138,7 +138,7 @@ public class SelExtOpeningAutoDimHandler : IExternalEventHandler
         using (Transaction transaction = new Transaction(doc, "Refresh Option Labels"))
         {
             transaction.Start();
-            OptionLabelTools.DeleteOptionLabels(doc, "ExtOpeningAutoDimLabel", doc.ActiveView, (List<Element>)null);
+            OptionLabelTools.DeleteOptionLabels(doc, "ExtOpeningAutoDimLabel", doc.ActiveView, (List<ElementId>)null);
             OptionLabelTools.AddExtOpeningAutoDimLabels(doc, optList);
             transaction.Commit();
         }

@@ -147,7 +147,7 @@ public class SelIntAutoDimWallOverrideHandler : IExternalEventHandler
         using (Transaction transaction = new Transaction(doc, "Refresh Option Labels"))
         {
             transaction.Start();
-            OptionLabelTools.DeleteOptionLabels(doc, "IntAutoDimWallOverrideLabel", doc.ActiveView, (List<Element>)null);
+            OptionLabelTools.DeleteOptionLabels(doc, "IntAutoDimWallOverrideLabel", doc.ActiveView, (List<ElementId>)null);
             OptionLabelTools.AddIntAutoDimWallOverrideLabels(doc, optList);
             transaction.Commit();
         }

@@ -155,7 +155,7 @@ namespace GarbeRen.Revit
       OptionTools.GetScopeBoxOptElems(doc, _ScopeBoxOpts, _ExtAutoDimViews, IntAutoDimViews, viewPlansD);
       // Option labels are deleted from the model for the solve. Their ids are kept so they travel
       // with the solve item.
-      _deletedElements = OptionLabelTools.DeleteAllOptionLabelsForSolve(doc).ToList();
+      _deletedElements = ((List<ElementId>)OptionLabelTools.DeleteAllOptionLabelsForSolve(doc)).ToList();
     }
 
 

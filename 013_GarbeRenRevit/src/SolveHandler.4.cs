@@ -1607,7 +1607,7 @@ namespace GarbeRen.Revit
                                     continue;
                                 }
 
-                                solveProps = solveItems.Where(fi => fi.FileName == projFile.FileName).FirstOrDefault();
+                                solveProps = solveItems.Where(fi => fi.DocumentName == projFile.FileName).FirstOrDefault();
                                 if (solveProps == null)
                                 {
                                     ExtApp.thisApp.sl.Failed = true;
@@ -1710,7 +1710,7 @@ namespace GarbeRen.Revit
                                 // Solve properties are looked up by the opened document's file
                                 // name without extension. This name is the tmp copy's name, not
                                 // the project's FileName.
-                                solveProps = solveItems.Where(fi => fi.FileName == Path.GetFileNameWithoutExtension(projectDoc.PathName)).FirstOrDefault();
+                                solveProps = solveItems.Where(fi => fi.DocumentName == Path.GetFileNameWithoutExtension(projectDoc.PathName)).FirstOrDefault();
                             }
 
                             // If the 'Purge after calcing' setting is on, we'll want to resave as tmp-purged and then later rename.

@@ -80,7 +80,7 @@ namespace GarbeRen.Revit
                 ExtApp.thisApp.sl.GarbeRenFailureMessages.Add(new FailureMessage("", "Failed to open the solved model: " + SolveFilePath));
                 Logger.LogWarning($"Failed to open solved model '{SolveFilePath}'. Skipping unit.");
                 // show the Solve complete dialog
-                SolveTools.WriteSolveLog(projectDir, null, new RevitProjectFile { FileName = Path.GetFileNameWithoutExtension(revitDoc.PathName) }, new FileInfo(SolveFilePath), OptSels, ExportFBX, ExportIFC, ExportXray, Mirror, ExecRoutines,reRunning: false);
+                SolveTools.WriteSolveLog(projectDir, null, new RevitProjectFile { FileName = Path.GetFileNameWithoutExtension(revitDoc.PathName) }, new FileInfo(SolveFilePath), OptSels, ExportFBX, ExportIFC, ExportXray, Mirror, ExecRoutines);
                 ExtApp.thisApp.sl = null;
                 return new MultiFamilyUnitSolveResult { SaveAsCloudModel = saveAsCloudModel, Skipped = true };
             }
@@ -103,7 +103,7 @@ namespace GarbeRen.Revit
                 Logger.LogDebug("Failed to prepare model. Exception: " + ex.Message);
                 Logger.LogWarning(ex);
                 // show the Solve complete dialog
-                SolveTools.WriteSolveLog(projectDir, null, new RevitProjectFile { FileName = Path.GetFileNameWithoutExtension(revitDoc.PathName) }, new FileInfo(SolveFilePath), OptSels, ExportFBX, ExportIFC, ExportXray, Mirror, ExecRoutines,reRunning: false);
+                SolveTools.WriteSolveLog(projectDir, null, new RevitProjectFile { FileName = Path.GetFileNameWithoutExtension(revitDoc.PathName) }, new FileInfo(SolveFilePath), OptSels, ExportFBX, ExportIFC, ExportXray, Mirror, ExecRoutines);
                 ExtApp.thisApp.sl = null;
                 return new MultiFamilyUnitSolveResult { SaveAsCloudModel = saveAsCloudModel, Skipped = true };
             }
@@ -175,7 +175,7 @@ namespace GarbeRen.Revit
             SolveTools.DeleteUnusedBackupFolders(namesOfNotUsedBackupFolders, updatedSolveDirs, ExtApp.thisApp.sl);
 
             // show the Solve complete dialog
-            SolveTools.WriteSolveLog(projectDir, null, new RevitProjectFile { FileName = Path.GetFileNameWithoutExtension(revitDoc.PathName) }, unitFile, OptSels, ExportFBX, ExportIFC, ExportXray, Mirror, ExecRoutines,reRunning: false);
+            SolveTools.WriteSolveLog(projectDir, null, new RevitProjectFile { FileName = Path.GetFileNameWithoutExtension(revitDoc.PathName) }, unitFile, OptSels, ExportFBX, ExportIFC, ExportXray, Mirror, ExecRoutines);
             DeleteSolveBackupFiles(unitFile);
             if (saveAsCloudModel)
             {

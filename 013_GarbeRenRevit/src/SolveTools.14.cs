@@ -207,7 +207,7 @@ public sealed partial class SolveTools
 				
 				if (!flag && (printPlanRoom || printSheetRoom || printLegend))
 				{
-					PublishFormat_DWF_DWFx_PDF(outputLocation, outputName, optSels, doc2, doc2, projItem, printPlanRoom, printSheetRoom, printLegend, suppressBackgroundSolve, additionalXrayFiles, optional: false, Proc4Errors, null);
+					PublishFormat_DWF_DWFx_PDF(outputLocation, outputName, optSels, doc2, doc2, projItem, printPlanRoom, printSheetRoom, printLegend, suppressBackgroundSolve, additionalXrayFiles, isSolveMultiFamily: false, Proc4Errors, null);
 				}
 				try
 				{

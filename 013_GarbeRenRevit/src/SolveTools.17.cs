@@ -346,7 +346,7 @@ public sealed partial class SolveTools
 
                     // step 2 - try to delete extraneous views (calls SolveFalseScopeBoxOptions later)
                     if (_docInformation.ScopeBoxOpts != null)
-                        deletedElements.AddRange(ProjectTools.DeleteMasterSetViews(doc, IsPreviewSolve));
+                        deletedElements.AddRange((List<ElementId>)ProjectTools.DeleteMasterSetViews(doc, IsPreviewSolve));
 
 
                     // step 3 - reset the section markers

@@ -189,7 +189,7 @@ namespace GarbeRen.Revit
             {
                 // A routine with an empty Rule always runs. Otherwise it runs only when the rule
                 // evaluates true against the current option selections.
-                foreach (RevitSolveRoutine solveRoutine in SolveRoutines.Where((sr) => sr.Phase == phase).OrderBy((sr) => sr.SortOrder))
+                foreach (RevitSolveRoutine solveRoutine in SolveRoutines.Where((sr) => sr.SolvePhase == phase).OrderBy((sr) => sr.SortOrder))
                 {
                     // SolveRoutines can have optional rule, if not provided the SolveRoutine will run
                     if (string.IsNullOrEmpty(solveRoutine.Rule) || OptionRule.SolveRule(OptSels, solveRoutine.Rule))

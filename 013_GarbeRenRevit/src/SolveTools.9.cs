@@ -86,7 +86,7 @@ namespace GarbeRen.Revit
                         if (item.Request == SolveRequest.SolveLot)
                         {
                             Logger.LogTrace("Starting to publish with uploading cloud model", new Dictionary<string, string> { { "OutputLocation", item.OutputLocation }, { "OutputName", item.OutputName }, { "PublishDWF", Conversions.ToString(item.PublishDWF) }, { "PublishDWFx", Conversions.ToString(item.PublishDWFx) }, { "PublishPDF", Conversions.ToString(item.PublishPDF) } });
-                            PublishFormat_DWF_DWFx_PDF(item.OutputLocation, item.OutputName, item.OptSels, sourceDoc, targetDoc, item.ProjectFile, item.PublishDWF, item.PublishDWFx, item.PublishPDF, listOfPublishedFiles: listOfPublishedFiles);
+                            PublishFormat_DWF_DWFx_PDF(item.OutputLocation, item.OutputName, item.OptSels, sourceDoc, targetDoc, item.ProjectFile, item.PublishDWF, item.PublishDWFx, item.PublishPDF, outputFiles: listOfPublishedFiles);
                             Logger.LogTrace("Finish publishing with uploading cloud model");
                         }
                         if ((bool)item.ExportFBX)

@@ -79,7 +79,7 @@ public sealed partial class SolveTools {
         }
     }
 
-    public static void CloseCurrentDocument(UIApplication app, Document documentToActivate, Document documentToClose, bool saveModified) {
+    public static void CloseCurrentDocument(UIApplication app, Document documentToActivate, Document documentToClose, bool saveModified = false) {
         Logger.LogDebug($"{nameof(SolveTools)}.{nameof(CloseCurrentDocument)}");
 
         // Revit cannot close the active document, so another document is activated before Close is

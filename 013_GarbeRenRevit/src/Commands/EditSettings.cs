@@ -277,7 +277,7 @@ public class EditSettings : IExternalCommand
                 using (TransactionGroup tg = new TransactionGroup(project, "Edit GarbeRen Settings"))
                 {
                     tg.Start();
-                    settingsView.SaveViewSettings();
+                    settingsView.SaveViewSettings(false);
 
                     SettingTools.SaveExport3DViews(project, settingsView.Export3DViews.ToList());
 

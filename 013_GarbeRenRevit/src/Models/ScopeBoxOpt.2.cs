@@ -9,7 +9,7 @@ namespace GarbeRen.Revit.Models;
 /// One scope-box option: the box, its label conditions, and working data (views, elements, bounds,
 /// area) filled in by the edit handler.
 /// </summary>
-public class ScopeBoxOpt : DependencyObject
+public partial class ScopeBoxOpt : DependencyObject
 {
     public EditScopeBoxOptHandler m_Handler;
     public ExternalEvent m_ExEvent;

@@ -221,7 +221,7 @@ namespace GarbeRen.Revit.RDO_Converter
                 return;
             }
 
-            ViewModels.HubsBrowserViewModel vm = new ViewModels.HubsBrowserViewModel(useAdp: true);
+            ViewModels.HubsBrowserViewModel vm = new ViewModels.HubsBrowserViewModel(isShowItem: true);
             vm.FilterItemType = AutoDesk_Platform_Services.Models.APSFileType.Revit_CloudModel;
             Views.HubsBrowser browser = new Views.HubsBrowser(vm);
 

@@ -168,7 +168,7 @@ public class EditDetailBubbleViewModel : DependencyObject
           selection.Remove(element);
       }
       if (selection.Count < 1)
-        selection = UserInput.SelectElems(activeUIDoc, (ISelectionFilter) new SelDetailBubbleFilter(), "Select Detail Bubble(s) to Assign Details from Reference Project");
+        selection = UserInput.SelectElems(activeUIDoc, (ISelectionFilter) new SelDetailBubbleFilter(), "Select Detail Bubble(s) to Assign Details from Reference Project", false);
       // SelectElems may return null. In that case, or when nothing was picked, the previous
       // SelBubbles is kept.
       if (selection == null || selection.Count < 1)

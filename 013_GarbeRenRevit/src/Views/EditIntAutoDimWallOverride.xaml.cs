@@ -31,8 +31,8 @@ public partial class EditIntAutoDimWallOverride : Window
         ActiveView = v;
 
         // initialize DataContext(s)
-        this.IntAutoDimWallOverride = new(Elem: null);
-        OriginalIntAutoDimWallOverride = new(Elem: null);
+        this.IntAutoDimWallOverride = new(_elem: null);
+        OriginalIntAutoDimWallOverride = new(_elem: null);
         ShowSelectedObjectCount = true;
         // Filled before DataContext is set so the mode ComboBoxes have items on their first
         // binding.
@@ -285,11 +285,11 @@ public partial class EditIntAutoDimWallOverride : Window
         {
             // call with no override dim mode
             vm.UpdateWallInstanceDimMode(
-                walloverride: this.IntAutoDimWallOverride.Elem,
-                projIntAutoDimWallMode: this.ProjIntAutoDimWallMode,
-                projIntAutoDimWallTypes: this.ProjIntAutoDimWallTypes,
-                viewGroups: this.IntAutoDimViewGroups,
-                intAutoDimWallModes: this.IntAutoDimWallModes.ToList()
+                elem: this.IntAutoDimWallOverride.Elem,
+                ProjIntAutoDimWallMode: this.ProjIntAutoDimWallMode,
+                ProjIntAutoDimWallTypes: this.ProjIntAutoDimWallTypes,
+                IntAutoDimViewGroups: this.IntAutoDimViewGroups,
+                IntAutoDimWallModes: this.IntAutoDimWallModes.ToList()
             );
         }
 
@@ -312,11 +312,11 @@ public partial class EditIntAutoDimWallOverride : Window
         {
             // call with no override dim mode
             vm.UpdateWallInstanceDimMode(
-                walloverride: this.IntAutoDimWallOverride.Elem,
-                projIntAutoDimWallMode: this.ProjIntAutoDimWallMode,
-                projIntAutoDimWallTypes: this.ProjIntAutoDimWallTypes,
-                viewGroups: this.IntAutoDimViewGroups,
-                intAutoDimWallModes: this.IntAutoDimWallModes.ToList()
+                elem: this.IntAutoDimWallOverride.Elem,
+                ProjIntAutoDimWallMode: this.ProjIntAutoDimWallMode,
+                ProjIntAutoDimWallTypes: this.ProjIntAutoDimWallTypes,
+                IntAutoDimViewGroups: this.IntAutoDimViewGroups,
+                IntAutoDimWallModes: this.IntAutoDimWallModes.ToList()
             );
         }
     }
@@ -360,11 +360,11 @@ public partial class EditIntAutoDimWallOverride : Window
 
                 // update dim mode
                 vm.UpdateWallInstanceDimMode(
-                    walloverride: this.IntAutoDimWallOverride.Elem,
-                    projIntAutoDimWallMode: this.ProjIntAutoDimWallMode,
-                    projIntAutoDimWallTypes: this.ProjIntAutoDimWallTypes,
-                    viewGroups: this.IntAutoDimViewGroups,
-                    intAutoDimWallModes: this.IntAutoDimWallModes.ToList()
+                    elem: this.IntAutoDimWallOverride.Elem,
+                    ProjIntAutoDimWallMode: this.ProjIntAutoDimWallMode,
+                    ProjIntAutoDimWallTypes: this.ProjIntAutoDimWallTypes,
+                    IntAutoDimViewGroups: this.IntAutoDimViewGroups,
+                    IntAutoDimWallModes: this.IntAutoDimWallModes.ToList()
                 );
             }
         }
@@ -387,11 +387,11 @@ public partial class EditIntAutoDimWallOverride : Window
         if ((!vm.IsChecked) ?? false)
         {
             vm.UpdateWallInstanceDimMode(
-                walloverride: this.IntAutoDimWallOverride.Elem,
-                projIntAutoDimWallMode: this.ProjIntAutoDimWallMode,
-                projIntAutoDimWallTypes: this.ProjIntAutoDimWallTypes,
-                viewGroups: this.IntAutoDimViewGroups,
-                intAutoDimWallModes: this.IntAutoDimWallModes.ToList()
+                elem: this.IntAutoDimWallOverride.Elem,
+                ProjIntAutoDimWallMode: this.ProjIntAutoDimWallMode,
+                ProjIntAutoDimWallTypes: this.ProjIntAutoDimWallTypes,
+                IntAutoDimViewGroups: this.IntAutoDimViewGroups,
+                IntAutoDimWallModes: this.IntAutoDimWallModes.ToList()
             );
         }
     }

@@ -181,7 +181,7 @@ namespace GarbeRen.Revit.Views
                     // the edited rule, and nothing changes if there is no match.
                     if (matchingWorksets.ToList().Count() > 0) matchingWorksets.ElementAtOrDefault(0).Rule = wdw.EditOpt.Rule;
                     string errMsg = "";
-                    var success = OptionTools.SaveWorksetOptions(doc, Worksets.ToList(), ref errMsg);
+                    OptionTools.SaveWorksetOptions(doc, Worksets.ToList(), ref errMsg);
                     // The list is reloaded from the project after saving so it shows the stored
                     // rules. WorksetsFiltered is a separate collection, so it has to be rebuilt
                     // afterwards.

@@ -165,6 +165,8 @@ namespace Autodesk.Revit.DB
 
     public class GeometryObject : APIObject
     {
+        /// <summary>The line or face style the object is drawn with (invalid when none is set).</summary>
+        public ElementId GraphicsStyleId { get; set; } = ElementId.InvalidElementId;
     }
 
     public class Plane : GeometryObject
@@ -226,7 +228,7 @@ namespace Autodesk.Revit.DB
             var r = Intersect(curve, out var arr);
             var overlaps = new List<CurveOverlapPoint>();
             if (arr != null) foreach (IntersectionResult ir in arr) overlaps.Add(new CurveOverlapPoint(ir.XYZPoint));
-            return new CurveIntersectResult(r == SetComparisonResult.Overlap ? CurveIntersectResultType.Overlap : r == SetComparisonResult.Subset || r == SetComparisonResult.Superset || r == SetComparisonResult.Equal ? CurveIntersectResultType.SubsetOrSuperset : CurveIntersectResultType.Disjoint, overlaps);
+            return new CurveIntersectResult(r, overlaps);
         }
 
         public IntersectionResult Project(XYZ point)
@@ -385,20 +387,19 @@ namespace Autodesk.Revit.DB
         public IEnumerator GetEnumerator() => items.GetEnumerator();
     }
 
-    public enum CurveIntersectResultType { Disjoint, Overlap, SubsetOrSuperset }
-
     public class CurveOverlapPoint
     {
         internal CurveOverlapPoint(XYZ point) { Point = point; }
         public XYZ Point { get; }
     }
 
-    public class CurveIntersectResult
+    public class CurveIntersectResult : IDisposable
     {
         private readonly IList<CurveOverlapPoint> overlaps;
-        internal CurveIntersectResult(CurveIntersectResultType result, IList<CurveOverlapPoint> overlaps) { Result = result; this.overlaps = overlaps; }
-        public CurveIntersectResultType Result { get; }
+        internal CurveIntersectResult(SetComparisonResult result, IList<CurveOverlapPoint> overlaps) { Result = result; this.overlaps = overlaps; }
+        public SetComparisonResult Result { get; }
         public IList<CurveOverlapPoint> GetOverlaps() => overlaps;
+        public void Dispose() { }
     }
 
     public class Point : GeometryObject

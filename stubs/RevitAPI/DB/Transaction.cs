@@ -127,7 +127,7 @@ namespace Autodesk.Revit.DB
         internal bool ForcedModalHandling { get; private set; } = true;
         internal bool DelayedMiniWarnings { get; private set; }
         public FailureHandlingOptions SetFailuresPreprocessor(IFailuresPreprocessor preprocessor) { Preprocessor = preprocessor; return this; }
-        public FailureHandlingOptions SetClearAfterRollback(bool clearAfterRollback) { ClearAfterRollback = clearAfterRollback; return this; }
+        public FailureHandlingOptions SetClearAfterRollback(bool clear) { ClearAfterRollback = clear; return this; }
         public void Dispose() { }
     }
 

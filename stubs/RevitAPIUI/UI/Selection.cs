@@ -39,6 +39,7 @@ namespace Autodesk.Revit.UI.Selection
         public IList<Reference> PickObjects(ObjectType objectType, string statusPrompt) => Cancelled<IList<Reference>>();
         public IList<Reference> PickObjects(ObjectType objectType, ISelectionFilter selectionFilter) => Cancelled<IList<Reference>>();
         public IList<Reference> PickObjects(ObjectType objectType, ISelectionFilter selectionFilter, string statusPrompt) => Cancelled<IList<Reference>>();
+        public IList<Reference> PickObjects(ObjectType objectType, ISelectionFilter selectionFilter, string statusPrompt, IList<Reference> pPreSelected) => Cancelled<IList<Reference>>();
         public IList<Element> PickElementsByRectangle() => Cancelled<IList<Element>>();
         public IList<Element> PickElementsByRectangle(ISelectionFilter selectionFilter, string statusPrompt) => Cancelled<IList<Element>>();
         public XYZ PickPoint() => Cancelled<XYZ>();
