@@ -1,6 +1,6 @@
 // Stand-in for the few types of WPF's PresentationFramework that GarbeRen.Common's non-window code
-// (models, option rules, the queue, the licence tools), the dispatch window's fields and the AutoCAD
-// side's models name, so that code runs under Mono, which has no WPF. Nothing is drawn: a window here
+// (models, option rules, the queue, the licence tools), the dispatch window's fields, the AutoCAD
+// side's models and the base types of the Revit add-in's window fields (Page, StackPanel) name, so that code runs under Mono, which has no WPF. Nothing is drawn: a window here
 // cannot be shown, and ShowDialog says so.
 namespace System.Windows
 {
@@ -37,6 +37,13 @@ namespace System.Windows.Controls
     }
 
     public class UserControl : ContentControl { }
+
+    public class Panel : FrameworkElement { }
+
+    public class StackPanel : Panel { }
+
+    /// <summary>The base of the Revit add-in's dockable Options Palette, a field of its application class.</summary>
+    public class Page : FrameworkElement { }
 }
 
 namespace System.Windows.Controls.Primitives
@@ -87,5 +94,14 @@ namespace System.Windows
             Show(messageBoxText);
 
         public static MessageBoxResult Show(string messageBoxText, string caption, MessageBoxButton button) => Show(messageBoxText);
+    }
+}
+
+namespace System.Windows.Markup
+{
+    /// <summary>What the markup compiler's generated code implements to hook up events in styles.</summary>
+    public interface IStyleConnector
+    {
+        void Connect(int connectionId, object target);
     }
 }
