@@ -24,6 +24,7 @@ namespace System.Windows
 
         public bool? ShowDialog() => throw new InvalidOperationException("WPF windows cannot be shown here.");
         public void Show() => throw new InvalidOperationException("WPF windows cannot be shown here.");
+        public void Close() { }
     }
 }
 
@@ -44,6 +45,13 @@ namespace System.Windows.Controls
 
     /// <summary>The base of the Revit add-in's dockable Options Palette, a field of its application class.</summary>
     public class Page : FrameworkElement { }
+
+    // Named fields of the Revit add-in's dockable panes, which its start registers.
+    public class ItemsControl : Control { }
+
+    public class TreeView : ItemsControl { }
+
+    public class ComboBox : ItemsControl { }
 }
 
 namespace System.Windows.Controls.Primitives
@@ -84,11 +92,14 @@ namespace System.Windows
     public enum MessageBoxImage { None = 0, Hand = 16, Error = 16, Stop = 16, Question = 32, Exclamation = 48, Warning = 48, Asterisk = 64, Information = 64 }
     public enum MessageBoxResult { None = 0, OK = 1, Cancel = 2, Yes = 6, No = 7 }
 
-    /// <summary>No message box can be shown here: Show throws, carrying the text.</summary>
+    /// <summary>No message box can be shown here: Show traces the text (category "WPF message box"), then throws, carrying it.</summary>
     public static class MessageBox
     {
-        public static MessageBoxResult Show(string messageBoxText) =>
+        public static MessageBoxResult Show(string messageBoxText)
+        {
+            Diagnostics.Trace.WriteLine(messageBoxText, "WPF message box");
             throw new InvalidOperationException("WPF message boxes cannot be shown here: " + messageBoxText);
+        }
 
         public static MessageBoxResult Show(string messageBoxText, string caption, MessageBoxButton button, MessageBoxImage icon) =>
             Show(messageBoxText);

@@ -1,5 +1,5 @@
-// Stand-in for WPF's dependency properties (WindowsBase: DependencyObject, DependencyProperty,
-// PropertyMetadata, PropertyChangedCallback, DependencyPropertyChangedEventArgs) for runs under
+// Stand-in for WPF's dependency properties (WindowsBase: DependencyObject, DependencyProperty with its
+// attached properties, PropertyMetadata, PropertyChangedCallback, DependencyPropertyChangedEventArgs) for runs under
 // Mono, whose own WindowsBase refuses null for a property of a reference type. Values are kept per
 // object; an unset property reads its metadata default, else the type's default; a change calls the
 // property's callback.
@@ -45,6 +45,9 @@ namespace System.Windows
 
         public static DependencyProperty Register(string name, Type propertyType, Type ownerType, PropertyMetadata typeMetadata) =>
             new DependencyProperty(name, propertyType, ownerType, typeMetadata);
+
+        public static DependencyProperty RegisterAttached(string name, Type propertyType, Type ownerType, PropertyMetadata defaultMetadata) =>
+            new DependencyProperty(name, propertyType, ownerType, defaultMetadata);
 
         public override string ToString() => Name;
     }

@@ -91,8 +91,8 @@ namespace Autodesk.Revit.UI
         public RibbonPanel CreateRibbonPanel(Tab tab, string panelName) => UIApplication.CreatePanel(tab, panelName);
         public RibbonPanel CreateRibbonPanel(string tabName, string panelName) => UIApplication.CreatePanel(tabName, panelName);
         public List<RibbonPanel> GetRibbonPanels() => GetRibbonPanels(Tab.AddIns);
-        public List<RibbonPanel> GetRibbonPanels(Tab tab) => Module1.GetRibbonPanelsForTab(Module1.GetTargetTab(tab));
-        public List<RibbonPanel> GetRibbonPanels(string tabName) => Module1.GetRibbonPanelsForTab(Module1.GetTargetTab(tabName));
+        public List<RibbonPanel> GetRibbonPanels(Tab tab) => UIApplication.PanelsOf(UIApplication.TargetTab(tab));
+        public List<RibbonPanel> GetRibbonPanels(string tabName) => UIApplication.PanelsOf(UIApplication.TargetTab(tabName));
 
         /// <summary>Registers a pane; the provider sets it up at once.</summary>
         public void RegisterDockablePane(DockablePaneId id, string title, IDockablePaneProvider provider)
@@ -166,7 +166,7 @@ namespace Autodesk.Revit.UI
         public void CreateRibbonTab(string tabName) => CreateTab(tabName);
         public RibbonPanel CreateRibbonPanel(string panelName) => CreatePanel(Tab.AddIns, panelName);
         public RibbonPanel CreateRibbonPanel(string tabName, string panelName) => CreatePanel(tabName, panelName);
-        public List<RibbonPanel> GetRibbonPanels(string tabName) => Module1.GetRibbonPanelsForTab(Module1.GetTargetTab(tabName));
+        public List<RibbonPanel> GetRibbonPanels(string tabName) => UIApplication.PanelsOf(UIApplication.TargetTab(tabName));
 
         /// <summary>Host hook for Revit's idle time: raises Idling, then runs the external events raised since the last idle.</summary>
         public void RaiseIdling()
@@ -204,13 +204,31 @@ namespace Autodesk.Revit.UI
             RibbonItemDictionary[tabName] = new Dictionary<string, RibbonPanel>();
         }
 
-        internal static RibbonPanel CreatePanel(Tab tab, string panelName) => AddPanel(Module1.GetTargetTab(tab), panelName);
+        // The lookups of 010's Module1 (GetTargetTab, GetRibbonPanelsForTab, VerifyPanelNameExclusive), written
+        // here: Mono cannot load Module1 (its function-pointer fields abort the runtime). Only Add-Ins and
+        // Analyze are Tab values; by name, those two give no tab (null), any other name must be a created tab.
+        internal static Autodesk.Windows.RibbonTab TargetTab(Tab tab) =>
+            tab == Tab.AddIns || tab == Tab.Analyze ? UIFramework.RevitRibbonControl.RibbonControl.FindTab(tab == Tab.AddIns ? "Add-Ins" : "Analyze")
+            : throw new Autodesk.Revit.Exceptions.ArgumentException("Unexpected tab", "tab");
+
+        internal static Autodesk.Windows.RibbonTab TargetTab(string tabName)
+        {
+            if (tabName == null) throw new Autodesk.Revit.Exceptions.ArgumentNullException("tabName");
+            if (tabName == "Add-Ins" || tabName == "Analyze") return null;
+            return RibbonItemDictionary.ContainsKey(tabName) ? UIFramework.RevitRibbonControl.RibbonControl.FindTab(tabName)
+                : throw new Autodesk.Revit.Exceptions.ArgumentException("Unexpected tab.", "tabName");
+        }
+
+        internal static List<RibbonPanel> PanelsOf(Autodesk.Windows.RibbonTab tab) => tab == null ? null : RibbonItemDictionary[tab.Id].Values.ToList();
+
+        internal static RibbonPanel CreatePanel(Tab tab, string panelName) => AddPanel(TargetTab(tab), panelName);
         internal static RibbonPanel CreatePanel(string tabName, string panelName) =>
-            tabName == "Add-Ins" || tabName == "Analyze" ? AddPanel(UIFramework.RevitRibbonControl.RibbonControl.FindTab(tabName), panelName) : AddPanel(Module1.GetTargetTab(tabName), panelName);
+            tabName == "Add-Ins" || tabName == "Analyze" ? AddPanel(UIFramework.RevitRibbonControl.RibbonControl.FindTab(tabName), panelName) : AddPanel(TargetTab(tabName), panelName);
 
         private static RibbonPanel AddPanel(Autodesk.Windows.RibbonTab tab, string panelName)
         {
-            Module1.VerifyPanelNameExclusive(tab.Id, panelName);
+            if (RibbonItemDictionary[tab.Id].ContainsKey(panelName))
+                throw new Autodesk.Revit.Exceptions.ArgumentException("The panel with name " + panelName + " already exists!", "newPanelName");
             var source = new Autodesk.Windows.RibbonPanelSource { Id = tab.Id + "%" + panelName, Name = panelName, Title = panelName };
             var panel = new Autodesk.Windows.RibbonPanel { Source = source };
             tab.Panels.Add(panel);

@@ -119,8 +119,18 @@ namespace Autodesk.Revit.UI
         private void setClassName(string value) { className = value; getRibbonButton().CommandParameter = value; }
         private void setAvailabilityClassName(string value) { availabilityClassName = value; }
 
-        internal string CommandAssemblyName => assemblyName;
-        internal string CommandClassName => className;
+        // Host hooks: what the button runs (010's ClassName and AvailabilityClassName can only be set).
+        public string CommandAssemblyName => assemblyName;
+        public string CommandClassName => className;
+        public string CommandAvailabilityClassName => availabilityClassName;
+
+        /// <summary>Host hook: asks the button's availability class (if any), as Revit does before it enables the button.</summary>
+        public bool IsAvailable(UIApplication application)
+        {
+            if (string.IsNullOrEmpty(availabilityClassName)) return true;
+            var availability = (IExternalCommandAvailability)Activator.CreateInstance(Assembly.LoadFrom(assemblyName).GetType(availabilityClassName, true));
+            return availability.IsCommandAvailable(application, new CategorySet());
+        }
 
         /// <summary>
         /// Host hook for a click: loads the button's assembly and command class, asks its availability
@@ -129,12 +139,8 @@ namespace Autodesk.Revit.UI
         public Result Press(UIApplication application, out string message)
         {
             message = "";
+            if (!IsAvailable(application)) return Result.Cancelled;
             var asm = Assembly.LoadFrom(assemblyName);
-            if (!string.IsNullOrEmpty(availabilityClassName))
-            {
-                var availability = (IExternalCommandAvailability)Activator.CreateInstance(asm.GetType(availabilityClassName, true));
-                if (!availability.IsCommandAvailable(application, new CategorySet())) return Result.Cancelled;
-            }
             return application.RunCommand((IExternalCommand)Activator.CreateInstance(asm.GetType(className, true)), out message);
         }
 
