@@ -16,7 +16,9 @@ namespace RevitHost
     /// names), raises ApplicationInitialized once the start is done, lists the ribbon the add-in built
     /// and asks each button's availability class, then opens a document and runs commands by their
     /// class names as the buttons would: a command runs only when its button's availability class lets
-    /// it. Usage: RevitHost.exe [command class ...] (full or short names).
+    /// it. Windows Forms windows (the licence wizard the start shows) are closed unanswered, as by a user
+    /// who has nothing to enter; WPF windows and message boxes cannot be shown here (the WPF stand-in
+    /// traces each message box's text). Usage: RevitHost.exe [command class ...] (full or short names).
     /// </summary>
     internal static class Program
     {
@@ -29,7 +31,7 @@ namespace RevitHost
 
         private static int Main(string[] args)
         {
-            // The message boxes the add-in asks for (the WPF stand-in traces each one before it refuses to show it).
+            // The message boxes the add-in asks for.
             Trace.Listeners.Add(new TextWriterTraceListener(Console.Out));
             Trace.IndentSize = 2;
             Trace.IndentLevel = 1;
@@ -38,17 +40,16 @@ namespace RevitHost
 
             addIn = Assembly.LoadFrom(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, AddIn));
             var extApp = (IExternalApplication)Activator.CreateInstance(addIn.GetType(StartClass, true));
-            // The start shows the licence wizard when no licence is found; the host closes it without a key,
-            // as a user who has none would.
-            System.Windows.Forms.Application.Idle += CloseLicenceWizard;
             Result started;
             try
             {
+                // The start shows the licence wizard when no licence is found; it is closed without a key.
+                System.Windows.Forms.Application.Idle += CloseWindows;
                 started = extApp.OnStartup(startApp);
             }
             catch (Exception ex)
             {
-                Console.WriteLine($"{AddIn}: OnStartup stopped: {ex.GetType().FullName}: {ex.Message}");
+                Console.WriteLine($"{AddIn}: OnStartup stopped: {ex.GetType().FullName}: {ex.GetBaseException().Message}");
                 return 1;
             }
             Console.WriteLine($"{AddIn}: OnStartup returned {started}; QlmValid = {extApp.GetType().GetField("QlmValid").GetValue(extApp)}");
@@ -79,11 +80,11 @@ namespace RevitHost
             return 0;
         }
 
-        private static void CloseLicenceWizard(object sender, EventArgs e)
+        private static void CloseWindows(object sender, EventArgs e)
         {
             foreach (System.Windows.Forms.Form form in System.Windows.Forms.Application.OpenForms.Cast<System.Windows.Forms.Form>().ToList())
             {
-                Console.WriteLine($"{form.Text} shown: closed without a key");
+                Console.WriteLine($"  window \"{form.Text}\" shown: closed unanswered");
                 form.Close();
             }
         }

@@ -33,7 +33,7 @@ public class StartTests
         finally
         {
             System.Windows.Forms.Application.Idle -= closeWizard;
-            if (xvfb != null) { xvfb.Kill(); xvfb.Dispose(); }
+            if (xvfb != null) { xvfb.Kill(); xvfb.Dispose(); Environment.SetEnvironmentVariable("DISPLAY", null); }
         }
 
         Assert.False(app.QlmValid);
