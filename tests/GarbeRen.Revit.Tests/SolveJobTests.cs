@@ -24,6 +24,8 @@ public class SolveJobTests
         var kept = f.Wall("A");
         var removed = f.Wall("B");
         var plain = f.Wall(null);
+        var oldSheet = ViewSheet.Create(f.Doc, ElementId.InvalidElementId);
+        oldSheet.SheetNumber = "b";
 
         var items = new List<SolveItems>();
         new SolveHandler().ProcessProjectFile(null, f.Doc, f.UiApp, ref items);
@@ -33,6 +35,89 @@ public class SolveJobTests
         Assert.True(kept.IsValidObject);
         Assert.False(removed.IsValidObject);
         Assert.True(plain.IsValidObject);
+        // Each option of garberen.xml gets its sheet; a sheet holding the number moves aside.
+        var sheets = new FilteredElementCollector(f.Doc).OfClass(typeof(ViewSheet)).Cast<ViewSheet>().ToDictionary(v => v.SheetNumber, v => v.Name);
+        Assert.Equal("Brick", sheets["A"]);
+        Assert.Equal("Siding", sheets["B"]);
+        Assert.Equal("B_1", oldSheet.SheetNumber);
+    }
+
+    [Fact]
+    public void PropertyOptionsSetEachParameterByItsStorageType()
+    {
+        var f = new SolveFixture();
+        var wall = f.Doc.AddElement(new Wall(), BuiltInCategory.OST_Walls);
+        var height = wall.AddParameter("Height", StorageType.Double, 10.0, (BuiltInParameter)(-2001));
+        var count = wall.AddParameter("Count", StorageType.Integer, 1, (BuiltInParameter)(-2002));
+        var finish = wall.AddParameter("Finish", StorageType.String, "Paint", (BuiltInParameter)(-2003));
+        var type = wall.AddParameter("Type", StorageType.ElementId, null, (BuiltInParameter)(-2004));
+        var gone = f.Doc.AddElement(new WallType());
+        f.Doc.Delete(gone.Id);
+        f.PropertyOption(wall, ("A", height, "@2.5", null), ("A", count, "x", null), ("B", finish, "Brick", null),
+            ("A", finish, "Stone", null), ("ALWAYS", finish, "Stucco", null), ("A", type, "", gone.Id));
+
+        SolveTools.SolvePropertyOptions(f.Doc, new List<OptSel> { new OptSel("A"), new OptSel("ALWAYS") }, null);
+
+        // "@" adds to the value; every holding condition applies in order, so the last one wins.
+        Assert.Equal(12.5, height.AsDouble());
+        Assert.Equal("Stucco", finish.AsString());
+        // A value that is no integer and a type that is gone leave the parameter and are reported.
+        Assert.Equal(1, count.AsInteger());
+        Assert.False(type.HasValue);
+        Assert.Equal(2, f.App.sl.GarbeRenFailureMessages.Count);
+        // The option is spent: a second pass finds nothing to solve.
+        Assert.Empty(OptionTools.GetPropertyOptions(f.Doc, PropertyOptionCollectMode.ExcludeGroups));
+    }
+
+    [Fact]
+    public void TextOptionsStackPrefixesAndSuffixesOfEachHoldingCondition()
+    {
+        var f = new SolveFixture();
+        var note = TextNote.Create(f.Doc, f.Plan.Id, XYZ.Zero, " 12 ", ElementId.InvalidElementId);
+        var opt = new TextOpt(note);
+        opt.Conditions[0].Rule = "A";
+        opt.Conditions[0].Prefix = "A-";
+        opt.Conditions.Add(new TextOptCond(opt, "A") { Suffix = "m" });
+        opt.Conditions.Add(new TextOptCond(opt, "B") { ReplaceText = true, Text = "none" });
+        string err = "";
+        OptionTools.SaveTextOption(f.Doc, opt, ref err);
+
+        SolveTools.SolveTextOptions(f.Doc, new List<OptSel> { new OptSel("A") }, null);
+
+        Assert.Equal("A-12m", note.Text);
+    }
+
+    [Fact]
+    public void ScopeBoxPreviewClearsFalseBoxesAndMovesTrueOnes()
+    {
+        var f = new SolveFixture();
+        SettingTools.SaveElemIdProjectSetting(f.Doc, SchemaProvider.PrimarySolveViewSchema(), f.Plan.Id);
+        var falseBox = f.ScopeBox(0, 0, 10, 10, "B");
+        var inside = f.Wall(null, 1, 1, 2, 2);
+        var crossing = f.Wall(null, 9, 1, 11, 2);
+        var pinned = f.Wall(null, 3, 3, 4, 4);
+        pinned.Pinned = true;
+        var trueBox = f.ScopeBox(20, 0, 30, 10, "A");
+        trueBox.Conditions[0].xyzFrom = new XYZ(20, 0, 0);
+        trueBox.Conditions[0].xyzTo = new XYZ(25, 5, 3);
+        var moved = f.Wall(null, 21, 1, 22, 2);
+        trueBox.Elems.Add(moved);
+        var sels = new List<OptSel> { new OptSel("A") };
+
+        using (var t = new Transaction(f.Doc, "Solve Scope Boxes"))
+        {
+            t.Start();
+            SolveTools.SolvePrimaryFalseScopeBoxOptions(f.Doc, sels, new List<ScopeBoxOpt> { falseBox });
+            SolveTools.SolveTrueScopeBoxOptions(f.Doc, sels, new List<ScopeBoxOpt> { trueBox });
+            t.Commit();
+        }
+
+        // Only what lies wholly inside the false box and is not pinned goes; the box stays.
+        Assert.False(inside.IsValidObject);
+        Assert.True(crossing.IsValidObject && pinned.IsValidObject && falseBox.ScopeBox.IsValidObject);
+        // The true box's contents move in plan by to - from, and the box goes.
+        Assert.True(moved.BoundingBox.Min.IsAlmostEqualTo(new XYZ(26, 6, 0)));
+        Assert.False(trueBox.ScopeBox.IsValidObject);
     }
 }
 
@@ -67,9 +152,9 @@ internal class SolveFixture
     }
 
     /// <summary>A wall whose object option keeps it only where the rule holds (none: always kept).</summary>
-    public Wall Wall(string rule)
+    public Wall Wall(string rule, double x0 = 0, double y0 = 0, double x1 = 1, double y1 = 1)
     {
-        var wall = Doc.AddElement(new Wall(), BuiltInCategory.OST_Walls);
+        var wall = Doc.AddElement(new Wall { BoundingBox = Box(x0, y0, x1, y1) }, BuiltInCategory.OST_Walls);
         if (rule != null)
         {
             string err = "";
@@ -78,4 +163,28 @@ internal class SolveFixture
         }
         return wall;
     }
+
+    /// <summary>The property option of an element: its conditions (rule, parameter, value, target).</summary>
+    public void PropertyOption(Element elem, params (string rule, Parameter p, string value, ElementId target)[] conds)
+    {
+        var opt = new PropertyOpt(elem);
+        opt.Conditions.Clear();
+        foreach (var c in conds)
+            opt.Conditions.Add(new PropertyOptCond(opt, c.rule) { ParameterId = c.p.Id, OptValue = c.value, ElementId = c.target });
+        string err = "";
+        OptionTools.SavePropertyOption(Doc, opt, ref err);
+        Assert.Equal("", err);
+    }
+
+    /// <summary>A scope box over the plan rectangle, with one condition on the rule.</summary>
+    public ScopeBoxOpt ScopeBox(double x0, double y0, double x1, double y1, string rule)
+    {
+        var box = Doc.AddElement(new Element { BoundingBox = Box(x0, y0, x1, y1, 100) }, BuiltInCategory.OST_VolumeOfInterest);
+        var opt = new ScopeBoxOpt { ScopeBox = box };
+        opt.Conditions[0].Rule = rule;
+        return opt;
+    }
+
+    public static BoundingBoxXYZ Box(double x0, double y0, double x1, double y1, double z = 0) =>
+        new BoundingBoxXYZ { Min = new XYZ(x0, y0, 0), Max = new XYZ(x1, y1, z) };
 }
