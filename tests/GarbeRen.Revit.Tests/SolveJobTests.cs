@@ -119,6 +119,49 @@ public class SolveJobTests
         Assert.True(moved.BoundingBox.Min.IsAlmostEqualTo(new XYZ(26, 6, 0)));
         Assert.False(trueBox.ScopeBox.IsValidObject);
     }
+
+    [Fact]
+    public void GlobalParametersTakeTheFirstHoldingConditionUnlessDrivenByFormula()
+    {
+        var f = new SolveFixture();
+        GlobalParameter Param(bool formula, params (string rule, string value)[] conds)
+        {
+            var gp = GlobalParameter.Create(f.Doc, "P" + conds.Length + formula, new ForgeTypeId());
+            gp.IsDrivenByFormula = formula;
+            var opt = new GlobalParameterOpt(gp);
+            foreach (var c in conds) opt.Conditions.Add(new GlobalParameterOptCond(opt, c.rule) { OptValue = c.value });
+            OptionTools.SaveGlobalParameterOption(f.Doc, opt);
+            return gp;
+        }
+        var depth = Param(false, ("B", "5"), ("A", "12"), ("ALWAYS", "99"));
+        var driven = Param(true, ("A", "3"));
+
+        SolveTools.SolveGlobalParameterOptions(f.Doc, new List<OptSel> { new OptSel("A"), new OptSel("ALWAYS") });
+
+        Assert.Equal(12.0, ((DoubleParameterValue)depth.GetValue()).Value);
+        Assert.Equal(0.0, ((DoubleParameterValue)driven.GetValue()).Value);
+    }
+
+    [Fact]
+    public void SolveHistoryKeepsEachSolveBesideTheProject()
+    {
+        var f = new SolveFixture();
+        f.App.sl.GarbeRenFailureMessages.Add(new GarbeRen.Common.Models.FailureMessage("", "Wall 7 not solved"));
+        var diProj = new DirectoryInfo(f.Dir);
+        var solved = new FileInfo(Path.Combine(f.Dir, "SOLVED", "House-SOLVED.rvt"));
+
+        SolveTools.WriteSolveLog(diProj, null, new RevitProjectFile { FileName = "House" }, solved, new List<OptSel> { new OptSel("A", "Brick") }, false, false, false, true, false);
+
+        // What the history window reads back for the project.
+        GarbeRen.Revit.GarbeRenDefaults.GetLspecSolveHistoryFilePath(f.Doc);
+        var log = MapperFactory.GetSolveLogMapper().MapToDomain(Assert.Single(GarbeRenXml.solveHistoryDao.GetSolveLogs()));
+        Assert.Equal(SolveRequest.SolveActiveProject, log.SolveType);
+        Assert.Equal("House", log.ProjectFileName);
+        Assert.Equal(@".\SOLVED\House-SOLVED.rvt", log.SolvedFilePath);
+        Assert.True(log.Mirror);
+        Assert.Equal("A", Assert.Single(log.SelectedOptions).Code);
+        Assert.Equal("Wall 7 not solved", Assert.Single(log.GarbeRenFailureMessages).Message);
+    }
 }
 
 /// <summary>A project beside its garberen.xml (options A and B of group EXT), open in a session.</summary>
@@ -141,6 +184,7 @@ internal class SolveFixture
         GarbeRenXml.AddOptSel(Spec, new OptSel("A", "Brick", "", "A", false, ext));
         GarbeRenXml.AddOptSel(Spec, new OptSel("B", "Siding", "", "B", false, ext));
 
+        GarbeRenXml.garbeRenXmlStateService = new GarbeRenXmlStateService();
         var app = new Application();
         UiApp = new UIApplication(app);
         Doc = app.OpenDocumentFile(Path.Combine(Dir, "House.rvt"));

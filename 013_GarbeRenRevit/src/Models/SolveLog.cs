@@ -249,7 +249,7 @@ namespace GarbeRen.Revit.Models
                 garbeRenXmlStateService.InitializeSolveHistoryXmlDataAccess(_path);
 
                 //map solvelog to data object to submit to solve history
-                var logItem = new SolveLogRevitDto(SolveType.ToString())
+                var logItem = new SolveLogRevitDto(((int)SolveType).ToString())
                 {
                     Failed = Failed,
                     ProjectFileName = ProjectFileName,
