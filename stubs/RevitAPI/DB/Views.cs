@@ -16,6 +16,7 @@ namespace Autodesk.Revit.DB
         public View()
         {
             AddParameter("View Name", StorageType.String, "", BuiltInParameter.VIEW_NAME);
+            AddParameter("View Type", StorageType.String, ViewType.ToString(), (BuiltInParameter)(-1012106), true);
         }
 
         public override string Name
@@ -23,7 +24,13 @@ namespace Autodesk.Revit.DB
             get => base.Name;
             set { base.Name = value; get_Parameter(BuiltInParameter.VIEW_NAME)?.SetRaw(value); }
         }
-        public ViewType ViewType { get; set; } = ViewType.FloorPlan;
+        private ViewType viewType = ViewType.FloorPlan;
+        /// <summary>The view's type; its read-only View Type parameter (VIEW_TYPE) shows it.</summary>
+        public ViewType ViewType
+        {
+            get => viewType;
+            set { viewType = value; get_Parameter((BuiltInParameter)(-1012106))?.SetRaw(value.ToString()); }
+        }
         public bool IsTemplate { get; set; }
         public string Title => $"{ViewType}: {Name}";
         public int Scale { get; set; } = 96;

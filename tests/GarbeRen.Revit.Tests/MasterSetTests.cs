@@ -1,0 +1,47 @@
+using System.IO;
+using System.Linq;
+using Autodesk.Revit.DB;
+using GarbeRen.DataIsolation;
+using GarbeRen.DataIsolation.EntityDao;
+using GarbeRen.Revit;
+using Xunit;
+
+/// <summary>
+/// The master set (job 21): the solved-set views and files that Purge Master Set lists and removes.
+/// </summary>
+public class MasterSetTests
+{
+    [Fact]
+    public void PurgeListsOnlySolvedSetViewsAndFilesNothingUses()
+    {
+        var f = new SolveFixture();
+        View Tagged(View v, string code)
+        {
+            var ent = EntityDaoFactory.CreateFromSchema(SchemaProvider.MasterSetDataSchema());
+            ent.Set("OptionSetCode", code);
+            using (var t = new Transaction(f.Doc, "tag")) { t.Start(); ElementDaoFactory.Create(v).SetEntity(ent); t.Commit(); }
+            return v;
+        }
+        var placed = Tagged(ViewPlan.Create(f.Doc, ElementId.InvalidElementId, ElementId.InvalidElementId), "A1");
+        Viewport.Create(f.Doc, ViewSheet.Create(f.Doc, ElementId.InvalidElementId).Id, placed.Id, XYZ.Zero);
+        var plan = Tagged(ViewPlan.Create(f.Doc, ElementId.InvalidElementId, ElementId.InvalidElementId), "A1");
+        var section = Tagged(f.Doc.AddElement(new ViewSection { ViewType = ViewType.Section, Name = "S" }, BuiltInCategory.OST_Views), "a1");
+
+        string sets = Path.Combine(f.Dir, "SOLVED SETS");
+        Directory.CreateDirectory(Path.Combine(sets, "C3", "empty"));
+        string a1 = Directory.CreateDirectory(Path.Combine(sets, "A1")).FullName;
+        foreach (var name in new[] { "Plan.dwg", "Linked.dwg", "House.rvt", "House.0001.rvt" })
+            File.WriteAllText(Path.Combine(a1, name), "");
+        f.Doc.Link(Path.Combine(a1, "Linked.dwg"), new DWGImportOptions(), f.Plan, out _);
+
+        // Views on no sheet, by option set code (any case) and view type.
+        var set = Assert.Single(MasterSetTools.GetSolvedSetViews(f.Doc, true));
+        Assert.Equal(new[] { "FloorPlan", "Section" }, set.ViewGroups.Select(g => g.Name));
+        Assert.Equal(plan.Id, Assert.Single(set.ViewGroups[0].Views).View.Id);
+        // Files no link points at; Revit backups are never listed; empty set folders go.
+        var folder = Assert.Single(MasterSetTools.GetSolvedSetFolders(f.Doc, true, true, true));
+        Assert.Equal(new[] { "House", "Plan" }, folder.Files.Select(x => x.Name));
+        MasterSetTools.DeleteEmptySolvedSetFolders(f.Doc);
+        Assert.False(Directory.Exists(Path.Combine(sets, "C3")));
+    }
+}
