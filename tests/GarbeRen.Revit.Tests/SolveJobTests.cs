@@ -88,6 +88,38 @@ public class SolveJobTests
     }
 
     [Fact]
+    public void TransformOptionsApplyOnlyTheFirstHoldingConditionToUnpinnedElements()
+    {
+        var f = new SolveFixture();
+        Wall Moving(bool pinned, params (string rule, double x, bool copy)[] conds)
+        {
+            var wall = f.Wall(null, 0, 0, 1, 1);
+            wall.Pinned = pinned;
+            var opt = new TransformOpt(f.Doc) { Elem = wall };
+            opt.Conditions.Clear();
+            foreach (var c in conds)
+            {
+                var cond = new TransformOptCond(opt, f.Doc, c.rule) { Translate = true, Copy = c.copy };
+                cond.X.UserInputTypeDouble = c.x;
+                opt.Conditions.Add(cond);
+            }
+            string err = "";
+            OptionTools.SaveTransformOption(f.Doc, opt, ref err);
+            return wall;
+        }
+        // Lengths are typed in millimetres (304.8 mm = 1 ft).
+        var copied = Moving(false, ("B", 3048, false), ("A", 304.8, true), ("ALWAYS", 6096, false));
+        var pinned = Moving(true, ("A", 304.8, false));
+
+        SolveTools.SolveTransformOptions(f.Doc, new List<OptSel> { new OptSel("A"), new OptSel("ALWAYS") }, OptionTools.GetTransformOptions(f.Doc));
+
+        Assert.Equal(0, copied.BoundingBox.Min.X);
+        Assert.Equal(0, pinned.BoundingBox.Min.X);
+        var copy = new FilteredElementCollector(f.Doc).OfClass(typeof(Wall)).Cast<Wall>().Single(w => w.Id != copied.Id && w.Id != pinned.Id);
+        Assert.Equal(1.0, copy.BoundingBox.Min.X, 2);
+    }
+
+    [Fact]
     public void ScopeBoxPreviewClearsFalseBoxesAndMovesTrueOnes()
     {
         var f = new SolveFixture();
