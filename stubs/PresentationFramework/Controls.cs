@@ -44,6 +44,11 @@ namespace System.Windows.Controls
 
     /// <summary>The base of the Revit add-in's dockable Options Palette, a field of its application class.</summary>
     public class Page : FrameworkElement { }
+
+    public class ItemsControl : Control { }
+
+    /// <summary>The type of the option tree fields of 008's option picker (ucSelectOptions), a property of the multifamily unit view model.</summary>
+    public class TreeView : ItemsControl { }
 }
 
 namespace System.Windows.Controls.Primitives

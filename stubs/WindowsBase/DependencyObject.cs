@@ -49,7 +49,8 @@ namespace System.Windows
         public override string ToString() => Name;
     }
 
-    public sealed class DependencyPropertyChangedEventArgs
+    /// <summary>A struct, as in WPF: callbacks compiled against WPF take it by value.</summary>
+    public struct DependencyPropertyChangedEventArgs
     {
         public DependencyPropertyChangedEventArgs(DependencyProperty property, object oldValue, object newValue)
         {

@@ -1,0 +1,39 @@
+using System.Collections.Generic;
+using System.Linq;
+using GarbeRen.Common.ViewModels;
+using GarbeRen.Revit;
+using Xunit;
+
+/// <summary>
+/// Multifamily (job 19): the solve data kept on the strip drawing, what Edit Multifamily re-solves,
+/// and the unit offsets typed in the dialog.
+/// </summary>
+public class MultifamilyTests
+{
+    [Fact]
+    public void EditingAStripReSolvesOnlyTheUnitsThatChanged()
+    {
+        var f = new SolveFixture();
+        var general = new GeneralTabViewModel { JobName = "Row 4" };
+        UnitTabViewModel Unit(int n, string file) => new UnitTabViewModel(n) { ProjectFile = file, VerticalUnitOffset = "0' 0\"", IsUseGeneralSettingsForJobSection = true };
+        var units = new List<UnitTabViewModel> { Unit(1, "A.rvt"), Unit(2, "B.rvt") };
+        MultiFamilyTools.SaveMultiFamilySolveData(f.Doc, MultiFamilyTools.CreateSolveDataFromViewModels(general, units, new List<string> { "a", "b" }));
+
+        // Edit Multifamily reopens the strip: unit 1 moves, unit 2 takes another plan, unit 3 is new.
+        var stored = MultiFamilyTools.GetMultiFamilySolveData(f.Doc);
+        units[0].VerticalUnitOffset = "2' 6\"";
+        units[1].ProjectFile = "C.rvt";
+        units.Add(Unit(3, "A.rvt"));
+        var changes = MultiFamilyTools.DetectChanges(stored, units, general);
+
+        Assert.Equal(new[] { (false, true), (true, true), (true, true) }, changes.Select(c => (c.NeedsResolve, c.NeedsRepositioning)));
+        // A renamed job re-solves every unit that takes the general job details.
+        general.JobName = "Row 5";
+        Assert.True(MultiFamilyTools.DetectChanges(stored, units.Take(1).ToList(), general).Single().NeedsResolve);
+        // Offsets are typed as feet and inches; the sign is read from the text, so -0' 6" is -0.5 ft.
+        var handler = new SolveHandler();
+        Assert.Equal(2.5, handler.ConvertToDecimalFeetForMultifamilySolve(units[0].VerticalUnitOffset));
+        Assert.Equal(-0.5, handler.ConvertToDecimalFeetForMultifamilySolve("-0' 6\""));
+        Assert.Equal(0, handler.ConvertToDecimalFeetForMultifamilySolve(" "));
+    }
+}
