@@ -63,7 +63,7 @@ namespace GarbeRen.Revit
                         }
                         opt.Conditions.Add(sboc);
                     }
-                    IEnumerable<ScopeBoxOptCond> scopeBoxOptCondsTrue = opt.Conditions.Where(x => (x.Rule == "True"));
+                    IEnumerable<ScopeBoxOptCond> scopeBoxOptCondsTrue = opt.Conditions.Where(x => x.Rule is object && GarbeRen.Common.OptionRule.SolveRule(OptSels, x.Rule));
                     // The rule filters apply only when OptSels is passed, and OnlyTrue wins if
                     // both flags are set. Without OptSels every box is returned.
                     if (OnlyTrue && OptSels != null)

@@ -377,9 +377,9 @@ public sealed partial class SolveTools
                     }
 
 
-                    var _trueScopeBoxOptsUX = OptionTools.GetScopeBoxOptions(doc, null, null, OptSels, true);
+                    var _trueScopeBoxOptsUX = OptionTools.GetScopeBoxOptions(doc, null, null, OptSels, false, true);
 
-                    // Only collected options whose scope box is currently true go to the
+                    // Only collected options whose scope box is currently false go to the
                     // false-option pass; the Except below keeps the rest for the advance-option
                     // step.
                     var _scopeBoxOpts_1 = _docInformation.ScopeBoxOpts.Where(_el => _trueScopeBoxOptsUX.Select(sb => sb.ScopeBox.Id).Contains(_el.ScopeBox.Id)).ToList();

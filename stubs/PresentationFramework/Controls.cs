@@ -46,7 +46,8 @@ namespace System.Windows.Controls
     /// <summary>The base of the Revit add-in's dockable Options Palette, a field of its application class.</summary>
     public class Page : FrameworkElement { }
 
-    // Named fields of the Revit add-in's dockable panes, which its start registers.
+    // Named fields of the Revit add-in's dockable panes, which its start registers, and the option tree fields of
+    // 008's option picker (ucSelectOptions), a property of the multifamily unit view model.
     public class ItemsControl : Control { }
 
     public class TreeView : ItemsControl { }
