@@ -153,6 +153,26 @@ public class SolveJobTests
     }
 
     [Fact]
+    public void ScopeBoxOptionsAreTrueOrFalseByTheirRuleAgainstTheSelections()
+    {
+        var f = new SolveFixture();
+        string err = "";
+        var chosen = f.ScopeBox(0, 0, 10, 10, "A");
+        var other = f.ScopeBox(20, 0, 30, 10, "B");
+        using (var t = new Transaction(f.Doc, "Save Scope Box Options"))
+        {
+            t.Start();
+            OptionTools.SaveScopeBoxOption(f.Doc, chosen, ref err);
+            OptionTools.SaveScopeBoxOption(f.Doc, other, ref err);
+            t.Commit();
+        }
+        var sels = new List<OptSel> { new OptSel("A") };
+
+        Assert.Equal(new[] { chosen.ScopeBox.Id }, OptionTools.GetScopeBoxOptions(f.Doc, null, null, sels, true).Select(o => o.ScopeBox.Id));
+        Assert.Equal(new[] { other.ScopeBox.Id }, OptionTools.GetScopeBoxOptions(f.Doc, null, null, sels, false, true).Select(o => o.ScopeBox.Id));
+    }
+
+    [Fact]
     public void GlobalParametersTakeTheFirstHoldingConditionUnlessDrivenByFormula()
     {
         var f = new SolveFixture();
