@@ -601,9 +601,9 @@ namespace GarbeRen.Revit
             DataManagement.APSError += HandleResponseError;
 
             var items = GetAPSItems(selFolder.ProjectId, selFolder.Id);
-            // The sort puts higher trailing numbers first within the same text. Groups keep this
-            // order, so Take picks the entries at the front of each group.
-            var sortedItems = items.OrderBy(item => GetSortKey(item.NameWithoutExtension)).ToList();
+            // The sort puts lower version numbers (the unversioned name first) at the front. Groups
+            // keep this order, so Take picks the oldest entries of each group.
+            var sortedItems = items.OrderBy(item => GetSortKeyForVerison(item.NameWithoutExtension)).ToList();
 
             var groupedItems = GetItemGroups(sortedItems);
             var itemsToDelete = new List<APSItem>();

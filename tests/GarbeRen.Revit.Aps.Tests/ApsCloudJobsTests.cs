@@ -161,6 +161,24 @@ public class ApsCloudJobsTests : IDisposable
     }
 
     [Fact]
+    public void VersionLimit_DeletesAllButTheNewestSolvedVersions()
+    {
+        StartCloud();
+        var (hub, project, projectFiles) = SignInAndBrowse();
+        var solved = APSTools.CreateAPSJobFoler(hub.Id, project.Id, projectFiles.Id, "Lot12");
+        Assert.Equal("Lot12-lsV1", APSTools.CreateAPSJobFoler(hub.Id, project.Id, projectFiles.Id, "Lot12").Name);
+        foreach (string name in new[] { "Lot12.xml", "Lot12-lsV2.xml", "Lot12-lsV10.xml", "Other.xml" })
+        {
+            File.WriteAllText(Path.Combine(_dir, name), name);
+            Assert.True(APSTools.UploadItem(project.Id, solved.Id, Path.Combine(_dir, name)));
+        }
+
+        Assert.True(APSTools.RemoveExcessAPSItems("", solved, 1));
+
+        Assert.Equal(new[] { "Lot12-lsV10.xml", "Other.xml" }, APSTools.GetAPSItems(project.Id, solved.Id).Select(i => i.Name).OrderBy(n => n));
+    }
+
+    [Fact]
     public void MissingFolder_IsNotFound()
     {
         StartCloud();
