@@ -210,7 +210,7 @@ namespace GarbeRen.Revit
                             {
                                 // The chosen name is set through this built-in parameter of the
                                 // scope box.
-                                opt.ScopeBox.get_Parameter(BuiltInParameter.VIEWER_VOLUME_OF_INTEREST_CROP).Set(option_name_n);
+                                opt.ScopeBox.get_Parameter(BuiltInParameter.VOLUME_OF_INTEREST_NAME).Set(option_name_n);
                                 IsDone = true;
                             }
                             i += 1;

@@ -168,7 +168,15 @@ namespace Autodesk.Revit.DB
             return true;
         }
 
-        public bool Set(string v) => Put(StorageType.String, v ?? "");
+        public bool Set(string v)
+        {
+            if (!Put(StorageType.String, v ?? "")) return false;
+            // A name parameter renames its element (a scope box, a view, a level).
+            if (Definition is InternalDefinition d && (d.BuiltInParameter == BuiltInParameter.VOLUME_OF_INTEREST_NAME
+                || d.BuiltInParameter == BuiltInParameter.VIEW_NAME || d.BuiltInParameter == BuiltInParameter.DATUM_TEXT))
+                Element.Name = v ?? "";
+            return true;
+        }
         public bool Set(int v) => Put(StorageType.Integer, v);
         public bool Set(double v) => Put(StorageType.Double, v);
         public bool Set(ElementId v) => Put(StorageType.ElementId, v);
