@@ -1,6 +1,7 @@
 // Stand-in for the Revit UI API (RevitAPIUI.dll): Autodesk.Revit.UI.Selection. The selection of a
-// UIDocument is kept as a set of element ids. No user is there to pick: the Pick calls act as if the
-// user cancelled (Autodesk.Revit.Exceptions.OperationCanceledException), as Revit does on Esc.
+// document is kept as a set of element ids, shared by every UIDocument made for it. No user is
+// there to pick: the Pick calls act as if the user cancelled
+// (Autodesk.Revit.Exceptions.OperationCanceledException), as Revit does on Esc.
 using System.Collections.Generic;
 using System.Linq;
 using Autodesk.Revit.DB;
@@ -19,15 +20,27 @@ namespace Autodesk.Revit.UI.Selection
 
     public class Selection
     {
+        // The selection belongs to the document: every UIDocument made for it sees the same one.
+        private static readonly System.Runtime.CompilerServices.ConditionalWeakTable<Document, List<ElementId>> selections =
+            new System.Runtime.CompilerServices.ConditionalWeakTable<Document, List<ElementId>>();
         private readonly UIDocument owner;
         private List<ElementId> ids = new List<ElementId>();
 
-        internal Selection(UIDocument owner) { this.owner = owner; }
+        internal Selection(UIDocument owner)
+        {
+            this.owner = owner;
+            if (owner?.Document != null) ids = selections.GetValue(owner.Document, _ => new List<ElementId>());
+        }
         /// <summary>Made by 010's converters from a host proxy; no document behind it here.</summary>
         internal Selection(object proxy) : this(proxy as UIDocument) { }
 
         public ICollection<ElementId> GetElementIds() => ids.Where(id => owner.Document.GetElement(id) != null).ToList();
-        public void SetElementIds(ICollection<ElementId> elementIds) { ids = elementIds.ToList(); }
+        public void SetElementIds(ICollection<ElementId> elementIds)
+        {
+            var copy = elementIds.ToList();
+            ids.Clear();
+            ids.AddRange(copy);
+        }
 
         private static T Cancelled<T>() => throw new Autodesk.Revit.Exceptions.OperationCanceledException();
 

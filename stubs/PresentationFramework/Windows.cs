@@ -1,0 +1,28 @@
+// Stand-in for what WPF's PresentationFramework gives a window's generated code when it is made:
+// Application.LoadComponent, which reads nothing here (the markup's named controls stay unset), and
+// the control types of the Revit add-in's option browser fields, so that the browser can be made
+// under Mono as the data its handler reads and fills. Nothing is drawn and no window is shown.
+using System.Collections;
+using System.Collections.Generic;
+
+namespace System.Windows
+{
+    public class Application
+    {
+        public static void LoadComponent(object component, Uri resourceLocator) { }
+    }
+}
+
+namespace System.Windows.Controls
+{
+    public class TextBox : Control
+    {
+        public string Text { get; set; } = "";
+        public bool Focus() => false;
+    }
+
+    public class DataGrid : Control
+    {
+        public IList SelectedItems { get; } = new List<object>();
+    }
+}

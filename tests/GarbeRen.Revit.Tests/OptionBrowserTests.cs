@@ -1,0 +1,52 @@
+using System.Linq;
+using Autodesk.Revit.DB;
+using GarbeRen.Revit;
+using GarbeRen.Revit.Models;
+using GarbeRen.Revit.Views;
+using Xunit;
+
+/// <summary>
+/// The option browser and the batch option browser (jobs 7 and 8): their handlers run as Revit runs
+/// them after the window raises its event, with the window holding what they read and fill.
+/// </summary>
+public class OptionBrowserTests
+{
+    [Fact]
+    public void BrowserListsEachOptionOnceWithItsElementsAndRemovesATool()
+    {
+        var (doc, app) = RevitSession.Open();
+        var w1 = RevitSession.AddWall(doc, 0);
+        var w2 = RevitSession.AddWall(doc, 1);
+        var w3 = RevitSession.AddWall(doc, 2);
+        RevitSession.SaveObjectOption(doc, "A", w1, w2);
+        RevitSession.SaveObjectOption(doc, "Z", w3);
+        var browser = new OptionBrowser { lspecFile = GarbeRenDefaults.GetGarbeRenXML(doc) };
+        var handler = new OptionBrowserHandler { request = OptionBrowserRequest.Refresh, vOptionBrowser = browser };
+
+        handler.Execute(app);
+
+        Assert.Equal("Project: House", browser.SearchScope);
+        var a = browser.OptionTools.Single(t => t.Condition == "A");
+        Assert.Equal(OptionToolType.ObjectOption, a.Type);
+        Assert.Equal(new[] { w1, w2 }, a.Elems);
+        Assert.False(a.HasErrors);
+        // Z is no option of the settings file.
+        Assert.True(browser.OptionTools.Single(t => t.Condition == "Z").HasErrors);
+
+        // The search text keeps only the tools whose condition holds it.
+        browser.ConditionContains = "z";
+        handler.Execute(app);
+        Assert.Equal(new[] { "Z" }, browser.OptionTools.Select(t => t.Condition));
+
+        // What the handler does once the user confirms removing a tool.
+        browser.ConditionContains = "";
+        using (var t = new Transaction(doc, "Remove Entity"))
+        {
+            t.Start();
+            new OptionBrowserService(browser, doc, app, app.ActiveUIDocument, browser.lspecFile).RemoveOptionToolEntities(a, a.Elems.ToList());
+            t.Commit();
+        }
+        handler.Execute(app);
+        Assert.Equal(new[] { "Z" }, browser.OptionTools.Select(t => t.Condition));
+    }
+}
