@@ -13,7 +13,7 @@ using GarbeRen.Revit;
 
 /// <summary>
 /// A saved project in a folder of its own with its garberen.xml beside it (group EXT with options
-/// A and B), open and active in a Revit session with a floor plan as its active view, and the
+/// A and B; label distances as the settings window saves them), open and active in a Revit session with a floor plan as its active view, and the
 /// settings-file access that the add-in's start sets up.
 /// </summary>
 internal static class RevitSession
@@ -28,6 +28,7 @@ internal static class RevitSession
         GarbeRenXml.AddOptGroup(spec, ext);
         GarbeRenXml.AddOptSel(spec, new OptSel("A", "Brick", "", "A", false, ext));
         GarbeRenXml.AddOptSel(spec, new OptSel("B", "Siding", "", "B", false, ext));
+        GarbeRenXml.SaveProjectSettings(spec, new ProjectSettings(false, GarbeRen.Revit.GarbeRenDefaults.CenterLabelMaxObjectExtents, GarbeRen.Revit.GarbeRenDefaults.GroupLabelsMaxObjectDistance));
 
         var app = new UIApplication(new Application());
         var doc = new Document(app.Application, Path.Combine(dir, "House.rvt"));

@@ -1,0 +1,55 @@
+using System.Collections.Generic;
+using System.Linq;
+using Autodesk.Revit.DB;
+using GarbeRen.Revit;
+using GarbeRen.Revit.Commands;
+using Xunit;
+
+/// <summary>
+/// Option labels (job 10) and the rule tools (job 9), run as the ribbon runs their commands on the
+/// elements selected in the active view.
+/// </summary>
+public class LabelAndRuleTests
+{
+    private static List<TextNote> Labels(Document doc) => new FilteredElementCollector(doc).OfClass(typeof(TextNote)).Cast<TextNote>().ToList();
+
+    [Fact]
+    public void LabelsAreAddedForTheSelectionAndRemoved()
+    {
+        var (doc, app) = RevitSession.Open();
+        var w1 = RevitSession.AddWall(doc, 0);
+        var w2 = RevitSession.AddWall(doc, 2);
+        var far = RevitSession.AddWall(doc, 40);
+        RevitSession.SaveObjectOption(doc, "A", w1, w2, far);
+        app.ActiveUIDocument.Selection.SetElementIds(new[] { w1.Id, w2.Id, far.Id });
+
+        Assert.Equal(Autodesk.Revit.UI.Result.Succeeded, app.RunCommand(new AddAllOptionLabels(), out _));
+
+        // Elements near each other share one label, with a leader to each.
+        var labels = Labels(doc);
+        Assert.Equal(new[] { "Keep If A", "Keep If A" }, labels.Select(l => l.Text));
+        Assert.Equal(new[] { 2, 1 }, labels.Select(l => l.GetLeaders().Count));
+
+        Assert.Equal(Autodesk.Revit.UI.Result.Succeeded, app.RunCommand(new DeleteAllOptionLabels(), out _));
+        Assert.Empty(Labels(doc));
+    }
+
+    [Fact]
+    public void RemoveRulesStripsEveryOptionFromTheSelection()
+    {
+        var (doc, app) = RevitSession.Open();
+        var wall = RevitSession.AddWall(doc, 0);
+        var other = RevitSession.AddWall(doc, 2);
+        RevitSession.SaveObjectOption(doc, "A", wall, other);
+        var opt = new GarbeRen.Revit.Models.TextOpt(wall);
+        opt.Elems.Add(wall);
+        opt.Conditions[0].Rule = "B";
+        OptionTools.SaveTextOptions(doc, opt);
+        app.ActiveUIDocument.Selection.SetElementIds(new[] { wall.Id });
+
+        Assert.Equal(Autodesk.Revit.UI.Result.Succeeded, app.RunCommand(new RemoveRules(), out _));
+
+        Assert.Equal(new[] { other.Id }, OptionTools.GetObjectOptions(doc).Select(o => o.Elem.Id));
+        Assert.False(OptionTools.GetTextOption(doc, wall).Conditions.Any(c => c.Rule == "B"));
+    }
+}
