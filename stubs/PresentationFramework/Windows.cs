@@ -1,7 +1,8 @@
 // Stand-in for what WPF's PresentationFramework gives a window's generated code when it is made:
 // Application.LoadComponent, which reads nothing here (the markup's named controls stay unset), and
-// the control types of the Revit add-in's option browser fields, so that the browser can be made
-// under Mono as the data its handler reads and fills. Nothing is drawn and no window is shown.
+// the control types of the fields of the Revit add-in's option windows, so that such a window can
+// be made under Mono as the data its handler reads and fills. Nothing is drawn and no window is
+// shown.
 using System.Collections;
 using System.Collections.Generic;
 
@@ -25,4 +26,11 @@ namespace System.Windows.Controls
     {
         public IList SelectedItems { get; } = new List<object>();
     }
+
+    public class TabControl : Control
+    {
+        public int SelectedIndex { get; set; }
+    }
+
+    public class Button : Primitives.ButtonBase { }
 }

@@ -49,4 +49,44 @@ public class OptionBrowserTests
         handler.Execute(app);
         Assert.Equal(new[] { "Z" }, browser.OptionTools.Select(t => t.Condition));
     }
+
+    [Fact]
+    public void BatchOptionIsAddedListedWithTheElementsItsFilterPassesAndDeleted()
+    {
+        var (doc, app) = RevitSession.Open();
+        var stucco = RevitSession.AddWall(doc, 0, "Stucco");
+        RevitSession.AddWall(doc, 2, "Brick");
+        var bpo = new BatchPropertyOpt { Id = System.Guid.NewGuid(), Name = "Siding", PropertyOpt = new PropertyOpt(stucco) };
+        bpo.PropertyOpt.PrepareForEdit(doc);
+        var comments = bpo.PropertyOpt.Properties.Single(p => p.Parameter.Definition.Name == "Comments");
+        var cond = bpo.PropertyOpt.Conditions[0];
+        cond.Rule = "B";
+        cond.SelProperty = comments;
+        cond.OptValue = "Siding";
+        var filter = new BatchPropertyOptFilter(bpo);
+        filter.Conditions.Add(new BatchPropertyOptFilterCond(filter) { SelProperty = comments, IsEqual = true, OptValue = "stucco" });
+        bpo.Filters.Add(filter);
+        // What the handler does when the option dialog is closed with OK.
+        using (var t = new Transaction(doc, "Add Property Option"))
+        {
+            t.Start();
+            OptionTools.AddBatchPropertyOption(doc, bpo);
+            t.Commit();
+        }
+        var browser = new BatchOptionBrowser { lspecFile = GarbeRenDefaults.GetGarbeRenXML(doc) };
+        var handler = new BatchOptionBrowserHandler { request = BatchOptionBrowserRequest.Refresh, vBatchOptionBrowser = browser };
+
+        handler.Execute(app);
+
+        var listed = browser.BatchPropertyOptions.Single();
+        Assert.Equal(bpo.Id, listed.Id);
+        Assert.Equal(new[] { stucco }, listed.AffectedElems);
+        Assert.Equal("Siding", listed.PropertyOpt.Conditions.Single().OptValue);
+        Assert.False(listed.HasErrors);
+
+        browser.SelBatchPropertyOption = listed;
+        handler.request = BatchOptionBrowserRequest.DeletePropertyOption;
+        handler.Execute(app);
+        Assert.Empty(browser.BatchPropertyOptions);
+    }
 }
