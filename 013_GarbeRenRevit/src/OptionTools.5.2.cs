@@ -29,9 +29,8 @@ namespace GarbeRen.Revit
             foreach (Element elem in fec.Select(elem => new { elem, dao = ElementDaoFactory.Create(elem) }).Where(a => a.dao.HasEntity(schema)).Select(a => a.elem))
             {
                 // An empty or null elems list keeps every note found. Otherwise a note is kept
-                // only if its system type id matches the system type id of at least one element in
-                // elems.
-                if (!(elems != null && elems.Count >= 1) || elems.Where(e => elem.GetSystemTypeId() == e.GetSystemTypeId()).ToList().Count > 0)
+                // only if it is one of the elements in elems.
+                if (!(elems != null && elems.Count >= 1) || elems.Where(e => e.Id == elem.Id).ToList().Count > 0)
                 {
                     TextOpt otp = GetTextOption(doc, elem);
                     // A note whose entity holds an empty condition list is dropped, so the result

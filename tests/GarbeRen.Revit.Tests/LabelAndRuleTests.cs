@@ -35,6 +35,48 @@ public class LabelAndRuleTests
     }
 
     [Fact]
+    public void ErrorLabelsMarkOnlyRulesTheSettingsFileDoesNotKnow()
+    {
+        var (doc, app) = RevitSession.Open();
+        var known = RevitSession.AddWall(doc, 0);
+        var unknown = RevitSession.AddWall(doc, 40);
+        RevitSession.SaveObjectOption(doc, "A", known);
+        RevitSession.SaveObjectOption(doc, "Z", unknown);
+        app.ActiveUIDocument.Selection.SetElementIds(new[] { known.Id, unknown.Id });
+
+        Assert.Equal(Autodesk.Revit.UI.Result.Succeeded, app.RunCommand(new AddErrorOptionLabels(), out _));
+
+        Assert.Equal(new[] { "Keep If Z" }, Labels(doc).Select(l => l.Text));
+    }
+
+    [Fact]
+    public void TextLabelsFollowOnlyTheSelectedNotes()
+    {
+        var (doc, app) = RevitSession.Open();
+        TextNote Note(double x)
+        {
+            var note = TextNote.Create(doc, doc.ActiveView.Id, new XYZ(x, 0, 0), "Garage", ElementId.InvalidElementId);
+            note.BoundingBox = new BoundingBoxXYZ { Min = new XYZ(x, 0, 0), Max = new XYZ(x + 1, 1, 0) };
+            var opt = new GarbeRen.Revit.Models.TextOpt(note);
+            opt.Elems.Add(note);
+            opt.Conditions[0].Rule = "A";
+            opt.Conditions[0].Suffix = " (3-car)";
+            OptionTools.SaveTextOptions(doc, opt);
+            return note;
+        }
+        var picked = Note(0);
+        Note(40);
+        app.ActiveUIDocument.Selection.SetElementIds(new[] { picked.Id });
+
+        Assert.Equal(Autodesk.Revit.UI.Result.Succeeded, app.RunCommand(new AddTextOptionLabels(), out _));
+
+        var label = Assert.Single(Labels(doc).Where(l => l.Text.StartsWith("If ")));
+        Assert.StartsWith("If A Then\r\n", label.Text);
+        Assert.EndsWith(" Suffix =  (3-car)", label.Text);
+        Assert.Single(label.GetLeaders());
+    }
+
+    [Fact]
     public void RemoveRulesStripsEveryOptionFromTheSelection()
     {
         var (doc, app) = RevitSession.Open();

@@ -58,8 +58,6 @@ namespace Autodesk.Revit.DB
         }
 
         public ElementId GetTypeId() => TypeId;
-        /// <summary>The element's system type; the stand-in keeps one type per element, so it is the type id.</summary>
-        public ElementId GetSystemTypeId() => TypeId;
         /// <summary>Gives the element another type; returns the element's id.</summary>
         public ElementId ChangeTypeId(ElementId typeId) { TypeId = typeId; return Id; }
         public static ICollection<ElementId> ChangeTypeId(Document document, ICollection<ElementId> elementIds, ElementId typeId)
