@@ -51,6 +51,44 @@ public class OptionBrowserTests
     }
 
     [Fact]
+    public void PropertyToolNamesItsTargetAndFlagsTheElementsWithoutIt()
+    {
+        var (doc, app) = RevitSession.Open();
+        var wall = RevitSession.AddWall(doc, 0, "Stucco");
+        var bare = RevitSession.AddWall(doc, 2);
+        var opt = new PropertyOpt(wall);
+        opt.Elems.Add(wall);
+        opt.PrepareForEdit(doc);
+        opt.Conditions[0].Rule = "A";
+        opt.Conditions[0].SelProperty = opt.Properties.Single(p => p.Parameter.Definition.Name == "Comments");
+        opt.Conditions[0].OptValue = "Brick";
+        // The option is also kept on a wall that has no such parameter.
+        opt.Elems.Add(bare);
+        OptionTools.SavePropertyOptions(doc, opt);
+        var browser = new OptionBrowser { lspecFile = GarbeRenDefaults.GetGarbeRenXML(doc) };
+
+        new OptionBrowserHandler { request = OptionBrowserRequest.Refresh, vOptionBrowser = browser }.Execute(app);
+
+        var tool = browser.OptionTools.Single();
+        Assert.Equal(OptionToolType.PropertyOption, tool.Type);
+        Assert.Equal("IF A THEN Comments = Brick**MISSING TARGET PROPERTY**", tool.Condition);
+        Assert.True(tool.HasErrors);
+        Assert.Equal(new[] { bare }, tool.ErrorElems);
+    }
+
+    [Fact]
+    public void ALinkRowStandsForItsPlacedInstances()
+    {
+        var (doc, app) = RevitSession.Open();
+        var type = doc.AddElement(new RevitLinkType { Name = "Garage.rvt" }, BuiltInCategory.OST_RvtLinks);
+        var i1 = RevitLinkInstance.Create(doc, type.Id);
+        var i2 = RevitLinkInstance.Create(doc, type.Id);
+        var service = new OptionBrowserService(new OptionBrowser(), doc, app, app.ActiveUIDocument, "");
+
+        Assert.Equal(new[] { i1.Id, i2.Id }, (System.Collections.Generic.List<ElementId>)service.GetLinkedElementIds(type));
+    }
+
+    [Fact]
     public void BatchOptionIsAddedListedWithTheElementsItsFilterPassesAndDeleted()
     {
         var (doc, app) = RevitSession.Open();

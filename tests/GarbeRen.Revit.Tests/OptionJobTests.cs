@@ -78,7 +78,7 @@ public class OptionJobTests
     }
 
     [Fact]
-    public void TransformOptionKeepsItsOffsetAndDropsAMirrorWithoutPlane()
+    public void TransformOptionKeepsItsOffsetAndRotationAndDropsAMirrorWithoutPlane()
     {
         var doc = new Document();
         var wall = doc.AddElement(new Wall(), BuiltInCategory.OST_Walls);
@@ -88,6 +88,12 @@ public class OptionJobTests
         cond.Rule = "Lot1";
         cond.Translate = true;
         cond.X.UserInputTypeDouble = 610;
+        var axis1 = doc.AddElement(new ReferencePlane());
+        var axis2 = doc.AddElement(new ReferencePlane { Normal = XYZ.BasisX });
+        cond.Rotate = true;
+        cond.RotatePlane1 = axis1;
+        cond.RotatePlane2 = axis2;
+        cond.RotateAngle = 90;
         cond.Mirror = true;
 
         OptionTools.SaveTransformOptions(doc, opt);
@@ -95,6 +101,8 @@ public class OptionJobTests
         var read = OptionTools.GetTransformOptions(doc).Single().Conditions.Single();
         Assert.True(read.Translate);
         Assert.Equal(610, read.X.UserInputTypeDouble);
+        Assert.Equal(new[] { axis1, axis2 }, new[] { read.RotatePlane1, read.RotatePlane2 });
+        Assert.Equal(90, read.RotateAngle, 9);
         Assert.False(read.Mirror);
     }
 
@@ -138,6 +146,25 @@ public class OptionJobTests
 
         var read = OptionTools.GetLinkedFileOptions(doc).Single().Conditions.Single();
         Assert.Equal(@"C:\Links\Garage3.rvt", read.NewFilePath);
+    }
+
+    [Fact]
+    public void LinkedFileRulesOfTheDialogAreKeptOnTheLinkAndRemovedOneByOne()
+    {
+        var doc = new Document();
+        var link = doc.AddElement(new RevitLinkType { Name = "Garage.rvt" }, BuiltInCategory.OST_RvtLinks);
+        LinkedFile Rule(string rule, string file) =>
+            new LinkedFile(link) { Rules = rule, OriginalFilePath = @"C:\Links\Garage.rvt", NewFilePath = file };
+
+        SettingTools.SaveRevitLinkedFiles(doc, new List<LinkedFile> { Rule("A", @"C:\Links\Garage3.rvt"), Rule("B", @"C:\Links\Garage4.rvt") });
+
+        Assert.Equal(new[] { "A", "B" }, SettingTools.GetRevitLinkedFiles(doc).Select(f => f.Rules));
+        Assert.Equal(2, OptionTools.GetLinkedFileOption(doc, link).Conditions.Count);
+
+        SettingTools.DeleteRevitLinkedFiles(doc, Rule("A", @"C:\Links\Garage3.rvt"));
+        Assert.Equal(new[] { "B" }, SettingTools.GetRevitLinkedFiles(doc).Select(f => f.Rules));
+        SettingTools.DeleteRevitLinkedFiles(doc, Rule("B", @"C:\Links\Garage4.rvt"));
+        Assert.Empty(SettingTools.GetRevitLinkedFiles(doc));
     }
 
     [Fact]
