@@ -51,6 +51,50 @@ public class OptionBrowserTests
     }
 
     [Fact]
+    public void BrowserDescribesEachKindOfOption()
+    {
+        var (doc, app) = RevitSession.Open();
+        var note = TextNote.Create(doc, doc.ActiveView.Id, XYZ.Zero, "Garage", ElementId.InvalidElementId);
+        var text = new TextOpt(note);
+        text.Elems.Add(note);
+        text.Conditions[0].Rule = "A";
+        text.Conditions[0].Prefix = "EX-";
+        OptionTools.SaveTextOptions(doc, text);
+        var wall = RevitSession.AddWall(doc, 0);
+        var move = new TransformOpt(doc) { Elem = wall };
+        move.Elems.Add(wall);
+        move.Conditions[0].Rule = "B";
+        move.Conditions[0].Translate = true;
+        move.Conditions[0].Copy = true;
+        move.Conditions[0].X.UserInputTypeDouble = 610;
+        OptionTools.SaveTransformOptions(doc, move);
+        var link = doc.AddElement(new RevitLinkType { Name = "Garage.rvt" }, BuiltInCategory.OST_RvtLinks);
+        var load = new LinkedFileOpt(link);
+        load.Elems.Add(link);
+        load.Conditions[0].Rule = "Z";
+        load.Conditions[0].CurrentFilePath = @"C:\Links\Garage.rvt";
+        load.Conditions[0].NewFilePath = @"C:\Links\Garage3.rvt";
+        OptionTools.SaveLinkedFileOptions(doc, load);
+        var worksets = ProjectTools.GetWorksets(doc);
+        worksets[0].Rule = "A";
+        string error = "";
+        OptionTools.SaveWorksetOptions(doc, worksets, ref error);
+        wall.WorksetId = worksets[0].Workset.Id;
+        var browser = new OptionBrowser { lspecFile = GarbeRenDefaults.GetGarbeRenXML(doc) };
+
+        new OptionBrowserHandler { request = OptionBrowserRequest.Refresh, vOptionBrowser = browser }.Execute(app);
+
+        var tools = browser.OptionTools.ToDictionary(t => t.Type);
+        Assert.Equal("IF A THEN PREFIX = EX-", tools[OptionToolType.TextOption].Condition);
+        Assert.Equal("IF B THEN TRANSLATE 610, 0, 0\r\nIF B THEN COPY", tools[OptionToolType.TransformOption].Condition);
+        Assert.Equal(@"IF Z LOAD C:\Links\Garage3.rvt**INVALID RULE**", tools[OptionToolType.LinkedFileOption].Condition);
+        Assert.Equal(new[] { link }, tools[OptionToolType.LinkedFileOption].ErrorElems);
+        Assert.Equal("KEEP 'Workset1' IF A", tools[OptionToolType.WorksetOption].Condition);
+        Assert.Equal(new[] { wall }, tools[OptionToolType.WorksetOption].Elems);
+        Assert.Equal(4, tools.Count);
+    }
+
+    [Fact]
     public void PropertyToolNamesItsTargetAndFlagsTheElementsWithoutIt()
     {
         var (doc, app) = RevitSession.Open();
