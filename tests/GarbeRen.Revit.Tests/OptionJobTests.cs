@@ -141,6 +141,7 @@ public class OptionJobTests
         opt.Conditions[0].Rule = "Lot1";
         opt.Conditions[0].CurrentFilePath = @"C:\Links\Garage.rvt";
         opt.Conditions[0].NewFilePath = @"C:\Links\Garage3.rvt";
+        opt.Conditions.Add(new LinkedFileOptCond(opt, "Lot2") { CurrentFilePath = @"C:\Links\Porch.rvt", NewFilePath = @"C:\Links\Porch2.rvt" });
 
         OptionTools.SaveLinkedFileOptions(doc, opt);
 
@@ -180,11 +181,11 @@ public class OptionJobTests
         var gp = GlobalParameter.Create(doc, "Plate", SpecTypeId.Length);
         GlobalParameter.Create(doc, "Unused", SpecTypeId.Length);
         var opt = new GlobalParameterOpt(gp);
-        opt.Conditions.Add(new GlobalParameterOptCond(opt, "Lot1") { OptValue = "9'" });
+        opt.Conditions.Add(new GlobalParameterOptCond(opt, "Lot1") { OptValue = "9" });
         OptionTools.SaveGlobalParameterOption(doc, opt);
 
         var read = OptionTools.GetGlobalParameterOptions(doc).Single();
         Assert.Equal(gp.Id, read.Elem.Id);
-        Assert.Equal("9'", read.Conditions.Single().OptValue);
+        Assert.Equal("9", read.Conditions.Single().OptValue);
     }
 }
