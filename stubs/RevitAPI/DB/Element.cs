@@ -58,8 +58,6 @@ namespace Autodesk.Revit.DB
         }
 
         public ElementId GetTypeId() => TypeId;
-        /// <summary>The element's system type; the stand-in keeps one type per element, so it is the type id.</summary>
-        public ElementId GetSystemTypeId() => TypeId;
         /// <summary>Gives the element another type; returns the element's id.</summary>
         public ElementId ChangeTypeId(ElementId typeId) { TypeId = typeId; return Id; }
         public static ICollection<ElementId> ChangeTypeId(Document document, ICollection<ElementId> elementIds, ElementId typeId)
@@ -168,7 +166,15 @@ namespace Autodesk.Revit.DB
             return true;
         }
 
-        public bool Set(string v) => Put(StorageType.String, v ?? "");
+        public bool Set(string v)
+        {
+            if (!Put(StorageType.String, v ?? "")) return false;
+            // A name parameter renames its element (a scope box, a view, a level).
+            if (Definition is InternalDefinition d && (d.BuiltInParameter == BuiltInParameter.VOLUME_OF_INTEREST_NAME
+                || d.BuiltInParameter == BuiltInParameter.VIEW_NAME || d.BuiltInParameter == BuiltInParameter.DATUM_TEXT))
+                Element.Name = v ?? "";
+            return true;
+        }
         public bool Set(int v) => Put(StorageType.Integer, v);
         public bool Set(double v) => Put(StorageType.Double, v);
         public bool Set(ElementId v) => Put(StorageType.ElementId, v);
