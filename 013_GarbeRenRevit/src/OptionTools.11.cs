@@ -17,21 +17,21 @@ namespace GarbeRen.Revit
     public static partial class OptionTools
     {
         /// <summary>
-        /// Returns the view elements whose scope box parameter refers to the given Scope Box element Id.
+        /// Returns the reference planes whose scope box parameter refers to the given Scope Box element Id.
         /// </summary>
         public static List<Element> GetScopeBoxPlanes(Document doc, ElementId ScopeBoxId)
         {
             Logger.LogDebug($"{nameof(OptionTools)}.{nameof(GetScopeBoxPlanes)}");
 
-            // This filter matches views whose scope box parameter holds ScopeBoxId. Views with no
-            // scope box hold an invalid id and never match a real scope box.
+            // This filter matches reference planes whose scope box parameter holds ScopeBoxId. Planes
+            // with no scope box hold an invalid id and never match a real scope box.
             ElementId scopeBoxParamValueProvider =
                 new ElementId(BuiltInParameter.VIEWER_VOLUME_OF_INTEREST_CROP);
             var filterRule = new FilterElementIdRule(new ParameterValueProvider(scopeBoxParamValueProvider),
                 new FilterNumericEquals(), ScopeBoxId);
             var efilter = new ElementParameterFilter(rule: filterRule);
             var collector = new FilteredElementCollector(doc);
-            var views = collector.OfCategory(BuiltInCategory.OST_Viewers)
+            var views = collector.OfCategory(BuiltInCategory.OST_CLines)
                 .WherePasses(efilter)
                 .ToList();
 

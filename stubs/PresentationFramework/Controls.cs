@@ -4,7 +4,7 @@
 // cannot be shown, and ShowDialog says so.
 namespace System.Windows
 {
-    public class FrameworkElement : DependencyObject
+    public class FrameworkElement : UIElement
     {
         public object DataContext { get; set; }
         public object Tag { get; set; }
@@ -50,7 +50,11 @@ namespace System.Windows.Controls
     // 008's option picker (ucSelectOptions), a property of the multifamily unit view model.
     public class ItemsControl : Control { }
 
-    public class TreeView : ItemsControl { }
+    /// <summary>The item the user selected in the tree (the test host selects it).</summary>
+    public class TreeView : ItemsControl
+    {
+        public object SelectedItem { get; set; }
+    }
 
     public class ComboBox : ItemsControl { }
 }

@@ -19,12 +19,19 @@ namespace System.Windows.Controls
     public class TextBox : Control
     {
         public string Text { get; set; } = "";
-        public bool Focus() => false;
     }
 
     public class DataGrid : Control
     {
         public IList SelectedItems { get; } = new List<object>();
+        public Collections.ObjectModel.ObservableCollection<DataGridColumn> Columns { get; } = new Collections.ObjectModel.ObservableCollection<DataGridColumn>();
+    }
+
+    /// <summary>A grid column: its header and whether it shows.</summary>
+    public class DataGridColumn : DependencyObject
+    {
+        public object Header { get; set; }
+        public Visibility Visibility { get; set; }
     }
 
     public class TabControl : Control

@@ -82,9 +82,44 @@ namespace System.Windows
             var old = GetValue(dp);
             values[dp] = value;
             if (!Equals(old, value))
+            {
                 dp.DefaultMetadata.PropertyChangedCallback?.Invoke(this, new DependencyPropertyChangedEventArgs(dp, old, value));
+                ComponentModel.DependencyPropertyDescriptor.RaiseValueChanged(this, dp);
+            }
         }
 
         public void ClearValue(DependencyProperty dp) => values.Remove(dp);
+    }
+}
+
+namespace System.ComponentModel
+{
+    /// <summary>A dependency property seen as a property descriptor: the handlers added for an object hear of each change of its value.</summary>
+    public sealed class DependencyPropertyDescriptor : PropertyDescriptor
+    {
+        private static readonly Collections.Generic.Dictionary<Windows.DependencyProperty, DependencyPropertyDescriptor> descriptors = new Collections.Generic.Dictionary<Windows.DependencyProperty, DependencyPropertyDescriptor>();
+        private readonly Windows.DependencyProperty property;
+
+        private DependencyPropertyDescriptor(Windows.DependencyProperty property) : base(property.Name, null) { this.property = property; }
+
+        public static DependencyPropertyDescriptor FromProperty(Windows.DependencyProperty dependencyProperty, Type targetType)
+        {
+            if (!descriptors.TryGetValue(dependencyProperty, out var d)) descriptors[dependencyProperty] = d = new DependencyPropertyDescriptor(dependencyProperty);
+            return d;
+        }
+
+        internal static void RaiseValueChanged(Windows.DependencyObject component, Windows.DependencyProperty dp)
+        {
+            if (descriptors.TryGetValue(dp, out var d)) d.OnValueChanged(component, EventArgs.Empty);
+        }
+
+        public override Type ComponentType => property.OwnerType;
+        public override bool IsReadOnly => false;
+        public override Type PropertyType => property.PropertyType;
+        public override bool CanResetValue(object component) => true;
+        public override object GetValue(object component) => ((Windows.DependencyObject)component).GetValue(property);
+        public override void ResetValue(object component) => ((Windows.DependencyObject)component).ClearValue(property);
+        public override void SetValue(object component, object value) => ((Windows.DependencyObject)component).SetValue(property, value);
+        public override bool ShouldSerializeValue(object component) => false;
     }
 }

@@ -56,6 +56,7 @@ namespace Autodesk.Revit.UI
         internal static readonly List<ExternalEvent> Pending = new List<ExternalEvent>();
         internal static readonly List<RevitCommandId> PostedCommands = new List<RevitCommandId>();
         internal static UIDocument ActiveUIDocument;
+        internal static readonly Queue<object> Picks = new Queue<object>();
 
         /// <summary>Raises DialogBoxShowing; returns the result a handler chose, or 0.</summary>
         internal static int RaiseDialogBoxShowing(object sender, DialogBoxShowingEventArgsProxy proxy)
@@ -159,6 +160,12 @@ namespace Autodesk.Revit.UI
             var data = new ExternalCommandData { Application = this, View = ActiveUIDocument?.ActiveView, JournalData = new Dictionary<string, string>() };
             return command.Execute(data, ref message, new ElementSet());
         }
+
+        /// <summary>
+        /// Host hook for the user at the prompts: what the next Pick calls get, in order (an element for
+        /// PickObject, elements for PickObjects and PickElementsByRectangle, an XYZ for PickPoint).
+        /// </summary>
+        public void QueuePicks(params object[] picks) { foreach (var p in picks) UIHost.Picks.Enqueue(p); }
 
         /// <summary>Records the command; no host command runs here.</summary>
         public void PostCommand(RevitCommandId commandId) => UIHost.PostedCommands.Add(commandId);

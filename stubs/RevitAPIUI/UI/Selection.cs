@@ -1,6 +1,7 @@
 // Stand-in for the Revit UI API (RevitAPIUI.dll): Autodesk.Revit.UI.Selection. The selection of a
-// document is kept as a set of element ids, shared by every UIDocument made for it. No user is
-// there to pick: the Pick calls act as if the user cancelled
+// document is kept as a set of element ids, shared by every UIDocument made for it. A Pick call takes
+// the user's next pick that the host queued (UIApplication.QueuePicks), keeping only what the call's
+// filter allows; with none queued, or a pick the filter refuses, it acts as if the user cancelled
 // (Autodesk.Revit.Exceptions.OperationCanceledException), as Revit does on Esc.
 using System.Collections.Generic;
 using System.Linq;
@@ -43,20 +44,25 @@ namespace Autodesk.Revit.UI.Selection
         }
 
         private static T Cancelled<T>() => throw new Autodesk.Revit.Exceptions.OperationCanceledException();
+        private static object NextPick() => UIHost.Picks.Count > 0 ? UIHost.Picks.Dequeue() : Cancelled<object>();
+        private static bool Allowed(Element e, ISelectionFilter filter) => e != null && (filter == null || filter.AllowElement(e));
 
-        public Reference PickObject(ObjectType objectType) => Cancelled<Reference>();
-        public Reference PickObject(ObjectType objectType, string statusPrompt) => Cancelled<Reference>();
-        public Reference PickObject(ObjectType objectType, ISelectionFilter selectionFilter) => Cancelled<Reference>();
-        public Reference PickObject(ObjectType objectType, ISelectionFilter selectionFilter, string statusPrompt) => Cancelled<Reference>();
-        public IList<Reference> PickObjects(ObjectType objectType) => Cancelled<IList<Reference>>();
-        public IList<Reference> PickObjects(ObjectType objectType, string statusPrompt) => Cancelled<IList<Reference>>();
-        public IList<Reference> PickObjects(ObjectType objectType, ISelectionFilter selectionFilter) => Cancelled<IList<Reference>>();
-        public IList<Reference> PickObjects(ObjectType objectType, ISelectionFilter selectionFilter, string statusPrompt) => Cancelled<IList<Reference>>();
-        public IList<Reference> PickObjects(ObjectType objectType, ISelectionFilter selectionFilter, string statusPrompt, IList<Reference> pPreSelected) => Cancelled<IList<Reference>>();
-        public IList<Element> PickElementsByRectangle() => Cancelled<IList<Element>>();
-        public IList<Element> PickElementsByRectangle(ISelectionFilter selectionFilter, string statusPrompt) => Cancelled<IList<Element>>();
-        public XYZ PickPoint() => Cancelled<XYZ>();
-        public XYZ PickPoint(string statusPrompt) => Cancelled<XYZ>();
-        public XYZ PickPoint(ObjectSnapTypes snapSettings, string statusPrompt) => Cancelled<XYZ>();
+        public Reference PickObject(ObjectType objectType) => PickObject(objectType, null, null);
+        public Reference PickObject(ObjectType objectType, string statusPrompt) => PickObject(objectType, null, statusPrompt);
+        public Reference PickObject(ObjectType objectType, ISelectionFilter selectionFilter) => PickObject(objectType, selectionFilter, null);
+        public Reference PickObject(ObjectType objectType, ISelectionFilter selectionFilter, string statusPrompt) =>
+            NextPick() is Element e && Allowed(e, selectionFilter) ? new Reference(e) : Cancelled<Reference>();
+        public IList<Reference> PickObjects(ObjectType objectType) => PickObjects(objectType, null, null, null);
+        public IList<Reference> PickObjects(ObjectType objectType, string statusPrompt) => PickObjects(objectType, null, statusPrompt, null);
+        public IList<Reference> PickObjects(ObjectType objectType, ISelectionFilter selectionFilter) => PickObjects(objectType, selectionFilter, null, null);
+        public IList<Reference> PickObjects(ObjectType objectType, ISelectionFilter selectionFilter, string statusPrompt) => PickObjects(objectType, selectionFilter, statusPrompt, null);
+        public IList<Reference> PickObjects(ObjectType objectType, ISelectionFilter selectionFilter, string statusPrompt, IList<Reference> pPreSelected) =>
+            PickElementsByRectangle(selectionFilter, statusPrompt).Select(e => new Reference(e)).ToList();
+        public IList<Element> PickElementsByRectangle() => PickElementsByRectangle(null, null);
+        public IList<Element> PickElementsByRectangle(ISelectionFilter selectionFilter, string statusPrompt) =>
+            NextPick() is IEnumerable<Element> picked ? picked.Where(e => Allowed(e, selectionFilter)).ToList() : Cancelled<IList<Element>>();
+        public XYZ PickPoint() => PickPoint(null);
+        public XYZ PickPoint(string statusPrompt) => NextPick() as XYZ ?? Cancelled<XYZ>();
+        public XYZ PickPoint(ObjectSnapTypes snapSettings, string statusPrompt) => PickPoint(statusPrompt);
     }
 }
