@@ -1,0 +1,48 @@
+using System;
+using System.Collections.Generic;
+using System.Diagnostics;
+using GarbeRen.Revit.Commands;
+using Xunit;
+
+/// <summary>
+/// The jobs behind a licence check that the QLM stand-in never passes: upgrading projects (job 2),
+/// whose command checks the licence before it queues anything, and the RDO converter (job 14),
+/// whose button needs the licence and its converter feature.
+/// </summary>
+public class LicensedJobTests
+{
+    [Fact]
+    public void WithoutALicenceUpgradeProjectsQueuesNothingAndTheConverterIsUnavailable()
+    {
+        var f = new SolveFixture();
+        f.UiApp.Activate(f.Doc);
+
+        var shown = ShownMessages.During(() => Assert.Throws<InvalidOperationException>(() => f.UiApp.RunCommand(new UpgradeProjects(), out _)));
+
+        Assert.StartsWith("Your license is not valid", shown[0]);
+        Assert.Null(f.App.ProgressDialog);
+        Assert.False(new RdoConverterAvailability().IsCommandAvailable(f.UiApp, null));
+    }
+}
+
+/// <summary>
+/// The texts of the WPF message boxes shown while an action runs: the WPF stand-in traces each one
+/// (category "WPF message box") before it refuses to show it.
+/// </summary>
+internal sealed class ShownMessages : TraceListener
+{
+    private readonly List<string> texts = new List<string>();
+
+    public static List<string> During(Action action)
+    {
+        var listener = new ShownMessages();
+        Trace.Listeners.Add(listener);
+        try { action(); }
+        finally { Trace.Listeners.Remove(listener); }
+        return listener.texts;
+    }
+
+    public override void WriteLine(string message, string category) { if (category == "WPF message box") texts.Add(message); }
+    public override void Write(string message) { }
+    public override void WriteLine(string message) { }
+}
