@@ -89,7 +89,7 @@ public class SelectionUtilityTests
         var front = Section("Elevation", "Front", new XYZ(0, -5, 0));
         Section("elevation", "Back", new XYZ(0, 50, 0));
         Section("Building Section", "A-A", new XYZ(3, 3, 0));
-        var window = new GarbeRen.Revit.Views.ViewSectionMarker(f.Doc) { tvViewSectionGroups = new System.Windows.Controls.TreeView() };
+        var window = new GarbeRen.Revit.Views.ViewSectionMarker(f.Doc);
         f.App.ViewSectionMarker = window;
         var handler = new ViewSectionMarkerHandler { request = ViewSectionMarkerHandlerRequest.Refresh };
 
