@@ -169,16 +169,18 @@ namespace GarbeRen.Revit
         #region Element-id fields
         /// <summary>
         /// Reads a field that holds an element id value. Older layouts store it as int, newer ones as
-        /// long; either is returned as long.
+        /// long, and some (the Pipeline asset id) as an element id; each is returned as long.
         /// </summary>
         public static long GetFieldValueRelatedToElementId(IEntityDao entity, string fieldName)
         {
             Field field = ((Entity)entity.WrappedObject).Schema.GetField(fieldName);
+            if (field != null && field.ValueType == typeof(ElementId)) return entity.Get<ElementId>(fieldName).Value;
             return field != null && field.ValueType == typeof(int) ? entity.Get<int>(fieldName) : entity.Get<long>(fieldName);
         }
 
         public static long GetFieldValueRelatedToElementId(IEntityDao entity, FieldDto field)
         {
+            if (field.FieldType == typeof(ElementId)) return entity.Get<ElementId>(field).Value;
             return field.FieldType == typeof(int) ? entity.Get<int>(field) : entity.Get<long>(field);
         }
         #endregion
