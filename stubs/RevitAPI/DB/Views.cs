@@ -17,6 +17,8 @@ namespace Autodesk.Revit.DB
         {
             AddParameter("View Name", StorageType.String, "", BuiltInParameter.VIEW_NAME);
             AddParameter("View Type", StorageType.String, ViewType.ToString(), (BuiltInParameter)(-1012106), true);
+            // The number of the sheet the view is placed on (set when a viewport places it); none until then.
+            AddParameter("Referencing Sheet", StorageType.String, null, BuiltInParameter.VIEW_REFERENCING_SHEET, true);
         }
 
         public override string Name
@@ -220,6 +222,7 @@ namespace Autodesk.Revit.DB
             if (!CanAddViewToSheet(document, viewSheetId, viewId)) throw new Autodesk.Revit.Exceptions.ArgumentException("The view cannot be added to the sheet.");
             var vp = document.AddElement(new Viewport { ViewId = viewId, SheetId = viewSheetId, OwnerViewId = viewSheetId, BoxCenter = point }, BuiltInCategory.OST_Viewers);
             vp.Name = document.GetElement(viewId).Name;
+            document.GetElement(viewId).get_Parameter(BuiltInParameter.VIEW_REFERENCING_SHEET).SetRaw(((ViewSheet)document.GetElement(viewSheetId)).SheetNumber);
             return vp;
         }
     }
