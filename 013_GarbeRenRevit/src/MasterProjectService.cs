@@ -112,7 +112,8 @@ internal static class MasterProjectService
     }
 
     /// <summary>
-    /// Collects the parent rule code plus all copy and child rule codes.
+    /// Collects the parent rule code plus all copy and child rule codes, as the copies and
+    /// children are saved under them: the dialog's entry, else the generated fallback.
     /// </summary>
     private static List<string> CollectAllRuleCodes(MasterProjectContext ctx)
     {
@@ -122,19 +123,15 @@ internal static class MasterProjectService
         // Parent rule code (from quadrant selection)
         codes.Add(ctx.RuleCode);
 
-        // Copy rule codes (from copy dialog)
-        foreach (var code in ctx.CopyRuleCodes)
-        {
-            if (!string.IsNullOrEmpty(code))
-                codes.Add(code);
-        }
+        // Copy rule codes (from copy dialog); copies are made only for a new quadrant
+        if (ctx.Mode == MasterProjectPlacementMode.NewQuadrant)
+            for (var i = 0; i < ctx.CopyCount; i++)
+                codes.Add(MasterProjectService.ResolveCopyRule(ctx, i, i + 1));
 
         // Child rule codes (from Add Child Option dialog)
-        foreach (var code in ctx.ChildRuleCodes)
-        {
-            if (!string.IsNullOrEmpty(code))
-                codes.Add(code);
-        }
+        if (ctx.Mode == MasterProjectPlacementMode.AddChildOption)
+            for (var i = 0; i < ctx.ChildCount; i++)
+                codes.Add(MasterProjectService.ResolveChildRule(ctx, i, i + 1));
 
         return codes;
     }

@@ -23,10 +23,11 @@ namespace GarbeRen.Revit
         {
             Logger.LogDebug($"{nameof(OptionTools)}.{nameof(GetScopeBoxPlanes)}");
 
-            // This filter matches reference planes whose scope box parameter holds ScopeBoxId. Planes
-            // with no scope box hold an invalid id and never match a real scope box.
+            // This filter matches reference planes whose scope box parameter (the datum one that
+            // RdoScopeBoxManager.AssociatePlaneToScopeBox sets) holds ScopeBoxId. Planes with no
+            // scope box hold an invalid id and never match a real scope box.
             ElementId scopeBoxParamValueProvider =
-                new ElementId(BuiltInParameter.VIEWER_VOLUME_OF_INTEREST_CROP);
+                new ElementId(BuiltInParameter.DATUM_VOLUME_OF_INTEREST);
             var filterRule = new FilterElementIdRule(new ParameterValueProvider(scopeBoxParamValueProvider),
                 new FilterNumericEquals(), ScopeBoxId);
             var efilter = new ElementParameterFilter(rule: filterRule);

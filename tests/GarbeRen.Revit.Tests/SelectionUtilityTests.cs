@@ -21,7 +21,7 @@ public class SelectionUtilityTests
         f.UiApp.Activate(f.Doc);
         var box = f.ScopeBox(0, 0, 10, 10, "A").ScopeBox;
         var plane = f.Doc.AddElement(new ReferencePlane(), BuiltInCategory.OST_CLines);
-        plane.AddParameter("Scope Box", StorageType.ElementId, ElementId.InvalidElementId, BuiltInParameter.VIEWER_VOLUME_OF_INTEREST_CROP);
+        plane.AddParameter("Scope Box", StorageType.ElementId, ElementId.InvalidElementId, BuiltInParameter.DATUM_VOLUME_OF_INTEREST);
         var section = f.Doc.AddElement(new Element(), BuiltInCategory.OST_Viewers);
         section.AddParameter("Scope Box", StorageType.ElementId, box.Id, BuiltInParameter.VIEWER_VOLUME_OF_INTEREST_CROP);
         // Plane, then box; the next plane prompt is cancelled.

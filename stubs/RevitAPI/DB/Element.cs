@@ -95,6 +95,9 @@ namespace Autodesk.Revit.DB
             var c = (Element)MemberwiseClone();
             c.parameters = parameters.Select(p => p.CopyFor(c)).ToList();
             c.entities = entities.ToDictionary(kv => kv.Key, kv => kv.Value.Copy());
+            // The copy has a location of its own: moving it leaves the original where it is.
+            if (Location is LocationPoint lp) c.Location = new LocationPoint(lp.Point) { Rotation = lp.Rotation };
+            else if (Location is LocationCurve lc) c.Location = new LocationCurve(lc.Curve);
             c.Document = null; c.Id = ElementId.InvalidElementId; c.UniqueId = "";
             return c;
         }
