@@ -15,7 +15,9 @@ namespace Autodesk.Revit.Creation
         public Dimension NewDimension(View view, Line line, ReferenceArray references) => NewDimension(view, line, references, null);
         public Dimension NewDimension(View view, Line line, ReferenceArray references, DimensionType dimensionType)
         {
-            var d = new Dimension { OwnerViewId = view.Id, line = line };
+            // Its extent in the view is the dimension line's.
+            XYZ a = line.GetEndPoint(0), b = line.GetEndPoint(1);
+            var d = new Dimension { OwnerViewId = view.Id, line = line, BoundingBox = new BoundingBoxXYZ { Min = new XYZ(System.Math.Min(a.X, b.X), System.Math.Min(a.Y, b.Y), System.Math.Min(a.Z, b.Z)), Max = new XYZ(System.Math.Max(a.X, b.X), System.Math.Max(a.Y, b.Y), System.Math.Max(a.Z, b.Z)) } };
             foreach (Reference r in references) d.References.Append(r);
             if (dimensionType != null) d.TypeId = dimensionType.Id;
             return doc.AddElement(d, BuiltInCategory.OST_Dimensions);

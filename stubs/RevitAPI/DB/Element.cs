@@ -69,7 +69,9 @@ namespace Autodesk.Revit.DB
         public IList<ElementId> GetDependentElements(ElementFilter filter) =>
             Document.Elements.Where(e => e != this && (e.OwnerViewId == Id || e.GroupId == Id || e.HostInternal == this) && (filter == null || filter.PassesElement(e))).Select(e => e.Id).ToList();
         internal virtual Element HostInternal => null;
-        public GeometryObject GetGeometryObjectFromReference(Reference reference) => null;
+        public GeometryObject GetGeometryObjectFromReference(Reference reference) => reference == null ? null : GeometryOf(reference.ConvertToStableRepresentation(Document));
+        /// <summary>The geometry a reference's stable representation names (a wall's faces); none for other elements.</summary>
+        internal virtual GeometryObject GeometryOf(string stable) => null;
         public static ChangeType GetChangeTypeElementAddition() => ChangeType.Addition;
         public bool IsExternalFileReference() => ExternalFileReference != null;
         public ExternalFileReference GetExternalFileReference() => ExternalFileReference;
