@@ -53,6 +53,7 @@ namespace System.Windows.Controls
     public class TreeView : ItemsControl { }
 
     public class ComboBox : ItemsControl { }
+    public class ListBox : ItemsControl { }
 }
 
 namespace System.Windows.Controls.Primitives
@@ -89,6 +90,7 @@ namespace System.Windows.Documents
 
 namespace System.Windows
 {
+    public enum WindowState { Normal = 0, Minimized = 1, Maximized = 2 }
     public enum MessageBoxButton { OK = 0, OKCancel = 1, YesNoCancel = 3, YesNo = 4 }
     public enum MessageBoxImage { None = 0, Hand = 16, Error = 16, Stop = 16, Question = 32, Exclamation = 48, Warning = 48, Asterisk = 64, Information = 64 }
     public enum MessageBoxResult { None = 0, OK = 1, Cancel = 2, Yes = 6, No = 7 }
