@@ -1,0 +1,46 @@
+Imports System.IO
+Imports Autodesk.Aec.Project
+Imports Autodesk.AutoCAD.DatabaseServices
+Imports Autodesk.AutoCAD.Runtime
+Imports GarbeRen.Acad.Common
+Imports GarbeRen.Common
+Imports GarbeRen.Common.Models
+Imports Xunit
+
+Public Class FindReplaceTests
+
+    <Fact>
+    Public Sub FindAndReplaceRewritesTheRulesOfOpenAndClosedDrawingsAndOfTheSettings()
+        Dim spec = NewProject()
+        Dim apj = ProjectBaseServices.Service.ProjectManager.CurrentProjectFileName.Path
+        Dim porch = Path.Combine(Path.GetDirectoryName(spec), "Elements", "Porch.dwg")
+        NewDrawing("B or A", "BA").SaveAs(porch, DwgVersion.Current)
+        Dim doc = OpenDrawing("Floor", "A", "A and G2", "B")
+        GarbeRenXml.EditFileOpt(spec, apj, New FileOpt(New FileModel("Porch", "Elements", porch, FileCategory.Elements)) With {.Rule = "A"})
+        GarbeRenXml.AddSolveRoutine(spec, New AcadSolveRoutine With {.Rule = "not A", .ActionString = "ZOOM E", .IsEnabled = True, .GUID = Guid.NewGuid().ToString()})
+        Dim prj = ProjectBaseServices.Service.ProjectManager.OpenProject(OpenMode.ForRead, apj)
+
+        ' The steps of the Find/Replace Rule command once its window is confirmed for all files.
+        Dim v As New Views.BatchFindReplaceOptRule("a", "G3") With {.lspecFile = spec}
+        v.ProjectFiles = ProjectTools.GetProjectFiles(spec, apj, True, True, Nothing)
+        v.ProjectFiles.SelAllFiles(True)
+        BatchFindAndReplaceOptionRuleTool.PrepareFindReplaceValues(v)
+        Dim report As New List(Of String)
+        Dim locked As New List(Of String)
+        BatchFindAndReplaceOptionRuleTool.ProcessSelectedFiles(v, prj, spec, report, locked, New MyMessageFilter(), New ProgressMeter(), Nothing)
+        BatchFindAndReplaceOptionRuleTool.ProcessGarbeRenSettings(v, New FileInfo(apj), spec, report, Nothing)
+
+        Assert.Equal({"G3", "G3 AND G2", "B"}, RulesIn(doc.Database))
+        Using floor As New Database(False, True)
+            floor.ReadDwgFile(doc.Name, FileOpenMode.OpenForReadAndAllShare, False, Nothing)
+            Assert.Equal({"G3", "G3 AND G2", "B"}, RulesIn(floor))
+        End Using
+        Using closed As New Database(False, True)
+            closed.ReadDwgFile(porch, FileOpenMode.OpenForReadAndAllShare, False, Nothing)
+            Assert.Equal({"B OR G3", "BA"}, RulesIn(closed))
+        End Using
+        Assert.Equal("G3", GarbeRenXml.GetFileOpts(spec).Single().Rule)
+        Assert.Equal("NOT G3", GarbeRenXml.GetSolveRoutines(spec).Single().Rule)
+        Assert.Empty(locked)
+    End Sub
+End Class
