@@ -20,12 +20,25 @@ Imports Microsoft.Extensions.Configuration
 Friend Module TestDrawings
 
     Private _logReady As Boolean
+    Private _display As Process
+
+    ''' <summary>
+    ''' Windows Forms, which the long loops use for their Esc message filter, needs a display: an
+    ''' Xvfb server of this machine, started once when there is none and ended with the tests.
+    ''' </summary>
+    Private Sub StartDisplay()
+        If Not String.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY")) Then Return
+        _display = Process.Start(New ProcessStartInfo("Xvfb", "-displayfd 1 -nolisten tcp") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Environment.SetEnvironmentVariable("DISPLAY", ":" & _display.StandardOutput.ReadLine())
+        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() _display.Kill()
+    End Sub
 
     ''' <summary>
     ''' LogService as the add-ins start it, writing its file log into the temp folder.
     ''' </summary>
     Sub StartLog()
         If _logReady Then Return
+        StartDisplay()
         Dim settings As New Dictionary(Of String, String) From {
             {"Logging:Debug:Enabled", "false"},
             {"Logging:FileLogging:LogFilePath", Path.Combine(Path.GetTempPath(), "garberen-acad-tests", "log.txt")},
