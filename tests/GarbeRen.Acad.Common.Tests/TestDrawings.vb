@@ -20,17 +20,16 @@ Imports Microsoft.Extensions.Configuration
 Friend Module TestDrawings
 
     Private _logReady As Boolean
-    Private _display As Process
-
     ''' <summary>
     ''' Windows Forms, which the long loops use for their Esc message filter, needs a display: an
-    ''' Xvfb server of this machine, started once when there is none and ended with the tests.
+    ''' Xvfb server of this machine, started once when there is none, by a shell that ends it when
+    ''' this test process is gone.
     ''' </summary>
     Private Sub StartDisplay()
         If Not String.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY")) Then Return
-        _display = Process.Start(New ProcessStartInfo("Xvfb", "-displayfd 1 -nolisten tcp") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        Environment.SetEnvironmentVariable("DISPLAY", ":" & _display.StandardOutput.ReadLine())
-        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() _display.Kill()
+        Dim watch = $"Xvfb -displayfd 1 -nolisten tcp & x=$!; while kill -0 {Process.GetCurrentProcess().Id} 2>/dev/null; do sleep 1; done; kill $x"
+        Dim sh = Process.Start(New ProcessStartInfo("sh", "-c """ & watch & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Environment.SetEnvironmentVariable("DISPLAY", ":" & sh.StandardOutput.ReadLine())
     End Sub
 
     ''' <summary>
