@@ -4,7 +4,9 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Imports GarbeRen.Acad.Common
 Imports GarbeRen.Common
 Imports GarbeRen.Common.Models
+Imports Autodesk.AutoCAD.PlottingServices
 Imports Xunit
+Imports CoreApp = Autodesk.AutoCAD.ApplicationServices.Core.Application
 
 ''' <summary>
 ''' The job server's Idle loop, as it runs once tortetorStartServer has passed the server licence
@@ -46,5 +48,48 @@ Public Class ServerTests
         Dim run = Assert.Single(history.SolveLogs)
         Assert.Equal("A.G2", run.OptionSet)
         Assert.Empty(run.ErrorMessages)
+    End Sub
+    <Fact>
+    Public Sub AnIdleServerPublishesAQueuedSheetListWithTheProjectDetailsOfTheNote()
+        Dim spec = NewProject()
+        Dim dir = Path.GetDirectoryName(spec)
+        Dim apj = Path.Combine(dir, "Plan.apj")
+        File.WriteAllText(apj, "<Project><Details Name=""General""><Entry Name=""Client"" Value=""Smith""/></Details></Project>")
+        Dim sheet = Path.Combine(dir, "Elements", "A1.dwg")
+        Using db As New Database(True, True)
+            Dim prev = HostApplicationServices.WorkingDatabase
+            HostApplicationServices.WorkingDatabase = db
+            LayoutManager.Current.CreateLayout("Front")
+            HostApplicationServices.WorkingDatabase = prev
+            db.SaveAs(sheet, DwgVersion.Current)
+        End Using
+        Dim queue = UseQueue(spec)
+        Directory.CreateDirectory(queue)
+        ' A publish note as Publish Selected Sheets queues it, with the project's details.
+        Dim note As New XElement("GarbeRenDispatchNote", New XAttribute("Source", "GarbeRen"), New XAttribute("JobId", "7"),
+            New XAttribute("JobName", "Plan"), New XAttribute("JobType", JobType.PublishAcad.ToString()), New XAttribute("NotifyEmailAddress", ""),
+            New XElement("Output", New XElement("Name", "Plan"), New XElement("Location", dir), New XElement("DWF", False), New XElement("DWFx", False), New XElement("PDF", True),
+                New XElement("Sheets", New XElement("Sheet", New XAttribute("Title", "A1 Front"), New XAttribute("Layout", "Front"), New XAttribute("DwgName", sheet)))))
+        PublishTools.AddProjectDetailsToDispatchNote(apj, note)
+        Call New XDocument(New XDeclaration("1.0", Nothing, Nothing), note).Save(Path.Combine(queue, "garberen.dispatch.note.7.xml"))
+        ' The project's details change before the server takes the job.
+        File.WriteAllText(apj, File.ReadAllText(apj).Replace("Smith", "Jones"))
+        Dim clientWhilePublishing As String = Nothing
+        Dim seeDetails As EventHandler = Sub(s, e) clientWhilePublishing = XDocument.Load(apj).Descendants("Entry").Single().Attribute("Value").Value
+        AddHandler CoreApp.Publisher.AboutToBeginPublishing, seeDetails
+        Try
+            ServerTools.OnIdle(Nothing, EventArgs.Empty)
+        Finally
+            RemoveHandler CoreApp.Publisher.AboutToBeginPublishing, seeDetails
+        End Try
+
+        Dim published = CoreApp.Publisher.Published.Last()
+        Assert.Equal("Plan.pdf", Path.GetFileName(published.DestinationName.Replace("\", "/")))
+        Assert.Equal(SheetType.MultiPdf, published.SheetType)
+        Dim entry = Assert.Single(published.GetDsdEntryCollection())
+        Assert.Equal({sheet, "Front", "A1 Front"}, {entry.DwgName, entry.Layout, entry.Title})
+        Assert.Equal("Smith", clientWhilePublishing)
+        Assert.Equal("Jones", XDocument.Load(apj).Descendants("Entry").Single().Attribute("Value").Value)
+        Assert.True(File.Exists(Path.Combine(queue, "Complete", "garberen.dispatch.note.7.xml")))
     End Sub
 End Class
