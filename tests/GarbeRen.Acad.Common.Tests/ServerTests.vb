@@ -91,5 +91,13 @@ Public Class ServerTests
         Assert.Equal("Smith", clientWhilePublishing)
         Assert.Equal("Jones", XDocument.Load(apj).Descendants("Entry").Single().Attribute("Value").Value)
         Assert.True(File.Exists(Path.Combine(queue, "Complete", "garberen.dispatch.note.7.xml")))
+
+        ' A sheet whose drawing is gone fails the next job, which keeps the reason.
+        File.Delete(sheet)
+        note.Attribute("JobId").Value = "8"
+        Call New XDocument(New XDeclaration("1.0", Nothing, Nothing), note).Save(Path.Combine(queue, "garberen.dispatch.note.8.xml"))
+        ServerTools.OnIdle(Nothing, EventArgs.Empty)
+        Dim failed = XDocument.Load(Path.Combine(queue, "Failed", "garberen.dispatch.note.8.xml")).Root
+        Assert.Equal("File not found: " & sheet, failed.Element("FailedMessages").Value)
     End Sub
 End Class
