@@ -10,11 +10,13 @@ using Autodesk.AutoCAD.DatabaseServices;
 
 namespace Autodesk.Aec.Project
 {
-    /// <summary>Category of a project file; Elements, Systems (constructs) and Views are 1 to 3.</summary>
+    /// <summary>Category of a project file; Elements, Systems (constructs) and Views are 1 to 3. The callers name
+    /// each of the four folders' categories two ways (Element and Elements ...): both names are one value.</summary>
     public enum FileCategory
     {
         None = 0, Elements = 1, Systems = 2, Views = 3, Sheets = 4,
-        Construct, Element, View, Sheet, Section, Building, XOption, SheetBase, Model, MaterialFile, Imports, DrawingFile, ViewFile
+        Element = Elements, Construct = Systems, View = Views, Sheet = Sheets,
+        Section = 5, Building, XOption, SheetBase, Model, MaterialFile, Imports, DrawingFile, ViewFile
     }
 
     public sealed class ProjectFileName

@@ -1,0 +1,58 @@
+Imports Autodesk.AutoCAD.DatabaseServices
+Imports Autodesk.AutoCAD.EditorInput
+Imports Autodesk.AutoCAD.Geometry
+Imports GarbeRen.Acad.Common
+Imports GarbeRen.Acad.Common.Models
+Imports GarbeRen.Acad.Common.ViewModel
+Imports Xunit
+
+Public Class PolyPreviewTests
+
+    <Fact>
+    Public Sub APartialPreviewMovesWhatThePickedPolylineBoundsAndRestoresIt()
+        Dim doc = OpenDrawing()
+        GarbeRen.Common.GarbeRenXml.CreateNewFileIfDontExist(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(doc.Name), "..", "garberen.xml"))
+        ' A 100 x 100 poly option whose condition moves what it bounds from one datum to another,
+        ' 150 to the right; the circle inside moves, the line outside does not.
+        Dim db = doc.Database
+        Dim datum = DwgTools.CreateBlockId(GarbeRenDefaults.DatumBlockName)
+        Dim pl As New Polyline()
+        Dim circle As New Circle(New Point3d(20, 20, 0), Vector3d.ZAxis, 5)
+        Dim origin As New BlockReference(New Point3d(10, 10, 0), datum)
+        Dim dest As New BlockReference(New Point3d(160, 10, 0), datum)
+        Using tr = db.TransactionManager.StartTransaction()
+            Dim ms As BlockTableRecord = tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(db), OpenMode.ForWrite)
+            For Each p In {New Point2d(0, 0), New Point2d(100, 0), New Point2d(100, 100), New Point2d(0, 100)}
+                pl.AddVertexAt(pl.NumberOfVertices, p, 0, 0, 0)
+            Next
+            pl.Closed = True
+            For Each ent As Entity In {pl, circle, New Line(New Point3d(200, 200, 0), New Point3d(210, 200, 0)), origin, dest}
+                ms.AppendEntity(ent)
+                tr.AddNewlyCreatedDBObject(ent, True)
+            Next
+            tr.Commit()
+        End Using
+        Dim po As New PolyOpt With {.Polyline = pl}
+        po.Conditions.Add(New PolyOptCond(po, "B") With {.OriginHandle = origin.Handle.ToString(), .DestinationHandle = dest.Handle.ToString()})
+        Assert.True(DwgTools.SavePolyOpt(pl, po, db))
+        doc.Editor.PreparedResults.Enqueue(New PromptSelectionResult(PromptStatus.OK, SelectionSet.FromObjectIds({pl.ObjectId})))
+
+        ' The command prepares the preview inside an undo group; its palette is WPF, which cannot
+        ' be shown here.
+        Assert.Throws(Of InvalidOperationException)(Sub() Call New Commands().tortetorPolyPartialDrawing())
+        Assert.Equal({"UNDO BEGIN" & vbCr, "UNDO MARK" & vbCr}, doc.CommandLog)
+
+        ' The palette's Next button, then its Restore button (which then closes the palette).
+        Dim vm As New PreviewDrawingViewModel(New List(Of GarbeRen.Common.Models.OptSel)) With {.Mode = Enums.PreviewMode.PreviewPartial}
+        vm.NextPreviewCommand_Execute(Nothing)
+        Assert.Equal(New Point3d(170, 20, 0), CenterOf(circle))
+        PreviewDrawingTool.RestorePreview(vm.Mode)
+        Assert.Equal(New Point3d(20, 20, 0), CenterOf(circle))
+    End Sub
+
+    Private Shared Function CenterOf(c As Circle) As Point3d
+        Using tr = c.Database.TransactionManager.StartTransaction()
+            Return CType(tr.GetObject(c.ObjectId, OpenMode.ForRead), Circle).Center
+        End Using
+    End Function
+End Class
