@@ -1,9 +1,7 @@
 Imports Autodesk.AutoCAD.DatabaseServices
-Imports Autodesk.AutoCAD.EditorInput
 Imports Autodesk.AutoCAD.Geometry
 Imports GarbeRen.Acad.Common
 Imports GarbeRen.Acad.Common.Models
-Imports GarbeRen.Acad.Common.ViewModel
 Imports Xunit
 
 Public Class PolyPreviewTests
@@ -35,18 +33,17 @@ Public Class PolyPreviewTests
         Dim po As New PolyOpt With {.Polyline = pl}
         po.Conditions.Add(New PolyOptCond(po, "B") With {.OriginHandle = origin.Handle.ToString(), .DestinationHandle = dest.Handle.ToString()})
         Assert.True(DwgTools.SavePolyOpt(pl, po, db))
-        doc.Editor.PreparedResults.Enqueue(New PromptSelectionResult(PromptStatus.OK, SelectionSet.FromObjectIds({pl.ObjectId})))
-
-        ' The command prepares the preview inside an undo group; its palette is WPF, which cannot
-        ' be shown here.
-        Assert.Throws(Of InvalidOperationException)(Sub() Call New Commands().tortetorPolyPartialDrawing())
-        Assert.Equal({"UNDO BEGIN" & vbCr, "UNDO MARK" & vbCr}, doc.CommandLog)
-
-        ' The palette's Next button, then its Restore button (which then closes the palette).
-        Dim vm As New PreviewDrawingViewModel(New List(Of GarbeRen.Common.Models.OptSel)) With {.Mode = Enums.PreviewMode.PreviewPartial}
-        vm.NextPreviewCommand_Execute(Nothing)
+        ' What the command does for the picked polyline once it has opened its undo group, then
+        ' the Next and Restore buttons of its palette (WPF, which cannot be shown here; the
+        ' palette's view model would also stay hooked to the documents without it).
+        Dim noOptions As New List(Of GarbeRen.Common.Models.OptSel)
+        PreviewDrawingTool.PreviewListOptSel = noOptions
+        Assert.True(PreviewDrawingTool.PrepareData(New List(Of Polyline) From {pl}, noOptions, Enums.PreviewMode.PreviewPartial))
+        Dim review = PreviewDrawingTool.ListPolyReview.Single(Function(r) r.RuleSolve)
+        Assert.Equal(circle.ObjectId, Assert.Single(review.ListEntityMove).ObjectId)
+        PreviewDrawingTool.NextPreview(review, Enums.PreviewMode.PreviewPartial)
         Assert.Equal(New Point3d(170, 20, 0), CenterOf(circle))
-        PreviewDrawingTool.RestorePreview(vm.Mode)
+        PreviewDrawingTool.RestorePreview(Enums.PreviewMode.PreviewPartial)
         Assert.Equal(New Point3d(20, 20, 0), CenterOf(circle))
     End Sub
 
