@@ -20,12 +20,24 @@ Imports Microsoft.Extensions.Configuration
 Friend Module TestDrawings
 
     Private _logReady As Boolean
+    ''' <summary>
+    ''' Windows Forms, which the long loops use for their Esc message filter, needs a display: an
+    ''' Xvfb server of this machine, started once when there is none, by a shell that ends it when
+    ''' this test process is gone.
+    ''' </summary>
+    Private Sub StartDisplay()
+        If Not String.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY")) Then Return
+        Dim watch = $"Xvfb -displayfd 1 -nolisten tcp & x=$!; while kill -0 {Process.GetCurrentProcess().Id} 2>/dev/null; do sleep 1; done; kill $x"
+        Dim sh = Process.Start(New ProcessStartInfo("sh", "-c """ & watch & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Environment.SetEnvironmentVariable("DISPLAY", ":" & sh.StandardOutput.ReadLine())
+    End Sub
 
     ''' <summary>
     ''' LogService as the add-ins start it, writing its file log into the temp folder.
     ''' </summary>
     Sub StartLog()
         If _logReady Then Return
+        StartDisplay()
         Dim settings As New Dictionary(Of String, String) From {
             {"Logging:Debug:Enabled", "false"},
             {"Logging:FileLogging:LogFilePath", Path.Combine(Path.GetTempPath(), "garberen-acad-tests", "log.txt")},
