@@ -891,9 +891,9 @@ Public Module DispatchTools
                 End If
 
 
-            ElseIf JobTypeK = GarbeRen.Common.JobType.PublishAcad Then
+            ElseIf JobTypeK = GarbeRen.Common.JobType.PublishAcad OrElse JobTypeK = GarbeRen.Common.JobType.Multifamily Then
 
-                ' PublishAcad notes carry no file locations or export options.
+                ' PublishAcad and multifamily notes carry no file locations or export options here.
                 Dim dn As New DispatchNote
                 dn.JobId = JobId
                 dn.JobName = JobName
@@ -904,26 +904,9 @@ Public Module DispatchTools
                 dn.NotifyEmailAddress = NotifyEmailAddress
                 dn.NumFailed = NumFailed
                 dn.FailureMessages = New ObservableCollection(Of FailureMessage)(FailMsgs)
+                ' A multifamily note is a Revit job; the add-in reads its units from the file itself.
+                If JobTypeK = GarbeRen.Common.JobType.Multifamily Then dn.IsRevitJob = IsRevitJob
 
-                dn.CreatedBy = CreatedBy
-                dn.DateCreated = fiDispatchNote.CreationTime.ToString("G")
-
-                Return dn
-
-            ElseIf JobTypeK = GarbeRen.Common.JobType.Multifamily Then
-
-                ' The Revit add-in reads a multifamily note's units from the file itself.
-                Dim dn As New DispatchNote
-                dn.JobId = JobId
-                dn.JobName = JobName
-                dn.JobType = JobTypeK
-                dn.JobPriority = JobPriorityK
-                dn.Source = JobSourceK
-                dn.IsRevitJob = IsRevitJob
-                dn.DispatchNoteFile = fiDispatchNote
-                dn.NotifyEmailAddress = NotifyEmailAddress
-                dn.NumFailed = NumFailed
-                dn.FailureMessages = New ObservableCollection(Of FailureMessage)(FailMsgs)
                 dn.CreatedBy = CreatedBy
                 dn.DateCreated = fiDispatchNote.CreationTime.ToString("G")
 

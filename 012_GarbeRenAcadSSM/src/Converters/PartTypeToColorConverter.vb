@@ -8,14 +8,14 @@ Namespace Converters
     Implements IValueConverter
 
     Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
-      ' Only OptSel parts are drawn blue; Neg, Oper and every other part type return
+      ' Only Decimal parts are drawn blue; FixedText, UserEntry and every other part type return
       ' black, so a new part type shows black unless a branch is added.
       Dim s = CType(CType(value, RulePartType), RulePartType)
-      If s = RulePartType.OptSel Then
+      If s = RulePartType.Decimal Then
         Return Brushes.Blue
-      ElseIf s = RulePartType.Neg Then
+      ElseIf s = RulePartType.FixedText Then
         Return Brushes.Black
-      ElseIf s = RulePartType.Oper Then
+      ElseIf s = RulePartType.UserEntry Then
         Return Brushes.Black
       Else
         Return Brushes.Black

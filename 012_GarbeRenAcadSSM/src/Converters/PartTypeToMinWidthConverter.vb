@@ -7,14 +7,14 @@ Namespace Converters
     Implements IValueConverter
 
     Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
-      ' OptSel parts get 75, Neg and Oper get 50, and any other part type falls back
+      ' Decimal parts get 75, FixedText and UserEntry get 50, and any other part type falls back
       ' to 25; the values are returned as Integer.
       Dim s = CType(CType(value, RulePartType), RulePartType)
-      If s = RulePartType.OptSel Then
+      If s = RulePartType.Decimal Then
         Return 75
-      ElseIf s = RulePartType.Neg Then
+      ElseIf s = RulePartType.FixedText Then
         Return 50
-      ElseIf s = RulePartType.Oper Then
+      ElseIf s = RulePartType.UserEntry Then
         Return 50
       Else
         Return 25
