@@ -965,7 +965,7 @@ Public Module DispatchTools
         xeRoot.Add(New XAttribute("ExportFBX", dn.ExportFBX))
         xeRoot.Add(New XAttribute("ExportIFC", dn.ExportIFC))
         xeRoot.Add(New XAttribute("ExportXray", dn.ExportXray))
-        xeRoot.Add(New XAttribute("ClouModel", dn.CloudModel))
+        xeRoot.Add(New XAttribute("CloudModel", dn.CloudModel))
         ' MirrorPlan starts False here. It becomes True only if an options line reads
         ' "mirror", ignoring case and surrounding spaces.
         xeRoot.Add(New XAttribute("MirrorPlan", False))

@@ -362,11 +362,11 @@ Partial Public Module GarbeRenXml
 
             'Del
             Dim xdoc As XDocument = XDocument.Load(path)
-            ' Selections are matched by their text across all option groups.
+            ' Selections are matched by their Code attribute across all option groups.
             Dim query As List(Of XElement) =
                     (From xopt In xdoc.Root.Element("OptGroups").Elements("OptGroup").
                        Elements("OptSels").Elements("OptSel")
-                     Where xopt.Value = os.Code).ToList
+                     Where xopt.Attribute("Code").Value = os.Code).ToList
             ' Only the first match is removed. No match makes the method return False.
             query(0).Remove()
             SaveXdoc(xdoc, path, True)

@@ -598,7 +598,7 @@ Public Module Tools
         smtp.Host = _Server
         ' A non-numeric port throws here, after the message is built.
         smtp.Port = CInt(_Port)
-        smtp.EnableSsl = True
+        smtp.EnableSsl = _UseSSL
         smtp.UseDefaultCredentials = False
         ' The sender address doubles as the SMTP user name.
         smtp.Credentials = New System.Net.NetworkCredential(_From, _Password)

@@ -83,15 +83,7 @@ Public Class TortetorSolveOptionSetsCommand
         Dim spp As New SolveProjectProgress
         Application.ShowModelessWindow(spp)
 
-        Dim sl As New SolveLog(v.lspecFile, solveItems(0).OptSet, v.Mirror)
-        For Each si As SolveItem In solveItems
-            Dim slf As New SolveLogFile
-            sl.SolveLogFiles.Add(slf)
-            SolveTools.SolveOptionSet(v.lspecFile, si, prj, slf, v.Mirror)
-            slf.SetFinishAndSolveTime()
-            GarbeRenSQL.AddSolveLogItem(apjFile.DirectoryName & "\garberen.s3db", si)
-        Next
-        sl.UpdateSolveHistory(apjFile.DirectoryName & "\SolveHistory.xml", True)
+        SolveOptionSetItems(v.lspecFile, v.Mirror, prj, apjFile, solveItems)
 
         If Not OriginalDocClosed Then
             Application.DocumentManager.MdiActiveDocument = OriginalDoc
@@ -101,6 +93,23 @@ Public Class TortetorSolveOptionSetsCommand
         spp = New SolveProjectProgress
         spp.IsSolving = False
         Application.ShowModalWindow(spp)
+    End Sub
+
+    ''' <summary>
+    ''' Solves the items and logs one run per option set, with that set's name and options.
+    ''' </summary>
+    Sub SolveOptionSetItems(lspecFile As String, mirror As Boolean, prj As Project, apjFile As FileInfo, solveItems As List(Of SolveItem))
+        For Each setItems In solveItems.GroupBy(Function(si) si.OptSet.Code)
+            Dim sl As New SolveLog(lspecFile, setItems.First().OptSet, mirror)
+            For Each si As SolveItem In setItems
+                Dim slf As New SolveLogFile
+                sl.SolveLogFiles.Add(slf)
+                SolveTools.SolveOptionSet(lspecFile, si, prj, slf, mirror)
+                slf.SetFinishAndSolveTime()
+                GarbeRenSQL.AddSolveLogItem(apjFile.DirectoryName & "\garberen.s3db", si)
+            Next
+            sl.UpdateSolveHistory(apjFile.DirectoryName & "\SolveHistory.xml", True)
+        Next
     End Sub
 
     ''' <summary>

@@ -50,6 +50,14 @@ Public Class GarbeRenXmlTests
     End Sub
 
     <Fact>
+    Public Sub DelOptSel_RemovesTheOptionByItsCode()
+        Dim spec = TestFiles.NewSpec(TestFiles.NewDir())
+
+        Assert.True(GarbeRenXml.DelOptSel(spec, New OptSel("G3")))
+        Assert.Equal({"G2"}, GarbeRenXml.GetOptGroups(spec)(1).OptSels.Select(Function(o) o.Code))
+    End Sub
+
+    <Fact>
     Public Sub UserSelections_AreKeptPerUserBesideTheOptionFile()
         Dim spec = TestFiles.NewSpec(TestFiles.NewDir())
         Dim userFile = spec.Replace("garberen.xml", "garberen-" & Environment.UserName & ".xml")

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Xml.Linq
 Imports GarbeRen.Common
 Imports GarbeRen.Common.Models
 Imports Xunit
@@ -96,6 +97,19 @@ Public Class QueueTests
 
         Assert.Equal({"HIGH", "NORMAL", "LOW"}, {Claim().JobName, Claim().JobName, Claim().JobName})
         Assert.Null(DispatchTools.GetNextDispatchNote(ServerType.AutoCAD, queue))
+    End Sub
+
+    <Fact>
+    Public Sub PipelineNote_KeepsItsCloudModelFlagInTheJobFile()
+        Dim options = Path.Combine(Path.GetDirectoryName(spec), "options.txt")
+        File.WriteAllText(options, "A")
+        queue.Create()
+        Dim note As New XDocument(New XDeclaration("1.0", Nothing, Nothing), New XElement(DispatchTools.DispatchNoteRootElemName,
+            New XAttribute("Source", "Pipeline"), New XAttribute("JobId", "42"), New XAttribute("JobType", "Lot"), New XAttribute("CloudModel", True),
+            New XElement("FileLocations", New XElement("JobOptions", options))))
+        note.Save(Path.Combine(queue.FullName, DispatchTools.DispatchNotePrefix & "42.xml"))
+
+        Assert.True(SolveLotFactory.Create(Claim().JobFile.FullName).GetJob(False).CloudModel)
     End Sub
 
 End Class
