@@ -57,7 +57,7 @@ namespace PipelineShell
                         var messageFromClient = reader.ReadLine();
                         Console.WriteLine("Received from client: " + messageFromClient);
 
-                        var arguments = messageFromClient.Trim().Split(' ');
+                        var arguments = messageFromClient.Trim().Split(new[] { ' ' }, 2);
 
                         writer = new StreamWriter(pipeServer, Encoding.UTF8) { AutoFlush = true };
                         var exitCode = ExecuteCommand(arguments);

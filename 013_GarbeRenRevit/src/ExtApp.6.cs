@@ -670,7 +670,7 @@ public partial class ExtApp : IExternalApplication
 
         try
         {
-            bool.TryParse(SettingTools.GetAppSetting("AutoSignIn"), out var AutoSignIn);
+            bool.TryParse(SettingTools.GetAppSetting("AutoSignInACC"), out var AutoSignIn);
             if (AutoSignIn)
             {
                 string AccAutoLogInExecutableLocation = SettingTools.GetAppSetting("ACCAutoLoginExecutableLocation");

@@ -14,7 +14,7 @@ public class GarbeRenXmlServiceTests
         p.Service.CreateNewFileIfDontExist(p.Xml);
         var root = XDocument.Load(p.Xml).Root;
         Assert.Equal("GarbeRen", root.Name.LocalName);
-        Assert.Equal(new[] { "Settings", "SolveRoutines", "OptGroups", "OptSets", "UserSelections" },
+        Assert.Equal(new[] { "SolveRoutines", "OptGroups", "OptSets", "UserSelections" },
             root.Elements().Select(e => e.Name.LocalName));
 
         // An existing file is never overwritten.
@@ -28,6 +28,16 @@ public class GarbeRenXmlServiceTests
         Assert.True(p.Service.ValRootElem(p.Xml, "Drawings", create: true));
         Assert.NotNull(XDocument.Load(p.Xml).Root.Element("Drawings"));
         Assert.False(p.Service.ValRootElem(Path.Combine(p.Dir, "missing.xml"), "OptGroups", create: true));
+    }
+
+    [Fact]
+    public void NewFileSeedsTheLabelDistancesWhereTheyAreRead()
+    {
+        using var p = new Project();
+        p.Service.CreateNewFileIfDontExist(p.Xml);
+        var ps = new ProjectSettingsDao(p.Xml, p.Service).GetProjectSettings();
+        Assert.Equal(3.0, ps.CenterLabelMaxObjectExtents);
+        Assert.Equal(10.0, ps.GroupLabelsMaxObjectDistance);
     }
 
     [Fact]

@@ -1,6 +1,10 @@
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
+using System.IO;
+using Autodesk.Revit.DB;
+using GarbeRen.Common;
+using GarbeRen.Revit;
 using GarbeRen.Revit.Commands;
 using Xunit;
 
@@ -22,6 +26,22 @@ public class LicensedJobTests
         Assert.StartsWith("Your license is not valid", shown[0]);
         Assert.Null(f.App.ProgressDialog);
         Assert.False(new RdoConverterAvailability().IsCommandAvailable(f.UiApp, null));
+    }
+
+    [Fact]
+    public void TheConvertersNewGarberenXmlHoldsTheLabelDistancesWhereTheyAreRead()
+    {
+        var doc = new Document();
+        var set = doc.AddElement(new Element { Name = "Kitchen" });
+        doc.AddElement(new DesignOption { Name = "Island" }).AddParameter("Option Set", StorageType.ElementId, set.Id, BuiltInParameter.OPTION_SET_ID);
+        string spec = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"), "garberen.xml");
+        string error = null;
+
+        Assert.True(RdoXmlWriterService.WriteToGarbeRenXml(doc, ref error, spec));
+
+        var ps = GarbeRenXml.GetProjectSettings(spec);
+        Assert.Equal(20.0, ps.CenterLabelMaxObjectExtents);
+        Assert.Equal(10.0, ps.GroupLabelsMaxObjectDistance);
     }
 }
 

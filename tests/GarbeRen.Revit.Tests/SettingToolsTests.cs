@@ -1,6 +1,12 @@
 using System;
+using System.Diagnostics;
+using System.IO;
+using Autodesk.Revit.ApplicationServices;
 using Autodesk.Revit.DB;
+using Autodesk.Revit.UI;
 using GarbeRen.Revit;
+using GarbeRen.Revit.AutoDesk_Platform_Services;
+using GarbeRen.Revit.AutoDesk_Platform_Services.Models;
 using Xunit;
 
 /// <summary>
@@ -61,5 +67,30 @@ public class SettingToolsTests
         SettingTools.SaveAppSetting(name, @"\\server\queue");
 
         Assert.Equal(@"\\server\queue", new AppSettingDao().GetAppSetting(name));
+    }
+
+    [Fact]
+    public void AutoSignInTickedInTheSettingsWindowRunsTheSignInHelperAtStartUp()
+    {
+        var (doc, _) = RevitSession.Open();
+        string marker = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
+        File.WriteAllText(marker + ".sh", "#!/bin/sh\necho $1 > " + marker + "\n");
+        Process.Start("chmod", "+x " + marker + ".sh").WaitForExit();
+        SettingTools.SaveAppSetting("ACCAutoLoginExecutableLocation", marker + ".sh");
+        // Signed in already, so the start reads no profile from the cloud.
+        OAuthHandler.User = new UserProfileModel();
+        var window = new GarbeRen.Revit.Views.Settings(doc) { AutoLogin = true };
+        try
+        {
+            window.OnAutoLoginSelectionChangedCommand.Execute(null);
+            new ExtApp().RegisterGarbeRenPanels(new UIControlledApplication(new ControlledApplication(new Application())));
+        }
+        finally
+        {
+            window.AutoLogin = false;
+            window.OnAutoLoginSelectionChangedCommand.Execute(null);
+            OAuthHandler.User = null;
+        }
+        Assert.Equal("AutoLoginFromRevit", File.ReadAllText(marker).Trim());
     }
 }

@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.IO;
 using System.Linq;
 using System.Net;
 using System.Net.Sockets;
@@ -121,6 +122,15 @@ namespace PipelineIntegrator.Tests
             Assert.True(_service.DeleteComparisonGroup(_url, _signature, "1", id));
             Assert.False(_service.DeleteComparisonGroup(_url, _signature, "1", id));
             Assert.Empty(_service.GetHouseComparisonGroupsFromPipeline(_url, _signature, "1"));
+        }
+
+        [Fact]
+        public void ReadsATransferFileWhosePathHoldsASpace()
+        {
+            var dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "Ann Lee " + Guid.NewGuid().ToString("N"))).FullName;
+            var file = Path.Combine(dir, "transfer.json");
+            File.Move(new TransferDataFileHandler(_url, _signature).FilePath, file);
+            Assert.Equal("1.0.0", new PipelineResponseService().GetResponse(" GetVersion " + file));
         }
 
         [Fact]

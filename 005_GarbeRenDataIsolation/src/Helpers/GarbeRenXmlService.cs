@@ -52,17 +52,12 @@ public class GarbeRenXmlService : IGarbeRenXmlService
             // Uses the current culture, so a value such as 1.5 may be written as "1,5" on some
             // machines.
             string[] settingsValue = { "False", CenterLabelMaxObjectExtents.ToString()!, GroupLabelsMaxObjectDistance.ToString()! };
-            XElement settings = new("Settings");
             // The bound 2 is tied to the three entries in each array; more or fewer entries would
             // skip some or throw IndexOutOfRange.
             for (int xn = 0; xn <= 2; xn++)
             {
-                XElement setting = new("Setting");
-                setting.Add(new XAttribute("Name", settingsName[xn]));
-                setting.Add(new XAttribute("Value", settingsValue[xn]));
-                settings.Add(setting);
+                xdoc.Root!.Add(new XAttribute(settingsName[xn], settingsValue[xn]));
             }
-            xdoc.Root!.Add(settings);
             // Creates the empty sections up front, so the file passes later ValRootElem checks for
             // them.
             xdoc.Root!.Add(new XElement("SolveRoutines"));
