@@ -76,9 +76,9 @@ public class CloudStore
 
     public CloudStore()
     {
-        Hubs.Add(new CloudHub { Id = "b.standin-hub", Name = "Stand-in Hub", ExtensionType = "hubs:autodesk.bim360:Account" });
+        Hubs.Add(new CloudHub { Id = "b." + Guid.NewGuid(), Name = "Stand-in Hub", ExtensionType = "hubs:autodesk.bim360:Account" });
 
-        var project = new CloudProject { Id = "b.standin-project", HubId = "b.standin-hub", Name = "Stand-in Project", ExtensionType = "projects:autodesk.bim360:Project" };
+        var project = new CloudProject { Id = "b." + Guid.NewGuid(), HubId = Hubs[0].Id, Name = "Stand-in Project", ExtensionType = "projects:autodesk.bim360:Project" };
         Projects.Add(project);
 
         var projectFiles = NewFolder(project.Id, null, "Project Files");

@@ -43,6 +43,9 @@ namespace System.Windows.Controls
 
     public class StackPanel : Panel { }
 
+    /// <summary>A named field of the solved-project preview, which the solve handler's job code names.</summary>
+    public class Grid : Panel { }
+
     /// <summary>The base of the Revit add-in's dockable Options Palette, a field of its application class.</summary>
     public class Page : FrameworkElement { }
 

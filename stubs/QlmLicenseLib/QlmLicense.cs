@@ -92,12 +92,12 @@ namespace QlmLicenseLib
             return true;
         }
 
-        /// <summary>No licence is ever found: returns null, with an empty data set and the refusal.</summary>
+        /// <summary>No licence is ever found: returns a licence info with empty fields, as for a key that is not valid, with an empty data set and the refusal.</summary>
         public ILicenseInfo GetLicenseInfo(string computerKey, string activationKey, bool force, out string dataSet, out string message)
         {
             dataSet = "";
             message = Refusal;
-            return null;
+            return new LicenseInfo();
         }
 
         /// <summary>Feature flags such as "1;0;1" (or "101") as integers, in order.</summary>

@@ -4,13 +4,18 @@ using System.Linq;
 using System.Net;
 using System.Net.Http;
 using System.Net.Sockets;
+using System.Reflection;
 using System.Threading;
 using System.Web;
 using ApsCloud;
+using Autodesk.Revit.ApplicationServices;
+using Autodesk.Revit.DB;
+using Autodesk.Revit.UI;
 using GarbeRen.Common;
 using GarbeRen.Revit;
 using GarbeRen.Revit.AutoDesk_Platform_Services;
 using GarbeRen.Revit.AutoDesk_Platform_Services.Models;
+using GarbeRen.Revit.Models;
 using Xunit;
 
 namespace GarbeRen.Revit.Aps.Tests;
@@ -158,6 +163,31 @@ public class ApsCloudJobsTests : IDisposable
         // The pending Connect database was not there to upload, so it is missing in the cloud.
         Assert.False(SettingTools.DownloadXMLFiles(lspecfile, false, false, false, true, "", ""));
         Assert.False(File.Exists(Path.Combine(_dir, GarbeRenDefaults.ConnectPendingDatabaseFileName)));
+    }
+
+    [Fact]
+    public void UploadCloudModel_SavesBothSolvedModelsAsCloudModelsInTheSolvedFolder()
+    {
+        StartCloud();
+        var (hub, project, projectFiles) = SignInAndBrowse();
+        string lspecfile = Path.Combine(_dir, "garberen.xml");
+        GarbeRenXml.SaveAutodeskDocsSelHubSettings(lspecfile, hub.Id);
+        GarbeRenXml.SaveAutodeskDocsSelProjectSettings(lspecfile, project.Id);
+        GarbeRenXml.SaveAutodeskDocsSelFolderSettings(lspecfile, projectFiles.Id);
+        Directory.CreateDirectory(Path.Combine(_dir, GarbeRenDefaults.SolvedCategory));
+        foreach (string name in new[] { "A", "B" })
+            File.WriteAllText(Path.Combine(_dir, GarbeRenDefaults.SolvedCategory, name + ".rvt"), "");
+        var app = new UIApplication(new Application());
+        var doc = app.Application.OpenDocumentFile(Path.Combine(_dir, "House.rvt"));
+        typeof(ExtApp).GetField("thisApp", BindingFlags.Static | BindingFlags.NonPublic).SetValue(null, new ExtApp());
+
+        // Queued as Upload (Cloud Model) queues them, uploaded as after a solve (no progress window).
+        foreach (var model in APSTools.GetRevitModelFilesToUpload(new DirectoryInfo(_dir), true, null))
+            APSTools.CloudModelUploadList.Enqueue(new SolveRevitItem(model) { lspecfile = lspecfile });
+        SolveTools.ExportSolvedCloudModel(lspecfile, app, doc, closeSolvedModel: false);
+
+        string solved = APSTools.GetAPSFolder(hub.Id, project.Id, projectFiles.Id, GarbeRenDefaults.SolvedCategory).Id;
+        Assert.Equal(new[] { "A", "B" }, app.Application.Documents.Cast<Document>().Where(d => d.IsModelInCloud && d.CloudFolderId == solved).Select(d => d.PathName).OrderBy(n => n));
     }
 
     [Fact]

@@ -1,7 +1,11 @@
 using System.Collections.Generic;
+using System.IO;
 using System.Linq;
+using Autodesk.Revit.DB;
+using GarbeRen.Common.Models;
 using GarbeRen.Common.ViewModels;
 using GarbeRen.Revit;
+using GarbeRen.Revit.ViewModels;
 using Xunit;
 
 /// <summary>
@@ -35,5 +39,23 @@ public class MultifamilyTests
         Assert.Equal(2.5, handler.ConvertToDecimalFeetForMultifamilySolve(units[0].VerticalUnitOffset));
         Assert.Equal(-0.5, handler.ConvertToDecimalFeetForMultifamilySolve("-0' 6\""));
         Assert.Equal(0, handler.ConvertToDecimalFeetForMultifamilySolve(" "));
+    }
+
+    [Fact]
+    public void EditMultifamilyLinksTheUnitsIntoTheStripAtTheirOffsets()
+    {
+        var f = new SolveFixture();
+        f.UiApp.Activate(f.Doc);
+        var general = new GeneralTabViewModel { JobName = "Row 4", AssemblyTemplate = f.Spec };
+        UnitTabViewModel Unit(int n, string frontBack) => new UnitTabViewModel(n) { ProjectFile = "A.rvt", VerticalUnitOffset = "0' 0\"", FrontBackUnitOffset = frontBack, IsUseGeneralSettingsForJobSection = true };
+        var units = new List<UnitTabViewModel> { Unit(1, "0' 0\""), Unit(2, "10' 0\"") };
+        var solved = new List<string> { Path.Combine(f.Dir, "1.rvt"), Path.Combine(f.Dir, "2.rvt") };
+        solved.ForEach(p => File.WriteAllText(p, ""));
+
+        // Nothing changed since the last solve: each solved unit is measured and linked again, then moved by its offsets.
+        new SolveMultiFamilyProgressViewModel(f.UiApp, units, general, SolveRequest.EditMultiFamily, MultiFamilyTools.CreateSolveDataFromViewModels(general, units, solved)).OnLoaded();
+        f.UiApp.RaiseIdling();
+
+        Assert.Equal(new[] { 0.0, 10.0 }, new FilteredElementCollector(f.Doc).OfClass(typeof(RevitLinkInstance)).Select(i => ((LocationPoint)i.Location).Point.Y));
     }
 }

@@ -153,6 +153,28 @@ public class SolveJobTests
     }
 
     [Fact]
+    public void ScopeBoxPreviewCopiesTheBoxsGroupWithItsMembersToTheTarget()
+    {
+        var f = new SolveFixture();
+        GarbeRen.DataIsolation.ElementDaoFactory.Create(f.Plan).SetEntity(GarbeRen.DataIsolation.EntityDao.EntityDaoFactory.CreateFromSchema(SchemaProvider.SolveViewSchema()));
+        ReferencePlane Plane(double x, XYZ along) => f.Doc.AddElement(new ReferencePlane { BubbleEnd = new XYZ(x, 0, 0), FreeEnd = new XYZ(x, 0, 0) + along });
+        var box = f.ScopeBox(0, 0, 10, 10, "A");
+        box.ScopeBox.AddParameter("Name", StorageType.String, "Lot", BuiltInParameter.VOLUME_OF_INTEREST_NAME);
+        var c = box.Conditions[0];
+        (c.FromPlane1, c.FromPlane2, c.ToPlane1, c.ToPlane2) = (Plane(0, XYZ.BasisX), Plane(0, XYZ.BasisY), Plane(0, XYZ.BasisX), Plane(20, XYZ.BasisY));
+        f.Wall(null, 1, 1, 2, 2);
+        string err = "";
+        OptionTools.SaveScopeBoxOption(f.Doc, box, ref err);
+
+        SolveTools.SolveInPlace(f.UiApp, f.Doc, f.Spec, new List<OptSel> { new OptSel("A") }, false, false, false, false, null, "");
+
+        // The box's contents are grouped and the group copied by to - from, its member with it.
+        var walls = new FilteredElementCollector(f.Doc).OfClass(typeof(Wall)).Cast<Wall>().ToList();
+        Assert.Equal(new[] { 1.0, 21.0 }, walls.Select(w => w.BoundingBox.Min.X).OrderBy(x => x));
+        Assert.All(walls, w => Assert.IsType<Group>(f.Doc.GetElement(w.GroupId)));
+    }
+
+    [Fact]
     public void ScopeBoxOptionsAreTrueOrFalseByTheirRuleAgainstTheSelections()
     {
         var f = new SolveFixture();

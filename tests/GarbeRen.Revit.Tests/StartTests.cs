@@ -1,5 +1,6 @@
 using System;
 using System.Diagnostics;
+using System.IO;
 using System.Linq;
 using System.Reflection;
 using Autodesk.Revit.ApplicationServices;
@@ -25,7 +26,8 @@ public class StartTests
         };
         System.Windows.Forms.Application.Idle += closeWizard;
         var app = new ExtApp();
-        var uiApp = new UIControlledApplication(new ControlledApplication(new Application()));
+        var revit = new Application();
+        var uiApp = new UIControlledApplication(new ControlledApplication(revit));
         try
         {
             Assert.Equal(Result.Succeeded, app.OnStartup(uiApp));
@@ -60,6 +62,11 @@ public class StartTests
             Assert.True(typeof(IExternalCommand).IsAssignableFrom(addIn.GetType(b.CommandClassName)), b.CommandClassName);
             Assert.True(typeof(IExternalCommandAvailability).IsAssignableFrom(addIn.GetType(b.CommandAvailabilityClassName)), b.CommandAvailabilityClassName);
         }
+        // Once Revit is up, AppInit starts logging with the (empty) info of the refused licence;
+        // its appsettings.json ships beside the add-in, which xunit runs from a shadow copy.
+        string shipped = Path.Combine(Path.GetDirectoryName(addIn.Location), "appsettings.json");
+        if (!File.Exists(shipped)) File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "appsettings.json"), shipped);
+        Assert.Empty(ShownMessages.During(revit.RaiseApplicationInitialized));
     }
 
     /// <summary>An Xvfb server on a free display, made this process's display; null when there is one.</summary>

@@ -43,7 +43,7 @@ Namespace QLM
             Dim dataSet As String = ""
             Dim message As String = ""
             Dim info = QlmLicenseObject.GetLicenseInfo(ComputerKey, ActivationKey, False, dataSet, message)
-            If info Is Nothing Then
+            If info Is Nothing OrElse String.IsNullOrEmpty(info.ComputerKey) Then
                 needsActivation = True
                 errorMsg = message
                 Return False

@@ -20,7 +20,7 @@ namespace Autodesk.Revit.UI
             if (ribbonTextBox == null)
                 return false;
 
-            var value = ((RibbonItem)ribbonTextBox).IsEnabled && ((RibbonItem)ribbonTextBox).IsVisible;
+            var value = ((Autodesk.Windows.RibbonItem)ribbonTextBox).IsEnabled && ((Autodesk.Windows.RibbonItem)ribbonTextBox).IsVisible;
             // Keeps this handler reachable until the state check has finished.
             GC.KeepAlive(this);
 
