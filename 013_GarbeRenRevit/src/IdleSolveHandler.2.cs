@@ -58,8 +58,8 @@ public class IdleSolveHandler : IExternalEventHandler
         GlobalPriority globalPriority;
         try
         {
-            // A missing or non-numeric setting throws here and falls back to no priority rather
-            // than aborting the pass.
+            // A non-numeric setting throws here and falls back to no priority rather than
+            // aborting the pass.
             globalPriority = (GlobalPriority)Conversions.ToInteger(
                 SettingTools.GetAppSetting(nameof(GarbeRenConstants.GlobalPriority)));
         }

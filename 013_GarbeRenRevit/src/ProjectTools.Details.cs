@@ -78,6 +78,8 @@ namespace GarbeRen.Revit
         public static List<FamilySymbol> GetTitleBlocks(Document doc)
         {
             Logger.LogDebug($"{nameof(ProjectTools)}.{nameof(GetTitleBlocks)}");
+            if (doc == null)
+                return new List<FamilySymbol>();
             return new FilteredElementCollector(doc)
                 .OfCategory(BuiltInCategory.OST_TitleBlocks)
                 .OfClass(typeof(FamilySymbol))
@@ -92,7 +94,7 @@ namespace GarbeRen.Revit
         public static List<ElementType> GetViewTitles(Document doc)
         {
             Logger.LogDebug($"{nameof(ProjectTools)}.{nameof(GetViewTitles)}");
-            var defaultType = doc.GetElement(doc.GetDefaultElementTypeId(ElementTypeGroup.ViewportType)) as ElementType;
+            var defaultType = doc?.GetElement(doc.GetDefaultElementTypeId(ElementTypeGroup.ViewportType)) as ElementType;
             if (defaultType == null)
                 return new List<ElementType>();
 

@@ -5,6 +5,7 @@
 namespace System.Windows
 {
     public enum Visibility : byte { Visible = 0, Hidden = 1, Collapsed = 2 }
+    public enum SizeToContent { Manual, Width, Height, WidthAndHeight }
 
     public class RoutedEventArgs : EventArgs { }
 

@@ -21,11 +21,23 @@ namespace System.Windows
     public class Window : Controls.ContentControl
     {
         public string Title { get; set; }
+        public WindowStyle WindowStyle { get; set; }
+        public ResizeMode ResizeMode { get; set; }
+        public SizeToContent SizeToContent { get; set; }
+        public bool ShowInTaskbar { get; set; }
+        public WindowStartupLocation WindowStartupLocation { get; set; }
+        public event ComponentModel.CancelEventHandler Closing;
 
         public bool? ShowDialog() => throw new InvalidOperationException("WPF windows cannot be shown here.");
-        public void Show() => throw new InvalidOperationException("WPF windows cannot be shown here.");
+        /// <summary>A plain window filled in code (the Revit add-in's options bar) shows nothing; a window of its own markup cannot be shown.</summary>
+        public void Show() { if (GetType() != typeof(Window)) throw new InvalidOperationException("WPF windows cannot be shown here."); }
         public void Close() { }
+        public void Hide() { }
     }
+
+    public enum WindowStyle { None, SingleBorderWindow, ThreeDBorderWindow, ToolWindow }
+    public enum ResizeMode { NoResize, CanMinimize, CanResize, CanResizeWithGrip }
+    public enum WindowStartupLocation { Manual, CenterScreen, CenterOwner }
 }
 
 namespace System.Windows.Controls
@@ -48,7 +60,10 @@ namespace System.Windows.Controls
 
     // Named fields of the Revit add-in's dockable panes, which its start registers, and the option tree fields of
     // 008's option picker (ucSelectOptions), a property of the multifamily unit view model.
-    public class ItemsControl : Control { }
+    public class ItemsControl : Control
+    {
+        public Collections.IEnumerable ItemsSource { get; set; }
+    }
 
     /// <summary>The item the user selected in the tree (the test host selects it).</summary>
     public class TreeView : ItemsControl
@@ -73,6 +88,7 @@ namespace System.Windows.Controls.Primitives
 namespace System.Windows.Controls
 {
     public class CheckBox : Primitives.ToggleButton { }
+    public class RadioButton : Primitives.ToggleButton { }
 }
 
 namespace System.Windows.Interop

@@ -1,3 +1,4 @@
+using System;
 using System.Linq;
 using GarbeRen.Revit;
 using GarbeRen.Revit.Models;
@@ -35,5 +36,17 @@ public class DetailTests
         Assert.Equal(("DETAILS", "ROOF", "Roof", "D5"), (row.Sort, row.SubSort, row.SheetName, row.InitialSheetNumber));
         var set = Assert.Single(read.PDFOutputSheetSets);
         Assert.Equal(("Permit", DetailSheetInsertPosition.AfterSheet, "A3"), (set.SheetSetName, set.InsertPosition, set.AfterSheetNumber));
+    }
+
+    [Fact]
+    public void CollectDetailsAsksForTheDetailSettingsBeforeAnyAreSaved()
+    {
+        var f = new SolveFixture();
+        f.UiApp.Activate(f.Doc);
+
+        // The message box is WPF, which the stand-in refuses to show.
+        var shown = ShownMessages.During(() => Assert.Throws<InvalidOperationException>(() => f.UiApp.RunCommand(new GarbeRen.Revit.Commands.CollectDetails(), out _)));
+
+        Assert.Equal("Please check Detail Settings.", shown[0]);
     }
 }

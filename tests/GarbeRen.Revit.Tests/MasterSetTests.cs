@@ -44,4 +44,25 @@ public class MasterSetTests
         MasterSetTools.DeleteEmptySolvedSetFolders(f.Doc);
         Assert.False(Directory.Exists(Path.Combine(sets, "C3")));
     }
+
+    [Fact]
+    public void MasterSetSettingsKeepTheChosenViewTemplateAndScopeBox()
+    {
+        var f = new SolveFixture();
+        var template = f.Doc.AddElement(new ViewPlan { Name = "Set Plan", IsTemplate = true });
+        var box = f.ScopeBox(0, 0, 10, 10, "A").ScopeBox;
+        // As Master Set Settings opens the window, and saves it on OK.
+        var v = new GarbeRen.Revit.Views.MasterSetSettings(f.Doc);
+        v.RefreshViewSettings();
+        Assert.Null(v.SelViewTemplate.View);
+        v.SelViewTemplate = v.ViewTemplates.Single(t => t.ViewId == template.Id.Value);
+        v.SelScopeBoxTemplate = v.ScopeBoxTemplates.Single(b => b.ElementId == box.Id.Value);
+        v.SaveViewSettings(true);
+
+        Assert.Equal(template.Id.Value, SettingTools.GetElemIdProjectSetting(f.Doc, SchemaProvider.OptionSetViewTemplateSchema()).Value);
+        var reopened = new GarbeRen.Revit.Views.MasterSetSettings(f.Doc);
+        reopened.RefreshViewSettings();
+        Assert.Same(template, reopened.SelViewTemplate.View);
+        Assert.Same(box, reopened.SelScopeBoxTemplate.Element);
+    }
 }

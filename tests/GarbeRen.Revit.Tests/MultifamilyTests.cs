@@ -1,7 +1,10 @@
+using System;
 using System.Collections.Generic;
 using System.Linq;
+using Autodesk.Revit.DB;
 using GarbeRen.Common.ViewModels;
 using GarbeRen.Revit;
+using GarbeRen.Revit.Commands;
 using Xunit;
 
 /// <summary>
@@ -35,5 +38,18 @@ public class MultifamilyTests
         Assert.Equal(2.5, handler.ConvertToDecimalFeetForMultifamilySolve(units[0].VerticalUnitOffset));
         Assert.Equal(-0.5, handler.ConvertToDecimalFeetForMultifamilySolve("-0' 6\""));
         Assert.Equal(0, handler.ConvertToDecimalFeetForMultifamilySolve(" "));
+    }
+
+    [Fact]
+    public void InsertMultifamilyFamilyLoadsTheShippedFamily()
+    {
+        var f = new SolveFixture();
+        f.UiApp.Activate(f.Doc);
+
+        // The confirmation is a WPF message box, which the stand-in refuses to show.
+        var shown = ShownMessages.During(() => Assert.Throws<InvalidOperationException>(() => f.UiApp.RunCommand(new InsertMultifamilyRFA(), out _)));
+
+        Assert.StartsWith("Annotation family 'MultiFam(GarbeRen)' has been loaded", shown[0]);
+        Assert.Single(new FilteredElementCollector(f.Doc).OfClass(typeof(Family)), e => e.Name == "MultiFam(GarbeRen)");
     }
 }

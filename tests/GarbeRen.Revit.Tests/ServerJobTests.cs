@@ -46,4 +46,30 @@ public class ServerJobTests
         // The set's options with their group, then ALWAYS, and MIRROR for a mirrored job.
         Assert.Equal(new[] { "A", "EXT", "ALWAYS", "MIRROR" }, ctx.OptSels.Select(o => o.Code));
     }
+
+    [Fact]
+    public void OnAFreshInstallTheServerTakesAnOptionSetNoteAndSolvesIt()
+    {
+        var f = new SolveFixture();
+        f.UiApp.Activate(f.Doc);
+        var ost = new OptSet("A1", "Brick");
+        ost.OptSels.Add(new OptSel("A", "Brick", "", "A", false, GarbeRenXml.GetOptGroups(f.Spec)[0]));
+        GarbeRenXml.AddOptSet(f.Spec, ost);
+        var queue = Directory.CreateDirectory(Path.Combine(f.Dir, "Queue"));
+        var note = DispatchNoteDaoFactory.Create(Path.Combine(queue.FullName, "garberen.dispatch.note.1.xml"), null);
+        note.SaveDispatchNote(note.CreateDispatchNote(new DispatchNoteDto
+        {
+            IsRevitJob = true, Source = Enums.JobSource.GarbeRen, JobId = "1", JobName = "A1", JobType = Enums.JobType.MasterSet,
+            JobPriority = Enums.JobPriority.Normal, GarbeRenFile = new FileInfo(f.Spec), CreatedBy = "u",
+            ProjectFiles = new List<RevitProjectFileDto>(), ExportViews = new List<ExportViewDto>()
+        }));
+        // The user sets only the queue folder and starts the server.
+        SettingTools.SaveAppSetting("DispatchQueueFolder", queue.FullName);
+        f.App.Server = Server.Create(queue, ServerType.Revit);
+        f.App.ServerPanel = new GarbeRen.Revit.Views.ServerPanel();
+
+        new IdleSolveHandler().Execute(f.UiApp);
+
+        Assert.True(File.Exists(Path.Combine(queue.FullName, "Complete", "garberen.dispatch.note.1.xml")));
+    }
 }

@@ -153,6 +153,23 @@ public class SolveJobTests
     }
 
     [Fact]
+    public void ScopeBoxPartialPreviewStartsOnThePickedBoxesWithTheBarsChoices()
+    {
+        var f = new SolveFixture();
+        f.UiApp.Activate(f.Doc);
+        var boxA = f.ScopeBox(0, 0, 10, 10, "A").ScopeBox;
+        f.ScopeBox(20, 0, 30, 10, "B");
+        f.UiApp.QueuePicks(new List<Element> { boxA });
+
+        // The options bar shows; the progress window is WPF, which the stand-in refuses to show.
+        Assert.Throws<InvalidOperationException>(() => f.UiApp.RunCommand(new GarbeRen.Revit.Commands.SolveInPlacePartial(), out _));
+
+        var progress = f.App.SolveInPlaceProgressPartial;
+        Assert.Equal(new[] { boxA.Id }, progress.SelElems.Select(e => e.Id));
+        Assert.True(progress.ThreeD);
+    }
+
+    [Fact]
     public void ScopeBoxOptionsAreTrueOrFalseByTheirRuleAgainstTheSelections()
     {
         var f = new SolveFixture();

@@ -61,8 +61,8 @@ public class EditSettings : IExternalCommand
             settingsView.ServerAdministratorEmail = SettingTools.GetAppSetting("ServerAdministratorEmail");
             try
             {
-                // A missing or non-numeric stored value throws, and the priority falls back to
-                // No_priority. A number outside the enum is accepted as it is.
+                // A non-numeric stored value throws, and the priority falls back to No_priority.
+                // A number outside the enum is accepted as it is.
                 settingsView.SelGlobalPriority = (GlobalPriority)Convert.ToInt32(SettingTools.GetAppSetting("GlobalPriority"));
             }
             catch (Exception ex)

@@ -28,9 +28,11 @@ public class ShowSolveInPlacePartialBarCommand
         RibbonController.HideOptionsBar();
     }
 
-    public void ShowOptBar(UIApplication ui, Document doc, string lspecfile)
+    public Views.SolveInPlacePartialView ShowOptBar(UIApplication ui, Document doc, string lspecfile)
     {
         Logger.LogInfo(nameof(ShowSolveInPlacePartialBarCommand) + "." + nameof(ShowOptBar));
-        RibbonController.ShowOptionsBar(new Views.SolveInPlacePartialView(ui, doc, lspecfile));
+        var bar = new Views.SolveInPlacePartialView(ui, doc, lspecfile);
+        RibbonController.ShowOptionsBar(bar);
+        return bar;
     }
 }

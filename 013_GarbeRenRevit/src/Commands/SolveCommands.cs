@@ -227,7 +227,14 @@ public class SolveInPlacePartial : IExternalCommand
             var doc = uiapp.ActiveUIDocument.Document;
             var lspecFile = SolveCommandTools.GetSolvableSpecFile(doc);
             if (lspecFile == null) return Result.Succeeded;
-            new ShowSolveInPlacePartialBarCommand().ShowOptBar(uiapp, doc, lspecFile);
+            var bar = new ShowSolveInPlacePartialBarCommand().ShowOptBar(uiapp, doc, lspecFile);
+            var scopeBoxes = UserInput.SelectElems(uiapp.ActiveUIDocument, new SelScopeBoxFilter(), "Select Scope Box(es)", true);
+            if (scopeBoxes == null || scopeBoxes.Count < 1)
+            {
+                new ShowSolveInPlacePartialBarCommand().HideOptBar();
+                return Result.Cancelled;
+            }
+            ExtApp.thisApp.ShowSolveInPlacePartialProgress(uiapp, doc, lspecFile, scopeBoxes, bar.ThreeD, bar.ThreeDActiveView, bar.ThreeDSelViews, bar.ThreeDAndPlans, bar.SelSolveViews?.ToList());
         }
         catch (Exception ex)
         {

@@ -625,6 +625,18 @@ public partial class MasterSetSettings : Window
                 Logger.LogWarning(ex);
             }
         }
+
+        //create view template and scope box template collections ("none" first) and assign pickup
+        ViewTemplates.Add(new ViewModel());
+        foreach (View v in new FilteredElementCollector(doc).OfClass(typeof(View)).Cast<View>().Where(t => t.IsTemplate))
+            ViewTemplates.Add(new ViewModel(v));
+        ScopeBoxTemplates.Add(new ElementModel());
+        foreach (Element sb in new FilteredElementCollector(doc).OfCategory(BuiltInCategory.OST_VolumeOfInterest).WhereElementIsNotElementType())
+            ScopeBoxTemplates.Add(new ElementModel(sb));
+        ElementId viewTemplateId = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.OptionSetViewTemplateSchema());
+        SelViewTemplate = ViewTemplates.FirstOrDefault(vm => vm.ViewId == viewTemplateId?.Value) ?? ViewTemplates[0];
+        ElementId scopeBoxId = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.OptionSetScopeBoxSchema());
+        SelScopeBoxTemplate = ScopeBoxTemplates.FirstOrDefault(em => em.ElementId == scopeBoxId?.Value) ?? ScopeBoxTemplates[0];
     }
 
 
