@@ -1,3 +1,4 @@
+using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
@@ -5,6 +6,7 @@ using Autodesk.Revit.DB;
 using GarbeRen.Common.Models;
 using GarbeRen.Common.ViewModels;
 using GarbeRen.Revit;
+using GarbeRen.Revit.Commands;
 using GarbeRen.Revit.ViewModels;
 using Xunit;
 
@@ -57,5 +59,18 @@ public class MultifamilyTests
         f.UiApp.RaiseIdling();
 
         Assert.Equal(new[] { 0.0, 10.0 }, new FilteredElementCollector(f.Doc).OfClass(typeof(RevitLinkInstance)).Select(i => ((LocationPoint)i.Location).Point.Y));
+    }
+
+    [Fact]
+    public void InsertMultifamilyFamilyLoadsTheShippedFamily()
+    {
+        var f = new SolveFixture();
+        f.UiApp.Activate(f.Doc);
+
+        // The confirmation is a WPF message box, which the stand-in refuses to show.
+        var shown = ShownMessages.During(() => Assert.Throws<InvalidOperationException>(() => f.UiApp.RunCommand(new InsertMultifamilyRFA(), out _)));
+
+        Assert.StartsWith("Annotation family 'MultiFam(GarbeRen)' has been loaded", shown[0]);
+        Assert.Single(new FilteredElementCollector(f.Doc).OfClass(typeof(Family)), e => e.Name == "MultiFam(GarbeRen)");
     }
 }
