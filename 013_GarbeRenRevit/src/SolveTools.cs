@@ -89,9 +89,7 @@ namespace GarbeRen.Revit
 
                             FilteredElementCollector fec = new FilteredElementCollector(doc);
                             XYZ selectedPos = new XYZ(0, 0, 0);
-                            fec.OfCategory(BuiltInCategory.OST_ProjectBasePoint);
-                            // This is null when the document has no project base point, and it is
-                            // passed on to SaveGroups as is.
+                            fec.OfCategory(BuiltInCategory.OST_ProjectInformation);
                             Element ProjectBasePointId = fec.ElementAtOrDefault(0);
 
                             // Runs before grouping, so geometry is grouped from the recovered

@@ -179,8 +179,21 @@ public class SolveJobTests
     {
         var f = new SolveFixture();
         f.UiApp.Activate(f.Doc);
-        var boxA = f.ScopeBox(0, 0, 10, 10, "A").ScopeBox;
-        f.ScopeBox(20, 0, 30, 10, "B");
+        GarbeRen.DataIsolation.ElementDaoFactory.Create(f.Plan).SetEntity(GarbeRen.DataIsolation.EntityDao.EntityDaoFactory.CreateFromSchema(SchemaProvider.SolveViewSchema()));
+        ReferencePlane Plane(double x, XYZ along) => f.Doc.AddElement(new ReferencePlane { BubbleEnd = new XYZ(x, 0, 0), FreeEnd = new XYZ(x, 0, 0) + along });
+        var along = Plane(0, XYZ.BasisX);
+        Element Box(double x, string rule)
+        {
+            var box = f.ScopeBox(x, 0, x + 10, 10, rule);
+            var c = box.Conditions[0];
+            (c.FromPlane1, c.FromPlane2, c.ToPlane1, c.ToPlane2) = (along, Plane(x, XYZ.BasisY), along, Plane(x + 40, XYZ.BasisY));
+            f.Wall(null, x + 1, 1, x + 2, 2);
+            string err = "";
+            OptionTools.SaveScopeBoxOption(f.Doc, box, ref err);
+            return box.ScopeBox;
+        }
+        var boxA = Box(0, "A");
+        Box(20, "B");
         f.UiApp.QueuePicks(new List<Element> { boxA });
 
         // The options bar shows; the progress window is WPF, which the stand-in refuses to show.
@@ -189,6 +202,23 @@ public class SolveJobTests
         var progress = f.App.SolveInPlaceProgressPartial;
         Assert.Equal(new[] { boxA.Id }, progress.SelElems.Select(e => e.Id));
         Assert.True(progress.ThreeD);
+
+        // Once loaded, each progress window raises its event, which Revit runs at the next idle.
+        void Load(System.Windows.Window window)
+        {
+            window.GetType().GetMethod("Window_Loaded", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(window, new object[2]);
+            f.UiApp.RaiseIdling();
+        }
+        Load(progress);
+        // Box A's wall is grouped and copied by to - from; box B's stays as it was.
+        List<(double, bool)> Walls() => new FilteredElementCollector(f.Doc).OfClass(typeof(Wall)).Select(w => (w.BoundingBox.Min.X, f.Doc.GetElement(w.GroupId) is Group)).OrderBy(w => w).ToList();
+        Assert.Equal(new[] { (1.0, true), (21.0, false), (41.0, true) }, Walls());
+
+        // Restore Model posts the ribbon button of that name; its command opens the reverse window.
+        new GarbeRen.Revit.ViewModels.RestoreModelViewModel(f.UiApp, f.Doc).RestoreModelCommand.Execute(null);
+        Assert.Throws<InvalidOperationException>(() => f.UiApp.RunCommand(new GarbeRen.Revit.Commands.ReverseSolveInPlace(), out _));
+        Load(f.App.ReverseSolveInPlaceProgress);
+        Assert.Equal(new[] { (1.0, false), (21.0, false) }, Walls());
     }
 
     [Fact]
