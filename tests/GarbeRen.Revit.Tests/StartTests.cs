@@ -1,6 +1,5 @@
 using System;
 using System.Diagnostics;
-using System.IO;
 using System.Linq;
 using System.Reflection;
 using Autodesk.Revit.ApplicationServices;
@@ -62,10 +61,7 @@ public class StartTests
             Assert.True(typeof(IExternalCommand).IsAssignableFrom(addIn.GetType(b.CommandClassName)), b.CommandClassName);
             Assert.True(typeof(IExternalCommandAvailability).IsAssignableFrom(addIn.GetType(b.CommandAvailabilityClassName)), b.CommandAvailabilityClassName);
         }
-        // Once Revit is up, AppInit starts logging with the (empty) info of the refused licence;
-        // its appsettings.json ships beside the add-in, which xunit runs from a shadow copy.
-        string shipped = Path.Combine(Path.GetDirectoryName(addIn.Location), "appsettings.json");
-        if (!File.Exists(shipped)) File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "appsettings.json"), shipped);
+        // Once Revit is up, AppInit starts logging with the (empty) info of the refused licence.
         Assert.Empty(ShownMessages.During(revit.RaiseApplicationInitialized));
     }
 
