@@ -82,8 +82,10 @@ namespace GarbeRen.Revit
                 List<OptSet> optSets = type == ViewGroupType.ExportViews && xdoc != null ? GarbeRenXml.GetOptSets(xdoc).ToList() : new List<OptSet>();
                 SchemaDto optSetsSchema = SchemaProvider.ExportViewOptionSetsSchema();
 
-                foreach (ViewModel vm in views)
+                foreach (ViewModel view in views)
                 {
+                    // Each call makes its own view objects, so two trees filled from one list never share a view.
+                    var vm = new ViewModel(view.View);
                     var element = ElementDaoFactory.Create(vm.View);
                     vm.IsChecked = element.GetEntity(ViewMarkerSchema(type, element)).IsValid();
                     if (type == ViewGroupType.SolveViews)

@@ -16,8 +16,8 @@ namespace RevitHost
     /// names), raises ApplicationInitialized once the start is done, lists the ribbon the add-in built
     /// and asks each button's availability class, then opens a document and runs commands by their
     /// class names as the buttons would: a command runs only when its button's availability class lets
-    /// it. Windows Forms windows (the licence wizard the start shows) are closed unanswered, as by a user
-    /// who has nothing to enter; WPF windows and message boxes cannot be shown here (the WPF stand-in
+    /// it. At the end it calls OnShutdown, as Revit does when it closes. Windows Forms windows (the
+    /// licence wizard the start shows) are closed unanswered, as by a user who has nothing to enter; WPF windows and message boxes cannot be shown here (the WPF stand-in
     /// traces each message box's text). Usage: RevitHost.exe [command class ...] (full or short names).
     /// </summary>
     internal static class Program
@@ -77,6 +77,17 @@ namespace RevitHost
 
             foreach (string name in args.Length > 0 ? args : DefaultCommands)
                 RunCommand(ui, name);
+
+            // Revit calls each add-in's OnShutdown when it closes.
+            try
+            {
+                Console.WriteLine($"{AddIn}: OnShutdown returned {extApp.OnShutdown(startApp)}");
+            }
+            catch (Exception ex)
+            {
+                Console.WriteLine($"{AddIn}: OnShutdown stopped: {ex.GetType().FullName}: {ex.GetBaseException().Message}");
+                return 1;
+            }
             return 0;
         }
 

@@ -1,6 +1,6 @@
 // Stand-in for System.Windows.UIElement, Visibility and RoutedEventArgs of WPF's PresentationCore,
-// which the Revit add-in's panes and windows name: an element's visibility and Focus (nothing takes
-// the focus here), a grid column's visibility, and the tree check handlers, which the handlers call
+// which the Revit add-in's panes and windows name: an element's visibility, IsVisible and Focus (nothing
+// is shown and nothing takes the focus here), a grid column's visibility, and the tree check handlers, which the handlers call
 // with no event.
 namespace System.Windows
 {
@@ -13,6 +13,8 @@ namespace System.Windows
     {
         public Visibility Visibility { get; set; }
         public bool IsEnabled { get; set; } = true;
+        /// <summary>True only while the element is shown: never here.</summary>
+        public bool IsVisible => false;
         public bool Focus() => false;
     }
 }

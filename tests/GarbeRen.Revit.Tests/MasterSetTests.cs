@@ -65,4 +65,24 @@ public class MasterSetTests
         Assert.Same(template, reopened.SelViewTemplate.View);
         Assert.Same(box, reopened.SelScopeBoxTemplate.Element);
     }
+
+    [Fact]
+    public void ApplyInMasterSetSettingsSavesATickedExportViewAndTurnsOffAgain()
+    {
+        var f = new SolveFixture();
+        f.Doc.AddElement(new ViewPlan { Name = "Set Plan", IsTemplate = true });
+        var v = new GarbeRen.Revit.Views.MasterSetSettings(f.Doc);
+        v.RefreshViewSettings();
+        Assert.False(v.ApplyViewSettingChangesCommand.CanExecute(null));
+
+        // The user ticks the plan in the export tree: only the working tree changes.
+        v.ExportViewGroups.SelectMany(g => g.Views).Single(m => m.View == f.Plan).IsChecked = true;
+        Assert.True(v.ApplyViewSettingChangesCommand.CanExecute(null));
+        v.ApplyViewSettingChangesCommand.Execute(null);
+
+        Assert.Same(f.Plan, Assert.Single(SettingTools.GetExportViews(f.Doc, false)).View);
+        Assert.False(v.ApplyViewSettingChangesCommand.CanExecute(null));
+        Assert.Equal(2, v.ViewTemplates.Count);
+        Assert.Single(v.ScopeBoxTemplates);
+    }
 }

@@ -1,5 +1,6 @@
 using System;
 using System.Diagnostics;
+using System.IO;
 using System.Linq;
 using System.Reflection;
 using Autodesk.Revit.ApplicationServices;
@@ -16,7 +17,7 @@ using Xunit;
 public class StartTests
 {
     [Fact]
-    public void WithoutALicenceTheStartBuildsTheRibbonWhoseButtonsNameTheAddInsClasses()
+    public void WithoutALicenceTheStartBuildsTheRibbonWhoseButtonsNameTheAddInsClassesAndTheShutdownDeletesJobFolders()
     {
         Process xvfb = StartDisplayIfNone();
         EventHandler closeWizard = (s, e) =>
@@ -63,6 +64,13 @@ public class StartTests
         }
         // Once Revit is up, AppInit starts logging with the (empty) info of the refused licence.
         Assert.Empty(ShownMessages.During(revit.RaiseApplicationInitialized));
+
+        // Revit's shutdown (in this test, as the host's panes are registered once per process)
+        // deletes the session's job folders.
+        string jobFolder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"), "job")).FullName;
+        app.TempJobFolders.Add(jobFolder);
+        Assert.Equal(Result.Succeeded, app.OnShutdown(uiApp));
+        Assert.False(Directory.Exists(jobFolder));
     }
 
     /// <summary>An Xvfb server on a free display, made this process's display; null when there is one.</summary>

@@ -627,10 +627,10 @@ public partial class MasterSetSettings : Window
         }
 
         //create view template and scope box template collections ("none" first) and assign pickup
-        ViewTemplates.Add(new ViewModel());
+        ViewTemplates = new ObservableCollection<ViewModel> { new ViewModel() };
         foreach (View v in new FilteredElementCollector(doc).OfClass(typeof(View)).Cast<View>().Where(t => t.IsTemplate))
             ViewTemplates.Add(new ViewModel(v));
-        ScopeBoxTemplates.Add(new ElementModel());
+        ScopeBoxTemplates = new ObservableCollection<ElementModel> { new ElementModel() };
         foreach (Element sb in new FilteredElementCollector(doc).OfCategory(BuiltInCategory.OST_VolumeOfInterest).WhereElementIsNotElementType())
             ScopeBoxTemplates.Add(new ElementModel(sb));
         ElementId viewTemplateId = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.OptionSetViewTemplateSchema());
