@@ -10,12 +10,13 @@ namespace System.Windows
         public object Tag { get; set; }
     }
 
-    /// <summary>Property metadata with a change callback, as the AutoCAD side's models register it.</summary>
+    /// <summary>Property metadata with a change callback, as the AutoCAD side's models register it, and a coerce callback, as the Revit add-in's Detail Browser view model does.</summary>
     public class FrameworkPropertyMetadata : PropertyMetadata
     {
         public FrameworkPropertyMetadata() { }
         public FrameworkPropertyMetadata(object defaultValue) : base(defaultValue) { }
         public FrameworkPropertyMetadata(PropertyChangedCallback propertyChangedCallback) : base(propertyChangedCallback) { }
+        public FrameworkPropertyMetadata(PropertyChangedCallback propertyChangedCallback, CoerceValueCallback coerceValueCallback) : base(propertyChangedCallback) { CoerceValueCallback = coerceValueCallback; }
     }
 
     public class Window : Controls.ContentControl
@@ -26,6 +27,8 @@ namespace System.Windows
         public SizeToContent SizeToContent { get; set; }
         public bool ShowInTaskbar { get; set; }
         public WindowStartupLocation WindowStartupLocation { get; set; }
+        /// <summary>The Detail Browser's handler minimizes its window before Revit shows what it asked for.</summary>
+        public WindowState WindowState { get; set; }
         public event ComponentModel.CancelEventHandler Closing;
 
         public bool? ShowDialog() => throw new InvalidOperationException("WPF windows cannot be shown here.");

@@ -1,13 +1,14 @@
 // Stand-in for WPF's dependency properties (WindowsBase: DependencyObject, DependencyProperty with its
-// attached properties, PropertyMetadata, PropertyChangedCallback, DependencyPropertyChangedEventArgs) for runs under
+// attached properties, PropertyMetadata, PropertyChangedCallback, CoerceValueCallback, DependencyPropertyChangedEventArgs) for runs under
 // Mono, whose own WindowsBase refuses null for a property of a reference type. Values are kept per
-// object; an unset property reads its metadata default, else the type's default; a change calls the
-// property's callback.
+// object; an unset property reads its metadata default, else the type's default; a set value goes through
+// the property's coerce callback, and the coerced value is kept; a change calls the property's callback.
 using System.Collections.Generic;
 
 namespace System.Windows
 {
     public delegate void PropertyChangedCallback(DependencyObject d, DependencyPropertyChangedEventArgs e);
+    public delegate object CoerceValueCallback(DependencyObject d, object baseValue);
 
     public class PropertyMetadata
     {
@@ -21,6 +22,7 @@ namespace System.Windows
         }
         public object DefaultValue { get; set; }
         public PropertyChangedCallback PropertyChangedCallback { get; set; }
+        public CoerceValueCallback CoerceValueCallback { get; set; }
     }
 
     public sealed class DependencyProperty
@@ -80,6 +82,7 @@ namespace System.Windows
             if (value == null && dp.PropertyType.IsValueType && Nullable.GetUnderlyingType(dp.PropertyType) == null)
                 throw new ArgumentException($"null is not a valid value for property '{dp.Name}'.");
             var old = GetValue(dp);
+            if (dp.DefaultMetadata.CoerceValueCallback != null) value = dp.DefaultMetadata.CoerceValueCallback(this, value);
             values[dp] = value;
             if (!Equals(old, value))
             {

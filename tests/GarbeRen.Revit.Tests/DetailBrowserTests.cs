@@ -1,0 +1,54 @@
+using System;
+using System.IO;
+using System.Linq;
+using Autodesk.Revit.DB;
+using Autodesk.Revit.UI;
+using GarbeRen.Revit;
+using GarbeRen.Revit.Models;
+using GarbeRen.Revit.ViewModels;
+using Xunit;
+
+/// <summary>
+/// The Detail Browser (job 23): its view model as ExtApp.ShowDetailBrowser makes it, and the
+/// bubble selection its handler makes in Revit when Revit is next idle.
+/// </summary>
+public class DetailBrowserTests
+{
+    [Fact]
+    public void TheBrowserListsBubblesUnderTheirDetailsAndSelectsOneAtTheNextIdling()
+    {
+        var f = new SolveFixture();
+        f.UiApp.Activate(f.Doc);
+        // Detail settings saved: the loaded link with the details, a template sheet and a view title.
+        string details = Path.Combine(f.Dir, "Details.rvt");
+        File.WriteAllText(details, "");
+        RevitLinkType.Create(f.Doc, ModelPathUtils.ConvertUserVisiblePathToModelPath(details), new RevitLinkOptions(true));
+        var sheet = f.Doc.AddElement(new FamilySymbol { Name = "A1" }, BuiltInCategory.OST_TitleBlocks);
+        var title = f.Doc.AddElement(new ElementType { Name = "Detail Title" });
+        f.Doc.SetDefaultElementTypeId(ElementTypeGroup.ViewportType, title.Id);
+        DetailSettingTools.SaveDetailSettings(f.Spec, new DetailSettingsModel { ReferenceProject = details, TemplateSheetUniqueId = sheet.UniqueId, TemplateViewTitleUniqueId = title.UniqueId, DestinationProjectGUID = "" });
+        // A bubble assigned WS-1 and one assigned RF-2 in the plan.
+        var family = f.Doc.AddElement(new Family { Name = DetailSettingTools.NameOfBubbleFamily });
+        var type = f.Doc.AddElement(new AnnotationSymbolType { Family = family }, BuiltInCategory.OST_GenericAnnotation);
+        AnnotationSymbol Bubble(string detail)
+        {
+            var b = f.Doc.AddElement(new AnnotationSymbol { TypeId = type.Id, OwnerViewId = f.Plan.Id }, BuiltInCategory.OST_GenericAnnotation);
+            b.AddParameter(DetailSettingTools.ParameterNameOfDetailId, StorageType.String, detail);
+            return b;
+        }
+        var ws1 = Bubble("WS-1");
+        var rf2 = Bubble("RF-2");
+
+        // The browser's window has markup, which the stand-in refuses to show.
+        Assert.Throws<InvalidOperationException>(() => f.App.ShowDetailBrowser(f.UiApp, f.Doc, f.Doc));
+        var vm = (DetailBrowserViewModel)f.App.DetailBrowser.DataContext;
+
+        Assert.Equal(new[] { ("RF-2", rf2.Id), ("WS-1", ws1.Id) }, vm.Details.OrderBy(d => d.ViewDraftingName).Select(d => (d.ViewDraftingName, Assert.Single(d.DetailBubbles).AnnoSym.Id)));
+        vm.SelDetailBubbles.Add(vm.Details.Single(d => d.ViewDraftingName == "WS-1").DetailBubbles[0]);
+        vm.SelectBubblesCommand.Execute(null);
+        Assert.Empty(new UIDocument(f.Doc).Selection.GetElementIds());
+        f.UiApp.RaiseIdling();
+
+        Assert.Equal(new[] { ws1.Id }, new UIDocument(f.Doc).Selection.GetElementIds());
+    }
+}
