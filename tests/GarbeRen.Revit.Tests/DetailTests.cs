@@ -1,5 +1,7 @@
 using System;
+using System.IO;
 using System.Linq;
+using Autodesk.Revit.DB;
 using GarbeRen.Revit;
 using GarbeRen.Revit.Models;
 using Xunit;
@@ -48,5 +50,40 @@ public class DetailTests
         var shown = ShownMessages.During(() => Assert.Throws<InvalidOperationException>(() => f.UiApp.RunCommand(new GarbeRen.Revit.Commands.CollectDetails(), out _)));
 
         Assert.Equal("Please check Detail Settings.", shown[0]);
+    }
+
+    [Fact]
+    public void CollectDetailsImportsTheAssignedDetailFromTheLinkOntoADetailSheet()
+    {
+        var f = new SolveFixture();
+        f.UiApp.Activate(f.Doc);
+        // Details.rvt, linked, holds the drafting views WS-1 and RF-2.
+        string file = Path.Combine(f.Dir, "Details.rvt");
+        File.WriteAllText(file, "");
+        var detailsDoc = f.Doc.Application.OpenDocumentFile(file);
+        ViewDrafting.Create(detailsDoc, ElementId.InvalidElementId).Name = "WS-1";
+        ViewDrafting.Create(detailsDoc, ElementId.InvalidElementId).Name = "RF-2";
+        var link = RevitLinkType.Create(f.Doc, ModelPathUtils.ConvertUserVisiblePathToModelPath(file), new RevitLinkOptions(true)).ElementId;
+        RevitLinkInstance.Create(f.Doc, link).LinkDocument = detailsDoc;
+        // One bubble on the plan assigned WS-1.
+        var bubbleType = f.Doc.AddElement(new AnnotationSymbolType { Family = f.Doc.AddElement(new Family { Name = DetailSettingTools.NameOfBubbleFamily }) });
+        var bubble = f.Doc.AddElement(new AnnotationSymbol { TypeId = bubbleType.Id, OwnerViewId = f.Plan.Id }, BuiltInCategory.OST_GenericAnnotation);
+        bubble.AddParameter(DetailSettingTools.ParameterNameOfDetailId, StorageType.String, "WS-1");
+        bubble.AddParameter(DetailSettingTools.ParameterNameOfSheetNumber, StorageType.String, "");
+        bubble.AddParameter(DetailSettingTools.ParameterNameOfViewPortNumber, StorageType.String, "");
+        // The template sheet: a title block 3 ft by 2 ft.
+        var templateSheet = f.Doc.AddElement(new FamilySymbol { Name = "Detail Sheet", BoundingBox = SolveFixture.Box(0, 0, 3, 2) }, BuiltInCategory.OST_TitleBlocks);
+        DetailSettingTools.SaveDetailSettings(f.Spec, new DetailSettingsModel { ReferenceProject = file, TemplateSheetUniqueId = templateSheet.UniqueId, TemplateViewTitleUniqueId = "", DestinationProjectGUID = "", NoOfRows = 2, NoOfColumns = 2, AreaWidth = 30, AreaHeight = 20, SheetSort = "", SheetSubsort = "", SheetName = "Details", SheetNumber = "D1" });
+
+        // The closing message box is WPF, which the stand-in refuses to show.
+        var shown = ShownMessages.During(() => Assert.Throws<InvalidOperationException>(() => f.UiApp.RunCommand(new GarbeRen.Revit.Commands.CollectDetails(), out _)));
+
+        Assert.StartsWith("The command has completed successfully.", shown[0]);
+        // WS-1 alone is copied in from the link and placed on a new detail sheet, whose numbers the bubble now shows.
+        var imported = Assert.Single(new FilteredElementCollector(f.Doc).OfClass(typeof(ViewDrafting)).Cast<ViewDrafting>());
+        var sheet = Assert.Single(new FilteredElementCollector(f.Doc).OfClass(typeof(ViewSheet)).Cast<ViewSheet>());
+        var vp = Assert.Single(new FilteredElementCollector(f.Doc).OfClass(typeof(Viewport)).Cast<Viewport>());
+        Assert.Equal(("WS-1", "Details", "D1", imported.Id, sheet.Id), (imported.Name, sheet.Name, sheet.SheetNumber, vp.ViewId, vp.SheetId));
+        Assert.Equal(("D1", "1"), (bubble.LookupParameter(DetailSettingTools.ParameterNameOfSheetNumber).AsString(), bubble.LookupParameter(DetailSettingTools.ParameterNameOfViewPortNumber).AsString()));
     }
 }

@@ -55,14 +55,14 @@ namespace GarbeRen.Revit.Models
         }
 
         /// <summary>
-        /// doc is the document that holds the bubble (its owner view is looked up there). A bubble
-        /// without the DetailID parameter gets an empty DetailId.
+        /// doc is the document that holds the bubble (its owner view is looked up there); without
+        /// one the bubble has no owner view. A bubble without the DetailID parameter gets an empty DetailId.
         /// </summary>
         public DetailBubbleModel(Document doc, AnnotationSymbol ans)
         {
             AnnoSym = ans;
             DetailId = ans.LookupParameter(DetailSettingTools.ParameterNameOfDetailId)?.AsValueString() ?? "";
-            if (doc.GetElement(ans.OwnerViewId) is View ownerView)
+            if (doc?.GetElement(ans.OwnerViewId) is View ownerView)
                 AnnoSymOwnerView = new ViewModel(ownerView);
             IsExpanded = true;
             IsMatchedSearch = true;

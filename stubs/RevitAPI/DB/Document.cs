@@ -13,7 +13,7 @@ namespace Autodesk.Revit.DB
         private readonly Dictionary<long, Element> elements = new Dictionary<long, Element>();
         private readonly Dictionary<BuiltInCategory, Category> categories = new Dictionary<BuiltInCategory, Category>();
         private readonly Dictionary<ElementTypeGroup, ElementId> defaultTypes = new Dictionary<ElementTypeGroup, ElementId>();
-        private long nextId = 1000;
+        internal long nextId = 1000;
         private bool closed;
         internal int openTransactions;
         internal readonly Stack<Transaction> currentTransactions = new Stack<Transaction>();
@@ -126,6 +126,12 @@ namespace Autodesk.Revit.DB
             }
             IsModified = true;
             return removed;
+        }
+
+        /// <summary>Drops the elements added from the given id on (a transaction's roll-back).</summary>
+        internal void RemoveAddedSince(long firstId)
+        {
+            foreach (var e in elements.Values.Where(e => e.Id.Value >= firstId)) e.deleted = true;
         }
 
         private void Remove(Element e, List<ElementId> removed)

@@ -35,7 +35,7 @@ namespace Autodesk.Revit.DB
         public ParameterSet Parameters => new ParameterSet(parameters);
         public ElementId TypeId { get; set; } = ElementId.InvalidElementId;
 
-        public BoundingBoxXYZ get_BoundingBox(View view) => BoundingBox?.Copy();
+        public virtual BoundingBoxXYZ get_BoundingBox(View view) => BoundingBox?.Copy();
         public GeometryElement get_Geometry(Options options) => Geometry;
         public GeometryElement Geometry { get; set; }
 

@@ -1,6 +1,7 @@
 // Stand-in for the Revit API (RevitAPI.dll): Transaction, SubTransaction, TransactionGroup and the
-// failure-handling types. Transactions track their status (no undo of changes); warnings posted to
-// a document while a transaction is open go to the failures preprocessor when it commits.
+// failure-handling types. Transactions track their status; a roll-back removes the elements added
+// since the start (other changes stay); warnings posted to a document while a transaction is open
+// go to the failures preprocessor when it commits.
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -11,6 +12,7 @@ namespace Autodesk.Revit.DB
     {
         private readonly Document doc;
         private TransactionStatus status = TransactionStatus.Uninitialized;
+        private long firstId;
         private FailureHandlingOptions options = new FailureHandlingOptions();
         internal readonly List<FailureMessage> posted = new List<FailureMessage>();
 
@@ -29,6 +31,7 @@ namespace Autodesk.Revit.DB
         {
             if (status == TransactionStatus.Started) throw new Autodesk.Revit.Exceptions.InvalidOperationException("The transaction has already been started.");
             status = TransactionStatus.Started;
+            firstId = doc.nextId;
             doc.openTransactions++;
             doc.currentTransactions.Push(this);
             return status;
@@ -62,6 +65,7 @@ namespace Autodesk.Revit.DB
         {
             if (status != TransactionStatus.Started) throw new Autodesk.Revit.Exceptions.InvalidOperationException("The transaction has not been started.");
             End();
+            doc.RemoveAddedSince(firstId);
             status = TransactionStatus.RolledBack;
             return status;
         }

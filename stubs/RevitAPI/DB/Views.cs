@@ -184,7 +184,7 @@ namespace Autodesk.Revit.DB
             var s = document.AddElement(new ViewSheet(), BuiltInCategory.OST_Sheets);
             s.Name = "Unnamed"; s.SheetNumber = "A" + n;
             if (titleBlockTypeId != null && titleBlockTypeId != ElementId.InvalidElementId)
-                document.AddElement(new FamilyInstance { TypeId = titleBlockTypeId, OwnerViewId = s.Id }, BuiltInCategory.OST_TitleBlocks);
+                document.AddElement(new FamilyInstance { TypeId = titleBlockTypeId, OwnerViewId = s.Id, BoundingBox = document.GetElement(titleBlockTypeId)?.BoundingBox?.Copy() }, BuiltInCategory.OST_TitleBlocks);
             return s;
         }
     }
@@ -212,17 +212,26 @@ namespace Autodesk.Revit.DB
             var b = GetBoxOutline();
             return new Outline(b.MinimumPoint + LabelOffset, new XYZ(b.MinimumPoint.X + LabelOffset.X + LabelLineLength, b.MinimumPoint.Y + LabelOffset.Y, 0));
         }
+        /// <summary>Its box on the sheet, title included.</summary>
+        public override BoundingBoxXYZ get_BoundingBox(View view)
+        {
+            Outline b = GetBoxOutline(), l = GetLabelOutline();
+            return new BoundingBoxXYZ { Min = new XYZ(Math.Min(b.MinimumPoint.X, l.MinimumPoint.X), Math.Min(b.MinimumPoint.Y, l.MinimumPoint.Y), 0), Max = new XYZ(Math.Max(b.MaximumPoint.X, l.MaximumPoint.X), Math.Max(b.MaximumPoint.Y, l.MaximumPoint.Y), 0) };
+        }
 
         public static bool CanAddViewToSheet(Document document, ElementId viewSheetId, ElementId viewId) =>
             document.GetElement(viewSheetId) is ViewSheet && document.GetElement(viewId) is View v && !(v is ViewSheet) && !v.IsTemplate &&
             !document.Elements.OfType<Viewport>().Any(p => p.ViewId == viewId);
 
+        /// <summary>The viewport carries its sheet's number and a detail number, the next on that sheet.</summary>
         public static Viewport Create(Document document, ElementId viewSheetId, ElementId viewId, XYZ point)
         {
             if (!CanAddViewToSheet(document, viewSheetId, viewId)) throw new Autodesk.Revit.Exceptions.ArgumentException("The view cannot be added to the sheet.");
             var vp = document.AddElement(new Viewport { ViewId = viewId, SheetId = viewSheetId, OwnerViewId = viewSheetId, BoxCenter = point }, BuiltInCategory.OST_Viewers);
             vp.Name = document.GetElement(viewId).Name;
             document.GetElement(viewId).get_Parameter(BuiltInParameter.VIEW_REFERENCING_SHEET).SetRaw(((ViewSheet)document.GetElement(viewSheetId)).SheetNumber);
+            vp.AddParameter("Sheet Number", StorageType.String, ((ViewSheet)document.GetElement(viewSheetId)).SheetNumber, BuiltInParameter.VIEWPORT_SHEET_NUMBER, true);
+            vp.AddParameter("Detail Number", StorageType.String, document.Elements.OfType<Viewport>().Count(p => p.SheetId == viewSheetId).ToString());
             return vp;
         }
     }
