@@ -71,7 +71,7 @@ namespace BuilderLib.Services.Rest
             // building hosts leaves none of this call's hosts listening.
             foreach (WebServiceHost item in _hosts)
             {
-                item.Open();
+                if (item.State == CommunicationState.Created) item.Open();
             }
         }
 
