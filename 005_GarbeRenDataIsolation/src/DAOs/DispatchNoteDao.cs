@@ -918,6 +918,7 @@ namespace GarbeRen.DataIsolation.DAOs
                         new XAttribute("FileName", rpfd.FileName),
                         new XAttribute("SolvedFileName", rpfd.SolvedFileName),
                         new XAttribute("Rule", rpfd.Rule),
+                        new XAttribute("DontMirror", rpfd.DontMirror),
                         new XAttribute("SolveOrder", rpfd.SolveOrder),
                         new XAttribute("ProjectId", rpfd.ProjectId),
                         new XAttribute("FolderId", rpfd.FolderId),
@@ -970,8 +971,8 @@ namespace GarbeRen.DataIsolation.DAOs
             }
             foreach (var xelmProjectFile in xelmProjectFiles.Elements())
             {
-                // DontMirror is read although CreateDispatchNote never writes it, so notes it
-                // builds always read back false.
+                // DontMirror is written by CreateDispatchNote; a missing or unparsable value
+                // reads back as false.
                 bool dontMirror = false;
                 var attDontMirror = xelmProjectFile.Attribute("DontMirror");
                 if (attDontMirror != null)
