@@ -43,7 +43,7 @@ namespace GarbeRen.DataIsolation.DAOs
 
         /// <summary>
         /// Delete-then-insert: any entry with the same GUID is removed first, and a new one is
-        /// written only if there is a rule or a valid first condition. Otherwise the edit deletes
+        /// written only if there is a rule or a valid condition. Otherwise the edit deletes
         /// the entry outright.
         /// </summary>
         public bool EditFileOpt(string autodeskProjectInformationPath, FileOptDto fileOpt)
@@ -72,10 +72,10 @@ namespace GarbeRen.DataIsolation.DAOs
 
             bool hasRule = !string.IsNullOrEmpty(fileOpt.Rule);
 
-            // Only the first condition is checked. Later conditions are still filtered one by one
+            // Any valid condition is enough. Conditions are still filtered one by one
             // in CreateFileOptionElement, so an entry may be saved with fewer conditions than
             // given.
-            bool hasOneValidCondition = fileOpt.Conditions.Count > 0 && !string.IsNullOrEmpty(fileOpt.Conditions[0].Name) && !string.IsNullOrEmpty(fileOpt.Conditions[0].Rule);
+            bool hasOneValidCondition = fileOpt.Conditions.Any(c => c != null && !string.IsNullOrEmpty(c.Name) && !string.IsNullOrEmpty(c.Rule));
 
             if (hasRule || hasOneValidCondition)
             {
@@ -95,8 +95,8 @@ namespace GarbeRen.DataIsolation.DAOs
 
         /// <summary>
         /// Always returns a DTO that carries the given fileModel. When no entry matches, only that
-        /// is set; when one matches, PopulateFileOptFromElement replaces FileModel with a DTO
-        /// holding only the stored relative path.
+        /// is set; when one matches, the stored fields are filled in and FileModel is kept as
+        /// the given one.
         /// </summary>
         public FileOptDto GetFileOpt(string autodeskProjectInformationPath, FileModelDto fileModel)
         {
@@ -124,6 +124,7 @@ namespace GarbeRen.DataIsolation.DAOs
                 if (attribute == null || !string.Equals(attribute.Value, relFilePath, StringComparison.OrdinalIgnoreCase)) { continue; };
 
                 PopulateFileOptFromElement(fileOpt, xFileOpt);
+                fileOpt.FileModel = fileModel;
 
                 break;
             }
