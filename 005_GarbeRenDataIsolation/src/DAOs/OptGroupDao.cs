@@ -533,8 +533,8 @@ namespace GarbeRen.DataIsolation.DAOs
                 if (getsPrefix)
                 {
                     if (xOptGroup.Attribute("Prefix") != null)
-                        xOptGroup.Attribute("Prefix").Value = tog.Prefix;
-                    else
+                        xOptGroup.SetAttributeValue("Prefix", tog.Prefix);
+                    else if (tog.Prefix != null)
                         xOptGroup.Add(new XAttribute("Prefix", tog.Prefix));
 
                     if (xOptGroup.Attribute("Elevations") != null)
@@ -675,9 +675,8 @@ namespace GarbeRen.DataIsolation.DAOs
             {
                 if (IncludeLinks)
                 {
-                    // Links always come from the configured file, even when a different path was
-                    // passed in.
-                    foreach (OptionLinkDto ol in optionLinkDao.GetOptionLinks(garberenXmlPath))
+                    // Links come from the file at path, which defaults to the configured file.
+                    foreach (OptionLinkDto ol in optionLinkDao.GetOptionLinks(path))
                     {
                         OptGroupDto xOptGroupDto = GetOptGroup(ol.FilePath, og, false);
                         if (xOptGroupDto != null)
