@@ -185,6 +185,12 @@ namespace GarbeRen.DataIsolation.DAOs
                 .Elements("OptPackage")
                 .Where(xelem => xelem.Attribute("Name").Value.ToLower() == op.Name.ToLower()).ToList();
 
+            // Op package with given name doesn't exist
+            if (optPackageXml.Count < 1)
+            {
+                return false;
+            }
+
             // Delete optPackage
             optPackageXml[0].Remove();
 
