@@ -152,8 +152,9 @@ namespace GarbeRen.DataIsolation.DAOs
                     }
                     else //XML XOptPackageGroup에 IsDefault Setting
                     {
-                        // When RequireSel is true, topg.DefaultPackage must be set or this throws;
+                        // When RequireSel is true, topg.DefaultPackage must be set or nothing is saved;
                         // the name match here is case-sensitive, unlike the group lookup.
+                        if (topg.DefaultPackage == null) return false;
                         if (itemXOptPack.Attribute("Name").Value == topg.DefaultPackage.Name)
                         {
                             itemXOptPack.Attribute("IsDefault").Value = "True";
