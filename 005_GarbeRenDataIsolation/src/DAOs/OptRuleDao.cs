@@ -68,10 +68,9 @@ namespace GarbeRen.DataIsolation.DAOs
             if (!string.IsNullOrEmpty(rule))
             {
                 rule = rule.Trim();
-                // Splitting on an empty char array splits on whitespace, but consecutive spaces
-                // yield empty tokens, which fall through to the lookup and become unknown parts
-                // with empty text.
-                string[] tokens = rule.Split(Array.Empty<char>());
+                // Splitting on an empty char array splits on whitespace; empty entries from
+                // consecutive spaces are dropped.
+                string[] tokens = rule.Split(Array.Empty<char>(), StringSplitOptions.RemoveEmptyEntries);
                 foreach (string token in tokens)
                 {
                     RulePartDto rulePartDto = new RulePartDto();
@@ -105,8 +104,8 @@ namespace GarbeRen.DataIsolation.DAOs
                     }
                     else if (
                         token.Equals("always", StringComparison.OrdinalIgnoreCase) ||
-                        token == "never" ||
-                        token == "mirror"
+                        token.Equals("never", StringComparison.OrdinalIgnoreCase) ||
+                        token.Equals("mirror", StringComparison.OrdinalIgnoreCase)
                     )
                     {
                         // fixed keyword OptSels, not looked up;
