@@ -322,9 +322,9 @@ namespace GarbeRen.DataIsolation.DAOs
                         xOptSel.Add(new XAttribute("IncludeAllOptSets", tos.IncludeAllOptSets));
                     }
 
-                    // Number is written only when a project file sits beside the garberen;
-                    // otherwise any existing Number is left untouched.
-                    if (projectOpen)
+                    // Number is written only when a project file sits beside the garberen and tos
+                    // has a number; otherwise any existing Number is left untouched.
+                    if (projectOpen && tos.Number != null)
                     {
                         if (xOptSel.Attribute("Number") != null)
                         {
@@ -366,7 +366,7 @@ namespace GarbeRen.DataIsolation.DAOs
                     // leaves IsDefault unchanged.
                     xSel.Add(new XAttribute("IsDefault", tos.IsDefault));
 
-                    if (projectOpen)
+                    if (projectOpen && tos.Number != null)
                     {
                         try
                         {
@@ -399,6 +399,11 @@ namespace GarbeRen.DataIsolation.DAOs
 
             // finding OptSels by os attribute values
             List<XElement> osels = xdoc.Root.Element("OptGroups").Elements("OptGroup").Elements("OptSels").Elements("OptSel").Where(xelem => string.Equals((string)xelem.Attribute("Code"), os.Code, StringComparison.OrdinalIgnoreCase)).ToList();
+
+            if (osels.Count < 1)
+            {
+                return false;
+            }
 
             // delete OptSel
             osels[0].Remove();
@@ -729,7 +734,7 @@ namespace GarbeRen.DataIsolation.DAOs
                 {
                     if (!garbeRenXmlService.ValRootElem(ol.FilePath, "OptGroups"))
                     {
-                        return null;
+                        continue;
                     }
                     XDocument xdocLink = garbeRenXmlService.GetXdoc(ol.FilePath);
 
@@ -874,7 +879,7 @@ namespace GarbeRen.DataIsolation.DAOs
             if (includeLinks)
             {
                 // getting all linked files and adding list to given optsets
-                IEnumerable<OptionLinkDto> ols = optionLinkDao.GetOptionLinks(garberenXmlPath);
+                IEnumerable<OptionLinkDto> ols = optionLinkDao.GetOptionLinks(path);
                 foreach (OptionLinkDto ol in ols)
                 {
                     // Linked files are read with includeLinks set to false, so only one level of
