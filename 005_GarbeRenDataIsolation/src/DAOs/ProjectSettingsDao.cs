@@ -107,7 +107,7 @@ namespace GarbeRen.DataIsolation.DAOs
             existingAttribute = xdoc.Root.Attribute("CenterLabelMaxObjectExtents");
             if (existingAttribute == null)
             {
-                xdoc.Root.Add(new XAttribute("CenterLabelMaxObjectExtents", ps.CenterLabelMaxObjectExtents));
+                xdoc.Root.Add(new XAttribute("CenterLabelMaxObjectExtents", ps.CenterLabelMaxObjectExtents.ToString()));
             }
             else
             {
@@ -119,7 +119,7 @@ namespace GarbeRen.DataIsolation.DAOs
             existingAttribute = xdoc.Root.Attribute("GroupLabelsMaxObjectDistance");
             if (existingAttribute == null)
             {
-                xdoc.Root.Add(new XAttribute("GroupLabelsMaxObjectDistance", ps.GroupLabelsMaxObjectDistance));
+                xdoc.Root.Add(new XAttribute("GroupLabelsMaxObjectDistance", ps.GroupLabelsMaxObjectDistance.ToString()));
             }
             else
             {
