@@ -268,10 +268,15 @@ namespace GarbeRen.DataIsolation.DAOs
                 return false;
             }
 
+            if (xdoc.Root.Element(qcOptSetsElem).Elements(qcOptSetElem).Any(x => !matches.Contains(x) && string.Equals((string)x.Attribute(codeAttr), updated.Code, StringComparison.OrdinalIgnoreCase)))
+            {
+                return false;
+            }
+
             foreach (var xEntry in matches)
             {
-                // The code may change here; no check keeps the new code from clashing with another
-                // set.
+                // The code may change here; a new code that clashes with another set rejects the
+                // edit above.
                 xEntry.SetAttributeValue(codeAttr, updated.Code);
                 xEntry.SetAttributeValue(nameAttr, updated.Name);
                 xEntry.SetAttributeValue(descriptionAttr, updated.Description ?? "");
