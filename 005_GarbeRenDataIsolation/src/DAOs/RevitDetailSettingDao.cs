@@ -1,6 +1,7 @@
 using GarbeRen.DataIsolation.DTOs;
 using GarbeRen.DataIsolation.Interfaces;
 using System;
+using System.Globalization;
 using System.Linq;
 using System.Xml.Linq;
 
@@ -63,24 +64,23 @@ namespace GarbeRen.DataIsolation.DAOs
             var RemoveAllUnassignedDetailsDetailBubblesElem = detailSettingsElem.Element("RemoveAllUnassignedDetailsDetailBubbles");
             if (RemoveAllUnassignedDetailsDetailBubblesElem != null) result.RemoveAllUnassignedDetailsDetailBubbles = bool.TryParse(RemoveAllUnassignedDetailsDetailBubblesElem.Value, out bool RemoveJunk) ? RemoveJunk : false;
             var xElem = detailSettingsElem.Element("X");
-            // double.TryParse here uses the current culture, while XElement writes numbers in
-            // invariant form, so on a machine using a comma decimal separator a saved "1.5" may
-            // parse to a different value or fall back to 0.
-            if (xElem != null) result.X = double.TryParse(xElem.Value, out double xJunk) ? xJunk : 0;
+            // double.TryParse here uses the invariant culture, matching the invariant form in which
+            // XElement writes numbers, so a saved "1.5" reads back the same on any machine.
+            if (xElem != null) result.X = double.TryParse(xElem.Value, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double xJunk) ? xJunk : 0;
             var yElem = detailSettingsElem.Element("Y");
-            if (yElem != null) result.Y = double.TryParse(yElem.Value, out double yJunk) ? yJunk : 0;
+            if (yElem != null) result.Y = double.TryParse(yElem.Value, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double yJunk) ? yJunk : 0;
             var noOfRowsElem = detailSettingsElem.Element("NoOfRows");
             if (noOfRowsElem != null) result.NoOfRows = int.TryParse(noOfRowsElem.Value, out int rowsJunk) ? rowsJunk : 0;
             var noOfColsElem = detailSettingsElem.Element("NoOfColumns");
             if (noOfColsElem != null) result.NoOfColumns = int.TryParse(noOfColsElem.Value, out int colsJunk) ? colsJunk : 0;
             var areaWidthElem = detailSettingsElem.Element("AreaWidth");
-            if (areaWidthElem != null) result.AreaWidth = double.TryParse(areaWidthElem.Value, out double widthJunk) ? widthJunk : 0;
+            if (areaWidthElem != null) result.AreaWidth = double.TryParse(areaWidthElem.Value, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double widthJunk) ? widthJunk : 0;
             var areaHeightElem = detailSettingsElem.Element("AreaHeight");
-            if (areaHeightElem != null) result.AreaHeight = double.TryParse(areaHeightElem.Value, out double heightJunk) ? heightJunk : 0;
+            if (areaHeightElem != null) result.AreaHeight = double.TryParse(areaHeightElem.Value, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double heightJunk) ? heightJunk : 0;
             var titleVerticalOffsetElem = detailSettingsElem.Element("TitleVerticalOffset");
-            if (titleVerticalOffsetElem != null) result.TitleVerticalOffset = double.TryParse(titleVerticalOffsetElem.Value, out double vertJunk) ? vertJunk : 0;
+            if (titleVerticalOffsetElem != null) result.TitleVerticalOffset = double.TryParse(titleVerticalOffsetElem.Value, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double vertJunk) ? vertJunk : 0;
             var titleHorizontalOffsetElem = detailSettingsElem.Element("TitleHorizontalOffset");
-            if (titleHorizontalOffsetElem != null) result.TitleHorizontalOffset = double.TryParse(titleHorizontalOffsetElem.Value, out double horizJunk) ? horizJunk : 0;
+            if (titleHorizontalOffsetElem != null) result.TitleHorizontalOffset = double.TryParse(titleHorizontalOffsetElem.Value, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double horizJunk) ? horizJunk : 0;
             var sheetSortElem = detailSettingsElem.Element("SheetSort");
             if (sheetSortElem != null) result.SheetSort = sheetSortElem.Value;
             var sheetSubsortElem = detailSettingsElem.Element("SheetSubsort");
