@@ -112,7 +112,7 @@ namespace GarbeRen.DataIsolation.DAOs
                 // malformed value makes the whole read throw rather than skip that row.
                 RevitSolveRoutineDto sr = new RevitSolveRoutineDto
                 {
-                    SortOrder = Double.Parse(xelem.Attribute("SortOrder").Value),
+                    SortOrder = Double.Parse(xelem.Attribute("SortOrder").Value, System.Globalization.CultureInfo.InvariantCulture),
                     SolvePhase = Int32.Parse(xelem.Attribute("SolvePhase").Value),
                     RoutineType = Int32.Parse(xelem.Attribute("RoutineType").Value),
                     RoutinePath = xelem.Attribute("RoutinePath").Value,
