@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Xml.Linq;
@@ -93,7 +94,7 @@ namespace GarbeRen.DataIsolation.DAOs
                 sl.User = xelem.Attribute(userAttr).Value;
                 sl.StartTime = Convert.ToDateTime(xelem.Attribute(startTimeAttr).Value);
                 sl.FinishTime = Convert.ToDateTime(xelem.Attribute(finishTimeAttr).Value);
-                sl.SolveTime = Convert.ToDouble(xelem.Attribute(solveTimeAttr).Value);
+                sl.SolveTime = Convert.ToDouble(xelem.Attribute(solveTimeAttr).Value, CultureInfo.InvariantCulture);
 
                 // added to older revit format, requires some null check 
                 if (xelem.Attribute(projectFileNameAttr) != null) sl.ProjectFileName = xelem.Attribute(projectFileNameAttr).Value;
@@ -319,8 +320,8 @@ namespace GarbeRen.DataIsolation.DAOs
             // log the solve history.....
             XElement xelem1 = new XElement(solveLogElem);
             xelem1.Add(new XAttribute(failedAttr, slg.Failed));
-            xelem1.Add(new XAttribute(projectFileNameAttr, slg.ProjectFileName));
-            xelem1.Add(new XAttribute(solvedFilePathAttr, slg.SolvedFilePath));
+            if (slg.ProjectFileName != null) xelem1.Add(new XAttribute(projectFileNameAttr, slg.ProjectFileName));
+            if (slg.SolvedFilePath != null) xelem1.Add(new XAttribute(solvedFilePathAttr, slg.SolvedFilePath));
             xelem1.Add(new XAttribute(userAttr, slg.User));
           
             xelem1.Add(new XAttribute(startTimeAttr, SolveHistoryUtils.FormatSolveLogDateTime(slg.StartTime)));
