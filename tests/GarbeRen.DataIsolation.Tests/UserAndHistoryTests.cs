@@ -86,7 +86,7 @@ public class UserAndHistoryTests
         var plan = new FileModelDto { FilePath = Path.Combine(p.Dir, "plans", "a.dwg") };
 
         var item = new SolveItemDto(new OptSetDto("A", ""), plan);
-        Assert.Throws<Microsoft.Data.Sqlite.SqliteException>(() => dao.GetSolveLogDate(item));
+        Assert.Equal(DateTime.MinValue, dao.GetSolveLogDate(item));
         dao.AddSolveLogItem(item);
         dao.AddSolveLogItem(new SolveItemDto(new OptSetDto("a", ""), plan));
         Assert.True(DateTime.Now - dao.GetSolveLogDate(item) < TimeSpan.FromMinutes(1));

@@ -91,6 +91,10 @@ namespace GarbeRen.DataIsolation.DAOs
                 {
                     using (var command = connection.CreateCommand())
                     {
+                        command.CommandText =
+                            @"CREATE TABLE IF NOT EXISTS SolveLog (OptionSetCode TEXT, FilePath TEXT, DateSolved TEXT);";
+                        command.ExecuteNonQuery();
+
                         string query = @"SELECT DateSolved FROM SolveLog WHERE LOWER(OptionSetCode) = @optSet AND LOWER(FilePath) = @filePath;";
                         command.CommandText = query;
 
@@ -125,6 +129,7 @@ namespace GarbeRen.DataIsolation.DAOs
             using (var connection = new SqliteConnection($"Data Source={garberens3dbPath}"))
             {
                 connection.Open();
+                bool inTransaction = false;
 
                 try
                 {
@@ -135,16 +140,17 @@ namespace GarbeRen.DataIsolation.DAOs
 
                         command.ExecuteNonQuery();
 
-                        // The delete runs before the transaction begins, so it is already
-                        // committed if an insert later fails.
+                        // The transaction is opened by SQL text, so the delete and all inserts
+                        // commit together in one COMMIT rather than one at a time.
+                        command.CommandText = "BEGIN TRANSACTION;";
+                        command.ExecuteNonQuery();
+                        inTransaction = true;
+
+                        // The delete runs inside the transaction, so it is undone if an insert
+                        // later fails.
                         command.CommandText =
                             "DELETE FROM SolveIndex;";
 
-                        command.ExecuteNonQuery();
-
-                        // The transaction is opened by SQL text, so all inserts commit together in
-                        // one COMMIT rather than one at a time.
-                        command.CommandText = "BEGIN TRANSACTION;";
                         command.ExecuteNonQuery();
 
                         foreach (var item in solveItems)
@@ -164,10 +170,19 @@ namespace GarbeRen.DataIsolation.DAOs
 
                         command.CommandText = "COMMIT;";
                         command.ExecuteNonQuery();
+                        inTransaction = false;
                     }
                 }
                 catch (Exception)
                 {
+                    if (inTransaction)
+                    {
+                        using (var rollback = connection.CreateCommand())
+                        {
+                            rollback.CommandText = "ROLLBACK;";
+                            rollback.ExecuteNonQuery();
+                        }
+                    }
                     throw;
                 }
             }
@@ -175,12 +190,11 @@ namespace GarbeRen.DataIsolation.DAOs
 
         /// <summary>
         /// Rebuilds index items, resolving each stored code against the option set file and each
-        /// relative path against that file's folder.
+        /// relative path against the database file's folder.
         /// </summary>
         public IList<SolveItemDto> GetSolveIndex()
         {
             var fiOptSet = ((IDataAccessObject)optSetDao).getDatabaseIdentifier();
-            var fiOptSetInfo = new System.IO.FileInfo(fiOptSet);
             // The option set document is loaded once and reused for every row.
             var xMasterOptSet = System.Xml.Linq.XDocument.Load(fiOptSet);
 
@@ -193,6 +207,10 @@ namespace GarbeRen.DataIsolation.DAOs
                 {
                     using (var command = connection.CreateCommand())
                     {
+                        command.CommandText =
+                            $@"CREATE TABLE IF NOT EXISTS SolveIndex (OptionSetCode TEXT, FilePath TEXT);";
+                        command.ExecuteNonQuery();
+
                         command.CommandText = $@"SELECT OptionSetCode, FilePath FROM SolveIndex;";
 
                         using (var reader = command.ExecuteReader())
@@ -215,15 +233,13 @@ namespace GarbeRen.DataIsolation.DAOs
                                 }
 
                                 string fullFilePath = reader.GetString(1);
-                                char[] charsToTrim = { '.', '\\' };
-                                // The leading ".\" or "..\" of the relative form is stripped
-                                // before combining. A path like "..\plans\a.dwg" becomes
-                                // "plans\a.dwg", which changes its meaning when the database and
-                                // the option set file are in different folders.
-                                fullFilePath = fullFilePath.TrimStart(charsToTrim);
+                                // The stored path is relative to the database file, so it is
+                                // resolved against that file's folder, keeping any parent steps.
+                                fullFilePath = System.IO.Path.GetFullPath(System.IO.Path.Combine(
+                                    System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(garberens3dbPath)), fullFilePath));
 
                                 var fileModel = new FileModelDto();
-                                fileModel.FilePath = System.IO.Path.Combine(fiOptSetInfo.DirectoryName, fullFilePath);
+                                fileModel.FilePath = fullFilePath;
 
                                 var siItem = new SolveItemDto(optSet, fileModel);
                                 siItem.IsValid = isValidOptSet;
