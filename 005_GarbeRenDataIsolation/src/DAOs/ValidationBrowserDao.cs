@@ -44,9 +44,9 @@ public class ValidationBrowserDao : IDataAccessObject, IValidationBrowserDao
 		// ignored.
 		if (optSetElements.Count > 0)
 		{
-			// If the matched OptSet has no OptSels child, Element returns null and Elements() on
-			// it throws.
-			return (optSetElements[0].Element("OptSels")).Elements();
+			// If the matched OptSet has no OptSels child, Element returns null and an empty
+			// sequence is returned.
+			return (optSetElements[0].Element("OptSels"))?.Elements() ?? Enumerable.Empty<XElement>();
 		}
 		return Enumerable.Empty<XElement>();
 	}
