@@ -662,7 +662,7 @@ internal partial class Module1
 	internal static void RegisterUIControlledApplicationMap()
 	{
 		Type type = typeof(Autodesk.Revit.Proxy.UI.UIControlledApplicationProxy);
-		PublicAPITypeMap.registerPublicTypeMap(typeof(Autodesk.Revit.UI.UIApplication), type);
+		PublicAPITypeMap.registerPublicTypeMap(typeof(Autodesk.Revit.UI.UIControlledApplication), type);
 	}
 	internal static void ConvertUIApplicationToPublic(Autodesk.Revit.Proxy.UI.UIApplicationProxy pProxyObj, ref Autodesk.Revit.UI.UIApplication pPublicObj)
 	{
