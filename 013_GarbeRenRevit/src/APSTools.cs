@@ -122,9 +122,9 @@ public static class APSTools
     {
         Logger.LogDebug($"{nameof(APSTools)}.{nameof(HandleResponseError)}");
 
-        // Each event overwrites every flag, so only the latest error is kept. A status code of 0
-        // means the error carried no HTTP status, and it counts as unknown.
-        IsUnknownError = e.StatusCode == default(HttpStatusCode);
+        // Each event overwrites every flag, so only the latest error is kept. A status code of 0,
+        // which means the error carried no HTTP status, or any status not named below counts as unknown.
+        IsUnknownError = e.StatusCode is not (HttpStatusCode.Unauthorized or HttpStatusCode.Forbidden or HttpStatusCode.NotFound or HttpStatusCode.Conflict or HttpStatusCode.Locked or HttpStatusCode.TooManyRequests or HttpStatusCode.InternalServerError or HttpStatusCode.BadGateway or HttpStatusCode.BadRequest);
         IsUnauthorized = e.StatusCode == HttpStatusCode.Unauthorized;
         IsForbidden = e.StatusCode == HttpStatusCode.Forbidden;
         IsNotFound = e.StatusCode == HttpStatusCode.NotFound;
@@ -549,9 +549,9 @@ public static class APSTools
 
         var itemList = GetAPSItems(selFolder.ProjectId, selFolder.Id);
 
-        // GetSortKey reads only a trailing numeric segment after '-'. Names ending in -lsV<n> keep
-        // version 0 and sort by their whole name as text.
-        var itemSorted = itemList.OrderBy(item => GetSortKey(item.NameWithoutExtension)).ToList();
+        // GetSortKeyForVerison reads the number after the last versionMark, so within each group
+        // lower versions come first and the base name without a mark counts as version 0.
+        var itemSorted = itemList.OrderBy(item => GetSortKeyForVerison(item.NameWithoutExtension)).ToList();
 
         // Group items that correspond to the same file
         var itemGroups = GetItemGroups(itemSorted);
@@ -587,9 +587,9 @@ public static class APSTools
 
         var strArr = item.Split('-');
         var itemBase = item;
-        if (Versioned.IsNumeric(strArr.Last())) {
+        if (Versioned.IsNumeric(strArr.Last()) && int.TryParse(strArr.Last(), out int parsedVersion)) {
             itemBase = string.Join("-", strArr.Take(strArr.Length - 1));
-            intVersion = strArr.Length > 1 ? int.Parse(strArr.Last()) : int.MinValue;
+            intVersion = strArr.Length > 1 ? parsedVersion : int.MinValue;
         }
        
         var tuple = new Tuple<string, int>(itemBase, 0 - intVersion);
@@ -609,7 +609,7 @@ public static class APSTools
 
         var strArr = item.Split(new string[] { versionMark }, StringSplitOptions.None);
 
-        if (Versioned.IsNumeric(strArr.Last())) intVersion = strArr.Length > 1 ? int.Parse(strArr.Last()) : int.MinValue;
+        if (Versioned.IsNumeric(strArr.Last()) && int.TryParse(strArr.Last(), out int parsedVersion)) intVersion = strArr.Length > 1 ? parsedVersion : int.MinValue;
 
         return intVersion;
     }
