@@ -75,12 +75,16 @@ namespace GarbeRen.Revit
                     extOpeningAutoDimCond.ViewId = item.Get<ElementId>("View");
                     try
                     {
-                        extOpeningAutoDimCond.ViewName = doc.GetElement(extOpeningAutoDimCond.ViewId).Name;
+                        // A condition whose view no longer exists is skipped, and the others are kept.
+                        Element condView = doc.GetElement(extOpeningAutoDimCond.ViewId);
+                        if (condView == null)
+                            continue;
+                        extOpeningAutoDimCond.ViewName = condView.Name;
                     }
                     catch (Exception ex)
                     {
                         Logger.LogWarning(ex);
-                        // If any condition's view cannot be resolved, the whole result is dropped.
+                        // If reading any condition's view fails, the whole result is dropped.
                         // The null check below then returns an empty rule that keeps only the
                         // element.
                         extOpeningAutoDim = null;
