@@ -97,7 +97,7 @@ public sealed partial class AutoDimTools
                         break;
                     }
                 }
-                if (!isOriginalSavedInEntity)
+                if (!isOriginalSavedInEntity && gsThin is not null)
                     crvTmp2.LineStyle = gsThin;
             }
         }
