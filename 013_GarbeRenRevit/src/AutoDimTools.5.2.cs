@@ -82,7 +82,7 @@ namespace GarbeRen.Revit
                         }
                         // Skipped when the old offset line is still shared, so another dimension
                         // line keeps its offset style.
-                        if (!OffsetLineUsedElsewhere) oldOffsetLine.LineStyle = (Element)modelThinLines;
+                        if (!OffsetLineUsedElsewhere && modelThinLines is not null) oldOffsetLine.LineStyle = (Element)modelThinLines;
                     }
                 }
             }
