@@ -54,7 +54,7 @@ public class AddExteriorAutoDims : IExternalCommand
                                 .Cast<FamilyInstance>()
                     where fi.Symbol.Family.Name == "AutoDim(GarbeRen)"
                     let showParam = fi.LookupParameter("Show")
-                    where showParam == null || showParam.AsInteger() == 0
+                    where showParam != null && showParam.AsInteger() == 0
                     select fi;
 
             List<FamilyInstance> removedAutodimInstances = instances.ToList();
