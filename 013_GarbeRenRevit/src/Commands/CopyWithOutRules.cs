@@ -17,6 +17,7 @@ using GarbeRen.Revit.Views;
 using Microsoft.VisualBasic.CompilerServices;
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using System.IO;
 using System.Windows;
 using GarbeRen.Revit.Controllers.Revit;
@@ -124,9 +125,9 @@ namespace GarbeRen.Revit.Commands
                                 int i = 0;
                                 foreach (Autodesk.Revit.DB.Element copyElem in copyElems)
                                 {
-                                    // Originals and copies are paired by index, so both lists must
-                                    // keep the same order.
-                                    Autodesk.Revit.DB.Element cutElem = selElems[i];
+                                    // Each copy is its own source, because the copies carry over
+                                    // every schema entity.
+                                    Autodesk.Revit.DB.Element cutElem = copyElem;
                                     IElementDao copyElementDao = ElementDaoFactory.Create(copyElem);
                                     IElementDao cutElementDao = ElementDaoFactory.Create(cutElem);
                                     // Only schemas present on the copy are deleted. The originals
@@ -145,29 +146,36 @@ namespace GarbeRen.Revit.Commands
                          
                                     if (copyElementDao.GetEntity(schemaScopeBoxOpt).IsValid())
                                     {
-                                        // The scope box entity is copied in first because the
-                                        // naming step reads the rule from it. It is deleted again
-                                        // once the name is set.
+                                        // The scope box entity is kept until the naming step has
+                                        // read the rule from it. It is deleted again once the name
+                                        // is set.
                                         copyElementDao.SetEntity(cutElementDao.GetEntity(schemaScopeBoxOpt));
                                         bool testname = false;
                                         int namecount = 0;
                                         // The name is retried as rule plus " (n)" until it is
-                                        // unique. An empty Conditions list keeps this loop running
-                                        // forever.
+                                        // unique. The loop stops when there is no rule to read, when
+                                        // the rule holds characters Revit refuses, or on any other failure.
                                         while (!testname)
                                         {
                                             ScopeBoxOpt sb = OptionTools.GetScopeBoxOptionForEdit(doc, copyElem);
+                                            if (sb == null || sb.Conditions == null || !sb.Conditions.Any()) break;
                                             try
                                             {
                                                 testname = true;
                                                 namecount += 1;
                                                 copyElem.Name = sb.Conditions[0].Rule + " (" + Conversions.ToString(namecount) + ")";
                                             }
-                                            catch (Exception ex)
+                                            catch (Autodesk.Revit.Exceptions.ArgumentException ex) when (NamingUtils.IsValidName(sb.Conditions[0].Rule))
                                             {
                                                 ProjectData.SetProjectError(ex);
                                                 Logger.LogWarning(ex);
                                                 testname = false;
+                                                ProjectData.ClearProjectError();
+                                            }
+                                            catch (Exception ex)
+                                            {
+                                                ProjectData.SetProjectError(ex);
+                                                Logger.LogWarning(ex);
                                                 ProjectData.ClearProjectError();
                                             }
                                         }
