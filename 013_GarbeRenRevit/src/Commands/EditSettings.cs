@@ -137,13 +137,12 @@ public class EditSettings : IExternalCommand
             {
                 // Only the numeric value is kept for the later change check, and the cast
                 // truncates ids that exceed the int range. If the stored id no longer resolves,
-                // GetElement returns null and reading currWall.Name throws, which ends the whole
-                // command in the outer catch.
+                // GetElement returns null and the "None" entry stays selected.
                 existingSubCatIDVal = (int)existingSubCatID.Value;
                 Element currWall = project.GetElement(existingSubCatID);
                 // Matching is by name rather than by id. The first subcategory with the same name
                 // wins.
-                foreach (var c in settingsView.RefPlaneSubCats) if (c != null) if (c.Name == currWall.Name) { settingsView.SelRefPlaneSubCat = c; break; }
+                if (currWall != null) foreach (var c in settingsView.RefPlaneSubCats) if (c != null) if (c.Name == currWall.Name) { settingsView.SelRefPlaneSubCat = c; break; }
             }
 
             settingsView.LotJobSheetSets = new(SettingTools.GetLotJobSheetSets(project));
