@@ -138,10 +138,9 @@ public class CopyWithRules : IExternalCommand
                         bool hasAxisChanged = false;
                         foreach (var element in copiedElements)
                         {
-                            // Copies are paired with their sources by position. The copied list
-                            // must therefore keep the selection's order and hold no more entries
-                            // than it.
-                            var original = selection[index];
+                            // Each copy is its own source, because the copy carries over every
+                            // schema entity of the element it was copied from.
+                            var original = element;
                             var elemDao = ElementDaoFactory.Create(element);
                             var originalDao = ElementDaoFactory.Create(original);
 
@@ -170,8 +169,9 @@ public class CopyWithRules : IExternalCommand
                                 var cancel = false;
                                 var i = 0;
                                 // The counter starts at 1 for each element and rises each time
-                                // setting the name throws. If the name ending in (1) is refused,
-                                // (2) is tried next, and the first accepted name is kept.
+                                // a rule with valid characters gives a refused name. If the name
+                                // ending in (1) is refused, (2) is tried next, and the first
+                                // accepted name is kept. Any other failure ends the loop.
                                 while (!cancel)
                                 {
                                     var scopeOpt = OptionTools.GetScopeBoxOptionForEdit(doc, element);
@@ -181,10 +181,14 @@ public class CopyWithRules : IExternalCommand
                                         i = checked(i + 1);
                                         element.Name = scopeOpt.Conditions[0].Rule + " (" + i + ")";
                                     }
-                                    catch (Exception ex)
+                                    catch (Autodesk.Revit.Exceptions.ArgumentException ex) when (NamingUtils.IsValidName(scopeOpt.Conditions[0].Rule))
                                     {
                                         Logger.LogWarning(ex);
                                         cancel = false;
+                                    }
+                                    catch (Exception ex)
+                                    {
+                                        Logger.LogWarning(ex);
                                     }
                                 }
                             }
@@ -331,7 +335,9 @@ public class CopyWithOutRules : IExternalCommand
                         var index = 0;
                         foreach (var element in copiedElements)
                         {
-                            var original = selection[index];
+                            // Each copy is its own source, because the copy carries over every
+                            // schema entity of the element it was copied from.
+                            var original = element;
                             var elemDao = ElementDaoFactory.Create(element);
                             var originalDao = ElementDaoFactory.Create(original);
 
@@ -346,9 +352,8 @@ public class CopyWithOutRules : IExternalCommand
                                 elemDao.DeleteEntity(objTransformOptionSchema);
                             if (elemDao.GetEntity(scopeBoxOptionSchema).IsValid())
                             {
-                                // The scope box entity is restored from the source first because
-                                // the new name is built from its rule. It is deleted only after
-                                // the rename.
+                                // The scope box entity is kept until the rename because the new
+                                // name is built from its rule. It is deleted only after the rename.
                                 elemDao.SetEntity(originalDao.GetEntity(scopeBoxOptionSchema));
                                 var cancel = false;
                                 var i = 0;
@@ -361,10 +366,14 @@ public class CopyWithOutRules : IExternalCommand
                                         i = checked(i + 1);
                                         element.Name = scopeOpt.Conditions[0].Rule + " (" + i + ")";
                                     }
-                                    catch (Exception ex)
+                                    catch (Autodesk.Revit.Exceptions.ArgumentException ex) when (NamingUtils.IsValidName(scopeOpt.Conditions[0].Rule))
                                     {
                                         Logger.LogWarning(ex);
                                         cancel = false;
+                                    }
+                                    catch (Exception ex)
+                                    {
+                                        Logger.LogWarning(ex);
                                     }
                                 }
 
