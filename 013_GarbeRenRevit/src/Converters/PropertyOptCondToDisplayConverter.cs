@@ -31,8 +31,19 @@ namespace GarbeRen.Revit.Converters
                     if (propValue.ParameterId is not null && propValue.ParameterId != ElementId.InvalidElementId)
                     {
                         // The stored id is read as a built-in parameter number and looked up on
-                        // the option's element.
+                        // the option's element; project and shared parameters are found by id.
                         Parameter x = (Parameter)propValue.PropertyOpt.Elem.get_Parameter((BuiltInParameter)propValue.ParameterId.Value);
+                        if (x is null)
+                        {
+                            foreach (Parameter p in propValue.PropertyOpt.Elem.Parameters)
+                            {
+                                if (p.Id == propValue.ParameterId)
+                                {
+                                    x = p;
+                                    break;
+                                }
+                            }
+                        }
                         s += x.Definition.Name + " = ";
                         // Element-id values cannot be shown as plain text, so the user is pointed
                         // to the edit dialog.
