@@ -111,7 +111,7 @@ namespace GarbeRen.Revit
                     AreaScheme gas = (AreaScheme)cAreaScheme.ElementAtOrDefault(0);
 
                     FilteredElementCollector cViewPlans = new FilteredElementCollector(doc);
-                    cViewPlans.OfClass(typeof(ViewPlan));
+                    cViewPlans.OfClass(typeof(Autodesk.Revit.DB.View));
 
                     FilteredElementCollector cRevitLinkTypes = new FilteredElementCollector(doc);
                     cRevitLinkTypes.OfClass(typeof(RevitLinkType));
@@ -530,10 +530,12 @@ namespace GarbeRen.Revit
                     switch (TargetParam.StorageType)
                     {
                         case StorageType.Double:
-                            TargetParam.Set(Convert.ToDouble(SourceValueAsString));
+                            if (double.TryParse(SourceValueAsString, out double dblValue))
+                                TargetParam.Set(dblValue);
                             break;
                         case StorageType.Integer:
-                            TargetParam.Set(Convert.ToInt32(SourceValueAsString));
+                            if (int.TryParse(SourceValueAsString, out int intValue))
+                                TargetParam.Set(intValue);
                             break;
                         case StorageType.String:
                             TargetParam.Set(SourceValueAsString);
