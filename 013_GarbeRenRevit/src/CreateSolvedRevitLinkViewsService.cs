@@ -170,11 +170,13 @@ namespace GarbeRen.Revit
                  Autodesk.Revit.DB.View vw = null;
 
                 // A view counts as already created when it has the same view type and is named
-                // "<source view name>-<option set code>". The collector holds plan views only.
-                var CollViews = pvc.cViewPlans.Select(vpTmp => (Autodesk.Revit.DB.View)vpTmp).Where(vpTmp => vpTmp.ViewType == vm.View.ViewType && vpTmp.Name == vm.View.Name + "-" + sost.OptionSet.Code).ToList();
+                // "<source view name>-<option set code>". All views in the document are searched.
+                var CollViews = new Autodesk.Revit.DB.FilteredElementCollector(doc).OfClass(typeof(Autodesk.Revit.DB.View)).Cast<Autodesk.Revit.DB.View>().Where(vpTmp => vpTmp.ViewType == vm.View.ViewType && vpTmp.Name == vm.View.Name + "-" + sost.OptionSet.Code).ToList();
                 if (CollViews.Count < 1)
                 {
                     vw = CreateView(vm, vw, pvc, vg);
+                    if (vw == null)
+                        return;
 
                     try
                     {
@@ -465,11 +467,13 @@ namespace GarbeRen.Revit
                         // The string is parsed with the current culture, the same culture
                         // GetSourceValueFromStorageType uses to format numbers, so 3.5 round-trips
                         // as "3.5" or "3,5" on the same machine. Text that cannot be parsed
-                        // throws, which ends the run without committing.
-                        parameter.Set(Convert.ToDouble(SourceValueAsString));
+                        // leaves the parameter unchanged.
+                        if (double.TryParse(SourceValueAsString, out double dblValue))
+                            parameter.Set(dblValue);
                         break;
                     case Autodesk.Revit.DB.StorageType.Integer:
-                        parameter.Set(Convert.ToInt32(SourceValueAsString));
+                        if (int.TryParse(SourceValueAsString, out int intValue))
+                            parameter.Set(intValue);
                         break;
                     case Autodesk.Revit.DB.StorageType.String:
                         parameter.Set(SourceValueAsString);
