@@ -1421,6 +1421,8 @@ namespace GarbeRen.Revit
                 }
 
                 ViewSheet vs = CreateSheet(doc, id, sheetName, initialNumber, sort, subsort);
+                if (vs is null)
+                    break;
 
                 DetailsGrid detailsGrid = new DetailsGrid(doc, vs, settingsViewModel);
                 detailsGrids.Add(detailsGrid);
@@ -2135,14 +2137,13 @@ namespace GarbeRen.Revit
             DirectoryInfo projDir = GarbeRenDefaults.GetProjectDir(lspecfile);
             try
             {
-                // On failure the currently active document is returned, which may not be the
-                // destination.
+                // On failure null is returned.
                 uiapp.OpenAndActivateDocument(projDir.FullName + @"\" + viewModel.SelDestinationProject.FileName + ".rvt");
             }
             catch (Exception ex)
             {
                 Logger.LogWarning(ex);
-                masterdoc = uiapp.ActiveUIDocument.Document;
+                masterdoc = null;
                 return masterdoc;
             }
 
