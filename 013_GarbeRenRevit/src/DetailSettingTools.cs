@@ -1362,6 +1362,7 @@ namespace GarbeRen.Revit
                         initialSheetNumber,
                         sort,
                         subSort);
+                    if (vs == null) break;
 
                     DetailsGrid detailsGrid = new DetailsGrid(doc, vs, settingsViewModel);
                     detailsGrids.Add(detailsGrid);
@@ -2064,8 +2065,7 @@ namespace GarbeRen.Revit
 
         /// <summary>
         /// Opens and activates the destination .rvt in the project folder. If opening fails, the
-        /// failure is logged and whichever document is active afterwards is returned, which may be
-        /// a different project.
+        /// failure is logged and null is returned.
         /// </summary>
         public static Document OpenAndActivateDestinationProject(UIApplication uiapp, string lspecfile, DetailSettingsViewModel viewModel)
         {
@@ -2080,7 +2080,9 @@ namespace GarbeRen.Revit
             }
             catch(Exception ex)
             {
+                // On failure null is returned, not the active document.
                 Logger.LogWarning(ex);
+                return null;
             }
            
 
