@@ -222,7 +222,7 @@ public class DocumentSettingDao(Document doc) : IDocumentSettingDao
         {
             if (revitLinkedFile.RevitLinkType.Id == setValue.RevitLinkType.Id)
             {
-                ElementDaoFactory.Create(revitLinkedFile.RevitLinkType).DeleteEntity(cond_sd);
+                ElementDaoFactory.Create(revitLinkedFile.RevitLinkType).DeleteEntity(SchemaProvider.LinkedFileOptionSchema());
             }
         }
     }
@@ -235,6 +235,7 @@ public class DocumentSettingDao(Document doc) : IDocumentSettingDao
         SchemaDto cond_sd = SchemaProvider.LinkedFileOptionConditionSchema();
 
         IList<Entity> Ents = new List<Entity>();
+        Dictionary<ElementId, IList<Entity>> EntsByType = new Dictionary<ElementId, IList<Entity>>();
 
         int linkedFileCount = 0;
 
@@ -255,6 +256,11 @@ public class DocumentSettingDao(Document doc) : IDocumentSettingDao
                 CondEnt.Set<string>("FileAddress", linkedFile.OriginalFilePath);
                 CondEnt.Set<string>("NewFileAddress", linkedFile.NewFilePath);
 
+                if (!EntsByType.TryGetValue(linkedFile.RevitLinkType.Id, out Ents))
+                {
+                    Ents = new List<Entity>();
+                    EntsByType[linkedFile.RevitLinkType.Id] = Ents;
+                }
                 Ents.Add((Entity)CondEnt.WrappedObject);
 
                 IEntityDao Ent = GarbeRen.DataIsolation.EntityDao.EntityDaoFactory.CreateFromSchema(sd);
@@ -570,8 +576,8 @@ public class DocumentSettingDao(Document doc) : IDocumentSettingDao
     }
 
     /// <summary>
-    /// Only sheet sets that carry the entity and a PDF settings id are returned. IsChecked is only
-    /// set on those.
+    /// Only sheet sets that carry the entity are returned; one saved without PDF settings gets a
+    /// placeholder PDF model. IsChecked is only set on those.
     /// </summary>
     public IList<LotJobSheetSet> GetFilteredLotJobSheetSets()
     {
@@ -598,8 +604,6 @@ public class DocumentSettingDao(Document doc) : IDocumentSettingDao
                 {
                     ExportPDFSettings p = (ExportPDFSettings)doc.GetElement(eid);
                     lotJobSheetSet.ExportPDFSettingsModel = new ExportPDFSettingsModel(p);
-
-                    lotJobSheetSets.Add(lotJobSheetSet);
                 }
                 else
                 {
@@ -608,6 +612,7 @@ public class DocumentSettingDao(Document doc) : IDocumentSettingDao
                     lotJobSheetSet.ExportPDFSettingsModel = temp;
 
                 }
+                lotJobSheetSets.Add(lotJobSheetSet);
             }
         }
         // Results are sorted by sheet set name so the list order does not depend on collector
@@ -657,8 +662,6 @@ public class DocumentSettingDao(Document doc) : IDocumentSettingDao
                     {
                         ExportPDFSettings p = (ExportPDFSettings)doc.GetElement(eid);
                         lotJobSheetSet.ExportPDFSettingsModel = new ExportPDFSettingsModel(p);
-
-                        lotJobSheetSets.Add(lotJobSheetSet);
                     }
                     else
                     {
@@ -672,6 +675,7 @@ public class DocumentSettingDao(Document doc) : IDocumentSettingDao
                         {
                           { "ExportPDFSettingsModel Name", lotJobSheetSet.ExportPDFSettingsModel.Name },
                         });
+                    lotJobSheetSets.Add(lotJobSheetSet);
                 }
             }
         }
