@@ -198,7 +198,7 @@ namespace GarbeRen.Revit
             if (ExportViews != null && ExportViews.Count > 0)
             {
                 var found = ExportViews.Any(vmTmp =>
-                    vmTmp.OptSetCode.Equals(ost.Code, StringComparison.OrdinalIgnoreCase) &&
+                    (ost == null || vmTmp.OptSetCode.Equals(ost.Code, StringComparison.OrdinalIgnoreCase)) &&
                     vmTmp.SourceViewName.Equals(v.Name, StringComparison.OrdinalIgnoreCase));
 
                 if (!found) return false;
