@@ -46,8 +46,14 @@ namespace GarbeRen.Revit
                             // The window is hidden while the user picks in the model, so it cannot
                             // cover the view, and shown again afterwards.
                             editDetailBubble.Visibility = System.Windows.Visibility.Hidden;
-                            editDetailBubbleViewModel.SetSelBubblesPropertyUsingSelection(true, true);
-                            editDetailBubble.Visibility = System.Windows.Visibility.Visible;
+                            try
+                            {
+                                editDetailBubbleViewModel.SetSelBubblesPropertyUsingSelection(true, true);
+                            }
+                            finally
+                            {
+                                editDetailBubble.Visibility = System.Windows.Visibility.Visible;
+                            }
                             break;
                         }
                 }
