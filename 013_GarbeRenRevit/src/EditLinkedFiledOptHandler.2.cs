@@ -169,6 +169,7 @@ public class EditLinkedFiledOptHandler : IExternalEventHandler
                     if (selRef == null)
                     {
                         if (ExtApp.thisApp.EditLinkedFileOpt != null) ExtApp.thisApp.EditLinkedFileOpt.WaitingForRevit = false;
+                        form.WaitingForRevit = false;
                         form.Visibility = Visibility.Visible;
                         return;
                     }
@@ -447,6 +448,7 @@ public class EditLinkedFiledOptHandler : IExternalEventHandler
                     if (selRef == null)
                     {
                         if (ExtApp.thisApp.EditLinkedFileOpt != null) ExtApp.thisApp.EditLinkedFileOpt.WaitingForRevit = false;
+                        form.WaitingForRevit = false;
                         form.Visibility = Visibility.Visible;
                         return;
                     }
@@ -474,7 +476,7 @@ public class EditLinkedFiledOptHandler : IExternalEventHandler
                             break;
                         }
                     }
-                    if (dao.IsValid())
+                    if (dao != null && dao.IsValid())
                     {
                         EditCADLink(uidoc, doc, uiapp, elemId);
                         form.Visibility = Visibility.Visible;
