@@ -188,6 +188,7 @@ namespace GarbeRen.Revit
 							if (ExtApp.thisApp.EditLinkedFileOpt != null)
 								ExtApp.thisApp.EditLinkedFileOpt.WaitingForRevit = false;
 
+							win_LinkedFileOptionDialog.WaitingForRevit = false;
 							win_LinkedFileOptionDialog.Visibility = Visibility.Visible;
 							return;
 						}
@@ -496,6 +497,7 @@ namespace GarbeRen.Revit
 							if (ExtApp.thisApp.EditLinkedFileOpt != null)
 								ExtApp.thisApp.EditLinkedFileOpt.WaitingForRevit = false;
 
+							win_LinkedFileOptionDialog.WaitingForRevit = false;
 							win_LinkedFileOptionDialog.Visibility = Visibility.Visible;
 							return;
 						}
@@ -523,7 +525,7 @@ namespace GarbeRen.Revit
 							}
 						}
 
-						if (linkedLotJobSheetSetDao.IsValid())
+						if (linkedLotJobSheetSetDao != null && linkedLotJobSheetSetDao.IsValid())
 						{
 							EditCADLink(uidoc, doc, uiapp, selItemElemId);
 
