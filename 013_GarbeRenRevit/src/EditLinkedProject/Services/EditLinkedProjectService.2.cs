@@ -47,6 +47,7 @@ namespace GarbeRen.Revit.EditLinkedProject.Services
             if (linkedDoc == null)
             {
                 MessageBox.Show($"Failed to open the linked project: {linkedDocPath}", DialogTitle, MessageBoxButton.OK, MessageBoxImage.Error);
+                try { linkType.Load(); sourceDoc.Save(); } catch (Exception reloadEx) { Logger.LogWarning($"Could not restore the link after the failed open: {reloadEx.Message}"); }
                 EditLinkedProjectSession.ClearSession();
                 return;
             }
