@@ -12,14 +12,9 @@ using System.Windows.Shell;
 
 namespace GarbeRen.Revit.EditLinkedProject.Views {
     [Microsoft.VisualBasic.CompilerServices.DesignerGenerated()]
-    public class EditLinkedProjectView : System.Windows.Controls.StackPanel, System.Windows.Markup.IComponentConnector {
+    public partial class EditLinkedProjectView : System.Windows.Controls.StackPanel, System.Windows.Markup.IComponentConnector {
 
         private bool _contentLoaded;
-        public EditLinkedProjectView(GarbeRen.Revit.EditLinkedProject.ViewModels.EditLinkedProjectViewModel viewModel) {
-
-            InitializeComponent();
-            DataContext = viewModel;
-        }
 
         [System.Diagnostics.DebuggerNonUserCodeAttribute()]
         [System.CodeDom.Compiler.GeneratedCodeAttribute("PresentationBuildTasks", "10.0.7.0")]
