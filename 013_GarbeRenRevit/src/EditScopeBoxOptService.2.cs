@@ -166,12 +166,19 @@ namespace GarbeRen.Revit
         {
             Logger.LogDebug($"{nameof(EditScopeBoxOptService)}.{nameof(HandleSave)}");
             // The group is assimilated so that the save and the label refresh appear as one undo
-            // step named "Save Scope Box Option". The message filled in by the save is not shown.
+            // step named "Save Scope Box Option". A message filled in by the save is shown and the
+            // group is rolled back.
             using (TransactionGroup transGroup = new TransactionGroup(doc, "Save Scope Box Option"))
             {
                 transGroup.Start();
                 string message = "";
                 OptionTools.SaveScopeBoxOption(doc, editScopeBoxOptHandler.sbo, ref message);
+                if (!string.IsNullOrEmpty(message))
+                {
+                    TaskDialog.Show("Save Scope Box Option", message);
+                    transGroup.RollBack();
+                    return;
+                }
                 List<ElementId> ids = new List<ElementId>();
                 ids.Add(editScopeBoxOptHandler.sbo.ScopeBox.Id);
                 uidoc.Selection.SetElementIds(ids);
@@ -199,8 +206,8 @@ namespace GarbeRen.Revit
             Logger.LogDebug($"{nameof(EditScopeBoxOptService)}.{nameof(ShouldProceedWithPickAnotherScopeBox)}");
             bool goingToPickAnother = true;
             // A clean dialog always proceeds. A dirty but valid one proceeds whether the user
-            // saves or not. Only answering No to "Discard" on an invalid dirty dialog cancels the
-            // pick.
+            // saves or not, unless the save fails. Answering No to "Discard" on an invalid dirty
+            // dialog cancels the pick too.
             if (dlg.IsDirty)
             {
                 if (dlg.IsValid)
@@ -209,6 +216,11 @@ namespace GarbeRen.Revit
                     {
                         string message = "";
                         OptionTools.SaveScopeBoxOption(doc, editScopeBoxOptHandler.sbo, ref message);
+                        if (!string.IsNullOrEmpty(message))
+                        {
+                            TaskDialog.Show("Save Scope Box Option", message);
+                            goingToPickAnother = false;
+                        }
                     }
                 }
                 else
@@ -247,6 +259,8 @@ namespace GarbeRen.Revit
                     dlg.ScopeBoxOpt = editScopeBoxOptHandler.sbo;
                     dlg.OriginalScopeBoxOpt = OptionTools.GetScopeBoxOptionForEdit(doc, elem);
                 }
+
+                editScopeBoxOptHandler.sbo = dlg.ScopeBoxOpt;
 
                 dlg.ScopeBoxOpt.m_Handler = (EditScopeBoxOptHandler)oldHandler;
                 dlg.ScopeBoxOpt.m_ExEvent = (ExternalEvent)oldExEvent;
