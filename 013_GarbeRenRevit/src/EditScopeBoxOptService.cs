@@ -162,6 +162,12 @@ namespace GarbeRen.Revit
                 trans.Start();
                 var m_Error = "";
                 OptionTools.SaveScopeBoxOption(doc, editScopeBoxOptHandler.sbo, ref m_Error);
+                if (!string.IsNullOrEmpty(m_Error))
+                {
+                    TaskDialog.Show("Save Scope Box Option", m_Error);
+                    trans.RollBack();
+                    return;
+                }
                 var sel = new List<ElementId>();
                 sel.Add(editScopeBoxOptHandler.sbo.ScopeBox.Id);
                 uidoc.Selection.SetElementIds(sel);
@@ -187,8 +193,8 @@ namespace GarbeRen.Revit
         {
             Logger.LogDebug($"{nameof(EditScopeBoxOptService)}.{nameof(ShouldProceedWithPickAnotherScopeBox)}");
             var shouldProceed = true;
-            // A valid dirty option offers a save, and either answer goes on. An invalid one offers
-            // a discard, and only "No" stops the pick.
+            // A valid dirty option offers a save, and either answer goes on unless the save fails.
+            // An invalid one offers a discard, and "No" stops the pick.
             if (dlg.IsDirty)
             {
                 if (dlg.IsValid)
@@ -198,6 +204,11 @@ namespace GarbeRen.Revit
                     {
                         var m_Error = "";
                         OptionTools.SaveScopeBoxOption(doc, editScopeBoxOptHandler.sbo, ref m_Error);
+                        if (!string.IsNullOrEmpty(m_Error))
+                        {
+                            TaskDialog.Show("Save Scope Box Option", m_Error);
+                            shouldProceed = false;
+                        }
                     }
                 }
                 else
@@ -224,7 +235,7 @@ namespace GarbeRen.Revit
                 uidoc.Selection.SetElementIds(selectedOrEditableElements);
                 dlg.ActiveView = doc.ActiveView;
                 // A blank option is set first, so if GetScopeBoxOptionForEdit returns null the
-                // dialog shows an empty option while the handler's sbo is null.
+                // dialog shows an empty option and the handler's sbo is set to that option.
                 dlg.ScopeBoxOpt = new ScopeBoxOpt();
                 dlg.ScopeBoxOpt.ScopeBox = elem;
                 dlg.OriginalScopeBoxOpt = new ScopeBoxOpt();
@@ -234,6 +245,10 @@ namespace GarbeRen.Revit
                     dlg.ScopeBoxOpt = editScopeBoxOptHandler.sbo;
                     // The original is read by a second call instead of pointing at sbo.
                     dlg.OriginalScopeBoxOpt = OptionTools.GetScopeBoxOptionForEdit(doc, elem);
+                }
+                else
+                {
+                    editScopeBoxOptHandler.sbo = dlg.ScopeBoxOpt;
                 }
                 dlg.ScopeBoxOpt.m_Handler = (EditScopeBoxOptHandler)oldHandler;
                 dlg.ScopeBoxOpt.m_ExEvent = (ExternalEvent)oldExEvent;
