@@ -99,7 +99,7 @@ namespace GarbeRen.Revit
                     Id = Conversions.ToInteger(p.Attribute("Id").Value),
                     Name = p.Attribute("Name").Value,
                     StorageType = (StorageType)Conversions.ToInteger(Enum.Parse(typeof(StorageType), p.Attribute("StorageType").Value)),
-                    AsDouble = Conversions.ToDouble(p.Attribute("AsDouble").Value),
+                    AsDouble = (double)p.Attribute("AsDouble"),
                     AsInteger = Conversions.ToInteger(p.Attribute("AsInteger").Value),
                     AsString = p.Attribute("AsString").Value,
                 });
