@@ -595,6 +595,7 @@ namespace GarbeRen.Revit
                 Logger.LogWarning("EditOpt.Conditions is empty or null");
                 // When there are none, a blank condition built on the edited option is added, so
                 // index 0 exists.
+                if (EditOpt.Conditions == null) EditOpt.Conditions = new();
                 EditOpt.Conditions.Add(new TransformOptCond(EditOpt, doc, ""));
                 this.EditTransformOpt.SelCond = EditOpt.Conditions[0]; 
             }
