@@ -243,6 +243,7 @@ public partial class ExtApp : IExternalApplication
             while (enumerator2.MoveNext())
             {
                 FailureMessageAccessor current2 = enumerator2.Current;
+                if (!current2.HasResolutions()) continue;
                 failuresAccessor.ResolveFailure(current2);
                 checked
                 {
@@ -555,7 +556,7 @@ public partial class ExtApp : IExternalApplication
     {
         // The pane GUID is formatted with braces and in lower case, to match the stored palette
         // id, which is compared after lowercasing too.
-        if (Operators.CompareString("{" + e.PaneId.Guid.ToString().ToLower() + "}", GarbeRenDefaults.ServerPaletteId.ToLower(), TextCompare: false) == 0)
+        if (!e.DockableFrameShown && Operators.CompareString("{" + e.PaneId.Guid.ToString().ToLower() + "}", GarbeRenDefaults.ServerPaletteId.ToLower(), TextCompare: false) == 0)
         {
             ServerPanel.StopServer();
         }
