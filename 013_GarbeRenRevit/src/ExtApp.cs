@@ -203,6 +203,7 @@ namespace GarbeRen.Revit
                 int resolved = 0;
                 foreach (FailureMessageAccessor fa1 in fails)
                 {
+                    if (!fa1.HasResolutions()) continue;
                     fa.ResolveFailure(fa1);
                     resolved++;
                 }
@@ -237,7 +238,7 @@ namespace GarbeRen.Revit
             // server is processing, or a linked-project edit session is active. Otherwise the user
             // sees the dialog.
             bool garberenActive = SolveProjectProgress != null || SolveInPlaceProgress != null || SolveMultipleProjectsProgress != null || SolveOptionSetsProgress != null ||
-                SolveMultiFamilyProgress != null || ServerPanel.IsProcessing || EditLinkedProjectSession.HasActiveSession();
+                SolveMultiFamilyProgress != null || (ServerPanel != null && ServerPanel.IsProcessing) || EditLinkedProjectSession.HasActiveSession();
             if (e is TaskDialogShowingEventArgs t && garberenActive)
                 switch (e.DialogId)
                 {
@@ -433,9 +434,8 @@ namespace GarbeRen.Revit
         private void DockPaneVisChange(object sender, DockableFrameVisibilityChangedEventArgs e)
         {
             // The pane Guid is rebuilt as lower-case text in braces so it can be compared with the
-            // stored string id. This runs on any visibility change of the server pane, shown or
-            // hidden.
-            if ("{" + $"{e.PaneId.Guid}".ToLower() + "}" == GarbeRenDefaults.ServerPaletteId.ToLower())
+            // stored string id. The server is stopped only when the server pane is hidden.
+            if (!e.DockableFrameShown && "{" + $"{e.PaneId.Guid}".ToLower() + "}" == GarbeRenDefaults.ServerPaletteId.ToLower())
                 ServerPanel.StopServer();
         }
 
