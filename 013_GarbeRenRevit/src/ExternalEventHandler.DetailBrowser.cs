@@ -140,10 +140,10 @@ namespace GarbeRen.Revit
             List<Viewport> viewport = DetailSettingTools.GetViewPortsInSheets(destinationDoc, existingDetailSheets, null);
             // Assimilate merges the transactions made inside into one undo entry, named "Purge
             // details".
-            using (TransactionGroup transGroupBubbles = new TransactionGroup(destinationDoc, "Purge details"))
+            using (TransactionGroup transGroupBubbles = new TransactionGroup(sourceDoc, "Purge details"))
             {
                 transGroupBubbles.Start();
-                DetailSettingTools.UpdateDetailBubblesInformation(destinationDoc, bubbles, viewport);
+                DetailSettingTools.UpdateDetailBubblesInformation(sourceDoc, bubbles, viewport);
                 transGroupBubbles.Assimilate();
             }
         }
