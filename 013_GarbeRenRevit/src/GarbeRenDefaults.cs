@@ -48,6 +48,8 @@ namespace GarbeRen.Revit
             // garbeRenXML may be a path that does not corresspond to the current document,
             // resultingin a FileInfo object with a .Directory value of Nothing, because
             // there is no ambiguity in the old path to what project that path corresponds.
+            if (string.IsNullOrEmpty(garbeRenXML))
+                return null;
             FileInfo lspec = new FileInfo(garbeRenXML);
             return lspec.Directory;
         }
@@ -87,6 +89,8 @@ namespace GarbeRen.Revit
         public static DirectoryInfo GetSolvedProjectDir(Document doc, OptSet ost = null, bool isMirror = false)
         {
             var garbeRenPath = GetGarbeRenXML(doc);
+            if (string.IsNullOrEmpty(garbeRenPath))
+                return null;
             var maybeSs = default(string);
             if (garbeRenPath.Contains(@"\SOLVED SETS"))
             {
@@ -101,7 +105,7 @@ namespace GarbeRen.Revit
             }
             else if (garbeRenPath.Contains(@"\SOLVED"))
                 maybeSs = @"\SOLVED";
-            var path = new FileInfo(garbeRenPath.Replace(maybeSs, ""));
+            var path = new FileInfo(maybeSs is null ? garbeRenPath : garbeRenPath.Replace(maybeSs, ""));
             return path.Directory;
         }
 
@@ -269,6 +273,8 @@ namespace GarbeRen.Revit
         {
             Logger.LogDebug($"{nameof(GarbeRenDefaults)}.{nameof(GetLspecSolveHistoryFilePath)}");
             var project_dir = GarbeRenDefaults.GetProjectDir(doc);
+            if (project_dir is null)
+                return "";
             string solveHistoryPath = project_dir.FullName + @"\SolveHistory.xml";
             garbeRenXmlStateService.InitializeSolveHistoryXmlDataAccess(solveHistoryPath);
             return solveHistoryPath;
