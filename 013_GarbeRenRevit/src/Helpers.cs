@@ -104,9 +104,6 @@ namespace GarbeRen.Revit
             var wall = ws.Wall;
             var normal = wall.Orientation;
 
-            if (wall.Flipped)
-                normal = normal.Negate();
-
             if (ws.IsHorz)
                 ws.ExtDirY = Math.Sign(normal.Y);
 
