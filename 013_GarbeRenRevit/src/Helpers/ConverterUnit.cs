@@ -1,4 +1,5 @@
 using System;
+using System.Globalization;
 using System.Text.RegularExpressions;
 using DB = Autodesk.Revit.DB;
 
@@ -47,9 +48,9 @@ namespace GarbeRen.Revit.Helpers
                         string inputSign = m.Groups[1].Value;
                         string inputNumber = m.Groups[2].Value;
 
-                        // The parse uses the current culture, while the pattern only matches a dot
+                        // The parse uses the invariant culture, since the pattern only matches a dot
                         // as the decimal separator.
-                        double intermediateData = double.Parse(inputNumber);
+                        double intermediateData = double.Parse(inputNumber, CultureInfo.InvariantCulture);
                         double outputData;
 
                         if (isFromStorage)
@@ -66,9 +67,9 @@ namespace GarbeRen.Revit.Helpers
                             outputData = Math.Round(outputData);
                         }
 
-                        // The number is written back with the default culture formatting. Any
+                        // The number is written back with the invariant culture formatting. Any
                         // whitespace between the sign and the number is dropped.
-                        return string.Format("{0}{1}", inputSign, outputData);
+                        return string.Format(CultureInfo.InvariantCulture, "{0}{1}", inputSign, outputData);
                     });
             }
             catch (Exception ex)
