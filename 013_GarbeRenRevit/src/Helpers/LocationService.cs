@@ -349,8 +349,8 @@ public class LocationService
     
     /// <summary>
     /// Iterates over crossing reference planes to identify:
-    /// 1) The X-aligned plane whose origin is closest to bbCenter along X.
-    /// 2) The Y-aligned plane whose origin is closest to bbCenter along Y.
+    /// 1) The X-aligned plane whose origin is closest to bbCenter along Y.
+    /// 2) The Y-aligned plane whose origin is closest to bbCenter along X.
     /// </summary>
     private static void DetermineCenterPlanes(
         XYZ bbCenter, 
@@ -381,8 +381,8 @@ public class LocationService
             // If normal is more Y-ish than X-ish => plane is treated as "X-line"
             if (absNy > absNx)
             {
-                // bbCenter.X is the coordinate for that X-line
-                double diffX = Math.Abs(pl.Origin.X - bbCenter.X);
+                // bbCenter.Y is the coordinate for that X-line
+                double diffX = Math.Abs(pl.Origin.Y - bbCenter.Y);
                 // A strict comparison, so of two planes at equal distance the first one listed is
                 // kept.
                 if (diffX < bestXDist)
@@ -394,7 +394,7 @@ public class LocationService
             else
             {
                 // Otherwise => plane is treated as "Y-line"
-                double diffY = Math.Abs(pl.Origin.Y - bbCenter.Y);
+                double diffY = Math.Abs(pl.Origin.X - bbCenter.X);
                 if (diffY < bestYDist)
                 {
                     bestYDist = diffY;
