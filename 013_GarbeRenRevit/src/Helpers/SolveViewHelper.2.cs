@@ -111,11 +111,11 @@ namespace GarbeRen.Revit.Helpers
 
                         // Set the view range
                         PlanViewRange viewRange = viewPlan.GetViewRange();
-                        // Clearing the level links makes these planes relative to the view's own
-                        // level rather than to other levels.
-                        viewRange.SetLevelId(PlanViewPlane.CutPlane, ElementId.InvalidElementId);
-                        viewRange.SetLevelId(PlanViewPlane.BottomClipPlane, ElementId.InvalidElementId);
-                        viewRange.SetLevelId(PlanViewPlane.ViewDepthPlane, ElementId.InvalidElementId);
+                        // Linking these planes to the view's own level makes them relative to it
+                        // rather than to other levels.
+                        viewRange.SetLevelId(PlanViewPlane.CutPlane, lowestLevel.Id);
+                        viewRange.SetLevelId(PlanViewPlane.BottomClipPlane, lowestLevel.Id);
+                        viewRange.SetLevelId(PlanViewPlane.ViewDepthPlane, lowestLevel.Id);
                         // Offset is in Revit internal units (feet), raising the top clip 500 above
                         // the level.
                         viewRange.SetOffset(PlanViewPlane.TopClipPlane, 500d);
