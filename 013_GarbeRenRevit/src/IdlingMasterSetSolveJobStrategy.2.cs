@@ -352,9 +352,9 @@ namespace GarbeRen.Revit
             if (pfMirror)
                 await SolveTools.Exec_MirrorProcess(docSolve, uiapp, lspecfile);
 
-            // Post-solve routines are run against the host document, not docSolve.
+            // Post-solve routines are run against docSolve, not the host document.
             if (execRoutines)
-                SolveTools.Exec_SolveRoutinePhase_PostSolve_PostMirror(lspecfile, doc, OptSels);
+                SolveTools.Exec_SolveRoutinePhase_PostSolve_PostMirror(lspecfile, docSolve, OptSels);
 
             if (!skipExportFile)
             {
