@@ -899,7 +899,7 @@ namespace GarbeRen.Revit
 
             // Run post-solve routines if requested
             if (execRoutines)
-                SolveTools.Exec_SolveRoutinePhase_PostSolve_PostMirror(lspecfile!, doc!, OptSels);
+                SolveTools.Exec_SolveRoutinePhase_PostSolve_PostMirror(lspecfile!, docSolve, OptSels);
 
             if (!skipExportFile)
                 SolveTools.ExportDWG(lspecfile!, docSolve, pfMirror, ost, ExportViews, rpf, slvFile);
