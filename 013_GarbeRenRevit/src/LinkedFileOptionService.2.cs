@@ -161,6 +161,8 @@ namespace GarbeRen.Revit
                 ExtApp.thisApp.sl.GarbeRenFailureMessages.Add(new GarbeRen.Common.Models.FailureMessage("", "Error executing Solve LinkedFileOptions with path: '" + oldFilePathForError + "'"));
                 if (!(ex is FileArgumentNotFoundException))
                     Logger.LogWarning(ex);
+                if (unloadedLinks.Count > 0)
+                    SolveTools.ReloadLinkOfOpeningDocuments(uiApp, unloadedLinks);
                 return true;
             }
         }
@@ -187,13 +189,14 @@ namespace GarbeRen.Revit
                 // Create new ifc link
                 Transaction trans = new(doc, "Link");
                 string newFilePathForDoc = lfoc.NewFilePath;
+                newFilePath = newFilePathForDoc + ".rvt";
                 string newFilePathForUpdate = newFilePath;
                 trans.Start();
                 Document ifcLinkDoc = doc.Application.NewProjectDocument(UnitSystem.Metric);
                 SaveAsOptions itemize = new SaveAsOptions();
                 itemize.OverwriteExistingFile = true;
-                // A blank metric project is saved over newFilePath. That path is still empty at
-                // this point, because it is never assigned in this method.
+                // A blank metric project is saved over newFilePath, which is the IFC path with
+                // ".rvt" appended.
                 ifcLinkDoc.SaveAs(newFilePath, itemize);
                 ifcLinkDoc.Close();
                 doc.Regenerate();
