@@ -124,7 +124,7 @@ namespace GarbeRen.Revit
             try
             {
                 // This runs only with a UIApplication and an absolute path. The link types
-                // SolveTools returns are reloaded after a successful LoadFrom.
+                // SolveTools returns are reloaded after the LoadFrom, also when it fails.
                 if (uiApp != null && rlm.RevitLinkType.PathType == PathType.Absolute)
                     unloadedLinkedDocuments = SolveTools.UnloadLinkOfOpeningDocuments(uiApp, rlm.RevitLinkType);
                 rlm.FilePath = lfoc.NewFilePath;
@@ -144,6 +144,8 @@ namespace GarbeRen.Revit
                 // tried.
                 if (ex is not FileArgumentNotFoundException)
                     Logger.LogWarning(ex);
+                if (unloadedLinkedDocuments.Count > 0)
+                    SolveTools.ReloadLinkOfOpeningDocuments(uiApp, unloadedLinkedDocuments);
                 return true;
             }
         }
@@ -159,6 +161,8 @@ namespace GarbeRen.Revit
                 if (rlm.RevitLinkType.Name != lfo.Elem.Name)
                     continue;
                 oldFile = rlm.FilePath;
+                // The blank project and the IFC update use the IFC path with ".rvt" appended.
+                newFilePathLocal = lfoc.NewFilePath + ".rvt";
                 using var trans = new Transaction(doc, "Link");
                 trans.Start();
                 var tempDoc = doc.Application.NewProjectDocument(UnitSystem.Metric);
