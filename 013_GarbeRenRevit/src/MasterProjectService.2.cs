@@ -657,7 +657,8 @@ namespace GarbeRen.Revit
                 {
                     // A failed copy is rolled back and skipped. TotalPlacementsCreated is not
                     // incremented, and the loop continues with the next copy.
-                    copyGroup.RollBack();
+                    if (!copyGroup.HasEnded())
+                        copyGroup.RollBack();
                     Logger.LogWarning(ex);
                 }
             }
@@ -867,6 +868,8 @@ namespace GarbeRen.Revit
 
             string optErr = string.Empty;
             OptionTools.SaveScopeBoxOption(doc, sbWiz, ref optErr);
+            if (!string.IsNullOrEmpty(optErr))
+                throw new InvalidOperationException($"Option data save failed for rule '{copyRule}': {optErr}");
         }
 
         #endregion
@@ -904,8 +907,9 @@ namespace GarbeRen.Revit
             // Check for overflow beyond parent bounding box
             WarnIfChildrenExceedParent(ctx, doc);
 
-            // Delete original geometry — it was copied into each child scope box.
-            DeleteOriginalChildGeometry(ctx, doc);
+            // Delete original geometry only when at least one child holds a copy of it.
+            if (ctx.TotalPlacementsCreated > 0)
+                DeleteOriginalChildGeometry(ctx, doc);
         }
 
         /// <summary>
@@ -1053,7 +1057,8 @@ namespace GarbeRen.Revit
                 {
                     // A failed child is rolled back and skipped, and the loop continues with the
                     // next child.
-                    childGroup.RollBack();
+                    if (!childGroup.HasEnded())
+                        childGroup.RollBack();
                     Logger.LogWarning(ex);
                 }
             }
@@ -1340,6 +1345,8 @@ namespace GarbeRen.Revit
 
             string optErr = string.Empty;
             OptionTools.SaveScopeBoxOption(doc, sbOpt, ref optErr);
+            if (!string.IsNullOrEmpty(optErr))
+                throw new InvalidOperationException($"Option data save failed for rule '{childRule}': {optErr}");
         }
 
         /// <summary>Log a warning if children may extend beyond the parent scope box bounding box.</summary>
@@ -1968,7 +1975,8 @@ namespace GarbeRen.Revit
         {
             Logger.LogDebug($"{nameof(MasterProjectService)}.{nameof(SaveVillageGridData)}");
 
-            if (ctx.TargetQuadrant is null)
+            // Child placements don't occupy a grid quadrant.
+            if (ctx.TargetQuadrant is null || ctx.Mode == MasterProjectPlacementMode.AddChildOption)
                 return;
 
             Document doc = ctx.Doc;
@@ -2019,8 +2027,8 @@ namespace GarbeRen.Revit
                     primaryPlacement.Index = updatedQ.Placements.Count;
                     updatedQ.Placements.Add(primaryPlacement);
 
-                    // Append each copy placement entry (world coords)
-                    for (int copyIndex = 0; copyIndex < ctx.CopyCount; copyIndex++)
+                    // Append each copy placement entry (world coords); copies are made in NewQuadrantScopeBox mode only
+                    for (int copyIndex = 0; ctx.Mode == MasterProjectPlacementMode.NewQuadrantScopeBox && copyIndex < ctx.CopyCount; copyIndex++)
                     {
                         int copyNumber = copyIndex + 1;
                         var copyPlacement = new QuadrantPlacement();
