@@ -570,7 +570,8 @@ internal static class MasterProjectService
         {
             ProjectData.SetProjectError(ex);
             Exception ex2 = ex;
-            transactions.RollBack();
+            if (!transactions.HasEnded())
+                transactions.RollBack();
             Logger.LogWarning(ex2);
             ProjectData.ClearProjectError();
         }
@@ -715,6 +716,8 @@ internal static class MasterProjectService
         scopeBoxOpt.Conditions.Add(scopeBoxOptCond);
         string empty = string.Empty;
         OptionTools.SaveScopeBoxOption(doc, scopeBoxOpt, ref empty);
+        if (!string.IsNullOrEmpty(empty))
+            throw new InvalidOperationException($"Option data save failed for rule '{copyRule}': {empty}");
     }
 
     // ══════════════════════════════════════════════════════════════════════════
@@ -732,8 +735,8 @@ internal static class MasterProjectService
     {
         // The loop makes every child before DeleteOriginalChildGeometry runs, because each child
         // is copied from CollectedElemIds and those must still exist. Phase 2 runs even when some
-        // children failed and were rolled back, and with ChildCount of zero or less the loop runs
-        // no times but the originals are still deleted.
+        // children failed and were rolled back, but is skipped when no child was completed, so
+        // the originals are kept.
         Logger.LogDebug($"{(nameof(MasterProjectService))}.{(nameof(CreateAllChildren))}");
         Document doc = ctx.Doc;
 
@@ -754,7 +757,8 @@ internal static class MasterProjectService
         MasterProjectService.WarnIfChildrenExceedParent(ctx, doc);
 
         // Phase 2: only now delete the original geometry the children were copied from
-        MasterProjectService.DeleteOriginalChildGeometry(ctx, doc);
+        if (ctx.TotalPlacementsCreated > 0)
+            MasterProjectService.DeleteOriginalChildGeometry(ctx, doc);
     }
 
     /// <summary>
@@ -870,7 +874,8 @@ internal static class MasterProjectService
         {
             ProjectData.SetProjectError(ex);
             Exception ex2 = ex;
-            transactions.RollBack();
+            if (!transactions.HasEnded())
+                transactions.RollBack();
             Logger.LogWarning(ex2);
             ProjectData.ClearProjectError();
         }
@@ -1070,6 +1075,8 @@ internal static class MasterProjectService
         scopeBoxOpt.Conditions.Add(scopeBoxOptCond);
         string empty = string.Empty;
         OptionTools.SaveScopeBoxOption(doc, scopeBoxOpt, ref empty);
+        if (!string.IsNullOrEmpty(empty))
+            throw new InvalidOperationException($"Option data save failed for rule '{childRule}': {empty}");
     }
 
     /// <summary>
@@ -1533,7 +1540,7 @@ internal static class MasterProjectService
 
         // Child placements don't occupy a grid quadrant — skip village grid
         // persistence entirely so a child never inflates a quadrant's summary count.
-        if (ctx.TargetQuadrant == null)
+        if (ctx.TargetQuadrant == null || ctx.Mode == MasterProjectPlacementMode.AddChildOption)
             return;
 
         Document doc = ctx.Doc;
@@ -1583,10 +1590,10 @@ internal static class MasterProjectService
             basePlacement.Index = num1;
             quadrant.Placements.Add(basePlacement);
 
-            // Copy entries are written from CopyCount alone, not from which copies
-            // CreateSingleCopy actually created, and the fallback rule format must match
+            // Copy entries are written from CopyCount in NewQuadrant mode only, not from which
+            // copies CreateSingleCopy actually created, and the fallback rule format must match
             // ResolveCopyRule.
-            var num2 = checked(ctx.CopyCount - 1);
+            var num2 = ctx.Mode == MasterProjectPlacementMode.NewQuadrant ? checked(ctx.CopyCount - 1) : -1;
             for (var i = 0; i <= num2; i = checked(i + 1))
             {
                 var copyNumber = checked(i + 1);
