@@ -401,8 +401,9 @@ public class MasterProjectSetupDialog : Window
             ChildCount = cc < 1 ? 1 : cc;
             if (ChildCount > MaxChildCount)
                 ChildCount = MaxChildCount;
-            double gapDisplayed = 110.0;
-            double.TryParse(_txtChildGap.Text, out gapDisplayed);
+            double gapDisplayed = ConverterUnit.FromFeetToDisplayDouble(110.0, _unitProject, _metricUnit);
+            if (double.TryParse(_txtChildGap.Text, out double parsedGap))
+                gapDisplayed = parsedGap;
             ChildGapFeet = ConverterUnit.FromDisplayToFeetDouble(gapDisplayed, _unitProject, _metricUnit);
             // There is one entry per visible input row, in child order. Empty entries are kept as
             // empty strings, so each index still matches its child.
