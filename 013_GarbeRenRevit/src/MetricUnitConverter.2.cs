@@ -44,7 +44,7 @@ namespace GarbeRen.Revit
         public ForgeTypeId UnitType => _unitType;
 
         /// <summary>
-        /// Returns true only when the document's length format accepts the input; msg is set on a
+        /// Returns true only when the document's units, with length in _unitType, accept the input; msg is set on a
         /// parse failure and cleared to empty if an exception is thrown, leaving output as it was
         /// or as TryParse left it.
         /// </summary>
@@ -55,8 +55,9 @@ namespace GarbeRen.Revit
                 GarbeRen.Logging.Logger.LogDebug($"{nameof(MetricUnitConverter)}.{nameof(ConvertToInternalUnit)}");
 
                 Autodesk.Revit.DB.Units units = doc.GetUnits();
-                // TryParse here only decides whether the text is accepted; the value it writes to
-                // output is replaced below on success.
+                units.SetFormatOptions(Autodesk.Revit.DB.SpecTypeId.Length, new Autodesk.Revit.DB.FormatOptions(_unitType));
+                // TryParse reads a bare number in _unitType and honors a unit suffix; on success the
+                // value it writes to output is expressed in _unitType and turned into inches below.
                 bool success = Autodesk.Revit.DB.UnitFormatUtils.TryParse(units, Autodesk.Revit.DB.SpecTypeId.Length, input, out output);
 
                 if (!success)
@@ -64,7 +65,7 @@ namespace GarbeRen.Revit
                 else
                 {
                     // Convert to inches
-                    output = ConverterUnit.FromDisplayToInchesDouble(System.Convert.ToDouble(Microsoft.VisualBasic.Conversion.Val(input)), Autodesk.Revit.DB.DisplayUnit.IMPERIAL, _unitType);
+                    output = ConverterUnit.FromDisplayToInchesDouble(Autodesk.Revit.DB.UnitUtils.ConvertFromInternalUnits(output, _unitType), Autodesk.Revit.DB.DisplayUnit.IMPERIAL, _unitType);
                 }
                 return success;
             }
