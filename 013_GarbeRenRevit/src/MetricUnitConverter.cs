@@ -48,16 +48,17 @@ public class MetricUnitConverter : IUnitConverter
             Logger.LogDebug("MetricUnitConverter" + "." + "ConvertToInternalUnit");
             Units units = doc.GetUnits();
 
-            // TryParse against the document units only validates the text. On success, output is
-            // recomputed from the leading number that Val reads, interpreted in _unitType and
-            // converted to inches. For example, "250mm" gives Val 250.
+            // TryParse uses the document units with length set to _unitType, so a bare number is
+            // read in _unitType and a unit suffix is honored. On success, the parsed value is
+            // expressed in _unitType and converted to inches. For example, "250mm" gives 250 mm.
+            units.SetFormatOptions(SpecTypeId.Length, new FormatOptions(_unitType));
             result = UnitFormatUtils.TryParse(units, SpecTypeId.Length, input, out output);
             if (!result)
             {
                 msg = $"Invalid input format. Please use a valid decimal {GetUnitName(_unitType)}.";
             }
             else
-                output = ConverterUnit.FromDisplayToInchesDouble(Convert.ToDouble(Microsoft.VisualBasic.Conversion.Val(input)), DisplayUnit.IMPERIAL, _unitType);
+                output = ConverterUnit.FromDisplayToInchesDouble(UnitUtils.ConvertFromInternalUnits(output, _unitType), DisplayUnit.IMPERIAL, _unitType);
         }
         catch (Exception ex)
         {
