@@ -95,7 +95,7 @@ namespace GarbeRen.Revit.Models
         /// </summary>
         public BatchPropertyOpt()
         {
-            Id = default(Guid);
+            Id = Guid.NewGuid();
             Name = "";
             Filters = new ObservableCollection<BatchPropertyOptFilter>();
             AffectedElems = new ObservableCollection<Element>();
@@ -161,9 +161,15 @@ namespace GarbeRen.Revit.Models
             },
             {
                 StorageType.Integer,
-                (p, cond) => cond.IsEqual
-                    ? p.AsInteger() == Convert.ToInt32(cond.OptValue)
-                    : p.AsInteger() != Convert.ToInt32(cond.OptValue)
+                (p, cond) =>
+                {
+                    if (!p.HasValue || !int.TryParse(cond.OptValue, out int optInt))
+                        return false;
+
+                    return cond.IsEqual
+                        ? p.AsInteger() == optInt
+                        : p.AsInteger() != optInt;
+                }
             },
             {
                 StorageType.String,
@@ -205,9 +211,14 @@ namespace GarbeRen.Revit.Models
                 foreach (BatchPropertyOptFilterCond cond in filter.Conditions)
                 {
                     // The condition's ParameterId is cast to BuiltInParameter, so only built-in
-                    // parameters resolve; any other parameter id reaches the StorageType lookup
-                    // below without a parameter to read.
+                    // parameters resolve; any other parameter id yields no parameter and fails
+                    // the condition.
                     Parameter param = elem.get_Parameter((BuiltInParameter)cond.ParameterId.Value);
+                    if (param is null)
+                    {
+                        filterValid = false;
+                        break;
+                    }
 
                     // Look up the filtering logic for this StorageType
                     if (ParameterFilterMap.TryGetValue(param.StorageType, out var matchFn))
