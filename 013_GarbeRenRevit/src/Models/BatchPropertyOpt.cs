@@ -215,7 +215,7 @@ namespace GarbeRen.Revit.Models
         /// and &lt;&gt;. So does a string or double parameter with no value. Text is lowered and
         /// compared ordinally, so "Wall" matches "wall". Doubles are compared as their formatted
         /// value string, so OptValue must match that formatting rather than the raw number.
-        /// Convert.ToInt32 throws on a non-numeric OptValue and turns null into 0.
+        /// An integer parameter with no value, or a non-numeric OptValue, fails both tests.
         /// </summary>
         private static readonly System.Collections.Generic.Dictionary<StorageType, ParameterFilterDelegate> ParameterFilterMap =
             new()
@@ -224,10 +224,10 @@ namespace GarbeRen.Revit.Models
                     cond.IsEqual
                         ? p.AsElementId().Value == cond.ElementId.Value
                         : p.AsElementId().Value != cond.ElementId.Value },
-                { StorageType.Integer, (p, cond) =>
+                { StorageType.Integer, (p, cond) => !p.HasValue || !int.TryParse(cond.OptValue, out var optInt) ? false :
                     cond.IsEqual
-                        ? p.AsInteger() == System.Convert.ToInt32(cond.OptValue)
-                        : p.AsInteger() != System.Convert.ToInt32(cond.OptValue) },
+                        ? p.AsInteger() == optInt
+                        : p.AsInteger() != optInt },
                 { StorageType.String, (p, cond) => !p.HasValue ? false :
                     cond.IsEqual
                         ? string.CompareOrdinal(p.AsString().ToLower(), cond.OptValue.ToLower()) == 0
@@ -253,6 +253,11 @@ namespace GarbeRen.Revit.Models
                     // The stored id is cast to BuiltInParameter, so only built-in parameters
                     // resolve here.
                     var param = elem.get_Parameter((BuiltInParameter)cond.ParameterId.Value);
+                    if (param is null)
+                    {
+                        filterResult = false;
+                        break;
+                    }
                     ParameterFilterDelegate filterDel = null;
                     if (ParameterFilterMap.TryGetValue(param.StorageType, out filterDel))
                     {
@@ -325,7 +330,7 @@ namespace GarbeRen.Revit.Models
         /// </summary>
         public BatchPropertyOpt()
         {
-            Id = new Guid();
+            Id = Guid.NewGuid();
             Name = "";
             Filters = [];
             AffectedElems = [];
