@@ -149,7 +149,10 @@ namespace GarbeRen.Revit.Models
                     disp += " AND ";
                 if (cond.ParameterId is not null && cond.ParameterId != ElementId.InvalidElementId)
                 {
-                    var param = cond.BatchPropertyOptFilter.BatchPropertyOpt.PropertyOpt.Elem.get_Parameter((BuiltInParameter)cond.ParameterId.Value);
+                    var sampleElem = cond.BatchPropertyOptFilter.BatchPropertyOpt.PropertyOpt.Elem;
+                    var param = cond.ParameterId.Value < 0
+                        ? sampleElem.get_Parameter((BuiltInParameter)cond.ParameterId.Value)
+                        : sampleElem.Parameters.Cast<Parameter>().FirstOrDefault(p => p.Id.Value == cond.ParameterId.Value);
                     disp += param.Definition.Name;
                     if (cond.IsEqual)
                         disp += " = ";
@@ -172,7 +175,7 @@ namespace GarbeRen.Revit.Models
                             if (type is not null)
                                 disp += type.FamilyName + ": " + type.Name;
                             else
-                                disp += elem.Name;
+                                disp += elem is null ? "?" : elem.Name;
                         }
                         else
                             disp += "?";
