@@ -125,7 +125,7 @@ namespace GarbeRen.Revit.Models
 
         /// <summary>
         /// Measures the detail by placing a temporary viewport and then rolling it back, so nothing
-        /// stays in the document. A failure is only logged and returns null.
+        /// stays in the document. A failure is logged and rethrown after the rollback.
         /// </summary>
         private Outline GetOutlineOfCurrentDetail()
         {
@@ -167,6 +167,8 @@ namespace GarbeRen.Revit.Models
                 catch (Exception ex)
                 {
                     Logger.LogWarning(ex);
+                    transaction.RollBack();
+                    throw;
                 }
                 transaction.RollBack();
             }
@@ -457,8 +459,8 @@ namespace GarbeRen.Revit.Models
         }
 
         /// <summary>
-        /// The commit still happens after a caught failure, so changes made before the exception
-        /// stay in the document while false is returned. The current detail is cleared afterwards.
+        /// A caught failure rolls the transaction back, so changes made before the exception
+        /// do not stay in the document while false is returned. The current detail is cleared afterwards.
         /// </summary>
         public bool InsertDetails(int rowIndex, int colIndex, ViewDraftingModel detail)
         {
@@ -498,7 +500,14 @@ namespace GarbeRen.Revit.Models
                     inserted = false;
                     Logger.LogWarning(ex);
                 }
-                transaction.Commit();
+                if (inserted)
+                {
+                    transaction.Commit();
+                }
+                else
+                {
+                    transaction.RollBack();
+                }
             }
 
             this.CurrentDetailProperty = null;
