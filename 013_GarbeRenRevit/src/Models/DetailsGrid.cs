@@ -107,6 +107,8 @@ namespace GarbeRen.Revit.Models
 			if (CurrentDetailProperty is null)
 				return;
 			Outline occupiedOutline = GetOutlineOfCurrentDetail();
+			if (occupiedOutline is null)
+				return;
 			double currentDetailWidth = occupiedOutline.MaximumPoint.X - occupiedOutline.MinimumPoint.X;
 			double currentDetailHeight = occupiedOutline.MaximumPoint.Y - occupiedOutline.MinimumPoint.Y;
 			// Partial cells round up. A detail 0.9 ft wide in 0.4 ft columns gives 2.25, so it
@@ -414,7 +416,10 @@ namespace GarbeRen.Revit.Models
 					result = false;
 					Logger.LogWarning(ex);
 				}
-				t.Commit();
+				if (result)
+					t.Commit();
+				else
+					t.RollBack();
 			}
 			// Clearing the detail keeps the span counts from this insert.
 			CurrentDetailProperty = null;
