@@ -245,9 +245,9 @@ namespace GarbeRen.Revit.Models
                 bool bRemove = false;
                 foreach (Element elem in Elems)
                 {
-                    // The parameter id is cast to BuiltInParameter for the lookup. An element that
+                    // The parameter is looked up by its definition. An element that
                     // lacks the parameter drops the property for the whole option.
-                    Parameter param = elem.get_Parameter((BuiltInParameter)pm.Parameter.Id.Value);
+                    Parameter param = elem.get_Parameter(pm.Parameter.Definition);
                     if (param == null)
                     {
                         Properties.Remove(pm);
