@@ -1,3 +1,4 @@
+using System.Linq;
 using GarbeRen.Common.Models;
 using Microsoft.VisualBasic.CompilerServices;
 
@@ -155,9 +156,9 @@ public class LinkedFileOptCond : DependencyObject
       conditionPort = $"IF {Rule} THEN ";
       if ((ParameterId is not null) && ParameterId != ElementId.InvalidElementId)
       {
-        // The id value is cast to BuiltInParameter, so only built-in parameters of Elem are found
-        // this way.
-        Parameter locParameter = LinkedFileOpt.Elem.get_Parameter((BuiltInParameter)ParameterId.Value);
+        // The id value is cast to BuiltInParameter for built-in parameters; other parameters are
+        // found by id among the parameters of Elem.
+        Parameter locParameter = LinkedFileOpt.Elem.get_Parameter((BuiltInParameter)ParameterId.Value) ?? LinkedFileOpt.Elem.Parameters.Cast<Parameter>().FirstOrDefault(p => p.Id == ParameterId);
         conditionPort += locParameter.Definition.Name + " = ";
         if (locParameter.StorageType is StorageType.ElementId)
         {
