@@ -174,6 +174,10 @@ namespace GarbeRen.Revit.Models
             if (ParameterId != null && ParameterId != ElementId.InvalidElementId)
             {
                 Parameter param = this.PropertyOpt.Elem.get_Parameter((BuiltInParameter)ParameterId.Value);
+                if (ParameterId.Value > 0)
+                    foreach (Parameter p in this.PropertyOpt.Elem.Parameters)
+                        if (p.Id == ParameterId)
+                            param = p;
                 ConditionStr += param.Definition.Name + " = ";
                 if (param.StorageType == StorageType.ElementId)
                 {
@@ -182,7 +186,7 @@ namespace GarbeRen.Revit.Models
                         Element? elem = doc is object ? doc.GetElement(ElementId) : SelElemValue;
                         if (elem is ElementType et)
                             ConditionStr += et.FamilyName + ": " + et.Name;
-                        else
+                        else if (elem is object)
                             ConditionStr += elem.Name;
                     }
                 }
