@@ -190,8 +190,20 @@ namespace GarbeRen.Revit.Models
             CurrentCondition = "IF " + Rule + " THEN ";
             if (this.ParameterId is not null && this.ParameterId != ElementId.InvalidElementId)
             {
-                // The parameter name is read from the option's own element by built-in id.
+                // The parameter name is read from the option's own element by built-in id, or by
+                // matching id for project and shared parameters.
                 var TmpParam = this.PropertyOpt.Elem.get_Parameter((BuiltInParameter)this.ParameterId.Value);
+                if (TmpParam is null)
+                {
+                    foreach (Parameter P in this.PropertyOpt.Elem.Parameters)
+                    {
+                        if (P.Id == this.ParameterId)
+                        {
+                            TmpParam = P;
+                            break;
+                        }
+                    }
+                }
                 CurrentCondition += TmpParam.Definition.Name + " = ";
                 if (TmpParam.StorageType == StorageType.ElementId)
                 {
@@ -213,7 +225,7 @@ namespace GarbeRen.Revit.Models
                             CurrentCondition += ET.FamilyName + ": " + ET.Name;
                         else
                         {
-                            CurrentCondition += TmpDoc.Name;
+                            CurrentCondition += TmpDoc?.Name;
                         }
                     }
                 }
