@@ -161,7 +161,7 @@ namespace GarbeRen.Revit.Models
             // xBottomAtX receives the right flag.
             var (yTopAtX, yBottomAtX, xTopAtY, xBottomAtX) = GetFromPointPosition(bb);
 
-            // The angle arrives as a whole number of degrees from 0 to 180.
+            // The angle arrives as a whole number of degrees from 0 to 360.
             double angle = GetAngleBetweenPoints();
 
             // Case 1: angle is 0–45 or 315–360 → Nearest to yBottom
@@ -239,13 +239,14 @@ namespace GarbeRen.Revit.Models
             if (xyzFrom == null || xyzTo == null)
                 throw new InvalidOperationException("xyzFrom and xyzTo must be set before calculating the angle.");
 
-            // Atan2 gives -180 to 180 degrees, and the absolute value folds this to 0–180.
-            // Example: from (0,0) to (0,-1) gives -90, which is returned as 90.
+            // Atan2 gives -180 to 180 degrees, and negative values are shifted by 360 to give 0–360.
+            // Example: from (0,0) to (0,-1) gives -90, which is returned as 270.
             double angleRad = Math.Atan2(xyzTo.Y - xyzFrom.Y, xyzTo.X - xyzFrom.X);
             double angle = angleRad * 180.0 / Math.PI;
 
             // Round and normalize to positive degrees
-            angle = Math.Round(Math.Abs(angle));
+            angle = Math.Round(angle);
+            if (angle < 0) angle += 360;
 
             return angle;
         }
@@ -306,9 +307,9 @@ namespace GarbeRen.Revit.Models
                 sideXOrthog = -sideXOrthog;
 
             }
-            // When both offsets round to the same whole number, the Y offset is dropped and only
+            // When both offsets round to the same nonzero whole number, the Y offset is dropped and only
             // the X shift remains.
-            if (Math.Round(sideYOrthog) == Math.Round(sideXOrthog)) sideYOrthog = 0;
+            if (Math.Round(sideXOrthog) != 0 && Math.Round(sideYOrthog) == Math.Round(sideXOrthog)) sideYOrthog = 0;
 
             // The third point lies at Z 0 regardless of the endpoint heights.
             var midPoint = new XYZ((double)(midX + sideXOrthog), (double)(midY + sideYOrthog), 0.0);
