@@ -213,9 +213,10 @@ public class SolveRevitItem
     {
         Logger.LogDebug($"{nameof(SolveRevitItem)}.{nameof(RetrieveExportViewsProperty)}");
         // ExportViews is always non-null after loading, even when the file held no views.
+        var savedExportViews = item.TempExportViews;
         item.ExportViews = new List<ViewModel>();
-        if (item.TempExportViews == null || !item.TempExportViews.Any()) return;
-        item.ExportViews = item.TempExportViews
+        if (savedExportViews == null || !savedExportViews.Any()) return;
+        item.ExportViews = savedExportViews
             .Select(tev => new ViewModel { OptSetCode = tev.OptSetcode, SourceViewName = tev.SourceViewName }).ToList();
     }
 
