@@ -281,9 +281,10 @@ public class SolveRevitItem
     {
         Logger.LogDebug($"{nameof(SolveRevitItem)}.{nameof(RetrieveExportViewsProperty)}");
         // ExportViews is never left null after loading, even when no views were saved.
+        List<TempExportView> tempExportViews = item.TempExportViews;
         item.ExportViews = new List<ViewModel>();
-        if (item.TempExportViews is null || !item.TempExportViews.Any()) return;
-        item.ExportViews = item.TempExportViews
+        if (tempExportViews is null || !tempExportViews.Any()) return;
+        item.ExportViews = tempExportViews
             .Select(tev => new ViewModel
             {
                 OptSetCode = tev.OptSetcode,
