@@ -186,7 +186,7 @@ namespace GarbeRen.Revit.Models
         }
         public int GetHashCode(ViewDrafting obj)
         {
-            return obj.GetHashCode();
+            return obj.Name.GetHashCode();
         }
     }
 
