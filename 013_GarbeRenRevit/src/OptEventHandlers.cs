@@ -73,7 +73,7 @@ public class SelPropertyOptHandler : IExternalEventHandler
                     // The target is an option for the same element type whose first condition has
                     // an empty or null rule. The Count check keeps Conditions[0] from throwing on
                     // options without conditions.
-                    var existOpts = ExtApp.thisApp.SelPropertyOpt.Opts.Where(TmpOpt => TmpOpt.Elem.GetType().Equals(RemOpt.Elem.GetType()) && TmpOpt.Conditions.Count > 0 && string.IsNullOrEmpty(TmpOpt.Conditions[0].Rule)).ToList();
+                    var existOpts = ExtApp.thisApp.SelPropertyOpt.Opts.Where(TmpOpt => !ReferenceEquals(TmpOpt, RemOpt) && TmpOpt.Elem.GetType().Equals(RemOpt.Elem.GetType()) && TmpOpt.Conditions.Count > 0 && string.IsNullOrEmpty(TmpOpt.Conditions[0].Rule)).ToList();
 
                     if (existOpts.Count > 0)
                     {
@@ -299,7 +299,7 @@ public class SelTextOptHandler : IExternalEventHandler
                     Models.TextOpt NewOpt;
                     // Unlike the property handler, any option with a rule-free first condition
                     // qualifies here, whatever its element type.
-                    var existOpts = ExtApp.thisApp.SelTextOpt.Opts.Where(TmpOpt => TmpOpt.Conditions.Count > 0 && string.IsNullOrEmpty(TmpOpt.Conditions[0].Rule)).ToList();
+                    var existOpts = ExtApp.thisApp.SelTextOpt.Opts.Where(TmpOpt => !ReferenceEquals(TmpOpt, RemOpt) && TmpOpt.Conditions.Count > 0 && string.IsNullOrEmpty(TmpOpt.Conditions[0].Rule)).ToList();
 
                     if (existOpts.Count > 0)
                     {
