@@ -1053,8 +1053,16 @@ namespace GarbeRen.Revit
             {
                 try
                 {
-                    elems.Add(doc.GetElement(iadl.OffsetLineId));
-                    desc.Append(" w/Offset Line");
+                    var offsetLine = doc.GetElement(iadl.OffsetLineId);
+                    if (offsetLine is null)
+                    {
+                        desc = new StringBuilder(AppendError(desc.ToString(), "**MISSING OFFSET LINE**", ref hasErrors, dimLine, elems));
+                    }
+                    else
+                    {
+                        elems.Add(offsetLine);
+                        desc.Append(" w/Offset Line");
+                    }
                 }
                 catch (Exception ex)
                 {
@@ -1804,6 +1812,7 @@ namespace GarbeRen.Revit
                 Microsoft.VisualBasic.CompilerServices.NewLateBinding.LateSet(newOpt, null, "OriginalFilePath", new object[1] { Microsoft.VisualBasic.CompilerServices.NewLateBinding.LateGet(selectedOpt, null, "OriginalFilePath", new object[0] { }, null, null, null) }, null, null);
                 Microsoft.VisualBasic.CompilerServices.NewLateBinding.LateSet(newOpt, null, "NewFilePath", new object[1] { Microsoft.VisualBasic.CompilerServices.NewLateBinding.LateGet(selectedOpt, null, "NewFilePath", new object[0] { }, null, null, null) }, null, null);
                 Microsoft.VisualBasic.CompilerServices.NewLateBinding.LateSet(newOpt, null, "RevitLinkType", new object[1] { Microsoft.VisualBasic.CompilerServices.NewLateBinding.LateGet(selectedOpt, null, "RevitLinkType", new object[0] { }, null, null, null) }, null, null);
+                dialog.EditOpt2 = (LinkedFile)newOpt;
             }
             else
             {
