@@ -1337,7 +1337,10 @@ namespace GarbeRen.Revit
             {
                 try
                 {
-                    elems.Add(doc.GetElement(iadl.OffsetLineId));
+                    var offsetLine = doc.GetElement(iadl.OffsetLineId);
+                    if (offsetLine == null)
+                        throw new InvalidOperationException($"Offset line {iadl.OffsetLineId} not found");
+                    elems.Add(offsetLine);
                     text.Append(" w/Offset Line");
                 }
                 catch (Exception ex)
@@ -2331,11 +2334,12 @@ namespace GarbeRen.Revit
                 NewLateBinding.LateSet(newOpt, null, "OriginalFilePath", new[] { NewLateBinding.LateGet(selectedOpt, null, "OriginalFilePath", Array.Empty<object>(), null, null, null) }, null, null);
                 NewLateBinding.LateSet(newOpt, null, "NewFilePath", new[] { NewLateBinding.LateGet(selectedOpt, null, "NewFilePath", Array.Empty<object>(), null, null, null) }, null, null);
                 NewLateBinding.LateSet(newOpt, null, "RevitLinkType", new[] { NewLateBinding.LateGet(selectedOpt, null, "RevitLinkType", Array.Empty<object>(), null, null, null) }, null, null);
+                dialog.EditOpt2 = (LinkedFile)newOpt;
             }
             else
             {
-                // Same as the Revit branch, but with the CAD link type. This branch also hands the
-                // new record to the dialog as EditOpt3.
+                // Same as the Revit branch, but with the CAD link type, and the new record goes to
+                // the dialog as EditOpt3.
                 dialog.OriginalOpt3 = (CADLinkedFile)selectedOpt;
                 NewLateBinding.LateSet(newOpt, null, "Rules", new[] { NewLateBinding.LateGet(selectedOpt, null, "Rules", Array.Empty<object>(), null, null, null) }, null, null);
                 NewLateBinding.LateSet(newOpt, null, "OriginalFilePath", new[] { NewLateBinding.LateGet(selectedOpt, null, "OriginalFilePath", Array.Empty<object>(), null, null, null) }, null, null);
