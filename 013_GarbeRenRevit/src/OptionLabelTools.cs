@@ -469,8 +469,8 @@ public static class OptionLabelTools
                         o2.Conditions[i].Rule = cs[c2].Rules;
                         o2.Conditions[i].CurrentFilePath = cs[c2].OriginalFilePath;
                         o2.Conditions[i].NewFilePath = cs[c2].NewFilePath;
-                        c2++;
                     }
+                c2++;
             }
             i++;
         }
