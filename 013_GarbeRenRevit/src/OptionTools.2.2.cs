@@ -6,7 +6,7 @@ using Autodesk.Revit.DB;
 
 namespace GarbeRen.Revit
 {
-    public sealed partial class OptionTools
+    public static partial class OptionTools
     {
 
         /// <summary>
