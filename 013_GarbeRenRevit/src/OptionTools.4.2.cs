@@ -148,8 +148,8 @@ public static partial class OptionTools
     }
 
     /// <summary>
-    /// Revit link types come first in the result, then CAD link types. The view-scoped collectors
-    /// limit both kinds to what the view contains.
+    /// Revit link types come first in the result, then CAD link types. With a view, both kinds
+    /// are limited to types that have an instance in the view.
     /// </summary>
     public static List<LinkedFileOpt> GetLinkedFileOptions(Document doc, List<Element> elems = null, View v = null)
     {
@@ -160,6 +160,7 @@ public static partial class OptionTools
         List<LinkedFileOpt> optList = new List<LinkedFileOpt>();
 
         FilteredElementCollector rCollector, cCollector;
+        HashSet<ElementId> viewTypeIds = null;
         if (v is null)
         {
             rCollector = new FilteredElementCollector(doc);
@@ -167,8 +168,9 @@ public static partial class OptionTools
         }
         else
         {
-            rCollector = new FilteredElementCollector(doc, v.Id);
-            cCollector = new FilteredElementCollector(doc, v.Id);
+            rCollector = new FilteredElementCollector(doc);
+            cCollector = new FilteredElementCollector(doc);
+            viewTypeIds = new HashSet<ElementId>(new FilteredElementCollector(doc, v.Id).WhereElementIsNotElementType().Select(e => e.GetTypeId()));
         }
 
         // Filters Revit links by both category and type class, so only link types, not placed link
@@ -177,10 +179,10 @@ public static partial class OptionTools
         cCollector.OfClass(typeof(CADLinkType));
 
         IEnumerable<Element> elemsInDocR = rCollector.Select(elem => (elem, ElementDaoFactory.Create(elem)))
-                                                     .Where(ed => ed.Item2.GetEntity(schema).IsValid())
+                                                     .Where(ed => (viewTypeIds == null || viewTypeIds.Contains(ed.elem.Id)) && ed.Item2.GetEntity(schema).IsValid())
                                                      .Select(ted => ted.elem);
         IEnumerable<Element> elemsInDocC = cCollector.Select(elem => (elem, ElementDaoFactory.Create(elem)))
-                                                     .Where(ed => ed.Item2.GetEntity(schema).IsValid())
+                                                     .Where(ed => (viewTypeIds == null || viewTypeIds.Contains(ed.elem.Id)) && ed.Item2.GetEntity(schema).IsValid())
                                                      .Select(ted => ted.elem);
 
         foreach (var felem in elemsInDocR)
@@ -427,7 +429,7 @@ public static partial class OptionTools
                             popt_c.InitialOptValue = $"{met.FamilyName}: {met.Name}";
                         else
                         {
-                            popt_c.InitialOptValue = mel.Name;
+                            popt_c.InitialOptValue = mel?.Name;
                         }
                     }
                 }
