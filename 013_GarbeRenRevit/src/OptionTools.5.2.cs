@@ -350,13 +350,15 @@ namespace GarbeRen.Revit
                     {
                         continue;
                     }
-                    // The parameter id is cast to BuiltInParameter, so only built-in parameters
-                    // can be looked up on the element here.
-                    Parameter param = opt.Elem.get_Parameter((BuiltInParameter)cond.ParameterId.Value);
+                    // Negative ids are built-in parameters. Other ids are looked up through their
+                    // parameter element's definition.
+                    Parameter param = cond.ParameterId.Value < 0
+                        ? opt.Elem.get_Parameter((BuiltInParameter)cond.ParameterId.Value)
+                        : (doc.GetElement(cond.ParameterId) is ParameterElement pe ? opt.Elem.get_Parameter(pe.GetDefinition()) : null);
                     // Exactly one value field is written per condition, chosen by the parameter's
                     // storage type. ElementId parameters keep AsElementId, and all other types
                     // keep AsString.
-                    if (param.StorageType == StorageType.ElementId)
+                    if (param != null ? param.StorageType == StorageType.ElementId : cond.ElementId != null)
                     {
                         condEnt.Set("AsElementId", cond.ElementId ?? ElementId.InvalidElementId);
                     }
