@@ -132,22 +132,24 @@ namespace GarbeRen.Revit
 
             var lfos = new List<LinkedFileOpt>();
 
-            var collectorR = v == null ? new FilteredElementCollector(doc) : new FilteredElementCollector(doc, v.Id);
+            // With a view, both kinds are limited to types that have an instance in the view.
+            var viewTypeIds = v == null ? null : new HashSet<ElementId>(new FilteredElementCollector(doc, v.Id).WhereElementIsNotElementType().Select(e => e.GetTypeId()));
+            var collectorR = new FilteredElementCollector(doc);
             // Revit link types and CAD link types need separate collectors. Revit links come first
             // in the result, then CAD links.
             collectorR.OfCategory(BuiltInCategory.OST_RvtLinks).OfClass(typeof(RevitLinkType));
 
-            var collectorC = v == null ? new FilteredElementCollector(doc) : new FilteredElementCollector(doc, v.Id);
+            var collectorC = new FilteredElementCollector(doc);
             collectorC.OfClass(typeof(CADLinkType));
 
             var elemsLoadedR = collectorR
                 .Select(elem => new { elem, dao = ElementDaoFactory.Create(elem) })
-                .Where(a => a.dao.GetEntity(schemaDto).IsValid())
+                .Where(a => (viewTypeIds == null || viewTypeIds.Contains(a.elem.Id)) && a.dao.GetEntity(schemaDto).IsValid())
                 .Select(a => a.elem);
 
             var elemsLoadedC = collectorC
                 .Select(elem => new { elem, dao = ElementDaoFactory.Create(elem) })
-                .Where(a => a.dao.GetEntity(schemaDto).IsValid())
+                .Where(a => (viewTypeIds == null || viewTypeIds.Contains(a.elem.Id)) && a.dao.GetEntity(schemaDto).IsValid())
                 .Select(a => a.elem);
 
 
@@ -386,7 +388,7 @@ namespace GarbeRen.Revit
                             }
                             else
                             {
-                                poc.InitialOptValue = getType.Name;
+                                poc.InitialOptValue = getType?.Name;
                             }
                         }
                     }
