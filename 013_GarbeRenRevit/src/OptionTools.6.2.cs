@@ -223,16 +223,16 @@ public static partial class OptionTools
 				while (!finished)
 				{
 					// Each pass tries the joined rule text, then appends " (1)", " (2)" and so on
-					// until no scope box in the model holds that name. Example: rules "A" and "B"
+					// until no other scope box in the model holds that name. Example: rules "A" and "B"
 					// give "A OR B", and if that is taken, "A OR B (1)". The box being renamed is
-					// in the list too, so a box that already holds the name moves on to a suffixed
-					// one.
+					// skipped, so a box that already holds the name keeps it.
 					string newname = conditions;
 					if (NameCheck > 0)
 						newname = conditions + " (" + NameCheck + ")";
 
 					var result = from scopeBox in scopeBoxes
-								 where scopeBox.get_Parameter(BuiltInParameter.VOLUME_OF_INTEREST_NAME)?.AsString() == newname
+								 where scopeBox.Id != opt.ScopeBox.Id
+								 && scopeBox.get_Parameter(BuiltInParameter.VOLUME_OF_INTEREST_NAME)?.AsString() == newname
 								 select scopeBox;
 					if (result.Count() < 1)
 					{
