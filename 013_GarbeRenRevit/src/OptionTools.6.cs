@@ -341,11 +341,11 @@ public static partial class OptionTools {
                     // set.
                     if (cond.ParameterId == null) continue;
                     // set value based on its type
-                    Parameter? param = opt.Elem.get_Parameter((BuiltInParameter)cond.ParameterId.Value);
+                    Parameter? param = opt.Elem.Parameters.Cast<Parameter>().FirstOrDefault(p => p.Id == cond.ParameterId);
                     // The parameter's storage type on the element decides which field holds the
                     // value. ElementId parameters fill AsElementId and leave AsString unset, and
                     // other types do the reverse.
-                    if (param.StorageType == StorageType.ElementId) {
+                    if (param?.StorageType == StorageType.ElementId) {
                         condEntity.Set<ElementId>("AsElementId", (cond.ElementId != null) ? cond.ElementId : ElementId.InvalidElementId);
                     } else {
                         condEntity.Set<string>("AsString", cond.OptValue);
