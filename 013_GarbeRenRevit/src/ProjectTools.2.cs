@@ -346,7 +346,10 @@ namespace GarbeRen.Revit
                                 // If the match has no such parameter, or its value does not
                                 // resolve to an element, the list stays empty. It does not fall
                                 // back to every element.
-                                var tmpElem = collector.ElementAtOrDefault(0).get_Parameter((BuiltInParameter)param.Id.Value);
+                                var tmpSample = collector.ElementAtOrDefault(0);
+                                var tmpElem = param.Id.Value < 0
+                                    ? tmpSample.get_Parameter((BuiltInParameter)param.Id.Value)
+                                    : tmpSample.Parameters.Cast<Parameter>().FirstOrDefault(p => p.Id.Value == param.Id.Value);
                                 if (tmpElem is not null)
                                 {
                                     var tmpElemId = doc.GetElement(tmpElem.AsElementId());
