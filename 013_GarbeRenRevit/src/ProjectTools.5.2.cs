@@ -445,10 +445,9 @@ namespace GarbeRen.Revit
                         ReportMessages.Add(string.Concat(opt.Elem.Id.ToString(), " : Old = ", str, "    New = ", linkedFileCond.Rule));
 
                         // The file type is decided by text in the path. ".dwg" goes to the CAD
-                        // list, and ".rvt" or ".ifc.RVT" goes to the Revit list. The ".rvt" check
-                        // is case-sensitive, so an upper-case ".RVT" only matches through
-                        // ".ifc.RVT". A path that matches neither is not saved.
-                        if (linkedFileCond.CurrentFilePath.Contains(".dwg"))
+                        // list, and ".rvt" or ".ifc.RVT" goes to the Revit list. Both checks
+                        // ignore case. A path that matches neither is not saved.
+                        if (linkedFileCond.CurrentFilePath.IndexOf(".dwg", StringComparison.OrdinalIgnoreCase) >= 0)
                         {
                             var cadLinkedFile = new GarbeRen.Revit.Models.CADLinkedFile();
                             cadLinkedFile.Rules = linkedFileCond.Rule;
@@ -468,7 +467,7 @@ namespace GarbeRen.Revit
                             cadLinkedFiles.Add(cadLinkedFile);
                         }
 
-                        if (linkedFileCond.CurrentFilePath.Contains(".rvt") || linkedFileCond.CurrentFilePath.Contains(".ifc.RVT"))
+                        if (linkedFileCond.CurrentFilePath.IndexOf(".rvt", StringComparison.OrdinalIgnoreCase) >= 0 || linkedFileCond.CurrentFilePath.Contains(".ifc.RVT"))
                         {
                             var linkedFile = new GarbeRen.Revit.Models.LinkedFile();
                             linkedFile.Rules = linkedFileCond.Rule;
@@ -495,7 +494,7 @@ namespace GarbeRen.Revit
                     {
                         // An unchanged condition is still carried into the save lists, the same
                         // way as a changed one.
-                        if (linkedFileCond.CurrentFilePath.Contains(".dwg"))
+                        if (linkedFileCond.CurrentFilePath.IndexOf(".dwg", StringComparison.OrdinalIgnoreCase) >= 0)
                         {
                             var cadLinkedFile = new GarbeRen.Revit.Models.CADLinkedFile();
                             cadLinkedFile.Rules = linkedFileCond.Rule;
@@ -512,7 +511,7 @@ namespace GarbeRen.Revit
                             cadLinkedFiles.Add(cadLinkedFile);
                         }
 
-                        if (linkedFileCond.CurrentFilePath.Contains(".rvt") || linkedFileCond.CurrentFilePath.Contains(".ifc.RVT"))
+                        if (linkedFileCond.CurrentFilePath.IndexOf(".rvt", StringComparison.OrdinalIgnoreCase) >= 0 || linkedFileCond.CurrentFilePath.Contains(".ifc.RVT"))
                         {
                             var linkedFile = new GarbeRen.Revit.Models.LinkedFile();
                             linkedFile.Rules = linkedFileCond.Rule;
