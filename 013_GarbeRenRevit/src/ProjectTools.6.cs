@@ -265,8 +265,10 @@ namespace GarbeRen.Revit
                 Logger.LogWarning(e);
             }
             // If the line style was not found and creating it threw, cat is still null here and
-            // this line throws. When creation succeeds, this returns the projection graphics
-            // style, not the category id.
+            // null is returned, so the caller saves no setting and the next run tries again. When
+            // creation succeeds, this returns the projection graphics style, not the category id.
+            if (cat is null)
+                return null;
             return cat.GetGraphicsStyle(GraphicsStyleType.Projection).Id;
 
         }   // End: CreateLineStyle
