@@ -253,6 +253,10 @@ public static partial class ProjectTools
             Logger.LogWarning(projError);
         }
 
+        // Null when creation failed, so the caller saves no setting and the next run tries again.
+        if (newLineStyleCategory is null)
+            return null;
+
         return newLineStyleCategory.GetGraphicsStyle(GraphicsStyleType.Projection).Id;
     }
 
@@ -274,7 +278,7 @@ public static partial class ProjectTools
                 var dups = ExtApp.thisApp.sl.RevitFailureMessages
                     .Where(a => FailureMessageModel.CompareEachOther(a, fmmTmp1)).ToList();
 
-                if (dups.Count > 0)
+                if (dups.Count > 1)
                 {
                     ExtApp.thisApp.sl.RevitFailureMessages.Remove(dups[0]);
                     wasAnyRemoved = true;
