@@ -76,6 +76,13 @@ namespace GarbeRen.Revit
 
                         // get modification value
                         bool setValue = opt.Elem.get_Parameter((BuiltInParameter)cond.ParameterId.Value).SetValueString(cond.OptValue.Substring(1));
+                        if (!setValue)
+                        {
+                            Logger.LogWarning($"{nameof(PropertyOptionService)}.{nameof(ApplyPropertyOptionConditionToElement)}: Cannot convert OptValue '{cond.OptValue}' to a value for Element {opt.Elem.Id.Value}, Parameter {cond.ParameterId.Value}. Skipping condition.");
+                            if (ExtApp.thisApp.sl != null)
+                                ExtApp.thisApp.sl.GarbeRenFailureMessages.Add(new Common.Models.FailureMessage("", $"Error solving property option for Element with Id = {opt.Elem.Id.Value} : OptValue '{cond.OptValue}' is not a valid value."));
+                            break;
+                        }
                         // The offset text is first written into the parameter so Revit parses it
                         // in the document's units. Reading it back gives the offset in internal
                         // units.
