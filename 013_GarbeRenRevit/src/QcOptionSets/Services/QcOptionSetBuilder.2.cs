@@ -41,8 +41,8 @@ namespace GarbeRen.Revit.QcOptionSets.Services
             var candidates = new List<OptSel>();
             constrained = new List<OptSel>();
 
-            // A single-select group with two positive terms has no valid pick, so the whole
-            // expression is unsolvable and no repair is attempted.
+            // A single-select group with two positive terms keeps only its first match, and the
+            // later checks decide whether the expression holds.
             foreach (var og in optGroups)
             {
                 if (!AddGroupSelection(og, positiveCodes, negatedCodes, candidates, constrained))
@@ -84,9 +84,9 @@ namespace GarbeRen.Revit.QcOptionSets.Services
             if (matched.Count > 0)
             {
                 // For example, "a or b" with a and b in the same single-select group yields two
-                // matches, so the group fails even though either pick alone would satisfy the
-                // expression.
-                if (!og.MultiSel && matched.Count > 1) return false;
+                // matches. Only one can be picked, so the first is kept and the expression is
+                // checked against the full combination afterwards.
+                if (!og.MultiSel && matched.Count > 1) matched = matched.Take(1).ToList();
                 foreach (var os in matched) { candidates.Add(os); constrained.Add(os); }
                 return true;
             }
