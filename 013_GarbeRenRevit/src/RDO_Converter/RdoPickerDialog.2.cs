@@ -119,8 +119,8 @@ namespace GarbeRen.Revit.RDO_Converter
             }
         }
 
-        /// <param name="doc">The master document being converted into. Used to
-        /// resolve the named-option set for each option's display label.</param>
+        /// <param name="doc">The source document the options come from. Used to detect the
+        /// display unit system and to resolve the named-option set for each option's display label.</param>
         /// <param name="allOptions">All Design Options found in the source document.</param>
         /// <param name="showGapFields">
         /// When <c>true</c>, the option gap and file gap fields are shown. Set to
@@ -625,7 +625,7 @@ namespace GarbeRen.Revit.RDO_Converter
         /// Builds the on-screen label for a Design Option: the option name,
         /// followed by its Option Set name when the same option name has
         /// already been shown. The Option Set name is resolved from the
-        /// master document.
+        /// source document.
         /// </summary>
         private static string BuildDisplayLabel(Document doc, DesignOption opt, HashSet<string> seenNames)
         {
@@ -648,9 +648,8 @@ namespace GarbeRen.Revit.RDO_Converter
 
                 if (setParam != null)
                 {
-                    // The set element is looked up in doc, which is the master document passed to
-                    // the constructor, not the document the option came from. If the id does not
-                    // resolve there, the label falls back to the bare name.
+                    // The set element is looked up in doc, the source document the option came
+                    // from. If the id does not resolve there, the label falls back to the bare name.
                     Element setEl = doc.GetElement(setParam.AsElementId());
                     if (setEl != null)
                         setName = RdoNamingService.SanitizeOptionName(setEl.Name);
