@@ -14,7 +14,7 @@ internal static class RdoConverterHelpers
     /// Returns the Revit Document for a local .rvt path.
     /// If the document is already open in a host session it is reused (needsClose false).
     /// If not open it is opened with DetachFromCentralOption.DetachAndPreserveWorksets
-    /// and normal Revit UI, then closed by RdoCloseIfNeeded after processing.
+    /// without activating it, then closed by RdoCloseIfNeeded after processing.
     /// </summary>
     /// <param name="uiapp">Active Revit UIApplication.</param>
     /// <param name="srcPath">Absolute path string to the .rvt file.</param>
@@ -44,7 +44,7 @@ internal static class RdoConverterHelpers
             }
         }
 
-        // --- Open fresh, detached, with normal Revit UI ---
+        // --- Open fresh, detached, without activating ---
         try
         {
             ModelPath modelPath = ModelPathUtils.ConvertUserVisiblePathToModelPath(srcPath);
@@ -54,11 +54,11 @@ internal static class RdoConverterHelpers
                 DetachFromCentralOption = DetachFromCentralOption.DetachAndPreserveWorksets
             };
 
-            UIDocument uiDoc = uiapp.OpenAndActivateDocument(modelPath, openOptions, false);
+            Document openedDoc = uiapp.Application.OpenDocumentFile(modelPath, openOptions);
             // Set only after the open succeeds; a thrown open leaves it false and returns null.
             needsClose = true;
             Logger.LogDebug($"RdoTryGetOrOpenDocument: Opened '{System.IO.Path.GetFileName(srcPath)}' detached.");
-            return uiDoc.Document;
+            return openedDoc;
         }
         catch (Autodesk.Revit.Exceptions.FileNotFoundException ex)
         {
@@ -173,12 +173,12 @@ internal static class RdoConverterHelpers
             // The callback is handed to Revit for the cloud open; its behaviour is defined in its
             // own class.
             var cloudCallback = new OpenFromCloudCallback();
-            UIDocument uiDoc = uiapp.OpenAndActivateDocument(
-                cloudModelPath, new OpenOptions(), false, cloudCallback);
+            Document openedDoc = uiapp.Application.OpenDocumentFile(
+                cloudModelPath, new OpenOptions(), cloudCallback);
 
             needsClose = true;
             Logger.LogDebug($"RdoTryGetOrOpenCloudDocument: Opened cloud model '{cloudSource.DisplayName}'.");
-            return uiDoc.Document;
+            return openedDoc;
         }
         catch (Autodesk.Revit.Exceptions.FileNotFoundException ex)
         {
