@@ -60,10 +60,9 @@ namespace GarbeRen.Revit
           DetachFromCentralOption = DetachFromCentralOption.DetachAndPreserveWorksets
         };
 
-        var uiDoc = uiapp.OpenAndActivateDocument(
+        var uiDoc = uiapp.Application.OpenDocumentFile(
           userVisiblePath,
-          openOptions,
-          false);
+          openOptions);
 
         // Set only after the open succeeds, so every exception path leaves it false.
         needsClose = true;   // We opened it — caller is responsible for closing.
@@ -71,7 +70,7 @@ namespace GarbeRen.Revit
         Logger.LogDebug($"RdoTryGetOrOpenDocument: Opened "
           + $"'{Path.GetFileName(srcPath)}' detached.");
 
-        return uiDoc.Document;
+        return uiDoc;
       }
       catch (Autodesk.Revit.Exceptions.FileNotFoundException mfe)
       {
@@ -188,10 +187,9 @@ namespace GarbeRen.Revit
 
         var callback = new OpenFromCloudCallback();
         // Plain OpenOptions are used here: unlike the local helper, no detach option is set.
-        var uiDoc = uiapp.OpenAndActivateDocument(
+        var uiDoc = uiapp.Application.OpenDocumentFile(
                       modelPath,
                       new OpenOptions(),
-                      false,
                       callback);
 
         needsClose = true;
@@ -199,7 +197,7 @@ namespace GarbeRen.Revit
         Logger.LogDebug(
           $"RdoTryGetOrOpenCloudDocument: Opened cloud model '{cloudSource.DisplayName}'.");
 
-        return uiDoc.Document;
+        return uiDoc;
       }
       catch (Autodesk.Revit.Exceptions.FileNotFoundException mfe)
       {
