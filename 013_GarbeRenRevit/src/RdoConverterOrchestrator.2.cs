@@ -165,7 +165,7 @@ namespace GarbeRen.Revit
                                           progressWindow, ref lastScopeBox, convertResults);
 
                             // Collect option Id for post-conversion cleanup
-                            if (ctx.Transform.TargetOptInDestEarly != null)
+                            if (workItem.DeleteOriginals && ctx.Transform.TargetOptInDestEarly != null && convertResults[convertResults.Count - 1].IsSuccess)
                                 convertedOptionIds.Add(ctx.Transform.TargetOptInDestEarly.Id);
                         }
                     }
@@ -1082,6 +1082,7 @@ namespace GarbeRen.Revit
             catch (Exception ex)
             {
                 Logger.LogWarning($"{nameof(RdoConverterOrchestrator)}.{nameof(Step7_SaveMaster)}: Could not save master - {ex.Message}");
+                throw;
             }
         }
 
@@ -2037,6 +2038,9 @@ namespace GarbeRen.Revit
                 // ── Step 7: Save master ───────────────────────────────────────
                 Step7_SaveMaster(destDoc, masterPath);
 
+                // ── Step 7c: Register master in garberen.xml as a project file ──
+                Step7c_RegisterMasterProjectFile(destDoc);
+
                 // ── Step 7b: Publish master to cloud (APS/BIM360) ────────────
                 if (masterSaveToCloud && masterCloudFolder != null)
                 {
@@ -2046,9 +2050,6 @@ namespace GarbeRen.Revit
                     if (!masterGarberenUploaded)
                         Logger.LogWarning($"{nameof(RdoConverterOrchestrator)}.{nameof(Run)}: Failed to upload garberen.xml to cloud.");
                 }
-
-                // ── Step 7c: Register master in garberen.xml as a project file ──
-                Step7c_RegisterMasterProjectFile(destDoc);
 
                 // ── Step 8: Show result dialog (when there are any results) ──
                 if (convertResults.Count > 0)
