@@ -157,10 +157,10 @@ namespace GarbeRen.Revit
                                 stepCb, renamedViewMap, optionsWithMaterializedViews);
 
                             RunConversion(ctx, destDoc, selectedOption, setName, overallOptionIndex, progressWindow, ref lastScopeBox, convertResults);
-                            // The option id is collected whenever the service set it, whether or
-                            // not the conversion succeeded. Post-conversion cleanup works from
-                            // these ids.
-                            if (ctx.Transform.TargetOptInDestEarly != null)
+                            // The option id is collected only when the conversion succeeded and
+                            // the work item asked for originals to be deleted. Post-conversion
+                            // cleanup works from these ids.
+                            if (ctx.Transform.TargetOptInDestEarly != null && workItem.DeleteOriginals && convertResults[^1].IsSuccess)
                                 allConvertedOptionIds.Add(ctx.Transform.TargetOptInDestEarly.Id);
                         }
                     }
@@ -1142,9 +1142,10 @@ namespace GarbeRen.Revit
             }
             catch (Exception ex)
             {
-                // A failed save is only logged. Later steps, including the cloud publish, still
-                // run against the master path.
+                // A failed save is logged and rethrown, so later steps, including the cloud
+                // publish, do not run against the master path.
                 Logger.LogWarning($"{nameof(RdoConverterOrchestrator)}.{nameof(Step7_SaveMaster)}: Could not save master - {ex.Message}");
+                throw;
             }
         }
 
@@ -2202,6 +2203,10 @@ namespace GarbeRen.Revit
                 // ---- Save master to disk ----
                 Step7_SaveMaster(destDoc, masterPath);
 
+                // ---- Step 7c: Register master as a RevitProjectFiles entry in garberen.xml ----
+                // Runs before the cloud publish, which closes the master.
+                Step7c_RegisterMasterProjectFile(destDoc);
+
                 // ---- Upload master to ACC cloud folder if user requested cloud save ----
                 if (masterSaveToCloud && masterCloudFolder != null)
                 {
@@ -2215,9 +2220,6 @@ namespace GarbeRen.Revit
                         Logger.LogWarning($"{nameof(RdoConverterOrchestrator)}.{nameof(Run)}: Failed to upload garberen.xml to cloud.");
                     }
                 }
-
-                // ---- Step 7c: Register master as a RevitProjectFiles entry in garberen.xml ----
-                Step7c_RegisterMasterProjectFile(destDoc);
 
                 // ---- Aggregate conversion results into a single summary dialog ----
                 if (convertResults.Count > 0)
