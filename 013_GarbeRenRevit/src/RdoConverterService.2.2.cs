@@ -241,6 +241,8 @@ public partial class RdoConverterService
                         // Elements without a category (or with a model category) cannot be
                         // deleted via Document.Delete() — skip them silently.
                         if (el.Category == null) return false;
+                        // Only elements owned by the view (annotations and details) are cleared.
+                        if (el.OwnerViewId != destView.Id) return false;
                         var catId  = new ElementId(el.Category.Id.Value);
                         // BuiltInCategory values are negative, so a category id widened to long
                         // has to be narrowed before the cast. An id above int.MaxValue wraps under
@@ -454,14 +456,15 @@ public partial class RdoConverterService
                     var batchResult = ElementTransformUtils.CopyElements(
                         sourceView, ids, destView, xform, MakeCopyPasteOptions());
 
-                    // Both the flag and the count are set before Commit. If Commit throws, the
-                    // catch rolls back, yet detailCopied stays true and the batch count stays
-                    // added, and then the per-element pass adds its own successes on top.
-                    detailCopied = true;
-                    // A null result from CopyElements counts as zero copied rather than throwing.
-                    detailCopiedCount += batchResult?.Count ?? 0;
-                    txn.Commit();
-                    batchSucceeded = true;
+                    // The flag and the count are set only once Commit reports Committed, so a
+                    // rolled-back batch leaves them untouched and the per-element pass runs.
+                    if (txn.Commit() == TransactionStatus.Committed)
+                    {
+                        detailCopied = true;
+                        // A null result from CopyElements counts as zero copied rather than throwing.
+                        detailCopiedCount += batchResult?.Count ?? 0;
+                        batchSucceeded = true;
+                    }
                 }
                 catch (Exception ex)
                 {
