@@ -163,11 +163,13 @@ public partial class RdoConverterService
       clearTx.SetFailureHandlingOptions(clearOpts);
       try
       {
-         // The collector scoped to destView's id returns elements owned by that view. Element
-         // types are excluded so shared types are never deleted. The view's own id is filtered out
-         // so the view is not deleted along with its contents.
+         // The collector scoped to destView's id returns elements visible in that view, and the
+         // owner-view filter keeps only those owned by that view. Element types are excluded so
+         // shared types are never deleted. The view's own id is filtered out so the view is not
+         // deleted along with its contents.
          var existing = new FilteredElementCollector(destDoc, destView.Id)
             .WhereElementIsNotElementType()
+            .WherePasses(new ElementOwnerViewFilter(destView.Id))
             .ToElementIds()
             .Where(id => id != destView.Id)
             .ToList();
@@ -328,11 +330,15 @@ public partial class RdoConverterService
             var copyIds = Autodesk.Revit.DB.ElementTransformUtils.CopyElements(sourceView, ids, destView,
                xform,
                MakeCopyPasteOptions());
-            detailCopied = true;
-            // This adds the number of ids the copy returned, not the number requested.
-            detailCopiedCount += copyIds?.Count ?? 0;
-            detailTx.Commit();
-            copyOk = true;
+            // The flag and the count are set only once Commit reports Committed, so a rolled-back
+            // batch leaves them untouched and the per-element pass runs.
+            if (detailTx.Commit() == TransactionStatus.Committed)
+            {
+               detailCopied = true;
+               // This adds the number of ids the copy returned, not the number requested.
+               detailCopiedCount += copyIds?.Count ?? 0;
+               copyOk = true;
+            }
          }
          catch (Exception detailCopyEx)
          {
