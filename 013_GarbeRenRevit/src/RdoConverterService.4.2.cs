@@ -56,9 +56,11 @@ namespace GarbeRen.Revit
                 catch (Exception ex)
                 {
                     Logger.LogWarning($"{LogClassName}.{nameof(CopyDesignOptionElements)}: DesignOption copy failed — {ex.Message}");
+                    t.RollBack();
+                    throw;
                 }
 
-                // Commits even after an exception, so the whole batch is either present or absent.
+                // Commits only when the copy did not throw; a failed copy is rolled back and rethrown.
                 // Unlike the main-model path there is no chunked fallback, and these ids go only
                 // into copiedModelIds.
                 t.Commit();
