@@ -147,7 +147,8 @@ namespace GarbeRen.Revit
 
                         // Deduplicate by option name: if an OptSel for this option name
                         // already exists in this OptGroup, skip it.
-                        if (OptSelExistsByName(xOptSels, cleanName))
+                        if (OptSelExistsByName(xOptSels, cleanName)
+                            || OptSelExistsByName(xOptSels, cleanName + "_" + RdoNamingService.SanitizeOptionName(setName)))
                             continue;
 
                         // Ensure no duplicate code exists within this OptGroup.
@@ -319,7 +320,7 @@ namespace GarbeRen.Revit
 
         /// <summary>
         /// Check whether an OptSel with the given sanitized option name already exists
-        /// in the provided OptSels collection, regardless of suffix.
+        /// in the provided OptSels collection.
         /// </summary>
         private static bool OptSelExistsByName(XElement xOptSels, string sanitizedOptName)
         {
@@ -330,7 +331,7 @@ namespace GarbeRen.Revit
                 var attr = xs.Attribute("Name");
                 if (attr == null) return false;
                 string optSelName = attr.Value.ToUpperInvariant();
-                return optSelName == upperName || optSelName.StartsWith(upperName + "_");
+                return optSelName == upperName;
             });
         }
 
