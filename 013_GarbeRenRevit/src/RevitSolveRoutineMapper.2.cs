@@ -35,8 +35,9 @@ namespace GarbeRen.Revit
             };
 
             // A Dynamo script path starting with "." is always marked relative, whatever the
-            // stored flag says. RoutinePath[0] throws on a null or empty path.
+            // stored flag says. A null or empty path keeps the stored flag.
             if (dto.RoutineType == (int)RevitSolveRoutine.SolveRoutineType.DynamoScript &&
+                !string.IsNullOrEmpty(dto.RoutinePath) &&
                 Operators.CompareString(Conversions.ToString(dto.RoutinePath[0]), ".", false) == 0)
                 routine.IsRelativePath = true;
 
@@ -66,6 +67,7 @@ namespace GarbeRen.Revit
             // The same rule applies on write, so both directions agree that a leading "." means
             // relative.
             if (domain.RoutineType == RevitSolveRoutine.SolveRoutineType.DynamoScript &&
+                !string.IsNullOrEmpty(domain.RoutinePath) &&
                 Operators.CompareString(Conversions.ToString(domain.RoutinePath[0]), ".", false) == 0)
                 dto.IsRelativePath = true;
 
