@@ -33,18 +33,17 @@ public class SelExtOpeningAutoDimHandler : IExternalEventHandler
         Document doc = uidoc.Document;
         try
         {
-            // SelOpt is read before RefreshSelection, which may swap the panel's SelOpt to
-            // opts[0]; the labels are then drawn for the option read here.
+            // RefreshSelection may swap the panel's SelOpt to opts[0]; the labels are then drawn
+            // for the panel's SelOpt as it stands after that call.
             if (this.request == SelExtOpeningAutoDimRequest.SelChanged)
             {
                 using (TransactionGroup transactionGroup = new TransactionGroup(doc, "Select Exterior Opening Auto Dim"))
                 {
                     transactionGroup.Start();
-                    ExtOpeningAutoDim selOpt = ExtApp.thisApp.SelExtOpeningAutoDim.SelOpt;
                     // RefreshSelection returns false when no options are left, after closing the
                     // panel, so labels are only redrawn while the panel still has options.
                     if (this.RefreshSelection(uidoc))
-                        this.RefreshLabels(doc, selOpt);
+                        this.RefreshLabels(doc, ExtApp.thisApp.SelExtOpeningAutoDim.SelOpt);
                     // Assimilate merges the label transaction into one undo step named after this
                     // group.
                     transactionGroup.Assimilate();
@@ -70,9 +69,9 @@ public class SelExtOpeningAutoDimHandler : IExternalEventHandler
                         transaction.Commit();
                     }
                     ObservableCollection<ExtOpeningAutoDim> optsAll = ExtApp.thisApp.SelExtOpeningAutoDim.Opts;
-                    // The default option is the first one whose first condition has no ViewId.
-                    // Options with no conditions never qualify.
-                    List<ExtOpeningAutoDim> list = optsAll.Where(TmpOpt => TmpOpt.Conditions.Count > 0 && TmpOpt.Conditions[0].ViewId is null).ToList<ExtOpeningAutoDim>();
+                    // The default option is the first one, other than the removed option, whose
+                    // first condition has no ViewId. Options with no conditions never qualify.
+                    List<ExtOpeningAutoDim> list = optsAll.Where(TmpOpt => TmpOpt != selOpt && TmpOpt.Conditions.Count > 0 && TmpOpt.Conditions[0].ViewId is null).ToList<ExtOpeningAutoDim>();
                     ExtOpeningAutoDim extOpeningAutoDim;
                     if (list.Count > 0)
                     {
