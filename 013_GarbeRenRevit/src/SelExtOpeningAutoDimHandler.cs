@@ -52,12 +52,11 @@ public class SelExtOpeningAutoDimHandler : IExternalEventHandler
                 using (TransactionGroup tg = new TransactionGroup(doc, "Select Exterior Opening Auto Dim"))
                 {
                     tg.Start();
-                    // This captures the selected group before RefreshSelection runs, because that
-                    // call may replace the view model's SelOpt with Opts[0].
-                    ExtOpeningAutoDim opt = ExtApp.thisApp.SelExtOpeningAutoDim.SelOpt;
+                    // The labels use the view model's SelOpt as it stands after RefreshSelection,
+                    // because that call may replace it with Opts[0].
                     // Labels are redrawn only if some group still has elements. Otherwise
                     // RefreshSelection has already closed the view model.
-                    if (RefreshSelection(uidoc)) RefreshLabels(doc, opt);
+                    if (RefreshSelection(uidoc)) RefreshLabels(doc, ExtApp.thisApp.SelExtOpeningAutoDim.SelOpt);
 
                     tg.Assimilate();
                 }
@@ -88,9 +87,9 @@ public class SelExtOpeningAutoDimHandler : IExternalEventHandler
 
                     // Locate or Create Holding Pattern Option belong to Document
                     var TmpOpts = ExtApp.thisApp.SelExtOpeningAutoDim.Opts;
-                    // The holding group is the first group whose first condition has no ViewId. A
-                    // group with no conditions is never picked.
-                    List<ExtOpeningAutoDim> ListTmpOpt = TmpOpts.Where(TmpOpt => TmpOpt.Conditions.Count > 0 && TmpOpt.Conditions[0].ViewId == null).ToList();
+                    // The holding group is the first group, other than the one being removed, whose
+                    // first condition has no ViewId. A group with no conditions is never picked.
+                    List<ExtOpeningAutoDim> ListTmpOpt = TmpOpts.Where(TmpOpt => TmpOpt != GroupOpt && TmpOpt.Conditions.Count > 0 && TmpOpt.Conditions[0].ViewId == null).ToList();
                     ExtOpeningAutoDim TmpOption;
                     if (ListTmpOpt.Count > 0)
                     {
