@@ -31,16 +31,15 @@ public class SelIntAutoDimWallOverrideHandler : IExternalEventHandler
         Document doc = uidoc.Document;
         try
         {
-            // The option is captured before RefreshSelection can replace SelOpt with opts[0].
-            // Labels are redrawn for this captured option.
+            // RefreshSelection can replace SelOpt with opts[0]; labels are redrawn for SelOpt as
+            // it stands after that call.
             if (this.request == SelIntAutoDimWallOverrideRequest.SelChanged)
             {
                 using (TransactionGroup transactionGroup = new TransactionGroup(doc, "Select Interior Auto Dimension Wall Override"))
                 {
                     transactionGroup.Start();
-                    IntAutoDimWallOverride selOpt = ExtApp.thisApp.SelIntAutoDimWallOverride.SelOpt;
                     if (this.RefreshSelection(uidoc))
-                        this.RefreshLabels(doc, selOpt);
+                        this.RefreshLabels(doc, ExtApp.thisApp.SelIntAutoDimWallOverride.SelOpt);
                     transactionGroup.Assimilate();
                 }
             }
@@ -69,9 +68,10 @@ public class SelIntAutoDimWallOverrideHandler : IExternalEventHandler
                     foreach (IntAutoDimWallOverride intAutoDimWallOverride in (Collection<IntAutoDimWallOverride>)ExtApp.thisApp.SelIntAutoDimWallOverride.Opts)
                     {
                         bool flag = true;
-                        // This is a single pass, so the removed option itself can be picked when
-                        // none of its views are checked. Its elements are then added to it again
-                        // just before it is removed from Opts.
+                        // The removed option itself is skipped, so it is never picked as the
+                        // default.
+                        if ((object)intAutoDimWallOverride == (object)selOpt)
+                            continue;
                         foreach (ViewModel viewModel in intAutoDimWallOverride.Views)
                         {
                             if (viewModel.IsChecked.GetValueOrDefault())
