@@ -52,12 +52,11 @@ public class SelIntAutoDimWallOverrideHandler : IExternalEventHandler
                 using (TransactionGroup tg = new TransactionGroup(doc, "Select Interior Auto Dimension Wall Override"))
                 {
                     tg.Start();
-                    // This captures the selected group before RefreshSelection runs, because that
-                    // call may replace the view model's SelOpt with Opts[0].
-                    IntAutoDimWallOverride opt = ExtApp.thisApp.SelIntAutoDimWallOverride.SelOpt;
+                    // The labels use the view model's SelOpt as it stands after RefreshSelection,
+                    // because that call may replace it with Opts[0].
                     // Labels are redrawn only if some group still has elements. Otherwise
                     // RefreshSelection has already closed the view model.
-                    if (RefreshSelection(uidoc)) RefreshLabels(doc, opt);
+                    if (RefreshSelection(uidoc)) RefreshLabels(doc, ExtApp.thisApp.SelIntAutoDimWallOverride.SelOpt);
 
                     tg.Assimilate();
                 }
@@ -88,8 +87,8 @@ public class SelIntAutoDimWallOverrideHandler : IExternalEventHandler
                     // Locate or Create Holding Pattern Option belong to Document
                     var TmpOpts = ExtApp.thisApp.SelIntAutoDimWallOverride.Opts;
                     IntAutoDimWallOverride? TmpOption = null;
-                    // The holding group is the first group with no checked view. A group with an
-                    // empty Views list also qualifies.
+                    // The holding group is the first group, other than the one being removed, with
+                    // no checked view. A group with an empty Views list also qualifies.
                     foreach (var TmpOpt in TmpOpts)
                     {
                         bool Found = true;
@@ -101,7 +100,7 @@ public class SelIntAutoDimWallOverrideHandler : IExternalEventHandler
                                 break;
                             }
                         }
-                        if (Found)
+                        if (Found && TmpOpt != GroupOpt)
                         {
                             TmpOption = TmpOpt;
                             break;
