@@ -50,12 +50,13 @@ namespace GarbeRen.Revit
                     using (TransactionGroup tg = new TransactionGroup(doc, "Select Transform Option"))
                     {
                         tg.Start();
-                        // Captured before RefreshSelection, so labels are drawn for the option
-                        // that was selected on entry, even if that option was emptied and
-                        // replaced.
-                        var SelOpt = ExtApp.thisApp.SelLinkedFileOpt.SelOpt;
+                        // Read after RefreshSelection, so labels are drawn for the option that
+                        // is selected once emptied options have been replaced.
                         if (RefreshSelection(uidoc))
+                        {
+                            var SelOpt = ExtApp.thisApp.SelLinkedFileOpt.SelOpt;
                             RefreshLabels(doc, SelOpt);
+                        }
 
                         tg.Assimilate();
                     }
@@ -83,7 +84,7 @@ namespace GarbeRen.Revit
 
                         // An option whose first condition has an empty rule counts as the unruled
                         // option; options without conditions never match.
-                        var foundOpts = ExtApp.thisApp.SelLinkedFileOpt.Opts.Where(TmpOpt => ((TmpOpt.Conditions.Count > 0) && string.IsNullOrEmpty(TmpOpt.Conditions[0].Rule))).ToList();
+                        var foundOpts = ExtApp.thisApp.SelLinkedFileOpt.Opts.Where(TmpOpt => ((TmpOpt.Conditions.Count > 0) && string.IsNullOrEmpty(TmpOpt.Conditions[0].Rule))).Where(o => o != TmpOpt).ToList();
                         LinkedFileOpt newOpt;
                         if (foundOpts.Count > 0)
                         {
