@@ -53,7 +53,7 @@ namespace GarbeRen.Revit
                         // Labels are redrawn only when at least one option survives pruning. When
                         // none survives, the window has already closed.
                         if (RefreshSelection(uidoc))
-                            RefreshLabels(doc, SelOpt);
+                            RefreshLabels(doc, ExtApp.thisApp.SelLinkedFileOpt.SelOpt);
 
                         trans.Assimilate();
                     }
@@ -83,10 +83,10 @@ namespace GarbeRen.Revit
                             transaction.Commit();
                         }
 
-                        // The default option is the first one whose first condition has an empty
+                        // The default option is the first other one whose first condition has an empty
                         // rule. The Count check keeps Conditions[0] from throwing on options with
                         // no conditions.
-                        List<LinkedFileOpt> OptList = ExtApp.thisApp.SelLinkedFileOpt.Opts.Where(TmpOpt => TmpOpt.Conditions.Count > 0 && string.IsNullOrEmpty(TmpOpt.Conditions[0].Rule)).ToList();
+                        List<LinkedFileOpt> OptList = ExtApp.thisApp.SelLinkedFileOpt.Opts.Where(TmpOpt => TmpOpt != SelOpt && TmpOpt.Conditions.Count > 0 && string.IsNullOrEmpty(TmpOpt.Conditions[0].Rule)).ToList();
 
                         LinkedFileOpt TmpSelOpt;
 
