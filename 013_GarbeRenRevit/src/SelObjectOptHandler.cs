@@ -50,7 +50,7 @@ namespace GarbeRen.Revit
                         // Labels are redrawn only if some option survives pruning. Otherwise the
                         // window is already closed.
                         if (RefreshSelection(uidoc))
-                            RefreshLabels(doc, SelOpt);
+                            RefreshLabels(doc, ExtApp.thisApp.SelObjectOpt.SelOpt);
 
                         trans.Assimilate();
                     }
@@ -80,8 +80,8 @@ namespace GarbeRen.Revit
                             transaction.Commit();
                         }
 
-                        // The default option is the first one with an empty or null rule.
-                        List<ObjectOpt> OptList = ExtApp.thisApp.SelObjectOpt.Opts.Where(TmpOpt => string.IsNullOrEmpty(TmpOpt.Rule)).ToList();
+                        // The default option is the first other one with an empty or null rule.
+                        List<ObjectOpt> OptList = ExtApp.thisApp.SelObjectOpt.Opts.Where(TmpOpt => TmpOpt != SelOpt && string.IsNullOrEmpty(TmpOpt.Rule)).ToList();
 
                         ObjectOpt TmpSelOpt;
 
