@@ -37,11 +37,10 @@ namespace GarbeRen.Revit
                     using (var tg = new TransactionGroup(doc, "Select Property Option"))
                     {
                         tg.Start();
-                        PropertyOpt SelOpt = ExtApp.thisApp.SelPropertyOpt.SelOpt;
-                        // Labels are refreshed with the SelOpt read before RefreshSelection, so if
+                        // Labels are refreshed with the SelOpt read after RefreshSelection, so if
                         // that call replaced an emptied selected option, labels are drawn for the
-                        // old one.
-                        if (RefreshSelection(uidoc)) RefreshLabels(doc, SelOpt);
+                        // new one.
+                        if (RefreshSelection(uidoc)) RefreshLabels(doc, ExtApp.thisApp.SelPropertyOpt.SelOpt);
                         tg.Assimilate();
                     }
                 }
@@ -70,9 +69,9 @@ namespace GarbeRen.Revit
                             }
                             t.Commit();
                         }
-                        // The default option is the first one of the same element type whose first
+                        // The default option is the first other one of the same element type whose first
                         // condition has an empty rule. Options without conditions never qualify.
-                        List<PropertyOpt> SelList = ExtApp.thisApp.SelPropertyOpt.Opts.Where(TmpOpt => ((System.Object)TmpOpt.Elem).GetType().Equals(((System.Object)SelOpt.Elem).GetType()) && TmpOpt.Conditions.Count > 0 && String.IsNullOrEmpty(TmpOpt.Conditions[0].Rule)).ToList();
+                        List<PropertyOpt> SelList = ExtApp.thisApp.SelPropertyOpt.Opts.Where(TmpOpt => TmpOpt != SelOpt && ((System.Object)TmpOpt.Elem).GetType().Equals(((System.Object)SelOpt.Elem).GetType()) && TmpOpt.Conditions.Count > 0 && String.IsNullOrEmpty(TmpOpt.Conditions[0].Rule)).ToList();
                         PropertyOpt opt;
                         if (SelList.Count > 0)
                         {
