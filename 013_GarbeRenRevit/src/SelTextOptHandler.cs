@@ -36,10 +36,9 @@ namespace GarbeRen.Revit
                     using (var tg = new TransactionGroup(doc, "Select Text Option"))
                     {
                         tg.Start();
-                        TextOpt SelOpt = ExtApp.thisApp.SelTextOpt.SelOpt;
-                        // SelOpt is read before RefreshSelection, so labels follow the previously
-                        // selected option even when it was replaced.
-                        if (RefreshSelection(uidoc)) RefreshLabels(doc, SelOpt);
+                        // SelOpt is read after RefreshSelection, so labels follow the option that
+                        // replaced an emptied one.
+                        if (RefreshSelection(uidoc)) RefreshLabels(doc, ExtApp.thisApp.SelTextOpt.SelOpt);
                         tg.Assimilate();
                     }
                 }
@@ -67,7 +66,7 @@ namespace GarbeRen.Revit
                         }
                         // Unlike the property handler, any option whose first condition has an
                         // empty rule counts as default, whatever its element type.
-                        List<TextOpt> SelList = ExtApp.thisApp.SelTextOpt.Opts.Where(TmpOpt => TmpOpt.Conditions.Count > 0 && String.IsNullOrEmpty(TmpOpt.Conditions[0].Rule)).ToList();
+                        List<TextOpt> SelList = ExtApp.thisApp.SelTextOpt.Opts.Where(TmpOpt => TmpOpt != SelOpt && TmpOpt.Conditions.Count > 0 && String.IsNullOrEmpty(TmpOpt.Conditions[0].Rule)).ToList();
                         TextOpt opt;
                         if (SelList.Count > 0)
                         {
