@@ -41,12 +41,10 @@ namespace GarbeRen.Revit
                     using (TransactionGroup TransGrp = new TransactionGroup(doc, "Select Transform Option"))
                     {
                         TransGrp.Start();
-                        TransformOpt SelOpt = ExtApp.thisApp.SelTransformOpt.SelOpt;
-                        
                         // Labels are refreshed only while at least one option is left.
                         // RefreshSelection closes the panel and returns false when none remain.
                         if (this.RefreshSelection(uidoc))
-                            this.RefreshLabels(doc, SelOpt);
+                            this.RefreshLabels(doc, ExtApp.thisApp.SelTransformOpt.SelOpt);
                         
                         TransGrp.Assimilate();
                     }
@@ -79,9 +77,9 @@ namespace GarbeRen.Revit
 
                         // move element to existing default group
                         ObservableCollection<TransformOpt> optsColl = ExtApp.thisApp.SelTransformOpt.Opts;
-						// The default group is the first option whose first condition has a null
+						// The default group is the first other option whose first condition has a null
 						// or empty rule. Options with no conditions never count as default.
-						List<TransformOpt> DefOpt = optsColl.Where(TmpOpt => TmpOpt.Conditions.Count > 0 &&
+						List<TransformOpt> DefOpt = optsColl.Where(TmpOpt => TmpOpt != ActOpt && TmpOpt.Conditions.Count > 0 &&
                                                                        string.IsNullOrEmpty(TmpOpt.Conditions[0].Rule)).ToList();
                         TransformOpt NewOpt;
                         if (DefOpt.Count > 0)
