@@ -20,10 +20,9 @@ public class SelTransOptHandler : IExternalEventHandler {
                         // Assimilate merges the inner transactions into a single undo entry.
                         using var tg = new TransactionGroup(doc, "Select Transform Option");
                         tg.Start();
-                        TransformOpt selOpt = ExtApp.thisApp.SelTransformOpt.SelOpt;
                         // A false result means every option was empty and the window was closed,
                         // so there is nothing to label.
-                        if (RefreshSelection(uidoc)) this.RefreshLabels(doc, selOpt);
+                        if (RefreshSelection(uidoc)) this.RefreshLabels(doc, ExtApp.thisApp.SelTransformOpt.SelOpt);
 
                         tg.Assimilate();
                         break;
@@ -46,10 +45,10 @@ public class SelTransOptHandler : IExternalEventHandler {
 
                             // does another option with an empty ElemFilter exist?
                             List<TransformOpt> lstNullFilter = ExtApp.thisApp.SelTransformOpt.Opts
-                                .Where(TmpOpt => TmpOpt.Conditions.Count > 0 && String.IsNullOrEmpty(TmpOpt.Conditions[0].Rule))
+                                .Where(TmpOpt => TmpOpt != selOpt && TmpOpt.Conditions.Count > 0 && String.IsNullOrEmpty(TmpOpt.Conditions[0].Rule))
                                 .ToList();
-                            // The match is the first option whose first condition has an empty
-                            // rule. Options without conditions never qualify.
+                            // The match is the first option, other than the one being removed,
+                            // whose first condition has an empty rule. Options without conditions never qualify.
                             TransformOpt TmpOpt;
                             if (lstNullFilter.Count > 0) {
                                 TmpOpt = lstNullFilter[0];
