@@ -880,7 +880,7 @@ namespace GarbeRen.Revit
             FilteredElementCollector col = new FilteredElementCollector(doc, sourceSheet.ViewSheet.Id);
             col.OfClass(typeof(ScheduleSheetInstance));
 
-            foreach (Element elem in col)
+            foreach (Element elem in col.ToElements())
             {
                 ScheduleSheetInstance ssi = (ScheduleSheetInstance)elem;
 
@@ -892,6 +892,9 @@ namespace GarbeRen.Revit
                 if (matches.Count() > 0)
                 {
                     ViewModel vm = (ViewModel)matches.ElementAtOrDefault(0);
+
+                    if (vm.NewView is null)
+                        continue;
 
                     ScheduleSheetInstance.Create(doc, targetSheet.Id, vm.NewView.Id, ssi.Point);
 
@@ -1049,7 +1052,7 @@ namespace GarbeRen.Revit
             FilteredElementCollector col = new FilteredElementCollector(doc, sheet.Id);
             col.OfClass(typeof(Viewport));
 
-            foreach (Viewport vp in col)
+            foreach (Viewport vp in col.ToElements())
             {
                 View vpView = (View)doc.GetElement(vp.ViewId);
 
