@@ -322,15 +322,15 @@ namespace GarbeRen.Revit
                 // Split the string at the feet mark and remove quotes
                 string[] parts = value.Split('\'');
                 // Splitting at the feet mark assumes input such as 5' 6"; with no apostrophe,
-                // parts has one entry and parts[1] throws IndexOutOfRangeException.
+                // parts has one entry and the whole value is read as feet.
                 string feetPart = parts[0].Trim();
-                string inchesPart = parts[1].Replace("\"", "").Trim();
+                string inchesPart = parts.Length > 1 ? parts[1].Replace("\"", "").Trim() : "";
 
                 // Convert parts to decimal feet
                 double feet = double.Parse(feetPart);
                 // The inches text must parse as a plain number after its quote marks are removed,
                 // so fractional inches like 6 1/2 throw FormatException.
-                double inches = double.Parse(inchesPart);
+                double inches = inchesPart.Length > 0 ? double.Parse(inchesPart) : 0.0;
 
                 // Determine the sign of the dimension
                 int sign = feetPart.StartsWith("-") ? -1 : 1;
@@ -418,7 +418,7 @@ namespace GarbeRen.Revit
                     // ReSharper disable once PossibleMultipleEnumeration
                     var pName = kv.Key;
                     var pValue = kv.Value;
-                    const string projParamGroupName = "Other";
+                    const string projParamGroupName = nameof(BuiltInParameterGroup.INVALID);
                     // A parameter is set only when both its name and its "Other" group match;
                     // names that do not match are skipped silently.
                     var filterByGroupAndName =
