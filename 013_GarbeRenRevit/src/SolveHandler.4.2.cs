@@ -322,8 +322,7 @@ namespace GarbeRen.Revit
                     {
                         ExtApp.thisApp.RollBackFailures = false;
                         // The solve-in-place modes suppress all warnings while they run and turn
-                        // suppression off again afterwards. If an exception is thrown, the reset
-                        // lines are skipped and the flags stay set.
+                        // suppression off again afterwards, also when an exception is thrown.
                         ExtApp.thisApp.IgnoreWarningsWithoutResolutions = true;
                         ExtApp.thisApp.IgnoreWarnings = true;
                         // currentDocumentFullPath is still the empty string at this point.
@@ -341,6 +340,10 @@ namespace GarbeRen.Revit
                     {
                         ProjectData.SetProjectError(ex);
                         var error = ex;
+                        ExtApp.thisApp.IgnoreWarningsWithoutResolutions = false;
+                        ExtApp.thisApp.IgnoreWarnings = false;
+                        SolveInPlaceProgress.StartTime = DateTime.MinValue;
+                        SolveInPlaceProgress.IsSolving = false;
                         MessageBox.Show("An error occurred while executing Solve In Place. The error has been logged for further investigation.");
                         Logger.LogWarning(error);
                         ProjectData.ClearProjectError();
@@ -366,6 +369,10 @@ namespace GarbeRen.Revit
                     {
                         ProjectData.SetProjectError(ex);
                         var error = ex;
+                        ExtApp.thisApp.IgnoreWarningsWithoutResolutions = false;
+                        ExtApp.thisApp.IgnoreWarnings = false;
+                        SolveInPlaceProgressPartial.StartTime = DateTime.MinValue;
+                        SolveInPlaceProgressPartial.IsSolving = false;
                         MessageBox.Show("An error occurred while executing Solve In Place Partial. The error has been logged for further investigation.");
                         Logger.LogWarning(error);
                         ProjectData.ClearProjectError();
@@ -391,6 +398,10 @@ namespace GarbeRen.Revit
                     {
                         ProjectData.SetProjectError(ex);
                         var error = ex;
+                        ExtApp.thisApp.IgnoreWarningsWithoutResolutions = false;
+                        ExtApp.thisApp.IgnoreWarnings = false;
+                        ReverseSolveInPlaceProgress.StartTime = DateTime.MinValue;
+                        ReverseSolveInPlaceProgress.IsSolving = false;
                         MessageBox.Show("An error occurred while executing Reverse Solve. The error has been logged for further investigation.");
                         Logger.LogWarning(error);
                         ProjectData.ClearProjectError();
@@ -537,7 +548,7 @@ namespace GarbeRen.Revit
                         await SolveTools.Exec_MirrorProcess(solvedDoc, uiApp, lspecFile);
                     }
                     if (ExecRoutines)
-                        SolveTools.Exec_SolveRoutinePhase_PostSolve_PostMirror(lspecFile, doc, OptSels);
+                        SolveTools.Exec_SolveRoutinePhase_PostSolve_PostMirror(lspecFile, solvedDoc, OptSels);
                     ExtApp.thisApp.IgnoreWarningsWithoutResolutions = false;
 
                     // Export 3D if marked True
@@ -1232,7 +1243,11 @@ namespace GarbeRen.Revit
                             {
                                 ExtApp.thisApp.sl.Failed = true;
                                 ExtApp.thisApp.sl.GarbeRenFailureMessages.Add(new FailureMessage("", "No document information available"));
-                                return;
+                                SolveTools.CloseCurrentDocument(app, doc, solvedDoc, false);
+                                SolveTools.WriteSolveLog(projectDir, null, projFile, solvedFileInfo, OptSels, ExportFBX, ExportIFC, ExportXray, Mirror, ExecRoutines);
+                                UpdateSolveProgress(SolveMultipleProjectsProgress);
+                                ExtApp.thisApp.sl = null;
+                                continue;
                             }
 
                             if (!solvedDoc.IsWorkshared)
@@ -1325,7 +1340,7 @@ namespace GarbeRen.Revit
                                 }
 
                                 if (ExecRoutines)
-                                    SolveTools.Exec_SolveRoutinePhase_PostSolve_PostMirror(lspecFile, doc, OptSels);
+                                    SolveTools.Exec_SolveRoutinePhase_PostSolve_PostMirror(lspecFile, solvedDoc, OptSels);
                                 ExtApp.thisApp.IgnoreWarningsWithoutResolutions = false;
 
                                 if (ExportXray && SettingTools.IsXrayInstalled())
@@ -1553,7 +1568,7 @@ namespace GarbeRen.Revit
                             // A group selection is added only when no entry with that group code
                             // exists yet.
                             if (!string.IsNullOrEmpty(optSel.OptGroup.Code))
-                                if (OptSels.Where(opS => opS.OptGroup.Code == optSel.OptGroup.Code).ToList().Count < 1)
+                                if (OptSels.Where(opS => opS.CodeOnly && opS.Code == optSel.OptGroup.Code).ToList().Count < 1)
                                     OptSels.Add(new OptSel(optSel.OptGroup.Code, optSel.OptGroup.Name, false));
                         }
                         OptSels.Add(new OptSel("ALWAYS", "", false));
@@ -1768,7 +1783,7 @@ namespace GarbeRen.Revit
                                 }
 
                                 if (ExecRoutines)
-                                    SolveTools.Exec_SolveRoutinePhase_PostSolve_PostMirror(lspecFile, doc, OptSels);
+                                    SolveTools.Exec_SolveRoutinePhase_PostSolve_PostMirror(lspecFile, solvedDoc, OptSels);
                                 // Export DWG
                                 if (!saveCloudFileToApsLocation)
                                     SolveTools.ExportDWG(lspecFile, solvedDoc, mirror, o, ExportViews, pFile, orgSolveFileInfo);
@@ -2068,6 +2083,36 @@ namespace GarbeRen.Revit
                             ProjectData.ClearProjectError();
                         }
                     }
+                    // Reload the unloaded links to project files
+                    foreach (Document od in app.Application.Documents)
+                    {
+                        if (!od.IsValidObject || od.IsLinked)
+                            continue;
+                        var fec = new FilteredElementCollector(od);
+                        fec.OfClass(typeof(RevitLinkType));
+                        foreach (RevitLinkType rlt in fec)
+                        {
+                            if (rlt.IsExternalFileReference() && !rlt.IsNestedLink && rlt.GetExternalFileReference().GetLinkedFileStatus() == LinkedFileStatus.Unloaded)
+                            {
+                                var absPath = ModelPathUtils.ConvertModelPathToUserVisiblePath(rlt.GetExternalFileReference().GetAbsolutePath());
+                                var existingProjects = projectFiles.Where(pn => absPath.Contains(pn.FileName + ".rvt"));
+                                if (existingProjects.Count() > 0)
+                                {
+                                    try
+                                    {
+                                        rlt.Reload();
+                                    }
+                                    catch (Exception ex)
+                                    {
+                                        ProjectData.SetProjectError(ex);
+                                        var exception35 = ex;
+                                        Logger.LogWarning(exception35);
+                                        ProjectData.ClearProjectError();
+                                    }
+                                }
+                            }
+                        }
+                    }
                     // Processing the SolveOpSet for Cloud Model
                     if (isAPSAuthenticated)
                     {
@@ -2119,6 +2164,8 @@ namespace GarbeRen.Revit
             {
                 ProjectData.SetProjectError(ex);
                 var lastError = ex;
+                ExtApp.thisApp.IgnoreWarnings = false;
+                ExtApp.thisApp.IgnoreWarningsWithoutResolutions = false;
                 Logger.LogCritical($"Error in {nameof(SolveHandler)}.Execute", lastError);
                 ProjectData.ClearProjectError();
             }
