@@ -251,7 +251,7 @@ namespace GarbeRen.Revit
                             // The active view is never closed here.
                             if (uiView.ViewId != currDoc.ActiveView.Id)
                             {
-                                var viewsOfInterest = viewsToBeAutoOpen.Where(id => id != uiView.ViewId);
+                                var viewsOfInterest = viewsToBeAutoOpen.Where(id => id == uiView.ViewId);
                                 if (viewsOfInterest.Count() < 1)
                                     uiView.Close();
                             }
@@ -330,6 +330,10 @@ namespace GarbeRen.Revit
                     }
                     catch (Exception ex)
                     {
+                        ExtApp.thisApp.IgnoreWarningsWithoutResolutions = false;
+                        ExtApp.thisApp.IgnoreWarnings = false;
+                        SolveInPlaceProgress.StartTime = DateTime.MinValue;
+                        SolveInPlaceProgress.IsSolving = false;
                         MessageBox.Show("An error occurred while executing Solve In Place. The error has been logged for further investigation.");
                         Logger.LogWarning(ex);
                     }
@@ -359,6 +363,10 @@ namespace GarbeRen.Revit
                     }
                     catch (Exception ex)
                     {
+                        ExtApp.thisApp.IgnoreWarningsWithoutResolutions = false;
+                        ExtApp.thisApp.IgnoreWarnings = false;
+                        SolveInPlaceProgressPartial.StartTime = DateTime.MinValue;
+                        SolveInPlaceProgressPartial.IsSolving = false;
                         MessageBox.Show("An error occurred while executing Solve In Place Partial. The error has been logged for further investigation.");
                         Logger.LogWarning(ex);
                     }
@@ -386,6 +394,10 @@ namespace GarbeRen.Revit
                     }
                     catch (Exception ex)
                     {
+                        ExtApp.thisApp.IgnoreWarningsWithoutResolutions = false;
+                        ExtApp.thisApp.IgnoreWarnings = false;
+                        ReverseSolveInPlaceProgress.StartTime = DateTime.MinValue;
+                        ReverseSolveInPlaceProgress.IsSolving = false;
                         MessageBox.Show("An error occurred while executing Reverse Solve. The error has been logged for further investigation.");
                         Logger.LogWarning(ex);
                     }
@@ -541,7 +553,7 @@ namespace GarbeRen.Revit
                     }
 
                     if (ExecRoutines)
-                        SolveTools.Exec_SolveRoutinePhase_PostSolve_PostMirror(lspecFile, currDoc, OptSels);
+                        SolveTools.Exec_SolveRoutinePhase_PostSolve_PostMirror(lspecFile, projectDoc, OptSels);
 
                     ExtApp.thisApp.IgnoreWarningsWithoutResolutions = false;
 
@@ -678,10 +690,10 @@ namespace GarbeRen.Revit
                             Logger.LogError("Execute", ex);
                     }
 
-                    // Reload the project's loaded links
+                    // Reload the project's links that were unloaded above
                     foreach (RevitLinkType link in links)
                     {
-                        if (link.IsExternalFileReference() && !link.IsNestedLink && link.GetExternalFileReference().GetLinkedFileStatus() == LinkedFileStatus.Loaded)
+                        if (link.IsExternalFileReference() && !link.IsNestedLink && link.GetExternalFileReference().GetLinkedFileStatus() == LinkedFileStatus.Unloaded)
                         {
                             try
                             {
@@ -1222,9 +1234,13 @@ namespace GarbeRen.Revit
                             {
                                 ExtApp.thisApp.sl.Failed = true;
                                 ExtApp.thisApp.sl.GarbeRenFailureMessages.Add(new FailureMessage("", "No document information available"));
-                                // Missing document information ends the whole request, and the
-                                // remaining project files are not solved.
-                                return;
+                                // Missing document information skips this project file: its copy
+                                // is closed, the log written, and the next file is solved.
+                                SolveTools.CloseCurrentDocument(app, currDoc, solvedDoc, false);
+                                SolveTools.WriteSolveLog(projDir, null, projFile, cloudFilepath, OptSels, ExportFBX, ExportIFC, ExportXray, Mirror, ExecRoutines, false, false, false);
+                                UpdateSolveProgress(SolveMultipleProjectsProgress);
+                                ExtApp.thisApp.sl = null;
+                                continue;
                             }
 
                             if (!solvedDoc.IsWorkshared)
@@ -1314,7 +1330,7 @@ namespace GarbeRen.Revit
                                     await SolveTools.Exec_MirrorProcess(solvedDoc, uiApp, lspecFile);
 
                                 if (ExecRoutines)
-                                    SolveTools.Exec_SolveRoutinePhase_PostSolve_PostMirror(lspecFile, currDoc, OptSels);
+                                    SolveTools.Exec_SolveRoutinePhase_PostSolve_PostMirror(lspecFile, solvedDoc, OptSels);
 
                                 ExtApp.thisApp.IgnoreWarningsWithoutResolutions = false;
 
@@ -1348,8 +1364,8 @@ namespace GarbeRen.Revit
                             // close solved document
                             try
                             {
-                                // Closing happens inside the try, so a failure earlier in this
-                                // file skips the close and is recorded by the catch below.
+                                // Closing happens inside the try. A failure earlier in this file
+                                // is recorded by the catch below, which also closes the document.
                                 SolveTools.CloseCurrentDocument(app, currDoc, solvedDoc, true);
                             }
                             catch (Exception ex)
@@ -1369,6 +1385,18 @@ namespace GarbeRen.Revit
                                 Logger.LogWarning(ex);
                             else
                                 Logger.LogError("SolveMultipleProjects", ex);
+
+                            if (solvedDoc != null)
+                            {
+                                try
+                                {
+                                    SolveTools.CloseCurrentDocument(app, currDoc, solvedDoc, false);
+                                }
+                                catch (Exception closeEx)
+                                {
+                                    Logger.LogWarning(closeEx);
+                                }
+                            }
                         }
 
                         // If CloudModel and uploadsettings
@@ -1405,7 +1433,7 @@ namespace GarbeRen.Revit
                         UpdateSolveProgress(SolveMultipleProjectsProgress);
                     }
 
-                    // Reload the loaded links of the project files
+                    // Reload the unloaded links of the project files
                     foreach (Document projDoc in app.Application.Documents)
                     {
                         if (!projDoc.IsValidObject || projDoc.IsLinked) continue;
@@ -1416,7 +1444,7 @@ namespace GarbeRen.Revit
                             if (link.IsExternalFileReference() && !link.IsNestedLink)
                             {
                                 ExternalFileReference ovifrLink = link.GetExternalFileReference();
-                                if (ovifrLink.GetLinkedFileStatus() == LinkedFileStatus.Loaded)
+                                if (ovifrLink.GetLinkedFileStatus() == LinkedFileStatus.Unloaded)
                                 {
                                     var extModelPath = ModelPathUtils.ConvertModelPathToUserVisiblePath(ovifrLink.GetAbsolutePath());
                                     var lfrs = projFileReferences.Where(f => extModelPath.Contains(f.FileName));
@@ -1798,7 +1826,7 @@ namespace GarbeRen.Revit
                                     await SolveTools.Exec_MirrorProcess(projectDoc, uiApp, lspecFile);
 
                                 if (ExecRoutines)
-                                    SolveTools.Exec_SolveRoutinePhase_PostSolve_PostMirror(lspecFile, currDoc, OptSels);
+                                    SolveTools.Exec_SolveRoutinePhase_PostSolve_PostMirror(lspecFile, projectDoc, OptSels);
 
                                 // DWG, FBX and IFC exports run only when this file is not on the
                                 // full cloud path.
@@ -2081,6 +2109,32 @@ namespace GarbeRen.Revit
                         }
                     }
 
+                    // Reload the unloaded links to project files
+                    foreach (Document projDoc in app.Application.Documents)
+                    {
+                        if (!projDoc.IsValidObject || projDoc.IsLinked) continue;
+                        var links = new FilteredElementCollector(projDoc);
+                        links.OfClass(typeof(RevitLinkType));
+                        foreach (RevitLinkType link in links)
+                        {
+                            if (link.IsExternalFileReference() && !link.IsNestedLink && link.GetExternalFileReference().GetLinkedFileStatus() == LinkedFileStatus.Unloaded)
+                            {
+                                var extModelPath = ModelPathUtils.ConvertModelPathToUserVisiblePath(link.GetExternalFileReference().GetAbsolutePath());
+                                if (projFileReferences.Where(f => extModelPath.Contains(f.FileName)).Count() > 0)
+                                {
+                                    try
+                                    {
+                                        link.Reload();
+                                    }
+                                    catch (Exception ex)
+                                    {
+                                        Logger.LogWarning(ex);
+                                    }
+                                }
+                            }
+                        }
+                    }
+
                     // Cloud uploads and version cleanup run once, after every option set has been
                     // solved.
                     if (CloudModel_isComplete)
@@ -2131,7 +2185,10 @@ namespace GarbeRen.Revit
             }
             catch (Exception ex)
             {
-                // This is the last net for every branch, and it only logs.
+                // This is the last net for every branch: it switches warning suppression off
+                // and logs.
+                ExtApp.thisApp.IgnoreWarnings = false;
+                ExtApp.thisApp.IgnoreWarningsWithoutResolutions = false;
                 Logger.LogCritical($"Error in {nameof(SolveHandler)}.Execute", ex);
             }
             // This is reached only when no branch returned early. The early returns above leave
