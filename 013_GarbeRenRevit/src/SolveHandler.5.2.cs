@@ -158,7 +158,7 @@ namespace GarbeRen.Revit
             // mirrored result.
             if (Mirror)
                 await SolveTools.Exec_MirrorProcess(SolvedUnit, UiApp, lspecFile);
-            if (ExecRoutines) SolveTools.Exec_SolveRoutinePhase_PostSolve_PostMirror(lspecFile, Doc, OptSels);
+            if (ExecRoutines) SolveTools.Exec_SolveRoutinePhase_PostSolve_PostMirror(lspecFile, SolvedUnit, OptSels);
             ExtApp.thisApp.IgnoreWarningsWithoutResolutions = false;
 
             var solveFile = new FileInfo(SolveFilePath);
