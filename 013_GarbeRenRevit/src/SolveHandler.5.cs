@@ -147,7 +147,7 @@ namespace GarbeRen.Revit
                 await SolveTools.Exec_MirrorProcess(doc, uiApp, lspecFile);
 
             if (ExecRoutines)
-                SolveTools.Exec_SolveRoutinePhase_PostSolve_PostMirror(lspecFile, revitDoc, OptSels);
+                SolveTools.Exec_SolveRoutinePhase_PostSolve_PostMirror(lspecFile, doc, OptSels);
 
             // Reset after the solve, so the steps below run without the setting.
             ExtApp.thisApp.IgnoreWarningsWithoutResolutions = false;
