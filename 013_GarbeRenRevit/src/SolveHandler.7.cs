@@ -661,9 +661,8 @@ public partial class SolveHandler : IExternalEventHandler
         // Settings.Links only fill fields still empty. The unit's own spec links then override
         // everything.
         var unitLink = new UnitLink(doc.PathName, "", "", "", "", "", "", "", "", "");
-        // The RevitShortParams links are read only when Settings.Links is also non-empty.
-        if (context.Settings != null && context.Settings.Links != null &&
-            context.Settings.Links.Count > 0)
+        // The RevitShortParams links are read whenever project settings exist.
+        if (context.Settings != null)
         {
 
             if (context.Settings.RevitShortParams.Links.Count > 0)
@@ -695,7 +694,7 @@ public partial class SolveHandler : IExternalEventHandler
                 }
             }
 
-            if (context.Settings.Links.Count > 0)
+            if (context.Settings.Links != null && context.Settings.Links.Count > 0)
             {
                 foreach (var link in context.Settings.Links)
                 {
