@@ -76,9 +76,8 @@ namespace GarbeRen.Revit.SolveInPlace
             {
                 foreach (dynamic segment in d.Segments)
                 {
-                    // Only segments already locked are changed, so this branch can unlock but
-                    // never locks an unlocked segment.
-                    if ((bool)segment.IsLocked)
+                    // Only segments whose lock differs from the requested state are changed.
+                    if ((bool)segment.IsLocked != @lock)
                     {
                         segment.IsLocked = @lock;
                         ps.LockElement(segment.Id, @lock);
@@ -270,10 +269,10 @@ namespace GarbeRen.Revit.SolveInPlace
             if (groupsToBeDeleted.Count != groups.Count)
             {
                 PreviewService ps = new PreviewService();
-                HashSet<string> ogExact = ps.BuildOgExactNamesFromCollector(filtCollectorModelGroups);
+                HashSet<string> ogExact = new HashSet<string>(groups.Where(g => g?.GroupType != null && !string.IsNullOrWhiteSpace(g.GroupType.Name)).Select(g => g.GroupType.Name.Trim()), StringComparer.OrdinalIgnoreCase);
                 HashSet<string> ogBase = ps.BuildOgBaseNames(groups);
-                // Exact names and candidates both come from model groups only; detail group
-                // collectors are not searched here.
+                // Exact names come from the found groups and candidates from model groups only;
+                // detail group collectors are not searched here.
                 missedList = ps.FindSuffixAnomalyGroups(ogExact, ogBase, filtCollectorModelGroups);
                 return missedList;
             }
