@@ -104,9 +104,8 @@ namespace GarbeRen.Revit.SolveInPlace
 
 
         /// <summary>
-        /// On multi-segment dimensions, only segments that are currently locked are touched and
-        /// recorded. A dimension without segments is changed and recorded only when its state
-        /// differs from lock1.
+        /// On multi-segment dimensions each segment, and otherwise the dimension, is changed and
+        /// recorded only when its state differs from lock1.
         /// </summary>
         private void ToggleLock(Dimension d, bool lock1)
         {
@@ -118,7 +117,7 @@ namespace GarbeRen.Revit.SolveInPlace
             {
                 foreach (dynamic seg in d.Segments)
                 {
-                    if (seg.IsLocked)
+                    if (seg.IsLocked != lock1)
                     {
                         seg.IsLocked = lock1;
                         service.LockElement(seg.Id, lock1);
@@ -394,7 +393,7 @@ namespace GarbeRen.Revit.SolveInPlace
             if (v)
             {
                 PreviewService previewService = new PreviewService();
-                HashSet<string> ogExact = previewService.BuildOgExactNamesFromCollector(ogCollector);
+                HashSet<string> ogExact = new HashSet<string>(detectedGroupsToBeDeleted.Where(g => g?.GroupType != null && !string.IsNullOrWhiteSpace(g.GroupType.Name)).Select(g => g.GroupType.Name.Trim()), StringComparer.OrdinalIgnoreCase);
                 HashSet<string> ogBase = previewService.BuildOgBaseNames(detectedGroupsToBeDeleted);
                 suffixAnomalyGroups = previewService.FindSuffixAnomalyGroups(ogExact, ogBase, ogCollector);
                 return suffixAnomalyGroups;
