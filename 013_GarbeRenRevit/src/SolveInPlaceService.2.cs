@@ -317,7 +317,7 @@ public static class SolveInPlaceService
                 // adds the results to the lists itself.
                 grps.AddRange(ProcessWorksetGroups(doc, MoveElemIds, wss, sbo, xyzTrans, concatList));
 
-                detailGrps.AddRange(ProcessWorksetGroups(
+                var wsDetailGrps = ProcessWorksetGroups(
                     doc,
                     DetailElemIds,
                     wss,
@@ -325,7 +325,9 @@ public static class SolveInPlaceService
                     xyzTrans,
                     concatList,
                     true
-                ));
+                );
+                detailGrps.AddRange(wsDetailGrps);
+                DetailTranslations.AddRange(wsDetailGrps.Select(_ => xyzTrans));
             }
             else
             {
@@ -842,7 +844,7 @@ public static class SolveInPlaceService
 
             // In a workshared model, only non-detail elements are filtered by visible workset.
             // Detail elements pass whatever their workset.
-            if (Conversions.ToBoolean(IsDetailElement(sbElem)) == false)
+            if (!ReferenceEquals(sbElem.Category, null) && Conversions.ToBoolean(IsDetailElement(sbElem)) == false)
             {
                 if (doc.IsWorkshared)
                 {
