@@ -201,11 +201,13 @@ namespace GarbeRen.Revit
                 if (doc.IsWorkshared)
                 {
                     grps.AddRange(ProcessWorksetGroups(doc, MoveElemIds, wss, sbo, xyzTrans, concatList));
-                    // In the workshared path, detail groups go only into detailGrps and no
-                    // DetailTranslations entry is added, because ProcessWorksetGroups passes
-                    // throwaway lists for those arguments. The non-workshared path adds a detail
-                    // group to grps, detailGrps and DetailTranslations.
-                    detailGrps.AddRange(ProcessWorksetGroups(doc, DetailElemIds, wss, sbo, xyzTrans, concatList, isDetailWorksetGroup: true));
+                    // In the workshared path, detail groups go into detailGrps with one
+                    // DetailTranslations entry each, so the two lists stay index-aligned. The
+                    // non-workshared path adds a detail group to grps, detailGrps and
+                    // DetailTranslations.
+                    var wsDetailGrps = ProcessWorksetGroups(doc, DetailElemIds, wss, sbo, xyzTrans, concatList, isDetailWorksetGroup: true);
+                    detailGrps.AddRange(wsDetailGrps);
+                    DetailTranslations.AddRange(wsDetailGrps.Select(_ => xyzTrans));
                 }
                 else
                 {
@@ -606,7 +608,7 @@ namespace GarbeRen.Revit
             {
                 if (elem is null || !elem.IsValidObject)
                     continue;
-                if (Conversions.ToBoolean(IsDetailElement(elem)) == false)
+                if (elem.Category != null && Conversions.ToBoolean(IsDetailElement(elem)) == false)
                 {
                     // Only non-detail elements must be on one of activeWorksets. Detail elements
                     // pass whatever their workset.
