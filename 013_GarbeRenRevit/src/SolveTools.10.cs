@@ -66,12 +66,13 @@ namespace GarbeRen.Revit
                 tx.Start();
 
                 // Setting 0, 1, then 0 forces Revit to rewrite the leader state. A single write of
-                // the current value may not change anything. Each tag always ends with the leader
-                // off, whatever it started as.
+                // the current value may not change anything. Each tag that has the parameter ends
+                // with the leader off, whatever it started as.
                 foreach (var roomTag in roomTagsToProcess)
                 {
                     // Get the Leader Line parameter
                     var leaderLineParam = roomTag.Parameters.Cast<Parameter>().FirstOrDefault(p => p.Definition.Name == "Leader Line");
+                    if (leaderLineParam == null) continue;
 
                     // Toggle leader setting
                     leaderLineParam.Set(0);
