@@ -264,7 +264,7 @@ namespace GarbeRen.Revit
             if (mirror_project)
             {
                 await Exec_MirrorProcess(doc2, uiapp, lspecfile);
-                Exec_SolveRoutinePhase_PostSolve_PostMirror(lspecfile, doc, OptSels);
+                Exec_SolveRoutinePhase_PostSolve_PostMirror(lspecfile, doc2, OptSels);
             }
             // The flag is reset only after mirroring finishes, because the posted mirror command
             // also runs under it.
