@@ -325,10 +325,9 @@ namespace GarbeRen.Revit
                 if (linkedRvtModel.ModelGuid == currentModelGuid)
                     continue;
 
-                // The cloud path is always built for the US region, whatever region the project is
-                // in.
+                // The cloud path is built for the region of the host document's cloud model.
                 var getNewModelUrn = ModelPathUtils.ConvertCloudGUIDsToCloudPath(
-                    ModelPathUtils.CloudRegionUS,
+                    docSolve.GetCloudModelPath().Region,
                     new Guid(linkedRvtModel.ProjectGuid),
                     new Guid(linkedRvtModel.ModelGuid)
                     );
@@ -467,9 +466,9 @@ namespace GarbeRen.Revit
                         continue;
                     }
 
-                    // Links are matched by element id alone, so the same id in another open
+                    // Links are matched by link name, so the same link in another open
                     // document is also unloaded.
-                    if (linkRevit.Id.Equals(linkRevitMain.Id))
+                    if (linkRevit.Name == linkRevitMain.Name)
                     {
                         linkRevitMain.Unload(null);
                         linkRevitList.Add(linkRevitMain);
@@ -501,8 +500,8 @@ namespace GarbeRen.Revit
                         continue;
                     }
 
-                    // Like the unload, this matches by element id in every open document.
-                    if (linkRevitList.Any(di => di.Id.Equals(linkRevit.Id)))
+                    // This matches by element id within the document each unloaded link came from.
+                    if (linkRevitList.Any(di => di.Id.Equals(linkRevit.Id) && di.Document.Equals(doc)))
                         linkRevit.Reload();
                 }
             } // end foreach doc
