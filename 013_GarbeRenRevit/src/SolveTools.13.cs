@@ -146,9 +146,10 @@ public static partial class SolveTools
             t.Start();
             foreach (RoomTag rt in rtsWithLines)
             {
-                // This looks the parameter up by its display name "Leader Line". FirstOrDefault
-                // returns null when no parameter has that name, and the Set call then throws.
-                Parameter roomHasLine = rt.Parameters.Cast<Parameter>().FirstOrDefault(p => p.Definition.Name == "Leader Line");
+                // This looks the parameter up by its built-in id, so the UI language does not
+                // matter. A tag without the parameter is skipped.
+                Parameter roomHasLine = rt.get_Parameter(BuiltInParameter.LEADER_LINE);
+                if (roomHasLine == null) continue;
                 // Switching the leader line off, on and off again makes the tag regenerate its
                 // leader after the mirror. The last value written is 0, so every tag in the list
                 // ends up with no leader.
