@@ -196,7 +196,7 @@ public sealed partial class SolveTools
 				{
 					await Exec_MirrorProcess(doc2, pUIAppSource, jobFileName);
 
-                    Exec_SolveRoutinePhase_PostSolve_PostMirror(jobFileName, doc, optSels);
+                    Exec_SolveRoutinePhase_PostSolve_PostMirror(jobFileName, doc2, optSels);
                 }
 
 				ExtApp.thisApp.IgnoreWarningsWithoutResolutions = false;
