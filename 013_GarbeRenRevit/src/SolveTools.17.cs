@@ -373,6 +373,7 @@ public sealed partial class SolveTools
                         {
                             Logger.LogWarning($"{nameof(SolveTools)}.{nameof(SolveProject)}: Scope box option is no longer valid in the document — skipping.");
                             _docInformation.ScopeBoxOpts.Remove(sbo);
+                            _scopeBoxOpts.Remove(sbo);
                         }
                     }
 
@@ -421,7 +422,7 @@ public sealed partial class SolveTools
                         SolveObjectOptions(doc, OptSels, _docInformation.ObJectOptions);
 
                     // step 10 - property options
-                    if (_docInformation.PropertyOptions != null && _docInformation.PropertyOptions.Count >= 1)
+                    if (_docInformation.PropertyOptions != null)
                         SolvePropertyOptions(doc, OptSels, _docInformation.PropertyOptions);
 
                     // step 11 - text options
