@@ -174,7 +174,9 @@ namespace GarbeRen.Revit
 
 						// Removal is by reference. A region can be added more than once above, and
 						// Except also collapses duplicates within ScopeBoxOpts.
-						ScopeBoxOpts = ScopeBoxOpts.Except(ScopeBoxOpts.Where(x => ScopeBoxOptsToBeRemoved.Any(x1 => x1 == x))).ToList();
+						var keptScopeBoxOpts = ScopeBoxOpts.Except(ScopeBoxOpts.Where(x => ScopeBoxOptsToBeRemoved.Any(x1 => x1 == x))).ToList();
+						ScopeBoxOpts.Clear();
+						ScopeBoxOpts.AddRange(keptScopeBoxOpts);
 
 						try
 						{
