@@ -94,7 +94,7 @@ namespace GarbeRen.Revit
                 if (groupsInOrderToCurrentBeCreated.Count != groupsInOrderToCurrentByIDBeDeleted.Count)
                 {
                     var detailServ = new PreviewService();
-                    var ogNames = detailServ.BuildOgExactNamesFromCollector(groupFilt);
+                    var ogNames = new HashSet<string>(groupsInOrderToCurrentByIDBeDeleted.Where(g => g?.GroupType != null && !string.IsNullOrWhiteSpace(g.GroupType.Name)).Select(g => g.GroupType.Name.Trim()), StringComparer.OrdinalIgnoreCase);
                     var baseNames = detailServ.BuildOgBaseNames(groupsInOrderToCurrentByIDBeDeleted);
 
                     groupsInOrderToCurrentBeCreated.AddRange(detailServ.FindSuffixAnomalyGroups(ogNames, baseNames, groupFilt));
@@ -189,13 +189,13 @@ namespace GarbeRen.Revit
                 var solveViews = SettingTools.GetSolveViews(doc, true);
                 foreach (var solveView in solveViews)
                 {
-                    // Only elements whose bounding box lies wholly inside this cube, -100 to 100
-                    // on each axis in internal units, get their halftone cleared. An element
-                    // spanning x from 90 to 110 fails the filter and keeps its halftone.
+                    // Elements whose bounding box lies inside this cube, -100 to 100 on each axis
+                    // in internal units, and elements not wholly inside it both get their
+                    // halftone cleared.
                     var outline = new Outline(new XYZ(-100d, -100d, -100d), new XYZ(100d, 100d, 100d));
                     var insideFilter = new BoundingBoxIsInsideFilter(outline);
                     var viewCollector = new FilteredElementCollector(doc, solveView.View.Id);
-                    viewCollector.WhereElementIsNotElementType().WherePasses(insideFilter);
+                    viewCollector.WhereElementIsNotElementType().WherePasses(new LogicalOrFilter(insideFilter, new BoundingBoxIsInsideFilter(outline, true)));
                     foreach (Element viewElement in viewCollector)
                     {
                         var currentOverrides = solveView.View.GetElementOverrides(viewElement.Id);
@@ -337,6 +337,7 @@ namespace GarbeRen.Revit
             {
                 msg = "Unable to collect all groups. If a new group was added outside of what GarbeRen created this will result in failure. Please retry without adding a new group(s).";
                 Logger.LogError("GetAllGroups", ex);
+                throw;
             }
         }
 
