@@ -60,7 +60,7 @@ public static partial class SolveTools
                 // drops the one holding the scope-box option parameter.
                 if (doc.IsWorkshared)
                 {
-                    var wkindexclude = new WorksetKindFilter(WorksetKind.ViewWorkset);
+                    var wkindexclude = new WorksetKindFilter(WorksetKind.ViewWorkset, true);
 
                     var iterator = new FilteredWorksetCollector(doc).WherePasses(wkindexclude).GetWorksetIterator();
                     var ewsFilter = new List<ElementFilter>();
