@@ -84,7 +84,7 @@ public sealed partial class SolveTools
             if (OGGroups.Count != GroupsToBeDeleted.Count)
             {
                 var previewSvc = new PreviewService();
-                var ogExactNames = previewSvc.BuildOgExactNamesFromCollector(Groups);
+                var ogExactNames = new HashSet<string>(OGGroups.Where(g => g?.GroupType != null && !string.IsNullOrWhiteSpace(g.GroupType.Name)).Select(g => g.GroupType.Name.Trim()), StringComparer.OrdinalIgnoreCase);
                 var ogBaseNames = previewSvc.BuildOgBaseNames(OGGroups);
                 GroupsToBeDeleted.AddRange(previewSvc.FindSuffixAnomalyGroups(ogExactNames, ogBaseNames, Groups));
             }
@@ -173,13 +173,13 @@ public sealed partial class SolveTools
                     // This BoundingBoxXYZ is not used. Only the outline filter below limits which
                     // elements are touched.
                     var aViewFilter = new BoundingBoxXYZ();
-                    // Only elements whose bounding box lies fully within a 200-unit cube centred
-                    // on the origin (±100 in each axis) get their halftone cleared. Elements
-                    // outside it keep any halftone override.
+                    // Elements whose bounding box lies inside or outside a 200-unit cube centred
+                    // on the origin (±100 in each axis) both pass, so every bounded element in the
+                    // view gets its halftone cleared.
                     var outline = new Outline(new XYZ(-100.0, -100.0, -100.0), new XYZ(100.0, 100.0, 100.0));
                     var boundingBoxIsInsideFilter = new BoundingBoxIsInsideFilter(outline);
                     var aViewCollector = new FilteredElementCollector(doc, aView.View.Id);
-                    aViewCollector.WhereElementIsNotElementType().WherePasses(boundingBoxIsInsideFilter);
+                    aViewCollector.WhereElementIsNotElementType().WherePasses(new LogicalOrFilter(boundingBoxIsInsideFilter, new BoundingBoxIsInsideFilter(outline, true)));
                     foreach (var element in aViewCollector)
                     {
                         var ogs = aView.View.GetElementOverrides(element.Id);
@@ -322,6 +322,7 @@ public sealed partial class SolveTools
             msg = "Unable to collect all groups. If a new group was added outside of what GarbeRen created this will result in failure. Please retry without adding a new group(s).";
             Logger.LogError("GetAllGroups", ex2);
             ProjectData.ClearProjectError();
+            throw;
         }
     }
 
