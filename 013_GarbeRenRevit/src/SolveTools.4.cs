@@ -130,7 +130,7 @@ namespace GarbeRen.Revit
 					{
 						FileModel item = new FileModel
 						{
-							FilePath = fileInfo.DirectoryName + "\\" + text + ".dwg"
+							FilePath = fileInfo.DirectoryName + "\\" + filename + ".dwg"
 						};
 						list.Add(item);
 					}
@@ -139,7 +139,7 @@ namespace GarbeRen.Revit
 				{
 					ProjectData.SetProjectError(ex2);
 					Exception ex3 = ex2;
-					ExtApp.thisApp.sl.Failed = false;
+					ExtApp.thisApp.sl.Failed = true;
 					ExtApp.thisApp.sl.GarbeRenFailureMessages.Add(new FailureMessage(ex3.StackTrace, "Error exporting view DWG : " + ex3.Message));
 					Logger.LogError("ExportFlattenedSheets", ex3);
 					ProjectData.ClearProjectError();
