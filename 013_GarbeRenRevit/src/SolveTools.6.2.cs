@@ -122,8 +122,8 @@ namespace GarbeRen.Revit
                     // as a failure message for this sheet only.
                     string[] sviewName = v.Title.Split(":");
                     string bfn = fn + " - " + sviewName[1];
-                    // The drawing is written as "<fn> - <title part>.dwg", while the list used for
-                    // link reloading records "<fn>.dwg"; a link is only reloaded when its absolute
+                    // The drawing is written as "<fn> - <title part>.dwg", and the list used for
+                    // link reloading records the same name; a link is only reloaded when its absolute
                     // path equals the recorded path exactly.
                     doc.Export(solvedFi.DirectoryName, bfn, mview, Moptions);
                     
@@ -138,11 +138,11 @@ namespace GarbeRen.Revit
                     // Only option-set exports are collected, so a run without an option set never
                     // reloads links.
                     if (ost != null)
-                        ExportedDWGS.Add(new GarbeRen.Common.Models.FileModel() { FilePath = solvedFi.DirectoryName + "\\" + fn + ".dwg" });
+                        ExportedDWGS.Add(new GarbeRen.Common.Models.FileModel() { FilePath = solvedFi.DirectoryName + "\\" + bfn + ".dwg" });
                 }
                 catch (Exception ex)
                 {
-                    ExtApp.thisApp.sl.Failed = false;
+                    ExtApp.thisApp.sl.Failed = true;
                     ExtApp.thisApp.sl.GarbeRenFailureMessages.Add(new FailureMessage(ex.StackTrace, "Error exporting view DWG : " + ex.Message));
                     GarbeRen.Common.Logger.LogError("ExportFlattenedSheets", ex);
                 }
