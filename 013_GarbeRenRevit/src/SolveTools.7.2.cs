@@ -146,12 +146,12 @@ namespace GarbeRen.Revit {
 
             bool completed = false;
             // The loop alternates between elements outside groups and elements in groups, and
-            // stops only when a pass collects no property options at all. It ends because every
+            // stops only when a pass over grouped elements collects no property options. It ends because every
             // processed element has its schema entity deleted, so it is not collected again on the
             // next pass.
             while (!completed) {
                 var poLst = OptionTools.GetPropertyOptions(doc, mode);
-                if (poLst.Count < 1) {
+                if (poLst.Count < 1 && mode == PropertyOptionCollectMode.GroupsOnly) {
                     completed = true;
                 } else {
                     // Elements deleted by earlier options are skipped.
@@ -211,11 +211,13 @@ namespace GarbeRen.Revit {
 
 
                         } catch (ArgumentException argEx) {
-                            ExtApp.thisApp.sl.GarbeRenFailureMessages.Add(new FailureMessage(argEx.StackTrace, $"Error solving property option for Element with Id = {po.Elem.Id.Value} : {argEx.Message}"));
+                            if (ExtApp.thisApp.sl != null)
+                                ExtApp.thisApp.sl.GarbeRenFailureMessages.Add(new FailureMessage(argEx.StackTrace, $"Error solving property option for Element with Id = {po.Elem.Id.Value} : {argEx.Message}"));
                             Logger.LogWarning($"{nameof(SolveTools)}.{nameof(SolvePropertyOptions)}: Property option failed for Element {po.Elem.Id.Value}. Error: {argEx.Message}");
 
                         } catch (Exception ex) {
-                            ExtApp.thisApp.sl.GarbeRenFailureMessages.Add(new FailureMessage(ex.StackTrace, $"Error solving property option for Element with Id = {po.Elem.Id.Value} : {ex.Message}"));
+                            if (ExtApp.thisApp.sl != null)
+                                ExtApp.thisApp.sl.GarbeRenFailureMessages.Add(new FailureMessage(ex.StackTrace, $"Error solving property option for Element with Id = {po.Elem.Id.Value} : {ex.Message}"));
                             Logger.LogError(nameof(SolvePropertyOptions), ex);
                         }
                     }
@@ -267,8 +269,8 @@ namespace GarbeRen.Revit {
                         continue;
 
                     var aes = bpo.AffectedElems.Where((ae) => ee.Id == ae.Id);
-                    if (aes.Count() > 0)
-                        bpo.AffectedElems.Remove(ee);
+                    foreach (var ae in aes.ToList())
+                        bpo.AffectedElems.Remove(ae);
                 }
 
                 foreach (PropertyOptCond pc in bpo.PropertyOpt.Conditions) {
@@ -322,9 +324,9 @@ namespace GarbeRen.Revit {
                 // An OptValue starting with "@" is a relative change: the rest is parsed in
                 // display units through SetValueString, read back in internal units, and added to
                 // the value the parameter had before. For example, if the length was 10 ft and
-                // OptValue is "@2'", the parameter ends at 12 ft. An empty OptValue makes
-                // Substring throw here.
-                if (cond.OptValue.Substring(0, 1) == "@") {
+                // OptValue is "@2'", the parameter ends at 12 ft. An empty OptValue is not
+                // treated as relative.
+                if (cond.OptValue.StartsWith("@", StringComparison.Ordinal)) {
                     var currVal = elem.get_Parameter((BuiltInParameter)cond.ParameterId.Value).AsDouble();
                     // SetValueString is used only to convert the text into internal units; the
                     // real value is written by the Set below, so the order of reading currVal
