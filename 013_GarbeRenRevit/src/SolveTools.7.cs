@@ -71,7 +71,7 @@ public sealed partial class SolveTools
                 var uidoc = new UIDocument(doc);
                 var uiapp = uidoc.Application;
                 var collector = new PCON.Revit.API.ScanningEngine.ElementCollector();
-                var fs = new FileStream(xmlStreamPath, FileMode.Create);
+                using var fs = new FileStream(xmlStreamPath, FileMode.Create);
 
                 // With no option set the pipeline XML is written. Otherwise an as-built XML is
                 // written, tagged with the set's name, code, description and each selected option.
@@ -307,7 +307,7 @@ public sealed partial class SolveTools
                             }
                             catch (Exception ex)
                             {
-                                ExtApp.thisApp.sl.Failed = false;
+                                ExtApp.thisApp.sl.Failed = true;
                                 // A value that cannot be set is recorded and logged, and the
                                 // remaining entries are still applied.
                                 ExtApp.thisApp.sl.GarbeRenFailureMessages.Add(new GarbeRen.Common.Models.FailureMessage(ex.Message, "Error populating project details."));
