@@ -63,7 +63,8 @@ namespace GarbeRen.Revit
                     var uiDoc = new UIDocument(doc);
                     var uiApp = uiDoc.Application;
                     var eleCollector = new ElementCollector();
-                    var xrayFileXmlStream = new FileStream(xmlStreamPath, FileMode.Create);
+                    using (var xrayFileXmlStream = new FileStream(xmlStreamPath, FileMode.Create))
+                    {
                     // With no option set the model is collected as built; otherwise the option
                     // set's name, code, description and each selected option's code and name are
                     // passed to the collector as one configuration.
@@ -91,6 +92,7 @@ namespace GarbeRen.Revit
                         selections.code = ost.Code;
                         selections.description = ost.Description;
                         eleCollector.Collect_AsBuilt_AsXML(doc, xrayFileXmlStream, ElementCollector.OptionSupport.Built, selections);
+                    }
                     }
                 }
                 catch (Exception ex)
@@ -167,7 +169,7 @@ namespace GarbeRen.Revit
             // copies; without one rpfs stays empty and no local copies are made.
             if (!string.IsNullOrEmpty(solveLotJob.Package))
             {
-                rpfs = RevitProjectFiles;
+                rpfs = new List<RevitProjectFile>(RevitProjectFiles);
                 ProjectFile pf = GarbeRenXml.GetBuildingPackageForLot(lspecfile, solveLotJob.Package);
                 if (pf != null)
                 {
@@ -196,7 +198,7 @@ namespace GarbeRen.Revit
             }
             
             // The solved file list is cleared only after solving; rpfs still holds the same file
-            // objects because it refers to the same list instance before the variable is nulled.
+            // objects because it is a separate copy of the list made before the variable is nulled.
             sProjectFiles.Clear();
             RevitProjectFiles.Clear();
             RevitProjectFiles = null;
@@ -436,12 +438,12 @@ namespace GarbeRen.Revit
                 if (!string.IsNullOrEmpty(solveLotJob.OutputLocation))
                     OutputLocation = solveLotJob.OutputLocation;
 
-                // Collection runs if either value is set; Trim on the other one throws when it is
+                // Collection runs if either value is set; the other one is left null when it is
                 // null.
                 if (!string.IsNullOrEmpty(OutputName) || !string.IsNullOrEmpty(OutputLocation))
                 {
-                    OutputName = OutputName.Trim();
-                    OutputLocation = OutputLocation.Trim();
+                    OutputName = OutputName?.Trim();
+                    OutputLocation = OutputLocation?.Trim();
 
                     string xmlStreamPath = Path.GetTempPath() + "xraydevices.pbf";
                     ProjectSettings ps = new ProjectSettings();
@@ -503,7 +505,7 @@ namespace GarbeRen.Revit
                                     {
                                         // A failed value keeps the transaction going; the error is
                                         // recorded and the remaining details are still written.
-                                        ExtApp.thisApp.sl.Failed = false;
+                                        ExtApp.thisApp.sl.Failed = true;
                                         ExtApp.thisApp.sl.GarbeRenFailureMessages.Add(new FailureMessage(ex.Message, "Error populating project details."));
                                         Logger.LogError(nameof(GarbeRen.Revit.SolveTools.SolveLot), ex);
                                     }
