@@ -230,9 +230,9 @@ public sealed partial class SolveTools {
             if (isSameCloudModel)
                 continue;
 
-            // The cloud path is always built in the US region.
+            // The cloud path is built in the region of the solved document's cloud model.
             var cloudModelPath = ModelPathUtils.ConvertCloudGUIDsToCloudPath(
-                ModelPathUtils.CloudRegionUS,
+                docSolve.GetCloudModelPath().Region,
                 new Guid(cloudModelToUse.ProjectGuid),
                 new Guid(cloudModelToUse.ModelGuid));
 
@@ -307,7 +307,7 @@ public sealed partial class SolveTools {
 
     /// <summary>
     /// Returns the link types actually unloaded, so ReloadLinkOfOpeningDocuments can restore
-    /// exactly those. Matching is by ElementId alone in every open host document, and the break
+    /// exactly those. Matching is by link name in every open host document, and the break
     /// stops at the first match in each document.
     /// </summary>
     public static List<RevitLinkType> UnloadLinkOfOpeningDocuments(UIApplication uiApp, RevitLinkType linkRevit) {
@@ -323,7 +323,7 @@ public sealed partial class SolveTools {
             foreach (RevitLinkType rvtlink in fec) {
                 if (rvtlink.IsNestedLink || rvtlink.GetLinkedFileStatus() == LinkedFileStatus.Unloaded)
                     continue;
-                else if (linkRevit.Id.Equals(rvtlink.Id)) {
+                else if (linkRevit.Name == rvtlink.Name) {
                     rvtlink.Unload(null);
                     linkRevitUnloaded.Add(rvtlink);
                     break;
@@ -344,7 +344,7 @@ public sealed partial class SolveTools {
             foreach (RevitLinkType rvtLink in fec) {
                 if (rvtLink.IsNestedLink)
                     continue;
-                else if (linkRevitList.Any(o => o.Id.Equals(rvtLink.Id)))
+                else if (linkRevitList.Any(o => o.Id.Equals(rvtLink.Id) && o.Document.Equals(doc)))
                     rvtLink.Reload();
             }
         }
