@@ -29,7 +29,7 @@ public sealed partial class SolveTools
 
             SchemaDto schema = SchemaProvider.PropertyOptionSchema();
             // Passes alternate between elements outside groups and elements inside groups,
-            // collecting again each time. The loop ends only when a collection comes back empty,
+            // collecting again each time. The loop ends only when a pass over groups comes back empty,
             // so each pass must leave the elements it handled out of the next one.
             var collectMode = PropertyOptionCollectMode.ExcludeGroups;
             bool finished = false;
@@ -37,7 +37,7 @@ public sealed partial class SolveTools
             {
                 List<PropertyOpt> poList = OptionTools.GetPropertyOptions(doc, collectMode);
 
-                if (poList.Count < 1)
+                if (poList.Count < 1 && collectMode == PropertyOptionCollectMode.GroupsOnly)
                 {
                     finished = true;
                     break;
@@ -198,8 +198,8 @@ public sealed partial class SolveTools
             else if (p.StorageType == StorageType.Double)
             {
                 // A leading "@" makes the value relative, added to the current one. An empty
-                // `OptValue` throws here.
-                if (Operators.CompareString(cond.OptValue.Substring(0, 1), "@", false) == 0)
+                // `OptValue` is not relative.
+                if (cond.OptValue.StartsWith("@", System.StringComparison.Ordinal))
                 {
                     // The parameter is briefly set to the user value so that `SetValueString`
                     // converts its text into internal units. For example, a stored value of 10.0
