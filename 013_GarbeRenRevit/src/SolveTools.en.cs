@@ -277,6 +277,7 @@ public sealed partial class SolveTools
                         foreach (ScopeBoxOpt scopeBoxOpt in scopeBoxesToRemove)
                         {
                             _docInformation.ScopeBoxOpts.Remove(scopeBoxOpt);
+                            ScopeBoxOpts.Remove(scopeBoxOpt);
                             Logger.LogWarning($"{nameof(SolveTools)}.{nameof(SolveProject)}: Scope box option is no longer valid in the document — skipping.");
                         }
                     }
@@ -322,7 +323,7 @@ public sealed partial class SolveTools
                         SolveObjectOptions(doc, OptSels, _docInformation.ObJectOptions);
 
                     // property options
-                    if (_docInformation.PropertyOptions != null && _docInformation.PropertyOptions.Count >= 1)
+                    if (_docInformation.PropertyOptions != null)
                         SolvePropertyOptions(doc, OptSels, _docInformation.PropertyOptions);
 
                     // text options
