@@ -212,7 +212,7 @@ namespace GarbeRen.Revit
                             }
 
                             // remove all the scopebox options that meet the use-set and area option rule requirements but are inside another large enclosing scopebox options that does not meet the rule requirements
-                            ScopeBoxOpts = ScopeBoxOpts.Except(ScopeBoxOpts.Where(so => scopeBoxOptsThatDoNotFollowRulesButAreEnclosed.Any(sbe => sbe.SObElem.Id == so.SObElem.Id))).ToList();
+                            ScopeBoxOpts.RemoveAll(so => scopeBoxOptsThatDoNotFollowRulesButAreEnclosed.Any(sbe => sbe.SObElem.Id == so.SObElem.Id));
                             try { OptionTools.GetFilteredScopeBoxOptElems(doc, ScopeBoxOpts, ScopeBoxOptsThatDoNotFollowRules); }
                             catch (Exception ex)
                             {
