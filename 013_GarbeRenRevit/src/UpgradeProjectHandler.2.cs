@@ -227,12 +227,12 @@ public class UpgradeProjectHandler : IExternalEventHandler
                     var projects = APSTools.GetAPSProjects(hub.Id);
                     var project = projects.Where(x => x.Name == ProjectName).FirstOrDefault();
                     var topFolders = APSTools.GetProjectTopAPSFolders(hub.Id, project.Id);
-                    // The walk starts at the first top folder returned, whatever the name in
-                    // folderStruct[0] is.
-                    var currentDirectory = topFolders.FirstOrDefault();
+                    // The walk starts at the top folder named in folderStruct[0], or at the first
+                    // top folder returned when the project folder itself was selected.
+                    var currentDirectory = folderStruct.Count > 0 ? topFolders.FirstOrDefault(x => x.Name == folderStruct[0]) : topFolders.FirstOrDefault();
                     if (folderStruct.Count > 0)
                     {
-                        currentDirectory = GetStartingFolder(folderStruct, currentDirectory);
+                        currentDirectory = currentDirectory is null ? null : GetStartingFolder(folderStruct, currentDirectory);
                         if (currentDirectory is null)
                         {
                             SendMessageToUser("Error", $"The selected folder path does not match any folders in the Autodesk Construction Cloud project.", pg);
@@ -504,6 +504,11 @@ public class UpgradeProjectHandler : IExternalEventHandler
                 catch (System.Exception x)
                 {
                     Logger.LogWarning(x);
+                    var failedLog = GetNewSolveLogForUpgrade();
+                    failedLog.SolvedFilePath = $@"{destLocalStore}\{file.Name}";
+                    failedLog.Failed = true;
+                    failedLog.GarbeRenFailureMessages.Add(new FailureMessage(x.Message, $"Failed to copy item: {file.Name}"));
+                    solveLogs.Add(failedLog);
                 }
             }
         }
@@ -531,6 +536,11 @@ public class UpgradeProjectHandler : IExternalEventHandler
                 catch (System.Exception x)
                 {
                     Logger.LogWarning(x);
+                    var failedLog = GetNewSolveLogForUpgrade();
+                    failedLog.SolvedFilePath = $@"{destLocalStore}\{subdirectory.Name}";
+                    failedLog.Failed = true;
+                    failedLog.GarbeRenFailureMessages.Add(new FailureMessage(x.Message, $"Failed to copy folder: {subdirectory.Name}"));
+                    solveLogs.Add(failedLog);
                 }
 
             }
