@@ -220,14 +220,15 @@ namespace GarbeRen.Revit
                         var apsProject = apsProjects.Where(x => x.Name == accProjectName).FirstOrDefault();
 
                         var projectTopLevelFolders = APSTools.GetProjectTopAPSFolders(apsHub.Id, apsProject.Id);
-                        // The first top-level folder is used as the root, and its name is never
-                        // compared with folderPathList[0].
+                        // With no path below the project, the first top-level folder is used as the
+                        // root. Otherwise the root is the top-level folder named folderPathList[0].
                         var currentFolder = projectTopLevelFolders.FirstOrDefault();
                         if (folderPathList.Count > 0)
                         {
                             // Walks down from that root by name. [Project Files, Arch] ends at the
-                            // "Arch" folder below the first top-level folder.
-                            currentFolder = GetStartingFolder(folderPathList, currentFolder);
+                            // "Arch" folder below the "Project Files" top-level folder.
+                            var rootFolder = projectTopLevelFolders.FirstOrDefault(f => f.Name == folderPathList[0]);
+                            currentFolder = rootFolder == null ? null : GetStartingFolder(folderPathList, rootFolder);
                             if (currentFolder == null)
                             {
                                 SendMessageToUser("Error", "The selected folder path does not match any folders in the Autodesk Construction Cloud project.", pg);
@@ -494,6 +495,11 @@ namespace GarbeRen.Revit
                     catch (Exception ex)
                     {
                         Logger.LogWarning(ex);
+                        var itemLog = GetNewSolveLogForUpgrade();
+                        itemLog.SolvedFilePath = destLocalStore + "\\" + item.Name;
+                        itemLog.Failed = true;
+                        itemLog.GarbeRenFailureMessages.Add(new FailureMessage(ex.Message, $"Failed to copy item: {item.Name}"));
+                        solveLogs.Add(itemLog);
                     }
                 }
             }
@@ -523,6 +529,11 @@ namespace GarbeRen.Revit
                     catch (Exception ex)
                     {
                         Logger.LogWarning(ex);
+                        var folderLog = GetNewSolveLogForUpgrade();
+                        folderLog.SolvedFilePath = destLocalStore + "\\" + folder.Name;
+                        folderLog.Failed = true;
+                        folderLog.GarbeRenFailureMessages.Add(new FailureMessage(ex.Message, $"Failed to copy folder: {folder.Name}"));
+                        solveLogs.Add(folderLog);
                     }
                    
                 }
