@@ -1101,10 +1101,9 @@ namespace GarbeRen.Revit.ViewModels
                 List<ViewDraftingModel> toBeRemoved = new List<ViewDraftingModel>();
                 foreach (ViewDraftingModel vdm in detailsInProject)
                 {
-                    // A bubble whose owner view is not checked is dropped from its detail. The
-                    // owner view is dereferenced with no null check, even though RefreshViews
-                    // skips null owners.
-                    List<DetailBubbleModel> bubblesToBeRemoved = EnumerableExtensions.ToList<DetailBubbleModel>(vdm.DetailBubbles.Where((DetailBubbleModel dbm) => !viewGroups.Contains(dbm.AnnoSymOwnerView.ViewTitle)));
+                    // A bubble whose owner view is not checked is dropped from its detail. A
+                    // bubble with no owner view is kept, because RefreshViews skips null owners.
+                    List<DetailBubbleModel> bubblesToBeRemoved = EnumerableExtensions.ToList<DetailBubbleModel>(vdm.DetailBubbles.Where((DetailBubbleModel dbm) => dbm.AnnoSymOwnerView != null && !viewGroups.Contains(dbm.AnnoSymOwnerView.ViewTitle)));
                     foreach (DetailBubbleModel dbm in bubblesToBeRemoved)
                     {
                         vdm.DetailBubbles.Remove(dbm);
@@ -1156,6 +1155,10 @@ namespace GarbeRen.Revit.ViewModels
         {
             Logger.LogDebug($"{nameof(DetailBrowserViewModel)}.{nameof(MarkErrosBecauseOfDetailsNotOnSheet)}");
             foreach (ViewDraftingModel viewDraftingModel in GetDetailsNotOnSheet(detailsInProject, false))
+            {
+                viewDraftingModel.HasErrors = true;
+            }
+            foreach (ViewDraftingModel viewDraftingModel in GetDetailsNotOnSheet(detailsInProject, true))
             {
                 viewDraftingModel.HasErrors = true;
             }
@@ -1458,7 +1461,7 @@ namespace GarbeRen.Revit.ViewModels
             // RefreshDetails would make every detail pass as error-free.
             if (NoErrorsDetected)
             {
-                var detailsWithoutErrors = details.Where((ViewDraftingModel vdm) => !vdm.HasErrors).ToList<ViewDraftingModel>();
+                var detailsWithoutErrors = details.Where((ViewDraftingModel vdm) => !vdm.HasErrors && Operators.CompareString(vdm.ViewDraftingName, "", false) != 0 && vdm.DetailBubbles.Any<DetailBubbleModel>()).ToList<ViewDraftingModel>();
                 foreach (var detail in detailsWithoutErrors)
                 {
                     if (!temp.Contains(detail))
@@ -1566,9 +1569,9 @@ namespace GarbeRen.Revit.ViewModels
         }
 
         /// <summary>
-        /// Rebuilds the view list from the owner views of the bubbles shown now, one entry per
-        /// distinct view title, sorted by title. If Details is empty, the old Views list is left as
-        /// it is.
+        /// Rebuilds the view list from the owner views of the bubbles shown now, keeping the views
+        /// that are not checked, one entry per distinct view title, sorted by title. If Details is
+        /// empty, the old Views list is left as it is.
         /// </summary>
         private void RefreshViews()
         {
@@ -1585,8 +1588,11 @@ namespace GarbeRen.Revit.ViewModels
 
             var orderedGroups = viewGroups.OrderBy(a => a.GroupName);
 
-            Views = new ObservableCollection<ViewModel>(from @group in orderedGroups
-                                                        select @group.detailBubbleViews.First<DetailBubbleModel>().AnnoSymOwnerView);
+            var uncheckedViews = Views.Where((ViewModel v) => v.IsChecked != true).ToList<ViewModel>();
+            Views = new ObservableCollection<ViewModel>((from @group in orderedGroups
+                                                         where !uncheckedViews.Any((ViewModel v) => v.ViewTitle == @group.GroupName)
+                                                         select @group.detailBubbleViews.First<DetailBubbleModel>().AnnoSymOwnerView)
+                                                        .Concat(uncheckedViews).OrderBy((ViewModel v) => v.ViewTitle));
             // Reapplies the ShowAllViews state to the new ViewModel objects, which start
             // unchecked. It is called directly because setting the same value again would not run
             // the coercion.
@@ -1677,7 +1683,10 @@ namespace GarbeRen.Revit.ViewModels
                         List<ElementId> ids = new List<ElementId>();
                         foreach (DetailBubbleModel detailBubbleModel in viewDraftingModel.DetailBubbles)
                         {
-                            ids.Add(detailBubbleModel.AnnoSym.Id);
+                            if (detailBubbleModel.AnnoSym.IsValidObject)
+                            {
+                                ids.Add(detailBubbleModel.AnnoSym.Id);
+                            }
                         }
                         try
                         {
