@@ -897,7 +897,7 @@ typeof(DetailBrowserViewModel));
                 {
                     // Filter bubbles that have different owning views
                     var bubblesToRemove = detail.DetailBubbles
-                        .Where(dbm => !singleOwningViews.Contains(dbm.AnnoSymOwnerView.ViewTitle))
+                        .Where(dbm => dbm.AnnoSymOwnerView != null && !singleOwningViews.Contains(dbm.AnnoSymOwnerView.ViewTitle))
                         .ToList();
 
                     // Details that had no bubbles never enter this loop and so survive view
@@ -959,6 +959,11 @@ typeof(DetailBrowserViewModel));
             var detailsNotOnSheet = GetDetailsNotOnSheet(detailsInProject, false);
 
             foreach (var vdm in detailsNotOnSheet)
+            {
+                vdm.HasErrors = true;
+            }
+
+            foreach (var vdm in GetDetailsNotOnSheet(detailsInProject, true))
             {
                 vdm.HasErrors = true;
             }
@@ -1211,7 +1216,7 @@ typeof(DetailBrowserViewModel));
 
             if (NoErrorsDetected)
             {
-                var normalViews = details.Where(vdm => vdm.HasErrors != true).ToList();
+                var normalViews = details.Where(vdm => vdm.HasErrors != true && vdm.ViewDraftingName != "" && vdm.DetailBubbles.Any()).ToList();
                 foreach (var view in normalViews)
                 {
                     if (!detailsToRemain.Contains(view))
@@ -1312,8 +1317,8 @@ typeof(DetailBrowserViewModel));
 
         /// <summary>
         /// Builds one checklist entry per owner view title, taken from the first bubble with that
-        /// title and sorted by title. It is built from the filtered Details, so views whose bubbles
-        /// were filtered out drop off the list. An empty Details leaves the previous list in place.
+        /// title and sorted by title. It is built from the filtered Details, and the views that are
+        /// not checked are kept. An empty Details leaves the previous list in place.
         /// </summary>
         private void RefreshViews()
         {
@@ -1325,8 +1330,11 @@ typeof(DetailBrowserViewModel));
                      .GroupBy(dbm => dbm.AnnoSymOwnerView.ViewTitle, (GroupName, a) => new { GroupName, detailBubbleViews = a })
                      .OrderBy(a => a.GroupName);
 
+            var uncheckedViews = this.Views.Where(vm => vm.IsChecked != true).ToList();
             this.Views = new ObservableCollection<ViewModel>(
-       grouped.Select(group => group.detailBubbleViews.First().AnnoSymOwnerView));
+       grouped.Where(group => !uncheckedViews.Any(vm => vm.ViewTitle == group.GroupName))
+              .Select(group => group.detailBubbleViews.First().AnnoSymOwnerView)
+              .Concat(uncheckedViews).OrderBy(vm => vm.ViewTitle));
 
             // Calls the coercion callback directly to reapply ShowAllViews to the new entries
             // without setting the property.
@@ -1400,7 +1408,8 @@ typeof(DetailBrowserViewModel));
                     var elIds = new List<ElementId>();
                     foreach (var bubble in detail.DetailBubbles)
                     {
-                        elIds.Add(bubble.AnnoSym.Id);
+                        if (bubble.AnnoSym.IsValidObject)
+                            elIds.Add(bubble.AnnoSym.Id);
                     }
 
                     try
