@@ -290,10 +290,12 @@ namespace GarbeRen.Revit.ViewModels
             {
                 //Get Sub Folders                
                 List<APSFolder> subFolders = APSTools.GetAPSFolders(SelFolder.HubId, SelFolder.ProjectId, SelFolder.Id);
-                // SubFoldersAndItems is replaced only when subfolders exist; with none, items are
-                // added to the collection already there, which may hold earlier results.
+                // SubFoldersAndItems is replaced with the subfolders when they exist; with none and
+                // items shown, it is replaced with an empty collection before items are added.
                 if (subFolders != null && subFolders.Any())
                     SelFolder.SubFoldersAndItems = new ObservableCollection<IHubsBrowserItem>(subFolders);
+                else if (IsShowItem)
+                    SelFolder.SubFoldersAndItems = new ObservableCollection<IHubsBrowserItem>();
 
                 //Get Sub Items
                 if (IsShowItem)
