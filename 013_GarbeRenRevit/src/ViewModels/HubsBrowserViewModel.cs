@@ -158,6 +158,8 @@ namespace GarbeRen.Revit.ViewModels
                 var subFolders = APSTools.GetAPSFolders(SelFolder.HubId, SelFolder.ProjectId, SelFolder.Id);
                 if (subFolders is not null && subFolders.Any())
                     SelFolder.SubFoldersAndItems = new ObservableCollection<IHubsBrowserItem>(subFolders);
+                else if (IsShowItem)
+                    SelFolder.SubFoldersAndItems = new ObservableCollection<IHubsBrowserItem>();
 
                 // Files are added only in item mode, after the subfolders, so folders come first
                 // in the list.
