@@ -442,7 +442,7 @@ namespace GarbeRen.Revit.ViewModels
                 }
                 // An empty search term keeps every bubble. Otherwise the match is a
                 // case-insensitive substring test on DetailId, so "a1" matches "Detail A12".
-                if (detailId == "")
+                if (string.IsNullOrEmpty(detailId))
                     l = true;
                 else if (dbm.DetailId.ToLower().Contains(detailId.ToLower()))
                     l = true;
@@ -502,7 +502,7 @@ namespace GarbeRen.Revit.ViewModels
                 }
                 // An empty search keeps every viewport. Otherwise the test is a case-insensitive
                 // substring of the viewport model's Name.
-                if (viewName == "")
+                if (string.IsNullOrEmpty(viewName))
                     l = true;
                 else if (vpm.Name.ToLower().Contains(viewName.ToLower()))
                     l = true;
@@ -620,10 +620,11 @@ namespace GarbeRen.Revit.ViewModels
                 }
             }
 
-            // ShowElements is called only with a non-empty id list. When every ticked element is
-            // gone, the user gets a warning instead.
+            // ShowElements is called only with a non-empty id list, after the target model is
+            // activated. When every ticked element is gone, the user gets a warning instead.
             if (eIds.Count > 0)
             {
+                uidoc = uidoc.Application.OpenAndActivateDocument(uidoc.Document.PathName);
                 uidoc.ShowElements(eIds);
             }
             else
