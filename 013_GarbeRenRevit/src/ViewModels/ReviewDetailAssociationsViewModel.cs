@@ -537,7 +537,10 @@ namespace GarbeRen.Revit.ViewModels
             // If every checked element was deleted, a warning is shown instead of passing an empty
             // id list to ShowElements.
             if(selIdColl.Count != 0)
+            {
+                uiDoc = uiDoc.Application.OpenAndActivateDocument(uiDoc.Document.PathName);
                 uiDoc.ShowElements(selIdColl);
+            }
             else
             {
                 MessageBox.Show("No valid elements to show. All selected elements may have been deleted from the document.", "GarbeRen", MessageBoxButton.OK, MessageBoxImage.Warning);
