@@ -48,7 +48,7 @@ namespace GarbeRen.Revit.ViewModels
             // state is validated here by hand. ProjectFile starts empty, so it always carries
             // msgProjectFileEmpty until a file is chosen. JobLocation and JobName start cleared,
             // because ValidateJobLocation and ValidateJobName check
-            // IsUseGeneralSettingsForPublishSection, which defaults to true.
+            // IsUseGeneralSettingsForJobSection, which defaults to true.
             ValidateJobLocation(JobLocation);
             ValidateProjectFile(ProjectFile);
             ValidateJobName(JobName);
@@ -681,7 +681,8 @@ namespace GarbeRen.Revit.ViewModels
         }
 
         /// <summary>
-        /// Checking the publish box clears the errors on all four job and output fields. Unchecking
+        /// Checking the publish box revalidates JobLocation and JobName, and clears the OutputLocation
+        /// and OutputName errors. Unchecking
         /// it revalidates only JobLocation and JobName, so OutputLocation and OutputName errors
         /// come back only on their next value change.
         /// </summary>
@@ -692,12 +693,12 @@ namespace GarbeRen.Revit.ViewModels
             var vm = (UnitTabViewModel)d;
             if ((bool)e.NewValue)
             {
-                // When checked, clear validation errors because the user no longer needs to provide
-                // this information
-                vm.ClearErrors(nameof(vm.JobLocation));
+                // When checked, revalidate the job fields, which stay required while the job
+                // section has its own values
+                vm.ValidateJobLocation(vm.JobLocation);
                 vm.ClearErrors(nameof(vm.OutputLocation));
                 vm.ClearErrors(nameof(vm.OutputName));
-                vm.ClearErrors(nameof(vm.JobName));
+                vm.ValidateJobName(vm.JobName);
 
                 // we collapse the settings because the user doesn't need to specify any options
                 vm.IsExpandedPublishSettings = false;
@@ -706,8 +707,8 @@ namespace GarbeRen.Revit.ViewModels
             {
                 // When unchecked, re-validate the current form values
                 vm.ValidateJobLocation(vm.JobLocation);
-                // These validators gate on IsUseGeneralSettingsForPublishSection, which is already
-                // false at this point, so they do run the full checks.
+                // These validators gate on IsUseGeneralSettingsForJobSection, so they run the full
+                // checks only when the job section has its own values.
                 vm.ValidateJobName(vm.JobName);
 
                 // we expand the settings so the user can access their options
@@ -717,13 +718,15 @@ namespace GarbeRen.Revit.ViewModels
         }
 
         /// <summary>
-        /// Only changes the expander. No errors are cleared or revalidated when this flag flips.
+        /// Changes the expander and revalidates JobLocation and JobName when this flag flips.
         /// </summary>
         private static void IsUseGeneralSettingsForJobSectionChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
         {
             Logger.LogDebug($"{nameof(UnitTabViewModel)}.{nameof(IsUseGeneralSettingsForJobSectionChanged)}");
 
             var vm = (UnitTabViewModel)d;
+            vm.ValidateJobLocation(vm.JobLocation);
+            vm.ValidateJobName(vm.JobName);
             if ((bool)e.NewValue)
                 vm.IsExpandedJobDetails = false;
             else
@@ -853,15 +856,14 @@ namespace GarbeRen.Revit.ViewModels
         }
 
         /// <summary>
-        /// Unlike OnJobLocationChanged, this gate checks the publish-section flag. The constructor
-        /// and the publish-section handler depend on that.
+        /// Like OnJobLocationChanged, this gate checks the job-section flag.
         /// </summary>
         void ValidateJobLocation(string currentJobLocation)
         {
             Logger.LogDebug($"{nameof(UnitTabViewModel)}.{nameof(ValidateJobLocation)}");
 
             // clear the errors if using general settings  //or using a previously solved project
-            if (this.IsUseGeneralSettingsForPublishSection || this.IsUsePreviouslySolvedProject)
+            if (this.IsUseGeneralSettingsForJobSection || this.IsUsePreviouslySolvedProject)
             {
                 this.ClearErrors(nameof(this.JobLocation));
             }
@@ -897,14 +899,14 @@ namespace GarbeRen.Revit.ViewModels
         }
 
         /// <summary>
-        /// Gated on the publish-section flag, like ValidateJobLocation.
+        /// Gated on the job-section flag, like ValidateJobLocation.
         /// </summary>
         void ValidateJobName(string currentJobName)
         {
             Logger.LogDebug($"{nameof(UnitTabViewModel)}.{nameof(ValidateJobName)}");
 
             // clear the errors if using general settings  //or using a previously solved project
-            if (this.IsUseGeneralSettingsForPublishSection || this.IsUsePreviouslySolvedProject)
+            if (this.IsUseGeneralSettingsForJobSection || this.IsUsePreviouslySolvedProject)
             {
                 this.ClearErrors(nameof(this.JobName));
             }
