@@ -197,8 +197,10 @@ namespace GarbeRen.Revit.ViewModels
             // notification.
             FilteredViews = new ObservableCollection<ViewItem>(
                 Views.Where(v =>
-                    v.ViewType == ViewType.Section.ToString() ||
-                    v.ViewType == ViewType.Elevation.ToString())
+                    (SelectedViewType == ViewType.Section.ToString() || SelectedViewType == ViewType.Elevation.ToString())
+                        ? v.ViewType == SelectedViewType
+                        : (v.ViewType == ViewType.Section.ToString() ||
+                           v.ViewType == ViewType.Elevation.ToString()))
                 .ToList());
         }
 
