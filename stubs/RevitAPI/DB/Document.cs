@@ -147,7 +147,7 @@ namespace Autodesk.Revit.DB
             defaultTypes.TryGetValue(defaultTypeId, out var id) ? id : ElementId.InvalidElementId;
         public void SetDefaultElementTypeId(ElementTypeGroup defaultTypeId, ElementId typeId) { defaultTypes[defaultTypeId] = typeId; }
 
-        public Units GetUnits() => Units;
+        public Units GetUnits() => Units.Copy();
         public void Regenerate() { }
 
         public void Save() => Save(null);

@@ -80,7 +80,7 @@ namespace Autodesk.Revit.DB
     /// <summary>A document's display units: one FormatOptions per spec, from the unit system.</summary>
     public class Units
     {
-        private readonly Dictionary<ForgeTypeId, FormatOptions> options = new Dictionary<ForgeTypeId, FormatOptions>();
+        private Dictionary<ForgeTypeId, FormatOptions> options = new Dictionary<ForgeTypeId, FormatOptions>();
         public Units(UnitSystem unitSystem)
         {
             bool metric = unitSystem == UnitSystem.Metric;
@@ -89,6 +89,8 @@ namespace Autodesk.Revit.DB
         }
         public FormatOptions GetFormatOptions(ForgeTypeId specTypeId) =>
             options.TryGetValue(specTypeId, out var fo) ? fo : new FormatOptions(UnitTypeId.General);
+        internal Units Copy() { var copy = (Units)MemberwiseClone(); copy.options = new Dictionary<ForgeTypeId, FormatOptions>(options); return copy; }
+        public void SetFormatOptions(ForgeTypeId specTypeId, FormatOptions formatOptions) { options[specTypeId] = formatOptions; }
     }
 
     public static class UnitFormatUtils
