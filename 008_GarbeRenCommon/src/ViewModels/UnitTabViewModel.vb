@@ -525,10 +525,10 @@ Namespace ViewModels
             Logger.LogDebug($"{NameOf(UnitTabViewModel)}.{NameOf(OnIsUseGeneralSettingsForPublishSectionChanged)}")
             Dim vm = DirectCast(d, UnitTabViewModel)
             If CBool(e.NewValue) Then
-                vm.ClearErrors(NameOf(JobLocation))
+                vm.ValidateJobLocation(vm.JobLocation)
                 vm.ClearErrors(NameOf(OutputLocation))
                 vm.ClearErrors(NameOf(OutputName))
-                vm.ClearErrors(NameOf(JobName))
+                vm.ValidateJobName(vm.JobName)
                 vm.IsExpandedPublishSettings = False
             Else
                 vm.ValidateJobLocation(vm.JobLocation)
@@ -539,7 +539,10 @@ Namespace ViewModels
 
         Private Shared Sub IsUseGeneralSettingsForJobSectionChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
             Logger.LogDebug($"{NameOf(UnitTabViewModel)}.{NameOf(IsUseGeneralSettingsForJobSectionChanged)}")
-            DirectCast(d, UnitTabViewModel).IsExpandedJobDetails = Not CBool(e.NewValue)
+            Dim vm = DirectCast(d, UnitTabViewModel)
+            vm.ValidateJobLocation(vm.JobLocation)
+            vm.ValidateJobName(vm.JobName)
+            vm.IsExpandedJobDetails = Not CBool(e.NewValue)
         End Sub
 #End Region
 
@@ -555,7 +558,7 @@ Namespace ViewModels
         End Function
 
         Private Sub ValidateJobLocation(currentJobLocation As String)
-            If IsUseGeneralSettingsForPublishSection OrElse IsUsePreviouslySolvedProject Then
+            If IsUseGeneralSettingsForJobSection OrElse IsUsePreviouslySolvedProject Then
                 ClearErrors(NameOf(JobLocation))
             ElseIf String.IsNullOrEmpty(currentJobLocation) Then
                 AddError(NameOf(JobLocation), msgJobLocationEmpty)
@@ -580,7 +583,7 @@ Namespace ViewModels
         End Sub
 
         Private Sub ValidateJobName(currentJobName As String)
-            If IsUseGeneralSettingsForPublishSection OrElse IsUsePreviouslySolvedProject OrElse Not String.IsNullOrEmpty(currentJobName) Then
+            If IsUseGeneralSettingsForJobSection OrElse IsUsePreviouslySolvedProject OrElse Not String.IsNullOrEmpty(currentJobName) Then
                 ClearErrors(NameOf(JobName))
             Else
                 AddError(NameOf(JobName), msgJobNameEmpty)
