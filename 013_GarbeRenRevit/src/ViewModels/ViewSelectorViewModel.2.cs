@@ -150,8 +150,9 @@ namespace GarbeRen.Revit.ViewModels
             }
         }
         /// <summary>
-        /// Only Section and Elevation items are kept, compared by their ViewType string. With Views
-        /// still null, FilteredViews keeps its previous value.
+        /// Only Section and Elevation items are kept, compared by their ViewType string; a
+        /// SelectedViewType of Section or Elevation keeps only that type. With Views still null,
+        /// FilteredViews keeps its previous value.
         /// </summary>
         private void UpdateFilteredViews()
         {
@@ -159,7 +160,9 @@ namespace GarbeRen.Revit.ViewModels
             if (Views == null) return;
 
             var filtered = Views
-                .Where(v => v.ViewType == ViewType.Section.ToString() || v.ViewType == ViewType.Elevation.ToString())
+                .Where(v => (SelectedViewType == ViewType.Section.ToString() || SelectedViewType == ViewType.Elevation.ToString())
+                    ? v.ViewType == SelectedViewType
+                    : v.ViewType == ViewType.Section.ToString() || v.ViewType == ViewType.Elevation.ToString())
                 .ToList();
             FilteredViews = new ObservableCollection<ViewItem>(filtered);
         }
