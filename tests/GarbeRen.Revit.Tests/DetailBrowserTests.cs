@@ -51,4 +51,38 @@ public class DetailBrowserTests
 
         Assert.Equal(new[] { ws1.Id }, new UIDocument(f.Doc).Selection.GetElementIds());
     }
+
+    [Fact]
+    public void RefreshKeepsABubbleThatHasNoOwnerView()
+    {
+        var f = new SolveFixture();
+        f.UiApp.Activate(f.Doc);
+        string details = Path.Combine(f.Dir, "Details.rvt");
+        File.WriteAllText(details, "");
+        RevitLinkType.Create(f.Doc, ModelPathUtils.ConvertUserVisiblePathToModelPath(details), new RevitLinkOptions(true));
+        var sheet = f.Doc.AddElement(new FamilySymbol { Name = "A1" }, BuiltInCategory.OST_TitleBlocks);
+        var title = f.Doc.AddElement(new ElementType { Name = "Detail Title" });
+        f.Doc.SetDefaultElementTypeId(ElementTypeGroup.ViewportType, title.Id);
+        DetailSettingTools.SaveDetailSettings(f.Spec, new DetailSettingsModel { ReferenceProject = details, TemplateSheetUniqueId = sheet.UniqueId, TemplateViewTitleUniqueId = title.UniqueId, DestinationProjectGUID = "" });
+        var family = f.Doc.AddElement(new Family { Name = DetailSettingTools.NameOfBubbleFamily });
+        var type = f.Doc.AddElement(new AnnotationSymbolType { Family = family }, BuiltInCategory.OST_GenericAnnotation);
+        // Two bubbles assigned WS-1: one in the plan, one with no owner view.
+        AnnotationSymbol Bubble(ElementId ownerView)
+        {
+            var b = f.Doc.AddElement(new AnnotationSymbol { TypeId = type.Id, OwnerViewId = ownerView }, BuiltInCategory.OST_GenericAnnotation);
+            b.AddParameter(DetailSettingTools.ParameterNameOfDetailId, StorageType.String, "WS-1");
+            return b;
+        }
+        var inPlan = Bubble(f.Plan.Id);
+        var noView = Bubble(ElementId.InvalidElementId);
+
+        Assert.Throws<InvalidOperationException>(() => f.App.ShowDetailBrowser(f.UiApp, f.Doc, f.Doc));
+        var vm = (DetailBrowserViewModel)f.App.DetailBrowser.DataContext;
+        Assert.Single(vm.Views);
+
+        // The second refresh filters the bubbles by the listed views.
+        vm.RefreshCommand.Execute(null);
+
+        Assert.Equal(new[] { inPlan.Id, noView.Id }, Assert.Single(vm.Details).DetailBubbles.Select(b => b.AnnoSym.Id).OrderBy(id => id.Value));
+    }
 }
