@@ -826,7 +826,7 @@ namespace GarbeRen.Revit
             var elementCollector = new FilteredElementCollector(doc, sourceSheet.ViewSheet.Id);
             elementCollector.OfClass(typeof(ScheduleSheetInstance));
             ScheduleSheetInstance sourceSsi = null;
-            foreach (var elem in elementCollector)
+            foreach (var elem in elementCollector.ToElements())
             {
                 sourceSsi = (ScheduleSheetInstance)elem;
                 // Only schedules whose view model is unchecked (IsChecked == false) get a
@@ -836,6 +836,7 @@ namespace GarbeRen.Revit
                 if (ssViewModels.Count() > 0)
                 {
                     var ssViewModel = ssViewModels.ElementAtOrDefault(0);
+                    if (ssViewModel.NewView == null) continue;
                     ScheduleSheetInstance.Create(doc, targetSheet.Id, ssViewModel.NewView.Id, sourceSsi.Point);
                     // In edit mode the source and target are the same sheet, so the old instance
                     // is removed after its replacement is placed. Clone passes replace = false so
@@ -990,7 +991,7 @@ namespace GarbeRen.Revit
             var elementCollector = new FilteredElementCollector(doc, sheet.Id);
             elementCollector.OfClass(typeof(Viewport));
             Viewport sheetVp = null;
-            foreach (var elem in elementCollector)
+            foreach (var elem in elementCollector.ToElements())
             {
                 sheetVp = (Viewport)elem;
                 var sheetView = (View)doc.GetElement(sheetVp.ViewId);
