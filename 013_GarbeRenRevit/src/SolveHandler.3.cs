@@ -260,14 +260,14 @@ namespace GarbeRen.Revit
         // In metric mode the text is read as millimeters and converted to Revit internal feet.
         return UnitUtils.ConvertToInternalUnits(Conversions.ToDouble(value), UnitTypeId.Millimeters);
       }
-      // Expects feet and inches separated by an apostrophe. A value without one makes index 1
-      // throw, and non-numeric parts make double.Parse throw.
+      // Expects feet and inches separated by an apostrophe. A value without one, or without
+      // inches, is read as whole feet; non-numeric parts make double.Parse throw.
       var splittedValueFtNInch = value.Split('\'');
       var valueFt = splittedValueFtNInch[0].Trim();
-      var valueInch = splittedValueFtNInch[1].Replace("\"", "").Trim();
+      var valueInch = splittedValueFtNInch.Length > 1 ? splittedValueFtNInch[1].Replace("\"", "").Trim() : "";
 
       var valueFtDouble = double.Parse(valueFt);
-      var valueInchDouble = double.Parse(valueInch);
+      var valueInchDouble = valueInch.Length > 0 ? double.Parse(valueInch) : 0d;
 
       // The sign is read from the text, not from the parsed number, because "-0' 6"" parses to 0
       // and would lose its sign. For example, "-5' 6"" gives (5 + 6/12) * -1 = -5.5 ft.
