@@ -44,6 +44,14 @@ public class MultifamilyTests
     }
 
     [Fact]
+    public void AnOffsetOfWholeFeetHasNoInchesPart()
+    {
+        var handler = new SolveHandler();
+        Assert.Equal(10, handler.ConvertToDecimalFeetForMultifamilySolve("10'"));
+        Assert.Equal(-3, handler.ConvertToDecimalFeetForMultifamilySolve("-3"));
+    }
+
+    [Fact]
     public void EditMultifamilyLinksTheUnitsIntoTheStripAtTheirOffsets()
     {
         var f = new SolveFixture();
