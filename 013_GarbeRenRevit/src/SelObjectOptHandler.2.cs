@@ -48,11 +48,10 @@ namespace GarbeRen.Revit
                     using (TransactionGroup tg = new TransactionGroup(doc, "Select Object Option"))
                     {
                         tg.Start();
-                        // Captured before RefreshSelection, so labels are drawn for the option
-                        // selected on entry, even if that option was emptied and replaced.
-                        var SelOpt = ExtApp.thisApp.SelObjectOpt.SelOpt;
+                        // Read after RefreshSelection, so labels are drawn for the option that
+                        // replaced an emptied one.
                         if (RefreshSelection(uidoc))
-                            RefreshLabels(doc, SelOpt);
+                            RefreshLabels(doc, ExtApp.thisApp.SelObjectOpt.SelOpt);
 
                         tg.Assimilate();
                     }
@@ -78,9 +77,9 @@ namespace GarbeRen.Revit
                             t.Commit();
                         }
 
-                        // An option with an empty rule counts as the unruled option; when several
-                        // match, the first receives the elements.
-                        var foundOpts = ExtApp.thisApp.SelObjectOpt.Opts.Where(TmpOpt => string.IsNullOrEmpty(TmpOpt.Rule)).ToList();
+                        // Another option with an empty rule counts as the unruled option; when
+                        // several match, the first receives the elements.
+                        var foundOpts = ExtApp.thisApp.SelObjectOpt.Opts.Where(TmpOpt => string.IsNullOrEmpty(TmpOpt.Rule)).Where(o => o != TmpOpt).ToList();
                         ObjectOpt newOpt;
                         if (foundOpts.Count > 0)
                         {
