@@ -171,4 +171,22 @@ public class OptionBrowserTests
         handler.Execute(app);
         Assert.Empty(browser.BatchPropertyOptions);
     }
+
+    [Fact]
+    public void BatchFilterSkipsAnElementThatLacksTheFilterParameter()
+    {
+        var (doc, _) = RevitSession.Open();
+        var stucco = RevitSession.AddWall(doc, 0, "Stucco");
+        RevitSession.AddWall(doc, 2);
+        var bpo = new BatchPropertyOpt { Name = "Siding", PropertyOpt = new PropertyOpt(stucco), CategoryId = stucco.Category.Id };
+        bpo.PropertyOpt.PrepareForEdit(doc);
+        var comments = bpo.PropertyOpt.Properties.Single(p => p.Parameter.Definition.Name == "Comments");
+        var filter = new BatchPropertyOptFilter(bpo);
+        filter.Conditions.Add(new BatchPropertyOptFilterCond(filter) { SelProperty = comments, IsEqual = true, OptValue = "stucco" });
+        bpo.Filters.Add(filter);
+
+        bpo.GetAffectedElements(doc);
+
+        Assert.Equal(new[] { stucco }, bpo.AffectedElems);
+    }
 }
