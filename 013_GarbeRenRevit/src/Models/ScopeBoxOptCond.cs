@@ -129,19 +129,19 @@ public class ScopeBoxOptCond : DependencyObject
     /// <summary>
     /// Calculates the angle between two points (xyzFrom and xyzTo) in degrees.
     /// </summary>
-    /// <returns>The angle between two points in degrees (0 to 180)</returns>
+    /// <returns>The angle between two points in degrees (0 to 360)</returns>
     public double GetAngleBetweenPoints()
     {
         Logger.LogDebug($"{nameof(ScopeBoxOptCond)}.{nameof(GetAngleBetweenPoints)}");
         if (xyzFrom is null || xyzTo is null)
             throw new InvalidOperationException("xyzFrom and xyzTo must be set before calculating the angle.");
 
-        // Abs folds the signed result of Atan2 into 0 to 180. So the ranges above 180 tested in
-        // ShouldReverseArcDirection are reached only by 180 itself; for example a result of -90
-        // becomes 90.
+        // Negative results of Atan2 are shifted by 360 into 0 to 360; for example a result of -90
+        // becomes 270.
         var angle = Math.Atan2(xyzTo.Y - xyzFrom.Y, xyzTo.X - xyzFrom.X);
         var angleInDegrees = angle * 180 / Math.PI;
-        angleInDegrees = Math.Round(Math.Abs(angleInDegrees));
+        angleInDegrees = Math.Round(angleInDegrees);
+        if (angleInDegrees < 0) angleInDegrees += 360;
 
         return angleInDegrees;
     }
@@ -185,8 +185,8 @@ public class ScopeBoxOptCond : DependencyObject
             offsetY = -offsetY;
         }
 
-        // When both offsets round to the same number, X is dropped.
-        if (Math.Round(offsetX) == Math.Round(offsetY)) offsetX = 0;
+        // When both offsets round to the same nonzero number, X is dropped.
+        if (Math.Round(offsetY) != 0 && Math.Round(offsetX) == Math.Round(offsetY)) offsetX = 0;
 
         // The offsets are applied crosswise (offsetY to X, offsetX to Y), so the sin and cos here
         // act as a perpendicular to the chord. Z is fixed at 0.
