@@ -94,4 +94,24 @@ public class LabelAndRuleTests
         Assert.Equal(new[] { other.Id }, OptionTools.GetObjectOptions(doc).Select(o => o.Elem.Id));
         Assert.False(OptionTools.GetTextOption(doc, wall).Conditions.Any(c => c.Rule == "B"));
     }
+
+    [Fact]
+    public void AScopeBoxArrowOneFootLongGetsItsArc()
+    {
+        var (doc, _) = RevitSession.Open();
+        var cond = new GarbeRen.Revit.Models.ScopeBoxOpt().Conditions[0];
+        cond.Rule = "A";
+        cond.FromPlane1 = doc.AddElement(new ReferencePlane());
+        cond.FromPlane2 = doc.AddElement(new ReferencePlane());
+        cond.ToPlane1 = doc.AddElement(new ReferencePlane());
+        cond.ToPlane2 = doc.AddElement(new ReferencePlane());
+        cond.xyzFrom = new XYZ(0, 0, 0);
+        cond.xyzTo = new XYZ(1, 0, 0);
+        var box = new BoundingBoxXYZ { Min = new XYZ(-5, -5, 0), Max = new XYZ(5, 5, 0) };
+        using var t = new Transaction(doc, "Add labels");
+        t.Start();
+
+        Assert.True(cond.TryCreateArcAndLabel(doc, doc.ActiveView, box, doc.GetDefaultElementTypeId(ElementTypeGroup.TextNoteType), null, SchemaProvider.ScopeBoxOptionLabelSchema()));
+        Assert.Single(new FilteredElementCollector(doc).OfClass(typeof(DetailArc)));
+    }
 }
