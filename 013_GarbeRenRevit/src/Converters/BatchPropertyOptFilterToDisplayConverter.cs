@@ -42,8 +42,19 @@ namespace GarbeRen.Revit.Converters
                         if (condition.ParameterId is not null && condition.ParameterId != ElementId.InvalidElementId)
                         {
                             // The id is read as a built-in parameter and looked up on the element
-                            // that owns the filter's options.
+                            // that owns the filter's options; project and shared parameters are found by id.
                             Parameter x = (Parameter)condition.BatchPropertyOptFilter.BatchPropertyOpt.PropertyOpt.Elem.get_Parameter((BuiltInParameter)condition.ParameterId.Value);
+                            if (x is null)
+                            {
+                                foreach (Parameter p in condition.BatchPropertyOptFilter.BatchPropertyOpt.PropertyOpt.Elem.Parameters)
+                                {
+                                    if (p.Id == condition.ParameterId)
+                                    {
+                                        x = p;
+                                        break;
+                                    }
+                                }
+                            }
                             s += x.Definition.Name;
                             if (condition.IsEqual)
                                 s += " = ";
