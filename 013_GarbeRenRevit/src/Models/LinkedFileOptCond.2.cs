@@ -435,6 +435,17 @@ namespace GarbeRen.Revit.Models
             if (ParameterId != null && ParameterId != Autodesk.Revit.DB.ElementId.InvalidElementId)
             {
                 var param = LinkedFileOpt.Elem.get_Parameter((BuiltInParameter)ParameterId.Value);
+                if (param == null)
+                {
+                    foreach (Parameter p in LinkedFileOpt.Elem.Parameters)
+                    {
+                        if (p.Id == ParameterId)
+                        {
+                            param = p;
+                            break;
+                        }
+                    }
+                }
                 strCond += param.Definition.Name + " = ";
                 if (param.StorageType == StorageType.ElementId)
                 {
