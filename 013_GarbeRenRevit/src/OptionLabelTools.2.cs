@@ -356,7 +356,7 @@ public static class OptionLabelTools
             }
 
             // iRfl counts every condition that reaches this point and indexes both lfo1.Conditions
-            // and rLfs2. iCf advances only when a DWG condition finds a match in the view.
+            // and rLfs2. iCf advances with each DWG condition.
             if (lfo1.Conditions[iRfl].NewFilePath.Contains(".rvt") ||
                 lfo1.Conditions[iRfl].NewFilePath.Contains(".ifc.RVT"))
             {
@@ -389,8 +389,8 @@ public static class OptionLabelTools
                     lfo1.Conditions[iRfl].Rule = cLfs[iCf].Rules;
                     lfo1.Conditions[iRfl].CurrentFilePath = cLfs[iCf].OriginalFilePath;
                     lfo1.Conditions[iRfl].NewFilePath = cLfs[iCf].NewFilePath;
-                    iCf = checked(iCf + 1);
                 }
+                iCf = checked(iCf + 1);
             }
 
             iRfl = checked(iRfl + 1);
