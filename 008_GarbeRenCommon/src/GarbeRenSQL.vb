@@ -94,13 +94,14 @@ Public Module GarbeRenSQL
             SQLitecommand.CommandText = "CREATE TABLE IF NOT EXISTS SolveIndex (OptionSetCode TEXT, FilePath TEXT);"
             SQLitecommand.ExecuteNonQuery()
 
+            ' One explicit transaction around the delete and the loop commits once instead of once
+            ' per row, and a failed insert leaves the old index in place.
+            SQLitecommand.CommandText = "BEGIN TRANSACTION;"
+            SQLitecommand.ExecuteNonQuery()
+
             ' The index is rebuilt from scratch on every save: all rows are removed, then sis is
             ' written.
             SQLitecommand.CommandText = "DELETE FROM SolveIndex;"
-            SQLitecommand.ExecuteNonQuery()
-
-            ' One explicit transaction around the loop commits once instead of once per row.
-            SQLitecommand.CommandText = "BEGIN TRANSACTION;"
             SQLitecommand.ExecuteNonQuery()
             SQLitecommand.CommandText = "INSERT INTO SolveIndex (OptionSetCode, FilePath) VALUES (@code, @path);"
             For Each si As SolveItem In sis
@@ -125,7 +126,6 @@ Public Module GarbeRenSQL
 
     Public Function GetSolveIndex(ByVal s3db As String, ByVal lspecfile As String) As List(Of SolveItem)
 
-        Dim lfi As New FileInfo(lspecfile)
         ' The document is loaded once and reused for each row's option set lookup.
         Dim xdoc As XDocument = XDocument.Load(lspecfile)
 
@@ -157,13 +157,10 @@ Public Module GarbeRenSQL
                     End If
 
                     Dim siFile As String = r.GetString(1)
-                    ' Leading dots and backslashes are stripped before the path is joined to the
-                    ' specification file's folder. For example, ".\Lots\A.dwg" becomes
-                    ' "Lots\A.dwg".
-                    siFile = siFile.TrimStart("."c, "\"c)
-
+                    ' The stored path is relative to the database file, so it is resolved against
+                    ' that file's folder, keeping any parent steps.
                     Dim osFile As New FileModel
-                    osFile.FilePath = Path.Combine(lfi.DirectoryName, siFile)
+                    osFile.FilePath = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(Path.GetFullPath(s3db)), siFile))
 
                     Dim newsis As New SolveItem(solveOS, osFile, Nothing, Nothing)
                     newsis.IsValid = solveitem_isvalid
