@@ -223,10 +223,10 @@ Namespace Models
             Me.Parts = New ObservableCollection(Of RulePart)
             If (Not String.IsNullOrEmpty(rule)) Then
                 rule = rule.Trim()
-                ' Split() with no arguments breaks on each whitespace character, so parentheses
-                ' and operators must stand apart from codes. "NOT ( A OR B )" gives six parts, but
-                ' "(A" stays one token and is looked up as a code.
-                Dim ruleparts As String() = rule.Split()
+                ' Split breaks on each whitespace character, dropping the empty parts of runs of
+                ' spaces, so parentheses and operators must stand apart from codes.
+                ' "NOT ( A OR B )" gives six parts, but "(A" stays one token and is looked up as a code.
+                Dim ruleparts As String() = rule.Split(New Char() {}, StringSplitOptions.RemoveEmptyEntries)
                 For Each token As String In ruleparts
                     Dim part As RulePart = New RulePart()
                     If (token.ToLower() = "and" OrElse token.ToLower() = "or") Then
@@ -287,7 +287,7 @@ Namespace Models
             Me.Parts = New ObservableCollection(Of RulePart)
             If (Not String.IsNullOrEmpty(rule)) Then
                 rule = rule.Trim()
-                Dim ruleparts As String() = rule.Split()
+                Dim ruleparts As String() = rule.Split(New Char() {}, StringSplitOptions.RemoveEmptyEntries)
                 For Each token As String In ruleparts
                     Dim part As RulePart = New RulePart()
                     If (token.ToLower() = "and" OrElse token.ToLower() = "or") Then
