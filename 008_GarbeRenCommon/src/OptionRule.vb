@@ -17,7 +17,7 @@ Public Module OptionRule
 			OptRule = Replace(OptRule, " " & os.Code.ToLower & " ", " 1=1 ")
 		Next
 		For Each optItem As String In OptRule.Split(CChar(" "))
-			If optItem <> "not" AndAlso optItem <> "(" AndAlso optItem <> ")" AndAlso optItem <> "and" AndAlso optItem <> "or" AndAlso optItem <> "1=1" Then
+			If optItem <> "" AndAlso optItem <> "not" AndAlso optItem <> "(" AndAlso optItem <> ")" AndAlso optItem <> "and" AndAlso optItem <> "or" AndAlso optItem <> "1=1" Then
 				OptRule = Replace(OptRule, " " & optItem & " ", " 0=1 ")
 			End If
 		Next
