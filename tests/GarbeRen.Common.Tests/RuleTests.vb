@@ -22,6 +22,7 @@ Public Class RuleTests
     <InlineData("not ( A or B )", False)>
     <InlineData("B or A and not C", True)>
     <InlineData("B and C or A", True)>
+    <InlineData("B  or A", True)>
     <InlineData("always and ! D", True)>
     <InlineData("A and", False)>
     <InlineData("( A or B", False)>
