@@ -77,7 +77,7 @@ Public Class SolveHistory
                     solveLog.User = solveLogElement.Attribute("User").Value
                     solveLog.StartTime = solveLogElement.Attribute("StartTime").Value
                     solveLog.FinishTime = solveLogElement.Attribute("FinishTime").Value
-                    solveLog.SolveTime = Math.Round(Convert.ToDouble(solveLogElement.Attribute("SolveTime").Value), 2)
+                    solveLog.SolveTime = Math.Round(Convert.ToDouble(solveLogElement.Attribute("SolveTime").Value, CultureInfo.InvariantCulture), 2)
                     solveLog.Mirror = solveLogElement.Attribute("Mirror").Value
 
                     Try
@@ -119,7 +119,7 @@ Public Class SolveHistory
                         slf.StartTime = solveLogFileElement.Attribute("StartTime").Value
                         slf.FinishTime = solveLogFileElement.Attribute("FinishTime").Value
 
-                        slf.SolveTime = Math.Round(Convert.ToDouble(solveLogFileElement.Attribute("SolveTime").Value), 2)
+                        slf.SolveTime = Math.Round(Convert.ToDouble(solveLogFileElement.Attribute("SolveTime").Value, CultureInfo.InvariantCulture), 2)
 
                         'Each error message
                         Dim errorMessages2 = solveLogFileElement.Element("ErrorMessages")
