@@ -85,6 +85,19 @@ public class DispatchAndJobTests
     }
 
     [Fact]
+    public void RevitNoteKeepsAProjectFileMarkedNotToBeMirrored()
+    {
+        using var p = new Project();
+        var revit = new DispatchNoteDao(Path.Combine(p.Dir, "revit.xml"), null);
+        revit.SaveDispatchNote(revit.CreateDispatchNote(new DispatchNoteDto
+        {
+            IsRevitJob = true, JobId = "1", JobName = "A", GarbeRenFile = new FileInfo(p.Xml), CreatedBy = "me",
+            ProjectFiles = new List<RevitProjectFileDto> { new RevitProjectFileDto("1", "a.rvt", "a-s.rvt", "", true, "g") }
+        }));
+        Assert.True(revit.GetSelProjectFiles().Single().DontMirror);
+    }
+
+    [Fact]
     public void PipelineJobFileIsReadAsALotJob()
     {
         using var p = new Project();
