@@ -75,6 +75,15 @@ public class UserAndHistoryTests
     }
 
     [Fact]
+    public void SolveHistoryKeepsARunWithoutProjectFile()
+    {
+        using var p = new Project();
+        var dao = new SolveHistoryRevitDao(Path.Combine(p.Dir, "SolveHistory.xml"), p.Service);
+        dao.UpdateSolveHistory(new SolveLogRevitDto("3") { User = "u", StartTime = DateTime.Now.AddMinutes(-1) });
+        Assert.Null(dao.GetSolveLogs().Single().ProjectFileName);
+    }
+
+    [Fact]
     public void SolveLogAndIndexLiveInSqlite()
     {
         using var p = new Project();
