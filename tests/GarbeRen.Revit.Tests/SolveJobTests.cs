@@ -70,6 +70,19 @@ public class SolveJobTests
     }
 
     [Fact]
+    public void PropertyOptionsOnGroupsAloneAreSolved()
+    {
+        var f = new SolveFixture();
+        var group = f.Doc.AddElement(new Group());
+        var finish = group.AddParameter("Finish", StorageType.String, "Paint", (BuiltInParameter)(-2003));
+        f.PropertyOption(group, ("A", finish, "Brick", null));
+
+        SolveTools.SolvePropertyOptions(f.Doc, new List<OptSel> { new OptSel("A") }, null);
+
+        Assert.Equal("Brick", finish.AsString());
+    }
+
+    [Fact]
     public void TextOptionsStackPrefixesAndSuffixesOfEachHoldingCondition()
     {
         var f = new SolveFixture();
