@@ -353,7 +353,7 @@ namespace GarbeRen.Revit
                 {
                     // An export error for one view is recorded and logged, and the remaining views
                     // are still exported.
-                    ExtApp.thisApp.sl.Failed = false;
+                    ExtApp.thisApp.sl.Failed = true;
                     ExtApp.thisApp.sl.GarbeRenFailureMessages.Add(new FailureMessage(ex.StackTrace, "Error exporting view DWG : " + ex.Message));
                     Logger.LogError(nameof(ExportProjectViews), ex);
                 }
