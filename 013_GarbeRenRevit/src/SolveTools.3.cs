@@ -272,7 +272,7 @@ public static partial class SolveTools
                 }
                 catch (Exception ex)
                 {
-                    ExtApp.thisApp.sl.Failed = false;
+                    ExtApp.thisApp.sl.Failed = true;
                     ExtApp.thisApp.sl.GarbeRenFailureMessages.Add(new FailureMessage(ex.StackTrace, "Error exporting view DWG : " + ex.Message));
                     Logger.LogError(nameof(ExportProjectViews), ex);
                 }
