@@ -83,6 +83,26 @@ public class SolveJobTests
     }
 
     [Fact]
+    public void BatchPropertyOptionWithAnEmptyValueDoesNotStopTheNextOne()
+    {
+        var f = new SolveFixture();
+        var wall = f.Doc.AddElement(new Wall(), BuiltInCategory.OST_Walls);
+        var height = wall.AddParameter("Height", StorageType.Double, 10.0, (BuiltInParameter)(-2001));
+        var finish = wall.AddParameter("Finish", StorageType.String, "Paint", (BuiltInParameter)(-2003));
+        BatchPropertyOpt Batch(Parameter p, string value)
+        {
+            var bpo = new BatchPropertyOpt { CategoryId = wall.Category.Id, PropertyOpt = new PropertyOpt(wall) };
+            bpo.PropertyOpt.Conditions.Clear();
+            bpo.PropertyOpt.Conditions.Add(new PropertyOptCond(bpo.PropertyOpt, "A") { ParameterId = p.Id, OptValue = value });
+            return bpo;
+        }
+
+        SolveTools.SolveBatchPropertyOptions(f.Doc, new List<OptSel> { new OptSel("A") }, new List<BatchPropertyOpt> { Batch(height, ""), Batch(finish, "Brick") });
+
+        Assert.Equal("Brick", finish.AsString());
+    }
+
+    [Fact]
     public void TextOptionsStackPrefixesAndSuffixesOfEachHoldingCondition()
     {
         var f = new SolveFixture();
