@@ -44,6 +44,7 @@ public class EditLinkedProjectService
         {
             MessageBox.Show($"Failed to open the linked project: {linkedDocPath}",
                 DialogTitle, MessageBoxButton.OK, MessageBoxImage.Error);
+            try { linkType.Load(); sourceDoc.Save(); } catch (Exception reloadEx) { Logger.LogWarning($"Could not restore the link after the failed open: {reloadEx.Message}"); }
             EditLinkedProjectSession.ClearSession();
             return;
         }
