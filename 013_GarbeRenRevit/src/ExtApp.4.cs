@@ -650,6 +650,7 @@ public partial class ExtApp : IExternalApplication
             {
                 // Shouldn't see this unless there is an error in parsing TransformOpts
                 Logger.LogWarning("EditOpt.Conditions is empty or null");
+                if (EditOpt.Conditions == null) EditOpt.Conditions = new();
                 EditOpt.Conditions.Add(new TransformOptCond(EditOpt, doc, ""));
                 EditTransformOpt.SelCond = EditOpt.Conditions[0];
             }
