@@ -121,7 +121,7 @@ namespace GarbeRen.Revit
             if (editDetailBubble.ShowDialog() == true)
             {
                 editDetailBubbleViewModel.AssignDetailToBubbles();
-                // Callouts changed in sourceDoc are mirrored onto the viewports in
+                // Callouts changed in sourceDoc are updated from the viewports in
                 // destinationDoc's detail sheets.
                 UpdateBubbles(editDetailBubbleViewModel.SelBubbles.ToList());
                 detailBrowserViewModel.RefreshDetails();
@@ -136,10 +136,10 @@ namespace GarbeRen.Revit
             var detailSettingsViewModel = DetailSettingTools.GetDetailSettingsViewModel(sourceDoc, sourceGarbeRenFile);
             var detailSheets = DetailSettingTools.GetExistingDetailSheets(destinationDoc, detailSettingsViewModel);
             var viewPorts = DetailSettingTools.GetViewPortsInSheets(destinationDoc, detailSheets);
-            // Assimilate merges the transactions made inside into one undo step in destinationDoc.
-            using var destTrans = new TransactionGroup(destinationDoc, "Purge details");
+            // Assimilate merges the transactions made inside into one undo step in sourceDoc.
+            using var destTrans = new TransactionGroup(sourceDoc, "Purge details");
             destTrans.Start();
-            DetailSettingTools.UpdateDetailBubblesInformation(destinationDoc, bubbles, viewPorts);
+            DetailSettingTools.UpdateDetailBubblesInformation(sourceDoc, bubbles, viewPorts);
             destTrans.Assimilate();
         }
 
