@@ -96,10 +96,8 @@ public class CoreFaceComputer
 
         var wall = ws.Wall;
 
+        // The orientation already reflects a flip and points to the exterior.
         var orientation = wall.Orientation;
-
-        // A flipped wall reverses its orientation, so the vector is negated to point outward.
-        if (wall.Flipped) orientation = orientation.Negate();
 
         if (ws.IsHorz) ws.ExtDirY = Math.Sign(orientation.Y);
         if (ws.IsVert) ws.ExtDirX = Math.Sign(orientation.X);
