@@ -413,8 +413,8 @@ namespace GarbeRen.Revit.Services
 
                 XYZ normal = pl.Normal;
                 // A normal leaning more to Y than to X puts the plane in the X-aligned class,
-                // ranked by the X gap between plane origin and centre. Every other plane goes to
-                // the Y class, ranked by the Y gap; this includes a 45° normal and a normal along
+                // ranked by the Y gap between plane origin and centre. Every other plane goes to
+                // the Y class, ranked by the X gap; this includes a 45° normal and a normal along
                 // Z.
                 double absX = Math.Abs(normal.X);
                 double absY = Math.Abs(normal.Y);
@@ -423,7 +423,7 @@ namespace GarbeRen.Revit.Services
                 if (absY > absX)
                 {
                     // Calculate the distance from the Scope Box center to the X-aligned plane
-                    double dist = Math.Abs(pl.Origin.X - bbCenter.X);
+                    double dist = Math.Abs(pl.Origin.Y - bbCenter.Y);
                     if (dist < bestXDist)
                     {
                         bestXDist = dist;
@@ -433,7 +433,7 @@ namespace GarbeRen.Revit.Services
                 else
                 {
                     // Calculate the distance from the Scope Box center to the Y-aligned plane
-                    double dist = Math.Abs(pl.Origin.Y - bbCenter.Y);
+                    double dist = Math.Abs(pl.Origin.X - bbCenter.X);
                     if (dist < bestYDist)
                     {
                         bestYDist = dist;
