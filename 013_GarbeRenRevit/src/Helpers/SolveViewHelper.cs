@@ -144,13 +144,13 @@ namespace GarbeRen.Revit.Helpers
                 // 1) No view template — explicit so the view is fully detached from any template inheritance.
                 view.ViewTemplateId = ElementId.InvalidElementId;
 
-                // 2) Detach the view range planes from levels and set the top clip offset.
+                // 2) Link the view range planes to the view's level and set the top clip offset.
                 PlanViewRange range = view.GetViewRange();
                 // The template was cleared first because an assigned template would otherwise
                 // control the view range.
-                range.SetLevelId(PlanViewPlane.CutPlane,        ElementId.InvalidElementId);
-                range.SetLevelId(PlanViewPlane.BottomClipPlane, ElementId.InvalidElementId);
-                range.SetLevelId(PlanViewPlane.ViewDepthPlane,  ElementId.InvalidElementId);
+                range.SetLevelId(PlanViewPlane.CutPlane,        level.Id);
+                range.SetLevelId(PlanViewPlane.BottomClipPlane, level.Id);
+                range.SetLevelId(PlanViewPlane.ViewDepthPlane,  level.Id);
                 // 500 is in Revit internal units, which are feet, measured from the top plane's
                 // reference.
                 range.SetOffset (PlanViewPlane.TopClipPlane, 500d);
