@@ -410,11 +410,10 @@ namespace GarbeRen.Revit.Views
 
                     // view range
                     var viewRange = viewPlan.GetViewRange();
-                    // Clearing the level ids on these planes leaves them unlinked from any level,
-                    // so only the offsets apply.
-                    viewRange.SetLevelId(Autodesk.Revit.DB.PlanViewPlane.CutPlane, Autodesk.Revit.DB.ElementId.InvalidElementId);
-                    viewRange.SetLevelId(Autodesk.Revit.DB.PlanViewPlane.BottomClipPlane, Autodesk.Revit.DB.ElementId.InvalidElementId);
-                    viewRange.SetLevelId(Autodesk.Revit.DB.PlanViewPlane.ViewDepthPlane, Autodesk.Revit.DB.ElementId.InvalidElementId);
+                    // Linking these planes to the view's own level makes them relative to it.
+                    viewRange.SetLevelId(Autodesk.Revit.DB.PlanViewPlane.CutPlane, lvl.Id);
+                    viewRange.SetLevelId(Autodesk.Revit.DB.PlanViewPlane.BottomClipPlane, lvl.Id);
+                    viewRange.SetLevelId(Autodesk.Revit.DB.PlanViewPlane.ViewDepthPlane, lvl.Id);
                     // The top clip plane keeps its level and is moved by 500 in the document's
                     // internal length units.
                     viewRange.SetOffset(Autodesk.Revit.DB.PlanViewPlane.TopClipPlane, 500);
