@@ -71,6 +71,37 @@ public class MasterProjectTests
     }
 
     [Fact]
+    public void AChildOptionRunThatMakesNoChildKeepsTheOriginalGeometry()
+    {
+        var f = new SolveFixture();
+        f.UiApp.Activate(f.Doc);
+        ReferencePlane Plane(XYZ bubble, XYZ free, XYZ normal)
+        {
+            var rp = f.Doc.AddElement(new ReferencePlane { BubbleEnd = bubble, FreeEnd = free, Normal = normal }, BuiltInCategory.OST_CLines);
+            rp.AddParameter("Scope Box", StorageType.ElementId, ElementId.InvalidElementId, BuiltInParameter.DATUM_VOLUME_OF_INTEREST);
+            return rp;
+        }
+        var toX = Plane(new XYZ(10, 0, 0), new XYZ(10, 1, 0), XYZ.BasisX);
+        var toY = Plane(new XYZ(0, 20, 0), new XYZ(1, 20, 0), XYZ.BasisY);
+        f.ScopeBox(0, 0, 40, 40, "A").ScopeBox.AddParameter("Name", StorageType.String, "Base plan", BuiltInParameter.VOLUME_OF_INTEREST_NAME);
+        var wall = f.Doc.AddElement(new Wall
+        {
+            Location = new LocationCurve(Line.CreateBound(new XYZ(0, 0, 0), new XYZ(20, 0, 0))),
+            BoundingBox = SolveFixture.Box(0, 0, 20, 1, 10)
+        }, BuiltInCategory.OST_Walls);
+        var ctx = new MasterProjectContext
+        {
+            Doc = f.Doc, Mode = MasterProjectPlacementMode.AddChildOption, RuleCode = "LOT1", DisplayName = "Lot 1",
+            CollectedElemIds = new List<ElementId> { wall.Id }, ToPlaneX = toX, ToPlaneY = toY, ChildCount = 0
+        };
+
+        MasterProjectService.PlaceQuadrant(ctx);
+
+        // No child holds a copy, so the collected wall stays in the model.
+        Assert.NotNull(f.Doc.GetElement(wall.Id));
+    }
+
+    [Fact]
     public void TheGridCodecKeepsSeparatorsInNamesAndReadsTheOlderLayout()
     {
         var record = new QuadrantRecord { Position = QuadrantPosition.LowerLeft, CentreX = -290.5, CentreY = -280, StackDirection = ChildStackDirection.Up };
