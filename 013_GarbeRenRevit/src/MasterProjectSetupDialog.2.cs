@@ -441,10 +441,11 @@ namespace GarbeRen.Revit
                 ChildCount = ccVal;
                 if (ChildCount < 1) ChildCount = 1;
                 if (ChildCount > MaxChildCount) ChildCount = MaxChildCount;
-                double gapVal = 110.0;
-                // When parsing fails, gapVal becomes 0, not 110. The text is parsed with the
-                // current culture's number format.
-                double.TryParse(_txtChildGap.Text, out gapVal);
+                // When parsing fails, the 110 ft default is kept, expressed in display units. The
+                // text is parsed with the current culture's number format.
+                double gapVal = ConverterUnit.FromFeetToDisplayDouble(110.0, _unitProject, _metricUnit);
+                if (double.TryParse(_txtChildGap.Text, out double parsedGap))
+                    gapVal = parsedGap;
                 // The typed gap is in the project's display unit and is stored in feet. For
                 // example, 33528 mm becomes 110 ft.
                 ChildGapFeet = ConverterUnit.FromDisplayToFeetDouble(gapVal, _unitProject, _metricUnit);
