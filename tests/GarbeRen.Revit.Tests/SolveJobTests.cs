@@ -316,6 +316,16 @@ public class SolveJobTests
         Assert.Equal("A", Assert.Single(log.SelectedOptions).Code);
         Assert.Equal("Wall 7 not solved", Assert.Single(log.GarbeRenFailureMessages).Message);
     }
+
+    [Fact]
+    public void AnUnsavedProjectHasNoSolveHistoryFile()
+    {
+        var f = new SolveFixture();
+        var unsaved = f.UiApp.Application.NewProjectDocument(UnitSystem.Imperial);
+
+        Assert.Null(GarbeRen.Revit.GarbeRenDefaults.GetProjectDir(unsaved));
+        Assert.Equal("", GarbeRen.Revit.GarbeRenDefaults.GetLspecSolveHistoryFilePath(unsaved));
+    }
 }
 
 /// <summary>A project beside its garberen.xml (options A and B of group EXT), open in a session.</summary>
