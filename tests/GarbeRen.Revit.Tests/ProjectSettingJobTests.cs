@@ -31,4 +31,20 @@ public class ProjectSettingJobTests
 
         Assert.Equal("B", SettingTools.GetSolveRoutines(spec).Single().Rule);
     }
+
+    [Fact]
+    public void HideRuleTextKeepsItsDecimalPointOnACommaCultureMachine()
+    {
+        var culture = System.Threading.Thread.CurrentThread.CurrentCulture;
+        System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+        try
+        {
+            // 25.4 mm is one inch.
+            Assert.Equal("<1", GarbeRen.Revit.Helpers.ConverterUnit.FromDisplayToInchesString("<25.4", Autodesk.Revit.DB.DisplayUnit.IMPERIAL, Autodesk.Revit.DB.UnitTypeId.Millimeters));
+        }
+        finally
+        {
+            System.Threading.Thread.CurrentThread.CurrentCulture = culture;
+        }
+    }
 }
