@@ -56,6 +56,13 @@ namespace GarbeRen.Revit
                     case EditScopeBoxOptRequest.SaveAndClose:
                         string error = "";
                         OptionTools.SaveScopeBoxOption(doc, sbo, ref error);
+                        if (!string.IsNullOrEmpty(error))
+                        {
+                            // The dialog stays open with its edits, as after a failed Save.
+                            TaskDialog.Show("Save Scope Box Option", error);
+                            ExtApp.thisApp.EditScopeBoxOpt.RedXClose = true;
+                            break;
+                        }
                         service.CloseScopeBoxDialog(doc);
                         break;
                     case EditScopeBoxOptRequest.PickAnotherScopeBox:
