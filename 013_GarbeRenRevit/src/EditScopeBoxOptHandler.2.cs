@@ -49,9 +49,15 @@ namespace GarbeRen.Revit
                             break;
                         case EditScopeBoxOptRequest.SaveAndClose:
                             string saveErrorMessage = "";
-                            // The save message is filled by SaveScopeBoxOption but not read here.
-                            // The dialog closes whether or not the save reported a problem.
+                            // A message filled by SaveScopeBoxOption is shown and the dialog stays
+                            // open with its edits, as after a failed Save.
                             OptionTools.SaveScopeBoxOption(withBlock1, sbo, ref saveErrorMessage);
+                            if (!string.IsNullOrEmpty(saveErrorMessage))
+                            {
+                                TaskDialog.Show("Save Scope Box Option", saveErrorMessage);
+                                ExtApp.thisApp.EditScopeBoxOpt.RedXClose = true;
+                                break;
+                            }
                             service.CloseScopeBoxDialog(withBlock1);
                             break;
                         case EditScopeBoxOptRequest.PickAnotherScopeBox:
