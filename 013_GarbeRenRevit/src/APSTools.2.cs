@@ -88,7 +88,6 @@ namespace GarbeRen.Revit
         {
             Logger.LogDebug($"{nameof(APSTools)}.{nameof(HandleResponseError)}");
 
-            IsUnknownError = e.StatusCode == 0;
             IsUnauthorized = e.StatusCode == System.Net.HttpStatusCode.Unauthorized;
             IsForbidden = e.StatusCode == System.Net.HttpStatusCode.Forbidden;
             IsNotFound = e.StatusCode == System.Net.HttpStatusCode.NotFound;
@@ -98,6 +97,8 @@ namespace GarbeRen.Revit
             IsApiTemporaryError = e.StatusCode == System.Net.HttpStatusCode.InternalServerError;
             IsApiDownOrUpgrade = e.StatusCode == System.Net.HttpStatusCode.BadGateway;
             IsInvalidInput = e.StatusCode == System.Net.HttpStatusCode.BadRequest;
+            // A status of 0 (no HTTP status) or any status not named above counts as unknown.
+            IsUnknownError = !(IsUnauthorized || IsForbidden || IsNotFound || IsConflict || IsLocked || IsReachRateLimit || IsApiTemporaryError || IsApiDownOrUpgrade || IsInvalidInput);
 
             if (TokenHandler.CurrentToken == null)
                 IsNotLogging = true;
@@ -643,10 +644,10 @@ namespace GarbeRen.Revit
             string[] splitArray = item.Split('-');
             string textPart = item;
             int index = 0;
-            if (Versioned.IsNumeric(splitArray.Last()))
+            if (Versioned.IsNumeric(splitArray.Last()) && int.TryParse(splitArray.Last(), out int parsed))
             {
                 textPart = string.Join("-", splitArray.Take(splitArray.Length - 1));
-                index = splitArray.Length > 1 ? int.Parse(splitArray.Last()) : int.MinValue;
+                index = splitArray.Length > 1 ? parsed : int.MinValue;
             }
 
             return new Tuple<string, int>(textPart, 0 - index);
@@ -662,8 +663,8 @@ namespace GarbeRen.Revit
 
             string[] splitArray = item.Split(new string[] { versionMark }, StringSplitOptions.None);
             int index = 0;
-            if (Versioned.IsNumeric(splitArray.Last()))
-                index = splitArray.Length > 1 ? int.Parse(splitArray.Last()) : int.MinValue;
+            if (Versioned.IsNumeric(splitArray.Last()) && int.TryParse(splitArray.Last(), out int parsed))
+                index = splitArray.Length > 1 ? parsed : int.MinValue;
 
             return index;
         }
