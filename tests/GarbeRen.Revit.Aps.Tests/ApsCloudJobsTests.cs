@@ -209,6 +209,23 @@ public class ApsCloudJobsTests : IDisposable
     }
 
     [Fact]
+    public void VersionLimit_KeepsGoingPastANameEndingInADecimalNumber()
+    {
+        StartCloud();
+        var (hub, project, projectFiles) = SignInAndBrowse();
+        var solved = APSTools.CreateAPSJobFoler(hub.Id, project.Id, projectFiles.Id, "Lot12");
+        foreach (string name in new[] { "Lot12.xml", "Lot12-lsV2.xml", "Lot12-lsV2.5.xml" })
+        {
+            File.WriteAllText(Path.Combine(_dir, name), name);
+            Assert.True(APSTools.UploadItem(project.Id, solved.Id, Path.Combine(_dir, name)));
+        }
+
+        Assert.True(APSTools.RemoveExcessAPSItems("", solved, 1));
+
+        Assert.Contains("Lot12-lsV2.xml", APSTools.GetAPSItems(project.Id, solved.Id).Select(i => i.Name));
+    }
+
+    [Fact]
     public void MissingFolder_IsNotFound()
     {
         StartCloud();
