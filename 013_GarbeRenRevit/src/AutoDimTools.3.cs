@@ -65,11 +65,17 @@ namespace GarbeRen.Revit
                 {
                     ExtOpeningAutoDimCond autoDimCon = new ExtOpeningAutoDimCond(res, "");
                     autoDimCon.ViewId = entity.Get<ElementId>("View");
-                    try { autoDimCon.ViewName = doc.GetElement(autoDimCon.ViewId).Name; }
+                    try
+                    {
+                        // A condition whose view no longer exists is skipped, and the others are kept.
+                        var condView = doc.GetElement(autoDimCon.ViewId);
+                        if (condView == null) continue;
+                        autoDimCon.ViewName = condView.Name;
+                    }
                     catch (Exception ex)
                     {
                         Logger.LogWarning(ex);
-                        // If any stored view can't be resolved, the whole result is thrown away.
+                        // If reading any stored view fails, the whole result is thrown away.
                         // The element is then returned below with no conditions read from storage.
                         res = null;
                         break;
