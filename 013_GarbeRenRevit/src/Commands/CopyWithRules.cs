@@ -137,10 +137,9 @@ namespace GarbeRen.Revit.Commands
                                 bool showAxisMovedMessage = false;
                                 foreach (Autodesk.Revit.DB.Element copyElem in copyElems)
                                 {
-                                    // Copies are matched to originals by position. This assumes
-                                    // the selection read back keeps the same order and count as
-                                    // selElems; extra copies would make selElems[i] throw.
-                                    Autodesk.Revit.DB.Element cutElem = selElems[i];
+                                    // Each copy is its own source, because the copies carry over
+                                    // every schema entity.
+                                    Autodesk.Revit.DB.Element cutElem = copyElem;
                                     IElementDao copyElementDao = ElementDaoFactory.Create(copyElem);
                                     IElementDao cutElementDao = ElementDaoFactory.Create(cutElem);
                                     // An entity is overwritten only where the copy already holds
@@ -166,12 +165,11 @@ namespace GarbeRen.Revit.Commands
                                         int namecount = 0;
                                         // The name is retried as rule plus " (n)", with n counting
                                         // up from 1, until Revit accepts it. For example, "A (1)"
-                                        // is already taken, so the next try is "A (2)".
+                                        // is already taken, so the next try is "A (2)". A missing rule,
+                                        // a rule with characters Revit refuses, or any other failure ends the loop.
                                         while (!testname)
                                         {
                                             // The scope box option is read again on each attempt.
-                                            // If Conditions is empty, the loop never ends, because
-                                            // each failure is logged and retried.
                                             ScopeBoxOpt sb = OptionTools.GetScopeBoxOptionForEdit(doc, copyElem);
                                             try
                                             {
@@ -179,11 +177,17 @@ namespace GarbeRen.Revit.Commands
                                                 namecount += 1;
                                                 copyElem.Name = sb.Conditions[0].Rule + " (" + Conversions.ToString(namecount) + ")";
                                             }
-                                            catch (Exception ex)
+                                            catch (Autodesk.Revit.Exceptions.ArgumentException ex) when (NamingUtils.IsValidName(sb.Conditions[0].Rule))
                                             {
                                                 ProjectData.SetProjectError(ex);
                                                 Logger.LogWarning(ex);
                                                 testname = false;
+                                                ProjectData.ClearProjectError();
+                                            }
+                                            catch (Exception ex)
+                                            {
+                                                ProjectData.SetProjectError(ex);
+                                                Logger.LogWarning(ex);
                                                 ProjectData.ClearProjectError();
                                             }
                                         }
