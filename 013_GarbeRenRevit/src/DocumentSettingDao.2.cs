@@ -183,11 +183,11 @@ public class DocumentSettingDao : IDocumentSettingDao
         SchemaDto schema = SchemaProvider.LinkedFileOptionConditionSchema();
         IEntityDao entity = EntityDao.EntityDaoFactory.CreateFromSchema(schema);
         foreach (var rf in RevitLinkedFiles) {
-            // Every listed link whose type Id matches the given link has the condition schema
+            // Every listed link whose type Id matches the given link has its option schema
             // entity removed.
             if (rf.RevitLinkType.Id == setValue.RevitLinkType.Id) {
                 IElementDao element = ElementDaoFactory.Create(rf.RevitLinkType);
-                element.DeleteEntity(schema);
+                element.DeleteEntity(SchemaProvider.LinkedFileOptionSchema());
             }
         }
     }
@@ -197,7 +197,7 @@ public class DocumentSettingDao : IDocumentSettingDao
         SchemaDto schema = SchemaProvider.LinkedFileOptionSchema();
         SchemaDto schemaCondition = SchemaProvider.LinkedFileOptionConditionSchema();
 
-        IList<Entity> conditions = new List<Entity>();
+        var conditionsByType = new Dictionary<ElementId, IList<Entity>>();
         foreach (var ilf in IFCLinkedFiles) {
             IElementDao element = ElementDaoFactory.Create(ilf.RevitLinkType);
             
@@ -212,6 +212,9 @@ public class DocumentSettingDao : IDocumentSettingDao
                 entityCondition.Set<string>("FileAddress", ilf.OriginalFilePath);
                 entityCondition.Set<string>("NewFileAddress", ilf.NewFilePath);
 
+                // Each link type stores only its own conditions.
+                if (!conditionsByType.TryGetValue(ilf.RevitLinkType.Id, out IList<Entity> conditions))
+                    conditionsByType[ilf.RevitLinkType.Id] = conditions = new List<Entity>();
                 conditions.Add((Entity)entityCondition.WrappedObject);
                 
                 IEntityDao entity = EntityDao.EntityDaoFactory.CreateFromSchema(schema);
@@ -494,6 +497,7 @@ public class DocumentSettingDao : IDocumentSettingDao
                 ExportPDFSettingsModel tempExportPDFSettingsModel = new ExportPDFSettingsModel();
                 tempExportPDFSettingsModel.Name = "(Choose a PDF Export)";
                 ljssTemp.ExportPDFSettingsModel = tempExportPDFSettingsModel;
+                ljss.Add(ljssTemp);
                 continue;
             }
             ExportPDFSettings propExport = doc.GetElement(ExportPDFSettingsId) as ExportPDFSettings;
@@ -540,13 +544,13 @@ public class DocumentSettingDao : IDocumentSettingDao
             if (ExportPDFSettingsId != ElementId.InvalidElementId) {
                 ExportPDFSettings propExport = doc.GetElement(ExportPDFSettingsId) as ExportPDFSettings;
                 ljssTemp.ExportPDFSettingsModel = new ExportPDFSettingsModel(propExport);
-                ljss.Add(ljssTemp);
             }
             else {
                 ExportPDFSettingsModel tempExportPDFSettingsModel = new ExportPDFSettingsModel();
                 tempExportPDFSettingsModel.Name = "(Choose a PDF Export)";
                 ljssTemp.ExportPDFSettingsModel = tempExportPDFSettingsModel;
             }
+            ljss.Add(ljssTemp);
             
             Logger.LogTrace(
                 "Checking ExportPDFSettingsModel", 
