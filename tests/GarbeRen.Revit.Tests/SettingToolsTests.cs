@@ -16,6 +16,20 @@ using Xunit;
 public class SettingToolsTests
 {
     [Fact]
+    public void ALotJobSheetSetSavedWithoutPdfSettingsIsReadBack()
+    {
+        var doc = new Document();
+        var permit = doc.AddElement(new ViewSheetSet { Name = "Permit" });
+        doc.AddElement(new ViewSheetSet { Name = "Other" });
+
+        SettingTools.SaveLotJobSheetSets(doc, new System.Collections.Generic.List<GarbeRen.Revit.Models.LotJobSheetSet> { new GarbeRen.Revit.Models.LotJobSheetSet(permit) { Rule = "A" } });
+
+        var read = Assert.Single(SettingTools.GetLotJobSheetSets(doc));
+        Assert.Equal(("Permit", "A", "(Choose a PDF Export)"), (read.ViewSheetSet.Name, read.Rule, read.ExportPDFSettingsModel.Name));
+        Assert.Equal("Permit", Assert.Single(SettingTools.GetFilteredLotJobSheetSets(doc)).ViewSheetSet.Name);
+    }
+
+    [Fact]
     public void ProjectSettingsAreReadBackAfterASave()
     {
         var doc = new Document();
