@@ -244,10 +244,9 @@ namespace GarbeRen.Revit
             // Check 1: If the export list is populated, only export matching views
             if (ExportViews != null && ExportViews.Count > 0)
             {
-                // When ExportViews is non-empty, ost must not be null, because ost.Code is read
-                // without a check.
+                // Without an option set, only the view name is matched.
                 bool included = ExportViews.Any(vmTmp =>
-                    vmTmp.OptSetCode.Equals(ost.Code, StringComparison.OrdinalIgnoreCase) &&
+                    (ost == null || vmTmp.OptSetCode.Equals(ost.Code, StringComparison.OrdinalIgnoreCase)) &&
                     vmTmp.SourceViewName.Equals(v.Name, StringComparison.OrdinalIgnoreCase)
                 );
 
