@@ -51,8 +51,14 @@ namespace GarbeRen.Revit
                             // The window is collapsed while the user picks in the model and shown
                             // again once the pick returns.
                             editDetailBubble.Visibility = Visibility.Collapsed;
-                            editDetailBubbleViewModel.SetSelBubblesPropertyUsingSelection(true, true);
-                            editDetailBubble.Visibility = Visibility.Visible;
+                            try
+                            {
+                                editDetailBubbleViewModel.SetSelBubblesPropertyUsingSelection(true, true);
+                            }
+                            finally
+                            {
+                                editDetailBubble.Visibility = Visibility.Visible;
+                            }
 
                             break;
                         }
