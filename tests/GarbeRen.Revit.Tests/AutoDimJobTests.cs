@@ -93,6 +93,26 @@ public class AutoDimJobTests
     }
 
     [Fact]
+    public void AnOpeningsRuleKeepsItsOtherConditionsWhenOneConditionsViewIsDeleted()
+    {
+        var f = new SolveFixture();
+        var door = f.Doc.AddElement(new FamilyInstance(), BuiltInCategory.OST_Doors);
+        var gone = f.Doc.AddElement(new ViewPlan { Name = "Gone" });
+        var opt = new ExtOpeningAutoDim();
+        opt.Elems.Add(door);
+        opt.Conditions[0].SelView = f.Plan;
+        opt.Conditions[0].Rule = "A";
+        opt.Conditions.Add(new ExtOpeningAutoDimCond(opt, "B") { SelView = gone });
+        AutoDimTools.SaveExtOpeningAutoDims(f.Doc, opt);
+        using (var t = new Transaction(f.Doc, "delete view")) { t.Start(); f.Doc.Delete(gone.Id); t.Commit(); }
+
+        var read = AutoDimTools.GetExtOpeningAutoDim(f.Doc, door);
+
+        Assert.Equal(new[] { "A" }, read.Conditions.Select(c => c.Rule));
+        Assert.Equal(f.Plan.Name, read.Conditions[0].ViewName);
+    }
+
+    [Fact]
     public void ExteriorStringsAreNotAddedTwiceAndComeOffWithTheirMarkersShownAgain()
     {
         var p = new SolvePlan();
