@@ -191,21 +191,21 @@ namespace GarbeRen.Revit
                         elemDao.SetEntity(doOptions);
 
                         var collector = new FilteredElementCollector(doc);
-                        // The scope box being renamed is in this list too, so if it already
-                        // carries the base name, the next free suffix is used. The list is read
-                        // once, which is enough because a name is only set when the loop ends.
+                        // The scope box being renamed is skipped, so a box that already carries
+                        // the base name keeps it. The list is read once, which is enough because
+                        // a name is only set when the loop ends.
                         var elems = collector.OfCategory(BuiltInCategory.OST_VolumeOfInterest).ToElements();
                         int i = 0;
                         bool IsDone = false;
                         while (!IsDone)
                         {
                             // The scope box gets the trimmed rules joined by " OR ", plus a " (n)"
-                            // suffix until no scope box already has that name, ignoring case.
+                            // suffix until no other scope box already has that name, ignoring case.
                             // Example: rules "A" and "B" give "A OR B"; if a box named "a or b"
                             // exists, "A OR B (1)" is tried, then "A OR B (2)".
                             var option_name_n = option_name;
                             if (i > 0) option_name_n += " (" + i + ")";
-                            var result = elems.Where(x => x.Name.ToLower() == option_name_n.ToLower());
+                            var result = elems.Where(x => x.Id != opt.ScopeBox.Id && x.Name.ToLower() == option_name_n.ToLower());
                             if (result.Count() < 1)
                             {
                                 // The chosen name is set through this built-in parameter of the
