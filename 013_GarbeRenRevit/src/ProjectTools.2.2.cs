@@ -372,10 +372,10 @@ namespace GarbeRen.Revit
 							FilteredElementCollector collector = new FilteredElementCollector(doc).WherePasses(filter);
 							if (collector.Count<Element>() > 0)
 							{
-								// The cast to BuiltInParameter only matches built-in parameters.
-								// For a shared or project parameter, get_Parameter is expected to
-								// return null, and the result stays empty.
-								Parameter tmpParam = collector.ElementAtOrDefault(0).get_Parameter((BuiltInParameter)param.Id.Value);
+								// Negative ids are built-in parameters; a shared or project parameter
+								// is found among the sample's parameters by its id.
+								Element tmpSample = collector.ElementAtOrDefault(0);
+								Parameter tmpParam = param.Id.Value < 0 ? tmpSample.get_Parameter((BuiltInParameter)param.Id.Value) : tmpSample.Parameters.Cast<Parameter>().FirstOrDefault(p => p.Id.Value == param.Id.Value);
 								if (tmpParam != null)
 								{
 									Element tmpElement = doc.GetElement(tmpParam.AsElementId());
