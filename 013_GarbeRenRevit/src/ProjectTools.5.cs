@@ -427,9 +427,9 @@ public sealed partial class ProjectTools
                     cond.Rule = new OptRule(lspecfile, newRule).GetRuleString();
                     ReportMessages.Add($"{linkedFileOpt.Elem.Id} : Old = {originalRule}    New = {cond.Rule}");
 
-                    // The path tests are substring and case-sensitive. A path holding both ".dwg"
+                    // The path tests are substring tests that ignore case. A path holding both ".dwg"
                     // and ".rvt" goes into both lists.
-                    if (cond.CurrentFilePath.Contains(".dwg"))
+                    if (cond.CurrentFilePath.IndexOf(".dwg", StringComparison.OrdinalIgnoreCase) >= 0)
                     {
                         var cadLinkedFile = new CADLinkedFile();
                         cadLinkedFile.Rules = cond.Rule;
@@ -446,9 +446,7 @@ public sealed partial class ProjectTools
                         cadLinkedFileList.Add(cadLinkedFile);
                     }
 
-                    // Contains is case-sensitive, so ".ifc.RVT" is checked separately. Other paths
-                    // that end in uppercase ".RVT" do not match either test.
-                    if (cond.CurrentFilePath.Contains(".rvt") || cond.CurrentFilePath.Contains(".ifc.RVT"))
+                    if (cond.CurrentFilePath.IndexOf(".rvt", StringComparison.OrdinalIgnoreCase) >= 0 || cond.CurrentFilePath.Contains(".ifc.RVT"))
                     {
                         var linkedFile = new LinkedFile();
                         linkedFile.Rules = cond.Rule;
@@ -475,7 +473,7 @@ public sealed partial class ProjectTools
                 {
                     // Unchanged conditions are added too, so the lists passed to the save calls
                     // cover every condition of the option, not only the edited ones.
-                    if (cond.CurrentFilePath.Contains(".dwg"))
+                    if (cond.CurrentFilePath.IndexOf(".dwg", StringComparison.OrdinalIgnoreCase) >= 0)
                     {
                         var cadLinkedFile = new CADLinkedFile();
                         cadLinkedFile.Rules = cond.Rule;
@@ -492,7 +490,7 @@ public sealed partial class ProjectTools
                         cadLinkedFileList.Add(cadLinkedFile);
                     }
 
-                    if (cond.CurrentFilePath.Contains(".rvt") || cond.CurrentFilePath.Contains(".ifc.RVT"))
+                    if (cond.CurrentFilePath.IndexOf(".rvt", StringComparison.OrdinalIgnoreCase) >= 0 || cond.CurrentFilePath.Contains(".ifc.RVT"))
                     {
                         var linkedFile = new LinkedFile();
                         linkedFile.Rules = cond.Rule;
