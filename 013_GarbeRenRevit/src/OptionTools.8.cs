@@ -18,7 +18,7 @@ using System.Runtime.CompilerServices;
 
 namespace GarbeRen.Revit
 {
-    public sealed partial class OptionTools
+    public static partial class OptionTools
     {
         public static void SaveLinkedFileOptions(Document doc, LinkedFileOpt opt)
         {
