@@ -8,7 +8,7 @@ using Microsoft.VisualBasic.CompilerServices;
 using GarbeRen.Logging;
 #pragma warning disable CS0108
 namespace GarbeRen.Revit;
- public sealed partial class OptionTools
+ public static partial class OptionTools
 {
 	/// <summary>
 	/// Groups elements whose text options match; groups follow first-seen input order, and an empty
