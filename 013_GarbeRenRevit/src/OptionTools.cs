@@ -12,7 +12,7 @@ using Microsoft.VisualBasic;
 
 namespace GarbeRen.Revit;
 
-public sealed partial class OptionTools
+public static partial class OptionTools
 {
     /// <summary>
     /// Returns elements of one category whose id parameter equals ScopeBoxId; the list is empty
