@@ -104,10 +104,11 @@ public class QcOptionSetBuilder
 
         if (matchedSels.Count > 0)
         {
-            // A single-select group matched by two positive codes has no valid pick, which aborts
-            // TrySolve with null. A multi-select group takes every match.
+            // A single-select group matched by two positive codes keeps only its first match; the
+            // expression is checked against the full combination afterwards. A multi-select group
+            // takes every match.
             if (!og.MultiSel && matchedSels.Count > 1)
-                return false; // Multiple positive terms for single-select group — abort
+                matchedSels = matchedSels.Take(1).ToList();
             foreach (var sel in matchedSels)
             {
                 candidates.Add(sel);
