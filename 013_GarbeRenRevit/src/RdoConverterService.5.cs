@@ -57,10 +57,11 @@ public partial class RdoConverterService
                 Logger.LogWarning($"{ClassName}.{MethodName}: DesignOption copy failed — {ex.Message}");
 
                 ProjectData.ClearProjectError();
+                tempDstCopy.RollBack();
+                throw;
             }
 
-            // Commits even after an exception, so a failed copy does not propagate. Deleting the
-            // original option then relies on the pre-collected ids.
+            // Commits only when the copy did not throw; a failed copy is rolled back and rethrown.
             tempDstCopy.Commit();
         }
     }
