@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
+using System.Linq;
 using Autodesk.Revit.DB;
 using GarbeRen.Common;
 using GarbeRen.Revit;
@@ -42,6 +43,22 @@ public class LicensedJobTests
         var ps = GarbeRenXml.GetProjectSettings(spec);
         Assert.Equal(20.0, ps.CenterLabelMaxObjectExtents);
         Assert.Equal(10.0, ps.GroupLabelsMaxObjectDistance);
+    }
+
+    [Fact]
+    public void AnOptionAddedLaterIsWrittenBesideOneWhoseNameItBegins()
+    {
+        var doc = new Document();
+        var set = doc.AddElement(new Element { Name = "Kitchen" });
+        doc.AddElement(new DesignOption { Name = "Island_Wide" }).AddParameter("Option Set", StorageType.ElementId, set.Id, BuiltInParameter.OPTION_SET_ID);
+        string spec = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"), "garberen.xml");
+        string error = null;
+        Assert.True(RdoXmlWriterService.WriteToGarbeRenXml(doc, ref error, spec));
+
+        doc.AddElement(new DesignOption { Name = "Island" }).AddParameter("Option Set", StorageType.ElementId, set.Id, BuiltInParameter.OPTION_SET_ID);
+        Assert.True(RdoXmlWriterService.WriteToGarbeRenXml(doc, ref error, spec));
+
+        Assert.Equal(new[] { "ISLAND", "ISLAND_WIDE" }, GarbeRenXml.GetOptSels(spec, true).Select(o => o.Name).OrderBy(n => n));
     }
 }
 
