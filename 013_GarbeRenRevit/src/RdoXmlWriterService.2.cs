@@ -114,7 +114,7 @@ namespace GarbeRen.Revit {
                         if (OptSelExists(xOptSels, code)) continue;
 
                         // Skip if an OptSel with this option name already exists.
-                        if (OptSelExistsByName(xOptSels, sanitized)) continue;
+                        if (OptSelExistsByName(xOptSels, sanitized) || OptSelExistsByName(xOptSels, $"{sanitized}_{RdoNamingService.SanitizeOptionName(setName)}")) continue;
 
 
                         // By now the code is known to be absent, so this returns it unchanged
@@ -366,9 +366,8 @@ namespace GarbeRen.Revit {
                 var a = xs.Attribute("Name");
                 if (a == null) return false;
                 string name = a.Value.ToUpperInvariant();
-                // Match exact or suffixed
-                return string.Equals(name, sanitizedOptName.ToUpperInvariant(), StringComparison.OrdinalIgnoreCase)
-                    || name.StartsWith(sanitizedOptName.ToUpperInvariant() + "_");
+                // Match exact
+                return string.Equals(name, sanitizedOptName.ToUpperInvariant(), StringComparison.OrdinalIgnoreCase);
             });
         }
     }
