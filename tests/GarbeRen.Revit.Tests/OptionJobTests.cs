@@ -132,6 +132,23 @@ public class OptionJobTests
     }
 
     [Fact]
+    public void ScopeBoxSavedAgainKeepsTheNameOfItsRules()
+    {
+        var doc = new Document();
+        var box = doc.AddElement(new Element { Name = "Scope Box 1" }, BuiltInCategory.OST_VolumeOfInterest);
+        box.AddParameter("Name", StorageType.String, "Scope Box 1", BuiltInParameter.VOLUME_OF_INTEREST_NAME);
+        var opt = new ScopeBoxOpt { ScopeBox = box };
+        opt.Conditions[0].Rule = "Lot1";
+        string error = "";
+
+        OptionTools.SaveScopeBoxOption(doc, opt, ref error);
+        OptionTools.SaveScopeBoxOption(doc, opt, ref error);
+
+        Assert.Equal("", error);
+        Assert.Equal("Lot1", box.Name);
+    }
+
+    [Fact]
     public void LinkedFileOptionKeepsOnlyTheConditionsOfItsFile()
     {
         var doc = new Document();
