@@ -58,6 +58,28 @@ public class OptionJobTests
     }
 
     [Fact]
+    public void PropertyOptionWhoseChosenElementWasDeletedStillLoadsForEdit()
+    {
+        var doc = new Document();
+        var wall = doc.AddElement(new Wall(), BuiltInCategory.OST_Walls);
+        var brick = doc.AddElement(new Element { Name = "Brick" });
+        var finish = wall.AddParameter("Finish", StorageType.ElementId, brick.Id);
+        var opt = new PropertyOpt(wall);
+        opt.Elems.Add(wall);
+        opt.PrepareForEdit(doc);
+        var cond = opt.Conditions[0];
+        cond.Rule = "Lot1";
+        cond.SelProperty = opt.Properties.Single(p => p.Parameter.Id == finish.Id);
+        cond.ElementId = brick.Id;
+        OptionTools.SavePropertyOptions(doc, opt);
+        doc.Delete(brick.Id);
+
+        var read = OptionTools.GetPropertyOption(doc, wall, true).Conditions.Single();
+
+        Assert.Equal(brick.Id, read.ElementId);
+    }
+
+    [Fact]
     public void TextOptionKeepsItsConditions()
     {
         var doc = new Document();
