@@ -144,4 +144,20 @@ public class OptionDaoTests
         Assert.Equal("( ELA OR NOT EL ) AND NOT xyz ALWAYS", p.Rules.GetRuleString(rule.Parts));
         Assert.Empty(p.Rules.GetOptRule(xdoc, "").Parts);
     }
+
+    [Fact]
+    public void AFileOptionWhoseFirstConditionIsBlankKeepsItsOtherCondition()
+    {
+        using var p = new Project();
+        var dao = new FileOptDao(p.Xml, p.Service);
+        string apj = Path.Combine(p.Dir, "Project.apj");
+        var porch = new FileModelDto { FilePath = Path.Combine(p.Dir, "Elements", "Porch.dwg") };
+        var fo = new FileOptDto { GUID = "g1", FileModel = porch };
+        fo.Conditions.Add(new FileOptCondDto { Name = "", Rule = "" });
+        fo.Conditions.Add(new FileOptCondDto { Name = "Front", Rule = "A" });
+
+        Assert.True(dao.EditFileOpt(apj, fo));
+
+        Assert.Equal("Front", Assert.Single(dao.GetFileOpt(apj, porch).Conditions).Name);
+    }
 }
