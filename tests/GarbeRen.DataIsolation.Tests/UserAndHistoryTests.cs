@@ -75,6 +75,15 @@ public class UserAndHistoryTests
     }
 
     [Fact]
+    public void SolveHistoryKeepsARunWithoutProjectFile()
+    {
+        using var p = new Project();
+        var dao = new SolveHistoryRevitDao(Path.Combine(p.Dir, "SolveHistory.xml"), p.Service);
+        dao.UpdateSolveHistory(new SolveLogRevitDto("3") { User = "u", StartTime = DateTime.Now.AddMinutes(-1) });
+        Assert.Null(dao.GetSolveLogs().Single().ProjectFileName);
+    }
+
+    [Fact]
     public void SolveLogAndIndexLiveInSqlite()
     {
         using var p = new Project();
@@ -86,7 +95,7 @@ public class UserAndHistoryTests
         var plan = new FileModelDto { FilePath = Path.Combine(p.Dir, "plans", "a.dwg") };
 
         var item = new SolveItemDto(new OptSetDto("A", ""), plan);
-        Assert.Throws<Microsoft.Data.Sqlite.SqliteException>(() => dao.GetSolveLogDate(item));
+        Assert.Equal(DateTime.MinValue, dao.GetSolveLogDate(item));
         dao.AddSolveLogItem(item);
         dao.AddSolveLogItem(new SolveItemDto(new OptSetDto("a", ""), plan));
         Assert.True(DateTime.Now - dao.GetSolveLogDate(item) < TimeSpan.FromMinutes(1));

@@ -58,6 +58,28 @@ public class OptionJobTests
     }
 
     [Fact]
+    public void PropertyOptionWhoseChosenElementWasDeletedStillLoadsForEdit()
+    {
+        var doc = new Document();
+        var wall = doc.AddElement(new Wall(), BuiltInCategory.OST_Walls);
+        var brick = doc.AddElement(new Element { Name = "Brick" });
+        var finish = wall.AddParameter("Finish", StorageType.ElementId, brick.Id);
+        var opt = new PropertyOpt(wall);
+        opt.Elems.Add(wall);
+        opt.PrepareForEdit(doc);
+        var cond = opt.Conditions[0];
+        cond.Rule = "Lot1";
+        cond.SelProperty = opt.Properties.Single(p => p.Parameter.Id == finish.Id);
+        cond.ElementId = brick.Id;
+        OptionTools.SavePropertyOptions(doc, opt);
+        doc.Delete(brick.Id);
+
+        var read = OptionTools.GetPropertyOption(doc, wall, true).Conditions.Single();
+
+        Assert.Equal(brick.Id, read.ElementId);
+    }
+
+    [Fact]
     public void TextOptionKeepsItsConditions()
     {
         var doc = new Document();
@@ -129,6 +151,23 @@ public class OptionJobTests
         Assert.Equal("Lot1 OR Lot2 (1)", box.Name);
         Assert.True(OptionTools.ProjectHasScopeBoxOptions(doc));
         Assert.Equal(new[] { "Lot1", "Lot2" }, OptionTools.GetScopeBoxOptionForEdit(doc, box).Conditions.Select(c => c.Rule));
+    }
+
+    [Fact]
+    public void ScopeBoxSavedAgainKeepsTheNameOfItsRules()
+    {
+        var doc = new Document();
+        var box = doc.AddElement(new Element { Name = "Scope Box 1" }, BuiltInCategory.OST_VolumeOfInterest);
+        box.AddParameter("Name", StorageType.String, "Scope Box 1", BuiltInParameter.VOLUME_OF_INTEREST_NAME);
+        var opt = new ScopeBoxOpt { ScopeBox = box };
+        opt.Conditions[0].Rule = "Lot1";
+        string error = "";
+
+        OptionTools.SaveScopeBoxOption(doc, opt, ref error);
+        OptionTools.SaveScopeBoxOption(doc, opt, ref error);
+
+        Assert.Equal("", error);
+        Assert.Equal("Lot1", box.Name);
     }
 
     [Fact]

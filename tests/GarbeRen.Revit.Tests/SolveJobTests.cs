@@ -70,6 +70,39 @@ public class SolveJobTests
     }
 
     [Fact]
+    public void PropertyOptionsOnGroupsAloneAreSolved()
+    {
+        var f = new SolveFixture();
+        var group = f.Doc.AddElement(new Group());
+        var finish = group.AddParameter("Finish", StorageType.String, "Paint", (BuiltInParameter)(-2003));
+        f.PropertyOption(group, ("A", finish, "Brick", null));
+
+        SolveTools.SolvePropertyOptions(f.Doc, new List<OptSel> { new OptSel("A") }, null);
+
+        Assert.Equal("Brick", finish.AsString());
+    }
+
+    [Fact]
+    public void BatchPropertyOptionWithAnEmptyValueDoesNotStopTheNextOne()
+    {
+        var f = new SolveFixture();
+        var wall = f.Doc.AddElement(new Wall(), BuiltInCategory.OST_Walls);
+        var height = wall.AddParameter("Height", StorageType.Double, 10.0, (BuiltInParameter)(-2001));
+        var finish = wall.AddParameter("Finish", StorageType.String, "Paint", (BuiltInParameter)(-2003));
+        BatchPropertyOpt Batch(Parameter p, string value)
+        {
+            var bpo = new BatchPropertyOpt { CategoryId = wall.Category.Id, PropertyOpt = new PropertyOpt(wall) };
+            bpo.PropertyOpt.Conditions.Clear();
+            bpo.PropertyOpt.Conditions.Add(new PropertyOptCond(bpo.PropertyOpt, "A") { ParameterId = p.Id, OptValue = value });
+            return bpo;
+        }
+
+        SolveTools.SolveBatchPropertyOptions(f.Doc, new List<OptSel> { new OptSel("A") }, new List<BatchPropertyOpt> { Batch(height, ""), Batch(finish, "Brick") });
+
+        Assert.Equal("Brick", finish.AsString());
+    }
+
+    [Fact]
     public void TextOptionsStackPrefixesAndSuffixesOfEachHoldingCondition()
     {
         var f = new SolveFixture();
@@ -282,6 +315,16 @@ public class SolveJobTests
         Assert.True(log.Mirror);
         Assert.Equal("A", Assert.Single(log.SelectedOptions).Code);
         Assert.Equal("Wall 7 not solved", Assert.Single(log.GarbeRenFailureMessages).Message);
+    }
+
+    [Fact]
+    public void AnUnsavedProjectHasNoSolveHistoryFile()
+    {
+        var f = new SolveFixture();
+        var unsaved = f.UiApp.Application.NewProjectDocument(UnitSystem.Imperial);
+
+        Assert.Null(GarbeRen.Revit.GarbeRenDefaults.GetProjectDir(unsaved));
+        Assert.Equal("", GarbeRen.Revit.GarbeRenDefaults.GetLspecSolveHistoryFilePath(unsaved));
     }
 }
 
