@@ -14,12 +14,13 @@ using Xunit;
 /// </summary>
 public class DetailBrowserTests
 {
-    [Fact]
-    public void TheBrowserListsBubblesUnderTheirDetailsAndSelectsOneAtTheNextIdling()
+    /// <summary>
+    /// Saves detail settings (the loaded link with the details, a template sheet and a view title)
+    /// and gives a function that places a bubble of the bubble family, assigned a detail.
+    /// </summary>
+    private static Func<string, ElementId, AnnotationSymbol> SaveDetailSettingsAndBubbleFamily(SolveFixture f)
     {
-        var f = new SolveFixture();
         f.UiApp.Activate(f.Doc);
-        // Detail settings saved: the loaded link with the details, a template sheet and a view title.
         string details = Path.Combine(f.Dir, "Details.rvt");
         File.WriteAllText(details, "");
         RevitLinkType.Create(f.Doc, ModelPathUtils.ConvertUserVisiblePathToModelPath(details), new RevitLinkOptions(true));
@@ -27,17 +28,24 @@ public class DetailBrowserTests
         var title = f.Doc.AddElement(new ElementType { Name = "Detail Title" });
         f.Doc.SetDefaultElementTypeId(ElementTypeGroup.ViewportType, title.Id);
         DetailSettingTools.SaveDetailSettings(f.Spec, new DetailSettingsModel { ReferenceProject = details, TemplateSheetUniqueId = sheet.UniqueId, TemplateViewTitleUniqueId = title.UniqueId, DestinationProjectGUID = "" });
-        // A bubble assigned WS-1 and one assigned RF-2 in the plan.
         var family = f.Doc.AddElement(new Family { Name = DetailSettingTools.NameOfBubbleFamily });
         var type = f.Doc.AddElement(new AnnotationSymbolType { Family = family }, BuiltInCategory.OST_GenericAnnotation);
-        AnnotationSymbol Bubble(string detail)
+        return (detail, ownerView) =>
         {
-            var b = f.Doc.AddElement(new AnnotationSymbol { TypeId = type.Id, OwnerViewId = f.Plan.Id }, BuiltInCategory.OST_GenericAnnotation);
+            var b = f.Doc.AddElement(new AnnotationSymbol { TypeId = type.Id, OwnerViewId = ownerView }, BuiltInCategory.OST_GenericAnnotation);
             b.AddParameter(DetailSettingTools.ParameterNameOfDetailId, StorageType.String, detail);
             return b;
-        }
-        var ws1 = Bubble("WS-1");
-        var rf2 = Bubble("RF-2");
+        };
+    }
+
+    [Fact]
+    public void TheBrowserListsBubblesUnderTheirDetailsAndSelectsOneAtTheNextIdling()
+    {
+        var f = new SolveFixture();
+        var bubble = SaveDetailSettingsAndBubbleFamily(f);
+        // A bubble assigned WS-1 and one assigned RF-2 in the plan.
+        var ws1 = bubble("WS-1", f.Plan.Id);
+        var rf2 = bubble("RF-2", f.Plan.Id);
 
         // The browser's window has markup, which the stand-in refuses to show.
         Assert.Throws<InvalidOperationException>(() => f.App.ShowDetailBrowser(f.UiApp, f.Doc, f.Doc));
@@ -56,25 +64,10 @@ public class DetailBrowserTests
     public void RefreshKeepsABubbleThatHasNoOwnerView()
     {
         var f = new SolveFixture();
-        f.UiApp.Activate(f.Doc);
-        string details = Path.Combine(f.Dir, "Details.rvt");
-        File.WriteAllText(details, "");
-        RevitLinkType.Create(f.Doc, ModelPathUtils.ConvertUserVisiblePathToModelPath(details), new RevitLinkOptions(true));
-        var sheet = f.Doc.AddElement(new FamilySymbol { Name = "A1" }, BuiltInCategory.OST_TitleBlocks);
-        var title = f.Doc.AddElement(new ElementType { Name = "Detail Title" });
-        f.Doc.SetDefaultElementTypeId(ElementTypeGroup.ViewportType, title.Id);
-        DetailSettingTools.SaveDetailSettings(f.Spec, new DetailSettingsModel { ReferenceProject = details, TemplateSheetUniqueId = sheet.UniqueId, TemplateViewTitleUniqueId = title.UniqueId, DestinationProjectGUID = "" });
-        var family = f.Doc.AddElement(new Family { Name = DetailSettingTools.NameOfBubbleFamily });
-        var type = f.Doc.AddElement(new AnnotationSymbolType { Family = family }, BuiltInCategory.OST_GenericAnnotation);
+        var bubble = SaveDetailSettingsAndBubbleFamily(f);
         // Two bubbles assigned WS-1: one in the plan, one with no owner view.
-        AnnotationSymbol Bubble(ElementId ownerView)
-        {
-            var b = f.Doc.AddElement(new AnnotationSymbol { TypeId = type.Id, OwnerViewId = ownerView }, BuiltInCategory.OST_GenericAnnotation);
-            b.AddParameter(DetailSettingTools.ParameterNameOfDetailId, StorageType.String, "WS-1");
-            return b;
-        }
-        var inPlan = Bubble(f.Plan.Id);
-        var noView = Bubble(ElementId.InvalidElementId);
+        var inPlan = bubble("WS-1", f.Plan.Id);
+        var noView = bubble("WS-1", ElementId.InvalidElementId);
 
         Assert.Throws<InvalidOperationException>(() => f.App.ShowDetailBrowser(f.UiApp, f.Doc, f.Doc));
         var vm = (DetailBrowserViewModel)f.App.DetailBrowser.DataContext;

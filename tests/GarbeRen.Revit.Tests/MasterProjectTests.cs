@@ -12,25 +12,27 @@ using Xunit;
 /// </summary>
 public class MasterProjectTests
 {
+    /// <summary>A reference plane not tied to a scope box, as the dialogs pick them.</summary>
+    private static ReferencePlane Plane(SolveFixture f, XYZ bubble, XYZ free, XYZ normal)
+    {
+        var rp = f.Doc.AddElement(new ReferencePlane { BubbleEnd = bubble, FreeEnd = free, Normal = normal }, BuiltInCategory.OST_CLines);
+        rp.AddParameter("Scope Box", StorageType.ElementId, ElementId.InvalidElementId, BuiltInParameter.DATUM_VOLUME_OF_INTEREST);
+        return rp;
+    }
+
     [Fact]
     public void ABasePlanMovesIntoItsQuadrantWithAScopeBoxOptionAndCopies()
     {
         var f = new SolveFixture();
         f.UiApp.Activate(f.Doc);
-        ReferencePlane Plane(XYZ bubble, XYZ free, XYZ normal)
-        {
-            var rp = f.Doc.AddElement(new ReferencePlane { BubbleEnd = bubble, FreeEnd = free, Normal = normal }, BuiltInCategory.OST_CLines);
-            rp.AddParameter("Scope Box", StorageType.ElementId, ElementId.InvalidElementId, BuiltInParameter.DATUM_VOLUME_OF_INTEREST);
-            return rp;
-        }
         Wall Along(double x0, double y0, double x1, double y1) => f.Doc.AddElement(new Wall
         {
             Location = new LocationCurve(Line.CreateBound(new XYZ(x0, y0, 0), new XYZ(x1, y1, 0))),
             BoundingBox = SolveFixture.Box(x0, y0, x1, y1 + 1, 10)
         }, BuiltInCategory.OST_Walls);
         // The project origin: two To planes crossing at (10, 20).
-        var toX = Plane(new XYZ(10, 0, 0), new XYZ(10, 1, 0), XYZ.BasisX);
-        var toY = Plane(new XYZ(0, 20, 0), new XYZ(1, 20, 0), XYZ.BasisY);
+        var toX = Plane(f, new XYZ(10, 0, 0), new XYZ(10, 1, 0), XYZ.BasisX);
+        var toY = Plane(f, new XYZ(0, 20, 0), new XYZ(1, 20, 0), XYZ.BasisY);
         f.ScopeBox(0, 0, 40, 40, "A").ScopeBox.AddParameter("Name", StorageType.String, "Base plan", BuiltInParameter.VOLUME_OF_INTEREST_NAME);
         var front = Along(0, 0, 20, 0);
         var side = Along(20, 0, 20, 20);
@@ -75,14 +77,8 @@ public class MasterProjectTests
     {
         var f = new SolveFixture();
         f.UiApp.Activate(f.Doc);
-        ReferencePlane Plane(XYZ bubble, XYZ free, XYZ normal)
-        {
-            var rp = f.Doc.AddElement(new ReferencePlane { BubbleEnd = bubble, FreeEnd = free, Normal = normal }, BuiltInCategory.OST_CLines);
-            rp.AddParameter("Scope Box", StorageType.ElementId, ElementId.InvalidElementId, BuiltInParameter.DATUM_VOLUME_OF_INTEREST);
-            return rp;
-        }
-        var toX = Plane(new XYZ(10, 0, 0), new XYZ(10, 1, 0), XYZ.BasisX);
-        var toY = Plane(new XYZ(0, 20, 0), new XYZ(1, 20, 0), XYZ.BasisY);
+        var toX = Plane(f, new XYZ(10, 0, 0), new XYZ(10, 1, 0), XYZ.BasisX);
+        var toY = Plane(f, new XYZ(0, 20, 0), new XYZ(1, 20, 0), XYZ.BasisY);
         f.ScopeBox(0, 0, 40, 40, "A").ScopeBox.AddParameter("Name", StorageType.String, "Base plan", BuiltInParameter.VOLUME_OF_INTEREST_NAME);
         var wall = f.Doc.AddElement(new Wall
         {
