@@ -379,6 +379,7 @@ namespace GarbeRen.Revit
             catch (Exception ex)
             {
                 Logger.LogWarning(ex.Message);
+                throw;
             }
         }
 
@@ -688,7 +689,7 @@ namespace GarbeRen.Revit
             Logger.LogDebug($"{nameof(ViewSelectorHandler)}.{System.Reflection.MethodBase.GetCurrentMethod().Name}");
             // The element shown in the solve view under the same name is preferred. Otherwise the
             // view element with that name is used.
-            Element element = new FilteredElementCollector(doc, lspecView.Id)
+            Element element = lspecView == null ? null : new FilteredElementCollector(doc, lspecView.Id)
                 .FirstOrDefault(x => Operators.CompareString(x.Name, viewName, false) == 0);
 
             if (element == null)
