@@ -672,7 +672,7 @@ namespace GarbeRen.Revit
 		private Element GetElementByName(Document doc, View lspecView, string viewName)
 		{
 			Logger.LogDebug(string.Format("{0}.{1}", nameof(ViewSelectorHandler), nameof(ViewSelectorHandler.GetElementByName)));
-			Element element = new FilteredElementCollector(doc, lspecView.Id)
+			Element element = lspecView == null ? null : new FilteredElementCollector(doc, lspecView.Id)
 				.FirstOrDefault(x => string.Compare(x.Name, viewName, StringComparison.Ordinal) == 0);
 
 			if (element == null)
