@@ -1,8 +1,10 @@
+using System;
 using System.CodeDom.Compiler;
 using System.Diagnostics.CodeAnalysis;
 using System.Threading;
 using System.Windows;
 using System.Windows.Controls;
+using System.Windows.Threading;
 using GarbeRen.Common;
 using Microsoft.VisualBasic.CompilerServices;
 
@@ -17,13 +19,15 @@ namespace GarbeRen.Revit.Views
 		}
 
 		/// <summary>
-		/// Sleeping on the UI thread blocks the window, including the OK button, for three seconds
+		/// Waits three seconds without blocking the window, including the OK button,
 		/// before it closes itself with a true result.
 		/// </summary>
 		private void Window_Loaded(object sender, RoutedEventArgs e)
 		{
-			Thread.Sleep(3000);
-			this.Button_Click(null, null);
+			DispatcherTimer timer = new DispatcherTimer { Interval = TimeSpan.FromMilliseconds(3000) };
+			timer.Tick += (s, a) => { timer.Stop(); this.Button_Click(null, null); };
+			this.Closed += (s, a) => timer.Stop();
+			timer.Start();
 		}
 
 		private void Button_Click(object sender, RoutedEventArgs e)
