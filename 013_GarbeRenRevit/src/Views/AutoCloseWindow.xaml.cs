@@ -3,6 +3,7 @@ using System.Windows;
 
 using GarbeRen.Common.Views;
 using System.Threading;
+using System.Threading.Tasks;
 
 namespace GarbeRen.Revit.Views
 {
@@ -19,12 +20,13 @@ namespace GarbeRen.Revit.Views
         }
 
         /// <summary>
-        /// The three-second pause runs on the UI thread inside Loaded. The window then closes as if
+        /// The three-second pause is awaited inside Loaded, so the window renders. The window then closes as if
         /// OK were pressed, so ShowDialog returns true either way.
         /// </summary>
-        private void Window_Loaded(object sender, RoutedEventArgs e)
+        private async void Window_Loaded(object sender, RoutedEventArgs e)
         {
-            Thread.Sleep(3000);
+            await Task.Delay(3000);
+            if (!IsVisible) return;
             // Null arguments are fine because the handler never reads them.
             Button_Click(null,null);
         }
