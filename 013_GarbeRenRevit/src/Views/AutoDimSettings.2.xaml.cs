@@ -1103,7 +1103,7 @@ namespace GarbeRen.Revit.Views
                                 {
                                     wtmView.IsCheckedProjectLevel = true;
                                     //If View-Level Override is not checked, set ViewGroup.Views.WallType.IntAutoDimMode to Project-Level mode
-                                    if (!wtmView.IsCheckedViewLevel)
+                                    if (!wtmView.IsCheckedViewLevel && !vm.IgnoreProjIntAutoDimWallTypes)
                                         wtmView.IntAutoDimWallMode = wtmProj.IntAutoDimWallMode;
                                     break;
                                 }
