@@ -1090,7 +1090,8 @@ namespace GarbeRen.Revit.Views
             else
             {
                 // Override set: matching rows in checked views get the project flag and, unless
-                // they are overridden in the view, take the project row's mode.
+                // they are overridden in the view or the view ignores project settings, take the
+                // project row's mode.
                 foreach (ViewGroup vg in IntAutoDimViewGroups)
                 {
                     foreach (ViewModel vm in vg.Views)
@@ -1102,7 +1103,7 @@ namespace GarbeRen.Revit.Views
                                 if (wtmView.WallType.Id.Value == wtmProj.WallType.Id.Value)
                                 {
                                     wtmView.IsCheckedProjectLevel = true;
-                                    if (!wtmView.IsCheckedViewLevel)
+                                    if (!wtmView.IsCheckedViewLevel && !vm.IgnoreProjIntAutoDimWallTypes)
                                         wtmView.IntAutoDimWallMode = wtmProj.IntAutoDimWallMode;
                                     break;
                                 }
