@@ -226,7 +226,7 @@ namespace GarbeRen.Revit.Views
                 if (v.IsTemplate)
                     continue;
                 // VIEWER_SHEET_NUMBER is read for every plan, section and schedule, and
-                // param.HasValue is used without a null check.
+                // a missing parameter counts as no value.
                 Parameter param = v.get_Parameter(BuiltInParameter.VIEWER_SHEET_NUMBER);
                 
                 var baseEntity = ElementDaoFactory.Create(v);
@@ -239,7 +239,7 @@ namespace GarbeRen.Revit.Views
                 // A view is offered as a replacement only if it carries the view-set schema, new
                 // or old, and has no sheet-number value. A view that is already placed on a sheet
                 // has that value, so it is left out of the list.
-                if(!param.HasValue && viewSetEntity.IsValid())
+                if((param == null || !param.HasValue) && viewSetEntity.IsValid())
                     availableAssignableViews.Add(v);
 
                 // Get Source Views List
