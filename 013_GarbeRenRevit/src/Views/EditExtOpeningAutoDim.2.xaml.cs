@@ -375,7 +375,7 @@ namespace GarbeRen.Revit.Views
 					{
 						ExtOpeningAutoDimCond extOpeningAutoDimCond = EditOpt.Conditions[i];
 						ExtOpeningAutoDimCond extOpeningAutoDimCond2 = OriginalOpt.Conditions[i];
-						if (extOpeningAutoDimCond.SelView.Id.Value != extOpeningAutoDimCond2.SelView.Id.Value || extOpeningAutoDimCond.IsFront != extOpeningAutoDimCond2.IsFront || extOpeningAutoDimCond.IsBack != extOpeningAutoDimCond2.IsBack || extOpeningAutoDimCond.IsLeft != extOpeningAutoDimCond2.IsLeft || extOpeningAutoDimCond.IsRight != extOpeningAutoDimCond2.IsRight || extOpeningAutoDimCond.DimLeft != extOpeningAutoDimCond2.DimLeft || extOpeningAutoDimCond.DimRight != extOpeningAutoDimCond2.DimRight || extOpeningAutoDimCond.DimCenter != extOpeningAutoDimCond2.DimCenter || Operators.CompareString(extOpeningAutoDimCond.Rule.ToLower().Trim(), extOpeningAutoDimCond2.Rule.ToLower().Trim(), false) != 0)
+						if (extOpeningAutoDimCond2.SelView == null || extOpeningAutoDimCond.SelView.Id.Value != extOpeningAutoDimCond2.SelView.Id.Value || extOpeningAutoDimCond.IsFront != extOpeningAutoDimCond2.IsFront || extOpeningAutoDimCond.IsBack != extOpeningAutoDimCond2.IsBack || extOpeningAutoDimCond.IsLeft != extOpeningAutoDimCond2.IsLeft || extOpeningAutoDimCond.IsRight != extOpeningAutoDimCond2.IsRight || extOpeningAutoDimCond.DimLeft != extOpeningAutoDimCond2.DimLeft || extOpeningAutoDimCond.DimRight != extOpeningAutoDimCond2.DimRight || extOpeningAutoDimCond.DimCenter != extOpeningAutoDimCond2.DimCenter || Operators.CompareString(extOpeningAutoDimCond.Rule.ToLower().Trim(), extOpeningAutoDimCond2.Rule.ToLower().Trim(), false) != 0)
 						{
 							flag = true;
 							break;
