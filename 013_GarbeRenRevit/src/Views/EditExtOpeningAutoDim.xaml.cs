@@ -321,7 +321,7 @@ namespace GarbeRen.Revit.Views
                     // changes case or outer spaces is not a change. SelView is known to be
                     // non-null on the edited side because the validation loop above has already
                     // passed.
-                    if (cond.SelView.Id.Value != oCond.SelView.Id.Value
+                    if (oCond.SelView is null || cond.SelView.Id.Value != oCond.SelView.Id.Value
                             || cond.IsFront != oCond.IsFront
                             || cond.IsBack != oCond.IsBack
                             || cond.IsLeft != oCond.IsLeft
