@@ -284,7 +284,7 @@ public partial class EditLinkedFileOpt
     /// <summary>
     /// When the window is modeless, a close is refused while an external event is still pending in
     /// Revit, because the handler may still read this window's state. While RedXClose is true, the
-    /// event is cancelled and Close is called again.
+    /// event is cancelled and Close is called again once the event has returned.
     /// </summary>
     private void Window_Closing(object sender, System.ComponentModel.CancelEventArgs e)
     {
@@ -298,7 +298,8 @@ public partial class EditLinkedFileOpt
             if (RedXClose == true)
             {
                 e.Cancel = true;
-                Close();
+                RedXClose = false;
+                Dispatcher.BeginInvoke(new Action(Close));
             }
         }
     }
@@ -313,8 +314,7 @@ public partial class EditLinkedFileOpt
 
     /// <summary>
     /// Clearing RedXClose first stops Window_Closing from intercepting the Close calls below. The
-    /// .rvt/.ifc and .dwg branches mirror SaveAndClose's counterpart in SaveCommand_Execute and use
-    /// the same substring routing.
+    /// .rvt/.ifc and .dwg branches mirror the two branches of SaveCommand_Execute.
     /// </summary>
     private void SaveAndClose()
     {
@@ -435,7 +435,7 @@ public partial class EditLinkedFileOpt
                     }
                 }
 
-                DialogResult = true;
+                DialogResult = false;
                 Close();
             }
         }
