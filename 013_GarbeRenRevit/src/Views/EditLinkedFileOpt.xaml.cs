@@ -689,7 +689,7 @@ public class EditLinkedFileOpt : Window, IComponentConnector
 			Close();
 			return;
 		}
-		if (!revitLinkedFilePath.Contains(".dwg"))
+		if (EditOpt3 == null)
 		{
 			return;
 		}
