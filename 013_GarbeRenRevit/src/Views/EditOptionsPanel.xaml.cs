@@ -850,7 +850,8 @@ namespace GarbeRen.Revit.Views
             }
             catch (Exception ex)
             {
-                Logger.LogWarning(ex);
+                Logger.messageLogProvider.ShowErrorDialogWhenUnhandledExceptionWithErrorLevel("editing option set");
+                Logger.LogError(System.Reflection.MethodBase.GetCurrentMethod().Name, ex);
             }
         }
 
