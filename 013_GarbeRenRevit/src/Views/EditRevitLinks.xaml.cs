@@ -48,13 +48,13 @@ public partial class EditRevitLinks : System.Windows.Window
         }
     }
 
-    public static readonly DependencyProperty RevitLinks2Property = DependencyProperty.Register("RevitLinks2", typeof(ObservableCollection<RevitLinkModel>), typeof(EditRevitLinks));
+    public static readonly DependencyProperty RevitLinks2Property = DependencyProperty.Register("RevitLinks2", typeof(ObservableCollection<LinkedFile>), typeof(EditRevitLinks));
 
-    public ObservableCollection<ViewSheetSetModel> RevitLinks2
+    public ObservableCollection<LinkedFile> RevitLinks2
     {
         get
         {
-            return (ObservableCollection<ViewSheetSetModel>) this.GetValue(RevitLinks2Property);
+            return (ObservableCollection<LinkedFile>) this.GetValue(RevitLinks2Property);
         }
         set
         {
@@ -235,7 +235,7 @@ public partial class EditRevitLinks : System.Windows.Window
         // Until it is replaced, OkCommand_CanExecute compares EditOpt against this empty
         // LinkedFile.
         this.OriginalOpt = new LinkedFile();
-        this.RevitLinks2 = new System.Collections.ObjectModel.ObservableCollection<ViewSheetSetModel>((System.Collections.Generic.IEnumerable<ViewSheetSetModel>) SettingTools.GetRevitLinkedFiles(doc));
+        this.RevitLinks2 = new System.Collections.ObjectModel.ObservableCollection<LinkedFile>(SettingTools.GetRevitLinkedFiles(doc));
         this.DataContext = this;
     }
 
