@@ -26,11 +26,16 @@ public partial class EmbeddedAPSAuthenticationBrowser : Window
             "GarbeRen for Revit", 
             "WebView2"
             );
-        // .Result blocks the constructor until the environment exists. The later
+        // The environment is created asynchronously without blocking the constructor. The later
         // EnsureCoreWebView2Async call is not awaited, so its outcome arrives through the
         // completed event.
-        var webView2EnvironmentResult = Microsoft.Web.WebView2.Core.CoreWebView2Environment.CreateAsync(null, userDataFolder).Result;
-        Browser.EnsureCoreWebView2Async(webView2EnvironmentResult);
+        InitializeWebView(userDataFolder);
+    }
+
+    private async void InitializeWebView(string userDataFolder)
+    {
+        var webView2EnvironmentResult = await Microsoft.Web.WebView2.Core.CoreWebView2Environment.CreateAsync(null, userDataFolder);
+        _ = Browser.EnsureCoreWebView2Async(webView2EnvironmentResult);
     }
 
     private void Window_Closing(object sender, CancelEventArgs e)
