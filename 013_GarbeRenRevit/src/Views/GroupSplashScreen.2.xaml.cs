@@ -207,14 +207,14 @@ namespace GarbeRen.Revit.Views
 
         private bool SelectGroupCommand_CanExecute(object obj)
         {
-            return true;
+            return listBox1.SelectedItem != null;
         }
         private void SelectGroupCommand_Execute(object obj)
         {
             Logger.LogDebug($"{nameof(GroupSplashScreen)}.{nameof(SelectGroupCommand_Execute)}");
 
-            // SelectedItem is null when nothing is highlighted. The command can always execute, so
-            // that null reaches the dynamic calls below.
+            // SelectedItem is null when nothing is highlighted. The command cannot execute then, so
+            // that null never reaches the dynamic calls below.
             object item = listBox1.SelectedItem;
             uidoc.ShowElements((dynamic)item);
             List<ElementId> selectedIDs = new List<ElementId>();
@@ -243,7 +243,7 @@ namespace GarbeRen.Revit.Views
 
         private bool SelectDetailGroupCommand_CanExecute(object obj)
         {
-            return true;
+            return listBox2.SelectedItem != null;
         }
         private void SelectDetailGroupCommand_Execute(object obj)
         {
