@@ -288,7 +288,9 @@ namespace GarbeRen.Revit.Views
             Logger.LogDebug(string.Format("{0}.{1}", nameof(GroupSplashScreen), nameof(SelectGroupCommand_Execute)), null);
 
             var selected = listBox1.SelectedItem;
-            // Assumes an item is selected in listBox1. The group is shown in the view before it is
+            if (selected is null)
+                return;
+            // Does nothing when no item is selected in listBox1. The group is shown in the view before it is
             // selected.
             NewLateBinding.LateCall(uidoc, null, "ShowElements", new object[] { selected }, null, null, new[] { true }, true);
             selected = RuntimeHelpers.GetObjectValue(selected);
