@@ -276,8 +276,11 @@ namespace GarbeRen.Revit.Views
                 // Note: Older GarbeRen installs save the Solved Revit Link Path with 'Attached' only
                 if (rvtLinkCloud.GetLinkDocument() == null)
                 {
-                    if (cloudModelName == rvtLinkType.Name.ToLower()) srf.IsEnabled = false;
-                    break;
+                    if (cloudModelName == rvtLinkType.Name.ToLower())
+                    {
+                        srf.IsEnabled = false;
+                        break;
+                    }
                 }
                 else
                 {
