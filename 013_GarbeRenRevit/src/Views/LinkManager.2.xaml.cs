@@ -575,12 +575,12 @@ private void UpdateVisibilityByView()
                 {
                     if ((bool)string.IsNullOrEmpty(vm.OptSetCode))
                     {
-                        // rlm.OptionSet.Code is read without a null check on OptionSet, and the
-                        // case-insensitive compare below also assumes both codes are non-null.
+                        // rlm.OptionSet.Code is read without a null check on OptionSet; the
+                        // case-insensitive compare below treats a missing link code as no match.
                         if ((bool)!string.IsNullOrEmpty(rlm.OptionSet.Code))
                             vm.IsChecked = false;
                     }
-                    else if (string.CompareOrdinal(vm.OptSetCode.ToLower(), rlm.OptionSet.Code.ToLower()) == 0)
+                    else if (string.CompareOrdinal(vm.OptSetCode.ToLower(), rlm.OptionSet?.Code?.ToLower()) == 0)
                     {
                         FilteredElementCollector collector = new FilteredElementCollector(doc, vm.View.Id);
                         collector.OfClass(typeof(ImportInstance));
@@ -2061,9 +2061,9 @@ private void UpdateVisibilityByView()
 			{
 				tran.Start();
 
-				// The "Unload CAD Links" transaction calls Reload on each CAD type, not an unload.
+				// The "Unload CAD Links" transaction unloads each selected CAD type.
 				foreach (CADLinkModel clmTmp in dgCADLinks.SelectedItems)
-					clmTmp.CADLinkType.Reload();
+					clmTmp.CADLinkType.Unload();
 
 				tran.Commit();
 			}
