@@ -2016,7 +2016,7 @@ namespace GarbeRen.Revit.Views
                     t.Start();
 
                     foreach (CADLinkModel itm in dgCADLinks.SelectedItems)
-                        itm.CADLinkType.Reload();
+                        itm.CADLinkType.Unload();
                     t.Commit();
                 }
 
