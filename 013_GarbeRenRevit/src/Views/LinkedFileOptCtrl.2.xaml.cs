@@ -146,7 +146,7 @@ namespace GarbeRen.Revit.Views
 		public LinkedFileOptCtrl(string EditNewFilePath, string EditRule)
 		{
 			this.InitializeComponent();
-			new LinkedFileOptCond
+			base.DataContext = new LinkedFileOptCond
 			{
 				Rule = EditRule,
 				NewFilePath = EditNewFilePath
