@@ -155,7 +155,7 @@ namespace GarbeRen.Revit.Views
             var cond = new LinkedFileOptCond();
             cond.Rule = EditRule;
             cond.NewFilePath = EditNewFilePath;
-
+            DataContext = cond;
         }
 
         // 取得舊路徑
