@@ -342,19 +342,19 @@ public partial class MasterSetSettings : Window
             if (SelViewTemplate.View != null)
             {
                 id2 = SelViewTemplate.View.Id;
-                SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.SheetsByElementSchema(), id2);
+                SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.OptionSetViewTemplateSchema(), id2);
             }
             else
-                SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.FlattenedSheetSchema(), null);
+                SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.OptionSetViewTemplateSchema(), null);
 
             ElementId id3 = null;
             if (SelScopeBoxTemplate.Element != null)
             {
                 id3 = SelScopeBoxTemplate.Element.Id;
-                SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.SheetsByElementSchema(), id3);
+                SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.OptionSetScopeBoxSchema(), id3);
             }
             else
-                SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.FlattenedSheetSchema(), null);
+                SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.OptionSetScopeBoxSchema(), null);
 
             tg.Assimilate();
         }
@@ -468,6 +468,8 @@ public partial class MasterSetSettings : Window
             ElementId id = null;
             if (SelExportDwgSetup.ExportDWGSettings != null)
                 id = SelExportDwgSetup.ExportDWGSettings.Id;
+
+            SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.ExportDWGSettingsSchema(), id);
 
             SettingTools.SaveBoolProjectSetting(doc, SchemaProvider.FlattenedSheetSchema(), true);
 
@@ -602,6 +604,7 @@ public partial class MasterSetSettings : Window
         fecExportDWGSettings = fecExportDWGSettings.WherePasses(ecfExportDWGSettings);
         // The first entry wraps null and stands for "no DWG setup". It is the default selection
         // when nothing stored matches.
+        ExportDwgSetups.Clear();
         ExportDwgSetups.Add(new ExportDwgSetupModel(null));
         SelExportDwgSetup = ExportDwgSetups[0];
         foreach (ExportDWGSettings eds in fecExportDWGSettings)
