@@ -769,6 +769,7 @@ namespace GarbeRen.Revit.Views
 
             // Index 0 holds an entry with no settings that stands for no setup. It is the default
             // selection and saves as a null id.
+            ExportDwgSetups.Clear();
             ExportDwgSetups.Add(new ExportDwgSetupModel(null));
             SelExportDwgSetup = ExportDwgSetups[0];
 
