@@ -20,10 +20,10 @@ namespace GarbeRen.Revit.Views
         public string pelvirioFile;
         
         /// <summary>
-        /// Registered under the name "OptionLinks", while the CLR wrapper that the XAML binds to is
-        /// OptionLinkList.
+        /// Registered under the name "OptionLinkList", the same name as the CLR wrapper that the
+        /// XAML binds to.
         /// </summary>
-        public static readonly DependencyProperty OptionLinksProperty = DependencyProperty.Register("OptionLinks", typeof(ObservableCollection<OptionLink>), typeof(OptionLinks));
+        public static readonly DependencyProperty OptionLinksProperty = DependencyProperty.Register("OptionLinkList", typeof(ObservableCollection<OptionLink>), typeof(OptionLinks));
         public ObservableCollection<OptionLink> OptionLinkList
         {
             get
