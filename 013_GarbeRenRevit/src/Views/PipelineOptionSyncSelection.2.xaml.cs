@@ -693,7 +693,7 @@ namespace GarbeRen.Revit.Views
         {
             Logger.LogDebug($"{nameof(PipelineOptionSyncSelection)}.{nameof(RefreshGarbeRenOptionGroup)}");
 
-            foreach (PipelineOptionModel option in FilteredPipelineOptModels)
+            foreach (PipelineOptionModel option in PipelineOptModels)
             {
                 List<string> existingOptionGroups = option.OptionGroups.Select(item => item.Name).ToList();
                 var newOptionGroup = OptGroups.Where(optGroup => !existingOptionGroups.Contains(optGroup.Name)).Select(optGroup => optGroup);
