@@ -232,6 +232,8 @@ namespace GarbeRen.Revit.Views
 
             // This is the Workset that was picked. It is read only through late binding below.
             object sw = cbWS.SelectedItem;
+            if (sw == null)
+                return;
 
             // Get worksets
             FilteredModelGroups = new List<Group>();
@@ -265,6 +267,8 @@ namespace GarbeRen.Revit.Views
             Logger.LogDebug($"{nameof(RestoreModelView)}.{nameof(ShowGroup)}");
 
             object g = cbMG.SelectedItem;
+            if (g == null)
+                return;
 
             // select the model instance in the model
             var model = uiapp.ActiveUIDocument;
@@ -289,6 +293,8 @@ namespace GarbeRen.Revit.Views
             Logger.LogDebug($"{nameof(RestoreModelView)}.{nameof(ShowDetailGroup)}");
 
             object g = cbDMG.SelectedItem;
+            if (g == null)
+                return;
 
             // select the model instance in the model
             var model = uiapp.ActiveUIDocument;
