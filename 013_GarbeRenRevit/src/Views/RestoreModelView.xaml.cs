@@ -247,6 +247,8 @@ namespace GarbeRen.Revit.Views
         {
             Logger.LogDebug($"{nameof(RestoreModelView)}.{nameof(ShowFilteredGroups)}");
             object wsdId = cbWS.SelectedItem;
+            if (wsdId == null)
+                return;
             FilteredModelGroups = new List<Group>();
             foreach (Group grp in ModelGroups)
 
