@@ -164,7 +164,7 @@ public partial class SelObjectOpt : Window
     /// </summary>
     private bool DeleteCommand_CanExecute(object obj)
     {
-        if (string.IsNullOrEmpty(SelOpt.Rule))
+        if (string.IsNullOrEmpty(SelOpt?.Rule))
             return false;
         return true;
     }
