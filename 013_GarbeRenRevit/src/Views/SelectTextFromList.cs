@@ -18,7 +18,7 @@ using GarbeRen.Revit.Models;
 namespace GarbeRen.Revit.Views;
 
 [DesignerGenerated]
-public class SelectTextFromList : Window, IComponentConnector
+public partial class SelectTextFromList : Window, IComponentConnector
 {
     public static readonly DependencyProperty TextsProperty = DependencyProperty.Register("Texts", typeof(ObservableCollection<string>), typeof(SelectTextFromList));
     public static readonly DependencyProperty SelTextProperty = DependencyProperty.Register("SelText", typeof (string), typeof (SelectTextFromList));
