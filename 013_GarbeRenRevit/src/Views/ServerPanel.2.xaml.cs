@@ -263,6 +263,7 @@ public partial class ServerPanel : IDockablePaneProvider
                 if (di.Exists)
                 {
                     FileInfo[] files = di.GetFiles();
+                    bool all_moved = true;
                     for (int i = 0; i < files.Length; i++)
                     {
                         FileInfo file_info = files[i];
@@ -277,12 +278,14 @@ public partial class ServerPanel : IDockablePaneProvider
                         }
                         catch (Exception ex)
                         {
+                            all_moved = false;
                             Logger.LogWarning(ex);
                         }
                     }
-                    // The session folder is deleted recursively, so any file whose move failed
-                    // above is removed along with it.
-                    di.Delete(true);
+                    // The session folder is deleted recursively only when every file was moved,
+                    // so any file whose move failed above is kept.
+                    if (all_moved)
+                        di.Delete(true);
                 }
             }
         }
