@@ -241,7 +241,7 @@ namespace GarbeRen.Revit.Views
                         try { fi.MoveTo(di.FullName + "\\" + fi.Name); }
                         catch (Exception ex) { Logger.LogWarning(ex); }
                     }
-                    diSession.Delete(true);
+                    if (diSession.GetFiles().Length == 0) diSession.Delete(true);
                 }
             }
             catch (Exception ex)
