@@ -145,6 +145,8 @@ namespace GarbeRen.Revit.Views
 
             // Both saves run inside one group and are merged by Assimilate into a single undoable
             // step.
+            try
+            {
             using (TransactionGroup saveViewSettingsTransactionGroup = new TransactionGroup(doc, "Save View Settings"))
             {
                 saveViewSettingsTransactionGroup.Start();
@@ -163,6 +165,9 @@ namespace GarbeRen.Revit.Views
 
                 saveViewSettingsTransactionGroup.Assimilate();
             }
+            }
+            finally
+            {
 
             // The flag is reset and the log set to null only when ShowErrors set them up, so a
             // caller passing false never touches an existing log.
@@ -178,6 +183,7 @@ namespace GarbeRen.Revit.Views
                     failureMessageLog.ShowDialog();
                 }
                 ExtApp.thisApp.sl = null;
+            }
             }
         }
 
