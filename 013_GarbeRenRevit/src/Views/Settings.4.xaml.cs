@@ -543,9 +543,9 @@ namespace GarbeRen.Revit.Views
                 var tempLotFilename = "";
                 var tempPostLotFilename = "";
 
-                // The chosen path must contain the project folder's path, ignoring case, and must
+                // The chosen path must lie inside the project folder, ignoring case, and must
                 // not be the project folder itself.
-                if (folderBrowserDialog1.SelectedPath.ToLower().Contains(specFileInfo.DirectoryName.ToLower()) && folderBrowserDialog1.SelectedPath.ToLower() != specFileInfo.DirectoryName.ToLower())
+                if (folderBrowserDialog1.SelectedPath.ToLower().StartsWith(specFileInfo.DirectoryName.ToLower().TrimEnd('\\') + "\\") && folderBrowserDialog1.SelectedPath.ToLower() != specFileInfo.DirectoryName.ToLower())
                 {
                     foreach (System.IO.FileInfo lotFileInfo in LotExcludeFilesAndFolders)
                     {
