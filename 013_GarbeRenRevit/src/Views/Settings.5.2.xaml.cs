@@ -198,8 +198,8 @@ public partial class Settings : Window, IComponentConnector, IStyleConnector
 			selectedItem.IsChecked = true;
 			EditLotJobSheetSet editWindow = new EditLotJobSheetSet(doc);
 			editWindow.lspecFile = GarbeRenDefaults.GetGarbeRenXML(doc);
-			// Each pass reads the grid's SelectedItem, not the loop variable.
-			editWindow.OriginalOpt = (LotJobSheetSet)dgLotJobSheetSets.SelectedItem;
+			// Each pass reads the loop variable for the set being checked.
+			editWindow.OriginalOpt = selectedItem;
 			LotJobSheetSet lotJobSheetSet = new LotJobSheetSet();
 			lotJobSheetSet.IsChecked = editWindow.OriginalOpt.IsChecked;
 			lotJobSheetSet.Rule = editWindow.OriginalOpt.Rule;
