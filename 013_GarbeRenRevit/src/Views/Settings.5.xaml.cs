@@ -189,7 +189,7 @@ public partial class Settings : Window, System.Windows.Markup.IComponentConnecto
 			{
 				lspecFile = GarbeRenDefaults.GetGarbeRenXML(doc)
 			};
-			editWindow.OriginalOpt = (LotJobSheetSet)dgLotJobSheetSets.SelectedItem;
+			editWindow.OriginalOpt = item;
 			LotJobSheetSet lotJobSheetSet = new LotJobSheetSet();
 			lotJobSheetSet.IsChecked = editWindow.OriginalOpt.IsChecked;
 			lotJobSheetSet.Rule = editWindow.OriginalOpt.Rule;
@@ -298,7 +298,8 @@ public partial class Settings : Window, System.Windows.Markup.IComponentConnecto
 		System.Windows.Forms.OpenFileDialog dialog = new System.Windows.Forms.OpenFileDialog();
 		dialog.Filter = "Executable Files (*.exe)|*.exe";
 		dialog.Title = "Select the executable file to run on startup";
-		dialog.ShowDialog();
+		if (dialog.ShowDialog() != System.Windows.Forms.DialogResult.OK)
+			return;
 		SettingTools.SaveAppSetting("ACCAutoLoginExecutableLocation", dialog.FileName);
 		AutoLoginExecutable = dialog.FileName;
 	}
