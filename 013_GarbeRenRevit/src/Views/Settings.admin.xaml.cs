@@ -251,14 +251,16 @@ namespace GarbeRen.Revit.Views
         private static void OnPrimarySolveViewChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
         {
             Settings window = (Settings)d;
-            // The callback walks SolveViewGroups and reads PrimarySolveView.ViewId, so both must
-            // already hold values whenever PrimarySolveView is assigned. Load the groups first,
-            // then pick the primary view.
+            // The callback walks SolveViewGroups and reads PrimarySolveView.ViewId. It does nothing
+            // until the groups are loaded, and clears every flag when PrimarySolveView is null.
+            // Load the groups first, then pick the primary view.
+            if (window.SolveViewGroups == null)
+                return;
             foreach (ViewGroup vg in window.SolveViewGroups)
             {
                 foreach (ViewModel vm in vg.Views)
                 {
-                    if (vm.ViewId == window.PrimarySolveView.ViewId)
+                    if (window.PrimarySolveView != null && vm.ViewId == window.PrimarySolveView.ViewId)
                         vm.IsPrimarySolveView = true;
                     else
                         vm.IsPrimarySolveView = false;
