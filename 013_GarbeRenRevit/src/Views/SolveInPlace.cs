@@ -779,6 +779,7 @@ namespace GarbeRen.Revit.Views
                 // from a separate call with false.
                 List<ViewModel> _solveViews = SettingTools.GetSolveViews(doc, true);
                 List<ViewModel> _solveElevationViews = SettingTools.GetSolveElevationViews(doc, true);
+                SolveElevationViews = _solveElevationViews;
                 // Two separate lists are built from the same input, so edits to SolveViewGroups
                 // leave OriginalSolveViewGroups unchanged.
                 OriginalSolveViewGroups = new ObservableCollection<ViewGroup>(SettingTools.GetViewGroups(xdoc, doc, ViewGroupType.SolveViews, _solveViews, null, true));
