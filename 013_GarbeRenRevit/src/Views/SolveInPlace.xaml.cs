@@ -505,6 +505,7 @@ namespace GarbeRen.Revit.Views
         XDocument xdoc = GarbeRenXml.garbeRenXmlService.GetXdoc(this.lspecFile);
         List<ViewModel> solveViews = SettingTools.GetSolveViews(this.doc, true);
         List<ViewModel> solveElevationViews = SettingTools.GetSolveElevationViews(this.doc, true);
+        this.SolveElevationViews = solveElevationViews;
         // Two separate calls fill OriginalSolveViewGroups and SolveViewGroups, so the two
         // collections are never the same instance.
         this.OriginalSolveViewGroups = new ObservableCollection<ViewGroup>(SettingTools.GetViewGroups(xdoc, this.doc, ViewGroupType.SolveViews, solveViews, null, true));
