@@ -371,6 +371,10 @@ namespace GarbeRen.Revit.Views
             this.lspecfile = _lspecfile;
             this.InitializeComponent();
             this.RefreshViewSettings();
+            if (this.SolveViews == null)
+            {
+                this.SolveViews = new ObservableCollection<ViewModel>();
+            }
 
             bool active = this.SolveViews.Any(v => v.View.Id == this.doc.ActiveView.Id);
             if (!active)
