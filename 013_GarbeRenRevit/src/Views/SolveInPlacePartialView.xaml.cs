@@ -411,6 +411,7 @@ public partial class SolveInPlacePartialView : StackPanel
         lspecfile = _lspecfile;
         InitializeComponent();
         RefreshViewSettings();
+        SolveViews ??= new ObservableCollection<ViewModel>();
         // "3D and active view" only makes sense when the active view is itself a solve view;
         // otherwise the button is disabled.
         bool flag = SolveViews.Any((ViewModel v) => v.View.Id == doc.ActiveView.Id);
