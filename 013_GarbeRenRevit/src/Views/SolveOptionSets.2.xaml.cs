@@ -1565,7 +1565,10 @@ namespace GarbeRen.Revit.Views
 			try
 			{
 				if (!Directory.Exists(this.DispatchQueue))
+				{
+					this.SolveOnServer = false;
 					return false;
+				}
 
 				DirectoryInfo diDispatchQueue = new DirectoryInfo(this.DispatchQueue);
 				if (diDispatchQueue.Exists)
