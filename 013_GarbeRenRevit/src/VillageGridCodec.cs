@@ -59,9 +59,12 @@ public sealed class VillageGridCodec
         if (fields.Length < 4)
             return false;
 
-        // The field text is not checked first, so a malformed number throws here instead of
-        // returning false.
-        result = new GridSettingsValues(double.Parse(fields[0], CultureInfo.InvariantCulture), double.Parse(fields[1], CultureInfo.InvariantCulture), double.Parse(fields[2], CultureInfo.InvariantCulture));
+        // A malformed number returns false and leaves the reset value in place.
+        var styles = NumberStyles.Float | NumberStyles.AllowThousands;
+        if (!double.TryParse(fields[0], styles, CultureInfo.InvariantCulture, out double xOffset) || !double.TryParse(fields[1], styles, CultureInfo.InvariantCulture, out double yOffset) || !double.TryParse(fields[2], styles, CultureInfo.InvariantCulture, out double gap))
+            return false;
+
+        result = new GridSettingsValues(xOffset, yOffset, gap);
 
         return true;
     }
