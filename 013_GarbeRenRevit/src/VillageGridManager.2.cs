@@ -212,7 +212,8 @@ internal static class VillageGridManager
                         DisplayName = placement.DisplayName,
                         CentreX     = placement.CenterX,
                         CentreY     = placement.CenterY,
-                        ScopeBoxId  = placement.ScopeBoxId.Value
+                        ScopeBoxId  = placement.ScopeBoxId.Value,
+                        Index       = placement.Index
                     };
                     record.Placements.Add(placementRecord);
                 }
