@@ -431,14 +431,15 @@ namespace GarbeRen.Revit
                 return;
             }
 
-            // This reads the raw text, not ParseCopyCount. CopyRuleCodes gets one entry per built
-            // row, so typing 150 gives NumberOfCopies 150 but only 99 codes.
-            if (!int.TryParse(_txtCopies.Text, out int copies))
+            // This reads the raw text, not ParseCopyCount. Negative counts are rejected and counts
+            // above MaxCopies are clamped, so CopyRuleCodes gets one entry per copy.
+            if (!int.TryParse(_txtCopies.Text, out int copies) || copies < 0)
             {
                 MessageBox.Show("Please enter a valid whole number for additional copies.",
                     "Master Project", MessageBoxButton.OK, MessageBoxImage.Warning);
                 return;
             }
+            copies = Math.Min(copies, MaxCopies);
 
             // Gap is a single value in the project's active length unit
             // (Imperial = feet, Metric = millimeters / centimeters / meters).
