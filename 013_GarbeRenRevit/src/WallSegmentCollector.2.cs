@@ -138,10 +138,10 @@ namespace GarbeRen.Revit
             try
             {
                 PlanViewRange viewRange = viewPlan.GetViewRange();
-                // The elevation is built from the top clip plane's level and offset. For example,
+                // The elevation is built from the cut plane's level and offset. For example,
                 // a level at 10 ft with a 4 ft offset gives 14 ft.
-                ElementId primaryLevelId = viewRange.GetLevelId(PlanViewPlane.TopClipPlane);
-                double primaryOffset = viewRange.GetOffset(PlanViewPlane.TopClipPlane);
+                ElementId primaryLevelId = viewRange.GetLevelId(PlanViewPlane.CutPlane);
+                double primaryOffset = viewRange.GetOffset(PlanViewPlane.CutPlane);
 
                 Level? datumLevel = null;
                 if (primaryLevelId != ElementId.InvalidElementId)
@@ -182,17 +182,20 @@ namespace GarbeRen.Revit
                 if (box == null) return;
 
                 // Min and Max are in the crop box's local frame and are mapped into model
-                // coordinates here. A rotated box can swap the corners, which is why Min and Max
-                // are taken per axis below.
+                // coordinates here. All four XY corners are mapped, because a rotated box is not
+                // bounded by two diagonal corners, and Min and Max are taken per axis below.
                 Transform transform = box.Transform;
                 XYZ worldMin = transform.OfPoint(box.Min);
                 XYZ worldMax = transform.OfPoint(box.Max);
+                XYZ worldMinMax = transform.OfPoint(new XYZ(box.Min.X, box.Max.Y, box.Min.Z));
+                XYZ worldMaxMin = transform.OfPoint(new XYZ(box.Max.X, box.Min.Y, box.Min.Z));
+                XYZ[] corners = { worldMin, worldMax, worldMinMax, worldMaxMin };
 
                 // Only XY is kept, so a rotated crop region is widened to its axis-aligned bounds.
-                filter.CropMinX = Math.Min(worldMin.X, worldMax.X);
-                filter.CropMaxX = Math.Max(worldMin.X, worldMax.X);
-                filter.CropMinY = Math.Min(worldMin.Y, worldMax.Y);
-                filter.CropMaxY = Math.Max(worldMin.Y, worldMax.Y);
+                filter.CropMinX = corners.Min(p => p.X);
+                filter.CropMaxX = corners.Max(p => p.X);
+                filter.CropMinY = corners.Min(p => p.Y);
+                filter.CropMaxY = corners.Max(p => p.Y);
                 filter.HasCropBox = true;
             }
             catch (Exception)
