@@ -5,12 +5,20 @@ using System.Linq;
 namespace GarbeRen.Revit
 {
     /// <summary>
-    /// Keeps Element references captured before worksets change, so their original WorksetId can be
-    /// read back later.
+    /// Keeps each added Element with the WorksetId it had when added, so its original workset can be
+    /// restored later.
     /// </summary>
     public class WorkSetSaves
     {
         public List<Element> ListOfElems;
+
+        private readonly Dictionary<ElementId, WorksetId> savedWorksetIds = new Dictionary<ElementId, WorksetId>();
+
+        private void SaveElemWorksetId(Element e)
+        {
+            if (e != null && !savedWorksetIds.ContainsKey(e.Id))
+                savedWorksetIds[e.Id] = e.WorksetId;
+        }
 
         /// <summary>
         /// Static, so one saved active workset is shared by every instance; each save overwrites
@@ -26,6 +34,8 @@ namespace GarbeRen.Revit
         public WorkSetSaves(List<Element> loe)
         {
             ListOfElems = loe;
+            if (loe != null)
+                loe.ForEach(SaveElemWorksetId);
         }
 
         public static void SaveActiveWorksetId(WorksetId worksetId)
@@ -41,6 +51,7 @@ namespace GarbeRen.Revit
         public void AddWorkSetIDs(Element elem)
         {
             ListOfElems.Add(elem);
+            SaveElemWorksetId(elem);
         }
 
         public void ResetWorkSetId(Element elem, Document doc)
@@ -58,7 +69,10 @@ namespace GarbeRen.Revit
                     // Throws if elem was never added with AddWorkSetIDs; with duplicate entries
                     // the first one added wins.
                     Element oldElem = ListOfElems.Where(x => x.Id == elem.Id).First();
-                    p.Set(oldElem.WorksetId.IntegerValue);
+                    WorksetId oldId;
+                    if (!savedWorksetIds.TryGetValue(oldElem.Id, out oldId))
+                        oldId = oldElem.WorksetId;
+                    p.Set(oldId.IntegerValue);
                 }
                 st.Commit();
             }          
