@@ -10,6 +10,8 @@ public class WorkSetSaves
     /// </summary>
     private static WorksetId StartingWorksetID;
 
+    private readonly Dictionary<ElementId, WorksetId> savedWorksets = new Dictionary<ElementId, WorksetId>();
+
     public WorkSetSaves()
     {
         ListOfElems = new List<Element>();
@@ -18,6 +20,10 @@ public class WorkSetSaves
     public WorkSetSaves(List<Element> loe)
     {
         ListOfElems = loe;
+        foreach (var e in loe ?? new List<Element>())
+        {
+            if (e != null && !savedWorksets.ContainsKey(e.Id)) savedWorksets[e.Id] = e.WorksetId;
+        }
 
     }
 
@@ -34,6 +40,7 @@ public class WorkSetSaves
     public void AddWorkSetIDs(Element elem)
     {
         ListOfElems.Add(elem);
+        if (elem != null && !savedWorksets.ContainsKey(elem.Id)) savedWorksets[elem.Id] = elem.WorksetId;
     }
 
     public void ResetWorkSetId(Element elem, Document doc)
@@ -50,7 +57,8 @@ public class WorkSetSaves
         {
             // Matched by Id; throws if elem was never added.
             Element known = ListOfElems.Where(x => x.Id == com.Id).First();
-            workSetIdParm.Set(known.WorksetId.IntegerValue);
+            WorksetId savedId = savedWorksets.TryGetValue(known.Id, out var w) ? w : known.WorksetId;
+            workSetIdParm.Set(savedId.IntegerValue);
         }
 
         sub.Commit();
