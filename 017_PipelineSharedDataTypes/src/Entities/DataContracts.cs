@@ -626,20 +626,28 @@ namespace Pipeline.Shared.DataTypes.Entities
     }
 
     /// <summary>
-    /// None of these members has [DataMember]. Because the class has [DataContract], the
-    /// DataContractSerializer sends only DataMember-marked members, so a DocumentType comes across
-    /// with all of these at their defaults.
+    /// Each of these members has [DataMember]. Because the class has [DataContract], the
+    /// DataContractSerializer sends only DataMember-marked members, so all of these travel with
+    /// a DocumentType.
     /// </summary>
     [DataContract(Namespace = "")]
     public class DocumentType
     {
+        [DataMember]
         public int Id { get; set; }
+        [DataMember]
         public string Name { get; set; }
+        [DataMember]
         public string ReferenceTable { get; set; }
+        [DataMember]
         public string QueryStringKey { get; set; }
+        [DataMember]
         public string ValueField { get; set; }
+        [DataMember]
         public bool Locked { get; set; }
+        [DataMember]
         public List<DocumentTypeExtraColumn> ExtraColumns { get; set; }
+        [DataMember]
         public List<DocumentCategory> Categories { get; set; }
     }
 
