@@ -16,19 +16,19 @@ namespace Pipeline.Shared.DataTypes.Resources
     public interface IOptionRoomResource
     {
         /// <summary>
-        /// SortOrder is declared as int while taken from a path segment, so conversion happens
-        /// before the method runs.
+        /// SortOrder is taken from a path segment, so it is declared as string, like every path
+        /// variable.
         /// </summary>
         [OperationContract]
         [WebGet(UriTemplate = "OptionRoomCreated/{Name}/{SortOrder}")]
-        bool OptionRoomCreated(string Name,int SortOrder);
+        bool OptionRoomCreated(string Name,string SortOrder);
 
         /// <summary>
-        /// The id is text, but SortOrder is int.
+        /// The id and SortOrder are text.
         /// </summary>
         [OperationContract]
         [WebGet(UriTemplate = "OptionRoomUpdated/{OptionRoomsId}/{Name}/{SortOrder}")]
-        bool OptionRoomUpdated(string OptionRoomsId, string Name, int SortOrder);
+        bool OptionRoomUpdated(string OptionRoomsId, string Name, string SortOrder);
 
         /// <summary>
         /// GET with a side effect: it removes the room.
