@@ -71,8 +71,17 @@ namespace PipelineIntegrator
 
             using (NamedPipeClientStream pipeClient = new NamedPipeClientStream(_serverName, _namedPipeId, PipeDirection.InOut))
             {
-                // Connect with no timeout blocks until the helper has created the pipe server.
-                pipeClient.Connect();
+                // Connect polls in short steps until the helper has created the pipe server, and
+                // gives up once the helper process has exited.
+                while (true)
+                {
+                    try { pipeClient.Connect(100); break; }
+                    catch (TimeoutException) when (_process != null && !_process.HasExited) { }
+                    catch (TimeoutException)
+                    {
+                        throw new PipelineShellExecutionException("Error getting response from PipelineShell.exe", -1);
+                    }
+                }
 
                 StreamReader? pipeReader = null;
                 StreamWriter? pipeWriter = null;
