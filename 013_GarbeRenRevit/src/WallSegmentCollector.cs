@@ -101,11 +101,14 @@ namespace GarbeRen.Revit
                 Transform t = cropBox.Transform;
                 XYZ ptMin = t.OfPoint(cropBox.Min);
                 XYZ ptMax = t.OfPoint(cropBox.Max);
+                // A rotated box is bounded by all four XY corners, not by two diagonal ones.
+                XYZ ptMinMax = t.OfPoint(new XYZ(cropBox.Min.X, cropBox.Max.Y, cropBox.Min.Z));
+                XYZ ptMaxMin = t.OfPoint(new XYZ(cropBox.Max.X, cropBox.Min.Y, cropBox.Min.Z));
 
-                f.CropMinX = Math.Min(ptMin.X, ptMax.X);
-                f.CropMaxX = Math.Max(ptMin.X, ptMax.X);
-                f.CropMinY = Math.Min(ptMin.Y, ptMax.Y);
-                f.CropMaxY = Math.Max(ptMin.Y, ptMax.Y);
+                f.CropMinX = Math.Min(Math.Min(ptMin.X, ptMax.X), Math.Min(ptMinMax.X, ptMaxMin.X));
+                f.CropMaxX = Math.Max(Math.Max(ptMin.X, ptMax.X), Math.Max(ptMinMax.X, ptMaxMin.X));
+                f.CropMinY = Math.Min(Math.Min(ptMin.Y, ptMax.Y), Math.Min(ptMinMax.Y, ptMaxMin.Y));
+                f.CropMaxY = Math.Max(Math.Max(ptMin.Y, ptMax.Y), Math.Max(ptMinMax.Y, ptMaxMin.Y));
                 f.HasCropBox = true;
             }
             catch (Exception)
