@@ -104,10 +104,11 @@ public static class VillageGridCodec
         // rejected.
         if (parts.Length < 4)
             return false;
-        result = new GridSettingsValues(
-            double.Parse(parts[0], CultureInfo.InvariantCulture),
-            double.Parse(parts[1], CultureInfo.InvariantCulture),
-            double.Parse(parts[2], CultureInfo.InvariantCulture));
+        if (!double.TryParse(parts[0], NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double xOffset) ||
+            !double.TryParse(parts[1], NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double yOffset) ||
+            !double.TryParse(parts[2], NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double gap))
+            return false;
+        result = new GridSettingsValues(xOffset, yOffset, gap);
         return true;
     }
 
