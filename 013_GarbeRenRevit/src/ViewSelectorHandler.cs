@@ -379,6 +379,7 @@ namespace GarbeRen.Revit
 			catch (Exception ex)
 			{
 				Logger.LogWarning(ex.Message);
+				throw;
 			}
 		}
 		private IList<Element> GetAllReferencePlanes(Document doc)
