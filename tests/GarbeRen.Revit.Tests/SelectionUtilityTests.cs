@@ -113,4 +113,21 @@ public class SelectionUtilityTests
 
         Assert.True(((LocationPoint)model.Viewer.Location).Point.IsAlmostEqualTo(new XYZ(0, -5, 0)));
     }
+
+    [Fact]
+    public void ResettingElevationsInAModelWithoutASolvePlanSendsTheirMarkersHome()
+    {
+        var f = new SolveFixture();
+        f.UiApp.Activate(f.Doc);
+        var north = f.Doc.AddElement(new ViewSection { ViewType = ViewType.Elevation, Name = "North" }, BuiltInCategory.OST_Views);
+        var marker = f.Doc.AddElement(new Element { Name = "North", OwnerViewId = north.Id, Location = new LocationPoint(XYZ.Zero) }, BuiltInCategory.OST_Viewers);
+        var handler = new ViewSelectorHandler { request = ViewSelectorRequest.Reset, Views = new List<ViewItem> { new ViewItem(north) } };
+        // The elevation was moved to a lot.
+        north.Origin = new XYZ(40, 10, 0);
+        ((LocationPoint)marker.Location).Point = north.Origin;
+
+        handler.Execute(f.UiApp);
+
+        Assert.True(((LocationPoint)marker.Location).Point.IsAlmostEqualTo(XYZ.Zero));
+    }
 }
