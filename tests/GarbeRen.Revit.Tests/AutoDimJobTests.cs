@@ -150,4 +150,16 @@ public class AutoDimJobTests
         Assert.True(interior.IsValidObject);
         Assert.All(new[] { front, back }, m => Assert.Equal(1, m.LookupParameter("Show").AsInteger()));
     }
+
+    [Fact]
+    public void AWallInsideATurnedCropRegionIsStillCollected()
+    {
+        var p = new SolvePlan();
+        var wall = p.Wall(5, -2, 5, 2, XYZ.BasisX);
+        // A 20 ft square crop turned 45 degrees: (5, 0) lies well inside it.
+        p.F.Plan.CropBox = new BoundingBoxXYZ { Min = new XYZ(-10, -10, -1), Max = new XYZ(10, 10, 20), Transform = Transform.CreateRotation(XYZ.BasisZ, System.Math.PI / 4) };
+        p.F.Plan.CropBoxActive = true;
+
+        Assert.Same(wall, Assert.Single(WallSegmentCollector.CollectWallSegments(p.F.Doc, p.F.Plan)).Wall);
+    }
 }
