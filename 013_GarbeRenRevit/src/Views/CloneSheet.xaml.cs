@@ -421,7 +421,7 @@ public partial class CloneSheet
 
             // Only views not placed on any sheet and carrying view data become replacement
             // candidates for every row.
-            if (!p.HasValue && viewData.IsValid())
+            if ((p == null || !p.HasValue) && viewData.IsValid())
                 filteredViews.Add(view);
             // Source view names from the set data of all collected views are merged
             // case-insensitively. The first spelling seen is kept.
