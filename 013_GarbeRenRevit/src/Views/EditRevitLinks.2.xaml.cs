@@ -24,7 +24,7 @@ public class EditRevitLinks : Window, System.Windows.Markup.IComponentConnector
 
     public static readonly DependencyProperty EditOptProperty = DependencyProperty.Register("EditOpt", typeof(LinkedFile), typeof(EditRevitLinks));
 
-    public static readonly DependencyProperty RevitLinks2Property = DependencyProperty.Register("RevitLinks2", typeof(ObservableCollection<RevitLinkModel>), typeof(EditRevitLinks));
+    public static readonly DependencyProperty RevitLinks2Property = DependencyProperty.Register("RevitLinks2", typeof(ObservableCollection<LinkedFile>), typeof(EditRevitLinks));
 
     public static readonly DependencyProperty OriginalLinkedFileProperty = DependencyProperty.Register("OriginalLinkedFile", typeof(LinkedFile), typeof(EditRevitLinks));
 
@@ -66,11 +66,11 @@ public class EditRevitLinks : Window, System.Windows.Markup.IComponentConnector
         }
     }
 
-    public ObservableCollection<ViewSheetSetModel> RevitLinks2
+    public ObservableCollection<LinkedFile> RevitLinks2
     {
         get
         {
-            return (ObservableCollection<ViewSheetSetModel>)GetValue(RevitLinks2Property);
+            return (ObservableCollection<LinkedFile>)GetValue(RevitLinks2Property);
         }
         set
         {
@@ -131,7 +131,7 @@ public class EditRevitLinks : Window, System.Windows.Markup.IComponentConnector
         InitializeComponent();
         EditOpt = new LinkedFile();
         OriginalOpt = new LinkedFile();
-        RevitLinks2 = new ObservableCollection<ViewSheetSetModel>(SettingTools.GetRevitLinkedFiles(doc));
+        RevitLinks2 = new ObservableCollection<LinkedFile>(SettingTools.GetRevitLinkedFiles(doc));
         base.DataContext = this;
     }
 
