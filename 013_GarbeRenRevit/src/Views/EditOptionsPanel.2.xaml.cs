@@ -747,7 +747,7 @@ namespace GarbeRen.Revit.Views
 		/// <summary>
 		/// This saves the edit to the spec file and then asks Revit to rename the set in the open
 		/// project. Revit is asked only when Code, Name or Description differs. A failure is logged
-		/// as a warning and is not shown to the user.
+		/// and shown to the user.
 		/// </summary>
 		private void RenameOptionSet(OptSet oldOptSet, OptSet newOptSet)
 		{
@@ -770,7 +770,8 @@ namespace GarbeRen.Revit.Views
 			{
 				ProjectData.SetProjectError(ex);
 				Exception ex2 = ex;
-				Logger.LogWarning(ex2);
+				Logger.messageLogProvider.ShowErrorDialogWhenUnhandledExceptionWithErrorLevel("editing option set");
+				Logger.LogError("RenameOptionSet", ex2);
 				ProjectData.ClearProjectError();
 			}
 		}
