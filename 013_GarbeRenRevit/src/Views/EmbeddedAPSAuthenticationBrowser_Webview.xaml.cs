@@ -33,11 +33,13 @@ namespace GarbeRen.Revit.Views
             // Browser profile data such as cookies lives under the temp folder and is reused by
             // every instance of this window.
             string userDataFolder = Path.Combine(Path.GetTempPath(), "GarbeRen for Revit", "WebView2");
-            var t2 = Microsoft.Web.WebView2.Core.CoreWebView2Environment.CreateAsync(null, userDataFolder);
-            var webView2Environment = t2.Result;
-            
+            InitializeWebView(userDataFolder);
+        }
+
+        private async void InitializeWebView(string userDataFolder)
+        {
+            var webView2Environment = await Microsoft.Web.WebView2.Core.CoreWebView2Environment.CreateAsync(null, userDataFolder);
             var t3 = Browser.EnsureCoreWebView2Async(webView2Environment);
-            
         }
 
         private void Window_Closing(object sender, CancelEventArgs e)
