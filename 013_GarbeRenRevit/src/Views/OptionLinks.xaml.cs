@@ -34,7 +34,7 @@ namespace GarbeRen.Revit.Views
             set { SetValue(OptionLinksProperty, value); }
         }
         public static readonly DependencyProperty OptionLinksProperty =
-            DependencyProperty.Register("OptionLinks", typeof(ObservableCollection<OptionLink>), typeof(OptionLinks));
+            DependencyProperty.Register("OptionLinkItems", typeof(ObservableCollection<OptionLink>), typeof(OptionLinks));
 
         private void OptionLinks_MouseDoubleClick(object sender, MouseButtonEventArgs e)
         {
