@@ -695,8 +695,8 @@ public partial class EditLinkedFileOpt
         var ndx = 0;
 
         // The target model is chosen by substring, not by extension. A path containing ".rvt" or
-        // ".ifc" anywhere writes to EditOpt2, and one containing ".dwg" writes to EditOpt3. Any
-        // other path saves nothing and leaves the window open.
+        // ".ifc" anywhere writes to EditOpt2, and any other linked file (dwg, dxf, dgn ...) writes
+        // to EditOpt3.
         if (revitLinkedFilePath.Contains(".rvt") || revitLinkedFilePath.Contains(".ifc"))
         {
             RevitLinks = new ObservableCollection<RevitLinkModel>(ProjectTools.GetRevitLinks(_doc));
@@ -734,7 +734,7 @@ public partial class EditLinkedFileOpt
             DialogResult = true;
             Close();
         }
-        else if(revitLinkedFilePath.Contains(".dwg"))
+        else if(EditOpt3 != null)
         {
             ObservableCollection<CADLinkModel> CADLinks = new ObservableCollection<CADLinkModel>(ProjectTools.GetCADLinks(_doc));
 
