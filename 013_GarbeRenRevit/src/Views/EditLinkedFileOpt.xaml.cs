@@ -348,7 +348,8 @@ public class EditLinkedFileOpt : Window, IComponentConnector
 			else if (RedXClose)
 			{
 				e.Cancel = true;
-				Close();
+				RedXClose = false;
+				base.Dispatcher.BeginInvoke(new Action(Close));
 			}
 		}
 	}
@@ -454,7 +455,7 @@ public class EditLinkedFileOpt : Window, IComponentConnector
 				}
 			}
 		}
-		base.DialogResult = true;
+		base.DialogResult = false;
 		Close();
 	}
 
