@@ -328,6 +328,8 @@ namespace GarbeRen.Revit.Views
             Logger.LogDebug(string.Format("{0}.{1}", nameof(GroupSplashScreen), nameof(SelectDetailGroupCommand_Execute)), null);
 
             var selected = listBox2.SelectedItem;
+            if (selected is null)
+                return;
             NewLateBinding.LateCall(uidoc, null, "ShowElements", new object[] { selected }, null, null, new[] { true }, true);
             selected = RuntimeHelpers.GetObjectValue(selected);
             var revitIDs = new List<ElementId>();
