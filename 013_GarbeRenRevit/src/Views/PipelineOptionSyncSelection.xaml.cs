@@ -911,14 +911,14 @@ public class PipelineOptionSyncSelection : System.Windows.Window, System.Windows
     }
 
     /// <summary>
-    /// Adds a group to a shown row only when exactly one group in OptGroups is missing from that
-    /// row's list. With none missing, or with two or more missing, the row is left unchanged. Rows
-    /// hidden by filters are not updated.
+    /// Adds a group to a row only when exactly one group in OptGroups is missing from that row's
+    /// list. With none missing, or with two or more missing, the row is left unchanged. Rows
+    /// hidden by filters are updated too.
     /// </summary>
     private void RefreshGarbeRenOptionGroup()
     {
         Logger.LogDebug(string.Format("{0}.{1}", "PipelineOptionSyncSelection", "RefreshGarbeRenOptionGroup"));
-        foreach (var fpOptModel in FilteredPipelineOptModels)
+        foreach (var fpOptModel in PipelineOptModels)
         {
             var optGroupNames = EnumerableExtensions.ToList(System.Linq.Enumerable.Select(fpOptModel.OptionGroups, item => item.Name));
             var filtered = System.Linq.Enumerable.Where(OptGroups, optGroup => !optGroupNames.Contains(optGroup.Name));
