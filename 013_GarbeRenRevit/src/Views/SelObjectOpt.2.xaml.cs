@@ -175,7 +175,7 @@ namespace GarbeRen.Revit.Views
         private bool DeleteCommand_CanExecute(object obj)
         {
             // only exists on persisted options
-            if (string.IsNullOrEmpty(SelOpt.Rule))
+            if (string.IsNullOrEmpty(SelOpt?.Rule))
                 return false;
 
             return true;
