@@ -64,4 +64,22 @@ public class LinkJobTests
 
         Assert.Equal(LinkedFileStatus.Loaded, garage.GetLinkedFileStatus());
     }
+
+    [Fact]
+    public void LinkManagerUnloadsTheSelectedCadLinks()
+    {
+        var f = new SolveFixture();
+        f.UiApp.Activate(f.Doc);
+        string file = Path.Combine(f.Dir, "Site.dwg");
+        File.WriteAllText(file, "");
+        f.Doc.Link(file, new DWGImportOptions(), f.Plan, out _);
+        var window = new LinkManager(f.Doc, f.UiApp);
+        var site = Assert.Single(window.CADLinks).CADLinkType;
+
+        window.tcLinks.SelectedIndex = 1;
+        window.dgCADLinks.SelectedItems.Add(window.CADLinks[0]);
+        window.UnloadLinksCommand.Execute(null);
+
+        Assert.Equal(LinkedFileStatus.Unloaded, site.GetExternalFileReference().GetLinkedFileStatus());
+    }
 }
