@@ -85,4 +85,28 @@ public class MasterSetTests
         Assert.Equal(2, v.ViewTemplates.Count);
         Assert.Single(v.ScopeBoxTemplates);
     }
+
+    [Fact]
+    public void MasterSetExportSettingsKeepTheDwgSetupTemplateAndScopeBox()
+    {
+        var f = new SolveFixture();
+        var template = f.Doc.AddElement(new ViewPlan { Name = "Set Plan", IsTemplate = true });
+        var box = f.ScopeBox(0, 0, 10, 10, "A").ScopeBox;
+        var setup = ExportDWGSettings.Create(f.Doc, "Set DWG");
+        var v = new GarbeRen.Revit.Views.MasterSetSettings(f.Doc);
+        v.RefreshViewSettings();
+        v.SelViewTemplate = v.ViewTemplates.Single(t => t.ViewId == template.Id.Value);
+        v.SelScopeBoxTemplate = v.ScopeBoxTemplates.Single(b => b.ElementId == box.Id.Value);
+        v.SaveExportSheetSettings(false);
+
+        Assert.Equal(template.Id.Value, SettingTools.GetElemIdProjectSetting(f.Doc, SchemaProvider.OptionSetViewTemplateSchema()).Value);
+        Assert.Equal(box.Id.Value, SettingTools.GetElemIdProjectSetting(f.Doc, SchemaProvider.OptionSetScopeBoxSchema()).Value);
+
+        v.SelExportDwgSetup = v.ExportDwgSetups.Single(s => s.ExportDWGSettings == setup);
+        v.SaveExportSettings(false);
+        // As Apply does: the list is read again, once each.
+        v.RefreshViewSettings();
+        Assert.Equal(2, v.ExportDwgSetups.Count);
+        Assert.Same(setup, v.SelExportDwgSetup.ExportDWGSettings);
+    }
 }
