@@ -155,6 +155,8 @@ namespace GarbeRen.Revit.Views
                 ExtApp.thisApp.sl = new SolveLog(SolveRequest.None);
             }
 
+            try
+            {
             using (var trans = new TransactionGroup(doc, "Save View Settings"))
             {
                 trans.Start();
@@ -173,6 +175,9 @@ namespace GarbeRen.Revit.Views
                 // group.
                 trans.Assimilate();
             }
+            }
+            finally
+            {
 
             if (ShowErrors)
             {
@@ -185,9 +190,9 @@ namespace GarbeRen.Revit.Views
                     var dlg = new FailureMessageLog(ExtApp.thisApp.sl.RevitFailureMessages);
                     dlg.ShowDialog();
                 }
-                // The log is only dropped here; if the save above throws, the flag and log stay
-                // set.
+                // The flag and log are dropped here even if the save above throws.
                 ExtApp.thisApp.sl = null;
+            }
             }
         }
 
