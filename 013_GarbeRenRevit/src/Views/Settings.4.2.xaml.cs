@@ -484,10 +484,10 @@ namespace GarbeRen.Revit.Views
                 // default-folder checks below rely on.
                 FileInfo fileInfo2 = new FileInfo(folderBrowserDialog.SelectedPath);
                 string anEnum = "";
-                // The comparison ignores case, and the project folder's path may appear anywhere
-                // in the selected path. A nested folder at any depth passes this check, while
+                // The comparison ignores case, and the selected path must lie inside the project
+                // folder. A nested folder at any depth passes this check, while
                 // choosing the project folder itself does not.
-                if (folderBrowserDialog.SelectedPath.ToLower().Contains(fileInfo.DirectoryName.ToLower()) && folderBrowserDialog.SelectedPath.ToLower() != fileInfo.DirectoryName.ToLower())
+                if (folderBrowserDialog.SelectedPath.ToLower().StartsWith(fileInfo.DirectoryName.ToLower().TrimEnd('\\') + "\\") && folderBrowserDialog.SelectedPath.ToLower() != fileInfo.DirectoryName.ToLower())
                 {
                     foreach (FileInfo fileInfo3 in this.LotExcludeFilesAndFolders)
                     {
