@@ -200,10 +200,10 @@ namespace GarbeRen.Revit.Views
 			{
 				FileInfo fileInfo2 = new FileInfo(folderBrowserDialog.SelectedPath);
 				string text = "";
-				// The chosen path must contain the garberen.xml folder path, case-insensitively,
+				// The chosen path must lie inside the garberen.xml folder, case-insensitively,
 				// and must not be that folder itself. The project folder is never excluded as a
 				// whole.
-				if (folderBrowserDialog.SelectedPath.ToLower().Contains(fileInfo.DirectoryName.ToLower()) && Operators.CompareString(folderBrowserDialog.SelectedPath.ToLower(), fileInfo.DirectoryName.ToLower(), TextCompare: false) != 0)
+				if (folderBrowserDialog.SelectedPath.ToLower().StartsWith(fileInfo.DirectoryName.ToLower().TrimEnd('\\') + "\\") && Operators.CompareString(folderBrowserDialog.SelectedPath.ToLower(), fileInfo.DirectoryName.ToLower(), TextCompare: false) != 0)
 				{
 					checked
 					{
