@@ -240,9 +240,8 @@ namespace GarbeRen.Revit.Views
                 string bfExists = "";
 
                 // The chosen folder must be under the garberen.xml folder and not that folder
-                // itself. Both checks ignore case. Contains matches the text anywhere in the path,
-                // not only as a prefix.
-                if (folderBrowser.SelectedPath.ToLower().Contains(lspecFileInfo.DirectoryName.ToLower()) && String.CompareOrdinal(folderBrowser.SelectedPath.ToLower(), lspecFileInfo.DirectoryName.ToLower()) != 0)
+                // itself. Both checks ignore case.
+                if (folderBrowser.SelectedPath.ToLower().StartsWith(lspecFileInfo.DirectoryName.ToLower().TrimEnd('\\') + "\\") && String.CompareOrdinal(folderBrowser.SelectedPath.ToLower(), lspecFileInfo.DirectoryName.ToLower()) != 0)
                 {
                     foreach (var bf in this.PostLotExcludeFilesAndFolders)
                     {
