@@ -72,4 +72,22 @@ public class ServerJobTests
 
         Assert.True(File.Exists(Path.Combine(queue.FullName, "Complete", "garberen.dispatch.note.1.xml")));
     }
+
+    [Fact]
+    public void StoppingTheServerKeepsAClaimedJobThatCannotGoBackToTheQueue()
+    {
+        var f = new SolveFixture();
+        var queue = Directory.CreateDirectory(Path.Combine(f.Dir, "Queue"));
+        var session = DispatchTools.GetServerSessionDispatchDir(queue, true);
+        File.WriteAllText(Path.Combine(session.FullName, "garberen.dispatch.note.1.xml"), "claimed");
+        // A note of the same name already waits in the queue, so the claimed one can't be moved back.
+        File.WriteAllText(Path.Combine(queue.FullName, "garberen.dispatch.note.1.xml"), "queued");
+        var panel = new GarbeRen.Revit.Views.ServerPanel { DispatchQueue = queue.FullName };
+        panel.m_Handler = new ServerPanelHandler();
+        panel.m_ExEvent = Autodesk.Revit.UI.ExternalEvent.Create(panel.m_Handler);
+
+        panel.StopServer();
+
+        Assert.Equal("claimed", File.ReadAllText(Path.Combine(session.FullName, "garberen.dispatch.note.1.xml")));
+    }
 }
