@@ -1052,10 +1052,10 @@ Namespace Views
                 .SelectedPath = projFile.DirectoryName
             }
             If fbd.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
-                ' Only folders whose path contains the lspec file's folder path, compared
+                ' Only folders inside the lspec file's folder, compared
                 ' case-insensitively, are accepted. The folder itself is rejected. A rejected
                 ' choice is ignored without a message.
-                If fbd.SelectedPath.ToLower().Contains(projFile.DirectoryName.ToLower()) AndAlso fbd.SelectedPath.ToLower() <> projFile.DirectoryName.ToLower() Then
+                If fbd.SelectedPath.ToLower().StartsWith(projFile.DirectoryName.ToLower().TrimEnd("\"c) & "\") AndAlso fbd.SelectedPath.ToLower() <> projFile.DirectoryName.ToLower() Then
                     ' There is no duplicate check, so choosing the same folder twice adds it
                     ' twice.
                     LotExcludeFolders.Add(New DirectoryInfo(fbd.SelectedPath))
