@@ -1025,8 +1025,8 @@ namespace GarbeRen.Revit.Views
 			try
 			{
 	            // A null or missing dispatch queue makes this return false. The Solve On Server
-	            // checkbox follows its command's CanExecute, so it is then disabled.
-	            if (!Directory.Exists(DispatchQueue)) return false;
+	            // checkbox follows its command's CanExecute, so it is then disabled and cleared.
+	            if (!Directory.Exists(DispatchQueue)) { SolveOnServer = false; return false; }
 				DirectoryInfo di = new DirectoryInfo(DispatchQueue);
 	            if (di.Exists)
 	            {
