@@ -13,11 +13,11 @@ namespace Pipeline.Shared.DataTypes.Resources
 
         [OperationContract]
         [WebGet(UriTemplate = "OptionGroupCreated/{Name}/{ParentId}/{SortOrder}")]
-        bool OptionGroupCreated(string Name, int ParentId, int SortOrder);
+        bool OptionGroupCreated(string Name, string ParentId, string SortOrder);
 
         [OperationContract]
         [WebGet(UriTemplate = "OptionGroupUpdated/{OptionGroupsId}/{Name}/{ParentId}/{SortOrder}")]
-        bool OptionGroupUpdated(string OptionGroupsId, string Name, int ParentId, int SortOrder);
+        bool OptionGroupUpdated(string OptionGroupsId, string Name, string ParentId, string SortOrder);
 
         [OperationContract]
         [WebGet(UriTemplate = "OptionGroupDeleted/{OptionGroupsId}")]
