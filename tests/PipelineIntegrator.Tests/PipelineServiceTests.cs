@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Net;
@@ -131,6 +132,29 @@ namespace PipelineIntegrator.Tests
             var file = Path.Combine(dir, "transfer.json");
             File.Move(new TransferDataFileHandler(_url, _signature).FilePath, file);
             Assert.Equal("1.0.0", new PipelineResponseService().GetResponse(" GetVersion " + file));
+        }
+
+        [Fact]
+        public async Task AHelperThatExitsBeforeItsPipeOpensFailsInsteadOfHanging()
+        {
+            // A PipelineShell.exe that exits at start-up, before it creates its pipe server.
+            PipelineService.ClosePipelineShell();
+            var exe = Path.Combine(Path.GetDirectoryName(typeof(PipelineService).Assembly.Location), "Resources", "PipelineShell.exe");
+            File.Move(exe, exe + ".kept");
+            try
+            {
+                File.WriteAllText(exe, "#!/bin/sh\nexit 1\n");
+                Process.Start("chmod", "+x \"" + exe + "\"").WaitForExit();
+                var call = Task.Run(() => new PipelineResponseService().GetResponse(" GetVersion " + new TransferDataFileHandler(_url, _signature).FilePath));
+                Assert.Same(call, await Task.WhenAny(call, Task.Delay(30000)));
+                await Assert.ThrowsAsync<PipelineShellExecutionException>(() => call);
+            }
+            finally
+            {
+                File.Delete(exe);
+                File.Move(exe + ".kept", exe);
+            }
+            Assert.Equal("1.0.0", _service.GetVersion(_url, _signature));
         }
 
         [Fact]
