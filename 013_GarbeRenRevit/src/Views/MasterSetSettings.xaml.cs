@@ -507,28 +507,28 @@ namespace GarbeRen.Revit.Views
                     ExportDWGSettingsId = SelExportDwgSetup.ExportDWGSettings.Id;
                 SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.ExportDWGSettingsSchema(), ExportDWGSettingsId);
 
-                // Save Sheets By Element
+                // Save View Template
                 ElementId viewTemplateId = null;
                 if (SelViewTemplate.View != null)
                 {
                     viewTemplateId = SelViewTemplate.View.Id;
-                    SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.SheetsByElementSchema(), viewTemplateId);
+                    SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.OptionSetViewTemplateSchema(), viewTemplateId);
                 }
                 else
                 {
-                    SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.FlattenedSheetSchema(), null);
+                    SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.OptionSetViewTemplateSchema(), null);
                 }
 
-                // Save Flattend Sheets
+                // Save Scope Box
                 ElementId scopeBoxTemplateId = null;
                 if (SelScopeBoxTemplate.Element != null)
                 {
                     scopeBoxTemplateId = SelScopeBoxTemplate.Element.Id;
-                    SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.SheetsByElementSchema(), scopeBoxTemplateId);
+                    SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.OptionSetScopeBoxSchema(), scopeBoxTemplateId);
                 }
                 else
                 {
-                    SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.FlattenedSheetSchema(), null);
+                    SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.OptionSetScopeBoxSchema(), null);
                 }
 
                 tg.Assimilate();
@@ -632,6 +632,7 @@ namespace GarbeRen.Revit.Views
                 ElementId ExportDWGSettingsId = null;
                 if (SelExportDwgSetup.ExportDWGSettings != null)
                     ExportDWGSettingsId = SelExportDwgSetup.ExportDWGSettings.Id;
+                SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.ExportDWGSettingsSchema(), ExportDWGSettingsId);
 
                 // Save Flattend Sheets
                 SettingTools.SaveBoolProjectSetting(doc, SchemaProvider.FlattenedSheetSchema(), true);
