@@ -72,4 +72,22 @@ public class QuickSheetsTests
         Assert.Equal("Purge (2) Master Set views?", Assert.Single(shown));
         Assert.Equal(views, new FilteredElementCollector(f.Doc).OfClass(typeof(ViewPlan)).Count());
     }
+
+    [Fact]
+    public void CloneSheetOpensBesideAScheduleAndOffersOnlyUnplacedMasterSetViews()
+    {
+        var f = new SolveFixture();
+        var sheet = ViewSheet.Create(f.Doc, ElementId.InvalidElementId);
+        var placed = MasterSetView(f, "Placed", "S1");
+        placed.AddParameter("Sheet Number", StorageType.String, "A101", BuiltInParameter.VIEWER_SHEET_NUMBER);
+        Viewport.Create(f.Doc, sheet.Id, placed.Id, XYZ.Zero);
+        var spare = MasterSetView(f, "Spare", "S1");
+        spare.AddParameter("Sheet Number", StorageType.String, null, BuiltInParameter.VIEWER_SHEET_NUMBER);
+        // A schedule has no sheet-number parameter.
+        f.Doc.AddElement(new ViewSchedule { Name = "Door Schedule" });
+
+        var dialog = new CloneSheet(f.Doc, new GarbeRen.Revit.Models.ViewSheetModel(sheet), new System.Collections.ObjectModel.ObservableCollection<OptSet>());
+
+        Assert.Equal(new View[] { spare }, Assert.Single(dialog.Sheet.Views).FullAvailableViewList);
+    }
 }
