@@ -162,4 +162,22 @@ public class AutoDimJobTests
 
         Assert.Same(wall, Assert.Single(WallSegmentCollector.CollectWallSegments(p.F.Doc, p.F.Plan)).Wall);
     }
+
+    [Fact]
+    public void AProjectOverrideLeavesTheModeOfAViewThatIgnoresProjectSettings()
+    {
+        var f = new SolveFixture();
+        var type = f.Doc.AddElement(new WallType { Name = "Interior 4\"" });
+        var viewMode = new EnumModel("View", 1);
+        var row = new WallTypeModel(type) { IntAutoDimWallMode = viewMode };
+        var view = new ViewModel(f.Plan) { IsChecked = true, IgnoreProjIntAutoDimWallTypes = true, IntAutoDimWallTypes = new System.Collections.ObjectModel.ObservableCollection<WallTypeModel> { row } };
+        var group = new ViewGroup("Plans");
+        group.Views.Add(view);
+        var dialog = new GarbeRen.Revit.Views.AutoDimSettings(f.Doc) { IntAutoDimViewGroups = new System.Collections.ObjectModel.ObservableCollection<ViewGroup> { group } };
+
+        dialog.ProjIntAutoDimWallTypesClickCommand.Execute(new WallTypeModel(type) { IsCheckedProjectLevel = true, IntAutoDimWallMode = new EnumModel("Project", 2) });
+
+        Assert.True(row.IsCheckedProjectLevel);
+        Assert.Same(viewMode, row.IntAutoDimWallMode);
+    }
 }
