@@ -143,7 +143,7 @@ namespace GarbeRen.Revit.Views
         /// </summary>
         private bool DeleteCommand_CanExecute(object obj)
         {
-            if (SelOpt.Conditions.Count > 0 && string.IsNullOrEmpty(SelOpt.Conditions[0].Rule))
+            if (SelOpt?.Conditions.Count > 0 && string.IsNullOrEmpty(SelOpt.Conditions[0].Rule))
                 return false;
             return true;
         }
