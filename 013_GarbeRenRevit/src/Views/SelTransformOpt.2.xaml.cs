@@ -166,7 +166,7 @@ namespace GarbeRen.Revit.Views
         /// </summary>
         private bool DeleteCommand_CanExecute(object obj)
         {
-            if (SelOpt.Conditions.Count > 0 && String.IsNullOrEmpty(SelOpt.Conditions[0].Rule)) return false;
+            if (SelOpt?.Conditions.Count > 0 && String.IsNullOrEmpty(SelOpt.Conditions[0].Rule)) return false;
             return true;
         }
 
