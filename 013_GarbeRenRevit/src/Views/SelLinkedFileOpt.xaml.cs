@@ -180,7 +180,7 @@ public partial class SelLinkedFileOpt : Window
     /// </summary>
     private bool DeleteCommand_CanExecute(object obj)
     {
-        if (SelOpt.Conditions.Count > 0 && string.IsNullOrEmpty(SelOpt.Conditions[0].Rule))
+        if (SelOpt?.Conditions.Count > 0 && string.IsNullOrEmpty(SelOpt.Conditions[0].Rule))
             return false;
         return true;
     }
