@@ -191,7 +191,7 @@ namespace GarbeRen.Revit.Views
         private bool DeleteCommand_CanExecute(object obj)
         {
             // only exists on persisted options
-            if (SelOpt.Conditions.Count > 0 && string.IsNullOrEmpty(SelOpt.Conditions[0].Rule))
+            if (SelOpt?.Conditions.Count > 0 && string.IsNullOrEmpty(SelOpt.Conditions[0].Rule))
                 return false;
 
             return true;
