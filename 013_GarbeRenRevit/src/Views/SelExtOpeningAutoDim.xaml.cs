@@ -167,7 +167,7 @@ namespace GarbeRen.Revit.Views
         {
             // Enabled only when the selected option has at least one condition and the first
             // condition has a view id.
-            if (SelOpt.Conditions.Count < 1
+            if (SelOpt == null || SelOpt.Conditions.Count < 1
             || SelOpt.Conditions[0].ViewId == null)
                 return false;
 
