@@ -171,7 +171,7 @@ public class SelExtOpeningAutoDim : Window, IComponentConnector
 
     private bool DeleteCommand_CanExecute(object obj)
     {
-      if (this.SelOpt.Conditions.Count < 1 || this.SelOpt.Conditions[0].ViewId is null)
+      if (this.SelOpt == null || this.SelOpt.Conditions.Count < 1 || this.SelOpt.Conditions[0].ViewId is null)
         return false;
       return true;
     }
