@@ -169,6 +169,7 @@ namespace GarbeRen.Revit.Views
         {
             // Enabled as soon as any view of the selected option is checked. With no views, or
             // none checked, removal is disabled.
+            if (SelOpt == null) return false;
             foreach (var tmpViewModel in SelOpt.Views)
             {
                 if (tmpViewModel.IsChecked == true) return true;
