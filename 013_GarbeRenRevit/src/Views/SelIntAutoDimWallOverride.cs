@@ -173,6 +173,8 @@ public class SelIntAutoDimWallOverride : Window, IComponentConnector
 
     private bool DeleteCommand_CanExecute(object obj)
     {
+      if (this.SelOpt == null)
+        return false;
       using (IEnumerator<ViewModel> enumerator = this.SelOpt.Views.GetEnumerator())
       {
         while (enumerator.MoveNext())
