@@ -392,6 +392,8 @@ public partial class MasterSetSettings : Window
             ExtApp.thisApp.sl = new SolveLog(SolveRequest.None);
         }
 
+        try
+        {
         using (TransactionGroup tg = new TransactionGroup(doc, "Save View Settings"))
         {
             tg.Start();
@@ -426,6 +428,9 @@ public partial class MasterSetSettings : Window
 
             tg.Assimilate();
         }
+        }
+        finally
+        {
 
         if (ShowErrors)
         {
@@ -438,6 +443,7 @@ public partial class MasterSetSettings : Window
             }
 
             ExtApp.thisApp.sl = null;
+        }
         }
     }
 
