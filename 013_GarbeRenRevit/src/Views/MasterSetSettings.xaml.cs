@@ -556,6 +556,8 @@ namespace GarbeRen.Revit.Views
                 ExtApp.thisApp.sl = new SolveLog(SolveRequest.None);
             }
 
+            try
+            {
             using (TransactionGroup tg = new TransactionGroup(doc, "Save View Settings"))
             {
                 tg.Start();
@@ -600,6 +602,9 @@ namespace GarbeRen.Revit.Views
 
                 tg.Assimilate();
             }
+            }
+            finally
+            {
 
             if (ShowErrors)
             {
@@ -611,6 +616,7 @@ namespace GarbeRen.Revit.Views
                     fml.ShowDialog();
                 }
                 ExtApp.thisApp.sl = null;
+            }
             }
         }
 
