@@ -379,6 +379,7 @@ namespace GarbeRen.Revit
 			catch (Exception ex)
 			{
 				Logger.LogWarning(ex.Message);
+				throw;
 			}
 		}
 		private IList<Element> GetAllReferencePlanes(Document doc)
@@ -672,7 +673,7 @@ namespace GarbeRen.Revit
 		private Element GetElementByName(Document doc, View lspecView, string viewName)
 		{
 			Logger.LogDebug(string.Format("{0}.{1}", nameof(ViewSelectorHandler), nameof(ViewSelectorHandler.GetElementByName)));
-			Element element = new FilteredElementCollector(doc, lspecView.Id)
+			Element element = lspecView == null ? null : new FilteredElementCollector(doc, lspecView.Id)
 				.FirstOrDefault(x => string.Compare(x.Name, viewName, StringComparison.Ordinal) == 0);
 
 			if (element == null)

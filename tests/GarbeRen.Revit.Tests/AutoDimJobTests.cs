@@ -150,4 +150,34 @@ public class AutoDimJobTests
         Assert.True(interior.IsValidObject);
         Assert.All(new[] { front, back }, m => Assert.Equal(1, m.LookupParameter("Show").AsInteger()));
     }
+
+    [Fact]
+    public void AWallInsideATurnedCropRegionIsStillCollected()
+    {
+        var p = new SolvePlan();
+        var wall = p.Wall(5, -2, 5, 2, XYZ.BasisX);
+        // A 20 ft square crop turned 45 degrees: (5, 0) lies well inside it.
+        p.F.Plan.CropBox = new BoundingBoxXYZ { Min = new XYZ(-10, -10, -1), Max = new XYZ(10, 10, 20), Transform = Transform.CreateRotation(XYZ.BasisZ, System.Math.PI / 4) };
+        p.F.Plan.CropBoxActive = true;
+
+        Assert.Same(wall, Assert.Single(WallSegmentCollector.CollectWallSegments(p.F.Doc, p.F.Plan)).Wall);
+    }
+
+    [Fact]
+    public void AProjectOverrideLeavesTheModeOfAViewThatIgnoresProjectSettings()
+    {
+        var f = new SolveFixture();
+        var type = f.Doc.AddElement(new WallType { Name = "Interior 4\"" });
+        var viewMode = new EnumModel("View", 1);
+        var row = new WallTypeModel(type) { IntAutoDimWallMode = viewMode };
+        var view = new ViewModel(f.Plan) { IsChecked = true, IgnoreProjIntAutoDimWallTypes = true, IntAutoDimWallTypes = new System.Collections.ObjectModel.ObservableCollection<WallTypeModel> { row } };
+        var group = new ViewGroup("Plans");
+        group.Views.Add(view);
+        var dialog = new GarbeRen.Revit.Views.AutoDimSettings(f.Doc) { IntAutoDimViewGroups = new System.Collections.ObjectModel.ObservableCollection<ViewGroup> { group } };
+
+        dialog.ProjIntAutoDimWallTypesClickCommand.Execute(new WallTypeModel(type) { IsCheckedProjectLevel = true, IntAutoDimWallMode = new EnumModel("Project", 2) });
+
+        Assert.True(row.IsCheckedProjectLevel);
+        Assert.Same(viewMode, row.IntAutoDimWallMode);
+    }
 }

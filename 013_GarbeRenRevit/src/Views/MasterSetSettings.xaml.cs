@@ -507,28 +507,28 @@ namespace GarbeRen.Revit.Views
                     ExportDWGSettingsId = SelExportDwgSetup.ExportDWGSettings.Id;
                 SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.ExportDWGSettingsSchema(), ExportDWGSettingsId);
 
-                // Save Sheets By Element
+                // Save View Template
                 ElementId viewTemplateId = null;
                 if (SelViewTemplate.View != null)
                 {
                     viewTemplateId = SelViewTemplate.View.Id;
-                    SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.SheetsByElementSchema(), viewTemplateId);
+                    SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.OptionSetViewTemplateSchema(), viewTemplateId);
                 }
                 else
                 {
-                    SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.FlattenedSheetSchema(), null);
+                    SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.OptionSetViewTemplateSchema(), null);
                 }
 
-                // Save Flattend Sheets
+                // Save Scope Box
                 ElementId scopeBoxTemplateId = null;
                 if (SelScopeBoxTemplate.Element != null)
                 {
                     scopeBoxTemplateId = SelScopeBoxTemplate.Element.Id;
-                    SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.SheetsByElementSchema(), scopeBoxTemplateId);
+                    SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.OptionSetScopeBoxSchema(), scopeBoxTemplateId);
                 }
                 else
                 {
-                    SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.FlattenedSheetSchema(), null);
+                    SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.OptionSetScopeBoxSchema(), null);
                 }
 
                 tg.Assimilate();
@@ -556,6 +556,8 @@ namespace GarbeRen.Revit.Views
                 ExtApp.thisApp.sl = new SolveLog(SolveRequest.None);
             }
 
+            try
+            {
             using (TransactionGroup tg = new TransactionGroup(doc, "Save View Settings"))
             {
                 tg.Start();
@@ -600,6 +602,9 @@ namespace GarbeRen.Revit.Views
 
                 tg.Assimilate();
             }
+            }
+            finally
+            {
 
             if (ShowErrors)
             {
@@ -611,6 +616,7 @@ namespace GarbeRen.Revit.Views
                     fml.ShowDialog();
                 }
                 ExtApp.thisApp.sl = null;
+            }
             }
         }
 
@@ -632,6 +638,7 @@ namespace GarbeRen.Revit.Views
                 ElementId ExportDWGSettingsId = null;
                 if (SelExportDwgSetup.ExportDWGSettings != null)
                     ExportDWGSettingsId = SelExportDwgSetup.ExportDWGSettings.Id;
+                SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.ExportDWGSettingsSchema(), ExportDWGSettingsId);
 
                 // Save Flattend Sheets
                 SettingTools.SaveBoolProjectSetting(doc, SchemaProvider.FlattenedSheetSchema(), true);
@@ -769,6 +776,7 @@ namespace GarbeRen.Revit.Views
 
             // Index 0 holds an entry with no settings that stands for no setup. It is the default
             // selection and saves as a null id.
+            ExportDwgSetups.Clear();
             ExportDwgSetups.Add(new ExportDwgSetupModel(null));
             SelExportDwgSetup = ExportDwgSetups[0];
 
