@@ -81,6 +81,15 @@ public class ApsCloudJobsTests : IDisposable
         return (hub, project, APSTools.GetProjectTopAPSFolders(hub.Id, project.Id).Single());
     }
 
+    private string SaveCloudSelection(APSHub hub, APSProject project, APSFolder projectFiles)
+    {
+        string lspecfile = Path.Combine(_dir, "garberen.xml");
+        GarbeRenXml.SaveAutodeskDocsSelHubSettings(lspecfile, hub.Id);
+        GarbeRenXml.SaveAutodeskDocsSelProjectSettings(lspecfile, project.Id);
+        GarbeRenXml.SaveAutodeskDocsSelFolderSettings(lspecfile, projectFiles.Id);
+        return lspecfile;
+    }
+
     [Fact]
     public void SignIn_ThenBrowseHubsProjectsFoldersAndItems()
     {
@@ -141,10 +150,7 @@ public class ApsCloudJobsTests : IDisposable
     {
         StartCloud();
         var (hub, project, projectFiles) = SignInAndBrowse();
-        string lspecfile = Path.Combine(_dir, "garberen.xml");
-        GarbeRenXml.SaveAutodeskDocsSelHubSettings(lspecfile, hub.Id);
-        GarbeRenXml.SaveAutodeskDocsSelProjectSettings(lspecfile, project.Id);
-        GarbeRenXml.SaveAutodeskDocsSelFolderSettings(lspecfile, projectFiles.Id);
+        string lspecfile = SaveCloudSelection(hub, project, projectFiles);
         string userXml = GarbeRenDefaults.GetLspecfileUser(lspecfile);
         string historyXml = Path.Combine(_dir, "SolveHistory.xml");
         File.WriteAllText(userXml, "<user/>");
@@ -170,10 +176,7 @@ public class ApsCloudJobsTests : IDisposable
     {
         StartCloud();
         var (hub, project, projectFiles) = SignInAndBrowse();
-        string lspecfile = Path.Combine(_dir, "garberen.xml");
-        GarbeRenXml.SaveAutodeskDocsSelHubSettings(lspecfile, hub.Id);
-        GarbeRenXml.SaveAutodeskDocsSelProjectSettings(lspecfile, project.Id);
-        GarbeRenXml.SaveAutodeskDocsSelFolderSettings(lspecfile, projectFiles.Id);
+        string lspecfile = SaveCloudSelection(hub, project, projectFiles);
         Directory.CreateDirectory(Path.Combine(_dir, GarbeRenDefaults.SolvedCategory));
         foreach (string name in new[] { "A", "B" })
             File.WriteAllText(Path.Combine(_dir, GarbeRenDefaults.SolvedCategory, name + ".rvt"), "");
