@@ -9,7 +9,7 @@ using GarbeRen.Revit.Models;
 using Xunit;
 
 /// <summary>
-/// Auto-dimensioning (job 15): interior dimension lines as the solve places them in its solve
+/// Auto-dimensioning: interior dimension lines as the solve places them in its solve
 /// views, with walls whose faces the Revit stand-in makes from their location lines and widths.
 /// </summary>
 public class AutoDimJobTests

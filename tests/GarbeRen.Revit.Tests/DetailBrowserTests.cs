@@ -9,7 +9,7 @@ using GarbeRen.Revit.ViewModels;
 using Xunit;
 
 /// <summary>
-/// The Detail Browser (job 23): its view model as ExtApp.ShowDetailBrowser makes it, and the
+/// The Detail Browser: its view model as ExtApp.ShowDetailBrowser makes it, and the
 /// bubble selection its handler makes in Revit when Revit is next idle.
 /// </summary>
 public class DetailBrowserTests

@@ -7,7 +7,7 @@ using GarbeRen.Revit.Models;
 using Xunit;
 
 /// <summary>
-/// Detail settings (job 23): what the detail settings window saves in garberen.xml and what the
+/// Detail settings: what the detail settings window saves in garberen.xml and what the
 /// detail collection of a solve reads back.
 /// </summary>
 public class DetailTests

@@ -8,7 +8,7 @@ using GarbeRen.Revit.Views;
 using Xunit;
 
 /// <summary>
-/// Running Dynamo graphs (job 24): the Dynomite window set up as ExtApp.ShowDynomite sets it up,
+/// Running Dynamo graphs: the Dynomite window set up as ExtApp.ShowDynomite sets it up,
 /// its script tree, and the run its handler asks of Dynamo for Revit when Revit is next idle.
 /// </summary>
 public class DynamoJobTests

@@ -6,7 +6,7 @@ using GarbeRen.Revit.Commands;
 using Xunit;
 
 /// <summary>
-/// Option labels (job 10) and the rule tools (job 9), run as the ribbon runs their commands on the
+/// Option labels and the rule tools, run as the ribbon runs their commands on the
 /// elements selected in the active view.
 /// </summary>
 public class LabelAndRuleTests

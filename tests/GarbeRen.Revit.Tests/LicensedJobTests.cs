@@ -10,8 +10,8 @@ using GarbeRen.Revit.Commands;
 using Xunit;
 
 /// <summary>
-/// The jobs behind a licence check that the QLM stand-in never passes: upgrading projects (job 2),
-/// whose command checks the licence before it queues anything, and the RDO converter (job 14),
+/// The jobs behind a licence check that the QLM stand-in never passes: upgrading projects,
+/// whose command checks the licence before it queues anything, and the RDO converter,
 /// whose button needs the licence and its converter feature.
 /// </summary>
 public class LicensedJobTests

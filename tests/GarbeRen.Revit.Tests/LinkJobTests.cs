@@ -7,7 +7,7 @@ using LinkManager = GarbeRen.Revit.Views.LinkManager;
 using Xunit;
 
 /// <summary>
-/// Link management (job 13): Reload Project File Links, and the Link Manager window's unload and
+/// Link management: Reload Project File Links, and the Link Manager window's unload and
 /// reload tools as its buttons run them.
 /// </summary>
 public class LinkJobTests

@@ -6,7 +6,7 @@ using GarbeRen.Revit;
 using Xunit;
 
 /// <summary>
-/// The master-project "village" from a base plan (job 11): the placement the Option Assistant
+/// The master-project "village" from a base plan: the placement the Option Assistant
 /// hands to MasterProjectService once its dialogs have given a quadrant, a rule code and copies,
 /// and the village grid it keeps on the project.
 /// </summary>

@@ -7,7 +7,7 @@ using GarbeRen.Revit;
 using Xunit;
 
 /// <summary>
-/// The master set (job 21): the solved-set views and files that Purge Master Set lists and removes.
+/// The master set: the solved-set views and files that Purge Master Set lists and removes.
 /// </summary>
 public class MasterSetTests
 {

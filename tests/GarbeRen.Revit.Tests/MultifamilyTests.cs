@@ -11,7 +11,7 @@ using GarbeRen.Revit.ViewModels;
 using Xunit;
 
 /// <summary>
-/// Multifamily (job 19): the solve data kept on the strip drawing, what Edit Multifamily re-solves,
+/// Multifamily: the solve data kept on the strip drawing, what Edit Multifamily re-solves,
 /// and the unit offsets typed in the dialog.
 /// </summary>
 public class MultifamilyTests

@@ -6,7 +6,7 @@ using GarbeRen.Revit.Views;
 using Xunit;
 
 /// <summary>
-/// The option browser and the batch option browser (jobs 7 and 8): their handlers run as Revit runs
+/// The option browser and the batch option browser: their handlers run as Revit runs
 /// them after the window raises its event, with the window holding what they read and fill.
 /// </summary>
 public class OptionBrowserTests

@@ -6,7 +6,7 @@ using GarbeRen.Revit.Models;
 using Xunit;
 
 /// <summary>
-/// Authoring options (jobs 5 and 6): what the Edit*Opt handlers and option windows save on an
+/// Authoring options: what the Edit*Opt handlers and option windows save on an
 /// element, read back through OptionTools as the option browser, the labels and the solve read it.
 /// </summary>
 public class OptionJobTests

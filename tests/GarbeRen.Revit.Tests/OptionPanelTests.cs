@@ -12,7 +12,7 @@ using GarbeRen.Revit.Views;
 using Xunit;
 
 /// <summary>
-/// Maintaining option groups and sets (job 8): the Options Palette's requests as its handler runs
+/// Maintaining option groups and sets: the Options Palette's requests as its handler runs
 /// them, with the palette holding what the handler fills.
 /// </summary>
 public class OptionPanelTests

@@ -4,7 +4,7 @@ using GarbeRen.Revit.Models;
 using Xunit;
 
 /// <summary>
-/// Project settings (job 3) kept in the project's garberen.xml through SettingTools, as the
+/// Project settings kept in the project's garberen.xml through SettingTools, as the
 /// settings window adds, edits and deletes them and the solve reads them.
 /// </summary>
 public class ProjectSettingJobTests

@@ -10,7 +10,7 @@ using GarbeRen.Revit.Views;
 using Xunit;
 
 /// <summary>
-/// Quick Sheets (job 22): the Quick Sheets pane's requests as its handler runs them, with the pane
+/// Quick Sheets: the Quick Sheets pane's requests as its handler runs them, with the pane
 /// holding what the handler fills.
 /// </summary>
 public class QuickSheetsTests

@@ -9,7 +9,7 @@ using GarbeRen.Revit.Views;
 using Xunit;
 
 /// <summary>
-/// Scope-box and selection utilities (job 12): the Utilities commands run as Revit runs them, with
+/// Scope-box and selection utilities: the Utilities commands run as Revit runs them, with
 /// the user's picks queued at the host, and the section/elevation marker window's handler.
 /// </summary>
 public class SelectionUtilityTests

@@ -10,7 +10,7 @@ using GarbeRen.Revit;
 using Xunit;
 
 /// <summary>
-/// The remote solve server (jobs 18 and 20): a note that the option-set solve writes to the dispatch
+/// The remote solve server: a note that the option-set solve writes to the dispatch
 /// queue, taken as IdleSolveHandler takes it and read back by the job's strategy.
 /// </summary>
 public class ServerJobTests

@@ -12,7 +12,7 @@ using GarbeRen.Revit.Models;
 using Xunit;
 
 /// <summary>
-/// The solve engine (jobs 16-17) through the code the solve windows' handler runs: the model is
+/// The solve engine through the code the solve windows' handler runs: the model is
 /// prepared by SolveHandler.ProcessProjectFile and solved by SolveTools.SolveProject.
 /// </summary>
 public class SolveJobTests
