@@ -39,7 +39,7 @@ Public Class SettingsTests
 
         Assert.Equal(12.5, v.CenterLabelMaxObjectExtents.UserInputValue)
         Assert.Equal(Enums.SourceDrawingCleanup.Zip, v.SelSourceDrawingCleanup)
-        Assert.Equal(CType(3, GlobalPriority), v.SelGlobalPriority)
+        Assert.Equal(GlobalPriority.Run_option_sets_first_And_then_lot_jobs, v.SelGlobalPriority)
         Assert.Equal("lots@builder.example", v.DefaultNotifyEmailAddress)
         Assert.Same(floor, Assert.Single(v.AutoDims).Document)
         Assert.Same(v.AutoDims(0), v.SelAutoDim)
