@@ -212,7 +212,7 @@ namespace GarbeRen.DataIsolation.DAOs
 
                 ObservableCollection<OptPackageDto> optPacks = new ObservableCollection<OptPackageDto>();
                 var xopts = from xOptPack in opgXml.Element("OptPackages").Elements()
-                            orderby (string)xOptPack.Attribute("Name")?.Value
+                            orderby xOptPack.Attribute("Name")?.Value
                             select xOptPack;
                 foreach (XElement xopt in xopts)
                 {
@@ -237,7 +237,7 @@ namespace GarbeRen.DataIsolation.DAOs
                     // Each package must have an OptSels child, or this throws; AddOptPackageGroup
                     // does not create one.
                     var xoptsels = from xOptSel in xopt.Element("OptSels").Elements()
-                                   orderby (string)xOptSel.Value
+                                   orderby xOptSel.Value
                                    select xOptSel;
                     foreach (XElement xoptsel in xoptsels)
                     {
@@ -295,7 +295,7 @@ namespace GarbeRen.DataIsolation.DAOs
                 if (xelem.Element("OptPackages") != null)
                 {
                     var xopts = from xOptPack in xelem.Element("OptPackages").Elements()
-                                orderby (string)xOptPack.Attribute("Name")?.Value
+                                orderby xOptPack.Attribute("Name")?.Value
                                 select xOptPack;
                     foreach (XElement xopt in xopts)
                     {
@@ -323,7 +323,7 @@ namespace GarbeRen.DataIsolation.DAOs
                         }
                         ObservableCollection<OptSelDto> optSelsOc = new ObservableCollection<OptSelDto>();
                         var xoptsels = from xOptSel in xopt.Element("OptSels").Elements()
-                                       orderby (string)xOptSel.Value
+                                       orderby xOptSel.Value
                                        select xOptSel;
                         foreach (XElement xoptsel in xoptsels)
                         {
