@@ -57,10 +57,10 @@ namespace GarbeRen.DataIsolation.DAOs
             // Every scalar element below is optional; if it is missing, the DTO keeps its default,
             // and if it is present but unparsable, it is set to false or 0.
             if (UseTemplateSheetParametersElem != null) result.UseTemplateSheetParameters = bool.TryParse(UseTemplateSheetParametersElem.Value, out bool UseTemplateJunk) ? UseTemplateJunk : false;
-            var ReplaceAllExisitngDetailsElem = detailSettingsElem.Element("ReplaceAllExisitngDetails");
+            var ReplaceAllExistingDetailsElem = detailSettingsElem.Element("ReplaceAllExisitngDetails");
             // The element name keeps the spelling "ReplaceAllExisitngDetails" and must match what
             // SaveDetailSettings writes, or the value will never be read back.
-            if (ReplaceAllExisitngDetailsElem != null) result.ReplaceAllExistingDetails = bool.TryParse(ReplaceAllExisitngDetailsElem.Value, out bool ReplaceExistJunk) ? ReplaceExistJunk : false;
+            if (ReplaceAllExistingDetailsElem != null) result.ReplaceAllExistingDetails = bool.TryParse(ReplaceAllExistingDetailsElem.Value, out bool ReplaceExistJunk) ? ReplaceExistJunk : false;
             var RemoveAllUnassignedDetailsDetailBubblesElem = detailSettingsElem.Element("RemoveAllUnassignedDetailsDetailBubbles");
             if (RemoveAllUnassignedDetailsDetailBubblesElem != null) result.RemoveAllUnassignedDetailsDetailBubbles = bool.TryParse(RemoveAllUnassignedDetailsDetailBubblesElem.Value, out bool RemoveJunk) ? RemoveJunk : false;
             var xElem = detailSettingsElem.Element("X");
@@ -109,10 +109,10 @@ namespace GarbeRen.DataIsolation.DAOs
             }
             // Template sheets without a UniqueId, categories without a Name, and entries lacking
             // either Name or Value are skipped, so only complete items reach the DTO.
-            var tempateSheetDetailsFilesElements = (detailSettingsElem.Element("TemplateSheetDetails")?.Elements() ?? Enumerable.Empty<XElement>()).Select(xelem => xelem);
-            if (tempateSheetDetailsFilesElements.Count() > 0)
+            var templateSheetDetailsFilesElements = (detailSettingsElem.Element("TemplateSheetDetails")?.Elements() ?? Enumerable.Empty<XElement>()).Select(xelem => xelem);
+            if (templateSheetDetailsFilesElements.Count() > 0)
             {
-                foreach (var templateSheetDetailFileElem in tempateSheetDetailsFilesElements)
+                foreach (var templateSheetDetailFileElem in templateSheetDetailsFilesElements)
                 {
                     var uniqueIdElem = templateSheetDetailFileElem.Attribute("UniqueId");
                     if (uniqueIdElem == null) continue;
@@ -196,8 +196,8 @@ namespace GarbeRen.DataIsolation.DAOs
             var UseTemplateSheetParametersElem = new XElement("UseTemplateSheetParameters", detailModel.UseTemplateSheetParameters);
             detailSettingsElem.Add(UseTemplateSheetParametersElem);
 
-            var ReplaceAllExisitngDetailsElem = new XElement("ReplaceAllExisitngDetails", detailModel.ReplaceAllExistingDetails);
-            detailSettingsElem.Add(ReplaceAllExisitngDetailsElem);
+            var ReplaceAllExistingDetailsElem = new XElement("ReplaceAllExisitngDetails", detailModel.ReplaceAllExistingDetails);
+            detailSettingsElem.Add(ReplaceAllExistingDetailsElem);
 
             var RemoveAllUnassignedDetailsDetailBubblesElem = new XElement("RemoveAllUnassignedDetailsDetailBubbles", detailModel.RemoveAllUnassignedDetailsDetailBubbles);
             detailSettingsElem.Add(RemoveAllUnassignedDetailsDetailBubblesElem);
@@ -255,7 +255,7 @@ namespace GarbeRen.DataIsolation.DAOs
             detailSettingsElem.Add(sortSubSortElem);
 
             //Template Sheet Details(DetailComponents)
-            var tempateSheetDetailsFilesElem = new XElement("TemplateSheetDetails");
+            var templateSheetDetailsFilesElem = new XElement("TemplateSheetDetails");
             foreach (var templateSheetDetailsFile in detailModel.TemplateSheetDetailsFiles)
             {
                 // add templatesheet detailcomponents
@@ -284,9 +284,9 @@ namespace GarbeRen.DataIsolation.DAOs
                     }
                     templateSheetElement.Add(detailCompCatElement);
                 }
-                tempateSheetDetailsFilesElem.Add(templateSheetElement);
+                templateSheetDetailsFilesElem.Add(templateSheetElement);
             }
-            detailSettingsElem.Add(tempateSheetDetailsFilesElem);
+            detailSettingsElem.Add(templateSheetDetailsFilesElem);
             
             var pdfOutputSheetSetNamesElem = new XElement("PDFOutputSheetSetNames");
             foreach (var sheetSetName in detailModel.PDFOutputSheetSets)
