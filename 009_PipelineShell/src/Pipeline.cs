@@ -19,7 +19,7 @@ namespace PipelineShell
 
         internal void GetBIMImportPreview(string[] args)
         {
-            BIMImportPreview jobHousePlanCount = new BIMImportPreview();
+            BIMImportPreview preview = new BIMImportPreview();
             string apiUrl = args[0];
             string signature = args[1];
             string bIMImport_Id = args[2];
@@ -28,11 +28,11 @@ namespace PipelineShell
             clientPreview.Timeout = -1;
             var requestPreview = new RestRequest(Method.GET);
 
-            IRestResponse jobHousePlanCountResponse = clientPreview.Execute(requestPreview);
-            jobHousePlanCount = JsonConvert.DeserializeObject<BIMImportPreview>(jobHousePlanCountResponse.Content);
+            IRestResponse previewResponse = clientPreview.Execute(requestPreview);
+            preview = JsonConvert.DeserializeObject<BIMImportPreview>(previewResponse.Content);
 
             SharedBIMImportPreview response = new SharedBIMImportPreview();
-            response.CopyData(jobHousePlanCount);
+            response.CopyData(preview);
 
             string jsonResponseObject = JsonConvert.SerializeObject(response);
             TransferDataFileHandler transferDataFileHandler = new TransferDataFileHandler(jsonResponseObject);
@@ -76,10 +76,10 @@ namespace PipelineShell
         {
             string apiUrl = args[0];
             string signature = args[1];
-            string division_Id = args[2];
+            string userName = args[2];
 
             ObservableCollection<Job> sharedJobs = new ObservableCollection<Job>();
-            var client = new RestClient(apiUrl + "/jobs/GetAllActiveJobs/" + division_Id + "?Signature=" + signature);
+            var client = new RestClient(apiUrl + "/jobs/GetAllActiveJobs/" + userName + "?Signature=" + signature);
             client.Timeout = -1;
             var request = new RestRequest(Method.GET);
             request.AddHeader("Content-Type", "application/json; charset=utf-8");
@@ -119,9 +119,9 @@ namespace PipelineShell
             ObservableCollection<SharedHouse> sharedHousesOutput = new ObservableCollection<SharedHouse>();
             foreach (House house in sharedHouses)
             {
-                SharedHouse job = new SharedHouse();
-                job.CopyData(house);
-                sharedHousesOutput.Add(job);
+                SharedHouse sharedHouse = new SharedHouse();
+                sharedHouse.CopyData(house);
+                sharedHousesOutput.Add(sharedHouse);
             }
 
             string jsonResponseObject = JsonConvert.SerializeObject(sharedHousesOutput);
@@ -170,9 +170,9 @@ namespace PipelineShell
             request.AddParameter("application/json", parameter, ParameterType.RequestBody);
             IRestResponse response = client.Execute(request);
 
-            string ipHouseOptionAssemblyOneList = response.Content;
+            string responseOutput = response.Content;
 
-            TransferDataFileHandler transferDataFileHandler = new TransferDataFileHandler(ipHouseOptionAssemblyOneList);
+            TransferDataFileHandler transferDataFileHandler = new TransferDataFileHandler(responseOutput);
             PipelineOutput = transferDataFileHandler.FilePath;
         }
 
@@ -180,11 +180,11 @@ namespace PipelineShell
         {
             string apiUrl = args[0];
             string signature = args[1];
-            string bIMImport_Id = args[2];
+            string houseId = args[2];
 
             ObservableCollection<ComparisonGroup> houseComparisons = new ObservableCollection<ComparisonGroup>();
 
-            var client = new RestClient(apiUrl + "/builderbom/GetComparisonGroups/" + bIMImport_Id + "?Signature=" + signature);
+            var client = new RestClient(apiUrl + "/builderbom/GetComparisonGroups/" + houseId + "?Signature=" + signature);
             client.Timeout = -1;
             var request = new RestRequest(Method.GET);
 
@@ -208,11 +208,11 @@ namespace PipelineShell
         {
             string apiUrl = args[0];
             string signature = args[1];
-            string bIMImport_Id = args[2];
+            string houseId = args[2];
 
             ObservableCollection<SharedBIMImportFile> output = new ObservableCollection<SharedBIMImportFile>();
             ObservableCollection<BIMImportFile> QTFiles = new ObservableCollection<BIMImportFile>();
-            var client = new RestClient(apiUrl + "/builderbom/GetBIMImportFile/" + bIMImport_Id + "?Signature=" + signature);
+            var client = new RestClient(apiUrl + "/builderbom/GetBIMImportFile/" + houseId + "?Signature=" + signature);
             client.Timeout = 300000; //5mins 
             var request = new RestRequest(Method.GET);
             IRestResponse response = client.Execute(request);
@@ -261,10 +261,10 @@ namespace PipelineShell
         {
             string apiUrl = args[0];
             string signature = args[1];
-            string bIMImport_Id = args[2];
+            string houseId = args[2];
             string cmprGrp_Id = args[3];
 
-            var client = new RestClient(apiUrl + "/builderbom/DeleteImportComparisonGroup/" + bIMImport_Id + "?Signature=" + signature);
+            var client = new RestClient(apiUrl + "/builderbom/DeleteImportComparisonGroup/" + houseId + "?Signature=" + signature);
             client.Timeout = -1;
             var request = new RestRequest(Method.DELETE);
             request.AddHeader("Content-Type", "application/json; charset=utf-8");
@@ -301,7 +301,7 @@ namespace PipelineShell
         {
             string apiUrl = args[0];
             string signature = args[1];
-            string bIMImport_Id = args[2];
+            string houseId = args[2];
             string comparisonGroup = args[3];
 
             SharedComparisonGroup sharedHouseComparison = JsonConvert.DeserializeObject<SharedComparisonGroup>(comparisonGroup);
@@ -311,7 +311,7 @@ namespace PipelineShell
             houseComparison.CopyData(sharedHouseComparison);
             string parameter = JsonConvert.SerializeObject(houseComparison);
 
-            var client = new RestClient(apiUrl + "/builderbom/AddUpdateComparisonGroup/" + bIMImport_Id + "?Signature=" + signature);
+            var client = new RestClient(apiUrl + "/builderbom/AddUpdateComparisonGroup/" + houseId + "?Signature=" + signature);
             client.Timeout = -1;
             var request = new RestRequest(Method.POST);
             request.AddHeader("Content-Type", "application/json");
@@ -356,10 +356,10 @@ namespace PipelineShell
         {
             string apiUrl = args[0];
             string signature = args[1];
-            string division_Id = args[2];
+            string houseId = args[2];
 
             ObservableCollection<StructuralHouseOption> structuralHouseOptions = new ObservableCollection<StructuralHouseOption>();
-            var structuralHouseOptionsClient = new RestClient(apiUrl + "/houses/GetHouseOptions/" + division_Id + "?Signature=" + signature);
+            var structuralHouseOptionsClient = new RestClient(apiUrl + "/houses/GetHouseOptions/" + houseId + "?Signature=" + signature);
             structuralHouseOptionsClient.Timeout = -1;
             var structuralHouseOptionsRequest = new RestRequest(Method.GET);
             structuralHouseOptionsRequest.AddHeader("Content-Type", "application/json; charset=utf-8");
@@ -369,7 +369,7 @@ namespace PipelineShell
             structuralHouseOptions = JsonConvert.DeserializeObject<ObservableCollection<StructuralHouseOption>>(structuralHouseOptionsResponse.Content);
 
             ObservableCollection<StructuralHouseOption> structuralHouseElevations = new ObservableCollection<StructuralHouseOption>();
-            var structuralHouseElevationClient = new RestClient(apiUrl + "/houses/GetHouseElevations/" + division_Id + "?Signature=" + signature);
+            var structuralHouseElevationClient = new RestClient(apiUrl + "/houses/GetHouseElevations/" + houseId + "?Signature=" + signature);
             structuralHouseElevationClient.Timeout = -1;
             var structuralHouseElevationRequest = new RestRequest(Method.GET);
 
