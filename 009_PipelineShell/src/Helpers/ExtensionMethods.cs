@@ -54,14 +54,14 @@ namespace PipelineShell.Helpers
     /// </summary>
     internal static class SharedSelectionGroupExtension
     {
-        internal static void CopyData(this SharedLib.SharedSelectionGroup pSelection, Entities.SelectionGroup selection)
+        internal static void CopyData(this SharedLib.SharedSelectionGroup pGroup, Entities.SelectionGroup group)
         {
-            if (selection == null)
+            if (group == null)
                 return;
 
-            pSelection.Id = selection.Id;
-            pSelection.Name = selection.Name;
-            pSelection.SortOrder = selection.SortOrder;
+            pGroup.Id = group.Id;
+            pGroup.Name = group.Name;
+            pGroup.SortOrder = group.SortOrder;
         }
     }
 
@@ -71,19 +71,19 @@ namespace PipelineShell.Helpers
     /// </summary>
     internal static class SharedSelectionResourceExtension
     {
-        internal static void CopyData(this SharedLib.SharedSelectionResource pSelection, Entities.SelectionResource selection)
+        internal static void CopyData(this SharedLib.SharedSelectionResource pResource, Entities.SelectionResource resource)
         {
-            if (selection == null)
+            if (resource == null)
                 return;
 
-            pSelection.Id = selection.Id;
-            pSelection.ResourceTypeId = selection.ResourceTypeId;
-            pSelection.ResourceTypeName = selection.ResourceTypeName;
-            pSelection.Title = selection.Title;
-            pSelection.Source = selection.Source;
-            pSelection.Priority = selection.Priority;
-            pSelection.SelectionId = selection.SelectionId;
-            pSelection.FileId = selection.FileId;
+            pResource.Id = resource.Id;
+            pResource.ResourceTypeId = resource.ResourceTypeId;
+            pResource.ResourceTypeName = resource.ResourceTypeName;
+            pResource.Title = resource.Title;
+            pResource.Source = resource.Source;
+            pResource.Priority = resource.Priority;
+            pResource.SelectionId = resource.SelectionId;
+            pResource.FileId = resource.FileId;
         }
     }
 
