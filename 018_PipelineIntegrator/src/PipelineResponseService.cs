@@ -104,8 +104,7 @@ namespace PipelineIntegrator
                     }
 
                     var dataTransferFileHandler = new TransferDataFileHandler(new FileInfo(response));
-                    var returnValue = dataTransferFileHandler.ReadFirstItem();
-                    return returnValue;
+                    return dataTransferFileHandler.ReadFirstItem();
                 }
                 catch (Exception)
                 {

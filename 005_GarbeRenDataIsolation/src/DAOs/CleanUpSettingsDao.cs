@@ -16,9 +16,7 @@ namespace GarbeRen.DataIsolation.DAOs
 		public CleanUpSettingsDto GetCleanUpSettings()
 		{
 			XDocument xdoc = garbeRenXmlService.GetXdoc(garberenXmlPath);
-			CleanUpSettingsDto cus = GetCleanUpSettings(xdoc);
-
-			return cus;
+			return GetCleanUpSettings(xdoc);
 		}
 
 		/// <summary>
