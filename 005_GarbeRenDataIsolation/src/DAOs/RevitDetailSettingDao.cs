@@ -56,31 +56,31 @@ namespace GarbeRen.DataIsolation.DAOs
             var UseTemplateSheetParametersElem = detailSettingsElem.Element("UseTemplateSheetParameters");
             // Every scalar element below is optional; if it is missing, the DTO keeps its default,
             // and if it is present but unparsable, it is set to false or 0.
-            if (UseTemplateSheetParametersElem != null) result.UseTemplateSheetParameters = bool.TryParse(UseTemplateSheetParametersElem.Value, out bool UseTemplateJunk) ? UseTemplateJunk : false;
+            if (UseTemplateSheetParametersElem != null) result.UseTemplateSheetParameters = bool.TryParse(UseTemplateSheetParametersElem.Value, out bool useTemplateSheetParameters) ? useTemplateSheetParameters : false;
             var ReplaceAllExistingDetailsElem = detailSettingsElem.Element("ReplaceAllExisitngDetails");
             // The element name keeps the spelling "ReplaceAllExisitngDetails" and must match what
             // SaveDetailSettings writes, or the value will never be read back.
-            if (ReplaceAllExistingDetailsElem != null) result.ReplaceAllExistingDetails = bool.TryParse(ReplaceAllExistingDetailsElem.Value, out bool ReplaceExistJunk) ? ReplaceExistJunk : false;
+            if (ReplaceAllExistingDetailsElem != null) result.ReplaceAllExistingDetails = bool.TryParse(ReplaceAllExistingDetailsElem.Value, out bool replaceAllExistingDetails) ? replaceAllExistingDetails : false;
             var RemoveAllUnassignedDetailsDetailBubblesElem = detailSettingsElem.Element("RemoveAllUnassignedDetailsDetailBubbles");
-            if (RemoveAllUnassignedDetailsDetailBubblesElem != null) result.RemoveAllUnassignedDetailsDetailBubbles = bool.TryParse(RemoveAllUnassignedDetailsDetailBubblesElem.Value, out bool RemoveJunk) ? RemoveJunk : false;
+            if (RemoveAllUnassignedDetailsDetailBubblesElem != null) result.RemoveAllUnassignedDetailsDetailBubbles = bool.TryParse(RemoveAllUnassignedDetailsDetailBubblesElem.Value, out bool removeBubbles) ? removeBubbles : false;
             var xElem = detailSettingsElem.Element("X");
             // double.TryParse here uses the invariant culture, matching the invariant form in which
             // XElement writes numbers, so a saved "1.5" reads back the same on any machine.
-            if (xElem != null) result.X = double.TryParse(xElem.Value, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double xJunk) ? xJunk : 0;
+            if (xElem != null) result.X = double.TryParse(xElem.Value, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double x) ? x : 0;
             var yElem = detailSettingsElem.Element("Y");
-            if (yElem != null) result.Y = double.TryParse(yElem.Value, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double yJunk) ? yJunk : 0;
+            if (yElem != null) result.Y = double.TryParse(yElem.Value, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double y) ? y : 0;
             var noOfRowsElem = detailSettingsElem.Element("NoOfRows");
-            if (noOfRowsElem != null) result.NoOfRows = int.TryParse(noOfRowsElem.Value, out int rowsJunk) ? rowsJunk : 0;
+            if (noOfRowsElem != null) result.NoOfRows = int.TryParse(noOfRowsElem.Value, out int rows) ? rows : 0;
             var noOfColsElem = detailSettingsElem.Element("NoOfColumns");
-            if (noOfColsElem != null) result.NoOfColumns = int.TryParse(noOfColsElem.Value, out int colsJunk) ? colsJunk : 0;
+            if (noOfColsElem != null) result.NoOfColumns = int.TryParse(noOfColsElem.Value, out int cols) ? cols : 0;
             var areaWidthElem = detailSettingsElem.Element("AreaWidth");
-            if (areaWidthElem != null) result.AreaWidth = double.TryParse(areaWidthElem.Value, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double widthJunk) ? widthJunk : 0;
+            if (areaWidthElem != null) result.AreaWidth = double.TryParse(areaWidthElem.Value, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double width) ? width : 0;
             var areaHeightElem = detailSettingsElem.Element("AreaHeight");
-            if (areaHeightElem != null) result.AreaHeight = double.TryParse(areaHeightElem.Value, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double heightJunk) ? heightJunk : 0;
+            if (areaHeightElem != null) result.AreaHeight = double.TryParse(areaHeightElem.Value, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double height) ? height : 0;
             var titleVerticalOffsetElem = detailSettingsElem.Element("TitleVerticalOffset");
-            if (titleVerticalOffsetElem != null) result.TitleVerticalOffset = double.TryParse(titleVerticalOffsetElem.Value, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double vertJunk) ? vertJunk : 0;
+            if (titleVerticalOffsetElem != null) result.TitleVerticalOffset = double.TryParse(titleVerticalOffsetElem.Value, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double verticalOffset) ? verticalOffset : 0;
             var titleHorizontalOffsetElem = detailSettingsElem.Element("TitleHorizontalOffset");
-            if (titleHorizontalOffsetElem != null) result.TitleHorizontalOffset = double.TryParse(titleHorizontalOffsetElem.Value, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double horizJunk) ? horizJunk : 0;
+            if (titleHorizontalOffsetElem != null) result.TitleHorizontalOffset = double.TryParse(titleHorizontalOffsetElem.Value, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double horizontalOffset) ? horizontalOffset : 0;
             var sheetSortElem = detailSettingsElem.Element("SheetSort");
             if (sheetSortElem != null) result.SheetSort = sheetSortElem.Value;
             var sheetSubsortElem = detailSettingsElem.Element("SheetSubsort");
@@ -90,7 +90,7 @@ namespace GarbeRen.DataIsolation.DAOs
             var sheetNumberElem = detailSettingsElem.Element("SheetNumber");
             if (sheetNumberElem != null) result.SheetNumber = sheetNumberElem.Value;
             var groupDetailsBySortElem = detailSettingsElem.Element("GroupDetailsBySort");
-            if (groupDetailsBySortElem != null) result.GroupDetailsBySort = bool.TryParse(groupDetailsBySortElem.Value, out bool groupJunk) ? groupJunk : false;
+            if (groupDetailsBySortElem != null) result.GroupDetailsBySort = bool.TryParse(groupDetailsBySortElem.Value, out bool groupDetailsBySort) ? groupDetailsBySort : false;
             // A missing SortSubSortRows element is read as an empty sequence, so no rows are
             // added; attributes missing from a row leave that field at its default.
             var sortSubSortElements = (detailSettingsElem.Element("SortSubSortRows")?.Elements() ?? Enumerable.Empty<XElement>()).Select(xelem => xelem);
