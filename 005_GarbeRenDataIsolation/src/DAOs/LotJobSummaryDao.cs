@@ -15,7 +15,7 @@ namespace GarbeRen.DataIsolation.DAOs
     {
         private readonly string garberenXmlPath;
 
-        public delegate OptSelDto GetOptSelDelegate(string xmlPath, OptSelDto optSet, bool includeLinks);
+        public delegate OptSelDto GetOptSelDelegate(string xmlPath, OptSelDto optSel, bool includeLinks);
         private readonly GetOptSelDelegate GetOptSel;
 
         /// <summary>
