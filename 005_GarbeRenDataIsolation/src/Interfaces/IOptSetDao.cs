@@ -14,7 +14,7 @@ public interface IOptSetDao
 	/// Finds the set whose selections match the given list.
 	/// </summary>
 	OptSetDto GetOptSetBySels(IList<OptSelDto> optSels);
-	OptSetDto GetOptSet(OptSetDto optSel, bool IncludeOptSels);
+	OptSetDto GetOptSet(OptSetDto optSet, bool IncludeOptSels);
 	IList<OptSetDto> GetOptSetsContaining(OptSelDto os);
 	IList<OptSetDto> GetOptSets();
 	IList<OptSetDto> GetOptSets(XDocument xdoc);
