@@ -508,17 +508,17 @@ Public Class CopyOptSetDialogViewModel
         Return currentString
     End Function
 
-    Public Shared Sub HandleResultMessages(view As Views.CopyOptSet, ifExitstCounter As Integer, failedRuleCounter As Integer, listOfOptionSetsString As String, listOfOptionSetsString2 As String)
+    Public Shared Sub HandleResultMessages(view As Views.CopyOptSet, existCounter As Integer, failedRuleCounter As Integer, listOfOptionSetsString As String, listOfOptionSetsString2 As String)
         ' A counter of 0 means that list has entries to report. The dialog closes with
         ' DialogResult True only when both counters are non-zero.
-        If ifExitstCounter = 0 OrElse failedRuleCounter = 0 Then
+        If existCounter = 0 OrElse failedRuleCounter = 0 Then
 
-            If ifExitstCounter = 0 AndAlso failedRuleCounter = 0 Then
+            If existCounter = 0 AndAlso failedRuleCounter = 0 Then
                 MessageBox.Show("The following option set(s) already exist." & vbCrLf & """" & listOfOptionSetsString & vbCrLf & vbCrLf & "The following option set(s) have option rule errors." & vbCrLf & """" & listOfOptionSetsString2, "GarbeRen", MessageBoxButton.OK, MessageBoxImage.Exclamation)
                 ' Restores the original sets so the dialog stays open for another try.
                 view.CopyOptSets = view.CopyOfCopyOptSets
 
-            ElseIf ifExitstCounter = 0 Then
+            ElseIf existCounter = 0 Then
                 MessageBox.Show("The following option set(s) already exist." & vbCrLf & """" & listOfOptionSetsString, "GarbeRen", MessageBoxButton.OK, MessageBoxImage.Exclamation)
                 view.CopyOptSets = view.CopyOfCopyOptSets
 

@@ -21,9 +21,9 @@ Public Class OptGroupPostProcessFactory
 
         ' Loop through all options in result
         If dto.OptSels IsNot Nothing Then
-            For Each optgorupDto In dto.OptSels
+            For Each optSelDto In dto.OptSels
                 ' Get OptSel
-                Dim optSel As OptSel = mapper.MapToDomain(optgorupDto)
+                Dim optSel As OptSel = mapper.MapToDomain(optSelDto)
                 ' The back link points at the group being filled, not at any parent object
                 ' held by the DTO.
                 optSel.OptGroup = domain   ' Set reference back to parent
@@ -57,10 +57,10 @@ Public Class OptGroupPostProcessFactory
         If domain.OptSels IsNot Nothing Then
             For Each optSel In domain.OptSels
                 ' Get OptSelDto
-                Dim optGorupDto As OptSelDto = mapper.MapToDto(optSel)
-                optGorupDto.OptGroup = dto  ' Set reference back to parent
+                Dim optSelDto As OptSelDto = mapper.MapToDto(optSel)
+                optSelDto.OptGroup = dto  ' Set reference back to parent
                 ' Add to OptGroup collection
-                dto.OptSels.Add(optGorupDto)
+                dto.OptSels.Add(optSelDto)
             Next
         End If
 

@@ -194,8 +194,8 @@ Public Module Tools
 
 
                         ' Recursively copy all subdirectories.  
-                        Dim strTagetJob As String = Path.Combine(JobFolderPath, Path.GetFileName(subDir))
-                        CopyJobFolder(subDir, strTagetJob, ExcludeFolderList, ErrorList, ExcludeFileList, lspecfile, isRevitProject, optSels)
+                        Dim strTargetJob As String = Path.Combine(JobFolderPath, Path.GetFileName(subDir))
+                        CopyJobFolder(subDir, strTargetJob, ExcludeFolderList, ErrorList, ExcludeFileList, lspecfile, isRevitProject, optSels)
                     End If
                 End If
 

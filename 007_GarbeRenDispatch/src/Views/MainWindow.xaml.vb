@@ -75,16 +75,16 @@ Public Class DispatchWindow
         Dim wVer = Assembly.GetExecutingAssembly().GetName().Version.ToString()
         wVer = wVer.Substring(0, wVer.LastIndexOf("."))
 
-        Dim releaseNodesUrl = "https://help.vendor.example/garberen/release-notes/"
+        Dim releaseNotesUrl = "https://help.vendor.example/garberen/release-notes/"
         ' Any other platform value keeps the default release notes address.
         If My.MySettings.Default.GarbeRenPlatform = GarbeRenPlatform.AutoCad Then
-            releaseNodesUrl = "https://help.vendor.example/garberenaca/release-notes/"
+            releaseNotesUrl = "https://help.vendor.example/garberenaca/release-notes/"
         ElseIf My.MySettings.Default.GarbeRenPlatform = GarbeRenPlatform.Revit Then
-            releaseNodesUrl = "https://help.vendor.example/garberen/release-notes/"
+            releaseNotesUrl = "https://help.vendor.example/garberen/release-notes/"
         End If
 
         ' The same validator built in the constructor is passed to the About dialog.
-        Dim frm As New About(lv, wVer, QlmSettingsFilePath, releaseNodesUrl, False)
+        Dim frm As New About(lv, wVer, QlmSettingsFilePath, releaseNotesUrl, False)
         frm.ShowDialog()
 
     End Sub

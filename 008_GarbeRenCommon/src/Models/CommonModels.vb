@@ -243,7 +243,7 @@ Namespace Models
 
                             ' In the single-level case the group is filled directly. Nested
                             ' top-level groups stay unsolved here and are finished by
-                            ' AddRemaingSets.
+                            ' AddRemainingSets.
                             If OptSetGroups.Count > 1 Then
                                 'add subsequent nested optional set groups
                                 AddNestedOptSets(osg, AllOptSets, OptSetGroups, sel, 1)
@@ -268,7 +268,7 @@ Namespace Models
             ' Only top-level Groups are checked for the exit, and with no groups the first pass
             ' ends it.
             Do
-                AddRemaingSets(Me, AllOptSets)
+                AddRemainingSets(Me, AllOptSets)
 
                 'check for groups not fully solved...
                 grpCount = From osg As OptSetGroup In Groups Where Not osg.Solved = True
@@ -293,7 +293,7 @@ Namespace Models
         ''' <param name="pg"></param>
         ''' <param name="AllOptSets"></param>
         ''' <remarks></remarks>
-        Private Sub AddRemaingSets(pg As OptSetGroup, ByRef AllOptSets As List(Of OptSet))
+        Private Sub AddRemainingSets(pg As OptSetGroup, ByRef AllOptSets As List(Of OptSet))
 
             ' Groups that are already solved reach the Else branch again. There they pick up any
             ' remaining sets that match their own rule but no child rule. Sets are removed as they
@@ -302,7 +302,7 @@ Namespace Models
 
                 'recurse thru groupsandsets of all top level child groups and sub-groups
                 If (From osgTmp In g.Groups Where Not osgTmp.Solved = True).Count > 0 Then
-                    AddRemaingSets(g, AllOptSets)
+                    AddRemainingSets(g, AllOptSets)
                 Else
                     Dim osLst As List(Of OptSet) = (From os1 In AllOptSets Where OptionRule.SolveRule(os1.OptSels.ToList, g.Rule) Order By os1.Code).ToList
                     For Each os As OptSet In osLst

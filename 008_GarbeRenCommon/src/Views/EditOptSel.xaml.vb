@@ -310,7 +310,7 @@ Public Class EditOptSel
 
 #End Region
 
-    Private Function VisabilityNumber() As Boolean
+    Private Function VisibilityNumber() As Boolean
 
         If isRevit Then
 

@@ -223,8 +223,8 @@ Public Class ValidationBrowser
                 Dim xdoc As XDocument = XDocument.Load(lspecFile)
                 ' The file is loaded again for every set examined. Codes match case-insensitively,
                 ' and only the first matching element is used.
-                Dim xelem = From xElementtem In xdoc.Root.Element("OptSets").Elements("OptSet") _
-                            Where (xElementtem.Attribute("Code").Value.ToLower = s.Code.ToLower)
+                Dim xelem = From xElementItem In xdoc.Root.Element("OptSets").Elements("OptSet") _
+                            Where (xElementItem.Attribute("Code").Value.ToLower = s.Code.ToLower)
                 If xelem.Count > 0 Then
                     Dim os As OptSet = New OptSet(xelem(0).Attribute("Code"), xelem(0).Attribute("Name"))
                     Dim desc = xelem(0).Attribute("Description")
@@ -267,8 +267,8 @@ Public Class ValidationBrowser
                 Exit Sub
             End If
             Dim xdoc As XDocument = XDocument.Load(lspecFile)
-            Dim xelem = From xElementtem In xdoc.Root.Element("OptSets").Elements("OptSet") _
-                        Where (xElementtem.Attribute("Code").Value.ToLower = s.Code.ToLower)
+            Dim xelem = From xElementItem In xdoc.Root.Element("OptSets").Elements("OptSet") _
+                        Where (xElementItem.Attribute("Code").Value.ToLower = s.Code.ToLower)
             If xelem.Count > 0 Then
                 Dim os As OptSet = New OptSet(xelem(0).Attribute("Code"), xelem(0).Attribute("Name"))
                 Dim desc = xelem(0).Attribute("Description")
