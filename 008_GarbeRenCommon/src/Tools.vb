@@ -611,7 +611,7 @@ Public Module Tools
         Return System.Diagnostics.Debugger.IsAttached
     End Function
 
-    Public Sub IncrmentFileName(ByRef _path As String)
+    Public Sub IncrementFileName(ByRef _path As String)
         Dim fi = New FileInfo(_path)
 
         If fi.Directory.Exists Then

@@ -205,7 +205,7 @@ Public Class Commands
                         Else
                             'generate default PDF filename incrementing if needed
                             Dim defaultOutput As String = pcDlg.PublishLocation & "\" & pcDlg.PublishName & fileExtension
-                            GarbeRen.Common.Tools.IncrmentFileName(defaultOutput)
+                            GarbeRen.Common.Tools.IncrementFileName(defaultOutput)
 
                             'path to temporary DSD
                             Dim tempDsd As String = Path.GetTempPath() & Guid.NewGuid().ToString() & ".dsd"
@@ -382,7 +382,7 @@ Public Class Commands
                     Else
                         'generate default PDF filename incrementing if needed
                         Dim defaultOutput As String = pcDlg.PublishLocation & "\" & pcDlg.PublishName & fileExtension
-                        GarbeRen.Common.Tools.IncrmentFileName(defaultOutput)
+                        GarbeRen.Common.Tools.IncrementFileName(defaultOutput)
 
                         'path to temporary DSD
                         Dim tempDsd As String = Path.GetTempPath() & Guid.NewGuid().ToString() & ".dsd"

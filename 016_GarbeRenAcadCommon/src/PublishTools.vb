@@ -110,7 +110,7 @@ Public Module PublishTools
                 ' For example, Location "C:\Out", Name "Job1" and PDF give "C:\Out\Job1.pdf". A
                 ' trailing backslash in Location doubles the separator.
                 DwfPdfName = sLocation & "\" & sName & sheetTypeExt
-                Tools.IncrmentFileName(DwfPdfName)
+                Tools.IncrementFileName(DwfPdfName)
 
                 Dim dsdData As New DsdData
                 dsdData.SetDsdEntryCollection(dest)
@@ -185,7 +185,7 @@ Public Module PublishTools
                     pm.Stop()
                 End Using
                 DwfPdfName = sLocation & "\" & sName & sheetTypeExt
-                Tools.IncrmentFileName(DwfPdfName)
+                Tools.IncrementFileName(DwfPdfName)
 
                 ' This temporary DSD path belongs to this run and is deleted after publishing.
                 Dim publishFileName As String = System.IO.Path.GetTempPath & Guid.NewGuid.ToString & ".dsd"

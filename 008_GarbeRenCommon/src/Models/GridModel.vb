@@ -255,7 +255,7 @@ Namespace Models
 
         End Function
 
-        Public Sub SelOutOfDatSolveItems()
+        Public Sub SelOutOfDateSolveItems()
 
             RecursiveSelOutOfDateSolveItems(Me)
 

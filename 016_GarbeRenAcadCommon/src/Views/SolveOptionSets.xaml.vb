@@ -396,7 +396,7 @@ Public Class SolveOptionSets
   End Function
 
   Private Sub CheckOutOfDateCommand_Execute(ByVal obj As Object)
-    UsedProjectFiles.SelOutOfDatSolveItems()
+    UsedProjectFiles.SelOutOfDateSolveItems()
   End Sub
 
   Public ReadOnly Property UncheckAllCommand As ICommand
