@@ -32,8 +32,8 @@ Public Class ValidationBrowser
                            DependencyProperty.Register("ValOptSets", GetType(ObservableCollection(Of OptSet)), GetType(ValidationBrowser))
     Public Shared ReadOnly NewOptSetsProperty As DependencyProperty = _
                            DependencyProperty.Register("NewOptSets", GetType(ObservableCollection(Of OptSet)), GetType(ValidationBrowser))
-    Public Shared ReadOnly ValNoCorespondingFoldersProperty As DependencyProperty = _
-                           DependencyProperty.Register("ValNoCorespondingFolders", GetType(ObservableCollection(Of OptSet)), GetType(ValidationBrowser))
+    Public Shared ReadOnly ValNoCorrespondingFoldersProperty As DependencyProperty = _
+                           DependencyProperty.Register("ValNoCorrespondingFolders", GetType(ObservableCollection(Of OptSet)), GetType(ValidationBrowser))
     Public Shared ReadOnly ValOptionlessOptionSetsProperty As DependencyProperty = _
                            DependencyProperty.Register("ValOptionlessOptionSets", GetType(ObservableCollection(Of OptSet)), GetType(ValidationBrowser))
     Public Shared ReadOnly ValIllegalCharactersProperty As DependencyProperty = _
@@ -48,8 +48,8 @@ Public Class ValidationBrowser
     ''' Check flags are bound TwoWay to the check boxes. Setting one from code checks or unchecks
     ''' its box and fires that box's handler.
     ''' </summary>
-    Public Shared ReadOnly CheckNoCorespondingFoldersProperty As DependencyProperty = _
-                           DependencyProperty.Register("CheckNoCorespondingFolders", GetType(Boolean), GetType(ValidationBrowser))
+    Public Shared ReadOnly CheckNoCorrespondingFoldersProperty As DependencyProperty = _
+                           DependencyProperty.Register("CheckNoCorrespondingFolders", GetType(Boolean), GetType(ValidationBrowser))
     Public Shared ReadOnly CheckDuplicateOptionCodesProperty As DependencyProperty = _
                            DependencyProperty.Register("CheckDuplicateOptionCodes", GetType(Boolean), GetType(ValidationBrowser))
     Public Shared ReadOnly CheckIllegalCharactersProperty As DependencyProperty = _
@@ -80,12 +80,12 @@ Public Class ValidationBrowser
             SetValue(NewOptSetsProperty, value)
         End Set
     End Property
-    Public Property ValNoCorespondingFolders() As ObservableCollection(Of OptSet)
+    Public Property ValNoCorrespondingFolders() As ObservableCollection(Of OptSet)
         Get
-            Return CType(GetValue(ValNoCorespondingFoldersProperty), ObservableCollection(Of OptSet))
+            Return CType(GetValue(ValNoCorrespondingFoldersProperty), ObservableCollection(Of OptSet))
         End Get
         Set(ByVal value As ObservableCollection(Of OptSet))
-            SetValue(ValNoCorespondingFoldersProperty, value)
+            SetValue(ValNoCorrespondingFoldersProperty, value)
         End Set
     End Property
     Public Property ValOptionlessOptionSets() As ObservableCollection(Of OptSet)
@@ -128,12 +128,12 @@ Public Class ValidationBrowser
             SetValue(ValOptionSetsContainingRuleErrorsProperty, value)
         End Set
     End Property
-    Public Property CheckNoCorespondingFolders() As Boolean
+    Public Property CheckNoCorrespondingFolders() As Boolean
         Get
-            Return CType(GetValue(CheckNoCorespondingFoldersProperty), Boolean)
+            Return CType(GetValue(CheckNoCorrespondingFoldersProperty), Boolean)
         End Get
         Set(ByVal value As Boolean)
-            SetValue(CheckNoCorespondingFoldersProperty, value)
+            SetValue(CheckNoCorrespondingFoldersProperty, value)
         End Set
     End Property
     Public Property CheckDuplicateOptionCodes() As Boolean
@@ -176,7 +176,7 @@ Public Class ValidationBrowser
             SetValue(CheckOptionSetsContainingRuleErrorsProperty, value)
         End Set
     End Property
-    Private Sub ShowNoCorespondingFolders(ByVal sender As Object, ByVal e As RoutedEventArgs)
+    Private Sub ShowNoCorrespondingFolders(ByVal sender As Object, ByVal e As RoutedEventArgs)
         ' SetSettings must run before NewOptSets is assigned. Clearing the other flags unchecks
         ' their boxes, and their Unchecked handler empties the grid, which would wipe an earlier
         ' assignment.
@@ -185,7 +185,7 @@ Public Class ValidationBrowser
         ' The grid takes the collection from the previous run, and the list is rebuilt below. The
         ' constructor runs every check once, so this collection is already filled when a user
         ' checks the box.
-        NewOptSets = ValNoCorespondingFolders
+        NewOptSets = ValNoCorrespondingFolders
         ' Drops the last 12 characters of the path and appends "\SOLVED SETS". A path shorter than
         ' 12 characters makes Substring throw.
         Dim resPath As String = New FileInfo(lspecFile).ToString().Substring(0, (lspecFile.Length - 12)) & "\SOLVED SETS"
@@ -196,12 +196,12 @@ Public Class ValidationBrowser
         For Each d As DirectoryInfo In DirList
             clist.Add(d.Name)
         Next
-        ValNoCorespondingFolders = New ObservableCollection(Of OptSet)()
+        ValNoCorrespondingFolders = New ObservableCollection(Of OptSet)()
         ' List.Contains compares strings exactly, so folder names must match codes in case. The
         ' XML checks below compare codes case-insensitively.
         Dim query = From item In ValOptSets Where Not clist.Contains(item.Code)
         For Each item In query
-            ValNoCorespondingFolders.Add(item)
+            ValNoCorrespondingFolders.Add(item)
         Next
     End Sub
     Private Sub ShowOptionlessOptionSets(ByVal sender As Object, ByVal e As RoutedEventArgs)
@@ -467,7 +467,7 @@ Public Class ValidationBrowser
         CheckOptionlessOptionSets = OptionLessOptions
         CheckDuplicateOptionCodes = DupOptionCodes
         CheckIllegalCharacters = IllegalCharacters
-        CheckNoCorespondingFolders = NoCorrespondingFolder
+        CheckNoCorrespondingFolders = NoCorrespondingFolder
         CheckOptionSetsContainingRuleErrors = RuleErrors
         ' The Options and Rules columns both show TempString. Visibility decides which heading it
         ' appears under.
@@ -507,7 +507,7 @@ Public Class ValidationBrowser
         NewOptSets = New ObservableCollection(Of OptSet)()
         ' The sender and e arguments are ignored by every handler. Each call overwrites the Check
         ' flags, so only the last one called leaves its flag True.
-        ShowNoCorespondingFolders(False, Nothing)
+        ShowNoCorrespondingFolders(False, Nothing)
         ShowOptionlessOptionSets(False, Nothing)
         ShowIllegalCharacters(False, Nothing)
         ShowOptionSetsContainingFaultyOptions(False, Nothing)
