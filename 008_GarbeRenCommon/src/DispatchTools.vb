@@ -359,9 +359,7 @@ Public Module DispatchTools
         Catch ex As Exception
         End Try
 
-        Dim q = qJobs.OrderBy(Function(dn) dn.JobType).ToList
-
-        Return q
+        Return qJobs.OrderBy(Function(dn) dn.JobType).ToList
 
     End Function
 
@@ -391,9 +389,7 @@ Public Module DispatchTools
 
         End Try
 
-        Dim q = qJobs.OrderBy(Function(dn) dn.JobType).ToList
-
-        Return q
+        Return qJobs.OrderBy(Function(dn) dn.JobType).ToList
 
     End Function
 

@@ -16,9 +16,7 @@ Public Class FailureMessageMapper
 
         ' The constructor takes the stack trace first, then the message; keep that order if the
         ' signature changes.
-        Dim result As FailureMessage = New FailureMessage(dto.StackTrace, dto.Message)
-
-        Return result
+        Return New FailureMessage(dto.StackTrace, dto.Message)
     End Function
 
     Public Function MapToDto(domain As FailureMessage) As FailureMessageDto Implements IMapper(Of FailureMessage, FailureMessageDto).MapToDto
