@@ -15,7 +15,7 @@ namespace Autodesk.Revit.Proxy
         public void Dispose() { IsValidObject = false; }
     }
 
-    /// <summary>The type behind the conversion-tag aliases of 010's Module1.10.</summary>
+    /// <summary>The type behind the conversion-tag aliases of 010's Module1.TaggedConverterWrappers.</summary>
     internal class _null_type { }
 }
 
