@@ -299,19 +299,18 @@ internal partial class Module1
   }
 
   /// <summary>
-  /// Despite its name, _Unused is the output slot. It receives the container's first stored
-  /// pointer.
+  /// The result slot receives the container's first stored pointer.
   /// </summary>
-  internal static unsafe NativeStd.ListIterator* GetBeginIterator(NativeStd.NodeContainer* _This, NativeStd.ListIterator* _Unused)
+  internal static unsafe NativeStd.ListIterator* GetBeginIterator(NativeStd.NodeContainer* _This, NativeStd.ListIterator* result)
   {
-    *(long*) _Unused = *(long*) _This;
-    return _Unused;
+    *(long*) result = *(long*) _This;
+    return result;
   }
 
-  internal static unsafe NativeStd.TreeIterator* GetBeginTreeIterator(NativeStd.NodeContainer* _This, NativeStd.TreeIterator* _Unused)
+  internal static unsafe NativeStd.TreeIterator* GetBeginTreeIterator(NativeStd.NodeContainer* _This, NativeStd.TreeIterator* result)
   {
-    *(long*) _Unused = *(long*) _This;
-    return _Unused;
+    *(long*) result = *(long*) _This;
+    return result;
   }
 
   /// <summary>

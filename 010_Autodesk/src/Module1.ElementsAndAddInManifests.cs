@@ -473,11 +473,11 @@ internal partial class Module1
 	}
 
 	/// <summary>
-	/// Despite the name, this returns the pointer to the smaller value, and ties go to _Left. The
+	/// This returns the pointer to the smaller value, and ties go to _Left. The
 	/// comparison is unsigned: left 3 and right 5 give _Left, while left 0xFFFFFFFF and right 1
 	/// give _Right.
 	/// </summary>
-	internal static unsafe uint* SelectGreaterUint(uint* _Left, uint* _Right)
+	internal static unsafe uint* SelectSmallerUint(uint* _Left, uint* _Right)
 	{
 		uint* result;
 		if ((uint)*(int*)_Right >= (uint)*(int*)_Left)
