@@ -336,14 +336,12 @@ internal partial class Module1
 
 	internal static void ToProxyUInt(uint pPublicObj, ref uint pProxyObj)
 	{
-		// The uint cast is an identity. The value is unchanged and cannot overflow.
-		pProxyObj = (uint)pPublicObj;
+		pProxyObj = pPublicObj;
 	}
 
 	internal static void ToPublicUInt(uint pProxyObj, ref uint pPublicObj)
 	{
-		// Identity cast in the other direction.
-		pPublicObj = (uint)pProxyObj;
+		pPublicObj = pProxyObj;
 	}
 
 	internal static void ToProxyLinkLoadResultDictionary(System.Collections.Generic.IDictionary<string, Autodesk.Revit.DB.LinkLoadResult> pPublicObj, ref System.Collections.Generic.IDictionary<string, Autodesk.Revit.Proxy.DB.LinkLoadResultProxy> pProxyObj)
@@ -385,8 +383,8 @@ internal partial class Module1
 
 	internal static void ToPublicDouble(double pProxyObj, ref double pPublicObj)
 	{
-		// The double cast is an identity. NaN and infinities pass through as they are.
-		pPublicObj = (double)pProxyObj;
+		// NaN and infinities pass through as they are.
+		pPublicObj = pProxyObj;
 	}
 
 	internal static void ToPublicOutline(Autodesk.Revit.Proxy.DB.OutlineProxy pProxyObj, ref Autodesk.Revit.DB.Outline pPublicObj)
@@ -766,16 +764,16 @@ internal partial class Module1
 
 	internal static void ToProxyDouble(double pPublicObj, ref double pProxyObj)
 	{
-		// Identity cast. The value reaches the proxy exactly as given.
-		pProxyObj = (double)pPublicObj;
+		// The value reaches the proxy exactly as given.
+		pProxyObj = pPublicObj;
 	}
 
 	/// <summary>
-	/// The tag parameter only picks this overload. The int cast is an identity and cannot overflow.
+	/// The tag parameter only picks this overload.
 	/// </summary>
 	internal static void ToPublicInt(int proxyObj, ref int publicObj, _api_publictype_tag_implicit __unnamed002)
 	{
-		publicObj = (int)proxyObj;
+		publicObj = proxyObj;
 	}
 
 	internal static void ToProxyUITheme(Autodesk.Revit.UI.UITheme publicObj, ref Autodesk.Revit.Proxy.UI.UIThemeProxy proxyObj, _api_publictype_tag_enum __unnamed002)
@@ -786,11 +784,11 @@ internal partial class Module1
 	}
 
 	/// <summary>
-	/// The string cast is an identity, so null passes through as null.
+	/// Null passes through as null.
 	/// </summary>
 	internal static void ToPublicString(string proxyObj, ref string publicObj, _api_publictype_tag_implicit __unnamed002)
 	{
-		publicObj = (string)proxyObj;
+		publicObj = proxyObj;
 	}
 
 	internal static void ToPublicColor(Autodesk.Revit.Proxy.DB.ColorProxy pProxyObj, ref Autodesk.Revit.DB.Color pPublicObj, _api_publictype_tag_commontype __unnamed002)

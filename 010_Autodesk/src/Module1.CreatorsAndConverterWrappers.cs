@@ -299,8 +299,7 @@ internal partial class Module1
     /// </summary>
     internal static void ConvertProxyIntToPublic(System.Int32 pProxyObj, ref System.Int32 pPublicObj)
     {
-       System.Int32 temp_val = (System.Int32)pProxyObj;
-       pPublicObj = (System.Int32)temp_val;
+       pPublicObj = pProxyObj;
     }
     /// <summary>
     /// Enum conversions are plain numeric casts in both directions, so they depend on the public
@@ -316,8 +315,7 @@ internal partial class Module1
     /// </summary>
     internal static void ConvertProxyStringToPublic(System.String pProxyObj, ref System.String pPublicObj)
     {
-       System.String temp_val = (System.String)pProxyObj;
-       pPublicObj = (System.String)temp_val;
+       pPublicObj = pProxyObj;
     }
     internal static void ConvertProxyColorToPublic(Autodesk.Revit.Proxy.DB.ColorProxy pProxyObj, ref Autodesk.Revit.DB.Color pPublicObj)
     {
@@ -391,7 +389,7 @@ internal partial class Module1
     }
     internal static void ConvertPublicIntToProxy(System.Int32 pPublicObj, ref System.Int32 pProxyObj)
     {
-       pProxyObj = (System.Int32)pPublicObj;
+       pProxyObj = pPublicObj;
     }
     internal static void ConvertPublicDocumentToProxy(Autodesk.Revit.DB.Document pPublicObj, ref Autodesk.Revit.Proxy.DB.DocumentProxy pProxyObj)
     {
@@ -601,8 +599,7 @@ internal partial class Module1
     /// </summary>
     internal static void ConvertPublicNintToProxy(System.IntPtr pPublicObj, ref System.IntPtr pProxyObj)
     {
-       System.IntPtr temp_val = (System.IntPtr)pPublicObj;
-       pProxyObj = (System.IntPtr)temp_val;
+       pProxyObj = pPublicObj;
     }
     internal static void ConvertProxyCustomFieldPropertiesToPublic(Autodesk.Revit.Proxy.DB.ICustomFieldPropertiesBase pProxyObj, ref Autodesk.Revit.DB.ICustomFieldProperties pPublicObj)
     {
@@ -610,8 +607,7 @@ internal partial class Module1
     }
     internal static void ConvertPublicGuidToProxy(System.Guid pPublicObj, ref System.Guid pProxyObj)
     {
-       System.Guid temp_val = (System.Guid)pPublicObj;
-       pProxyObj = (System.Guid)temp_val;
+       pProxyObj = pPublicObj;
     }
     internal static void ConvertProxyScheduleFieldToPublic(Autodesk.Revit.Proxy.DB.ScheduleFieldProxy pProxyObj, ref Autodesk.Revit.DB.ScheduleField pPublicObj)
     {
@@ -619,8 +615,7 @@ internal partial class Module1
     }
     internal static void ConvertProxyNintToPublic(System.IntPtr pProxyObj, ref System.IntPtr pPublicObj)
     {
-       System.IntPtr temp_val = (System.IntPtr)pProxyObj;
-       pPublicObj = (System.IntPtr)temp_val;
+       pPublicObj = pProxyObj;
     }
     /// <summary>
     /// The UI data objects follow the same rule as the others. Null maps to null, and anything else

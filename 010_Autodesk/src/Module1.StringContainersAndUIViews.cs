@@ -1182,7 +1182,7 @@ internal partial class Module1
 
     internal static unsafe void CopySbyte(sbyte* _Left, sbyte* _Right)
     {
-        *(sbyte*)_Left = *(sbyte*)_Right;
+        *_Left = *_Right;
     }
 
     internal static unsafe AString* GetStringArgFour(AString* _Arg)

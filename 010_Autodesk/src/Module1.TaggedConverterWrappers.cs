@@ -25,13 +25,12 @@ partial class Module1 {
     /// its default value, and the body never reads it.
     /// </summary>
     internal static void ToProxyContextMenuCreator(Autodesk.Revit.UI.IContextMenuCreator pPublicObj, ref Autodesk.Revit.Proxy.UI.IContextMenuCreatorBase pProxyObj, _api_publictype_tag_interface __unnamed002) {
-        ConvertContextMenuCreatorToProxy((Autodesk.Revit.UI.IContextMenuCreator)(pPublicObj), ref pProxyObj);
+        ConvertContextMenuCreatorToProxy(pPublicObj, ref pProxyObj);
     }
 
     internal static void ToProxyInt(int publicObj, ref int proxyObj, _api_publictype_tag_implicit __unnamed002) {
         // The value is copied straight across because int needs no proxy form.
-        var oTmp = publicObj;
-        proxyObj = oTmp;
+        proxyObj = publicObj;
     }
 
     internal static void ToProxyDocument(Autodesk.Revit.DB.Document pPublicObj, ref Autodesk.Revit.Proxy.DB.DocumentProxy pProxyObj, _api_publictype_tag_commontype __unnamed002) {
@@ -50,7 +49,7 @@ partial class Module1 {
     internal static void FromProxyDockablePaneId(Autodesk.Revit.Proxy.UI.DockablePaneIdProxy pProxyObj, ref Autodesk.Revit.UI.DockablePaneId pPublicObj, _api_publictype_tag_commontype __unnamed002) {
         // Null handling and object creation are left to ConvertProxyToDockablePaneId. This wrapper
         // only gives it the shared overload signature.
-        ConvertProxyToDockablePaneId((Autodesk.Revit.Proxy.UI.DockablePaneIdProxy)(pProxyObj), ref pPublicObj);
+        ConvertProxyToDockablePaneId(pProxyObj, ref pPublicObj);
     }
 
     internal static void FromProxyDockPosition(Autodesk.Revit.Proxy.UI.DockPositionProxy proxyObj, ref Autodesk.Revit.UI.DockPosition publicObj, _api_publictype_tag_enum __unnamed002) {
@@ -66,7 +65,7 @@ partial class Module1 {
     }
 
     internal static void FromProxyRectangle(Autodesk.Revit.Proxy.DB.RectangleProxy pProxyObj, ref Autodesk.Revit.DB.Rectangle pPublicObj, _api_publictype_tag_commontype __unnamed002) {
-        ConvertProxyToRectangle((Autodesk.Revit.Proxy.DB.RectangleProxy)(pProxyObj), ref pPublicObj);
+        ConvertProxyToRectangle(pProxyObj, ref pPublicObj);
     }
 
     internal static void ToProxyRectangle(Autodesk.Revit.DB.Rectangle pPublicObj, ref Autodesk.Revit.Proxy.DB.RectangleProxy pProxyObj, _api_publictype_tag_commontype __unnamed002) {
@@ -89,7 +88,7 @@ partial class Module1 {
     }
 
     internal static void FromProxyDoubleClickOptions(Autodesk.Revit.Proxy.UI.DoubleClickOptionsProxy pProxyObj, ref Autodesk.Revit.UI.DoubleClickOptions pPublicObj, _api_publictype_tag_commontype __unnamed002) {
-        ConvertProxyToDoubleClickOptions((Autodesk.Revit.Proxy.UI.DoubleClickOptionsProxy)(pProxyObj), ref pPublicObj);
+        ConvertProxyToDoubleClickOptions(pProxyObj, ref pPublicObj);
     }
 
     internal static void ToProxyDoubleClickTarget(Autodesk.Revit.UI.DoubleClickTarget publicObj, ref Autodesk.Revit.Proxy.UI.DoubleClickTargetProxy proxyObj, _api_publictype_tag_enum __unnamed002) {
@@ -109,7 +108,7 @@ partial class Module1 {
     }
 
     internal static void FromProxyEntity(Autodesk.Revit.Proxy.DB.ExtensibleStorage.EntityProxy pProxyObj, ref Autodesk.Revit.DB.ExtensibleStorage.Entity pPublicObj, _api_publictype_tag_commontype __unnamed002) {
-        ConvertProxyToExtensibleStorageEntity((Autodesk.Revit.Proxy.DB.ExtensibleStorage.EntityProxy)(pProxyObj), ref pPublicObj);
+        ConvertProxyToExtensibleStorageEntity(pProxyObj, ref pPublicObj);
     }
 
     internal static void ToProxyEntity(Autodesk.Revit.DB.ExtensibleStorage.Entity pPublicObj, ref Autodesk.Revit.Proxy.DB.ExtensibleStorage.EntityProxy pProxyObj, _api_publictype_tag_commontype __unnamed002) {
@@ -122,11 +121,11 @@ partial class Module1 {
     }
 
     internal static void FromProxyDuctFittingAndAccessoryData(Autodesk.Revit.Proxy.DB.Mechanical.DuctFittingAndAccessoryDataProxy pProxyObj, ref Autodesk.Revit.DB.Mechanical.DuctFittingAndAccessoryData pPublicObj, _api_publictype_tag_commontype __unnamed002) {
-        ConvertProxyToDuctFittingAndAccessoryData((Autodesk.Revit.Proxy.DB.Mechanical.DuctFittingAndAccessoryDataProxy)(pProxyObj), ref pPublicObj);
+        ConvertProxyToDuctFittingAndAccessoryData(pProxyObj, ref pPublicObj);
     }
 
     internal static void FromProxyUnits(Autodesk.Revit.Proxy.DB.UnitsProxy pProxyObj, ref Autodesk.Revit.DB.Units pPublicObj, _api_publictype_tag_commontype __unnamed002) {
-        ConvertProxyToUnits((Autodesk.Revit.Proxy.DB.UnitsProxy)(pProxyObj), ref pPublicObj);
+        ConvertProxyToUnits(pProxyObj, ref pPublicObj);
     }
 
     internal static void FromProxyDuctFittingPressureDropItems(System.Collections.Generic.IList<Autodesk.Revit.Proxy.UI.Mechanical.DuctFittingAndAccessoryPressureDropUIDataItemProxy> proxyList, ref System.Collections.Generic.IList<Autodesk.Revit.UI.Mechanical.DuctFittingAndAccessoryPressureDropUIDataItem> publicList, _api_publictype_tag_ilist __unnamed002) {
@@ -323,17 +322,17 @@ partial class Module1 {
     }
 
     internal static void FromProxyModelPath(Autodesk.Revit.Proxy.DB.ModelPathProxy pProxyObj, ref Autodesk.Revit.DB.ModelPath pPublicObj, _api_publictype_tag_commontype __unnamed002) {
-        ConvertProxyToModelPath((Autodesk.Revit.Proxy.DB.ModelPathProxy)(pProxyObj), ref pPublicObj);
+        ConvertProxyToModelPath(pProxyObj, ref pPublicObj);
     }
 
     internal static void FromProxyContextMenu(Autodesk.Revit.Proxy.UI.ContextMenuProxy pProxyObj, ref Autodesk.Revit.UI.ContextMenu pPublicObj, _api_publictype_tag_commontype __unnamed002) {
-        ConvertProxyToContextMenu((Autodesk.Revit.Proxy.UI.ContextMenuProxy)(pProxyObj), ref pPublicObj);
+        ConvertProxyToContextMenu(pProxyObj, ref pPublicObj);
     }
 
     internal static void ToProxyCustomFieldProperties(Autodesk.Revit.DB.ICustomFieldProperties pPublicObj, ref Autodesk.Revit.Proxy.DB.ICustomFieldPropertiesBase pProxyObj, _api_publictype_tag_interface __unnamed002) {
         // Interface objects go through ConvertCustomFieldPropertiesToProxy. That helper, not this
         // wrapper, decides how null inputs are handled.
-        ConvertCustomFieldPropertiesToProxy((Autodesk.Revit.DB.ICustomFieldProperties)(pPublicObj), ref pProxyObj);
+        ConvertCustomFieldPropertiesToProxy(pPublicObj, ref pProxyObj);
     }
 
     internal static void ToProxyScheduleField(Autodesk.Revit.DB.ScheduleField pPublicObj, ref Autodesk.Revit.Proxy.DB.ScheduleFieldProxy pProxyObj, _api_publictype_tag_commontype __unnamed002) {
@@ -347,24 +346,22 @@ partial class Module1 {
 
     internal static void ToProxyNint(nint publicObj, ref nint proxyObj, _api_publictype_tag_implicit __unnamed002) {
         // nint is passed through unchanged in both directions.
-        var oTmp = publicObj;
-        proxyObj = oTmp;
+        proxyObj = publicObj;
     }
 
     internal static void FromProxyCustomFieldProperties(Autodesk.Revit.Proxy.DB.ICustomFieldPropertiesBase pProxyObj, ref Autodesk.Revit.DB.ICustomFieldProperties pPublicObj, _api_publictype_tag_interface __unnamed002) {
         // The proxy-to-public direction for the interface is handled by
         // ConvertCustomFieldPropertiesToPublic, which also covers null.
-        ConvertCustomFieldPropertiesToPublic((Autodesk.Revit.Proxy.DB.ICustomFieldPropertiesBase)(pProxyObj), ref pPublicObj);
+        ConvertCustomFieldPropertiesToPublic(pProxyObj, ref pPublicObj);
     }
 
     internal static void ToProxyGuid(Guid publicObj, ref Guid proxyObj, _api_publictype_tag_implicit __unnamed002) {
         // A Guid is a value type and is copied unchanged.
-        var oTmp = publicObj;
-        proxyObj = oTmp;
+        proxyObj = publicObj;
     }
 
     internal static void FromProxyScheduleField(Autodesk.Revit.Proxy.DB.ScheduleFieldProxy pProxyObj, ref Autodesk.Revit.DB.ScheduleField pPublicObj, _api_publictype_tag_commontype __unnamed002) {
-        ConvertProxyToScheduleField((Autodesk.Revit.Proxy.DB.ScheduleFieldProxy)(pProxyObj), ref pPublicObj);
+        ConvertProxyToScheduleField(pProxyObj, ref pPublicObj);
     }
 
     internal static void FromProxyNint(nint proxyObj, ref nint publicObj, _api_publictype_tag_implicit __unnamed002) {
@@ -381,7 +378,7 @@ partial class Module1 {
     }
 
     internal static void FromProxyDuctPressureDropUIData(Autodesk.Revit.Proxy.UI.Mechanical.DuctFittingAndAccessoryPressureDropUIDataProxy pProxyObj, ref Autodesk.Revit.UI.Mechanical.DuctFittingAndAccessoryPressureDropUIData pPublicObj, _api_publictype_tag_commontype __unnamed002) {
-        ConvertProxyToDuctPressureDropUIData((Autodesk.Revit.Proxy.UI.Mechanical.DuctFittingAndAccessoryPressureDropUIDataProxy)(pProxyObj), ref pPublicObj);
+        ConvertProxyToDuctPressureDropUIData(pProxyObj, ref pPublicObj);
     }
 
     internal static void ToProxyElectricalLoadCombinationUIData(Autodesk.Revit.UI.Electrical.ElectricalAnalyticalLoadCombinationUIData pPublicObj, ref Autodesk.Revit.Proxy.UI.Electrical.ElectricalAnalyticalLoadCombinationUIDataProxy pProxyObj, _api_publictype_tag_commontype __unnamed002) {
@@ -393,7 +390,7 @@ partial class Module1 {
     }
 
     internal static void FromProxyElectricalLoadCombinationUIData(Autodesk.Revit.Proxy.UI.Electrical.ElectricalAnalyticalLoadCombinationUIDataProxy pProxyObj, ref Autodesk.Revit.UI.Electrical.ElectricalAnalyticalLoadCombinationUIData pPublicObj, _api_publictype_tag_commontype __unnamed002) {
-        ConvertProxyToLoadCombinationUIData((Autodesk.Revit.Proxy.UI.Electrical.ElectricalAnalyticalLoadCombinationUIDataProxy)(pProxyObj), ref pPublicObj);
+        ConvertProxyToLoadCombinationUIData(pProxyObj, ref pPublicObj);
     }
 
     internal static void ToProxyElectricalLoadSetUIData(Autodesk.Revit.UI.Electrical.ElectricalAnalyticalLoadSetUIData pPublicObj, ref Autodesk.Revit.Proxy.UI.Electrical.ElectricalAnalyticalLoadSetUIDataProxy pProxyObj, _api_publictype_tag_commontype __unnamed002) {
@@ -405,7 +402,7 @@ partial class Module1 {
     }
 
     internal static void FromProxyElectricalLoadSetUIData(Autodesk.Revit.Proxy.UI.Electrical.ElectricalAnalyticalLoadSetUIDataProxy pProxyObj, ref Autodesk.Revit.UI.Electrical.ElectricalAnalyticalLoadSetUIData pPublicObj, _api_publictype_tag_commontype __unnamed002) {
-        ConvertProxyToLoadSetUIData((Autodesk.Revit.Proxy.UI.Electrical.ElectricalAnalyticalLoadSetUIDataProxy)(pProxyObj), ref pPublicObj);
+        ConvertProxyToLoadSetUIData(pProxyObj, ref pPublicObj);
     }
 
     internal static void ToProxyExternalResourceLoadDataList(System.Collections.Generic.IList<Autodesk.Revit.DB.ExternalResourceLoadData> publicList, ref System.Collections.Generic.IList<Autodesk.Revit.Proxy.DB.ExternalResourceLoadDataProxy> proxyList, _api_publictype_tag_ilist __unnamed002) {
@@ -476,7 +473,7 @@ partial class Module1 {
     }
 
     internal static void FromProxyIfcExternalServiceUIData(Autodesk.Revit.Proxy.UI.IFCExternalServiceUIDataProxy pProxyObj, ref Autodesk.Revit.UI.IFCExternalServiceUIData pPublicObj, _api_publictype_tag_commontype __unnamed002) {
-        ConvertProxyToIFCExternalServiceUIData((Autodesk.Revit.Proxy.UI.IFCExternalServiceUIDataProxy)(pProxyObj), ref pPublicObj);
+        ConvertProxyToIFCExternalServiceUIData(pProxyObj, ref pPublicObj);
     }
 
     internal static void ToProxyMacroManagerUIData(Autodesk.Revit.UI.MacroManagerUIData pPublicObj, ref Autodesk.Revit.Proxy.UI.MacroManagerUIDataProxy pProxyObj, _api_publictype_tag_commontype __unnamed002) {
@@ -488,7 +485,7 @@ partial class Module1 {
     }
 
     internal static void FromProxyMacroManagerUIData(Autodesk.Revit.Proxy.UI.MacroManagerUIDataProxy pProxyObj, ref Autodesk.Revit.UI.MacroManagerUIData pPublicObj, _api_publictype_tag_commontype __unnamed002) {
-        ConvertProxyToMacroManagerUIData((Autodesk.Revit.Proxy.UI.MacroManagerUIDataProxy)(pProxyObj), ref pPublicObj);
+        ConvertProxyToMacroManagerUIData(pProxyObj, ref pPublicObj);
     }
 
     internal static void ToProxyPipeFittingPressureDropUIData(Autodesk.Revit.UI.Plumbing.PipeFittingAndAccessoryPressureDropUIData pPublicObj, ref Autodesk.Revit.Proxy.UI.Plumbing.PipeFittingAndAccessoryPressureDropUIDataProxy pProxyObj, _api_publictype_tag_commontype __unnamed002) {
@@ -502,7 +499,7 @@ partial class Module1 {
     internal static void FromProxyPipeFittingPressureDropUIData(Autodesk.Revit.Proxy.UI.Plumbing.PipeFittingAndAccessoryPressureDropUIDataProxy pProxyObj, ref Autodesk.Revit.UI.Plumbing.PipeFittingAndAccessoryPressureDropUIData pPublicObj, _api_publictype_tag_commontype __unnamed002) {
         // The conversion, including any null handling, is done by
         // PipeFittingPressureDropUIDataToPublic.
-        PipeFittingPressureDropUIDataToPublic((Autodesk.Revit.Proxy.UI.Plumbing.PipeFittingAndAccessoryPressureDropUIDataProxy)(pProxyObj), ref pPublicObj);
+        PipeFittingPressureDropUIDataToPublic(pProxyObj, ref pPublicObj);
     }
 
     internal static void ToProxyPlugInManagerUIData(Autodesk.Revit.UI.PlugInManagerUIData pPublicObj, ref Autodesk.Revit.Proxy.UI.PlugInManagerUIDataProxy pProxyObj, _api_publictype_tag_commontype __unnamed002) {
@@ -515,6 +512,6 @@ partial class Module1 {
 
     internal static void FromProxyPlugInManagerUIData(Autodesk.Revit.Proxy.UI.PlugInManagerUIDataProxy pProxyObj, ref Autodesk.Revit.UI.PlugInManagerUIData pPublicObj, _api_publictype_tag_commontype __unnamed002) {
         // The conversion, including any null handling, is done by PlugInManagerUIDataToPublic.
-        PlugInManagerUIDataToPublic((Autodesk.Revit.Proxy.UI.PlugInManagerUIDataProxy)(pProxyObj), ref pPublicObj);
+        PlugInManagerUIDataToPublic(pProxyObj, ref pPublicObj);
     }
 }
