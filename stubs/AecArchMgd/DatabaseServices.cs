@@ -29,8 +29,8 @@ namespace Autodesk.Aec.Arch.DatabaseServices
     {
         public double Width { get; set; } = 36;
         public double Height { get; set; } = 80;
-        protected override double Length2 => Width;
-        protected override double Height2 => Height;
+        protected override double ExtentX => Width;
+        protected override double ExtentZ => Height;
     }
     [Serializable] public class Door : Opening { }
     [Serializable] public class DoorStyle : DictionaryRecord { }
@@ -48,7 +48,7 @@ namespace Autodesk.Aec.Arch.DatabaseServices
     public class Slab : Geo
     {
         public double Thickness { get; set; } = 12;
-        protected override double Height2 => Thickness;
+        protected override double ExtentZ => Thickness;
     }
     [Serializable] public class SlabStyle : DictionaryRecord { }
     public class DictionarySlabStyle : AecDictionary { public DictionarySlabStyle(Database database) : base(database, "AEC_SLAB_STYLES") { } }

@@ -23,10 +23,10 @@ namespace Autodesk.Aec.DatabaseServices
         public bool IsAnchored => !AnchorId.IsNull;
         public void ReleaseAnchor() { AnchorId = ObjectId.Null; }
         public void SetAnchor(ObjectId anchorId) { AnchorId = anchorId; }
-        public override Extents3d? Bounds => new Extents3d(Location, Location + new Vector3d(Length2, Width2, Height2));
-        protected virtual double Length2 => 0;
-        protected virtual double Width2 => 0;
-        protected virtual double Height2 => 0;
+        public override Extents3d? Bounds => new Extents3d(Location, Location + new Vector3d(ExtentX, ExtentY, ExtentZ));
+        protected virtual double ExtentX => 0;
+        protected virtual double ExtentY => 0;
+        protected virtual double ExtentZ => 0;
         protected override void Transform(Matrix3d m)
         {
             Location = m.Transform(Location);
@@ -103,9 +103,9 @@ namespace Autodesk.Aec.DatabaseServices
         public double Width { get; set; }
         public double Depth { get; set; }
         public double Height { get; set; }
-        protected override double Length2 => Width;
-        protected override double Width2 => Depth;
-        protected override double Height2 => Height;
+        protected override double ExtentX => Width;
+        protected override double ExtentY => Depth;
+        protected override double ExtentZ => Height;
     }
 
     [Serializable]
