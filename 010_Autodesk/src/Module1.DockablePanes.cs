@@ -791,7 +791,7 @@ internal partial class Module1
     AString* nullNotAllowedParamName,
     FunctionIdProxy functionIdProxy)
   {
-    DockablePaneStateProxy pProxyObj = (DockablePaneStateProxy) null;
+    DockablePaneStateProxy pProxyObj = null;
     DockablePaneStateToNativeCore(managedObj, ref pProxyObj, nativeObj, nullNotAllowedParamName, functionIdProxy);
   }
 
@@ -808,7 +808,7 @@ internal partial class Module1
   internal static void DockablePaneStateToProxy(Autodesk.Revit.UI.DockablePaneState pPublicObj, ref DockablePaneStateProxy pProxyObj)
   {
     if (pPublicObj == null)
-      pProxyObj = (DockablePaneStateProxy) null;
+      pProxyObj = null;
     else
       pProxyObj = pPublicObj.getProxy();
   }
@@ -847,7 +847,7 @@ internal partial class Module1
     _api_publictype_tag_commontype tag)
   {
     if (pPublicObj == null)
-      pProxyObj = (DockablePaneStateProxy) null;
+      pProxyObj = null;
     else
       pProxyObj = pPublicObj.getProxy();
   }
@@ -881,7 +881,7 @@ internal partial class Module1
   internal static void DockablePaneStateToProxyCopy(Autodesk.Revit.UI.DockablePaneState pPublicObj, ref DockablePaneStateProxy pProxyObj)
   {
     if (pPublicObj == null)
-      pProxyObj = (DockablePaneStateProxy) null;
+      pProxyObj = null;
     else
       pProxyObj = pPublicObj.getProxy();
   }
@@ -932,7 +932,7 @@ internal partial class Module1
     AString* nullNotAllowedParamName,
     FunctionIdProxy functionIdProxy)
   {
-    DockablePaneIdProxy pProxyObj = (DockablePaneIdProxy) null;
+    DockablePaneIdProxy pProxyObj = null;
     DockablePaneIdToNativeCore(managedObj, ref pProxyObj, nativeObj, nullNotAllowedParamName, functionIdProxy);
   }
 
@@ -942,7 +942,7 @@ internal partial class Module1
   internal static void DockablePaneIdToProxy(Autodesk.Revit.UI.DockablePaneId pPublicObj, ref DockablePaneIdProxy pProxyObj)
   {
     if (pPublicObj == (Autodesk.Revit.UI.DockablePaneId) null)
-      pProxyObj = (DockablePaneIdProxy) null;
+      pProxyObj = null;
     else
       pProxyObj = (object) pPublicObj.getProxy() as DockablePaneIdProxy;
   }
@@ -961,7 +961,7 @@ internal partial class Module1
     _api_publictype_tag_commontype tag)
   {
     if (pPublicObj == (Autodesk.Revit.UI.DockablePaneId) null)
-      pProxyObj = (DockablePaneIdProxy) null;
+      pProxyObj = null;
     else
       pProxyObj = (object) pPublicObj.getProxy() as DockablePaneIdProxy;
   }
@@ -978,7 +978,7 @@ internal partial class Module1
   internal static void DockablePaneIdToProxyCopy(Autodesk.Revit.UI.DockablePaneId pPublicObj, ref DockablePaneIdProxy pProxyObj)
   {
     if (pPublicObj == (Autodesk.Revit.UI.DockablePaneId) null)
-      pProxyObj = (DockablePaneIdProxy) null;
+      pProxyObj = null;
     else
       pProxyObj = (object) pPublicObj.getProxy() as DockablePaneIdProxy;
   }
@@ -1030,7 +1030,7 @@ internal partial class Module1
     AString* nullNotAllowedParamName,
     FunctionIdProxy functionIdProxy)
   {
-    ElementIdProxy pProxyObj = (ElementIdProxy) null;
+    ElementIdProxy pProxyObj = null;
     ElementIdToNativeCore(managedObj, ref pProxyObj, nativeObj, nullNotAllowedParamName, functionIdProxy);
   }
 }

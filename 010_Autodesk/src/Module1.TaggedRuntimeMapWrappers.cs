@@ -101,7 +101,7 @@ internal partial class Module1
     {
       // A List backs the collection, so items come out in enumeration order of the source
       // collection.
-      proxyCollection = (ICollection<Autodesk.Revit.Proxy.DB.ElementIdProxy>) new List<Autodesk.Revit.Proxy.DB.ElementIdProxy>(publicCollection.Count);
+      proxyCollection = new List<Autodesk.Revit.Proxy.DB.ElementIdProxy>(publicCollection.Count);
       IEnumerator<ElementId> enumerator = publicCollection.GetEnumerator();
       try
       {
@@ -111,7 +111,7 @@ internal partial class Module1
           // Null entries are kept as null entries instead of being skipped, so the proxy
           // collection has the same count as the public one.
           if (enumerator.Current == (ElementId) null)
-            proxy = (Autodesk.Revit.Proxy.DB.ElementIdProxy) null;
+            proxy = null;
           else
             proxy = enumerator.Current.getProxy();
           proxyCollection.Add(proxy);
@@ -130,12 +130,12 @@ internal partial class Module1
   {
     // This holder is reused for every item and reset to null before each conversion, so a
     // converter that does not assign it cannot carry over the previous item's result.
-    Reference referenceData = (Reference) null;
+    Reference referenceData = null;
     if (proxyList == null)
-      publicList = (IList<Reference>) null;
+      publicList = null;
     else
     {
-      publicList = (IList<Reference>) new List<Reference>(proxyList.Count);
+      publicList = new List<Reference>(proxyList.Count);
       IEnumerator<Autodesk.Revit.Proxy.DB.ReferenceProxy> enumerator = proxyList.GetEnumerator();
       try
       {
@@ -144,7 +144,7 @@ internal partial class Module1
           Autodesk.Revit.Proxy.DB.ReferenceProxy referenceProxy = enumerator.Current;
           // Reset before each call because the holder is passed by ref and would otherwise still
           // hold the last item.
-          referenceData = (Reference) null;
+          referenceData = null;
           Module1.ReferenceProxyToPublic(referenceProxy, ref referenceData);
           publicList.Add(referenceData);
         }
@@ -163,13 +163,13 @@ internal partial class Module1
   internal static void ReferenceListToProxy(IList<Reference> publicList, ref IList<Autodesk.Revit.Proxy.DB.ReferenceProxy> proxyList, _api_publictype_tag_ilist __unnamed002)
   {
     if (publicList == null)
-      proxyList = (IList<Autodesk.Revit.Proxy.DB.ReferenceProxy>) null;
+      proxyList = null;
     else
     {
       // The output list is pre-sized to the input count and keeps the input order, one entry per
       // item, nulls included. For example, three references with a null in the middle give three
       // proxies with a null in the middle.
-      proxyList = (IList<Autodesk.Revit.Proxy.DB.ReferenceProxy>) new List<Autodesk.Revit.Proxy.DB.ReferenceProxy>(publicList.Count);
+      proxyList = new List<Autodesk.Revit.Proxy.DB.ReferenceProxy>(publicList.Count);
       IEnumerator<Reference> enumerator = publicList.GetEnumerator();
       try
       {
@@ -179,7 +179,7 @@ internal partial class Module1
           // The "as" cast gives null when getProxy returns something other than a ReferenceProxy,
           // so a non-null input item can still come out as a null entry.
           if (enumerator.Current == null)
-            proxy = (Autodesk.Revit.Proxy.DB.ReferenceProxy) null;
+            proxy = null;
           else
             proxy = enumerator.Current.getProxy() as Autodesk.Revit.Proxy.DB.ReferenceProxy;
           proxyList.Add(proxy);
@@ -199,7 +199,7 @@ internal partial class Module1
   internal static void UpdaterIdToProxy(Autodesk.Revit.DB.UpdaterId pPublicObj, ref Autodesk.Revit.Proxy.DB.UpdaterIdProxy pProxyObj, _api_publictype_tag_commontype __unnamed002)
   {
     if (pPublicObj == null)
-      pProxyObj = (Autodesk.Revit.Proxy.DB.UpdaterIdProxy) null;
+      pProxyObj = null;
     else
       pProxyObj = pPublicObj.getProxy();
   }
@@ -227,12 +227,12 @@ internal partial class Module1
   /// </summary>
   internal static void PipeFittingPressureDropItemListFromProxy(IList<Autodesk.Revit.Proxy.UI.Plumbing.PipeFittingAndAccessoryPressureDropUIDataItemProxy> proxyList, ref IList<PipeFittingAndAccessoryPressureDropUIDataItem> publicList, _api_publictype_tag_ilist __unnamed002)
   {
-    PipeFittingAndAccessoryPressureDropUIDataItem accessoryPressureDropUiDataItem = (PipeFittingAndAccessoryPressureDropUIDataItem) null;
+    PipeFittingAndAccessoryPressureDropUIDataItem accessoryPressureDropUiDataItem = null;
     if (proxyList == null)
-      publicList = (IList<PipeFittingAndAccessoryPressureDropUIDataItem>) null;
+      publicList = null;
     else
     {
-      publicList = (IList<PipeFittingAndAccessoryPressureDropUIDataItem>) new List<PipeFittingAndAccessoryPressureDropUIDataItem>(proxyList.Count);
+      publicList = new List<PipeFittingAndAccessoryPressureDropUIDataItem>(proxyList.Count);
       IEnumerator<Autodesk.Revit.Proxy.UI.Plumbing.PipeFittingAndAccessoryPressureDropUIDataItemProxy> enumerator = proxyList.GetEnumerator();
       try
       {
@@ -240,7 +240,7 @@ internal partial class Module1
         {
           Autodesk.Revit.Proxy.UI.Plumbing.PipeFittingAndAccessoryPressureDropUIDataItemProxy dropUiDataItemProxy = enumerator.Current;
           // Reset before each call so a leftover item from the previous pass is never added again.
-          accessoryPressureDropUiDataItem = (PipeFittingAndAccessoryPressureDropUIDataItem) null;
+          accessoryPressureDropUiDataItem = null;
           Module1.PipeFittingPressureDropUIDataItemProxyToPublic(dropUiDataItemProxy, ref accessoryPressureDropUiDataItem);
           publicList.Add(accessoryPressureDropUiDataItem);
         }
@@ -255,14 +255,14 @@ internal partial class Module1
   internal static void PointCloudTypeToProxy(PointCloudType pPublicObj, ref Autodesk.Revit.Proxy.DB.PointCloudTypeProxy pProxyObj, _api_publictype_tag_commontype __unnamed002)
   {
     if (pPublicObj == null)
-      pProxyObj = (Autodesk.Revit.Proxy.DB.PointCloudTypeProxy) null;
+      pProxyObj = null;
     else
       pProxyObj = pPublicObj.getProxy() as Autodesk.Revit.Proxy.DB.PointCloudTypeProxy;
   }
   internal static void PointCloudInstanceToProxy(PointCloudInstance pPublicObj, ref Autodesk.Revit.Proxy.DB.PointCloudInstanceProxy pProxyObj, _api_publictype_tag_commontype __unnamed002)
   {
     if (pPublicObj == null)
-      pProxyObj = (Autodesk.Revit.Proxy.DB.PointCloudInstanceProxy) null;
+      pProxyObj = null;
     else
       pProxyObj = pPublicObj.getProxy() as Autodesk.Revit.Proxy.DB.PointCloudInstanceProxy;
   }
@@ -271,12 +271,12 @@ internal partial class Module1
   /// </summary>
   internal static void XYZListFromProxy(IList<Autodesk.Revit.Proxy.DB.XYZProxy> proxyList, ref IList<XYZ> publicList, _api_publictype_tag_ilist __unnamed002)
   {
-    XYZ xyz = (XYZ) null;
+    XYZ xyz = null;
     if (proxyList == null)
-      publicList = (IList<XYZ>) null;
+      publicList = null;
     else
     {
-      publicList = (IList<XYZ>) new List<XYZ>(proxyList.Count);
+      publicList = new List<XYZ>(proxyList.Count);
       IEnumerator<Autodesk.Revit.Proxy.DB.XYZProxy> enumerator = proxyList.GetEnumerator();
       try
       {
@@ -285,7 +285,7 @@ internal partial class Module1
           Autodesk.Revit.Proxy.DB.XYZProxy xyzProxy = enumerator.Current;
           // Reset before each call so a leftover point from the previous pass is never added
           // again.
-          xyz = (XYZ) null;
+          xyz = null;
           Module1.XYZProxyToPublic(xyzProxy, ref xyz);
           publicList.Add(xyz);
         }
@@ -303,12 +303,12 @@ internal partial class Module1
   internal static void StringListCopyToPublic(IList<string> proxyList, ref IList<string> publicList, _api_publictype_tag_ilist __unnamed002)
   {
     if (proxyList == null)
-      publicList = (IList<string>) null;
+      publicList = null;
     else
     {
       // A new list is built so the caller gets its own container; the strings themselves are
       // shared, null entries included.
-      publicList = (IList<string>) new List<string>(proxyList.Count);
+      publicList = new List<string>(proxyList.Count);
       IEnumerator<string> enumerator = proxyList.GetEnumerator();
       try
       {
@@ -330,12 +330,12 @@ internal partial class Module1
   /// </summary>
   internal static void ProjectBrowserItemInfoListFromProxy(IList<Autodesk.Revit.Proxy.UI.ProjectBrowserItemInfoProxy> proxyList, ref IList<ProjectBrowserItemInfo> publicList, _api_publictype_tag_ilist __unnamed002)
   {
-    ProjectBrowserItemInfo projectBrowserItemInfo = (ProjectBrowserItemInfo) null;
+    ProjectBrowserItemInfo projectBrowserItemInfo = null;
     if (proxyList == null)
-      publicList = (IList<ProjectBrowserItemInfo>) null;
+      publicList = null;
     else
     {
-      publicList = (IList<ProjectBrowserItemInfo>) new List<ProjectBrowserItemInfo>(proxyList.Count);
+      publicList = new List<ProjectBrowserItemInfo>(proxyList.Count);
       IEnumerator<Autodesk.Revit.Proxy.UI.ProjectBrowserItemInfoProxy> enumerator = proxyList.GetEnumerator();
       try
       {
@@ -344,7 +344,7 @@ internal partial class Module1
           Autodesk.Revit.Proxy.UI.ProjectBrowserItemInfoProxy browserItemInfoProxy = enumerator.Current;
           // Reset before each call so a leftover entry from the previous pass is never added
           // again.
-          projectBrowserItemInfo = (ProjectBrowserItemInfo) null;
+          projectBrowserItemInfo = null;
           Module1.ProjectBrowserItemInfoProxyToPublic(browserItemInfoProxy, ref projectBrowserItemInfo);
           publicList.Add(projectBrowserItemInfo);
         }
@@ -362,17 +362,16 @@ internal partial class Module1
   internal static void IntListCopyToPublic(IList<int> proxyList, ref IList<int> publicList, _api_publictype_tag_ilist __unnamed002)
   {
     if (proxyList == null)
-      publicList = (IList<int>) null;
+      publicList = null;
     else
     {
-      publicList = (IList<int>) new List<int>(proxyList.Count);
+      publicList = new List<int>(proxyList.Count);
       IEnumerator<int> enumerator = proxyList.GetEnumerator();
       try
       {
         while (enumerator.MoveNext())
         {
-          int num1 = enumerator.Current;
-          publicList.Add(num1);
+          publicList.Add(enumerator.Current);
         }
       }
       finally
@@ -388,17 +387,16 @@ internal partial class Module1
   internal static void IntListCopyToProxy(IList<int> publicList, ref IList<int> proxyList, _api_publictype_tag_ilist __unnamed002)
   {
     if (publicList == null)
-      proxyList = (IList<int>) null;
+      proxyList = null;
     else
     {
-      proxyList = (IList<int>) new List<int>(publicList.Count);
+      proxyList = new List<int>(publicList.Count);
       IEnumerator<int> enumerator = publicList.GetEnumerator();
       try
       {
         while (enumerator.MoveNext())
         {
-          int num1 = enumerator.Current;
-          proxyList.Add(num1);
+          proxyList.Add(enumerator.Current);
         }
       }
       finally
@@ -415,7 +413,7 @@ internal partial class Module1
   internal static void PromptForFamilyInstancePlacementOptionsToProxy(PromptForFamilyInstancePlacementOptions pPublicObj, ref Autodesk.Revit.Proxy.UI.PromptForFamilyInstancePlacementOptionsProxy pProxyObj, _api_publictype_tag_commontype __unnamed002)
   {
     if (pPublicObj == null)
-      pProxyObj = (Autodesk.Revit.Proxy.UI.PromptForFamilyInstancePlacementOptionsProxy) null;
+      pProxyObj = null;
     else
       pProxyObj = pPublicObj.getProxy();
   }
@@ -445,12 +443,12 @@ internal partial class Module1
   /// </summary>
   internal static void RevitFileInfoListFromProxy(IList<Autodesk.Revit.Proxy.UI.RevitFileInfoProxy> proxyList, ref IList<RevitFileInfo> publicList, _api_publictype_tag_ilist __unnamed002)
   {
-    RevitFileInfo revitFileInfo = (RevitFileInfo) null;
+    RevitFileInfo revitFileInfo = null;
     if (proxyList == null)
-      publicList = (IList<RevitFileInfo>) null;
+      publicList = null;
     else
     {
-      publicList = (IList<RevitFileInfo>) new List<RevitFileInfo>(proxyList.Count);
+      publicList = new List<RevitFileInfo>(proxyList.Count);
       IEnumerator<Autodesk.Revit.Proxy.UI.RevitFileInfoProxy> enumerator = proxyList.GetEnumerator();
       try
       {
@@ -459,7 +457,7 @@ internal partial class Module1
           Autodesk.Revit.Proxy.UI.RevitFileInfoProxy revitFileInfoProxy = enumerator.Current;
           // Reset before each call so a leftover entry from the previous pass is never added
           // again.
-          revitFileInfo = (RevitFileInfo) null;
+          revitFileInfo = null;
           Module1.RevitFileInfoProxyToPublic(revitFileInfoProxy, ref revitFileInfo);
           publicList.Add(revitFileInfo);
         }
@@ -489,10 +487,10 @@ internal partial class Module1
   internal static void LinkLoadResultDictionaryToProxy(IDictionary<string, LinkLoadResult> publicDictionary, ref IDictionary<string, Autodesk.Revit.Proxy.DB.LinkLoadResultProxy> proxyDictionary, _api_publictype_tag_idictionary __unnamed002)
   {
     if (publicDictionary == null)
-      proxyDictionary = (IDictionary<string, Autodesk.Revit.Proxy.DB.LinkLoadResultProxy>) null;
+      proxyDictionary = null;
     else
     {
-      proxyDictionary = (IDictionary<string, Autodesk.Revit.Proxy.DB.LinkLoadResultProxy>) new Dictionary<string, Autodesk.Revit.Proxy.DB.LinkLoadResultProxy>(publicDictionary.Count);
+      proxyDictionary = new Dictionary<string, Autodesk.Revit.Proxy.DB.LinkLoadResultProxy>(publicDictionary.Count);
       IEnumerator<KeyValuePair<string, LinkLoadResult>> enumerator = publicDictionary.GetEnumerator();
       try
       {
@@ -505,7 +503,7 @@ internal partial class Module1
           // A null result is stored under its key as a null proxy, so the key set of the output
           // always matches the input.
           if (linkLoadResult == null)
-            loadResultProxy = (Autodesk.Revit.Proxy.DB.LinkLoadResultProxy) null;
+            loadResultProxy = null;
           else
             loadResultProxy = linkLoadResult.getProxy();
           // Dictionary.Add throws on a duplicate key; the source is itself a dictionary, so keys
@@ -528,7 +526,7 @@ internal partial class Module1
   internal static void ElementToProxy(Autodesk.Revit.DB.Element pPublicObj, ref Autodesk.Revit.Proxy.DB.ElementProxy pProxyObj, _api_publictype_tag_commontype __unnamed002)
   {
     if (pPublicObj == null)
-      pProxyObj = (Autodesk.Revit.Proxy.DB.ElementProxy) null;
+      pProxyObj = null;
     else
       pProxyObj = pPublicObj.getProxy();
   }
@@ -560,10 +558,10 @@ internal partial class Module1
   internal static void XYZListToProxy(IList<XYZ> publicList, ref IList<Autodesk.Revit.Proxy.DB.XYZProxy> proxyList, _api_publictype_tag_ilist __unnamed002)
   {
     if (publicList == null)
-      proxyList = (IList<Autodesk.Revit.Proxy.DB.XYZProxy>) null;
+      proxyList = null;
     else
     {
-      proxyList = (IList<Autodesk.Revit.Proxy.DB.XYZProxy>) new List<Autodesk.Revit.Proxy.DB.XYZProxy>(publicList.Count);
+      proxyList = new List<Autodesk.Revit.Proxy.DB.XYZProxy>(publicList.Count);
       IEnumerator<XYZ> enumerator = publicList.GetEnumerator();
       try
       {
@@ -571,7 +569,7 @@ internal partial class Module1
         {
           Autodesk.Revit.Proxy.DB.XYZProxy xyzProxy;
           if (enumerator.Current == null)
-            xyzProxy = (Autodesk.Revit.Proxy.DB.XYZProxy) null;
+            xyzProxy = null;
           else
             xyzProxy = enumerator.Current.getProxy();
           proxyList.Add(xyzProxy);
@@ -587,7 +585,7 @@ internal partial class Module1
   internal static void XYZToProxy(XYZ pPublicObj, ref Autodesk.Revit.Proxy.DB.XYZProxy pProxyObj, _api_publictype_tag_commontype __unnamed002)
   {
     if (pPublicObj == null)
-      pProxyObj = (Autodesk.Revit.Proxy.DB.XYZProxy) null;
+      pProxyObj = null;
     else
       pProxyObj = pPublicObj.getProxy();
   }
@@ -598,7 +596,7 @@ internal partial class Module1
   internal static void TableViewToProxy(Autodesk.Revit.DB.TableView pPublicObj, ref Autodesk.Revit.Proxy.DB.TableViewProxy pProxyObj, _api_publictype_tag_commontype __unnamed002)
   {
     if (pPublicObj == null)
-      pProxyObj = (Autodesk.Revit.Proxy.DB.TableViewProxy) null;
+      pProxyObj = null;
     else
       pProxyObj = pPublicObj.getProxy() as Autodesk.Revit.Proxy.DB.TableViewProxy;
   }
@@ -623,10 +621,10 @@ internal partial class Module1
   internal static void GuidStringDictionaryCopyToPublic(IDictionary<Guid, string> proxyDictionary, ref IDictionary<Guid, string> publicDictionary, _api_publictype_tag_idictionary __unnamed002)
   {
     if (proxyDictionary == null)
-      publicDictionary = (IDictionary<Guid, string>) null;
+      publicDictionary = null;
     else
     {
-      publicDictionary = (IDictionary<Guid, string>) new Dictionary<Guid, string>(proxyDictionary.Count);
+      publicDictionary = new Dictionary<Guid, string>(proxyDictionary.Count);
       IEnumerator<KeyValuePair<Guid, string>> enumerator = proxyDictionary.GetEnumerator();
       try
       {
@@ -654,10 +652,10 @@ internal partial class Module1
   internal static void GuidStringDictionaryCopyToProxy(IDictionary<Guid, string> publicDictionary, ref IDictionary<Guid, string> proxyDictionary, _api_publictype_tag_idictionary __unnamed002)
   {
     if (publicDictionary == null)
-      proxyDictionary = (IDictionary<Guid, string>) null;
+      proxyDictionary = null;
     else
     {
-      proxyDictionary = (IDictionary<Guid, string>) new Dictionary<Guid, string>(publicDictionary.Count);
+      proxyDictionary = new Dictionary<Guid, string>(publicDictionary.Count);
       IEnumerator<KeyValuePair<Guid, string>> enumerator = publicDictionary.GetEnumerator();
       try
       {
@@ -683,14 +681,14 @@ internal partial class Module1
   internal static void ModelPathToProxy(Autodesk.Revit.DB.ModelPath pPublicObj, ref Autodesk.Revit.Proxy.DB.ModelPathProxy pProxyObj, _api_publictype_tag_commontype __unnamed002)
   {
     if (pPublicObj == null)
-      pProxyObj = (Autodesk.Revit.Proxy.DB.ModelPathProxy) null;
+      pProxyObj = null;
     else
       pProxyObj = pPublicObj.getProxy();
   }
   internal static void OpenOptionsToProxy(Autodesk.Revit.DB.OpenOptions pPublicObj, ref Autodesk.Revit.Proxy.DB.OpenOptionsProxy pProxyObj, _api_publictype_tag_commontype __unnamed002)
   {
     if (pPublicObj == null)
-      pProxyObj = (Autodesk.Revit.Proxy.DB.OpenOptionsProxy) null;
+      pProxyObj = null;
     else
       pProxyObj = pPublicObj.getProxy();
   }
@@ -707,10 +705,10 @@ internal partial class Module1
   internal static void StringListCopyToProxy(System.Collections.Generic.IList<string> publicList, ref System.Collections.Generic.IList<string> proxyList, _api_publictype_tag_ilist __unnamed002)
   {
     if (publicList == null)
-      proxyList = (System.Collections.Generic.IList<string>) null;
+      proxyList = null;
     else
     {
-      proxyList = (System.Collections.Generic.IList<string>) new System.Collections.Generic.List<string>(publicList.Count);
+      proxyList = new System.Collections.Generic.List<string>(publicList.Count);
       System.Collections.Generic.IEnumerator<string> enumerator = publicList.GetEnumerator();
       try
       {
@@ -739,7 +737,7 @@ internal partial class Module1
   {
     // A null proxy always maps to a null public object, with no factory lookup.
     if (pProxyObj == null)
-      pPublicObj = (object) null;
+      pPublicObj = null;
     else
     {
       // Finds the factory registered for the runtime type of the proxy object, so one entry point

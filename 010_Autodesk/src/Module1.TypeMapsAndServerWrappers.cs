@@ -410,7 +410,7 @@ internal partial class Module1
   {
     if (pPublic == null)
     {
-      pProxy = (ICustomFieldPropertiesBase) null;
+      pProxy = null;
     }
     else
     {
@@ -852,7 +852,7 @@ internal partial class Module1
   {
     if (pPublic == null)
     {
-      pProxy = (IParamDefExternalButtonUIProviderBase) null;
+      pProxy = null;
     }
     else
     {
