@@ -384,7 +384,7 @@ internal partial class Module1
   /// </summary>
   internal static unsafe NativeStd.PaneEntry* GetHeadNodeOf(NativeStd.ListIterator* _This) => (NativeStd.PaneEntry*) (*(long*) _This + 32L);
 
-  internal static unsafe NativeCore.NodeAllocator* CastToNodeAllocator(NativeCore.NodeHolder* _Unused) => (NativeCore.NodeAllocator*) _Unused;
+  internal static unsafe NativeCore.NodeAllocator* CastToNodeAllocator(NativeCore.NodeHolder* _This) => (NativeCore.NodeAllocator*) _This;
 
   internal static unsafe void DeallocateRaw(NativeCore.NodeAllocator* _This, void* p, ulong count) => FreeMemory(p);
 
