@@ -137,7 +137,7 @@ partial class Module1 {
             publicList = new System.Collections.Generic.List<Autodesk.Revit.UI.Mechanical.DuctFittingAndAccessoryPressureDropUIDataItem>(proxyList.Count);
             foreach (var oTmp in proxyList) {
                 Autodesk.Revit.UI.Mechanical.DuctFittingAndAccessoryPressureDropUIDataItem oTmp2 = default;
-                ConvertProxyToDuctPressureDropUIDataItemCore((Autodesk.Revit.Proxy.UI.Mechanical.DuctFittingAndAccessoryPressureDropUIDataItemProxy)(oTmp), ref oTmp2);
+                ConvertProxyToDuctPressureDropUIDataItemCore(oTmp, ref oTmp2);
                 publicList.Add(oTmp2);
             }
         }
@@ -153,8 +153,8 @@ partial class Module1 {
             foreach (KeyValuePair<Autodesk.Revit.Proxy.DB.ElementIdProxy, Autodesk.Revit.Proxy.DB.ElementIdProxy> oTmp in proxyDictionary) {
                 Autodesk.Revit.DB.ElementId oTmp2 = default;
                 Autodesk.Revit.DB.ElementId oTmp4 = default;
-                ConvertProxyToElementIdCore((Autodesk.Revit.Proxy.DB.ElementIdProxy)(oTmp.Key), ref oTmp2);
-                ConvertProxyToElementIdCore((Autodesk.Revit.Proxy.DB.ElementIdProxy)(oTmp.Value), ref oTmp4);
+                ConvertProxyToElementIdCore(oTmp.Key, ref oTmp2);
+                ConvertProxyToElementIdCore(oTmp.Value, ref oTmp4);
                 // Dictionary.Add throws on a duplicate key. If two distinct proxy keys convert to
                 // public ElementIds that compare equal, the whole conversion fails partway
                 // through.
@@ -194,7 +194,7 @@ partial class Module1 {
             publicSet = new HashSet<Autodesk.Revit.DB.ElementId>();
             foreach (var oTmp in proxySet) {
                 Autodesk.Revit.DB.ElementId oTmp2 = default;
-                ConvertProxyToElementIdCore((Autodesk.Revit.Proxy.DB.ElementIdProxy)(oTmp), ref oTmp2);
+                ConvertProxyToElementIdCore(oTmp, ref oTmp2);
                 publicSet.Add(oTmp2);
             }
         }
@@ -213,7 +213,7 @@ partial class Module1 {
             publicDictionary = new Dictionary<Autodesk.Revit.DB.ElementId,int>(proxyDictionary.Count);
             foreach (KeyValuePair<Autodesk.Revit.Proxy.DB.ElementIdProxy, int> oTmp in proxyDictionary) {
                 Autodesk.Revit.DB.ElementId oTmp2 = default;
-                ConvertProxyToElementIdCore((Autodesk.Revit.Proxy.DB.ElementIdProxy)(oTmp.Key), ref oTmp2);
+                ConvertProxyToElementIdCore(oTmp.Key, ref oTmp2);
                 var oTmp4 = oTmp.Value;
                 // Dictionary.Add throws on a duplicate key. Two proxy keys that map to equal
                 // ElementIds stop the conversion with an exception.
@@ -243,10 +243,10 @@ partial class Module1 {
             foreach (KeyValuePair<Autodesk.Revit.Proxy.DB.ElementIdProxy, System.Collections.Generic.ISet<Autodesk.Revit.Proxy.DB.ElementIdProxy>> oTmp in proxyDictionary) {
                 Autodesk.Revit.DB.ElementId oTmp2 = default;
                 System.Collections.Generic.ISet<Autodesk.Revit.DB.ElementId> oTmp4 = default;
-                ConvertProxyToElementIdCore((Autodesk.Revit.Proxy.DB.ElementIdProxy)(oTmp.Key), ref oTmp2);
+                ConvertProxyToElementIdCore(oTmp.Key, ref oTmp2);
                 // Each value set is converted by the set overload above, so a null inner set
                 // becomes a null value under its key rather than an empty set.
-                FromProxyElementIdSet((System.Collections.Generic.ISet<Autodesk.Revit.Proxy.DB.ElementIdProxy>)(oTmp.Value), ref oTmp4, default(_api_publictype_tag_iset));
+                FromProxyElementIdSet(oTmp.Value, ref oTmp4, default(_api_publictype_tag_iset));
                 publicDictionary.Add(oTmp2, oTmp4);
             }
         }
@@ -260,10 +260,10 @@ partial class Module1 {
             foreach (KeyValuePair<Autodesk.Revit.Proxy.DB.Fabrication.FabricationPartSizeMapProxy, System.Collections.Generic.ISet<Autodesk.Revit.Proxy.DB.Fabrication.FabricationPartSizeMapProxy>> oTmp in proxyDictionary) {
                 Autodesk.Revit.DB.Fabrication.FabricationPartSizeMap oTmp2 = default;
                 System.Collections.Generic.ISet<Autodesk.Revit.DB.Fabrication.FabricationPartSizeMap> oTmp4 = default;
-                ConvertProxyToFabricationPartSizeMapCore((Autodesk.Revit.Proxy.DB.Fabrication.FabricationPartSizeMapProxy)(oTmp.Key), ref oTmp2);
+                ConvertProxyToFabricationPartSizeMapCore(oTmp.Key, ref oTmp2);
                 // A null inner set stays null in the result, passed through by
                 // FromProxyPartSizeMapSet.
-                FromProxyPartSizeMapSet((System.Collections.Generic.ISet<Autodesk.Revit.Proxy.DB.Fabrication.FabricationPartSizeMapProxy>)(oTmp.Value), ref oTmp4, default(_api_publictype_tag_iset));
+                FromProxyPartSizeMapSet(oTmp.Value, ref oTmp4, default(_api_publictype_tag_iset));
                 // Dictionary.Add throws on a duplicate key. Keys that convert to equal size maps
                 // abort the conversion.
                 publicDictionary.Add(oTmp2, oTmp4);
@@ -458,7 +458,7 @@ partial class Module1 {
             publicList = new System.Collections.Generic.List<Autodesk.Revit.DB.ElementId>(proxyList.Count);
             foreach (var oTmp in proxyList) {
                 Autodesk.Revit.DB.ElementId oTmp2 = default;
-                ConvertProxyToElementIdCore((Autodesk.Revit.Proxy.DB.ElementIdProxy)(oTmp), ref oTmp2);
+                ConvertProxyToElementIdCore(oTmp, ref oTmp2);
                 publicList.Add(oTmp2);
             }
         }
