@@ -51,7 +51,7 @@ namespace GarbeRen.Revit
         public const string RevitCloudModelType = "C4RModel";
         /// <summary>
         /// Marker placed between a base name and its version number. For example, "Lot12-lsV3" is
-        /// version 3 of "Lot12". GetUniqueName, GetSortKeyForVerison and GetBaseName all depend on
+        /// version 3 of "Lot12". GetUniqueName, GetSortKeyForVersion and GetBaseName all depend on
         /// this exact text.
         /// </summary>
         public const string versionMark = "lsV";
@@ -411,12 +411,12 @@ namespace GarbeRen.Revit
         /// The job folder name is made unique against the sibling folders first, so an existing job
         /// folder is not reused. For example, "Job" becomes "Job-lsV1" when "Job" already exists.
         /// </summary>
-        public static APSFolder CreateAPSJobFoler(string hubId,
+        public static APSFolder CreateAPSJobFolder(string hubId,
                                                   string projectId,
                                                   string startingFolderId,
                                                   string jobName)
         {
-            Logger.LogDebug($"{nameof(APSTools)}.{nameof(CreateAPSJobFoler)}");
+            Logger.LogDebug($"{nameof(APSTools)}.{nameof(CreateAPSJobFolder)}");
 
             string folderName = GetUniqueFolderName(hubId, projectId, startingFolderId, jobName);
             APSFolder projJobFolder = GetOrCreateAPSFolder(hubId, projectId, startingFolderId, folderName);
@@ -604,7 +604,7 @@ namespace GarbeRen.Revit
             var items = GetAPSItems(selFolder.ProjectId, selFolder.Id);
             // The sort puts lower version numbers (the unversioned name first) at the front. Groups
             // keep this order, so Take picks the oldest entries of each group.
-            var sortedItems = items.OrderBy(item => GetSortKeyForVerison(item.NameWithoutExtension)).ToList();
+            var sortedItems = items.OrderBy(item => GetSortKeyForVersion(item.NameWithoutExtension)).ToList();
 
             var groupedItems = GetItemGroups(sortedItems);
             var itemsToDelete = new List<APSItem>();
@@ -657,9 +657,9 @@ namespace GarbeRen.Revit
         /// Returns the number after the last version marker. For example, "Lot-lsV7" gives 7. A
         /// name without the marker gives 0, or int.MinValue if the whole name is numeric.
         /// </summary>
-        public static int GetSortKeyForVerison(string item)
+        public static int GetSortKeyForVersion(string item)
         {
-            Logger.LogDebug($"{nameof(APSTools)}.{nameof(GetSortKeyForVerison)}");
+            Logger.LogDebug($"{nameof(APSTools)}.{nameof(GetSortKeyForVersion)}");
 
             string[] splitArray = item.Split(new string[] { versionMark }, StringSplitOptions.None);
             int index = 0;

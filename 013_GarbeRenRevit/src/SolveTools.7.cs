@@ -261,7 +261,7 @@ public sealed partial class SolveTools
         // Returns null when the folder cannot be created. On success the new folder id replaces
         // the selected folder setting in garberen.xml, so later reads of that setting get the job
         // folder.
-        var jobFolder = APSTools.CreateAPSJobFoler(selHubId, selProjectId, selFolderId, JobName);
+        var jobFolder = APSTools.CreateAPSJobFolder(selHubId, selProjectId, selFolderId, JobName);
 
         if (jobFolder is not null)
             GarbeRenXml.SaveAutodeskDocsSelFolderSettings(lspecfile, jobFolder.Id);

@@ -206,7 +206,7 @@ public sealed partial class SolveTools {
 
         var accRvtModelsInFolder = APSTools.GetAPSItems(projectId, destinationFolderId)
             .Where(item => item is APSRevitCloudModel)
-            .OrderBy(item => APSTools.GetSortKeyForVerison(item.NameWithoutExtension));
+            .OrderBy(item => APSTools.GetSortKeyForVersion(item.NameWithoutExtension));
 
         if (!accRvtModelsInFolder.Any())
             return;

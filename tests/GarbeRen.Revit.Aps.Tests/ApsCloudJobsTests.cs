@@ -198,8 +198,8 @@ public class ApsCloudJobsTests : IDisposable
     {
         StartCloud();
         var (hub, project, projectFiles) = SignInAndBrowse();
-        var solved = APSTools.CreateAPSJobFoler(hub.Id, project.Id, projectFiles.Id, "Lot12");
-        Assert.Equal("Lot12-lsV1", APSTools.CreateAPSJobFoler(hub.Id, project.Id, projectFiles.Id, "Lot12").Name);
+        var solved = APSTools.CreateAPSJobFolder(hub.Id, project.Id, projectFiles.Id, "Lot12");
+        Assert.Equal("Lot12-lsV1", APSTools.CreateAPSJobFolder(hub.Id, project.Id, projectFiles.Id, "Lot12").Name);
         foreach (string name in new[] { "Lot12.xml", "Lot12-lsV2.xml", "Lot12-lsV10.xml", "Other.xml" })
         {
             File.WriteAllText(Path.Combine(_dir, name), name);
@@ -216,7 +216,7 @@ public class ApsCloudJobsTests : IDisposable
     {
         StartCloud();
         var (hub, project, projectFiles) = SignInAndBrowse();
-        var solved = APSTools.CreateAPSJobFoler(hub.Id, project.Id, projectFiles.Id, "Lot12");
+        var solved = APSTools.CreateAPSJobFolder(hub.Id, project.Id, projectFiles.Id, "Lot12");
         foreach (string name in new[] { "Lot12.xml", "Lot12-lsV2.xml", "Lot12-lsV2.5.xml" })
         {
             File.WriteAllText(Path.Combine(_dir, name), name);

@@ -1028,7 +1028,7 @@ namespace GarbeRen.Revit.Views
                     }
                     else
                         newfilteredresults.RemoveAll(x => !x.Name.Contains(linkName.Replace(".rvt", "")));
-                    newfilteredresults = newfilteredresults.OrderBy(x => APSTools.GetSortKeyForVerison(x.NameWithoutExtension)).ToList();
+                    newfilteredresults = newfilteredresults.OrderBy(x => APSTools.GetSortKeyForVersion(x.NameWithoutExtension)).ToList();
                     itm = newfilteredresults.LastOrDefault();
                 }
                 catch (Exception ex)
