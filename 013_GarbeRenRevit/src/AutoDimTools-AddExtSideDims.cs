@@ -754,7 +754,7 @@ public sealed partial class AutoDimTools
 
                         // & Exterior Openings for both sides
                         List<double> opgValue = [];
-                        var opgsOnWalla = new List<ExtOpeningAutoDimCond>();
+                        var opgsOnWall = new List<ExtOpeningAutoDimCond>();
                         foreach (var on in ExtOpgs)
                         {
                             var point = (LocationPoint)on.ExtOpeningAutoDim.Elem.Location;
@@ -763,12 +763,12 @@ public sealed partial class AutoDimTools
                             double Hi = h ? xHi.X : xHi.Y;
                             if (A > Lo && A < Hi)
                             {
-                                opgsOnWalla.Add(on);
+                                opgsOnWall.Add(on);
                                 opgValue.Add(A);
                             }
                         }
 
-                        if (filteredRefs.Count > 0 || opgsOnWalla.Count > 0)
+                        if (filteredRefs.Count > 0 || opgsOnWall.Count > 0)
                         {
                             // The low wall is appended only when the chain is empty, so
                             // consecutive pairs share their common wall, giving for example
@@ -799,7 +799,7 @@ public sealed partial class AutoDimTools
                             opt.IncludeNonVisibleObjects = true;
                             opt.ComputeReferences = true; // this is important for getting back references
                             opt.View = vm.View;
-                            foreach (var opg in opgsOnWalla)
+                            foreach (var opg in opgsOnWall)
                             {
                                 Element inst = opg.ExtOpeningAutoDim.Elem;
                                 string extIndex = "";

@@ -157,7 +157,7 @@ namespace GarbeRen.Revit
             return dimIds.Count;
         }
 
-        public static void AddAutoDimAnotationSymbol(List<ElementId> DelIds, List<AutoDimModel> AutoDims, List<AnnotationSymbol> chunk)
+        public static void AddAutoDimAnnotationSymbol(List<ElementId> DelIds, List<AutoDimModel> AutoDims, List<AnnotationSymbol> chunk)
         {
             foreach (AnnotationSymbol doorAs in chunk)
             {

@@ -58,7 +58,7 @@ namespace GarbeRen.Revit
             // tick-mark lines instead of nested reference points.
             bool useOldFamily = markers.Any(marker => marker.LookupParameter(GarbeRenDefaults.AutoDimShowParam) == null);
             var autoDims = new List<AutoDimModel>();
-            AddAutoDimAnotationSymbol(new List<ElementId>(), autoDims, markers);
+            AddAutoDimAnnotationSymbol(new List<ElementId>(), autoDims, markers);
 
             ViewModel vm = GetExtAutoDimViewModel(doc, view, defaults);
 
