@@ -30,11 +30,11 @@ namespace GarbeRen.Revit
 
             // The block below always runs, so manual-run mode is always forced and the path is
             // always used.
-            bool forceManaulMode = false;
+            bool forceManualMode = false;
             String fileName = "";
 
             {
-                forceManaulMode = true;
+                forceManualMode = true;
                 fileName = path;
             }
 
@@ -46,7 +46,7 @@ namespace GarbeRen.Revit
                 { "dynAutomation", true.ToString() },
                 { "dynPath", fileName },
                 { "dynPathExecute", true.ToString() },
-                { "dynForceManualRun", forceManaulMode.ToString() },
+                { "dynForceManualRun", forceManualMode.ToString() },
                 { "dynModelShutDown", true.ToString() },
                 { "dynModelNodesInfo", false.ToString() }
             };

@@ -1916,7 +1916,7 @@ namespace GarbeRen.Revit
                 }
             }
 
-            bool isInvalidViewDefferenceFound = false;
+            bool isInvalidViewDifferenceFound = false;
 
             if (trueUnassigned.Any())
             {
@@ -1952,7 +1952,7 @@ namespace GarbeRen.Revit
                     // The invalid-view model is reported with its own message below rather than
                     // being listed as placed.
                     if (String.Compare(trueUnassignedItem.ViewDraftingName, DetailSettingTools.InvalidViewName, false) == 0)
-                        isInvalidViewDefferenceFound = true;
+                        isInvalidViewDifferenceFound = true;
                     else
                     {
                         stringBuilderTrueUnassigned.AppendLine(String.Format("- Detail Name: {0}", trueUnassignedItem.ViewDraftingName));
@@ -1969,7 +1969,7 @@ namespace GarbeRen.Revit
                     }
             }
 
-            if (isInvalidViewDefferenceFound)
+            if (isInvalidViewDifferenceFound)
             {
                 String invalidViewMessage = "There are bubbles assigned invalid detail id.";
                 if (isSolvingProcess)

@@ -344,8 +344,8 @@ public class DocumentSettingDao : IDocumentSettingDao
             if (!schemaEntity.IsValid()) {
                 // Views that only carry the older master-set schema are still recognised by
                 // checking that schema as a fallback.
-                SchemaDto oldSchams = SchemaProvider.MasterSetViewSchema_Old();
-                schemaEntity = element.GetEntity(oldSchams);
+                SchemaDto oldSchema = SchemaProvider.MasterSetViewSchema_Old();
+                schemaEntity = element.GetEntity(oldSchema);
             }
 
             // Templates and views marked as master-set views are left out, whichever schema
@@ -378,8 +378,8 @@ public class DocumentSettingDao : IDocumentSettingDao
             IElementDao element = ElementDaoFactory.Create(view);
             IEntityDao schemaEntity = element.GetEntity(schema);
             if (!schemaEntity.IsValid()) {
-                SchemaDto oldSchams = SchemaProvider.MasterSetViewSchema_Old();
-                schemaEntity = element.GetEntity(oldSchams);
+                SchemaDto oldSchema = SchemaProvider.MasterSetViewSchema_Old();
+                schemaEntity = element.GetEntity(oldSchema);
             }
 
             if (view.IsTemplate || schemaEntity.IsValid()) continue;
@@ -416,8 +416,8 @@ public class DocumentSettingDao : IDocumentSettingDao
             IEntityDao schemaEntity = element.GetEntity(schema);
             if (!schemaEntity.IsValid())
             {
-                SchemaDto oldSchams = SchemaProvider.MasterSetViewSchema_Old();
-                schemaEntity = element.GetEntity(oldSchams);
+                SchemaDto oldSchema = SchemaProvider.MasterSetViewSchema_Old();
+                schemaEntity = element.GetEntity(oldSchema);
             }
 
             if (view.IsTemplate || schemaEntity.IsValid()) continue;
@@ -451,8 +451,8 @@ public class DocumentSettingDao : IDocumentSettingDao
             IEntityDao schemaEntity = element.GetEntity(schema);
             if (!schemaEntity.IsValid())
             {
-                SchemaDto oldSchams = SchemaProvider.MasterSetViewSchema_Old();
-                schemaEntity = element.GetEntity(oldSchams);
+                SchemaDto oldSchema = SchemaProvider.MasterSetViewSchema_Old();
+                schemaEntity = element.GetEntity(oldSchema);
             }
             if (view.IsTemplate || schemaEntity.IsValid()) continue;
 

@@ -88,9 +88,9 @@ public class IdleSolveHandler : IExternalEventHandler
         // Stale server entries are pruned before picking a job, so the next note is chosen from
         // live servers only.
         GarbeRen.Common.Models.Server.DeleteInactiveServers(dispatchQueueDir, 1);
-        DispatchNote? nextDispacthNote = DispatchTools.GetNextDispatchNote(ServerType.Revit, dispatchQueueDir, globalPriority);
+        DispatchNote? nextDispatchNote = DispatchTools.GetNextDispatchNote(ServerType.Revit, dispatchQueueDir, globalPriority);
 
-        if (IdleSolveGuard.IsNoDispatchNote(nextDispacthNote))
+        if (IdleSolveGuard.IsNoDispatchNote(nextDispatchNote))
         {
             return;
         }
@@ -98,7 +98,7 @@ public class IdleSolveHandler : IExternalEventHandler
         // Fetched before the authorization check because the failure check below needs this
         // session folder.
         DirectoryInfo dispatchDir = DispatchTools.GetServerSessionDispatchDir(dispatchQueueDir, true);
-        if (IdleSolveGuard.IsAuthorizationBlocked(nextDispacthNote, dispatchQueueDir))
+        if (IdleSolveGuard.IsAuthorizationBlocked(nextDispatchNote, dispatchQueueDir))
         {
             return;
         }
@@ -106,7 +106,7 @@ public class IdleSolveHandler : IExternalEventHandler
         try
         {
             // check for errors to avoid infinite loop
-            if (IdleSolveGuard.IsDispatchJobFailed(nextDispacthNote, dispatchDir))
+            if (IdleSolveGuard.IsDispatchJobFailed(nextDispatchNote, dispatchDir))
             {
                 return;
             }
@@ -123,12 +123,12 @@ public class IdleSolveHandler : IExternalEventHandler
             // and wire it up in this switch statement.
             // ==================================================================
 
-            Logger.LogInfo($"{nameof(IdleSolveHandler)}.{nextDispacthNote.JobType}");
+            Logger.LogInfo($"{nameof(IdleSolveHandler)}.{nextDispatchNote.JobType}");
 
-            IIdlingSolveJobStrategy strategy = GetSolveJobStrategy(nextDispacthNote, uiapp, doc);
+            IIdlingSolveJobStrategy strategy = GetSolveJobStrategy(nextDispatchNote, uiapp, doc);
             // Any exception from the strategy marks the note failed, so the failure check above
             // skips it on later passes.
-            await strategy.Execute(app, nextDispacthNote, dispatchQueueDir);
+            await strategy.Execute(app, nextDispatchNote, dispatchQueueDir);
 
             ExtApp.thisApp.ServerPanel.IsProcessing = false;
         }
@@ -136,7 +136,7 @@ public class IdleSolveHandler : IExternalEventHandler
         {
             Exception e = ex;
 
-            DispatchTools.FailJob(nextDispacthNote, dispatchQueueDir, e.Message);
+            DispatchTools.FailJob(nextDispatchNote, dispatchQueueDir, e.Message);
 
             ExtApp.thisApp.ServerPanel.IsProcessing = false;
 
