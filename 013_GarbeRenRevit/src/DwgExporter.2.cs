@@ -46,7 +46,7 @@ namespace GarbeRen.Revit
                 SaveExportedViewMetadataXml(v, rpf, ExportFileName, fiDoc, flattenedSheetOption);
 
             if (exportDWG2)
-                SaveExportedViewMetadataXml2(v, rpf, ExportFileName, fiDoc);
+                SaveExportedViewMetadataXmlPerView(v, rpf, ExportFileName, fiDoc);
 
             // Track the exported DWG
             AddExportedDwgFileModel(v, ExportFileName, fiDoc, flattenedSheetOption, ost, dwgLinks);
@@ -58,7 +58,7 @@ namespace GarbeRen.Revit
         /// Tracks the expected DWG path even if the export returned false; nothing is added when
         /// ost is null, so dwgLinks holds only option-set exports.
         /// </summary>
-        public static void AddExportedDwgFileModel(View v, string ExportFileName, FileInfo fiDoc, bool FlattendSheet, OptSet ost, List<FileModel> dwgLinks)
+        public static void AddExportedDwgFileModel(View v, string ExportFileName, FileInfo fiDoc, bool FlattenedSheet, OptSet ost, List<FileModel> dwgLinks)
         {
             const string METHOD = "AddExportedDwgFileModel";
             Logger.LogDebug($"{typeof(DwgExporter).Name}.{METHOD}");
@@ -74,7 +74,7 @@ namespace GarbeRen.Revit
                 // ExportFileName, so the tracked path must follow the same naming as
                 // ExportViewToDWG.
                 if (v.GetType().Name == "ViewSheet")
-                    if (FlattendSheet) fmTmp.FilePath = string.Concat(fiDoc.DirectoryName, @"\", sheetExportName, ".dwg");
+                    if (FlattenedSheet) fmTmp.FilePath = string.Concat(fiDoc.DirectoryName, @"\", sheetExportName, ".dwg");
                 dwgLinks.Add(fmTmp);
             }
 
@@ -86,9 +86,9 @@ namespace GarbeRen.Revit
         /// Writes metadata for the per-view export of a flattened sheet, always named after
         /// ExportFileName so it cannot overwrite the flattened sheet's XML.
         /// </summary>
-        public static void SaveExportedViewMetadataXml2(View v, RevitProjectFile rpf, string ExportFileName, FileInfo fiDoc)
+        public static void SaveExportedViewMetadataXmlPerView(View v, RevitProjectFile rpf, string ExportFileName, FileInfo fiDoc)
         {
-            const string METHOD = "SaveExportedViewMetadataXml2";
+            const string METHOD = "SaveExportedViewMetadataXmlPerView";
             Logger.LogDebug($"{typeof(DwgExporter).Name}.{METHOD}");
 
 
@@ -116,7 +116,7 @@ namespace GarbeRen.Revit
         /// The XML sits next to its DWG and uses the same base name, so the flattened-sheet rule
         /// here has to match AddExportedDwgFileModel and ExportViewToDWG.
         /// </summary>
-        public static void SaveExportedViewMetadataXml(View v, RevitProjectFile rpf, string ExportFileName, FileInfo fiDoc, bool FlattendSheet)
+        public static void SaveExportedViewMetadataXml(View v, RevitProjectFile rpf, string ExportFileName, FileInfo fiDoc, bool FlattenedSheet)
         {
             const string METHOD = "SaveExportedViewMetadataXml";
             Logger.LogDebug($"{typeof(DwgExporter).Name}.{METHOD}");
@@ -138,7 +138,7 @@ namespace GarbeRen.Revit
             string fpXml = "";
             // Flattened sheets use the "Sheets - ..." name; everything else, including
             // non-flattened sheets, uses ExportFileName.
-            if (v.GetType().Name == "ViewSheet" && FlattendSheet)
+            if (v.GetType().Name == "ViewSheet" && FlattenedSheet)
                 fpXml = fiDoc.DirectoryName + "\\" + sheetExportName + ".xml";
             else
             {
