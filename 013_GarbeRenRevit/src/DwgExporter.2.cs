@@ -225,8 +225,7 @@ namespace GarbeRen.Revit
 
             }
 
-            var tuple = (Item1: flag, Item2: flag2);
-            return tuple;
+            return (flag, flag2);
 
 
         }

@@ -34,8 +34,7 @@ public class LocationService
         double dY = SignedDeltaAxis(trueOrigin.Y, translationFromOrigin.Y);
 
         // What you *apply* to the model = translation_origin - true_origin.
-        var dValue = new XYZ(dX, dY, 0);
-        return dValue;
+        return new XYZ(dX, dY, 0);
     }
     
     
