@@ -615,7 +615,7 @@ namespace GarbeRen.Revit
                 if (SourceViewType == 2 && !(vm.View.ViewType == ViewType.DrawingSheet))
                     return null;
 
-                Parameter param = vm.View.get_Parameter((BuiltInParameter)(long)Convert.ToInt32(SourceValue));
+                Parameter param = vm.View.get_Parameter((BuiltInParameter)Convert.ToInt32(SourceValue));
 
                 if (param != null)
                 {

@@ -2248,7 +2248,7 @@ namespace GarbeRen.Revit
                             // The new order is assigned only when it holds as many views as the
                             // set. Otherwise the views are saved in Revit's order and a warning is
                             // logged.
-                            if (desiredOrder.Count == (int)allViews.Size)
+                            if (desiredOrder.Count == allViews.Size)
                             {
                                 vss.CurrentViewSheetSet.OrderedViewList = desiredOrder;
                                 Logger.LogDebug(String.Format("Order after update for '{0}' ({1}): ", sheetSetName, position_) + String.Join(", ", desiredOrder.Select(v => (v as ViewSheet)?.SheetNumber)));
