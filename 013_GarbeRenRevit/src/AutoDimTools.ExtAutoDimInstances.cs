@@ -150,7 +150,7 @@ namespace GarbeRen.Revit
             foreach (var fi in instances)
             {
                 var showParam = fi.LookupParameter("Show");
-                showParam?.Set(1);
+                showParam?.Set(GarbeRenDefaults.AutoDimShown);
             }
 
             // The count is dimensions deleted, not markers reset.
