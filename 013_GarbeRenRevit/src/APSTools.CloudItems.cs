@@ -34,7 +34,7 @@ namespace GarbeRen.Revit
         /// The error flags below are set by HandleResponseError and cleared by ResetResponseError.
         /// IsError and GetErrorMessage read them after each service call.
         /// </summary>
-        public static bool IsNotLogging  = false;
+        public static bool IsNotLoggedIn  = false;
         public static bool IsUnauthorized = false;
         public static bool IsForbidden = false;
         public static bool IsNotFound = false;
@@ -81,7 +81,7 @@ namespace GarbeRen.Revit
 
         /// <summary>
         /// Every flag is reassigned from the status code, so at most one of them is true after a
-        /// call. A status of 0 counts as an unknown error. IsNotLogging follows whether a token
+        /// call. A status of 0 counts as an unknown error. IsNotLoggedIn follows whether a token
         /// exists, not the status code.
         /// </summary>
         public static void HandleResponseError(object sender, APSErrorEventArgs e)
@@ -101,17 +101,17 @@ namespace GarbeRen.Revit
             IsUnknownError = !(IsUnauthorized || IsForbidden || IsNotFound || IsConflict || IsLocked || IsReachRateLimit || IsApiTemporaryError || IsApiDownOrUpgrade || IsInvalidInput);
 
             if (TokenHandler.CurrentToken == null)
-                IsNotLogging = true;
+                IsNotLoggedIn = true;
 
             else
             {
-                IsNotLogging = false;
+                IsNotLoggedIn = false;
             }
 
         }
 
         /// <summary>
-        /// IsNotLogging is left out here because IsError and HandleResponseError recompute it from
+        /// IsNotLoggedIn is left out here because IsError and HandleResponseError recompute it from
         /// the token every time.
         /// </summary>
         private static void ResetResponseError()
@@ -1078,7 +1078,7 @@ namespace GarbeRen.Revit
         }
 
         /// <summary>
-        /// Refreshes IsNotLogging from the current token and reports whether any flag is set. A
+        /// Refreshes IsNotLoggedIn from the current token and reports whether any flag is set. A
         /// missing token alone counts as an error.
         /// </summary>
         public static bool IsError()
@@ -1088,14 +1088,14 @@ namespace GarbeRen.Revit
             bool isError = false;
 
             if (TokenHandler.CurrentToken == null)
-                IsNotLogging = true;
+                IsNotLoggedIn = true;
 
             else
             {
-                IsNotLogging = false;
+                IsNotLoggedIn = false;
             }
 
-            if (IsNotLogging) isError = true;
+            if (IsNotLoggedIn) isError = true;
             if (IsUnauthorized) isError = true;
             if (IsForbidden) isError = true;
             if (IsNotFound) isError = true;
@@ -1122,7 +1122,7 @@ namespace GarbeRen.Revit
             
 
             // verify your authentication handler
-            if (IsUnauthorized || IsNotLogging)
+            if (IsUnauthorized || IsNotLoggedIn)
                 errMessage = "Verify Authentication and try again.";
 
 

@@ -265,6 +265,6 @@ public class ApsCloudJobsTests : IDisposable
         TokenHandler.CurrentToken = new TokenResponseModel { AccessToken = first.AccessToken, RefreshToken = first.RefreshToken, ExpiresIn = 0 };
         Assert.Null(APSTools.GetAPSHubs());
         Assert.Null(TokenHandler.CurrentToken);
-        Assert.True(APSTools.IsNotLogging);
+        Assert.True(APSTools.IsNotLoggedIn);
     }
 }
