@@ -99,8 +99,8 @@ namespace GarbeRen.Revit
                     // without the arrow term.
                     try
                     {
-                        ElementType arwtmp = (ElementType)doc.GetElement(dmForArrow.Dimension.DimensionType.get_Parameter(BuiltInParameter.DIM_ARROW_TYPE).AsElementId());
-                        result += (arwtmp.get_Parameter(BuiltInParameter.ARROW_SIZE).AsDouble() * vm.View.Scale / 2);
+                        ElementType arrowType = (ElementType)doc.GetElement(dmForArrow.Dimension.DimensionType.get_Parameter(BuiltInParameter.DIM_ARROW_TYPE).AsElementId());
+                        result += (arrowType.get_Parameter(BuiltInParameter.ARROW_SIZE).AsDouble() * vm.View.Scale / 2);
                     }
                     catch (Exception ex)
                     {

@@ -515,11 +515,11 @@ namespace GarbeRen.Revit
         private void DeleteRevitProjectBackupFiles(DirectoryInfo directory, string filePattern)
         {
             Logger.LogDebug($"{nameof(IdlingMasterSetSolveJobStrategy)}.{nameof(DeleteRevitProjectBackupFiles)}");
-            FileInfo[] aracFiles = directory.GetFiles(filePattern);
+            FileInfo[] backupFiles = directory.GetFiles(filePattern);
             // Each backup file is deleted on its own, so one locked file does not stop the rest.
-            for (int i = 0; i <= aracFiles.Length - 1; i++)
+            for (int i = 0; i <= backupFiles.Length - 1; i++)
             {
-                FileInfo fi = aracFiles[i];
+                FileInfo fi = backupFiles[i];
                 try
                 {
                     if (fi.Exists)
