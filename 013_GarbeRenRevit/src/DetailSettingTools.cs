@@ -289,7 +289,7 @@ namespace GarbeRen.Revit
         /// Copies the given drafting views from the linked reference project into doc. Views whose
         /// names do not yet exist in doc are copied right away. For names already present, the
         /// existing view element is kept and only its contents are replaced. That happens after the
-        /// user confirms, or with no dialog in a solving run with ReplaceAllExisitngDetails set.
+        /// user confirms, or with no dialog in a solving run with ReplaceAllExistingDetails set.
         /// Returns false when the link document cannot be found or the replacement is declined;
         /// views copied before that point stay in doc. closedViewDrafting receives only the newly
         /// copied views.
@@ -330,7 +330,7 @@ namespace GarbeRen.Revit
                 {
 
                     ObservableCollection<ViewDraftingModel> selectedDraftingViews = null;
-                    if (IsSolvingProcess && viewModel.ReplaceAllExisitngDetails)
+                    if (IsSolvingProcess && viewModel.ReplaceAllExistingDetails)
                     {
                         ReplaceViewDraftingViewModel replaceViewDraftingViewModel = new ReplaceViewDraftingViewModel(conflictTitles);
                         selectedDraftingViews = replaceViewDraftingViewModel.MasterSetDraftingViews;

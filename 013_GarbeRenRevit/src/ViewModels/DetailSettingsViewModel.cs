@@ -250,17 +250,17 @@ DependencyProperty.Register("IsDetailBubbleFamilyLoaded", typeof(bool), typeof(D
             }
         }
 
-        public static readonly DependencyProperty ReplaceAllExisitngDetailsProperty =
-        DependencyProperty.Register("ReplaceAllExisitngDetails", typeof(bool), typeof(DetailSettingsViewModel));
-        public bool ReplaceAllExisitngDetails
+        public static readonly DependencyProperty ReplaceAllExistingDetailsProperty =
+        DependencyProperty.Register("ReplaceAllExistingDetails", typeof(bool), typeof(DetailSettingsViewModel));
+        public bool ReplaceAllExistingDetails
         {
             get
             {
-                return (bool)GetValue(ReplaceAllExisitngDetailsProperty);
+                return (bool)GetValue(ReplaceAllExistingDetailsProperty);
             }
             set
             {
-                SetValue(ReplaceAllExisitngDetailsProperty, value);
+                SetValue(ReplaceAllExistingDetailsProperty, value);
             }
         }
 
@@ -1203,7 +1203,7 @@ DependencyProperty.Register("IsDetailBubbleFamilyLoaded", typeof(bool), typeof(D
             if (this.SelTemplateSheet != null) model.TemplateSheetUniqueId = this.SelTemplateSheet.UniqueId;
             if (this.SelTemplateViewTitle != null) model.TemplateViewTitleUniqueId = this.SelTemplateViewTitle.UniqueId;
             model.UseTemplateSheetParameters = this.UseTemplateSheetParameters;
-            model.ReplaceAllExistingDetails = this.ReplaceAllExisitngDetails;
+            model.ReplaceAllExistingDetails = this.ReplaceAllExistingDetails;
             model.RemoveAllUnassignedDetailsDetailBubbles = this.RemoveAllUnassignedDetailsDetailBubbles;
             model.X = Convert.ToDouble(Conversion.Val(this.X.UserInputTypeDouble));
             model.Y = Convert.ToDouble(Conversion.Val(this.Y.UserInputTypeDouble));
@@ -1306,7 +1306,7 @@ DependencyProperty.Register("IsDetailBubbleFamilyLoaded", typeof(bool), typeof(D
             // area objects. The lines below then replace those objects with values from the model,
             // so the stored values are what the dialog shows.
             UseTemplateSheetParameters = model.UseTemplateSheetParameters;
-            ReplaceAllExisitngDetails = model.ReplaceAllExistingDetails;
+            ReplaceAllExistingDetails = model.ReplaceAllExistingDetails;
             RemoveAllUnassignedDetailsDetailBubbles = model.RemoveAllUnassignedDetailsDetailBubbles;
             X = new UnitViewModel(sourceDoc, null) { UserInputTypeDouble = ConverterUnit.FromInchesToDisplayDouble(model.X, sourceDoc.DisplayUnitSystem, UnitTypeId.Millimeters) };
             Y = new UnitViewModel(sourceDoc, null) { UserInputTypeDouble = ConverterUnit.FromInchesToDisplayDouble(model.Y, sourceDoc.DisplayUnitSystem, UnitTypeId.Millimeters) };
