@@ -25,13 +25,13 @@ public sealed partial class AutoDimTools
         if (iadl.DimensionLineId is null)
             return;
         global::Autodesk.Revit.DB.GraphicsStyle? gsRef = null;
-        ElementId? elemIdProjectSetting = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.IntAutoDimReferenceLineStlyeSchema());
-        if (elemIdProjectSetting is not null)
-            gsRef = (GraphicsStyle)doc.GetElement(elemIdProjectSetting);
+        ElementId? referenceLineStyleId = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.IntAutoDimReferenceLineStlyeSchema());
+        if (referenceLineStyleId is not null)
+            gsRef = (GraphicsStyle)doc.GetElement(referenceLineStyleId);
         GraphicsStyle? gsOffset = null;
-        ElementId? elemIdProjectSetting2 = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.IntAutoDimOffsetLineStlyeSchema());
-        if (elemIdProjectSetting2 is not null)
-            gsOffset = (GraphicsStyle)doc.GetElement(elemIdProjectSetting2);
+        ElementId? offsetLineStyleId = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.IntAutoDimOffsetLineStlyeSchema());
+        if (offsetLineStyleId is not null)
+            gsOffset = (GraphicsStyle)doc.GetElement(offsetLineStyleId);
         Element? gsThin = null;
         foreach (Element lineStyle in ProjectTools.GetLineStyles(doc))
         {
