@@ -1,6 +1,0 @@
-namespace GarbeRen.Revit
-{
-    public static partial class OptionTools
-    {
-    }
-}

@@ -1,8 +1,0 @@
-using Autodesk.Revit.UI;
-
-namespace GarbeRen.Revit
-{
-    public partial class SolveHandler : IExternalEventHandler
-    {
-    }
-}

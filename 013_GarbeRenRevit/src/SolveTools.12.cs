@@ -1,6 +1,0 @@
-namespace GarbeRen.Revit
-{
-    public sealed partial class SolveTools
-    {
-    }
-}
