@@ -6,8 +6,7 @@ namespace GarbeRen.Revit.QcOptionSets.Services;
 
 /// <summary>
 /// Service-layer methods for Q-C Option Sets v1 scope-box interaction detection.
-/// Builds VirtualScopeBoxes from scope-box options and orchestrates interaction detection
-/// per PLAN.md Component 6.2 and MULTIPLE-OPTIONS.md.
+/// Builds VirtualScopeBoxes from scope-box options and orchestrates interaction detection.
 /// </summary>
 internal class ScopeBoxInteractionService
 {
@@ -19,7 +18,7 @@ internal class ScopeBoxInteractionService
     /// <summary>
     /// Runs the full scope box interaction detection pipeline for the given document:
     /// collects scope box options, builds virtual scope boxes, and detects interactions
-    /// using bounding-box approach (PLAN §6.2). Uses a 2-foot tolerance by default.
+    /// using bounding-box approach. Uses a 2-foot tolerance by default.
     /// </summary>
     internal static ScopeBoxInteractionDetector.InteractionDetectionResult DetectInteractions(Document doc,
         double toleranceFeet = DefaultToleranceFeet)
@@ -105,8 +104,7 @@ internal class ScopeBoxInteractionService
 
     /// <summary>
     /// Computes the translation delta from a condition's XYZ pair. Returns (0,0,0) if
-    /// either point is null (defensive — PLAN §6.2 step 4 doesn't define missing-XYZ
-    /// semantics; treating it as zero translation matches "treat as zero" guidance).
+    /// either point is null (a missing point is treated as zero translation).
     /// </summary>
     internal static (double X, double Y, double Z) ComputeDelta(ScopeBoxOptCond cond)
     {
