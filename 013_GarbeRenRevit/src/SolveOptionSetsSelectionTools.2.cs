@@ -8,9 +8,9 @@ namespace GarbeRen.Revit
 {
     public class SolveOptionSetsSelectionTools
     {
-        public static void IntitializeGroups(string lspecFile, ObservableCollection<OptGroup> optGroups, OptSetGroup group, ObservableCollection<OptGroup> groups)
+        public static void InitializeGroups(string lspecFile, ObservableCollection<OptGroup> optGroups, OptSetGroup group, ObservableCollection<OptGroup> groups)
         {
-            Logger.LogDebug($"{nameof(SolveOptionSetsSelectionTools)}.{nameof(IntitializeGroups)}");
+            Logger.LogDebug($"{nameof(SolveOptionSetsSelectionTools)}.{nameof(InitializeGroups)}");
 
             group.lspecFile = lspecFile;
 

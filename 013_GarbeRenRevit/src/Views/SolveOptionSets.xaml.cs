@@ -238,8 +238,8 @@ namespace GarbeRen.Revit.Views
 		{
 			// Both option set trees and the QC view model are built from the same OptGroups
 			// collection.
-			SolveOptionSetsSelectionTools.IntitializeGroups(lspecFile, OptGroups, OptSetsGrouped, OptSetGroups);
-			SolveOptionSetsSelectionTools.IntitializeGroups(lspecFile, OptGroups, keyMeasuresOptSetsGrouped, keyMeasuresOptSetGroups);
+			SolveOptionSetsSelectionTools.InitializeGroups(lspecFile, OptGroups, OptSetsGrouped, OptSetGroups);
+			SolveOptionSetsSelectionTools.InitializeGroups(lspecFile, OptGroups, keyMeasuresOptSetsGrouped, keyMeasuresOptSetGroups);
 			QCViewModel = new SolveQcOptionSetsViewModel(lspecFile, OptGroups,
 				                                           new GarbeRenXmlQcOptionSetDataService(lspecFile));
 			// Restore the user's saved QC option set selections; codes that no longer exist are skipped
