@@ -386,7 +386,7 @@ namespace GarbeRen.Revit
                         FindAndReplaceScopeBoxOpts(doc, ref FindReport, fileName, v);
 
                         //*** Global Parameters *** //
-                        FindAndReplaceGlobalParamerterOpts(doc, ref FindReport, fileName, v);
+                        FindAndReplaceGlobalParameterOpts(doc, ref FindReport, fileName, v);
 
                         //*** Ext Auto Dim Settings *** //
                         FindAndReplaceExtAutoDimSettings(doc, ref FindReport, fileName, v);

@@ -111,14 +111,14 @@ public sealed partial class ProjectTools
     /// <summary>
     /// Same find/replace as for transform options, applied per global parameter option.
     /// </summary>
-    static void FindAndReplaceGlobalParamerterOpts(Document doc, ref List<string> ReportMessages, string lspecfile, FindAndReplace v)
+    static void FindAndReplaceGlobalParameterOpts(Document doc, ref List<string> ReportMessages, string lspecfile, FindAndReplace v)
     {
-        Logger.LogDebug($"{nameof(ProjectTools)}.{nameof(FindAndReplaceGlobalParamerterOpts)}");
+        Logger.LogDebug($"{nameof(ProjectTools)}.{nameof(FindAndReplaceGlobalParameterOpts)}");
         ReportMessages.Add("");
         ReportMessages.Add("Global Parameter Options:");
         foreach (var gParamOpt in OptionTools.GetGlobalParameterOptions(doc))
         {
-            var globalParamterRuleChanged = false;
+            var globalParameterRuleChanged = false;
             foreach (var cond in gParamOpt.Conditions)
             {
                 var originalRule = cond.Rule;
@@ -127,12 +127,12 @@ public sealed partial class ProjectTools
                 newRule = newRule.Trim();
                 if (cond.Rule.ToLower() != newRule.ToLower())
                 {
-                    globalParamterRuleChanged = true;
+                    globalParameterRuleChanged = true;
                     cond.Rule = new OptRule(lspecfile, newRule).GetRuleString();
                     ReportMessages.Add($"{gParamOpt.Elem.Id} : Old = {originalRule}    New = {cond.Rule}");
                 }
             }
-            if (globalParamterRuleChanged)
+            if (globalParameterRuleChanged)
             {
                 // The save is wrapped so that a failure on one option is reported and logged while
                 // the remaining options are still processed.
@@ -144,7 +144,7 @@ public sealed partial class ProjectTools
                 {
                     ReportMessages.Add($"**ERROR**: {ex.Message}");
                     ReportMessages.Add("");
-                    Logger.LogError("FindAndReplaceGlobalParamerterOpts", ex);
+                    Logger.LogError("FindAndReplaceGlobalParameterOpts", ex);
                 }
             }
         }

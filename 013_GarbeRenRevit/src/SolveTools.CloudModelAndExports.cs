@@ -196,9 +196,9 @@ namespace GarbeRen.Revit
         /// file. The queued model is always closed afterwards, and every failure goes to
         /// SolveHistory.xml.
         /// </summary>
-        private static void ExportCloudModelToSpecfificFolder(string lspecfile, UIApplication app, Autodesk.Revit.DB.Document sourceDoc, string targetFolderId, bool modifyRevitProjectFiles = false)
+        private static void ExportCloudModelToSpecificFolder(string lspecfile, UIApplication app, Autodesk.Revit.DB.Document sourceDoc, string targetFolderId, bool modifyRevitProjectFiles = false)
         {
-            Logger.LogDebug($"{nameof(SolveTools)}.{nameof(ExportCloudModelToSpecfificFolder)}");
+            Logger.LogDebug($"{nameof(SolveTools)}.{nameof(ExportCloudModelToSpecificFolder)}");
             ManageAllLinksOfOpeningDocuments(app, true);
 
             var hubId = GarbeRenXml.GetAutodeskDocsSelHubSettings(lspecfile);

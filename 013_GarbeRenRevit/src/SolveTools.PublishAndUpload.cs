@@ -382,7 +382,7 @@ namespace GarbeRen.Revit
                 }
 
             // Upload Cloud Model First
-            ExportCloudModelToSpecfificFolder(lspecfile, app, doc, folder.Id, true);
+            ExportCloudModelToSpecificFolder(lspecfile, app, doc, folder.Id, true);
 
             // Add other files to Cloud Model
             otherFiles.ForEach(fi => APSTools.AddItemToWorker(folder.HubId, folder.ProjectId, folder.Id, fi));

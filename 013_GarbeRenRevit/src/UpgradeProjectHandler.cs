@@ -158,14 +158,14 @@ namespace GarbeRen.Revit
                                 // This is the file's 1-based position. For example, the 3rd of 8
                                 // files gives ceil(37.5) = 38 percent.
                                 int done = allFiles.IndexOf(file) + 1;
-                                pg.Update(GetIncremnet(ref total, ref done), $"Upgrading {file}");
+                                pg.Update(GetIncrement(ref total, ref done), $"Upgrading {file}");
                             }
                             catch (OperationCanceledException ex)
                             {
                                 Logger.LogDebug($"User cancelled opening file: {file}", null);
                                 int total = allFiles.Count;
                                 int done = allFiles.IndexOf(file) + 1;
-                                pg.Update(GetIncremnet(ref total, ref done), $"Cancelled: {file}");
+                                pg.Update(GetIncrement(ref total, ref done), $"Cancelled: {file}");
                             }
                             catch (Exception e)
                             {
@@ -180,7 +180,7 @@ namespace GarbeRen.Revit
                                 Logger.LogWarning(e);
                                 int total = allFiles.Count;
                                 int done = allFiles.IndexOf(file) + 1;
-                                pg.Update(GetIncremnet(ref total, ref done), $"Failed: {file}");
+                                pg.Update(GetIncrement(ref total, ref done), $"Failed: {file}");
                                 if (isMemoryError)
                                 {
                                     GC.Collect();
@@ -363,7 +363,7 @@ namespace GarbeRen.Revit
         /// Returns the percentage rounded up, and 0 when total is zero or less. For example, 1 of 3
         /// gives 34. Neither ref argument is changed.
         /// </summary>
-        public int GetIncremnet(ref int total, ref int done)
+        public int GetIncrement(ref int total, ref int done)
         {
             if (total <= 0) return 0;
             return (int)Math.Ceiling((double)done / total * 100);
