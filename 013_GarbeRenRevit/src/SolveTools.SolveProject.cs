@@ -388,7 +388,7 @@ public sealed partial class SolveTools
 
                     // step 5 - remove unnecessary scope boxed when applicable, while making a valid list of true scope box options for the next step
                     SolveFalseScopeBoxOptions(doc, OptSels, _scopeBoxOpts_1, deletedElements);
-                    // modify the List<ScopeBoxOpt> list to remove the elements that were deleted by the SolveFalseScopeBOxELements function and get true options
+                    // modify the List<ScopeBoxOpt> list to remove the elements that were deleted by the SolveFalseScopeBoxOptions function and get true options
                     _scopeBoxOpts = _scopeBoxOpts.Except(_scopeBoxOpts_1).ToList();
 
                     // step 6 - transform scope boxes
