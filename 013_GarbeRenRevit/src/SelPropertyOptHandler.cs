@@ -207,12 +207,12 @@ namespace GarbeRen.Revit
             }
 
             // Reselect:
-            List<ElementId> elemtSet = new List<ElementId>();
+            List<ElementId> elemIds = new List<ElementId>();
             foreach (Element elem in SelOpt.Elems)
             {
-                elemtSet.Add(elem.Id);
+                elemIds.Add(elem.Id);
             }
-            uidoc.Selection.SetElementIds(elemtSet);
+            uidoc.Selection.SetElementIds(elemIds);
             uidoc.RefreshActiveView();
             return true;
         }

@@ -198,13 +198,13 @@ namespace GarbeRen.Revit
             }
 
             // Reselect:
-            List<ElementId> elemtSet = new List<ElementId>();
+            List<ElementId> elemIds = new List<ElementId>();
             foreach (Element elem in SelOpt.Elems)
             {
-                elemtSet.Add(elem.Id);
+                elemIds.Add(elem.Id);
             }
             // The refresh makes the new selection visible at once in the active view.
-            uidoc.Selection.SetElementIds(elemtSet);
+            uidoc.Selection.SetElementIds(elemIds);
             uidoc.RefreshActiveView();
             return true;
         }

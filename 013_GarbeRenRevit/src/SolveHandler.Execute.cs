@@ -505,15 +505,15 @@ namespace GarbeRen.Revit
                     {
                         if (!link.IsExternalFileReference() || link.IsNestedLink) continue;
 
-                        ExternalFileReference ovifrLink = link.GetExternalFileReference();
+                        ExternalFileReference linkFileRef = link.GetExternalFileReference();
                         // Only relative links are retargeted; absolute links keep their current
                         // target. A name that already ends in the solved extension is used as is.
                         // Otherwise the extension is inserted before ".rvt", so "Garage.rvt"
                         // becomes "<solved folder>\Garage<ext>.rvt". Replace affects every ".rvt"
                         // in the link name.
-                        if (ovifrLink.PathType == PathType.Relative)
+                        if (linkFileRef.PathType == PathType.Relative)
                         {
-                            string extModelPath = ModelPathUtils.ConvertModelPathToUserVisiblePath(ovifrLink.GetAbsolutePath());
+                            string extModelPath = ModelPathUtils.ConvertModelPathToUserVisiblePath(linkFileRef.GetAbsolutePath());
                             string extModelName = Path.GetFileNameWithoutExtension(extModelPath);
                             if (extModelName.EndsWith(GarbeRenDefaults.SolvedExtension))
                                 extModelName = extModelName.Substring(0, extModelName.LastIndexOf(GarbeRenDefaults.SolvedExtension));
@@ -1132,8 +1132,8 @@ namespace GarbeRen.Revit
                         {
                             if (link.IsExternalFileReference() && !link.IsNestedLink)
                             {
-                                ExternalFileReference ovifrLink = link.GetExternalFileReference();
-                                var extModelPath = ModelPathUtils.ConvertModelPathToUserVisiblePath(ovifrLink.GetAbsolutePath());
+                                ExternalFileReference linkFileRef = link.GetExternalFileReference();
+                                var extModelPath = ModelPathUtils.ConvertModelPathToUserVisiblePath(linkFileRef.GetAbsolutePath());
                                 var lfrs = projFileReferences.Where(f => extModelPath.Contains(f.FileName));
                                 if (lfrs.Count() > 0)
                                     link.Unload(null);
@@ -1254,10 +1254,10 @@ namespace GarbeRen.Revit
                             {
                                 if (!link.IsExternalFileReference() || link.IsNestedLink) continue;
 
-                                ExternalFileReference ovifrLink = link.GetExternalFileReference();
-                                if (ovifrLink.PathType == PathType.Relative)
+                                ExternalFileReference linkFileRef = link.GetExternalFileReference();
+                                if (linkFileRef.PathType == PathType.Relative)
                                 {
-                                    string extModelPath = ModelPathUtils.ConvertModelPathToUserVisiblePath(ovifrLink.GetAbsolutePath());
+                                    string extModelPath = ModelPathUtils.ConvertModelPathToUserVisiblePath(linkFileRef.GetAbsolutePath());
                                     string extModelName = Path.GetFileNameWithoutExtension(extModelPath);
                                     if (extModelName.EndsWith(GarbeRenDefaults.SolvedExtension))
                                         extModelName = extModelName.Substring(0, extModelName.LastIndexOf(GarbeRenDefaults.SolvedExtension));
@@ -1443,10 +1443,10 @@ namespace GarbeRen.Revit
                         {
                             if (link.IsExternalFileReference() && !link.IsNestedLink)
                             {
-                                ExternalFileReference ovifrLink = link.GetExternalFileReference();
-                                if (ovifrLink.GetLinkedFileStatus() == LinkedFileStatus.Unloaded)
+                                ExternalFileReference linkFileRef = link.GetExternalFileReference();
+                                if (linkFileRef.GetLinkedFileStatus() == LinkedFileStatus.Unloaded)
                                 {
-                                    var extModelPath = ModelPathUtils.ConvertModelPathToUserVisiblePath(ovifrLink.GetAbsolutePath());
+                                    var extModelPath = ModelPathUtils.ConvertModelPathToUserVisiblePath(linkFileRef.GetAbsolutePath());
                                     var lfrs = projFileReferences.Where(f => extModelPath.Contains(f.FileName));
                                     if (lfrs.Count() > 0)
                                     {
@@ -1547,8 +1547,8 @@ namespace GarbeRen.Revit
                         {
                             if (link.IsExternalFileReference() && !link.IsNestedLink)
                             {
-                                ExternalFileReference ovifrLink = link.GetExternalFileReference();
-                                var extModelPath = ModelPathUtils.ConvertModelPathToUserVisiblePath(ovifrLink.GetAbsolutePath());
+                                ExternalFileReference linkFileRef = link.GetExternalFileReference();
+                                var extModelPath = ModelPathUtils.ConvertModelPathToUserVisiblePath(linkFileRef.GetAbsolutePath());
                                 var lfrs = projFileReferences.Where(f => extModelPath.Contains(f.FileName));
                                 if (lfrs.Count() > 0)
                                     link.Unload(null);
@@ -1742,7 +1742,7 @@ namespace GarbeRen.Revit
                             }
 
                             // If the 'Purge after calcing' setting is on, we'll want to resave as tmp-purged and then later rename.
-                            var purgeAfterCalcingOn = SettingTools.GetBoolProjectSetting(projectDoc, SchemaProvider.PurgeAfterSolveSchema());
+                            var purgeAfterSolveOn = SettingTools.GetBoolProjectSetting(projectDoc, SchemaProvider.PurgeAfterSolveSchema());
 
                             // Update links
                             FilteredElementCollector links = new FilteredElementCollector(projectDoc);
@@ -1751,10 +1751,10 @@ namespace GarbeRen.Revit
                             {
                                 if (!link.IsExternalFileReference() || link.IsNestedLink) continue;
 
-                                ExternalFileReference ovifrLink = link.GetExternalFileReference();
-                                if (ovifrLink.PathType == PathType.Relative)
+                                ExternalFileReference linkFileRef = link.GetExternalFileReference();
+                                if (linkFileRef.PathType == PathType.Relative)
                                 {
-                                    string extModelPath = ModelPathUtils.ConvertModelPathToUserVisiblePath(ovifrLink.GetAbsolutePath());
+                                    string extModelPath = ModelPathUtils.ConvertModelPathToUserVisiblePath(linkFileRef.GetAbsolutePath());
                                     string extModelName = Path.GetFileNameWithoutExtension(extModelPath);
                                     if (extModelName.EndsWith(GarbeRenDefaults.SolvedExtension))
                                         extModelName = extModelName.Substring(0, extModelName.LastIndexOf(GarbeRenDefaults.SolvedExtension));
@@ -1869,7 +1869,7 @@ namespace GarbeRen.Revit
                                     // The purge runs in its own transaction after all exports. A
                                     // failure is only logged and the solved model is still saved
                                     // unpurged.
-                                    if (purgeAfterCalcingOn)
+                                    if (purgeAfterSolveOn)
                                     {
                                         ICollection<ElementId> pgIds = null;
                                         if (PurgeTools.GetPurgeableElements(projectDoc, ref pgIds))
@@ -1936,7 +1936,7 @@ namespace GarbeRen.Revit
                                     // copy unpurged. A workshared model is saved as a central file
                                     // using the options built before the loop. Without purge, the
                                     // tmp copy is saved in place.
-                                    if (purgeAfterCalcingOn)
+                                    if (purgeAfterSolveOn)
                                         if (projectDoc.IsWorkshared)
                                             projectDoc.SaveAs(ModelPathUtils.ConvertUserVisiblePathToModelPath(purgedPath.FullName), saveASopts);
                                         else
@@ -1989,7 +1989,7 @@ namespace GarbeRen.Revit
                             {
                                 try
                                 {
-                                    if (purgeAfterCalcingOn && File.Exists(purgedPath.FullName))
+                                    if (purgeAfterSolveOn && File.Exists(purgedPath.FullName))
                                     {
                                         var sFile = new FileInfo(purgedPath.FullName);
                                         sFile.CopyTo(localSolveCloudFile.FullName, true);
@@ -2015,7 +2015,7 @@ namespace GarbeRen.Revit
 
                             // Temporary files are only recorded here and deleted after every set
                             // is done. By then the documents using them have been closed.
-                            if (purgeAfterCalcingOn && File.Exists(purgedPath.FullName))
+                            if (purgeAfterSolveOn && File.Exists(purgedPath.FullName))
                             {
                                 temporaryFilesToDeleteAtTheEnd.Add(purgedPath);
                                 temporaryFilesToDeleteAtTheEnd.Add(tmpOptSetOptPath);

@@ -413,10 +413,10 @@
             if (rlt.GetExternalFileReference().GetLinkedFileStatus() != LinkedFileStatus.Unloaded)
                 return;
 
-            string mletoupUnitModelPath = ModelPathUtils.ConvertModelPathToUserVisiblePath((rlt.GetExternalFileReference().GetAbsolutePath()));
+            string linkModelPath = ModelPathUtils.ConvertModelPathToUserVisiblePath((rlt.GetExternalFileReference().GetAbsolutePath()));
             // Only links whose path matches a backup entry among the configuration files are
             // reloaded.
-            var backupFiles = allProjectFiles.Where(rpf => mletoupUnitModelPath.Contains(rpf.FileName));
+            var backupFiles = allProjectFiles.Where(rpf => linkModelPath.Contains(rpf.FileName));
             if (backupFiles.Count() == 0)
                 return;
             // Attempt to reload the unloaded link 

@@ -81,12 +81,12 @@ namespace GarbeRen.Revit
             v.ProjectFiles = new ObservableCollection<RevitProjectFile>(projFiles);
     
             // If there are known optset selections from last running build, update checkbox for those optsets (user)
-            var selovSets = GarbeRenXml.GetUserOptSetSels(lspecfileUser);
+            var userOptSetSels = GarbeRenXml.GetUserOptSetSels(lspecfileUser);
             foreach (OptSet ost in v.OptSets)
             {
                 // String.Compare with false is case-sensitive, so a saved selection restores only
                 // when the code matches exactly.
-                var selSet = from ostTmp in selovSets where String.Compare(ostTmp.Code, ost.Code, false) == 0 select ostTmp;
+                var selSet = from ostTmp in userOptSetSels where String.Compare(ostTmp.Code, ost.Code, false) == 0 select ostTmp;
                 if (selSet.Count() > 0)
                     ost.IsSelected = true;
             }

@@ -217,10 +217,10 @@ namespace GarbeRen.Revit
                     if (modifyRevitProjectFiles)
                     {
                         // Modify save every Revit solved files to Cloud Models
-                        var ReviteProjectFilesList = GarbeRenXml.GetRevitProjectFiles(lspecfile);
+                        var RevitProjectFilesList = GarbeRenXml.GetRevitProjectFiles(lspecfile);
                         // The first entry whose solved file name matches exactly is used. If
                         // nothing matches, the spec file is left unchanged.
-                        var revitProjectFile = ReviteProjectFilesList.Where(x => x.SolvedFileName == sourceFile.Name).FirstOrDefault();
+                        var revitProjectFile = RevitProjectFilesList.Where(x => x.SolvedFileName == sourceFile.Name).FirstOrDefault();
                         if (revitProjectFile != null)
                         {
                             // All existing fields are copied over. Only the cloud project id,

@@ -55,14 +55,14 @@ namespace GarbeRen.Revit
                     .ToElements()
                     .ElementAtOrDefault(0);
 
-                IElementDao EnitytyDao = ElementDaoFactory.Create(ele);
-                var existingEntity = EnitytyDao.GetEntity(solveGroupSchema);
+                IElementDao projectInfoDao = ElementDaoFactory.Create(ele);
+                var existingEntity = projectInfoDao.GetEntity(solveGroupSchema);
                 // If no entity exists under the current schema, the older schema is read instead.
                 // Either one can supply the group tags.
                 if (!existingEntity.IsValid())
                 {
                     SchemaDto dtoOld = SchemaProvider.GarbeRenSolveInPlaceGroupsSchema_Old();
-                    existingEntity = EnitytyDao.GetEntity(dtoOld);
+                    existingEntity = projectInfoDao.GetEntity(dtoOld);
                 }
 
                 // declare a Element type variable
@@ -73,12 +73,12 @@ namespace GarbeRen.Revit
 
                 // ele2 is the same first project information element as ele. GetAllGroups skips
                 // group ids it has already seen, so reading it twice adds no duplicates.
-                IElementDao EnitytyDao2 = ElementDaoFactory.Create(ele2);
-                var existingEntity2 = EnitytyDao2.GetEntity(solveGroupSchema);
+                IElementDao projectInfoDao2 = ElementDaoFactory.Create(ele2);
+                var existingEntity2 = projectInfoDao2.GetEntity(solveGroupSchema);
                 if (!existingEntity2.IsValid())
                 {
                     SchemaDto dtoOld = SchemaProvider.GarbeRenSolveInPlaceGroupsSchema_Old();
-                    existingEntity2 = EnitytyDao2.GetEntity(dtoOld);
+                    existingEntity2 = projectInfoDao2.GetEntity(dtoOld);
                 }
 
                 var groupsInOrderToCurrentBeCreated = new List<Group>();
@@ -224,9 +224,9 @@ namespace GarbeRen.Revit
                     sub.Start();
                     // The saved solve entity is removed last, inside the same transaction as the
                     // restore, so it disappears only if every earlier step succeeded.
-                    if (EnitytyDao.GetEntity(solveGroupSchema).IsValid())
+                    if (projectInfoDao.GetEntity(solveGroupSchema).IsValid())
                     {
-                        EnitytyDao.DeleteEntity(solveGroupSchema);
+                        projectInfoDao.DeleteEntity(solveGroupSchema);
                         Logger.LogDebug($"{nameof(SolveTools)}.{nameof(ReverseSolveInPlace)}: Schema cleared after successful restore.");
                     }
                     sub.Commit();

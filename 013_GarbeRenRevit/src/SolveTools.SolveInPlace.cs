@@ -82,8 +82,8 @@ namespace GarbeRen.Revit
                         List<Group> zGrps = new List<Group>();
 						List<Group> zdGrps = new List<Group>();
                         List<List<ElementId>> zListOfGrps = new List<List<ElementId>>();
-						List<XYZ> zTranlations = new List<XYZ>();
-						List<XYZ> zTranlationsDetailGroups = new List<XYZ>();
+						List<XYZ> zTranslations = new List<XYZ>();
+						List<XYZ> zTranslationsDetailGroups = new List<XYZ>();
 
 						IList<Autodesk.Revit.DB.ExtensibleStorage.Entity> entGrps = null;
 
@@ -100,11 +100,11 @@ namespace GarbeRen.Revit
 						using (var st2 = new SubTransaction(doc))
 						{
 							st2.Start();
-							SolveInPlaceService.CreateGroupedGeometry(doc, gs, OptSels, zGrps, zdGrps, zListOfGrps, zTranlations, zTranlationsDetailGroups, _3D, tName, _ViewPlans, ref msg, wspl);
+							SolveInPlaceService.CreateGroupedGeometry(doc, gs, OptSels, zGrps, zdGrps, zListOfGrps, zTranslations, zTranslationsDetailGroups, _3D, tName, _ViewPlans, ref msg, wspl);
 							st2.Commit();
 						}
 
-						var copiedGrps = CopyGroups(doc, zGrps, zListOfGrps, zTranlations);
+						var copiedGrps = CopyGroups(doc, zGrps, zListOfGrps, zTranslations);
 						SaveGroups(doc, zGrps, zdGrps, copiedGrps, myGroups, entGrps, pGroupInfo);
 
 						// These flags are only reached when every step above succeeded without an
