@@ -19,8 +19,7 @@ namespace GarbeRen.Revit.RDO_Converter
     public class RdoProgressWindow : Window
     {
         /// <summary>
-        /// Number of per-option steps. The step bar's maximum and SetStep's clamp both use the
-        /// literal 6, so a new value here must be made there too.
+        /// Number of per-option steps: the step bar's maximum and SetStep's clamp.
         /// </summary>
         public const int StepCount = 6;
 
@@ -99,7 +98,7 @@ namespace GarbeRen.Revit.RDO_Converter
 
             _stepBar = new ProgressBar();
             ((RangeBase)_stepBar).Minimum = 0.0;
-            ((RangeBase)_stepBar).Maximum = 6.0;
+            ((RangeBase)_stepBar).Maximum = StepCount;
             ((RangeBase)_stepBar).Value = 0.0;
             ((FrameworkElement)_stepBar).Height = 14.0;
             ((Panel)stack).Children.Add(_stepBar);
@@ -145,7 +144,7 @@ namespace GarbeRen.Revit.RDO_Converter
         {
             Logger.LogDebug($"RdoProgressWindow.SetStep");
             _stepLabel.Text = stepText;
-            ((RangeBase)_stepBar).Value = (double)Math.Min(stepNumber, 6);
+            ((RangeBase)_stepBar).Value = (double)Math.Min(stepNumber, StepCount);
             DoEvents();
         }
 
