@@ -48,8 +48,7 @@ internal static class MasterProjectService
         // or the AddChildOption branch, both of which set it.
         if (!MasterProjectService.ValidateScopeBoxTemplate(ctx)) return false;
         MasterProjectService.EnsureOptSelsExist(ctx);
-        var flag = MasterProjectService.ExecutePlacement(ctx);
-        return flag;
+        return MasterProjectService.ExecutePlacement(ctx);
     }
 
     /// <summary>

@@ -140,8 +140,7 @@ namespace GarbeRen.Revit
 
             var eDao = ElementDaoFactory.Create(element);
 
-            var pinfo = eDao.GetEntity(SchemaProvider.PipelineAssetSchema());
-            return pinfo;
+            return eDao.GetEntity(SchemaProvider.PipelineAssetSchema());
         }
 
         /// <summary>
@@ -197,8 +196,7 @@ namespace GarbeRen.Revit
         {
             Logger.LogDebug($"{nameof(PCONTools)}.{nameof(GetPipelineOpts)}", null);
             ElementCollector ec = new();
-            var structuralHouseOptions = ec.GetPipelineHouseOptions(PipelineAssetId.ToString());
-            return structuralHouseOptions;
+            return ec.GetPipelineHouseOptions(PipelineAssetId.ToString());
         }
 
         /// <summary>

@@ -55,8 +55,7 @@ namespace GarbeRen.Revit
                 MapSpecTypeId(fieldBuilder, fieldDto);
             });
             // Finish registers the schema, so a later Lookup with the same GUID returns it.
-            var schema = builder.Finish();
-            return schema;
+            return builder.Finish();
         }
 
         /// <summary>

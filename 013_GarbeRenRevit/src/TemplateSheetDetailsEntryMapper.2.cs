@@ -16,8 +16,7 @@ public class TemplateSheetDetailsEntryMapper : IMapper<TemplateSheetDetailsEntry
         Logger.LogDebug($"{nameof(TemplateSheetDetailsEntryMapper)}.{nameof(TemplateSheetDetailsEntryMapper.MapToDomain)}");
         if (dto == null) throw new ArgumentNullException(nameof(dto), "DTO object cannot be null.");
         // Name and value go through the constructor, so the entry is built complete in one step.
-        var domain = new TemplateSheetDetailsEntry(dto.Name, dto.Value);
-        return domain;
+        return new TemplateSheetDetailsEntry(dto.Name, dto.Value);
     }
 
     public RevitTemplateSheetDetailsEntryDto MapToDto(TemplateSheetDetailsEntry domain)
