@@ -10,7 +10,7 @@ namespace GarbeRen.Revit;
 /// <summary>
 /// Stateless per-option conversion orchestrator for Revit Document Optioning (RDO).
 /// Fields of type Autodesk.Revit.DB.Document are never persisted.
-/// All methods accept a fresh doc handle on each call (ADR-004).
+/// All methods accept a fresh doc handle on each call.
 /// </summary>
 public partial class RdoConverterService
 {
