@@ -18,7 +18,7 @@ internal static class MasterProjectService
     private static void SuppressWarnings(Autodesk.Revit.DB.Transaction tr)
     {
         var failureHandlingOptions = tr.GetFailureHandlingOptions();
-        failureHandlingOptions.SetFailuresPreprocessor((IFailuresPreprocessor)new MasterProjectFailurePreprocessor());
+        failureHandlingOptions.SetFailuresPreprocessor(new MasterProjectFailurePreprocessor());
         tr.SetFailureHandlingOptions(failureHandlingOptions);
     }
 

@@ -1970,7 +1970,7 @@ namespace GarbeRen.Revit
                     editPropertyDialog.OriginalOpt = OptionTools.GetPropertyOption(doc, editPropOpt.Elem);
                     // The first condition is preselected, so the option must have at least one
                     // condition.
-                    editPropertyDialog.EditOpt.SelCond = (PropertyOptCond)editPropOpt.Conditions[0];
+                    editPropertyDialog.EditOpt.SelCond = editPropOpt.Conditions[0];
                     editPropertyDialog.SelElemCount = editPropOpt.Elems.Count;
                     editPropertyDialog.IsModalDialog = true;
                     editPropertyDialog.lspecFile = GarbeRenDefaults.GetGarbeRenXML(doc);
@@ -2009,7 +2009,7 @@ namespace GarbeRen.Revit
                 editTextOpt.OriginalOpt = OptionTools.GetTextOption(doc, editTextOpt.EditOpt.Elem);
                 // The first condition is preselected, so the option must have at least one
                 // condition.
-                editTextOpt.EditOpt.SelCond = (TextOptCond)editTextOpt.EditOpt.Conditions[0];
+                editTextOpt.EditOpt.SelCond = editTextOpt.EditOpt.Conditions[0];
                 editTextOpt.SelElemCount = editTextOpt.EditOpt.Elems.Count;
                 editTextOpt.IsModalDialog = true;
                 editTextOpt.lspecFile = GarbeRenDefaults.GetGarbeRenXML(doc);
@@ -2041,7 +2041,7 @@ namespace GarbeRen.Revit
                 var editTransformOpt = new EditTransformOpt(doc.ActiveView, doc);
                 editTransformOpt.EditOpt = opts[0];
                 editTransformOpt.OriginalOpt = OptionTools.GetTransformOption(doc, editTransformOpt.EditOpt.Elem);
-                editTransformOpt.SelCond = (TransformOptCond)editTransformOpt.EditOpt.Conditions[0];
+                editTransformOpt.SelCond = editTransformOpt.EditOpt.Conditions[0];
                 editTransformOpt.SelElemCount = editTransformOpt.EditOpt.Elems.Count;
                 editTransformOpt.IsModalDialog = true;
                 editTransformOpt.lspecFile = GarbeRenDefaults.GetGarbeRenXML(doc);
@@ -2138,7 +2138,7 @@ namespace GarbeRen.Revit
                 editAutoDim.OriginalOpt = AutoDimTools.GetExtOpeningAutoDim(doc, editAutoDim.EditOpt.Elem);
                 // OriginalOpt is prepared the same way as EditOpt.
                 editAutoDim.OriginalOpt.PrepareForEdit(doc);
-                editAutoDim.SelCond = (ExtOpeningAutoDimCond)editAutoDim.EditOpt.Conditions[0];
+                editAutoDim.SelCond = editAutoDim.EditOpt.Conditions[0];
                 editAutoDim.SelElemCount = editAutoDim.EditOpt.Elems.Count;
                 editAutoDim.IsModalDialog = true;
                 editAutoDim.lspecFile = GarbeRenDefaults.GetGarbeRenXML(doc);

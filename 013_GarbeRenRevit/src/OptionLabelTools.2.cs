@@ -103,40 +103,40 @@ public static class OptionLabelTools
                 // This query is lazy. The schema check runs when the caller enumerates it, which
                 // here is inside AddRange.
                 return collector.Select(elem => new { elem, elemDao = ElementDaoFactory.Create(elem) })
-                    .Where(a => a.elemDao.GetEntity(SchemaProvider.ObjectOptionLabelSchema((ElementDao)a.elemDao)).IsValid())
+                    .Where(a => a.elemDao.GetEntity(SchemaProvider.ObjectOptionLabelSchema(a.elemDao)).IsValid())
                     .Select(a => a.elem);
             case "PropertyOptionLabel":
                 return collector.Select(elem => new { elem, elemDao = ElementDaoFactory.Create(elem) })
-                    .Where(a => a.elemDao.GetEntity(SchemaProvider.PropertyOptionLabelSchema((ElementDao)a.elemDao)).IsValid())
+                    .Where(a => a.elemDao.GetEntity(SchemaProvider.PropertyOptionLabelSchema(a.elemDao)).IsValid())
                     .Select(a => a.elem);
             case "TextOptionLabel":
                 return collector.Select(elem => new { elem, elemDao = ElementDaoFactory.Create(elem) })
-                    .Where(a => a.elemDao.GetEntity(SchemaProvider.TextOptionLabelSchema((ElementDao)a.elemDao)).IsValid())
+                    .Where(a => a.elemDao.GetEntity(SchemaProvider.TextOptionLabelSchema(a.elemDao)).IsValid())
                     .Select(a => a.elem);
             case "TransformOptionLabel":
                 return collector.Select(elem => new { elem, elemDao = ElementDaoFactory.Create(elem) })
-                    .Where(a => a.elemDao.GetEntity(SchemaProvider.TransformOptionLabelSchema((ElementDao)a.elemDao)).IsValid())
+                    .Where(a => a.elemDao.GetEntity(SchemaProvider.TransformOptionLabelSchema(a.elemDao)).IsValid())
                     .Select(a => a.elem);
             case "ScopeBoxOptionLabel":
                 return collector.Select(elem => new { elem, elemDao = ElementDaoFactory.Create(elem) })
-                    .Where(a => a.elemDao.GetEntity(SchemaProvider.ScopeBoxOptionLabelSchema((ElementDao)a.elemDao)).IsValid())
+                    .Where(a => a.elemDao.GetEntity(SchemaProvider.ScopeBoxOptionLabelSchema(a.elemDao)).IsValid())
                     .Select(a => a.elem);
             case "ExtOpeningAutoDimLabel":
                 return collector.Select(elem => new { elem, elemDao = ElementDaoFactory.Create(elem) })
-                    .Where(a => a.elemDao.GetEntity(SchemaProvider.ExtOpeningAutoDimLabelSchema((ElementDao)a.elemDao)).IsValid())
+                    .Where(a => a.elemDao.GetEntity(SchemaProvider.ExtOpeningAutoDimLabelSchema(a.elemDao)).IsValid())
                     .Select(a => a.elem);
             case "IntAutoDimWallOverrideLabel":
                 return collector.Select(elem => new { elem, elemDao = ElementDaoFactory.Create(elem) })
-                    .Where(a => a.elemDao.GetEntity(SchemaProvider.IntAutoDimWallOverrideLabelSchema((ElementDao)a.elemDao))
+                    .Where(a => a.elemDao.GetEntity(SchemaProvider.IntAutoDimWallOverrideLabelSchema(a.elemDao))
                         .IsValid())
                     .Select(a => a.elem);
             case "IntAutoDimLineLabels":
                 return collector.Select(elem => new { elem, elemDao = ElementDaoFactory.Create(elem) })
-                    .Where(a => a.elemDao.GetEntity(SchemaProvider.IntAutoDimLineLabelsSchema((ElementDao)a.elemDao)).IsValid())
+                    .Where(a => a.elemDao.GetEntity(SchemaProvider.IntAutoDimLineLabelsSchema(a.elemDao)).IsValid())
                     .Select(a => a.elem);
             case "LinkedFileOptionLabel":
                 return collector.Select(elem => new { elem, elemDao = ElementDaoFactory.Create(elem) })
-                    .Where(a => a.elemDao.GetEntity(SchemaProvider.LinkedFileOptionLabelSchema((ElementDao)a.elemDao)).IsValid())
+                    .Where(a => a.elemDao.GetEntity(SchemaProvider.LinkedFileOptionLabelSchema(a.elemDao)).IsValid())
                     .Select(a => a.elem);
         }
 
@@ -279,7 +279,7 @@ public static class OptionLabelTools
 
         // Old labels are deleted after the options are gathered but before new notes are created.
         // This keeps a redraw from stacking duplicate labels.
-        DeleteOptionLabels(doc, "ObjectOptionLabel", (View)doc.ActiveView);
+        DeleteOptionLabels(doc, "ObjectOptionLabel", doc.ActiveView);
         AddObjectOptionLabels(doc, ocs);
     }
 
@@ -400,7 +400,7 @@ public static class OptionLabelTools
         if (ErrorsOnly)
             l.Add(lfo2);
         else l.Add(lfo1);
-        DeleteOptionLabels(doc, "LinkedFileOptionLabel", (View)doc.ActiveView);
+        DeleteOptionLabels(doc, "LinkedFileOptionLabel", doc.ActiveView);
         AddLinkedFileOptionLabels(doc, l);
     }
 
@@ -479,7 +479,7 @@ public static class OptionLabelTools
             }
         }
 
-        DeleteOptionLabels(doc, "PropertyOptionLabel", (View)doc.ActiveView);
+        DeleteOptionLabels(doc, "PropertyOptionLabel", doc.ActiveView);
         AddPropertyOptionLabels(doc, pcs);
     }
 
@@ -523,7 +523,7 @@ public static class OptionLabelTools
             }
         }
 
-        DeleteOptionLabels(doc, "TextOptionLabel", (View)doc.ActiveView);
+        DeleteOptionLabels(doc, "TextOptionLabel", doc.ActiveView);
         AddTextOptionLabels(doc, tcs);
     }
 
@@ -567,7 +567,7 @@ public static class OptionLabelTools
             }
         }
 
-        DeleteOptionLabels(doc, "TransformOptionLabel", (View)doc.ActiveView);
+        DeleteOptionLabels(doc, "TransformOptionLabel", doc.ActiveView);
         AddTransformOptionLabels(doc, tcs);
     }
 
@@ -604,7 +604,7 @@ public static class OptionLabelTools
             sbsL = sbs;
         }
 
-        DeleteOptionLabels(doc, "ScopeBoxOptionLabel", (View)doc.ActiveView);
+        DeleteOptionLabels(doc, "ScopeBoxOptionLabel", doc.ActiveView);
         AddScopeBoxOptionLabels(doc, sbsL);
     }
 
@@ -648,7 +648,7 @@ public static class OptionLabelTools
             }
         }
 
-        DeleteOptionLabels(doc, "ExtOpeningAutoDimLabel", (View)doc.ActiveView);
+        DeleteOptionLabels(doc, "ExtOpeningAutoDimLabel", doc.ActiveView);
         AddExtOpeningAutoDimLabels(doc, ads);
     }
 
@@ -657,7 +657,7 @@ public static class OptionLabelTools
         Logger.LogDebug($"{nameof(OptionLabelTools)}.{nameof(AddAllIntAutoDimWallOverrideLabels)}");
         // Wall-override and line labels are always cleared first. In errors-only mode they are
         // then not redrawn at all, because they carry no rule to validate.
-        DeleteOptionLabels(doc, "IntAutoDimWallOverrideLabel", (View)doc.ActiveView);
+        DeleteOptionLabels(doc, "IntAutoDimWallOverrideLabel", doc.ActiveView);
         if (!ErrorsOnly)
         {
             var sXml = GarbeRenDefaults.GetGarbeRenXML(doc);
@@ -686,7 +686,7 @@ public static class OptionLabelTools
     public static void AddAllIntAutoDimLineLabels(Document doc, List<Element> elems, bool ErrorsOnly = false)
     {
         Logger.LogDebug($"{nameof(OptionLabelTools)}.{nameof(AddAllIntAutoDimLineLabels)}");
-        DeleteOptionLabels(doc, "IntAutoDimLineLabels", (View)doc.ActiveView);
+        DeleteOptionLabels(doc, "IntAutoDimLineLabels", doc.ActiveView);
         if (!ErrorsOnly)
             AddIntAutoDimLineLabels(doc, AutoDimTools.GetIntAutoDimLines(doc, elems, doc.ActiveView));
     }

@@ -28,7 +28,7 @@ public class SelExtOpeningAutoDimHandler : IExternalEventHandler
 
     public void Execute(UIApplication app)
     {
-        Logger.LogInfo(string.Format("{0}.{1}", (object)nameof(SelExtOpeningAutoDimHandler), (object)this.request.ToString()));
+        Logger.LogInfo(string.Format("{0}.{1}", nameof(SelExtOpeningAutoDimHandler), this.request.ToString()));
         UIDocument uidoc = app.ActiveUIDocument;
         Document doc = uidoc.Document;
         try
@@ -101,7 +101,7 @@ public class SelExtOpeningAutoDimHandler : IExternalEventHandler
                         if (current.IsValidObject)
                             elementIds.Add(current.Id);
                     }
-                    uidoc.Selection.SetElementIds((ICollection<ElementId>)elementIds);
+                    uidoc.Selection.SetElementIds(elementIds);
                     this.RefreshLabels(doc, extOpeningAutoDim);
                     transactionGroup.Assimilate();
                 }
@@ -117,7 +117,7 @@ public class SelExtOpeningAutoDimHandler : IExternalEventHandler
         }
         catch (Exception ex)
         {
-            Logger.LogCritical(string.Format("Error in {0}.{1}", (object)nameof(SelExtOpeningAutoDimHandler), (object)nameof(Execute)), ex);
+            Logger.LogCritical(string.Format("Error in {0}.{1}", nameof(SelExtOpeningAutoDimHandler), nameof(Execute)), ex);
         }
         // Runs after both success and a logged failure, so the panel is not left waiting; it is
         // skipped when the panel is null.
@@ -131,13 +131,13 @@ public class SelExtOpeningAutoDimHandler : IExternalEventHandler
     /// </summary>
     private void RefreshLabels(Document doc, ExtOpeningAutoDim SelOpt)
     {
-        Logger.LogDebug(string.Format("{0}.{1}", (object)nameof(SelExtOpeningAutoDimHandler), (object)nameof(RefreshLabels)));
+        Logger.LogDebug(string.Format("{0}.{1}", nameof(SelExtOpeningAutoDimHandler), nameof(RefreshLabels)));
         List<ExtOpeningAutoDim> optList = new List<ExtOpeningAutoDim>();
         optList.Add(SelOpt);
         using (Transaction transaction = new Transaction(doc, "Refresh Option Labels"))
         {
             transaction.Start();
-            OptionLabelTools.DeleteOptionLabels(doc, "ExtOpeningAutoDimLabel", doc.ActiveView, (List<ElementId>)null);
+            OptionLabelTools.DeleteOptionLabels(doc, "ExtOpeningAutoDimLabel", doc.ActiveView, null);
             OptionLabelTools.AddExtOpeningAutoDimLabels(doc, optList);
             transaction.Commit();
         }
@@ -150,7 +150,7 @@ public class SelExtOpeningAutoDimHandler : IExternalEventHandler
     /// </summary>
     private bool RefreshSelection(UIDocument uidoc)
     {
-        Logger.LogDebug(string.Format("{0}.{1}", (object)nameof(SelExtOpeningAutoDimHandler), (object)nameof(RefreshSelection)));
+        Logger.LogDebug(string.Format("{0}.{1}", nameof(SelExtOpeningAutoDimHandler), nameof(RefreshSelection)));
         SelExtOpeningAutoDim selExtOpeningAutoDim = ExtApp.thisApp.SelExtOpeningAutoDim;
         ObservableCollection<ExtOpeningAutoDim> opts = selExtOpeningAutoDim.Opts;
         ExtOpeningAutoDim selOpt = selExtOpeningAutoDim.SelOpt;
@@ -194,7 +194,7 @@ public class SelExtOpeningAutoDimHandler : IExternalEventHandler
         List<ElementId> elementIds = new List<ElementId>();
         foreach (Element element in selOpt.Elems)
             elementIds.Add(element.Id);
-        uidoc.Selection.SetElementIds((ICollection<ElementId>)elementIds);
+        uidoc.Selection.SetElementIds(elementIds);
         uidoc.RefreshActiveView();
         return true;
     }

@@ -26,7 +26,7 @@ public class SelIntAutoDimWallOverrideHandler : IExternalEventHandler
 
     public void Execute(UIApplication app)
     {
-        Logger.LogInfo(string.Format("{0}.{1}", (object)nameof(SelIntAutoDimWallOverrideHandler), (object)this.request.ToString()));
+        Logger.LogInfo(string.Format("{0}.{1}", nameof(SelIntAutoDimWallOverrideHandler), this.request.ToString()));
         UIDocument uidoc = app.ActiveUIDocument;
         Document doc = uidoc.Document;
         try
@@ -62,7 +62,7 @@ public class SelIntAutoDimWallOverrideHandler : IExternalEventHandler
                         }
                         transaction.Commit();
                     }
-                    IntAutoDimWallOverride autoOptBase = (IntAutoDimWallOverride)null;
+                    IntAutoDimWallOverride autoOptBase = null;
                     // The default is the first option with no checked view; a null IsChecked
                     // counts as unchecked. An option with no views qualifies.
                     foreach (IntAutoDimWallOverride intAutoDimWallOverride in (Collection<IntAutoDimWallOverride>)ExtApp.thisApp.SelIntAutoDimWallOverride.Opts)
@@ -96,7 +96,7 @@ public class SelIntAutoDimWallOverrideHandler : IExternalEventHandler
                         // A new default is built from the removed option's element and a copy of
                         // its element list.
                         autoOptBase = new IntAutoDimWallOverride(selOpt.Elem);
-                        autoOptBase.Elems = new ObservableCollection<Element>((IEnumerable<Element>)((IEnumerable<Element>)selOpt.Elems).ToList<Element>());
+                        autoOptBase.Elems = new ObservableCollection<Element>((IEnumerable<Element>)selOpt.Elems.ToList<Element>());
                         ExtApp.thisApp.SelIntAutoDimWallOverride.Opts.Add(autoOptBase);
                     }
                     // SelOpt is reassigned before Remove so that the panel never holds an option
@@ -111,7 +111,7 @@ public class SelIntAutoDimWallOverrideHandler : IExternalEventHandler
                         if (element.IsValidObject)
                             elementIds.Add(element.Id);
                     }
-                    uidoc.Selection.SetElementIds((ICollection<ElementId>)elementIds);
+                    uidoc.Selection.SetElementIds(elementIds);
                     this.RefreshLabels(doc, autoOptBase);
                     transactionGroup.Assimilate();
                 }
@@ -127,7 +127,7 @@ public class SelIntAutoDimWallOverrideHandler : IExternalEventHandler
         }
         catch (Exception ex)
         {
-            Logger.LogCritical(string.Format("Error in {0}.{1}", (object)nameof(SelIntAutoDimWallOverrideHandler), (object)nameof(Execute)), ex);
+            Logger.LogCritical(string.Format("Error in {0}.{1}", nameof(SelIntAutoDimWallOverrideHandler), nameof(Execute)), ex);
         }
         // This reset follows the catch block, so the panel leaves the waiting state even when
         // Execute fails, as long as the panel still exists.
@@ -141,13 +141,13 @@ public class SelIntAutoDimWallOverrideHandler : IExternalEventHandler
     /// </summary>
     private void RefreshLabels(Document doc, IntAutoDimWallOverride SelOpt)
     {
-        Logger.LogDebug(string.Format("{0}.{1}", (object)nameof(SelIntAutoDimWallOverrideHandler), (object)nameof(RefreshLabels)));
+        Logger.LogDebug(string.Format("{0}.{1}", nameof(SelIntAutoDimWallOverrideHandler), nameof(RefreshLabels)));
         List<IntAutoDimWallOverride> optList = new List<IntAutoDimWallOverride>();
         optList.Add(SelOpt);
         using (Transaction transaction = new Transaction(doc, "Refresh Option Labels"))
         {
             transaction.Start();
-            OptionLabelTools.DeleteOptionLabels(doc, "IntAutoDimWallOverrideLabel", doc.ActiveView, (List<ElementId>)null);
+            OptionLabelTools.DeleteOptionLabels(doc, "IntAutoDimWallOverrideLabel", doc.ActiveView, null);
             OptionLabelTools.AddIntAutoDimWallOverrideLabels(doc, optList);
             transaction.Commit();
         }
@@ -160,7 +160,7 @@ public class SelIntAutoDimWallOverrideHandler : IExternalEventHandler
     /// </summary>
     private bool RefreshSelection(UIDocument uidoc)
     {
-        Logger.LogDebug(string.Format("{0}.{1}", (object)nameof(SelIntAutoDimWallOverrideHandler), (object)nameof(RefreshSelection)));
+        Logger.LogDebug(string.Format("{0}.{1}", nameof(SelIntAutoDimWallOverrideHandler), nameof(RefreshSelection)));
         SelIntAutoDimWallOverride autoDimWallOverride = ExtApp.thisApp.SelIntAutoDimWallOverride;
         ObservableCollection<IntAutoDimWallOverride> opts = autoDimWallOverride.Opts;
         IntAutoDimWallOverride selOpt = autoDimWallOverride.SelOpt;
@@ -204,13 +204,13 @@ public class SelIntAutoDimWallOverrideHandler : IExternalEventHandler
         List<ElementId> elementIds = new List<ElementId>();
         foreach (Element element in selOpt.Elems)
             elementIds.Add(element.Id);
-        uidoc.Selection.SetElementIds((ICollection<ElementId>)elementIds);
+        uidoc.Selection.SetElementIds(elementIds);
         uidoc.RefreshActiveView();
         return true;
     }
 
     public string GetName()
     {
-        return (string)null;
+        return null;
     }
 }

@@ -71,7 +71,7 @@ namespace GarbeRen.Revit
                         }
                         // The default option is the first other one of the same element type whose first
                         // condition has an empty rule. Options without conditions never qualify.
-                        List<PropertyOpt> SelList = ExtApp.thisApp.SelPropertyOpt.Opts.Where(TmpOpt => TmpOpt != SelOpt && ((System.Object)TmpOpt.Elem).GetType().Equals(((System.Object)SelOpt.Elem).GetType()) && TmpOpt.Conditions.Count > 0 && String.IsNullOrEmpty(TmpOpt.Conditions[0].Rule)).ToList();
+                        List<PropertyOpt> SelList = ExtApp.thisApp.SelPropertyOpt.Opts.Where(TmpOpt => TmpOpt != SelOpt && TmpOpt.Elem.GetType().Equals(SelOpt.Elem.GetType()) && TmpOpt.Conditions.Count > 0 && String.IsNullOrEmpty(TmpOpt.Conditions[0].Rule)).ToList();
                         PropertyOpt opt;
                         if (SelList.Count > 0)
                         {

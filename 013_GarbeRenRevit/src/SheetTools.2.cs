@@ -300,7 +300,7 @@ namespace GarbeRen.Revit
 
             if (filtered.Count() > 0)
             {
-                vg = (ViewGroup)filtered.ElementAtOrDefault(0);
+                vg = filtered.ElementAtOrDefault(0);
             }
             else
             {
@@ -323,7 +323,7 @@ namespace GarbeRen.Revit
 
             if (filterByGroup.Count() > 0)
             {
-                ViewGroup vg = (ViewGroup)filterByGroup.ElementAtOrDefault(0);
+                ViewGroup vg = filterByGroup.ElementAtOrDefault(0);
                 // Each source view name appears once per view group, whatever the number of views
                 // that share it.
                 IEnumerable<ViewModel> filterByName = vg.Views.Where(vmTmp => vmTmp.ViewTitle == sourceViewName);
@@ -361,7 +361,7 @@ namespace GarbeRen.Revit
 
             if (filtered.Count() > 0)
             {
-                sost = (SolvedOptionSet)filtered.ElementAtOrDefault(0);
+                sost = filtered.ElementAtOrDefault(0);
             }
             else
             {
@@ -891,7 +891,7 @@ namespace GarbeRen.Revit
 
                 if (matches.Count() > 0)
                 {
-                    ViewModel vm = (ViewModel)matches.ElementAtOrDefault(0);
+                    ViewModel vm = matches.ElementAtOrDefault(0);
 
                     if (vm.NewView is null)
                         continue;
@@ -939,7 +939,7 @@ namespace GarbeRen.Revit
 
                     if (matches.Count() > 0)
                     {
-                        ViewModel vm = (ViewModel)matches.ElementAtOrDefault(0);
+                        ViewModel vm = matches.ElementAtOrDefault(0);
 
                         XYZ v1 = vm.View.ViewDirection;
                         XYZ v2 = vm.NewView.ViewDirection;

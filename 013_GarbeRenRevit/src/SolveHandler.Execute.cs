@@ -1309,7 +1309,7 @@ namespace GarbeRen.Revit
                                     .Select(vp => new { vp, vpDao = ElementDaoFactory.Create(vp) })
                                     .Select(a => new { a, entDao = a.vpDao.GetEntity(SchemaProvider.SolveViewSchema((ElementDao)a.vpDao)) })
                                     .Where(a => !a.a.vp.IsTemplate && a.entDao.IsValid())
-                                    .Select(a => new { a, viewP = (ElementDao)a.a.vpDao })
+                                    .Select(a => new { a, viewP = a.a.vpDao })
                                     .Select(a => a.viewP.GetElement())
                                     .ToList();
 

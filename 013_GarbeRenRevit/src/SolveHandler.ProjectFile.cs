@@ -146,7 +146,7 @@ namespace GarbeRen.Revit
       var viewPlansD = viewPlansU.Select(vp => new { vp, vpDao = ElementDaoFactory.Create(vp) })
                             .Select(a => new { a.vp, a.vpDao, entDao = a.vpDao.GetEntity(SchemaProvider.SolveViewSchema((ElementDao)a.vpDao)) })
                             .Where(a => !a.vp.IsTemplate && a.entDao.IsValid())
-                            .Select(a => new { a.vp, viewP = (ElementDao)a.vpDao })
+                            .Select(a => new { a.vp, viewP = a.vpDao })
                             .Select(a => (ViewPlan)a.viewP.GetElement()).ToList();
 
       //'Load everything onto lists to store for later

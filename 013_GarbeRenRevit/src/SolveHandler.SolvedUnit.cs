@@ -168,7 +168,7 @@
                 .Select(x => new { x.vp, x.vpDao });
             // From the active view plans, grab the element each view belongs to
             var activeViews = activeViewPlans
-                .Select(vp => ((ElementDao)vp.vpDao).GetElement())
+                .Select(vp => vp.vpDao.GetElement())
                 .ToList();
             // Activate each view
             // Cast each element to a ViewPlan (we can be sure it's a ViewPlan because we filtered on ViewPlan earlier)

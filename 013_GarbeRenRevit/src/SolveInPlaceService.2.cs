@@ -1196,7 +1196,7 @@ public static class SolveInPlaceService
                 var sgoDao = EntityDaoFactory.CreateFromEntity(entity);
                 // A single unreadable entry counts as stale. A false "stale" only leads to extra
                 // cleanup, while a missed one would leave groups behind.
-                var groupId = (long)SettingTools.GetFieldValueRelatedToElementId(sgoDao, "GroupID");
+                var groupId = SettingTools.GetFieldValueRelatedToElementId(sgoDao, "GroupID");
                 var candidate = doc.GetElement(new ElementId(groupId));
 
                 if (ReferenceEquals(candidate, null) || !candidate.IsValidObject)

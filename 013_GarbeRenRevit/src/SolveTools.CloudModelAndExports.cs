@@ -45,7 +45,7 @@ namespace GarbeRen.Revit
             // Any open progress window is closed and a new one is built, sized to the number of
             // queued uploads. The window reference is read again because ShowUploadingProgress
             // replaces it.
-            if ((bool)showProgress)
+            if (showProgress)
             {
                 if (frmProgressBar != null)
                     frmProgressBar.Close();
@@ -71,7 +71,7 @@ namespace GarbeRen.Revit
                         throw new System.ArgumentNullException("folderId", "The folderId cannot be null or empty.");
                     }
                     var targetDoc = SaveAsCloudModel(sourceFile, hubId, projectId, folderId, app);
-                    if (!((bool)item.SkipSolvingCloudModelPartial))
+                    if (!item.SkipSolvingCloudModelPartial)
                     {
                         Autodesk.Revit.DB.Document src = null;
                         // The solving source document is passed only for lot requests; every other
@@ -89,12 +89,12 @@ namespace GarbeRen.Revit
                             PublishFormat_DWF_DWFx_PDF(item.OutputLocation, item.OutputName, item.OptSels, sourceDoc, targetDoc, item.ProjectFile, item.PublishDWF, item.PublishDWFx, item.PublishPDF, outputFiles: listOfPublishedFiles);
                             Logger.LogTrace("Finish publishing with uploading cloud model");
                         }
-                        if ((bool)item.ExportFBX)
+                        if (item.ExportFBX)
                         {
                             ExportFBXViews(targetDoc, item.SolveNonRevitFile);
                         }
 
-                        if ((bool)item.ExportIFC)
+                        if (item.ExportIFC)
                         {
                             ExportIFCViews(targetDoc, item.SolveNonRevitFile);
                         }
@@ -129,7 +129,7 @@ namespace GarbeRen.Revit
                     }
                     else
                     {
-                        if ((bool)(showProgress == true))
+                        if (showProgress == true)
                         {
                             failedFiles.Add(item.SolveRevitFile);
                         }
@@ -139,7 +139,7 @@ namespace GarbeRen.Revit
                 // This runs after both success and failure. It is what advances the loop, so it
                 // must stay outside the try block.
                 APSTools.CloudModelUploadList.Dequeue();
-                if ((bool)showProgress)
+                if (showProgress)
                 {
                     frmProgressBar.ElapsedTime = DateAndTime.Now.Subtract(frmProgressBar.StartTime);
                     // Checked arithmetic throws on overflow instead of wrapping the counter.
@@ -147,11 +147,11 @@ namespace GarbeRen.Revit
                     frmProgressBar.WakeUp();
                 }
             }
-            if ((bool)showProgress)
+            if (showProgress)
                 frmProgressBar.IsSolving = false;
             ExtApp.thisApp.IgnoreWarnings = false;
             ManageAllLinksOfOpeningDocuments(app, false);
-            if ((bool)showProgress && failedFiles.Any()) {
+            if (showProgress && failedFiles.Any()) {
                 var listOfFailedFiles = new StringBuilder();
                 listOfFailedFiles.AppendLine("The following projects have failed to upload:");
                 failedFiles.ForEach(file => listOfFailedFiles.AppendLine(file.FullName));

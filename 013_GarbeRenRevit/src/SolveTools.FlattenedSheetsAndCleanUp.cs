@@ -56,7 +56,7 @@ namespace GarbeRen.Revit
 				select new
 				{
 					iwt = a,
-					viewP = (ElementDao)a.iwt.vpDao
+					viewP = a.iwt.vpDao
 				} into a
 				select a.viewP.GetElement())
 			{

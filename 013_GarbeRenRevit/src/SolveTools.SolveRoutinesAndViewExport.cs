@@ -315,9 +315,9 @@ namespace GarbeRen.Revit
             // Use Extension Methods to find all eligible views and convert to list
             var vwEligible = from v in views
                              let dao = ElementDaoFactory.Create(v)
-                             let vp = dao.GetEntity(SchemaProvider.ExportViewSchema((ElementDao)dao))
+                             let vp = dao.GetEntity(SchemaProvider.ExportViewSchema(dao))
                              where !v.IsTemplate && vp.IsValid()
-                             let viewP = (ElementDao)dao
+                             let viewP = dao
                              select viewP.GetElement();
 
 

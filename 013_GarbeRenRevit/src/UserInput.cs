@@ -180,7 +180,7 @@ namespace GarbeRen.Revit
             {
                 // A failed point pick other than a cancel is logged and also yields null, the same
                 // as Esc.
-                pickPt = (XYZ)uidoc.Selection.PickPoint(prompt);
+                pickPt = uidoc.Selection.PickPoint(prompt);
             }
             catch (Exception ex)
             {
