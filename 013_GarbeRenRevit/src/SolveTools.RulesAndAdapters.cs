@@ -427,7 +427,7 @@ public sealed partial class SolveTools
             return string.Equals(o.Code, "MIRROR", StringComparison.Ordinal);
         }
 
-        private static bool RevitFileSelectionIsCloudModel(RevitProjectFile file) => !file.IsCloudModel;
+        private static bool RevitFileSelectionIsNotCloudModel(RevitProjectFile file) => !file.IsCloudModel;
 
         /// <summary>
         /// File.Exists returns false rather than throwing for a null, empty or malformed path, so
