@@ -4,7 +4,7 @@ namespace GarbeRen.Revit.QcOptionSets.Services;
 
 /// <summary>
 /// Static bounding-box intersection test supporting the Q-C Option Sets v1
-/// scope-box interaction detection algorithm (PLAN.md Component 6.2; MULTIPLE-OPTIONS.md).
+/// scope-box interaction detection algorithm.
 /// Pure geometry: no Revit API knowledge beyond six double coordinates.
 /// </summary>
 internal class ScopeBoxInteractionDetector
@@ -35,7 +35,7 @@ internal class ScopeBoxInteractionDetector
     }
 
     /// <summary>
-    /// Tests interaction at the per-level granularity required by PLAN §6.2 step 5: two
+    /// Tests interaction at the per-level granularity: two
     /// virtual scope boxes interact only if some level has overlapping element bounding
     /// boxes. Levels present in only one of the two dictionaries do not contribute.
     /// </summary>
@@ -80,7 +80,7 @@ internal class ScopeBoxInteractionDetector
     internal static string VsbKey(VirtualScopeBox vsb) => $"{vsb.ScopeBoxId}:{vsb.ConditionIndex}";
 
     /// <summary>
-    /// Runs all-pairs interaction detection over virtual scope boxes (PLAN §6.2 step 5).
+    /// Runs all-pairs interaction detection over virtual scope boxes.
     /// Two VSBs interact when they have at least one shared level with overlapping
     /// element/tag bounding boxes (after the tolerance expansion).
     /// </summary>
@@ -151,7 +151,7 @@ internal class ScopeBoxInteractionDetector
     /// <summary>
     /// Computes the union of translated bounding boxes across all elements, grouped by
     /// host LevelId. Translation moves each element box by the supplied delta on every
-    /// axis before union (PLAN §6.2 step 3).
+    /// axis before union.
     /// </summary>
     internal static Dictionary<long, BoundingBoxSixDimensions> ComputeTranslatedUnionBoundingBoxByLevel(
         List<(long levelId, BoundingBoxSixDimensions box)> elementBoxes,
