@@ -1,5 +1,0 @@
-namespace GarbeRen.Revit.Views;
-
-public partial class Settings
-{
-}
