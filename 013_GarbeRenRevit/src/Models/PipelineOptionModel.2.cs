@@ -24,7 +24,7 @@ namespace GarbeRen.Revit.Models
         public static DependencyProperty IsUnalignedProperty = DependencyProperty.Register("IsUnaligned", typeof(bool), typeof(PipelineOptionModel));
         public static DependencyProperty OptSelsProperty = DependencyProperty.Register("OptSels", typeof(ObservableCollection<OptSel>), typeof(PipelineOptionModel));
         public static DependencyProperty SelOptSelProperty = DependencyProperty.Register("SelOptSel", typeof(OptSel), typeof(PipelineOptionModel));
-        public static DependencyProperty CanUpdateGruopProperty = DependencyProperty.Register("CanUpdateGruop", typeof(bool), typeof(PipelineOptionModel));
+        public static DependencyProperty CanUpdateGroupProperty = DependencyProperty.Register("CanUpdateGroup", typeof(bool), typeof(PipelineOptionModel));
         public static DependencyProperty AbbreviationProperty = DependencyProperty.Register("Abbreviation", typeof(string), typeof(PipelineOptionModel));
 
 
@@ -83,10 +83,10 @@ namespace GarbeRen.Revit.Models
             set { SetValue(SelOptSelProperty, value); }
         }
 
-        public bool CanUpdateGruop
+        public bool CanUpdateGroup
         {
-            get { return (bool)GetValue(CanUpdateGruopProperty); }
-            set { SetValue(CanUpdateGruopProperty, value); }
+            get { return (bool)GetValue(CanUpdateGroupProperty); }
+            set { SetValue(CanUpdateGroupProperty, value); }
         }
 
         public string Abbreviation
@@ -118,7 +118,7 @@ namespace GarbeRen.Revit.Models
         {}
 
         /// <summary>
-        /// Validation only applies to "Abbreviation" while CanUpdateGruop is true; every other case
+        /// Validation only applies to "Abbreviation" while CanUpdateGroup is true; every other case
         /// clears the error state.
         /// </summary>
         public string this[string columnName]
@@ -127,7 +127,7 @@ namespace GarbeRen.Revit.Models
             {
                 // Because this getter writes AbbreviationError and AbbreviationErrorMessage, each
                 // validation query updates those bound properties as well.
-                if (columnName == "Abbreviation" && CanUpdateGruop)
+                if (columnName == "Abbreviation" && CanUpdateGroup)
                 {
                     // Temporary selection carrying only the abbreviation, used as the lookup key
                     // for the duplicate check.

@@ -30,7 +30,7 @@ namespace GarbeRen.Revit.Models
 
         public static DependencyProperty SelOptSelProperty = DependencyProperty.Register("SelOptSel", typeof(OptSel), typeof(PipelineOptionModel));
 
-        public static DependencyProperty CanUpdateGruopProperty = DependencyProperty.Register("CanUpdateGruop", typeof(bool), typeof(PipelineOptionModel));
+        public static DependencyProperty CanUpdateGroupProperty = DependencyProperty.Register("CanUpdateGroup", typeof(bool), typeof(PipelineOptionModel));
 
         public static DependencyProperty AbbreviationProperty = DependencyProperty.Register("Abbreviation", typeof(string), typeof(PipelineOptionModel));
 
@@ -91,10 +91,10 @@ namespace GarbeRen.Revit.Models
             set { SetValue(SelOptSelProperty, value); }
         }
 
-        public bool CanUpdateGruop
+        public bool CanUpdateGroup
         {
-            get { return Conversions.ToBoolean(GetValue(CanUpdateGruopProperty)); }
-            set { SetValue(CanUpdateGruopProperty, value); }
+            get { return Conversions.ToBoolean(GetValue(CanUpdateGroupProperty)); }
+            set { SetValue(CanUpdateGroupProperty, value); }
         }
 
         public string Abbreviation
@@ -136,9 +136,9 @@ namespace GarbeRen.Revit.Models
             get
             {
                 // Binary comparison, so only the exact name "Abbreviation" is checked. When
-                // CanUpdateGruop is false, no check runs and any earlier error is cleared.
+                // CanUpdateGroup is false, no check runs and any earlier error is cleared.
                 if (Operators.CompareString(columnName, "Abbreviation", false) == 0 &&
-                    CanUpdateGruop)
+                    CanUpdateGroup)
                 {
                     // Probe object that carries the abbreviation into the lookup and the duplicate
                     // message.

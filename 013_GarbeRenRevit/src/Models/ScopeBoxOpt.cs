@@ -263,7 +263,7 @@ namespace GarbeRen.Revit.Models
                 View v,
                 BoundingBoxXYZ bb,
                 ElementId OptLabelTextTypeId,
-                GraphicsStyle OptLableLineStyle,
+                GraphicsStyle OptLabelLineStyle,
                 SchemaDto schem)
         {
             Logger.LogDebug($"{nameof(ScopeBoxOptCond)}.{nameof(TryCreateArcAndLabel)}");
@@ -317,8 +317,8 @@ namespace GarbeRen.Revit.Models
             var arc = Arc.Create(p1, p2, midPoint);
             var newArc = (DetailArc)doc.Create.NewDetailCurve(v, arc);
             var oEl = ElementDaoFactory.Create(newArc);
-            if (OptLableLineStyle is not null)
-                newArc.LineStyle = OptLableLineStyle;
+            if (OptLabelLineStyle is not null)
+                newArc.LineStyle = OptLabelLineStyle;
 
             // The arc is stamped with an entity built from schem. The label note also gets schem
             // and sits at the arc's third point, centred and bottom-aligned.

@@ -146,7 +146,7 @@ public class ScopeBoxOptCond : DependencyObject
         return angleInDegrees;
     }
 
-    public bool TryCreateArcAndLabel(Document doc, View v, BoundingBoxXYZ bb, ElementId OptLabelTextTypeId, GraphicsStyle OptLableLineStyle, GarbeRen.DataIsolation.DTOs.SchemaDto schem)
+    public bool TryCreateArcAndLabel(Document doc, View v, BoundingBoxXYZ bb, ElementId OptLabelTextTypeId, GraphicsStyle OptLabelLineStyle, GarbeRen.DataIsolation.DTOs.SchemaDto schem)
     {
         Logger.LogDebug($"{nameof(ScopeBoxOptCond)}.{nameof(TryCreateArcAndLabel)}");
         var start = xyzFrom;
@@ -196,7 +196,7 @@ public class ScopeBoxOptCond : DependencyObject
 
         /* apply custom line style */
         var de = ElementDaoFactory.Create(detArc);
-        if (OptLableLineStyle != null) detArc.LineStyle = OptLableLineStyle;
+        if (OptLabelLineStyle != null) detArc.LineStyle = OptLabelLineStyle;
 
         // Tags the arc with the schema entity so it can be found later as an option label; the
         // text note gets the same schema.

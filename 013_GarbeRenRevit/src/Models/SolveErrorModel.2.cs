@@ -20,10 +20,10 @@ namespace GarbeRen.Revit.Models
 
 
         /// <summary>
-        /// The property is registered under the name "Resoltuion", so XAML bindings must use that
+        /// The property is registered under the name "Resolution", so XAML bindings must use that
         /// exact spelling.
         /// </summary>
-        public static DependencyProperty ResoltuionProperty = DependencyProperty.Register("Resoltuion", typeof(string), typeof(SolveErrorModel));
+        public static DependencyProperty ResolutionProperty = DependencyProperty.Register("Resolution", typeof(string), typeof(SolveErrorModel));
 
 
         /// <summary>
@@ -69,15 +69,15 @@ namespace GarbeRen.Revit.Models
                 SetValue(DescriptionProperty, value);
             }
         }
-        public string Resoltuion
+        public string Resolution
         {
             get
             {
-                return (string)GetValue(ResoltuionProperty);
+                return (string)GetValue(ResolutionProperty);
             }
             set
             {
-                SetValue(ResoltuionProperty, value);
+                SetValue(ResolutionProperty, value);
             }
         }
 
@@ -115,7 +115,7 @@ namespace GarbeRen.Revit.Models
             Type = "";
             Severity = "";
             Description = "";
-            Resoltuion = "";
+            Resolution = "";
             FailingElementIds = [];
             AdditionalElementIds = [];
         }

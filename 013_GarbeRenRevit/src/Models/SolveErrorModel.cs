@@ -11,7 +11,7 @@ public class SolveErrorModel : DependencyObject
     public static DependencyProperty TypeProperty = DependencyProperty.Register("Type", typeof(string), typeof(SolveErrorModel));
     public static DependencyProperty SeverityProperty = DependencyProperty.Register("Severity", typeof(string), typeof(SolveErrorModel));
     public static DependencyProperty DescriptionProperty = DependencyProperty.Register("Description", typeof(string), typeof(SolveErrorModel));
-    public static DependencyProperty ResoltuionProperty = DependencyProperty.Register("Resoltuion", typeof(string), typeof(SolveErrorModel));
+    public static DependencyProperty ResolutionProperty = DependencyProperty.Register("Resolution", typeof(string), typeof(SolveErrorModel));
     /// <summary>
     /// A plain List, not an observable one, so adding ids in place raises no change notice. Assign
     /// a new list for bound views to update.
@@ -33,10 +33,10 @@ public class SolveErrorModel : DependencyObject
         get { return (string)GetValue(DescriptionProperty); }
         set { SetValue(DescriptionProperty, value); }
     }
-    public string Resoltuion
+    public string Resolution
     {
-        get { return (string)GetValue(ResoltuionProperty); }
-        set { SetValue(ResoltuionProperty, value); }
+        get { return (string)GetValue(ResolutionProperty); }
+        set { SetValue(ResolutionProperty, value); }
     }
     public List<int> FailingElementIds
     {
@@ -56,7 +56,7 @@ public class SolveErrorModel : DependencyObject
         Type = "";
         Severity = "";
         Description = "";
-        Resoltuion = "";
+        Resolution = "";
         FailingElementIds = [];
         AdditionalElementIds = [];
     }

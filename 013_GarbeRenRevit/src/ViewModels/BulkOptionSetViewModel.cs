@@ -92,7 +92,7 @@ namespace GarbeRen.Revit.ViewModels
         }
 
         /// <summary>The row's "Include For Material Collection" check changed.</summary>
-        public void HanleCheckMaterial(object sender, RoutedEventArgs e)
+        public void HandleCheckMaterial(object sender, RoutedEventArgs e)
         {
             if (sender is CheckBox cb && cb.DataContext is OptionSet row) row.IsChanged = true;
         }

@@ -1137,8 +1137,8 @@ namespace GarbeRen.Revit.ViewModels
         {
             Logger.LogDebug($"{nameof(DetailBrowserViewModel)}.{nameof(MarkErrors)}");
             MarkErrorsBecauseOfInvalidViewName(detailsInProject);
-            MarkErrosBecauseOfDetailsNotOnSheet(detailsInProject);
-            MarkErrosBecauseOfDetailsNotExistInReferenceProject(detailsInProject);
+            MarkErrorsBecauseOfDetailsNotOnSheet(detailsInProject);
+            MarkErrorsBecauseOfDetailsNotExistInReferenceProject(detailsInProject);
             MarkErrorsBecauseOfDetailBubbleDataMismatch(detailsInProject);
         }
 
@@ -1151,9 +1151,9 @@ namespace GarbeRen.Revit.ViewModels
             }
         }
 
-        private void MarkErrosBecauseOfDetailsNotOnSheet(List<ViewDraftingModel> detailsInProject)
+        private void MarkErrorsBecauseOfDetailsNotOnSheet(List<ViewDraftingModel> detailsInProject)
         {
-            Logger.LogDebug($"{nameof(DetailBrowserViewModel)}.{nameof(MarkErrosBecauseOfDetailsNotOnSheet)}");
+            Logger.LogDebug($"{nameof(DetailBrowserViewModel)}.{nameof(MarkErrorsBecauseOfDetailsNotOnSheet)}");
             foreach (ViewDraftingModel viewDraftingModel in GetDetailsNotOnSheet(detailsInProject, false))
             {
                 viewDraftingModel.HasErrors = true;
@@ -1164,9 +1164,9 @@ namespace GarbeRen.Revit.ViewModels
             }
         }
 
-        private void MarkErrosBecauseOfDetailsNotExistInReferenceProject(List<ViewDraftingModel> detailsInProject)
+        private void MarkErrorsBecauseOfDetailsNotExistInReferenceProject(List<ViewDraftingModel> detailsInProject)
         {
-            Logger.LogDebug($"{nameof(DetailBrowserViewModel)}.{nameof(MarkErrosBecauseOfDetailsNotExistInReferenceProject)}");
+            Logger.LogDebug($"{nameof(DetailBrowserViewModel)}.{nameof(MarkErrorsBecauseOfDetailsNotExistInReferenceProject)}");
             foreach (ViewDraftingModel viewDraftingModel in GetDetailsNotExistInReferenceProject(detailsInProject))
             {
                 viewDraftingModel.HasErrors = true;

@@ -937,8 +937,8 @@ typeof(DetailBrowserViewModel));
         {
             Logger.LogDebug($"{nameof(DetailBrowserViewModel)}.{nameof(MarkErrors)}");
             MarkErrorsBecauseOfInvalidViewName(detailsInProject);
-            MarkErrosBecauseOfDetailsNotOnSheet(detailsInProject);
-            MarkErrosBecauseOfDetailsNotExistInReferenceProject(detailsInProject);
+            MarkErrorsBecauseOfDetailsNotOnSheet(detailsInProject);
+            MarkErrorsBecauseOfDetailsNotExistInReferenceProject(detailsInProject);
             MarkErrorsBecauseOfDetailBubbleDataMismatch(detailsInProject);
         }
 
@@ -953,9 +953,9 @@ typeof(DetailBrowserViewModel));
             }
         }
 
-        private void MarkErrosBecauseOfDetailsNotOnSheet(List<ViewDraftingModel> detailsInProject)
+        private void MarkErrorsBecauseOfDetailsNotOnSheet(List<ViewDraftingModel> detailsInProject)
         {
-            Logger.LogDebug($"{nameof(DetailBrowserViewModel)}.{nameof(MarkErrosBecauseOfDetailsNotOnSheet)}");
+            Logger.LogDebug($"{nameof(DetailBrowserViewModel)}.{nameof(MarkErrorsBecauseOfDetailsNotOnSheet)}");
             var detailsNotOnSheet = GetDetailsNotOnSheet(detailsInProject, false);
 
             foreach (var vdm in detailsNotOnSheet)
@@ -969,9 +969,9 @@ typeof(DetailBrowserViewModel));
             }
         }
 
-        private void MarkErrosBecauseOfDetailsNotExistInReferenceProject(List<ViewDraftingModel> detailsInProject)
+        private void MarkErrorsBecauseOfDetailsNotExistInReferenceProject(List<ViewDraftingModel> detailsInProject)
         {
-            Logger.LogDebug($"{nameof(DetailBrowserViewModel)}.{nameof(MarkErrosBecauseOfDetailsNotExistInReferenceProject)}");
+            Logger.LogDebug($"{nameof(DetailBrowserViewModel)}.{nameof(MarkErrorsBecauseOfDetailsNotExistInReferenceProject)}");
             var detailsInExtProject = GetDetailsNotExistInReferenceProject(detailsInProject);
 
             foreach (var vdm in detailsInExtProject)

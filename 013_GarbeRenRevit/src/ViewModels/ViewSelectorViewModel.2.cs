@@ -325,7 +325,7 @@ namespace GarbeRen.Revit.ViewModels
 
             try
             {
-                if (IsAcurateViewType())
+                if (IsAccurateViewType())
                 {
                     try
                     {
@@ -342,7 +342,7 @@ namespace GarbeRen.Revit.ViewModels
                             ReferencePlane yrefPlane;
                             // The same view check as the outer one. It throws the exact message
                             // that the catch below compares against.
-                            if (IsAcurateViewType())
+                            if (IsAccurateViewType())
                                 yrefPlane = uidoc.Document.GetElement(
                                         sel.PickObject(ObjectType.Element,
                                             refPlaneSelFilter,
@@ -407,7 +407,7 @@ namespace GarbeRen.Revit.ViewModels
                             // The text must stay exactly "Not a valid view type". The catch
                             // compares messages with a binary, case-sensitive compare to choose
                             // which dialog to show.
-                            if (!IsAcurateViewType()) throw new Exception("Not a valid view type");
+                            if (!IsAccurateViewType()) throw new Exception("Not a valid view type");
 
                             // The views are reset even when no scope box origin is found. In that
                             // case the method returns with SelectedOrigin left null.
@@ -688,9 +688,9 @@ namespace GarbeRen.Revit.ViewModels
         /// Plans and 3D views are the only views where planes or scope boxes can be picked for an
         /// origin. Every other view type returns false.
         /// </summary>
-        public bool IsAcurateViewType()
+        public bool IsAccurateViewType()
         {
-            Logger.LogDebug($"{nameof(ViewSelectorViewModel)}.{nameof(IsAcurateViewType)}");
+            Logger.LogDebug($"{nameof(ViewSelectorViewModel)}.{nameof(IsAccurateViewType)}");
             var activeview = uidoc.ActiveView;
 
             if (activeview.ViewType == ViewType.FloorPlan ||

@@ -344,7 +344,7 @@ namespace GarbeRen.Revit.ViewModels
 
             try
             {
-                if (IsAcurateViewType())
+                if (IsAccurateViewType())
                 {
                     try
                     {
@@ -355,7 +355,7 @@ namespace GarbeRen.Revit.ViewModels
                             ReferencePlane xref = uidoc.Document.GetElement(sel.PickObject(Autodesk.Revit.UI.Selection.ObjectType.Element, refPlaneFilter, "Select first reference plane").ElementId) as ReferencePlane;
 
                             ReferencePlane yref;
-                            if (IsAcurateViewType())
+                            if (IsAccurateViewType())
                                 yref = uidoc.Document.GetElement(sel.PickObject(Autodesk.Revit.UI.Selection.ObjectType.Element, refPlaneFilter, "Select second reference plane").ElementId) as ReferencePlane;
                             else
                             {
@@ -392,7 +392,7 @@ namespace GarbeRen.Revit.ViewModels
                             scopebox = uidoc.Document.GetElement(sel.PickObject(Autodesk.Revit.UI.Selection.ObjectType.Element, scopeBoxFilter, prompt2));
                             XYZ intersectionPoint = FindIntersectionPoint(scopebox, uidoc.Document, templateView);
 
-                            if (!IsAcurateViewType()) throw new System.Exception("Not a valid view type");
+                            if (!IsAccurateViewType()) throw new System.Exception("Not a valid view type");
                            {
                                 Reset();
                                 // Reset has already cleared the previous origin, so a failed
@@ -656,8 +656,8 @@ namespace GarbeRen.Revit.ViewModels
         /// True only for floor, ceiling, area plan and 3D views; sections and elevations return
         /// false.
         /// </summary>
-        public bool IsAcurateViewType() {
-            Logger.LogDebug($"{nameof(ViewSelectorViewModel)}.{nameof(IsAcurateViewType)}");
+        public bool IsAccurateViewType() {
+            Logger.LogDebug($"{nameof(ViewSelectorViewModel)}.{nameof(IsAccurateViewType)}");
 
             View curView = uidoc.ActiveView;
 

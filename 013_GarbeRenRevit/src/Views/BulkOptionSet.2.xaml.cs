@@ -224,14 +224,14 @@ namespace GarbeRen.Revit.Views
             // A change from adding a row is skipped once, then the flag is cleared, so only the
             // first material event after an add is ignored.
             if (!((BulkOptionSetViewModel)this.DataContext).EventFromAddRow)
-                ((BulkOptionSetViewModel)this.DataContext).HanleCheckMaterial(RuntimeHelpers.GetObjectValue(sender), e);
+                ((BulkOptionSetViewModel)this.DataContext).HandleCheckMaterial(RuntimeHelpers.GetObjectValue(sender), e);
 
             ((BulkOptionSetViewModel)this.DataContext).EventFromAddRow = false;
         }
         private void CheckBoxMaterial_Unchecked(object sender, RoutedEventArgs e)
         {
             if (!((BulkOptionSetViewModel)this.DataContext).EventFromAddRow)
-                ((BulkOptionSetViewModel)this.DataContext).HanleCheckMaterial(RuntimeHelpers.GetObjectValue(sender), e);
+                ((BulkOptionSetViewModel)this.DataContext).HandleCheckMaterial(RuntimeHelpers.GetObjectValue(sender), e);
 
             ((BulkOptionSetViewModel)this.DataContext).EventFromAddRow = false;
         }

@@ -232,7 +232,7 @@ public partial class BulkOptionSet : Window
         // EventFromAddRow suppresses exactly one event, because it is cleared after every check or
         // uncheck.
         if (!viewModel.EventFromAddRow)
-            viewModel.HanleCheckMaterial(RuntimeHelpers.GetObjectValue(sender), e);
+            viewModel.HandleCheckMaterial(RuntimeHelpers.GetObjectValue(sender), e);
 
         viewModel.EventFromAddRow = false;
     }
@@ -241,7 +241,7 @@ public partial class BulkOptionSet : Window
     {
         var viewModel = (BulkOptionSetViewModel)DataContext;
         if (!viewModel.EventFromAddRow)
-            viewModel.HanleCheckMaterial(RuntimeHelpers.GetObjectValue(sender), e);
+            viewModel.HandleCheckMaterial(RuntimeHelpers.GetObjectValue(sender), e);
 
         viewModel.EventFromAddRow = false;
     }

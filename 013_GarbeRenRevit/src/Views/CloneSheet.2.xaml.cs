@@ -296,9 +296,9 @@ namespace GarbeRen.Revit.Views
                 // A row starts with the first source view whose title matches its SourceViewName,
                 // ignoring case. If none matches, it falls back to "*", which was inserted at
                 // index 0 just above.
-                var possibleIntances = SelViews.Where(vmTmp => vmTmp.ViewTitle.ToLower() == view.SourceViewName.ToLower());
-                if(possibleIntances.Count() > 0)
-                    view.NewSourceView = possibleIntances.ElementAtOrDefault(0);
+                var possibleInstances = SelViews.Where(vmTmp => vmTmp.ViewTitle.ToLower() == view.SourceViewName.ToLower());
+                if(possibleInstances.Count() > 0)
+                    view.NewSourceView = possibleInstances.ElementAtOrDefault(0);
                 else
                 {
                     view.NewSourceView = SelViews[0];

@@ -68,12 +68,12 @@ public partial class FindAndReplaceRevit
     set => SetValue(APSFolderProperty, value);
   }
 
-  public static readonly DependencyProperty ReadOnlyBackgroudColorProperty = DependencyProperty.Register("ReadOnlyBackgroudColor", typeof(SolidColorBrush), typeof(FindAndReplaceRevit));
-  public SolidColorBrush ReadOnlyBackgroudColor
+  public static readonly DependencyProperty ReadOnlyBackgroundColorProperty = DependencyProperty.Register("ReadOnlyBackgroundColor", typeof(SolidColorBrush), typeof(FindAndReplaceRevit));
+  public SolidColorBrush ReadOnlyBackgroundColor
   {
-    get => (SolidColorBrush)GetValue(ReadOnlyBackgroudColorProperty);
+    get => (SolidColorBrush)GetValue(ReadOnlyBackgroundColorProperty);
 
-    set => SetValue(ReadOnlyBackgroudColorProperty, value);
+    set => SetValue(ReadOnlyBackgroundColorProperty, value);
   }
 
   public static readonly DependencyProperty ReadOnlyBorderBrushColorProperty = DependencyProperty.Register("ReadOnlyBorderBrushColor", typeof(SolidColorBrush), typeof(FindAndReplaceRevit));
@@ -289,7 +289,7 @@ public partial class FindAndReplaceRevit
     }
     if (IsToCloudLink)
     {
-      ReadOnlyBackgroudColor = Brushes.Gainsboro;
+      ReadOnlyBackgroundColor = Brushes.Gainsboro;
       ReadOnlyBorderBrushColor = Brushes.Gray;
       this.ReplaceToolTip = "This text box is read only due to how ACC handles file paths.  To modify the path please select the ellipses to navigate to the proper folder where the path is modified to match the expected results.";
     }

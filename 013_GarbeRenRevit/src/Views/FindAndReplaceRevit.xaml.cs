@@ -94,16 +94,16 @@ namespace GarbeRen.Revit.Views
             }
         }
 
-        public static readonly DependencyProperty ReadOnlyBackgroudColorProperty = DependencyProperty.Register("ReadOnlyBackgroudColor", typeof(SolidColorBrush), typeof(FindAndReplaceRevit));
-        public SolidColorBrush ReadOnlyBackgroudColor
+        public static readonly DependencyProperty ReadOnlyBackgroundColorProperty = DependencyProperty.Register("ReadOnlyBackgroundColor", typeof(SolidColorBrush), typeof(FindAndReplaceRevit));
+        public SolidColorBrush ReadOnlyBackgroundColor
         {
             get
             {
-                return (SolidColorBrush)GetValue(ReadOnlyBackgroudColorProperty);
+                return (SolidColorBrush)GetValue(ReadOnlyBackgroundColorProperty);
             }
             set
             {
-                SetValue(ReadOnlyBackgroudColorProperty, value);
+                SetValue(ReadOnlyBackgroundColorProperty, value);
             }
         }
 
@@ -356,7 +356,7 @@ namespace GarbeRen.Revit.Views
             {
                 // The background brush is set only in cloud mode. Otherwise it keeps the
                 // property's default.
-                ReadOnlyBackgroudColor = Brushes.Gainsboro;
+                ReadOnlyBackgroundColor = Brushes.Gainsboro;
                 ReadOnlyBorderBrushColor = Brushes.Gray;
                 ReplaceToolTip = "This text box is read only due to how ACC handles file paths.  To modify the path please select the ellipses to navigate to the proper folder where the path is modified to match the expected results.";
             }

@@ -405,8 +405,8 @@ namespace GarbeRen.Revit.Views
             // TabControl are handled here.
             if ((e.Source as TabControl) != null)
             {
-                var tabConrtol = (TabControl)sender;
-                TabItem tabItem = (TabItem)tabConrtol.SelectedItem;
+                var tabControl = (TabControl)sender;
+                TabItem tabItem = (TabItem)tabControl.SelectedItem;
 
                 // These strings must match the TabItem Header values in the XAML. A renamed header
                 // falls through and leaves ErrorMessage unchanged.

@@ -60,8 +60,8 @@ public partial class LinkedFileOptionDialog : Window
 
     public System.Collections.ObjectModel.ObservableCollection<GarbeRen.Revit.Models.RevitLinkModel> RevitLinksList
     {
-        get { return (System.Collections.ObjectModel.ObservableCollection<GarbeRen.Revit.Models.RevitLinkModel>)GetValue(RevitLinksListeProperty); }
-        set { SetValue(RevitLinksListeProperty, value); }
+        get { return (System.Collections.ObjectModel.ObservableCollection<GarbeRen.Revit.Models.RevitLinkModel>)GetValue(RevitLinksListProperty); }
+        set { SetValue(RevitLinksListProperty, value); }
     }
 
     public System.Collections.ObjectModel.ObservableCollection<GarbeRen.Revit.Models.LinkedFile> RevitLinkedFiles
@@ -451,7 +451,7 @@ public partial class LinkedFileOptionDialog : Window
     public static readonly DependencyProperty revitLinkedFilePathNameProperty =
         DependencyProperty.Register("revitLinkedFilePathName", typeof(string), typeof(LinkedFileOptionDialog));
 
-    public static readonly DependencyProperty RevitLinksListeProperty =
+    public static readonly DependencyProperty RevitLinksListProperty =
         DependencyProperty.Register("RevitLinksList", typeof(ObservableCollection<RevitLinkModel>), typeof(LinkedFileOptionDialog));
 
     public static readonly DependencyProperty RevitLinkedFilesProperty =

@@ -145,14 +145,14 @@ public partial class MasterSetSettings : Window
         DependencyProperty.Register("IsProjectInfoEditable",
             typeof(bool), typeof(MasterSetSettings));
 
-    public bool FlattendSheetIsChecked
+    public bool FlattenedSheetIsChecked
     {
         get { return (bool)GetValue(FlattenedSheetIsCheckedProperty); }
         set { SetValue(FlattenedSheetIsCheckedProperty, value); }
     }
 
     public static readonly DependencyProperty FlattenedSheetIsCheckedProperty =
-        DependencyProperty.Register("FlattendSheetIsChecked",
+        DependencyProperty.Register("FlattenedSheetIsChecked",
             typeof(bool), typeof(MasterSetSettings));
 
     public bool SheetByElementIsChecked
@@ -278,10 +278,10 @@ public partial class MasterSetSettings : Window
             sheetByElement = (bool)entitySheetsByElement.Get<bool>(FieldFactory.CreateField(SchemaProvider.SheetsByElementSchema(), "Value"));
 
         if (entityFlattenedSheet.IsValid())
-            FlattendSheetIsChecked = SettingTools.GetBoolProjectSetting(doc, SchemaProvider.FlattenedSheetSchema());
+            FlattenedSheetIsChecked = SettingTools.GetBoolProjectSetting(doc, SchemaProvider.FlattenedSheetSchema());
         else
         {
-            FlattendSheetIsChecked = false;
+            FlattenedSheetIsChecked = false;
         }
 
         if (entitySheetsByElement.IsValid())
@@ -303,7 +303,7 @@ public partial class MasterSetSettings : Window
     public void CheckFlattenedSheetsChecked(object sender, RoutedEventArgs e)
     {
         Logger.LogDebug($"{nameof(MasterSetSettings)}.{nameof(CheckFlattenedSheetsChecked)}");
-        SettingTools.SaveBoolProjectSetting(doc, SchemaProvider.FlattenedSheetSchema(), FlattendSheetIsChecked);
+        SettingTools.SaveBoolProjectSetting(doc, SchemaProvider.FlattenedSheetSchema(), FlattenedSheetIsChecked);
     }
 
     /// <summary>

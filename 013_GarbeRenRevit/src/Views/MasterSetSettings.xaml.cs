@@ -29,11 +29,11 @@ namespace GarbeRen.Revit.Views
         public static readonly DependencyProperty IsProjectInfoEditableProperty =
         DependencyProperty.Register("IsProjectInfoEditable", typeof(bool), typeof(MasterSetSettings));
         /// <summary>
-        /// The registered name is FlattendSheetIsChecked, matching the CLR property rather than
+        /// The registered name is FlattenedSheetIsChecked, matching the CLR property rather than
         /// this field's name. Bindings must use the registered spelling.
         /// </summary>
         public static readonly DependencyProperty FlattenedSheetIsCheckedProperty =
-        DependencyProperty.Register("FlattendSheetIsChecked", typeof(bool), typeof(MasterSetSettings));
+        DependencyProperty.Register("FlattenedSheetIsChecked", typeof(bool), typeof(MasterSetSettings));
         
         public static readonly DependencyProperty SheetByElementIsCheckedProperty =
         DependencyProperty.Register("SheetByElementIsChecked", typeof(bool), typeof(MasterSetSettings));
@@ -166,7 +166,7 @@ namespace GarbeRen.Revit.Views
             set { SetValue(IsProjectInfoEditableProperty, value); }
         }
 
-        public bool FlattendSheetIsChecked
+        public bool FlattenedSheetIsChecked
         {
             get { return (bool)GetValue(FlattenedSheetIsCheckedProperty); }
             set { SetValue(FlattenedSheetIsCheckedProperty, value); }
@@ -443,9 +443,9 @@ namespace GarbeRen.Revit.Views
             // When the entity is missing, flattened sheets default to false and sheets by element
             // default to true.
             if (flattenedSheetIsChecked.IsValid())
-                FlattendSheetIsChecked = SettingTools.GetBoolProjectSetting(doc, SchemaProvider.FlattenedSheetSchema());
+                FlattenedSheetIsChecked = SettingTools.GetBoolProjectSetting(doc, SchemaProvider.FlattenedSheetSchema());
             else
-                FlattendSheetIsChecked = false;
+                FlattenedSheetIsChecked = false;
             if (sheetsByElementIsChecked.IsValid())
                 SheetByElementIsChecked = SettingTools.GetBoolProjectSetting(doc, SchemaProvider.SheetsByElementSchema());
             else
@@ -471,7 +471,7 @@ namespace GarbeRen.Revit.Views
         public void CheckFlattenedSheetsChecked(object sender, RoutedEventArgs e)
         {
             Logger.LogDebug($"{nameof(MasterSetSettings)}.{nameof(CheckFlattenedSheetsChecked)}");
-            SettingTools.SaveBoolProjectSetting(doc, SchemaProvider.FlattenedSheetSchema(), FlattendSheetIsChecked);
+            SettingTools.SaveBoolProjectSetting(doc, SchemaProvider.FlattenedSheetSchema(), FlattenedSheetIsChecked);
 
             return;
         }

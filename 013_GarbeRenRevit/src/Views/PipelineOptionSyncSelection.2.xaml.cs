@@ -364,17 +364,17 @@ namespace GarbeRen.Revit.Views
             PipelineOptionModel pom = (PipelineOptionModel)dgPipelineOptions.SelectedItem;
             if (pom is not null)
             {
-                // This test reads CanUpdateGruop before it is reassigned below. It catches a row
+                // This test reads CanUpdateGroup before it is reassigned below. It catches a row
                 // that was editable and has just been unchecked, and the abbreviation is cleared
                 // so it cannot trigger a duplicate or error check.
-                if (pom.CanUpdateGruop && pom.PipelineStructuralOptionModel.IsChecked == false)
+                if (pom.CanUpdateGroup && pom.PipelineStructuralOptionModel.IsChecked == false)
                     pom.Abbreviation = "";
                 // Only new options that are checked become editable. Existing options never get an
                 // editable abbreviation or group here.
                 if (pom.IsExisting == false && pom.PipelineStructuralOptionModel.IsChecked)
-                    pom.CanUpdateGruop = true;
+                    pom.CanUpdateGroup = true;
                 else
-                    pom.CanUpdateGruop = false;
+                    pom.CanUpdateGroup = false;
             }
         }
 
@@ -433,7 +433,7 @@ namespace GarbeRen.Revit.Views
                 // either one turns this handler into a no-op.
                 if (dgPipelineOptions.CurrentCell.Column.Header as string == "GarbeRen Option Abbreviation")
                 {
-                    if (((PipelineOptionModel)dgPipelineOptions.SelectedItem).CanUpdateGruop == false)
+                    if (((PipelineOptionModel)dgPipelineOptions.SelectedItem).CanUpdateGroup == false)
                     {
                         foreach (DataGridColumn dgCol in dgPipelineOptions.Columns)
                         {
@@ -583,7 +583,7 @@ namespace GarbeRen.Revit.Views
             {
                 pom.PipelineStructuralOptionModel.IsChecked = true;
                 if (pom.IsExisting == false)
-                    pom.CanUpdateGruop = true;
+                    pom.CanUpdateGroup = true;
             }
         }
 
@@ -608,7 +608,7 @@ namespace GarbeRen.Revit.Views
             foreach (PipelineOptionModel pom in PipelineOptModels)
             {
                 pom.PipelineStructuralOptionModel.IsChecked = false;
-                pom.CanUpdateGruop = false;
+                pom.CanUpdateGroup = false;
             }
         }
 
@@ -634,7 +634,7 @@ namespace GarbeRen.Revit.Views
             {
                 pom.PipelineStructuralOptionModel.IsChecked = true;
                 if (pom.IsExisting == false)
-                    pom.CanUpdateGruop = true;
+                    pom.CanUpdateGroup = true;
             }
         }
 
@@ -655,7 +655,7 @@ namespace GarbeRen.Revit.Views
             foreach (PipelineOptionModel pom in dgPipelineOptions.SelectedItems)
             {
                 pom.PipelineStructuralOptionModel.IsChecked = false;
-                pom.CanUpdateGruop = false;
+                pom.CanUpdateGroup = false;
             }
         }
 
@@ -768,7 +768,7 @@ namespace GarbeRen.Revit.Views
                 pom.PipelineStructuralOptionModel = spom;
                 pom.IsExisting = false;
                 pom.IsUpdated = false;
-                pom.CanUpdateGruop = false;
+                pom.CanUpdateGroup = false;
                 pom.LspecFile = lspecFile;
                 PipelineOptModels.Add(pom);
                 FilteredPipelineOptModels.Add(pom);

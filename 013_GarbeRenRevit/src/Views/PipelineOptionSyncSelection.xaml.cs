@@ -576,18 +576,18 @@ public class PipelineOptionSyncSelection : System.Windows.Window, System.Windows
         var selOpt = (PipelineOptionModel)dgPipelineOptions.SelectedItem;
         if (selOpt is not null)
         {
-            // Must run before CanUpdateGruop is recomputed, because it needs the old value to know
+            // Must run before CanUpdateGroup is recomputed, because it needs the old value to know
             // the row was editable. Unticking an editable row clears its abbreviation. If the two
             // steps were swapped, the flag would already be false and the text would stay.
-            if (selOpt.CanUpdateGruop && !selOpt.PipelineStructuralOptionModel.IsChecked)
+            if (selOpt.CanUpdateGroup && !selOpt.PipelineStructuralOptionModel.IsChecked)
                 selOpt.Abbreviation = "";
             // Only new rows that are ticked become editable. This method never makes an existing
             // row editable, whatever its tick.
             if (!selOpt.IsExisting && selOpt.PipelineStructuralOptionModel.IsChecked)
-                selOpt.CanUpdateGruop = true;
+                selOpt.CanUpdateGroup = true;
             else
             {
-                selOpt.CanUpdateGruop = false;
+                selOpt.CanUpdateGroup = false;
             }
         }
     }
@@ -636,7 +636,7 @@ public class PipelineOptionSyncSelection : System.Windows.Window, System.Windows
         // never happens.
         if (dgPipelineOptions.Items.Count > 0 && dgPipelineOptions.Columns.Count > 0 && dgPipelineOptions.SelectedIndex > -1 && Conversions.ToBoolean(Operators.ConditionalCompareObjectEqual(dgPipelineOptions.CurrentCell.Column.Header, "GarbeRen Option Abbreviation", false)))
         {
-            if (!((PipelineOptionModel)dgPipelineOptions.SelectedItem).CanUpdateGruop)
+            if (!((PipelineOptionModel)dgPipelineOptions.SelectedItem).CanUpdateGroup)
             {
                 foreach (var dataGridColumn in dgPipelineOptions.Columns)
                 {
@@ -799,7 +799,7 @@ public class PipelineOptionSyncSelection : System.Windows.Window, System.Windows
         {
             poModel.PipelineStructuralOptionModel.IsChecked = true;
             if (!poModel.IsExisting)
-                poModel.CanUpdateGruop = true;
+                poModel.CanUpdateGroup = true;
         }
     }
 
@@ -826,7 +826,7 @@ public class PipelineOptionSyncSelection : System.Windows.Window, System.Windows
         foreach (var poModel in PipelineOptModels)
         {
             poModel.PipelineStructuralOptionModel.IsChecked = false;
-            poModel.CanUpdateGruop = false;
+            poModel.CanUpdateGroup = false;
         }
     }
 
@@ -853,7 +853,7 @@ public class PipelineOptionSyncSelection : System.Windows.Window, System.Windows
         {
             poModel.PipelineStructuralOptionModel.IsChecked = true;
             if (!poModel.IsExisting)
-                poModel.CanUpdateGruop = true;
+                poModel.CanUpdateGroup = true;
         }
     }
 
@@ -880,7 +880,7 @@ public class PipelineOptionSyncSelection : System.Windows.Window, System.Windows
         foreach (PipelineOptionModel poModel in dgPipelineOptions.SelectedItems)
         {
             poModel.PipelineStructuralOptionModel.IsChecked = false;
-            poModel.CanUpdateGruop = false;
+            poModel.CanUpdateGroup = false;
         }
     }
 
@@ -1011,7 +1011,7 @@ public class PipelineOptionSyncSelection : System.Windows.Window, System.Windows
             pipelineOptionModel.PipelineStructuralOptionModel = pipelineOption;
             pipelineOptionModel.IsExisting = false;
             pipelineOptionModel.IsUpdated = false;
-            pipelineOptionModel.CanUpdateGruop = false;
+            pipelineOptionModel.CanUpdateGroup = false;
             pipelineOptionModel.LspecFile = lspecFile;
             PipelineOptModels.Add(pipelineOptionModel);
             FilteredPipelineOptModels.Add(pipelineOptionModel);

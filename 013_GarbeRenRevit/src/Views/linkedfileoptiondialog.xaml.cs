@@ -264,18 +264,18 @@ namespace GarbeRen.Revit.Views
         /// The static field is named with "Liste", but the registered property name is
         /// "RevitLinksList".
         /// </summary>
-        public static readonly System.Windows.DependencyProperty RevitLinksListeProperty = System.Windows.DependencyProperty.Register("RevitLinksList", typeof(ObservableCollection<RevitLinkModel>), typeof(LinkedFileOptionDialog));
+        public static readonly System.Windows.DependencyProperty RevitLinksListProperty = System.Windows.DependencyProperty.Register("RevitLinksList", typeof(ObservableCollection<RevitLinkModel>), typeof(LinkedFileOptionDialog));
 
         // Revit links list
         public ObservableCollection<RevitLinkModel> RevitLinksList
         {
             get
             {
-                return (ObservableCollection<RevitLinkModel>)GetValue(LinkedFileOptionDialog.RevitLinksListeProperty);
+                return (ObservableCollection<RevitLinkModel>)GetValue(LinkedFileOptionDialog.RevitLinksListProperty);
             }
             set
             {
-                SetValue(LinkedFileOptionDialog.RevitLinksListeProperty, value);
+                SetValue(LinkedFileOptionDialog.RevitLinksListProperty, value);
             }
         }        
 
