@@ -549,9 +549,9 @@ public static class APSTools
 
         var itemList = GetAPSItems(selFolder.ProjectId, selFolder.Id);
 
-        // GetSortKeyForVerison reads the number after the last versionMark, so within each group
+        // GetSortKeyForVersion reads the number after the last versionMark, so within each group
         // lower versions come first and the base name without a mark counts as version 0.
-        var itemSorted = itemList.OrderBy(item => GetSortKeyForVerison(item.NameWithoutExtension)).ToList();
+        var itemSorted = itemList.OrderBy(item => GetSortKeyForVersion(item.NameWithoutExtension)).ToList();
 
         // Group items that correspond to the same file
         var itemGroups = GetItemGroups(itemSorted);
@@ -601,9 +601,9 @@ public static class APSTools
     /// Reads the number after the last versionMark: "Lot12-lsV3" gives 3, and "Lot12" gives 0. A
     /// name with no mark that is wholly numeric gives int.MinValue.
     /// </summary>
-    public static int GetSortKeyForVerison(string item)
+    public static int GetSortKeyForVersion(string item)
     {
-        Logger.LogDebug($"{nameof(APSTools)}.{nameof(GetSortKeyForVerison)}");
+        Logger.LogDebug($"{nameof(APSTools)}.{nameof(GetSortKeyForVersion)}");
 
         int intVersion = 0;
 

@@ -1072,7 +1072,7 @@ private void UpdateVisibilityByView()
 				}
 
 				// Sort by revision number
-				revitModels = revitModels.OrderBy(x => APSTools.GetSortKeyForVerison(x.NameWithoutExtension)).ToList();
+				revitModels = revitModels.OrderBy(x => APSTools.GetSortKeyForVersion(x.NameWithoutExtension)).ToList();
 
 				// Get the last one
 				model = revitModels.LastOrDefault();
