@@ -20,14 +20,14 @@ public class SolveOptionSetsSelectionTools
 	/// </param>
 	/// <param name="group">The group directly from the L-Spec file.</param>
 	/// <param name="groups">Any groups needed to complete the requisite groups.</param>
-	public static void IntitializeGroups(
+	public static void InitializeGroups(
 		string lspecFile,
 		ObservableCollection<OptGroup> optGroups,
 		OptSetGroup group,
 		ObservableCollection<OptGroup> groups
 	)
 	{
-		Logger.LogDebug($"{nameof(SolveOptionSetsSelectionTools)}.{nameof(IntitializeGroups)}");
+		Logger.LogDebug($"{nameof(SolveOptionSetsSelectionTools)}.{nameof(InitializeGroups)}");
 		group.lspecFile = lspecFile;
 		// With groups empty, this first group is named from optGroups[0].
 		AddOptSetGroup(optGroups, groups);

@@ -658,8 +658,8 @@ namespace GarbeRen.Revit.Views
 		/// </summary>
 		private void Window_Loaded(object sender, RoutedEventArgs e)
 		{
-			SolveOptionSetsSelectionTools.IntitializeGroups(this.lspecFile, this.OptGroups, this.OptSetsGrouped, this.OptSetGroups);
-			SolveOptionSetsSelectionTools.IntitializeGroups(this.lspecFile, this.OptGroups, this.keyMeasuresOptSetsGrouped, this.keyMeasuresOptSetGroups);
+			SolveOptionSetsSelectionTools.InitializeGroups(this.lspecFile, this.OptGroups, this.OptSetsGrouped, this.OptSetGroups);
+			SolveOptionSetsSelectionTools.InitializeGroups(this.lspecFile, this.OptGroups, this.keyMeasuresOptSetsGrouped, this.keyMeasuresOptSetGroups);
 
 			// Initialize QC ViewModel
 			this.QCViewModel = new QcOptSets.ViewModels.SolveQcOptionSetsViewModel(
