@@ -260,7 +260,7 @@ namespace GarbeRen.Revit
             SolveItemObject.BatchPropertyOptions = batchPropertyOptions;
             SolveItemObject.TextOptions = txtOptions;
             SolveItemObject.PropertyOptions = propOptions;
-            SolveItemObject.ObJectOptions = objectOptions;
+            SolveItemObject.ObjectOptions = objectOptions;
             SolveItemObject.TransformOptions = transformOptions;
             solveItems.Add(SolveItemObject);
             // Fresh lists are assigned rather than cleared, because the solve item just added

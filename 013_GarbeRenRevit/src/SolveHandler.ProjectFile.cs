@@ -212,7 +212,7 @@ namespace GarbeRen.Revit
       solveItem.BatchPropertyOptions = batchPropertyOptions;
       solveItem.TextOptions = textOptions;
       solveItem.PropertyOptions = propertyOptions;
-      solveItem.ObJectOptions = objectOptions;
+      solveItem.ObjectOptions = objectOptions;
       solveItem.TransformOptions = transformOptions;
       solveItems.Add(solveItem);
 

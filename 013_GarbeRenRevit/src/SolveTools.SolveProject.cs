@@ -418,8 +418,8 @@ public sealed partial class SolveTools
 
 
                     // step 9 - object options
-                    if (_docInformation.ObJectOptions != null && _docInformation.ObJectOptions.Count >= 1)
-                        SolveObjectOptions(doc, OptSels, _docInformation.ObJectOptions);
+                    if (_docInformation.ObjectOptions != null && _docInformation.ObjectOptions.Count >= 1)
+                        SolveObjectOptions(doc, OptSels, _docInformation.ObjectOptions);
 
                     // step 10 - property options
                     if (_docInformation.PropertyOptions != null)

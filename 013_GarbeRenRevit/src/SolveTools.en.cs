@@ -319,8 +319,8 @@ public sealed partial class SolveTools
                     SolveTrueScopeBoxOptions(doc, OptSels, ScopeBoxOptsToProcess, null, false);
 
                     // object options
-                    if (_docInformation.ObJectOptions is not null && _docInformation.ObJectOptions.Count >= 1)
-                        SolveObjectOptions(doc, OptSels, _docInformation.ObJectOptions);
+                    if (_docInformation.ObjectOptions is not null && _docInformation.ObjectOptions.Count >= 1)
+                        SolveObjectOptions(doc, OptSels, _docInformation.ObjectOptions);
 
                     // property options
                     if (_docInformation.PropertyOptions != null)

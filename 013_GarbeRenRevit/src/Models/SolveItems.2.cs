@@ -40,7 +40,7 @@ public class SolveItems
     private List<PropertyOpt> _PropertyOptions;
 
     [DebuggerBrowsable(DebuggerBrowsableState.Never)]
-    private List<ObjectOpt> _ObJectOptions;
+    private List<ObjectOpt> _ObjectOptions;
 
     [DebuggerBrowsable(DebuggerBrowsableState.Never)]
     private List<TransformOpt> _TransformOptions;
@@ -141,15 +141,15 @@ public class SolveItems
         }
     }
 
-    public List<ObjectOpt> ObJectOptions
+    public List<ObjectOpt> ObjectOptions
     {
         get
         {
-            return _ObJectOptions;
+            return _ObjectOptions;
         }
         set
         {
-            _ObJectOptions = value;
+            _ObjectOptions = value;
         }
     }
 
@@ -178,7 +178,7 @@ public class SolveItems
         ref List<BatchPropertyOpt> batchPropertyOptions,
         ref List<TextOpt> textOptions,
         ref List<PropertyOpt> propertyOptions,
-        ref List<ObjectOpt> obJectOptions,
+        ref List<ObjectOpt> objectOptions,
         ref List<TransformOpt> transformOptions
     )
     {
@@ -192,7 +192,7 @@ public class SolveItems
         BatchPropertyOptions = batchPropertyOptions;
         TextOptions = textOptions;
         PropertyOptions = propertyOptions;
-        ObJectOptions = obJectOptions;
+        ObjectOptions = objectOptions;
         TransformOptions = transformOptions;
     }
 
@@ -208,7 +208,7 @@ public class SolveItems
         BatchPropertyOptions = new List<BatchPropertyOpt>();
         TextOptions = new List<TextOpt>();
         PropertyOptions = new List<PropertyOpt>();
-        ObJectOptions = new List<ObjectOpt>();
+        ObjectOptions = new List<ObjectOpt>();
         TransformOptions = new List<TransformOpt>();
     }
 }

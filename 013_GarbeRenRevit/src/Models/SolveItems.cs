@@ -18,7 +18,7 @@ namespace GarbeRen.Revit.Models
         public List<BatchPropertyOpt> BatchPropertyOptions { get; set; }
         public List<TextOpt> TextOptions { get; set; }
         public List<PropertyOpt> PropertyOptions { get; set; }
-        public List<ObjectOpt> ObJectOptions { get; set; }
+        public List<ObjectOpt> ObjectOptions { get; set; }
         public List<TransformOpt> TransformOptions { get; set; }
 
         /// <summary>
@@ -34,7 +34,7 @@ namespace GarbeRen.Revit.Models
             ref List<BatchPropertyOpt> batchPropertyOptions,
             ref List<TextOpt> textOptions,
             ref List<PropertyOpt> propertyOptions,
-            ref List<ObjectOpt> obJectOptions,
+            ref List<ObjectOpt> objectOptions,
             ref List<TransformOpt> transformOptions)
         {
             DocumentName = documentName;
@@ -45,7 +45,7 @@ namespace GarbeRen.Revit.Models
             BatchPropertyOptions = batchPropertyOptions;
             TextOptions = textOptions;
             PropertyOptions = propertyOptions;
-            ObJectOptions = obJectOptions;
+            ObjectOptions = objectOptions;
             TransformOptions = transformOptions;
         }
 
@@ -62,7 +62,7 @@ namespace GarbeRen.Revit.Models
             BatchPropertyOptions = new List<BatchPropertyOpt>();
             TextOptions = new List<TextOpt>();
             PropertyOptions = new List<PropertyOpt>();
-            ObJectOptions = new List<ObjectOpt>();
+            ObjectOptions = new List<ObjectOpt>();
             TransformOptions = new List<TransformOpt>();
         }
     }
