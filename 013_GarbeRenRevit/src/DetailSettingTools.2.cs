@@ -339,7 +339,7 @@ namespace GarbeRen.Revit
                     // During a solving run with "replace all" set, every existing detail is
                     // replaced without a prompt. Otherwise the user confirms and then picks which
                     // views to replace.
-                    if (IsSolvingProcess && viewModel.ReplaceAllExisitngDetails == true)
+                    if (IsSolvingProcess && viewModel.ReplaceAllExistingDetails == true)
                     {
                         ReplaceViewDraftingViewModel selViewDraftingViewModel = new ReplaceViewDraftingViewModel(existingDetails);
                         existingDetailsObservable = selViewDraftingViewModel.MasterSetDraftingViews;

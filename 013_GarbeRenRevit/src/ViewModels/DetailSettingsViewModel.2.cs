@@ -231,17 +231,17 @@ public bool UseTemplateSheetParameters
     }
 }
 
-public static readonly DependencyProperty ReplaceAllExisitngDetailsProperty = DependencyProperty.Register("ReplaceAllExisitngDetails", typeof(bool), typeof(DetailSettingsViewModel));
+public static readonly DependencyProperty ReplaceAllExistingDetailsProperty = DependencyProperty.Register("ReplaceAllExistingDetails", typeof(bool), typeof(DetailSettingsViewModel));
 
-public bool ReplaceAllExisitngDetails
+public bool ReplaceAllExistingDetails
 {
     get
     {
-        return Conversions.ToBoolean(GetValue(ReplaceAllExisitngDetailsProperty));
+        return Conversions.ToBoolean(GetValue(ReplaceAllExistingDetailsProperty));
     }
     set
     {
-        SetValue(ReplaceAllExisitngDetailsProperty, value);
+        SetValue(ReplaceAllExistingDetailsProperty, value);
     }
 }
 
@@ -1072,7 +1072,7 @@ public void CopyTo(DetailSettingsModel model)
         if (SelTemplateSheet != null) model.TemplateSheetUniqueId = SelTemplateSheet.UniqueId;
         if (SelTemplateViewTitle != null) model.TemplateViewTitleUniqueId = SelTemplateViewTitle.UniqueId;
     model.UseTemplateSheetParameters = UseTemplateSheetParameters;
-    model.ReplaceAllExistingDetails = ReplaceAllExisitngDetails;
+    model.ReplaceAllExistingDetails = ReplaceAllExistingDetails;
     model.RemoveAllUnassignedDetailsDetailBubbles = RemoveAllUnassignedDetailsDetailBubbles;
     // Conversion.Val reads the leading numeric part. NoOfRows "3" gives 3, and a non-numeric
     // string gives 0, so IsSettingsGood should pass before this is called.
@@ -1178,7 +1178,7 @@ public void CopyFrom(DetailSettingsModel model, Document sourceDocForRevitLink =
     // area from the XML or the template sheet. The assignments below then replace X, Y and the
     // area with new UnitViewModel instances built from the model.
     UseTemplateSheetParameters = model.UseTemplateSheetParameters;
-    ReplaceAllExisitngDetails = model.ReplaceAllExistingDetails;
+    ReplaceAllExistingDetails = model.ReplaceAllExistingDetails;
     RemoveAllUnassignedDetailsDetailBubbles = model.RemoveAllUnassignedDetailsDetailBubbles;
     X = new UnitViewModel(sourceDoc)
     {
