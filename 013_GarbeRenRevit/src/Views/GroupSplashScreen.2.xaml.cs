@@ -23,7 +23,7 @@ namespace GarbeRen.Revit.Views
     {
 
         #region IdentityHandlers
-        public string? pelvirioFile;
+        public string? lspecFile;
         public Document? doc;
         public UIDocument? uidoc;
         public UIApplication uiapp;
@@ -113,8 +113,8 @@ namespace GarbeRen.Revit.Views
 
             // The trimmed rule is validated first. A parse error returns before any duplicate or
             // empty-field check runs, so its message takes priority.
-            OptRule opt = new OptRule(pelvirioFile, EditOpt.Rule.Trim());
-            RulePart errorRule = opt.ValidRule(pelvirioFile);
+            OptRule opt = new OptRule(lspecFile, EditOpt.Rule.Trim());
+            RulePart errorRule = opt.ValidRule(lspecFile);
             if (errorRule != null)
             {
                 IsValid = false;
@@ -170,7 +170,7 @@ namespace GarbeRen.Revit.Views
         {
             Logger.LogDebug($"{nameof(GroupSplashScreen)}.{nameof(OkCommand_Execute)}");            
             // The rule is stored in the form returned by GetRuleString, not as the user typed it.
-            OptRule opt = new OptRule(pelvirioFile, EditOpt.Rule);
+            OptRule opt = new OptRule(lspecFile, EditOpt.Rule);
             EditOpt.Rule = opt.GetRuleString();
             this.DialogResult = true;
 

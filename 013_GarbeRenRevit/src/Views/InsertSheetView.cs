@@ -15,7 +15,7 @@ using GarbeRen.Revit.Models;
 [global::Microsoft.VisualBasic.CompilerServices.DesignerGenerated()]
 public partial class InsertSheetView : Window
 {
-    public string pelvirioFile;
+    public string lspecFile;
 
     private void Window_Closed(object sender, EventArgs e)
     {

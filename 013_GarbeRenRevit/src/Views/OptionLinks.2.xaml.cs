@@ -17,7 +17,7 @@ namespace GarbeRen.Revit.Views
         /// Path of the house specification file that every XML call below reads and writes. Set it
         /// before any handler or RefreshOptionLinks runs.
         /// </summary>
-        public string pelvirioFile;
+        public string lspecFile;
         
         /// <summary>
         /// Registered under the name "OptionLinkList", the same name as the CLR wrapper that the
@@ -55,7 +55,7 @@ namespace GarbeRen.Revit.Views
 
             // The editor is given the link file path and the specification file, not the
             // OptionLink object, so it works against the files.
-            var dlg = new Common.EditOptionLink(true, ol.FilePath, pelvirioFile);
+            var dlg = new Common.EditOptionLink(true, ol.FilePath, lspecFile);
             dlg.ShowDialog();
             // Reload after every close, whatever the result, because the editor may already have
             // written to the files.
@@ -76,7 +76,7 @@ namespace GarbeRen.Revit.Views
             {
                 // The chosen file is read into an OptionLink first, then registered in the
                 // specification file.
-                GarbeRenXml.AddOptionLink(pelvirioFile, GarbeRenXml.GetOptionLink(pelvirioFile, dlg.FileName));
+                GarbeRenXml.AddOptionLink(lspecFile, GarbeRenXml.GetOptionLink(lspecFile, dlg.FileName));
                 RefreshOptionLinks();
             }
         }
@@ -86,7 +86,7 @@ namespace GarbeRen.Revit.Views
         {
             Logger.LogDebug("OptionLinks.CreateLinkFile_Click");
 
-            // add new link file to pelvirio
+            // add new link file to lspec
             var dlg = new System.Windows.Forms.SaveFileDialog();
             dlg.Filter = "xml files (*.xml)|*.xml";
             dlg.Title = "New Option File";
@@ -95,7 +95,7 @@ namespace GarbeRen.Revit.Views
             {
                 // Creates the new link file at the chosen path first, then registers it like an
                 // existing one.
-                GarbeRenXml.AddOptionLink(pelvirioFile, GarbeRenXml.CreateNewOptionLinkFile(dlg.FileName));
+                GarbeRenXml.AddOptionLink(lspecFile, GarbeRenXml.CreateNewOptionLinkFile(dlg.FileName));
                 RefreshOptionLinks();
             }
         }
@@ -107,7 +107,7 @@ namespace GarbeRen.Revit.Views
 
             // A new collection is assigned instead of updating the old one, so setting the
             // dependency property rebinds the tree to the current file contents.
-            OptionLinkList = new ObservableCollection<OptionLink>(GarbeRenXml.GetOptionLinks(pelvirioFile));
+            OptionLinkList = new ObservableCollection<OptionLink>(GarbeRenXml.GetOptionLinks(lspecFile));
         }
 
         public System.Windows.Input.ICommand RemoveOptionLinkCommand
@@ -137,7 +137,7 @@ namespace GarbeRen.Revit.Views
             // everything unchanged.
             if (MessageBox.Show("Remove Option Link?", "GarbeRen", MessageBoxButton.YesNo, MessageBoxImage.Question) == MessageBoxResult.Yes)
             {
-                GarbeRenXml.DelOptionLink(pelvirioFile, (OptionLink)obj);
+                GarbeRenXml.DelOptionLink(lspecFile, (OptionLink)obj);
                 RefreshOptionLinks();
             }
         }
@@ -183,17 +183,17 @@ namespace GarbeRen.Revit.Views
         {
             Logger.LogDebug("OptionLinks.EditOptionLinkRuleCommand_Execute");
 
-            var dlg = new Common.Views.RuleBuilder(pelvirioFile);
+            var dlg = new Common.Views.RuleBuilder(lspecFile);
             // The rule builder starts from the link's current rule string, and its groups come
             // from the same specification file.
-            dlg.Rule = new Common.Models.OptRule(pelvirioFile, ol.Rule);
-            dlg.OptGroups = GarbeRenXml.GetOptGroups(pelvirioFile, null, null, true);
+            dlg.Rule = new Common.Models.OptRule(lspecFile, ol.Rule);
+            dlg.OptGroups = GarbeRenXml.GetOptGroups(lspecFile, null, null, true);
             if (dlg.ShowDialog() == true)
             {
                 // The rule is written into the shown object, which then serves as both the old and
                 // new link in the edit call.
                 ol.Rule = dlg.Rule.GetRuleString();
-                GarbeRen.Common.GarbeRenXml.EditOptionLink(pelvirioFile, ol, ol);
+                GarbeRen.Common.GarbeRenXml.EditOptionLink(lspecFile, ol, ol);
                 RefreshOptionLinks();
             }
         }
