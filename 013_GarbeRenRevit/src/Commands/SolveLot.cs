@@ -111,7 +111,7 @@ namespace GarbeRen.Revit.Commands
 							// C:\Jobs\A\garberen.xml gives C:\Jobs\A. Replace is case-sensitive, so
 							// a name cased differently is left unchanged.
 							dn.PullLocation = wndSolveProject.GarbeRenFile.Replace("\\garberen.xml", "");
-							((ExtApp)ExtApp.thisApp).ShowSolveLotProgress(commandData.Application, dn);
+							ExtApp.thisApp.ShowSolveLotProgress(commandData.Application, dn);
 						}
 					}
 				}

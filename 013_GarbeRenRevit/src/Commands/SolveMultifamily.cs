@@ -157,7 +157,7 @@ namespace GarbeRen.Revit.Commands
 						}
 						else
 						{
-							((ExtApp)ExtApp.thisApp).ShowMultiFamilyProgress(commandData.Application, unitVms, firstTabVm);
+							ExtApp.thisApp.ShowMultiFamilyProgress(commandData.Application, unitVms, firstTabVm);
 						}
 					}
 				}
@@ -228,7 +228,7 @@ namespace GarbeRen.Revit.Commands
 				{
 					var firstTabVm = (GeneralTabViewModel)viewModel.obj;
 					var unitVms = viewModel.Units.ToList();
-					((ExtApp)ExtApp.thisApp).ShowEditMultiFamilyProgress(commandData.Application, unitVms, firstTabVm, batchData);
+					ExtApp.thisApp.ShowEditMultiFamilyProgress(commandData.Application, unitVms, firstTabVm, batchData);
 				}
 			}
 			catch (Exception ex)

@@ -127,7 +127,7 @@ namespace GarbeRen.Revit.Commands
 						GarbeRenXml.SaveUserOptPacks(garbeRenFileUser, packsUpdated);
 						GarbeRenXml.SaveUserOptSels(garbeRenFileUser, optionSelsUpdated);
 
-						((ExtApp)ExtApp.thisApp).ShowPreviewSolveProgress(commandData.Application, lspecFile, optionSelsUpdated, wndSolveProject.Mirror, sboToSolve);
+						ExtApp.thisApp.ShowPreviewSolveProgress(commandData.Application, lspecFile, optionSelsUpdated, wndSolveProject.Mirror, sboToSolve);
 					} catch (Exception ex)
 					{
 						Logger.HandleAndLogCriticalException(string.Format("Unhandled exception in {0}", nameof(SolvePartial)), ex);

@@ -43,7 +43,7 @@ namespace GarbeRen.Revit.Converters
                         {
                             // The id is read as a built-in parameter and looked up on the element
                             // that owns the filter's options; project and shared parameters are found by id.
-                            Parameter x = (Parameter)condition.BatchPropertyOptFilter.BatchPropertyOpt.PropertyOpt.Elem.get_Parameter((BuiltInParameter)condition.ParameterId.Value);
+                            Parameter x = condition.BatchPropertyOptFilter.BatchPropertyOpt.PropertyOpt.Elem.get_Parameter((BuiltInParameter)condition.ParameterId.Value);
                             if (x is null)
                             {
                                 foreach (Parameter p in condition.BatchPropertyOptFilter.BatchPropertyOpt.PropertyOpt.Elem.Parameters)

@@ -32,7 +32,7 @@ namespace GarbeRen.Revit.Converters
                     {
                         // The stored id is read as a built-in parameter number and looked up on
                         // the option's element; project and shared parameters are found by id.
-                        Parameter x = (Parameter)propValue.PropertyOpt.Elem.get_Parameter((BuiltInParameter)propValue.ParameterId.Value);
+                        Parameter x = propValue.PropertyOpt.Elem.get_Parameter((BuiltInParameter)propValue.ParameterId.Value);
                         if (x is null)
                         {
                             foreach (Parameter p in propValue.PropertyOpt.Elem.Parameters)

@@ -72,7 +72,7 @@ namespace GarbeRen.Revit.Models
             {
                 // Connotations:
                 // 1. Will not conflict conditions that has similar behavior but different ParameterId or ElementId
-                if (!((object)o1.Elem).GetType().Equals(((object)Elem).GetType()) || o1.Elem.Category.Id.Value != Elem.Category.Id.Value)
+                if (!o1.Elem.GetType().Equals(Elem.GetType()) || o1.Elem.Category.Id.Value != Elem.Category.Id.Value)
                     continue; // Found no reason to still continue checking
                 // Different counts can never match pairwise.
                 if (o1.Conditions.Count != Conditions.Count)

@@ -494,7 +494,7 @@ namespace GarbeRen.Revit.Models
 
                     try
                     {
-                        targetSourceViewViewName = (vm.NewSourceView as ViewModel).ViewTitle;
+                        targetSourceViewViewName = vm.NewSourceView.ViewTitle;
                     }
                     catch (Exception ex)
                     {
@@ -554,7 +554,7 @@ namespace GarbeRen.Revit.Models
             {
                 if (vm.NewOptSet != null && vm.NewSourceView != null)
                 {
-                    if (vm.NewOptSet.Code != "*" && (vm.NewSourceView as ViewModel).ViewTitle != "*")
+                    if (vm.NewOptSet.Code != "*" && vm.NewSourceView.ViewTitle != "*")
                     {
                         vm.NewView = vm.FilteredViewList[0];
                     }

@@ -1438,7 +1438,7 @@ namespace GarbeRen.Revit.ViewModels
                         // One detail on several mismatching viewports is added once per viewport,
                         // so this list can hold duplicates. The callers here only set flags or use
                         // Contains, so the duplicates do no harm.
-                        retVal.Add(target as ViewDraftingModel);
+                        retVal.Add(target);
                     }
                 }
             }

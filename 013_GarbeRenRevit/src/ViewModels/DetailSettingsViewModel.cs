@@ -617,7 +617,7 @@ DependencyProperty.Register("IsDetailBubbleFamilyLoaded", typeof(bool), typeof(D
             // The row view model is taken from the dialog's DataContext before the dialog is
             // shown. Its data is added only when the dialog returns true.
             var window = new EditSortSubSortRow(sourceDoc, this, SelReferenceProject);
-            var vm = ((FrameworkElement)window).DataContext as SortSubsortRowViewModel;
+            var vm = window.DataContext as SortSubsortRowViewModel;
             if (window.ShowDialog() == true)
             {
                 SortSubSortRows.Add(vm.SortSubData);
@@ -682,7 +682,7 @@ DependencyProperty.Register("IsDetailBubbleFamilyLoaded", typeof(bool), typeof(D
             Logger.LogDebug($"{nameof(DetailSettingsViewModel)}.{nameof(EditSortSubsortCommand_Execute)}");
             if (this.SelSortSubSortRow == null) return;
             var window = new EditSortSubSortRow(sourceDoc, this);
-            var vm = ((FrameworkElement)window).DataContext as SortSubsortRowViewModel;
+            var vm = window.DataContext as SortSubsortRowViewModel;
             if (window.ShowDialog() == true)
             {
                 // Copies into the existing row instance, so the row keeps its place in the list

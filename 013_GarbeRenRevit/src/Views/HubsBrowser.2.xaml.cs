@@ -37,7 +37,7 @@ namespace GarbeRen.Revit.Views
                     vm.SelFolder = (APSFolder)e.NewValue;                                        
                     // The same list instance is handed to the view model each time, so SelFolders
                     // always shows every folder selected so far.
-                    ListOfFolders.Add((APSFolder)vm.SelFolder);
+                    ListOfFolders.Add(vm.SelFolder);
                     vm.SelFolders = ListOfFolders;                                        
                 } else
                 {

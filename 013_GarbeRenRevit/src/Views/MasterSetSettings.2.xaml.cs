@@ -272,10 +272,10 @@ public partial class MasterSetSettings : Window
         // The flag is read only when the entity exists. Reading from an invalid entity is not
         // attempted.
         if (entityFlattenedSheet.IsValid())
-            flattenedSheets = (bool)entityFlattenedSheet.Get<bool>(FieldFactory.CreateField(SchemaProvider.FlattenedSheetSchema(), "Value"));
+            flattenedSheets = entityFlattenedSheet.Get<bool>(FieldFactory.CreateField(SchemaProvider.FlattenedSheetSchema(), "Value"));
 
         if (entitySheetsByElement.IsValid())
-            sheetByElement = (bool)entitySheetsByElement.Get<bool>(FieldFactory.CreateField(SchemaProvider.SheetsByElementSchema(), "Value"));
+            sheetByElement = entitySheetsByElement.Get<bool>(FieldFactory.CreateField(SchemaProvider.SheetsByElementSchema(), "Value"));
 
         if (entityFlattenedSheet.IsValid())
             FlattenedSheetIsChecked = SettingTools.GetBoolProjectSetting(doc, SchemaProvider.FlattenedSheetSchema());
@@ -697,7 +697,7 @@ public partial class MasterSetSettings : Window
                     Logger.LogError("ExportView_Click", ex);
                 }
 
-                ((ToggleButton)cbThis).IsChecked = false;
+                cbThis.IsChecked = false;
                 return;
             }
         }

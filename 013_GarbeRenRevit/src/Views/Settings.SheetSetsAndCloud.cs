@@ -241,7 +241,7 @@ public partial class Settings : Window, System.Windows.Markup.IComponentConnecto
 	private void UncheckSelectedLotJobSheetSets_Execute()
 	{
 		Logger.LogDebug($"{nameof(Settings)}.{nameof(UncheckSelectedLotJobSheetSets_Execute)}");
-		foreach (LotJobSheetSet lotJobSheetSet in ((IEnumerable)dgLotJobSheetSets.SelectedItems).Cast<LotJobSheetSet>())
+		foreach (LotJobSheetSet lotJobSheetSet in dgLotJobSheetSets.SelectedItems.Cast<LotJobSheetSet>())
 		{
 			lotJobSheetSet.IsChecked = false;
 			lotJobSheetSet.Rule = "";

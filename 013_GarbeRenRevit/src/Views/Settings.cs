@@ -903,7 +903,7 @@ public partial class Settings : Window, System.Windows.Markup.IComponentConnecto
         lotJobSheetView.lspecFile = GarbeRenDefaults.GetGarbeRenXML(doc);
         // The row is read from dgLotJobSheetSets, not from the event sender, so this method only
         // edits the selection of that grid.
-        lotJobSheetView.OriginalOpt = (LotJobSheetSet)((DataGrid)dgLotJobSheetSets).SelectedItem;
+        lotJobSheetView.OriginalOpt = (LotJobSheetSet)dgLotJobSheetSets.SelectedItem;
         var editLotJobSheet = new LotJobSheetSet();
         // IsChecked is not copied to the edit copy; the listed row is set to checked only after
         // OK.

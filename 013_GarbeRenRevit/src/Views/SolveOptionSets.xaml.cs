@@ -107,7 +107,7 @@ namespace GarbeRen.Revit.Views
 				ctrl.IsUserCheck = false;
 				foreach (var x in ctrl.UsedOptSetsFilter)
 				{
-					x.IsSelected = (bool)ctrl.ShowAllOptSets;
+					x.IsSelected = ctrl.ShowAllOptSets;
 				}
 				ctrl.UpdateFilteredUsedRefs();
 				ctrl.IsUserCheck = true;
@@ -132,7 +132,7 @@ namespace GarbeRen.Revit.Views
 		/// This extra step runs only when code assigns the property, not when WPF sets the value
 		/// through a binding or SetValue. Setting false does not clear IsCloudModelExportAvailable.
 		/// </summary>
-		public bool IsAuthorized { get => (bool)GetValue(IsAuthorizedProperty); set { SetValue(IsAuthorizedProperty, value); if ((bool)value) IsCloudModelExportAvailable = true; } }
+		public bool IsAuthorized { get => (bool)GetValue(IsAuthorizedProperty); set { SetValue(IsAuthorizedProperty, value); if (value) IsCloudModelExportAvailable = true; } }
 
 		public SolveOptionSets(Autodesk.Revit.DB.Document _doc)
 		{
