@@ -40,19 +40,19 @@ public class EditDetailBubbleViewModel : DependencyObject
     public string ErrorMessage
     {
       get => Conversions.ToString(this.GetValue(EditDetailBubbleViewModel.ErrorMessageProperty));
-      set => this.SetValue(EditDetailBubbleViewModel.ErrorMessageProperty, (object) value);
+      set => this.SetValue(EditDetailBubbleViewModel.ErrorMessageProperty, value);
     }
 
     public bool WaitingForRevit
     {
       get => Conversions.ToBoolean(this.GetValue(EditDetailBubbleViewModel.WaitingForRevitProperty));
-      set => this.SetValue(EditDetailBubbleViewModel.WaitingForRevitProperty, (object) value);
+      set => this.SetValue(EditDetailBubbleViewModel.WaitingForRevitProperty, value);
     }
 
     public int SelElemCount
     {
       get => Conversions.ToInteger(this.GetValue(EditDetailBubbleViewModel.SelElemCountProperty));
-      set => this.SetValue(EditDetailBubbleViewModel.SelElemCountProperty, (object) value);
+      set => this.SetValue(EditDetailBubbleViewModel.SelElemCountProperty, value);
     }
 
     public ObservableCollection<AnnotationSymbol> SelBubbles
@@ -63,7 +63,7 @@ public class EditDetailBubbleViewModel : DependencyObject
       }
       set
       {
-        this.SetValue(EditDetailBubbleViewModel.SelBubblesProperty, (object) value);
+        this.SetValue(EditDetailBubbleViewModel.SelBubblesProperty, value);
         // Keeps SelElemCount in step with the list. WPF bindings write through SetValue and bypass
         // this wrapper, so assign in code to keep the count right. The count does not follow later
         // Add or Remove calls on the collection.
@@ -77,7 +77,7 @@ public class EditDetailBubbleViewModel : DependencyObject
       {
         return (ObservableCollection<ViewDraftingSortGroup>) this.GetValue(EditDetailBubbleViewModel.ViewDraftingGroupsProperty);
       }
-      set => this.SetValue(EditDetailBubbleViewModel.ViewDraftingGroupsProperty, (object) value);
+      set => this.SetValue(EditDetailBubbleViewModel.ViewDraftingGroupsProperty, value);
     }
 
     public ObservableCollection<ViewDraftingModel> MasterSetDraftingViews
@@ -86,25 +86,25 @@ public class EditDetailBubbleViewModel : DependencyObject
       {
         return (ObservableCollection<ViewDraftingModel>) this.GetValue(EditDetailBubbleViewModel.MasterSetDraftingViewsProperty);
       }
-      set => this.SetValue(EditDetailBubbleViewModel.MasterSetDraftingViewsProperty, (object) value);
+      set => this.SetValue(EditDetailBubbleViewModel.MasterSetDraftingViewsProperty, value);
     }
 
     public string SearchDetail
     {
       get => Conversions.ToString(this.GetValue(EditDetailBubbleViewModel.SearchDetailProperty));
-      set => this.SetValue(EditDetailBubbleViewModel.SearchDetailProperty, (object) value);
+      set => this.SetValue(EditDetailBubbleViewModel.SearchDetailProperty, value);
     }
 
     public ViewDraftingModel SelDetail
     {
       get => (ViewDraftingModel) this.GetValue(EditDetailBubbleViewModel.SelDetailProperty);
-      set => this.SetValue(EditDetailBubbleViewModel.SelDetailProperty, (object) value);
+      set => this.SetValue(EditDetailBubbleViewModel.SelDetailProperty, value);
     }
 
     public bool IsModalDialog
     {
       get => Conversions.ToBoolean(this.GetValue(EditDetailBubbleViewModel.IsModalDialogProperty));
-      set => this.SetValue(EditDetailBubbleViewModel.IsModalDialogProperty, (object) value);
+      set => this.SetValue(EditDetailBubbleViewModel.IsModalDialogProperty, value);
     }
 
     public void AssignDetailToBubbles()
@@ -247,7 +247,7 @@ public class EditDetailBubbleViewModel : DependencyObject
       get
       {
         // Each get creates a new RelayCommand.
-        return (ICommand) new RelayCommand((Action<object>) (a0 => this.SelectCommand_Execute()), new Predicate<object>(this.SelectCommand_CanExecute));
+        return new RelayCommand((Action<object>) (a0 => this.SelectCommand_Execute()), new Predicate<object>(this.SelectCommand_CanExecute));
       }
     }
 
@@ -267,7 +267,7 @@ public class EditDetailBubbleViewModel : DependencyObject
     {
       get
       {
-        return (ICommand) new RelayCommand(new Action<object>(this.SaveCommand_Execute), new Predicate<object>(this.SaveCommand_CanExecute));
+        return new RelayCommand(new Action<object>(this.SaveCommand_Execute), new Predicate<object>(this.SaveCommand_CanExecute));
       }
     }
 
@@ -311,7 +311,7 @@ public class EditDetailBubbleViewModel : DependencyObject
     {
       get
       {
-        return (ICommand) new RelayCommand(new Action<object>(this.CloseCommand_Execute), new Predicate<object>(this.CloseCommand_CanExecute));
+        return new RelayCommand(new Action<object>(this.CloseCommand_Execute), new Predicate<object>(this.CloseCommand_CanExecute));
       }
     }
 
@@ -338,7 +338,7 @@ public class EditDetailBubbleViewModel : DependencyObject
     {
       get
       {
-        return (ICommand) new RelayCommand((Action<object>) (a0 => this.ExpandAllDetailsCommand_Execute()), (Predicate<object>) (a0 => this.ExpandAllDetailsCommand_CanExecute()));
+        return new RelayCommand((Action<object>) (a0 => this.ExpandAllDetailsCommand_Execute()), (Predicate<object>) (a0 => this.ExpandAllDetailsCommand_CanExecute()));
       }
     }
 
@@ -368,7 +368,7 @@ public class EditDetailBubbleViewModel : DependencyObject
     {
       get
       {
-        return (ICommand) new RelayCommand((Action<object>) (a0 => this.CollapseAllDetailsCommand_Execute()), (Predicate<object>) (a0 => this.CollapseAllDetailsCommand_CanExecute()));
+        return new RelayCommand((Action<object>) (a0 => this.CollapseAllDetailsCommand_Execute()), (Predicate<object>) (a0 => this.CollapseAllDetailsCommand_CanExecute()));
       }
     }
 
@@ -395,7 +395,7 @@ public class EditDetailBubbleViewModel : DependencyObject
     {
       get
       {
-        return (ICommand) new RelayCommand(new Action<object>(this.RefreshDetailsCommand_Execute), new Predicate<object>(this.RefreshDetailsCommand_CanExecute));
+        return new RelayCommand(new Action<object>(this.RefreshDetailsCommand_Execute), new Predicate<object>(this.RefreshDetailsCommand_CanExecute));
       }
     }
 
@@ -416,7 +416,7 @@ public class EditDetailBubbleViewModel : DependencyObject
     {
       get
       {
-        return (ICommand) new RelayCommand((Action<object>) (a0 => this.SearchCommand_Execute()), new Predicate<object>(this.SearchCommand_CanExecute));
+        return new RelayCommand((Action<object>) (a0 => this.SearchCommand_Execute()), new Predicate<object>(this.SearchCommand_CanExecute));
       }
     }
 

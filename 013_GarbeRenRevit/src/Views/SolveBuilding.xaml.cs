@@ -18,7 +18,7 @@ public partial class SolveBuilding : Window
     public BuildingModel Building
     {
         get => (BuildingModel) this.GetValue(SolveBuilding.BuildingProperty);
-        set => this.SetValue(SolveBuilding.BuildingProperty, (object) value);
+        set => this.SetValue(SolveBuilding.BuildingProperty, value);
         }
 
         private void BuildingFile_Click(object sender, RoutedEventArgs e)
@@ -30,7 +30,7 @@ public partial class SolveBuilding : Window
     /// <summary>
     /// A new RelayCommand is built on every get, so each binding read receives its own instance.
     /// </summary>
-    public ICommand AddUnitCommand => (ICommand) new RelayCommand(new Action<object>(obj => this.AddUnitCommand_Execute()), new Predicate<object>(this.AddUnitCommand_CanExecute));
+    public ICommand AddUnitCommand => new RelayCommand(new Action<object>(obj => this.AddUnitCommand_Execute()), new Predicate<object>(this.AddUnitCommand_CanExecute));
 
     private bool AddUnitCommand_CanExecute(object obj) => true;
 
@@ -43,7 +43,7 @@ public partial class SolveBuilding : Window
         this.Building.SelUnit = buildingUnit;
     }
 
-    public ICommand DelUnitCommand => (ICommand) new RelayCommand(new Action<object>(obj => this.DelUnitCommand_Execute((BuildingUnit) obj)), new Predicate<object>(this.DelUnitCommand_CanExecute));
+    public ICommand DelUnitCommand => new RelayCommand(new Action<object>(obj => this.DelUnitCommand_Execute((BuildingUnit) obj)), new Predicate<object>(this.DelUnitCommand_CanExecute));
 
     /// <summary>
     /// Enablement depends only on the count, not on whether a unit is selected, so the parameter
@@ -63,6 +63,6 @@ public partial class SolveBuilding : Window
         this.Building = new BuildingModel();
         // The window is its own DataContext, so the XAML paths Building.Units and Building.SelUnit
         // resolve against these properties.
-        this.DataContext = (object) this;
+        this.DataContext = this;
     }
 }

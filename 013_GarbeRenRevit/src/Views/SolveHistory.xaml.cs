@@ -32,37 +32,37 @@ public partial class SolveHistory : Window
       // Conversions.ToBoolean turns the null default of this property into false instead of
       // failing the unboxing cast.
       get => Conversions.ToBoolean(this.GetValue(SolveHistory.WaitingForRevitProperty));
-      set => this.SetValue(SolveHistory.WaitingForRevitProperty, (object) value);
+      set => this.SetValue(SolveHistory.WaitingForRevitProperty, value);
     }
 
     public ObservableCollection<SolveLogGroup> SolveLogGroups
     {
         get => (ObservableCollection<SolveLogGroup>) this.GetValue(SolveHistory.SolveLogGroupsProperty);
-        set => this.SetValue(SolveHistory.SolveLogGroupsProperty, (object) value);
+        set => this.SetValue(SolveHistory.SolveLogGroupsProperty, value);
         }
 
         public ObservableCollection<SolveLog> SolveLogs
     {
         get => (ObservableCollection<SolveLog>) this.GetValue(SolveHistory.SolveLogsProperty);
-        set => this.SetValue(SolveHistory.SolveLogsProperty, (object) value);
+        set => this.SetValue(SolveHistory.SolveLogsProperty, value);
         }
 
         public SolveLog SelSolveLog
     {
         get => (SolveLog) this.GetValue(SolveHistory.SelSolveLogProperty);
-        set => this.SetValue(SolveHistory.SelSolveLogProperty, (object) value);
+        set => this.SetValue(SolveHistory.SelSolveLogProperty, value);
         }
 
         public ObservableCollection<SolveLog> SelSolveLogs
     {
         get => (ObservableCollection<SolveLog>) this.GetValue(SolveHistory.SelSolveLogsProperty);
-        set => this.SetValue(SolveHistory.SelSolveLogsProperty, (object) value);
+        set => this.SetValue(SolveHistory.SelSolveLogsProperty, value);
         }
 
         public FailureMessageModel SelRevitFailure
     {
         get => (FailureMessageModel) this.GetValue(SolveHistory.SelRevitFailureProperty);
-        set => this.SetValue(SolveHistory.SelRevitFailureProperty, (object) value);
+        set => this.SetValue(SolveHistory.SelRevitFailureProperty, value);
         }
 
         private void Refresh_Click(object sender, RoutedEventArgs e)
@@ -88,7 +88,7 @@ public partial class SolveHistory : Window
       Logger.LogDebug($"{"SolveHistory"}.{"tvSolveLogGroups_SelectedItemChanged"}");
       // The selection is cleared first, so when no log in any group is flagged IsSelected,
       // SelSolveLog stays null.
-      this.SelSolveLog = (SolveLog) null;
+      this.SelSolveLog = null;
       foreach (SolveLogGroup solveLogGroup in this.SolveLogGroups)
       {
         foreach (SolveLog solveLog in solveLogGroup.SolveLogs)
@@ -127,7 +127,7 @@ public partial class SolveHistory : Window
       }
     }
 
-    public ICommand PurgeSolveLogsCommand => (ICommand) new RelayCommand(new Action<object>(this.PurgeSolveLogsCommand_Execute), new Predicate<object>(this.PurgeSolveLogsCommand_CanExecute));
+    public ICommand PurgeSolveLogsCommand => new RelayCommand(new Action<object>(this.PurgeSolveLogsCommand_Execute), new Predicate<object>(this.PurgeSolveLogsCommand_CanExecute));
 
     /// <summary>
     /// Reads SelSolveLogs, which the constructor sets and the selection handler replaces, so a
@@ -152,7 +152,7 @@ public partial class SolveHistory : Window
     /// The parameter is cast to TextNote, but the menu item binds no CommandParameter, so it
     /// arrives null; that cast passes and the value is never used.
     /// </summary>
-    public ICommand CopyFailingElementsCommand => (ICommand) new RelayCommand(new Action<object>(obj => this.CopyFailingElementsCommand_Execute((Autodesk.Revit.DB.TextNote) obj)), new Predicate<object>(obj => this.CopyFailingElementsCommand_CanExecute((Autodesk.Revit.DB.TextNote) obj)));
+    public ICommand CopyFailingElementsCommand => new RelayCommand(new Action<object>(obj => this.CopyFailingElementsCommand_Execute((Autodesk.Revit.DB.TextNote) obj)), new Predicate<object>(obj => this.CopyFailingElementsCommand_CanExecute((Autodesk.Revit.DB.TextNote) obj)));
 
     /// <summary>
     /// The Copy, Select and Show commands for a grid are enabled only while at least one row of
@@ -169,7 +169,7 @@ public partial class SolveHistory : Window
         this.m_ExEvent.Raise();
     }
 
-    public ICommand SelectFailingElementsCommand => (ICommand) new RelayCommand(new Action<object>(this.SelectFailingElementsCommand_Execute), new Predicate<object>(this.SelectFailingElementsCommand_CanExecute));
+    public ICommand SelectFailingElementsCommand => new RelayCommand(new Action<object>(this.SelectFailingElementsCommand_Execute), new Predicate<object>(this.SelectFailingElementsCommand_CanExecute));
 
     private bool SelectFailingElementsCommand_CanExecute(object obj) => this.dgFailingElements.SelectedItems.Count >= 1;
 
@@ -182,7 +182,7 @@ public partial class SolveHistory : Window
         this.m_ExEvent.Raise();
     }
 
-    public ICommand ShowFailingElementsCommand => (ICommand) new RelayCommand(new Action<object>(this.ShowFailingElementsCommand_Execute), new Predicate<object>(this.ShowFailingElementsCommand_CanExecute));
+    public ICommand ShowFailingElementsCommand => new RelayCommand(new Action<object>(this.ShowFailingElementsCommand_Execute), new Predicate<object>(this.ShowFailingElementsCommand_CanExecute));
 
     private bool ShowFailingElementsCommand_CanExecute(object obj) => this.dgFailingElements.SelectedItems.Count >= 1;
 
@@ -198,7 +198,7 @@ public partial class SolveHistory : Window
     /// <summary>
     /// As with the failing-elements copy, the null parameter is cast to TextNote and then ignored.
     /// </summary>
-    public ICommand CopyAdditionalElementsCommand => (ICommand) new RelayCommand(new Action<object>(obj => this.CopyAdditionalElementsCommand_Execute((Autodesk.Revit.DB.TextNote) obj)), new Predicate<object>(obj => this.CopyAdditionalElementsCommand_CanExecute((Autodesk.Revit.DB.TextNote) obj)));
+    public ICommand CopyAdditionalElementsCommand => new RelayCommand(new Action<object>(obj => this.CopyAdditionalElementsCommand_Execute((Autodesk.Revit.DB.TextNote) obj)), new Predicate<object>(obj => this.CopyAdditionalElementsCommand_CanExecute((Autodesk.Revit.DB.TextNote) obj)));
 
     private bool CopyAdditionalElementsCommand_CanExecute(Autodesk.Revit.DB.TextNote textNote) => this.dgAdditionalElements.SelectedItems.Count >= 1;
 
@@ -211,7 +211,7 @@ public partial class SolveHistory : Window
         this.m_ExEvent.Raise();
     }
 
-    public ICommand SelectAdditionalElementsCommand => (ICommand) new RelayCommand(new Action<object>(this.SelectAdditionalElementsCommand_Execute), new Predicate<object>(this.SelectAdditionalElementsCommand_CanExecute));
+    public ICommand SelectAdditionalElementsCommand => new RelayCommand(new Action<object>(this.SelectAdditionalElementsCommand_Execute), new Predicate<object>(this.SelectAdditionalElementsCommand_CanExecute));
 
     private bool SelectAdditionalElementsCommand_CanExecute(object obj) => this.dgAdditionalElements.SelectedItems.Count >= 1;
 
@@ -224,7 +224,7 @@ public partial class SolveHistory : Window
         this.m_ExEvent.Raise();
     }
 
-    public ICommand ShowAdditionalElementsCommand => (ICommand) new RelayCommand(new Action<object>(this.ShowAdditionalElementsCommand_Execute), new Predicate<object>(this.ShowAdditionalElementsCommand_CanExecute));
+    public ICommand ShowAdditionalElementsCommand => new RelayCommand(new Action<object>(this.ShowAdditionalElementsCommand_Execute), new Predicate<object>(this.ShowAdditionalElementsCommand_CanExecute));
 
     private bool ShowAdditionalElementsCommand_CanExecute(object obj) => this.dgAdditionalElements.SelectedItems.Count >= 1;
 
@@ -243,6 +243,6 @@ public partial class SolveHistory : Window
       this.SolveLogGroups = new ObservableCollection<SolveLogGroup>();
       this.SolveLogs = new ObservableCollection<SolveLog>();
       this.SelSolveLogs = new ObservableCollection<SolveLog>();
-      this.DataContext = (object) this;
+      this.DataContext = this;
     }
 }

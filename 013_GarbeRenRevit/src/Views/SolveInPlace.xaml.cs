@@ -61,56 +61,56 @@ namespace GarbeRen.Revit.Views
     public string ErrorMessage
     {
       get => Conversions.ToString(this.GetValue(SolveInPlace.ErrorMessageProperty));
-      set => this.SetValue(SolveInPlace.ErrorMessageProperty, (object) value);
+      set => this.SetValue(SolveInPlace.ErrorMessageProperty, value);
     }
 
     public bool ShowProjectFiles
     {
       // Conversions.ToBoolean turns a null value into false, so an unset flag reads as false.
       get => Conversions.ToBoolean(this.GetValue(SolveInPlace.ShowProjectFilesProperty));
-      set => this.SetValue(SolveInPlace.ShowProjectFilesProperty, (object) value);
+      set => this.SetValue(SolveInPlace.ShowProjectFilesProperty, value);
     }
 
     public bool ThreeDActiveView
     {
       get => Conversions.ToBoolean(this.GetValue(SolveInPlace.ThreeDActiveViewProperty));
-      set => this.SetValue(SolveInPlace.ThreeDActiveViewProperty, (object) value);
+      set => this.SetValue(SolveInPlace.ThreeDActiveViewProperty, value);
     }
 
     public bool ThreeDSelViews
     {
       get => Conversions.ToBoolean(this.GetValue(SolveInPlace.ThreeDSelViewsProperty));
-      set => this.SetValue(SolveInPlace.ThreeDSelViewsProperty, (object) value);
+      set => this.SetValue(SolveInPlace.ThreeDSelViewsProperty, value);
     }
 
     public bool ThreeD
     {
       get => Conversions.ToBoolean(this.GetValue(SolveInPlace.ThreeDProperty));
-      set => this.SetValue(SolveInPlace.ThreeDProperty, (object) value);
+      set => this.SetValue(SolveInPlace.ThreeDProperty, value);
     }
 
     public bool ThreeDAndPlans
     {
       get => Conversions.ToBoolean(this.GetValue(SolveInPlace.ThreeDAndPlansProperty));
-      set => this.SetValue(SolveInPlace.ThreeDAndPlansProperty, (object) value);
+      set => this.SetValue(SolveInPlace.ThreeDAndPlansProperty, value);
     }
 
     public bool SelViews
     {
       get => Conversions.ToBoolean(this.GetValue(SolveInPlace.SelViewsProperty));
-      set => this.SetValue(SolveInPlace.SelViewsProperty, (object) value);
+      set => this.SetValue(SolveInPlace.SelViewsProperty, value);
     }
 
     public bool ActiveView
     {
       get => Conversions.ToBoolean(this.GetValue(SolveInPlace.ActiveViewProperty));
-      set => this.SetValue(SolveInPlace.ActiveViewProperty, (object) value);
+      set => this.SetValue(SolveInPlace.ActiveViewProperty, value);
     }
 
     public bool Everything
     {
       get => Conversions.ToBoolean(this.GetValue(SolveInPlace.EverythingProperty));
-      set => this.SetValue(SolveInPlace.EverythingProperty, (object) value);
+      set => this.SetValue(SolveInPlace.EverythingProperty, value);
     }
 
     /// <summary>
@@ -120,25 +120,25 @@ namespace GarbeRen.Revit.Views
     {
       // Conversions.ToByte turns a null value into 0.
       get => Conversions.ToByte(this.GetValue(SolveInPlace.IsSelViewsCheckedProperty));
-      set => this.SetValue(SolveInPlace.IsSelViewsCheckedProperty, (object) value);
+      set => this.SetValue(SolveInPlace.IsSelViewsCheckedProperty, value);
     }
 
     public bool Mirror
     {
       get => Conversions.ToBoolean(this.GetValue(SolveInPlace.MirrorProperty));
-      set => this.SetValue(SolveInPlace.MirrorProperty, (object) value);
+      set => this.SetValue(SolveInPlace.MirrorProperty, value);
     }
 
     public bool ExecuteRoutines
     {
       get => Conversions.ToBoolean(this.GetValue(SolveInPlace.ExecuteRoutinesProperty));
-      set => this.SetValue(SolveInPlace.ExecuteRoutinesProperty, (object) value);
+      set => this.SetValue(SolveInPlace.ExecuteRoutinesProperty, value);
     }
 
     public bool IsPreviewSolve
     {
       get => Conversions.ToBoolean(this.GetValue(SolveInPlace.IsPreviewSolveProperty));
-      set => this.SetValue(SolveInPlace.IsPreviewSolveProperty, (object) value);
+      set => this.SetValue(SolveInPlace.IsPreviewSolveProperty, value);
     }
 
     public ObservableCollection<RevitProjectFile> ProjectFiles
@@ -147,13 +147,13 @@ namespace GarbeRen.Revit.Views
       {
         return (ObservableCollection<RevitProjectFile>) this.GetValue(SolveInPlace.ProjectFilesProperty);
       }
-      set => this.SetValue(SolveInPlace.ProjectFilesProperty, (object) value);
+      set => this.SetValue(SolveInPlace.ProjectFilesProperty, value);
     }
 
     public ucSelectOptions SelOptsControl
     {
       get => (ucSelectOptions) this.GetValue(SolveInPlace.SelOptsControlProperty);
-      set => this.SetValue(SolveInPlace.SelOptsControlProperty, (object) value);
+      set => this.SetValue(SolveInPlace.SelOptsControlProperty, value);
     }
 
     public ObservableCollection<SolidColorBrushModel> Colors
@@ -162,7 +162,7 @@ namespace GarbeRen.Revit.Views
       {
         return (ObservableCollection<SolidColorBrushModel>) this.GetValue(SolveInPlace.ColorsProperty);
       }
-      set => this.SetValue(SolveInPlace.ColorsProperty, (object) value);
+      set => this.SetValue(SolveInPlace.ColorsProperty, value);
     }
 
     public ObservableCollection<SolidColorBrushModel> LightColors
@@ -171,7 +171,7 @@ namespace GarbeRen.Revit.Views
       {
         return (ObservableCollection<SolidColorBrushModel>) this.GetValue(SolveInPlace.LightColorsProperty);
       }
-      set => this.SetValue(SolveInPlace.LightColorsProperty, (object) value);
+      set => this.SetValue(SolveInPlace.LightColorsProperty, value);
     }
 
     public ObservableCollection<SolidColorBrushModel> DarkColors
@@ -180,7 +180,7 @@ namespace GarbeRen.Revit.Views
       {
         return (ObservableCollection<SolidColorBrushModel>) this.GetValue(SolveInPlace.DarkColorsProperty);
       }
-      set => this.SetValue(SolveInPlace.DarkColorsProperty, (object) value);
+      set => this.SetValue(SolveInPlace.DarkColorsProperty, value);
     }
 
     public SolidColorBrushModel MyCanvasColor
@@ -189,7 +189,7 @@ namespace GarbeRen.Revit.Views
       {
         return (SolidColorBrushModel) this.GetValue(SolveInPlace.MyCanvasColorProperty);
       }
-      set => this.SetValue(SolveInPlace.MyCanvasColorProperty, (object) value);
+      set => this.SetValue(SolveInPlace.MyCanvasColorProperty, value);
     }
 
     public SolidColorBrushModel MyCutLineColor
@@ -198,7 +198,7 @@ namespace GarbeRen.Revit.Views
       {
         return (SolidColorBrushModel) this.GetValue(SolveInPlace.MyCutLineColorProperty);
       }
-      set => this.SetValue(SolveInPlace.MyCutLineColorProperty, (object) value);
+      set => this.SetValue(SolveInPlace.MyCutLineColorProperty, value);
     }
 
     public ObservableCollection<ViewGroup> SolveViewGroups
@@ -207,7 +207,7 @@ namespace GarbeRen.Revit.Views
       {
         return (ObservableCollection<ViewGroup>) this.GetValue(SolveInPlace.SolveViewGroupsProperty);
       }
-      set => this.SetValue(SolveInPlace.SolveViewGroupsProperty, (object) value);
+      set => this.SetValue(SolveInPlace.SolveViewGroupsProperty, value);
     }
 
     public ObservableCollection<ViewModel> SolveViews
@@ -216,13 +216,13 @@ namespace GarbeRen.Revit.Views
       {
         return (ObservableCollection<ViewModel>) this.GetValue(SolveInPlace.SolveViewsProperty);
       }
-      set => this.SetValue(SolveInPlace.SolveViewsProperty, (object) value);
+      set => this.SetValue(SolveInPlace.SolveViewsProperty, value);
     }
 
     public List<ViewModel> SelSolveViews
     {
       get => (List<ViewModel>) this.GetValue(SolveInPlace.SelSolveViewsProperty);
-      set => this.SetValue(SolveInPlace.SelSolveViewsProperty, (object) value);
+      set => this.SetValue(SolveInPlace.SelSolveViewsProperty, value);
     }
 
     public ObservableCollection<ViewGroup> SolveElevationViewGroups
@@ -231,7 +231,7 @@ namespace GarbeRen.Revit.Views
       {
         return (ObservableCollection<ViewGroup>) this.GetValue(SolveInPlace.SolveElevationViewGroupsProperty);
       }
-      set => this.SetValue(SolveInPlace.SolveElevationViewGroupsProperty, (object) value);
+      set => this.SetValue(SolveInPlace.SolveElevationViewGroupsProperty, value);
     }
 
     public List<ViewModel> SolveElevationViews
@@ -240,13 +240,13 @@ namespace GarbeRen.Revit.Views
       {
         return (List<ViewModel>) this.GetValue(SolveInPlace.SolveElevationViewsProperty);
       }
-      set => this.SetValue(SolveInPlace.SolveElevationViewsProperty, (object) value);
+      set => this.SetValue(SolveInPlace.SolveElevationViewsProperty, value);
     }
 
     public List<ViewModel> SelSolveElevationViews
     {
       get => (List<ViewModel>) this.GetValue(SolveInPlace.SelSolveElevationViewsProperty);
-      set => this.SetValue(SolveInPlace.SelSolveElevationViewsProperty, (object) value);
+      set => this.SetValue(SolveInPlace.SelSolveElevationViewsProperty, value);
     }
 
     public ObservableCollection<ViewGroup> OriginalSolveViewGroups
@@ -255,7 +255,7 @@ namespace GarbeRen.Revit.Views
       {
         return (ObservableCollection<ViewGroup>) this.GetValue(SolveInPlace.OriginalSolveViewGroupsProperty);
       }
-      set => this.SetValue(SolveInPlace.OriginalSolveViewGroupsProperty, (object) value);
+      set => this.SetValue(SolveInPlace.OriginalSolveViewGroupsProperty, value);
     }
 
     public ObservableCollection<ViewGroup> OriginalElevationSolveViewGroups
@@ -266,20 +266,20 @@ namespace GarbeRen.Revit.Views
       }
       set
       {
-        this.SetValue(SolveInPlace.OriginalElevationSolveViewGroupsProperty, (object) value);
+        this.SetValue(SolveInPlace.OriginalElevationSolveViewGroupsProperty, value);
       }
     }
 
     public string ThreeDAndSelToolTip
     {
       get => Conversions.ToString(this.GetValue(SolveInPlace.ThreeDAndSelToolTipProperty));
-      set => this.SetValue(SolveInPlace.ThreeDAndSelToolTipProperty, (object) value);
+      set => this.SetValue(SolveInPlace.ThreeDAndSelToolTipProperty, value);
     }
 
     public string ThreeDAnd2DPlans
     {
       get => Conversions.ToString(this.GetValue(SolveInPlace.ThreeDAnd2DPlansProperty));
-      set => this.SetValue(SolveInPlace.ThreeDAnd2DPlansProperty, (object) value);
+      set => this.SetValue(SolveInPlace.ThreeDAnd2DPlansProperty, value);
     }
 
     public bool IsDisableMultipleViewsPreview
@@ -288,7 +288,7 @@ namespace GarbeRen.Revit.Views
       {
         return Conversions.ToBoolean(this.GetValue(SolveInPlace.IsDisableMultipleViewsPreviewProperty));
       }
-      set => this.SetValue(SolveInPlace.IsDisableMultipleViewsPreviewProperty, (object) value);
+      set => this.SetValue(SolveInPlace.IsDisableMultipleViewsPreviewProperty, value);
     }
 
     private void Mirror_Click(object sender, RoutedEventArgs e)
@@ -346,7 +346,7 @@ namespace GarbeRen.Revit.Views
     /// Each read builds a new RelayCommand. The predicate is bound to this window, so every
     /// instance checks the same state.
     /// </summary>
-    public ICommand OkCommand => (ICommand) new RelayCommand(new Action<object>(this.OkCommand_Execute), new Predicate<object>(this.OkCommand_CanExecute));
+    public ICommand OkCommand => new RelayCommand(new Action<object>(this.OkCommand_Execute), new Predicate<object>(this.OkCommand_CanExecute));
 
     /// <summary>
     /// WPF calls this predicate again whenever command state is requeried, not just on click. It is
@@ -443,7 +443,7 @@ namespace GarbeRen.Revit.Views
     {
       get
       {
-        return (ICommand) new RelayCommand(new Action<object>(this.CancelCommand_Execute), new Predicate<object>(this.CancelCommand_CanExecute));
+        return new RelayCommand(new Action<object>(this.CancelCommand_Execute), new Predicate<object>(this.CancelCommand_CanExecute));
       }
     }
 
@@ -459,7 +459,7 @@ namespace GarbeRen.Revit.Views
     {
       get
       {
-        return (ICommand) new RelayCommand(new Action<object>(this.CheckAllProjectFilesCommand_Execute), new Predicate<object>(this.CheckAllProjectFilesCommand_CanExecute));
+        return new RelayCommand(new Action<object>(this.CheckAllProjectFilesCommand_Execute), new Predicate<object>(this.CheckAllProjectFilesCommand_CanExecute));
       }
     }
 
@@ -481,7 +481,7 @@ namespace GarbeRen.Revit.Views
     {
       get
       {
-        return (ICommand) new RelayCommand(new Action<object>(this.UncheckAllProjectFilesCommand_Execute), new Predicate<object>(this.UncheckAllProjectFilesCommand_CanExecute));
+        return new RelayCommand(new Action<object>(this.UncheckAllProjectFilesCommand_Execute), new Predicate<object>(this.UncheckAllProjectFilesCommand_CanExecute));
       }
     }
 
@@ -621,7 +621,7 @@ namespace GarbeRen.Revit.Views
       }
       // DataContext is assigned only after every property has its final value. The bindings then
       // read the corrected radio flags and messages on first load.
-      this.DataContext = (object) this;
+      this.DataContext = this;
       // Starts as canceled. Only OkCommand_Execute sets it to false, so closing the window any
       // other way reports a cancel.
       this.isCanceled = true;
