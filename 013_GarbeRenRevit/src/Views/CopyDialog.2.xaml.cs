@@ -64,36 +64,36 @@ namespace GarbeRen.Revit.Views
             set => SetValue(OptsProperty, value);
         }
 
-        public static readonly DependencyProperty Opts2Property = DependencyProperty.Register(nameof(Opts2), typeof(ObservableCollection<TransformOpt>), typeof(CopyDialog));
+        public static readonly DependencyProperty TransformOptsProperty = DependencyProperty.Register(nameof(TransformOpts), typeof(ObservableCollection<TransformOpt>), typeof(CopyDialog));
 
-        public ObservableCollection<TransformOpt> Opts2
+        public ObservableCollection<TransformOpt> TransformOpts
         {
-            get => (ObservableCollection<TransformOpt>)GetValue(Opts2Property);
-            set => SetValue(Opts2Property, value);
+            get => (ObservableCollection<TransformOpt>)GetValue(TransformOptsProperty);
+            set => SetValue(TransformOptsProperty, value);
         }
 
-        public static readonly DependencyProperty Opts3Property = DependencyProperty.Register(nameof(Opts3), typeof(ObservableCollection<ScopeBoxOpt>), typeof(CopyDialog));
+        public static readonly DependencyProperty ScopeBoxOptsProperty = DependencyProperty.Register(nameof(ScopeBoxOpts), typeof(ObservableCollection<ScopeBoxOpt>), typeof(CopyDialog));
 
-        public ObservableCollection<ScopeBoxOpt> Opts3
+        public ObservableCollection<ScopeBoxOpt> ScopeBoxOpts
         {
-            get => (ObservableCollection<ScopeBoxOpt>)GetValue(Opts3Property);
-            set => SetValue(Opts3Property, value);
+            get => (ObservableCollection<ScopeBoxOpt>)GetValue(ScopeBoxOptsProperty);
+            set => SetValue(ScopeBoxOptsProperty, value);
         }
 
-        public static readonly DependencyProperty Opts4Property = DependencyProperty.Register(nameof(Opts4), typeof(ObservableCollection<ObjectOpt>), typeof(CopyDialog));
+        public static readonly DependencyProperty ObjectOptsProperty = DependencyProperty.Register(nameof(ObjectOpts), typeof(ObservableCollection<ObjectOpt>), typeof(CopyDialog));
 
-        public ObservableCollection<ObjectOpt> Opts4
+        public ObservableCollection<ObjectOpt> ObjectOpts
         {
-            get => (ObservableCollection<ObjectOpt>)GetValue(Opts4Property);
-            set => SetValue(Opts4Property, value);
+            get => (ObservableCollection<ObjectOpt>)GetValue(ObjectOptsProperty);
+            set => SetValue(ObjectOptsProperty, value);
         }
 
-        public static readonly DependencyProperty Opts5Property = DependencyProperty.Register(nameof(Opts5), typeof(ObservableCollection<TextOpt>), typeof(CopyDialog));
+        public static readonly DependencyProperty TextOptsProperty = DependencyProperty.Register(nameof(TextOpts), typeof(ObservableCollection<TextOpt>), typeof(CopyDialog));
 
-        public ObservableCollection<TextOpt> Opts5
+        public ObservableCollection<TextOpt> TextOpts
         {
-            get => (ObservableCollection<TextOpt>)GetValue(Opts5Property);
-            set => SetValue(Opts5Property, value);
+            get => (ObservableCollection<TextOpt>)GetValue(TextOptsProperty);
+            set => SetValue(TextOptsProperty, value);
         }
 
         public static readonly DependencyProperty SelOptProperty = DependencyProperty.Register(nameof(SelOpt), typeof(PropertyOpt), typeof(CopyDialog), new FrameworkPropertyMetadata(OnSelOptChanged));
@@ -350,10 +350,10 @@ namespace GarbeRen.Revit.Views
             InitializeComponent();
             ActiveView = _view;
             Opts = new ObservableCollection<PropertyOpt>();
-            Opts2 = new ObservableCollection<TransformOpt>();
-            Opts3 = new ObservableCollection<ScopeBoxOpt>();
-            Opts4 = new ObservableCollection<ObjectOpt>();
-            Opts5 = new ObservableCollection<TextOpt>();
+            TransformOpts = new ObservableCollection<TransformOpt>();
+            ScopeBoxOpts = new ObservableCollection<ScopeBoxOpt>();
+            ObjectOpts = new ObservableCollection<ObjectOpt>();
+            TextOpts = new ObservableCollection<TextOpt>();
             X = new UnitViewModel(_doc, null);
             Y = new UnitViewModel(_doc, null);
             Z = new UnitViewModel(_doc, null);

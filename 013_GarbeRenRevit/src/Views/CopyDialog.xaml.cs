@@ -38,10 +38,10 @@ namespace GarbeRen.Revit.Views
         public static readonly System.Windows.DependencyProperty WaitingForRevitProperty = System.Windows.DependencyProperty.Register("WaitingForRevit", typeof(bool), typeof(CopyDialog));
         public static readonly System.Windows.DependencyProperty SelElemCountProperty = System.Windows.DependencyProperty.Register("SelElemCount", typeof(int), typeof(CopyDialog));
         public static readonly System.Windows.DependencyProperty OptsProperty = System.Windows.DependencyProperty.Register("Opts", typeof(ObservableCollection<PropertyOpt>), typeof(CopyDialog));
-        public static readonly System.Windows.DependencyProperty Opts2Property = System.Windows.DependencyProperty.Register("Opts2", typeof(ObservableCollection<TransformOpt>), typeof(CopyDialog));
-        public static readonly System.Windows.DependencyProperty Opts3Property = System.Windows.DependencyProperty.Register("Opts3", typeof(ObservableCollection<ScopeBoxOpt>), typeof(CopyDialog));
-        public static readonly System.Windows.DependencyProperty Opts4Property = System.Windows.DependencyProperty.Register("Opts4", typeof(ObservableCollection<ObjectOpt>), typeof(CopyDialog));
-        public static readonly System.Windows.DependencyProperty Opts5Property = System.Windows.DependencyProperty.Register("Opts5", typeof(ObservableCollection<TextOpt>), typeof(CopyDialog));
+        public static readonly System.Windows.DependencyProperty TransformOptsProperty = System.Windows.DependencyProperty.Register("TransformOpts", typeof(ObservableCollection<TransformOpt>), typeof(CopyDialog));
+        public static readonly System.Windows.DependencyProperty ScopeBoxOptsProperty = System.Windows.DependencyProperty.Register("ScopeBoxOpts", typeof(ObservableCollection<ScopeBoxOpt>), typeof(CopyDialog));
+        public static readonly System.Windows.DependencyProperty ObjectOptsProperty = System.Windows.DependencyProperty.Register("ObjectOpts", typeof(ObservableCollection<ObjectOpt>), typeof(CopyDialog));
+        public static readonly System.Windows.DependencyProperty TextOptsProperty = System.Windows.DependencyProperty.Register("TextOpts", typeof(ObservableCollection<TextOpt>), typeof(CopyDialog));
         public static readonly System.Windows.DependencyProperty SelOptProperty = System.Windows.DependencyProperty.Register("SelOpt", typeof(PropertyOpt), typeof(CopyDialog), new FrameworkPropertyMetadata(OnSelOptChanged));
         public static readonly System.Windows.DependencyProperty XProperty = System.Windows.DependencyProperty.Register("X", typeof(UnitViewModel), typeof(CopyDialog));
         public static readonly System.Windows.DependencyProperty YProperty = System.Windows.DependencyProperty.Register("Y", typeof(UnitViewModel), typeof(CopyDialog));
@@ -91,55 +91,55 @@ namespace GarbeRen.Revit.Views
             }
         }
 
-        public ObservableCollection<TransformOpt> Opts2
+        public ObservableCollection<TransformOpt> TransformOpts
         {
             get
             {
-                return (ObservableCollection<TransformOpt>)base.GetValue(Opts2Property);
+                return (ObservableCollection<TransformOpt>)base.GetValue(TransformOptsProperty);
             }
 
             set
             {
-                base.SetValue(Opts2Property, value);
+                base.SetValue(TransformOptsProperty, value);
             }
         }
 
-        public ObservableCollection<ScopeBoxOpt> Opts3
+        public ObservableCollection<ScopeBoxOpt> ScopeBoxOpts
         {
             get
             {
-                return (ObservableCollection<ScopeBoxOpt>)base.GetValue(Opts3Property);
+                return (ObservableCollection<ScopeBoxOpt>)base.GetValue(ScopeBoxOptsProperty);
             }
 
             set
             {
-                base.SetValue(Opts3Property, value);
+                base.SetValue(ScopeBoxOptsProperty, value);
             }
         }
 
-        public ObservableCollection<ObjectOpt> Opts4
+        public ObservableCollection<ObjectOpt> ObjectOpts
         {
             get
             {
-                return (ObservableCollection<ObjectOpt>)base.GetValue(Opts4Property);
+                return (ObservableCollection<ObjectOpt>)base.GetValue(ObjectOptsProperty);
             }
 
             set
             {
-                base.SetValue(Opts4Property, value);
+                base.SetValue(ObjectOptsProperty, value);
             }
         }
 
-        public ObservableCollection<TextOpt> Opts5
+        public ObservableCollection<TextOpt> TextOpts
         {
             get
             {
-                return (ObservableCollection<TextOpt>)base.GetValue(Opts5Property);
+                return (ObservableCollection<TextOpt>)base.GetValue(TextOptsProperty);
             }
 
             set
             {
-                base.SetValue(Opts5Property, value);
+                base.SetValue(TextOptsProperty, value);
             }
         }
 
@@ -488,10 +488,10 @@ namespace GarbeRen.Revit.Views
             InitializeComponent();
             ActiveView = _view;
             this.Opts = new ObservableCollection<PropertyOpt>();
-            this.Opts2 = new ObservableCollection<TransformOpt>();
-            this.Opts3 = new ObservableCollection<ScopeBoxOpt>();
-            this.Opts4 = new ObservableCollection<ObjectOpt>();
-            this.Opts5 = new ObservableCollection<TextOpt>();
+            this.TransformOpts = new ObservableCollection<TransformOpt>();
+            this.ScopeBoxOpts = new ObservableCollection<ScopeBoxOpt>();
+            this.ObjectOpts = new ObservableCollection<ObjectOpt>();
+            this.TextOpts = new ObservableCollection<TextOpt>();
             this.X = new UnitViewModel(_doc, null);
             this.Y = new UnitViewModel(_doc, null);
             this.Z = new UnitViewModel(_doc, null);
