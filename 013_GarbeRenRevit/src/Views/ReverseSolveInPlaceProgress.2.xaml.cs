@@ -13,7 +13,6 @@ using GarbeRen.Revit.Helpers;
 using System.Runtime.CompilerServices;
 using System.Windows.Interop;
 using Autodesk.Revit.UI;
-using system = System;
 using GarbeRen.Revit.ViewModels;
 using Microsoft.VisualBasic;
 
@@ -51,24 +50,24 @@ namespace GarbeRen.Revit.Views
             get => (bool)GetValue(IsSolvingProperty);
             set => SetValue(IsSolvingProperty, value);
         }
-        public system.DateTime StartTime
+        public System.DateTime StartTime
         {
             // The properties are registered as nullable types, so an unset value comes back as
             // null and is mapped to the default instead of failing the unbox.
-            get => (system.DateTime)(GetValue(StartTimeProperty) ?? default(system.DateTime));
+            get => (System.DateTime)(GetValue(StartTimeProperty) ?? default(System.DateTime));
             set => SetValue(StartTimeProperty, value);
         }
-        public system.TimeSpan ElapsedTime
+        public System.TimeSpan ElapsedTime
         {
-            get => (System.TimeSpan)(GetValue(ElapsedTimeProperty) ?? default(system.TimeSpan));
+            get => (System.TimeSpan)(GetValue(ElapsedTimeProperty) ?? default(System.TimeSpan));
             set => SetValue(ElapsedTimeProperty, value);
         }
         public static readonly DependencyProperty IsSolvingProperty = DependencyProperty.Register("IsSolving",
             typeof(bool), typeof(ReverseSolveInPlaceProgress));
         public static readonly DependencyProperty StartTimeProperty = DependencyProperty.Register("StartTime",
-            typeof(system.DateTime?), typeof(ReverseSolveInPlaceProgress));
+            typeof(System.DateTime?), typeof(ReverseSolveInPlaceProgress));
         public static readonly DependencyProperty ElapsedTimeProperty = DependencyProperty.Register("ElapsedTime",
-            typeof(system.TimeSpan?), typeof(ReverseSolveInPlaceProgress));
+            typeof(System.TimeSpan?), typeof(ReverseSolveInPlaceProgress));
 
         /// <summary>
         /// The handler is wired here rather than in the constructor, so the caller can assign
@@ -90,7 +89,7 @@ namespace GarbeRen.Revit.Views
         /// Clearing the app-level reference lets a new progress window be opened; disposing the
         /// event means it must not be raised after close.
         /// </summary>
-        private void Window_Closed(object sender, system.EventArgs e)
+        private void Window_Closed(object sender, System.EventArgs e)
         {
             ExtApp.thisApp.SolveInPlaceProgress = null;
             DataContext = null;
@@ -124,7 +123,7 @@ namespace GarbeRen.Revit.Views
             // handler gets the file of the model open at that time.
             lspecfile = GarbeRenDefaults.GetGarbeRenXML(_doc);
 
-            StartTime = system.DateTime.Now;
+            StartTime = System.DateTime.Now;
             IsSolving = true;
 
             DataContext = this;
