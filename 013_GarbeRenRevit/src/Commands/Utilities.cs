@@ -10,7 +10,6 @@ using System;
 using System.Collections.Generic;
 using System.Windows;
 using System.Windows.Interop;
-using ExtensibleStorageException = Autodesk.Revit.Exceptions.ArgumentException;
 
 namespace GarbeRen.Revit.Commands;
 
