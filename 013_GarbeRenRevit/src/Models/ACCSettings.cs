@@ -45,8 +45,7 @@ public class ACCSettings
     public ACCSettings LoadSettings()
     {
         string jsonContent = File.ReadAllText(SettingTools.GetAppSetting("ACCAutoLoginExecutableLocation").Replace("AutoSigninACC.exe", "\\accsettings.json"));
-        var ACCSettings = JsonConvert.DeserializeObject<ACCSettings>(jsonContent)!;
-        return ACCSettings;
+        return JsonConvert.DeserializeObject<ACCSettings>(jsonContent)!;
     }
 
 }
