@@ -33,8 +33,8 @@ namespace GarbeRen.Revit.Models
             DependencyProperty.Register("ViewDraftingSubsortGroup", typeof(ViewDraftingSubsortGroup), typeof(ViewDraftingModel));
         #endregion
 
-        public static DependencyProperty IsMatchedsearchProperty =
-            DependencyProperty.Register("IsMatchedsearch", typeof(Boolean), typeof(ViewDraftingModel));
+        public static DependencyProperty IsMatchedSearchProperty =
+            DependencyProperty.Register("IsMatchedSearch", typeof(Boolean), typeof(ViewDraftingModel));
 
         public static DependencyProperty IsSelectedProperty =
             DependencyProperty.Register("IsSelected", typeof(bool), typeof(ViewDraftingModel));
@@ -82,10 +82,10 @@ namespace GarbeRen.Revit.Models
             get { return (string)GetValue(ViewSubsortProperty); }
             set { SetValue(ViewSubsortProperty, value); }
         }
-        public bool IsMatchedsearch
+        public bool IsMatchedSearch
         {
-            get { return (bool)GetValue(IsMatchedsearchProperty); }
-            set { SetValue(IsMatchedsearchProperty, value); }
+            get { return (bool)GetValue(IsMatchedSearchProperty); }
+            set { SetValue(IsMatchedSearchProperty, value); }
         }
         public bool IsSelected
         {
@@ -129,7 +129,7 @@ namespace GarbeRen.Revit.Models
             this.ViewSort = ProjectTools.GetSortOfViewBySortType(vd, SortType.ViewSort);
             this.ViewSubsort = ProjectTools.GetSortOfViewBySortType(vd, SortType.ViewSubsort);
             this.IsExpanded = true;
-            this.IsMatchedsearch = true;
+            this.IsMatchedSearch = true;
         }
 
         /// <summary>

@@ -66,13 +66,13 @@ namespace GarbeRen.Revit.Models
         /// <summary>
         /// Starts true from the view constructor and false from the parameterless one.
         /// </summary>
-        public bool IsMatchedsearch
+        public bool IsMatchedSearch
         {
-            get { return (bool)GetValue(IsMatchedsearchProperty); }
-            set { SetValue(IsMatchedsearchProperty, value); }
+            get { return (bool)GetValue(IsMatchedSearchProperty); }
+            set { SetValue(IsMatchedSearchProperty, value); }
         }
-        public static DependencyProperty IsMatchedsearchProperty =
-            DependencyProperty.Register(nameof(IsMatchedsearch), typeof(bool), typeof(ViewDraftingModel));
+        public static DependencyProperty IsMatchedSearchProperty =
+            DependencyProperty.Register(nameof(IsMatchedSearch), typeof(bool), typeof(ViewDraftingModel));
 
         public bool IsSelected
         {
@@ -126,11 +126,11 @@ namespace GarbeRen.Revit.Models
             ViewSort = ProjectTools.GetSortOfViewBySortType(vd, SortType.ViewSort);
             ViewSubsort = ProjectTools.GetSortOfViewBySortType(vd, SortType.ViewSubsort);
             IsExpanded = true;
-            IsMatchedsearch = true;
+            IsMatchedSearch = true;
         }
 
         /// <summary>
-        /// A row with no view. ViewSort and ViewSubsort stay null, IsMatchedsearch is false, and
+        /// A row with no view. ViewSort and ViewSubsort stay null, IsMatchedSearch is false, and
         /// DetailBubbles starts as an empty collection.
         /// </summary>
         public ViewDraftingModel()

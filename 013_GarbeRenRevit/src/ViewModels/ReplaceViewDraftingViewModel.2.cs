@@ -80,7 +80,7 @@ public class ReplaceViewDraftingViewModel : DependencyObject
             // stops matching when the text changes.
             MasterSetDraftingViews
                 .ToList()
-                .ForEach(vdm => vdm.IsMatchedsearch = false);
+                .ForEach(vdm => vdm.IsMatchedSearch = false);
 
             // The match is a case-insensitive substring test on ViewDraftingName. An empty
             // detailName matches every view. A null detailName throws here, so callers must pass
@@ -88,7 +88,7 @@ public class ReplaceViewDraftingViewModel : DependencyObject
             MasterSetDraftingViews
                 .Where(vdm => vdm.ViewDraftingName.ToLower().Contains(detailName.ToLower()) || detailName == "")?
                 .ToList()
-                .ForEach(vdm => vdm.IsMatchedsearch = true);
+                .ForEach(vdm => vdm.IsMatchedSearch = true);
         }
         else
         {
@@ -106,7 +106,7 @@ public class ReplaceViewDraftingViewModel : DependencyObject
         }
 
         // Groups are rebuilt from every master-set model, not just the matching ones; each model
-        // keeps its IsMatchedsearch flag for the view to use, and CheckAll and UncheckAll skip
+        // keeps its IsMatchedSearch flag for the view to use, and CheckAll and UncheckAll skip
         // models whose flag is false.
         ViewDraftingGroups = new ObservableCollection<ViewDraftingSortGroup>();
         // Views are grouped by ViewSort and then by ViewSubsort, both in ascending order. For
@@ -202,7 +202,7 @@ public class ReplaceViewDraftingViewModel : DependencyObject
             {
                 foreach (ViewDraftingModel viewDrafting in viewDraftingSubsort.DraftingViews)
                 {
-                    if (viewDrafting.IsMatchedsearch && !viewDrafting.IsSelected)
+                    if (viewDrafting.IsMatchedSearch && !viewDrafting.IsSelected)
                     {
                         viewDrafting.IsSelected = true;
                         // SelElemCount is changed only by these bulk commands. Checking or
@@ -231,7 +231,7 @@ public class ReplaceViewDraftingViewModel : DependencyObject
             {
                 foreach (ViewDraftingModel viewDrafting in viewDraftingSubsort.DraftingViews)
                 {
-                    if (viewDrafting.IsMatchedsearch && viewDrafting.IsSelected)
+                    if (viewDrafting.IsMatchedSearch && viewDrafting.IsSelected)
                     {
                         viewDrafting.IsSelected = false;
                         // The guard keeps the count from going below zero if it has drifted from

@@ -104,7 +104,7 @@ namespace GarbeRen.Revit.ViewModels
                 {
                     // Every flag is cleared first so a view that matched an earlier search but not
                     // this one drops out.
-                    vdm.IsMatchedsearch = false;
+                    vdm.IsMatchedSearch = false;
                 });
                 // set matchedSearch for detail names
                 var foundDraftingViews = MasterSetDraftingViews
@@ -114,7 +114,7 @@ namespace GarbeRen.Revit.ViewModels
                     var foundDraftingViewsSetMatchedsearch = foundDraftingViews.ToList();
                     foundDraftingViewsSetMatchedsearch.ForEach(delegate(ViewDraftingModel vdm)
                     {
-                        vdm.IsMatchedsearch = true;
+                        vdm.IsMatchedSearch = true;
                     });
                 }
             }
@@ -263,7 +263,7 @@ namespace GarbeRen.Revit.ViewModels
                         // Only views matching the search that are not already checked are counted.
                         // For example, with 3 matches and 1 already checked, SelElemCount rises by
                         // 2.
-                        if (viewDraftingView.IsMatchedsearch == true && viewDraftingView.IsSelected != true)
+                        if (viewDraftingView.IsMatchedSearch == true && viewDraftingView.IsSelected != true)
                         {
                             viewDraftingView.IsSelected = true;
                             SelElemCount++;
@@ -296,7 +296,7 @@ namespace GarbeRen.Revit.ViewModels
                 {
                     foreach (var viewDraftingView in viewDraftingSubsortGroup.DraftingViews)
                     {
-                        if (viewDraftingView.IsMatchedsearch == true && viewDraftingView.IsSelected == true)
+                        if (viewDraftingView.IsMatchedSearch == true && viewDraftingView.IsSelected == true)
                         {
                             viewDraftingView.IsSelected = false;
                             // This guard keeps the count from going below 0 if it has fallen out
