@@ -789,19 +789,19 @@ namespace GarbeRen.Revit.Views
                         {
                             var mpath = oDoc.GetCloudModelPath();
                             var oguid = mpath.GetModelGUID();
-                            var mdel = oguid.ToString();
+                            var model = oguid.ToString();
 
                             var nProj = mpath.GetProjectGUID();
                             var proj = nProj.ToString();
 
                             // Several instances of the same cloud model are listed once, keyed by
                             // model GUID with case ignored.
-                            var restxist = cloud_svo.SolvedRevitFiles.Select(srf => (SolvedRevitCloudFile)srf)
-                                .Where(srfTmp => srfTmp.ModelGuid.ToLower() == mdel.ToLower());
+                            var existing = cloud_svo.SolvedRevitFiles.Select(srf => (SolvedRevitCloudFile)srf)
+                                .Where(srfTmp => srfTmp.ModelGuid.ToLower() == model.ToLower());
 
-                            if (restxist.Count() < 1)
+                            if (existing.Count() < 1)
                             {
-                                var srf_cloud = new SolvedRevitCloudFile(proj, mdel, oDoc.PathName);
+                                var srf_cloud = new SolvedRevitCloudFile(proj, model, oDoc.PathName);
                                 cloud_svo.SolvedRevitFiles.Add(srf_cloud);
                                 FilterAndGroupLinkedDocumentViews(filterList, cAllView, cloud_svo, rli, srf_cloud);
                             }
@@ -818,10 +818,10 @@ namespace GarbeRen.Revit.Views
 
                         // Several instances of the same local file are listed once, keyed by full
                         // path with case ignored.
-                        var restxist = new_svo.SolvedRevitFiles.Select(srf => (SolvedRevitLocalFile)srf)
+                        var existing = new_svo.SolvedRevitFiles.Select(srf => (SolvedRevitLocalFile)srf)
                             .Where(srfTmp => srfTmp.FileInfo.FullName.ToLower() == fi.FullName.ToLower());
 
-                        if (restxist.Count() < 1)
+                        if (existing.Count() < 1)
                         {
                             var srf_cloud = new SolvedRevitLocalFile(fi);
                             new_svo.SolvedRevitFiles.Add(srf_cloud);
@@ -948,8 +948,8 @@ namespace GarbeRen.Revit.Views
                     .Count();
                 if (ctp2 > 0) { vm.IsEnabled = false; }
 
-                var restxist = vgs.Where(vg => vg.Name == vv.get_Parameter(BuiltInParameter.VIEW_FAMILY).AsString());
-                if (restxist.Count() < 1)
+                var existing = vgs.Where(vg => vg.Name == vv.get_Parameter(BuiltInParameter.VIEW_FAMILY).AsString());
+                if (existing.Count() < 1)
                 {
                     var new_vg = new ViewGroup(vv);
                     new_vg.Views.Add(vm);
@@ -957,7 +957,7 @@ namespace GarbeRen.Revit.Views
                 }
                 else
                 {
-                    restxist.ElementAtOrDefault(0).Views.Add(vm);
+                    existing.ElementAtOrDefault(0).Views.Add(vm);
                 }
             }
 
