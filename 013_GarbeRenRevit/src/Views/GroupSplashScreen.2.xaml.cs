@@ -22,7 +22,7 @@ namespace GarbeRen.Revit.Views
     public partial class GroupSplashScreen : Window
     {
 
-        #region IdentityHandlers
+        #region Fields
         public string? lspecFile;
         public Document? doc;
         public UIDocument? uidoc;
