@@ -1,5 +1,5 @@
 ' Moved here from AutoCadTools.vb, which stays out of the build: its DwgTools.ViewDirection repeats the
-' one in DwgTools.18.vb.
+' one in DwgTools.Graphics.vb.
 
 Public Class Enums
     ''' <summary>
