@@ -2130,7 +2130,7 @@ Public Class Commands
 
                                 ' In partial mode no option selections are used. The preview works
                                 ' on the polylines picked here, and picking none ends the command.
-                                listPolylineSelected = UserInput.SelectMutilPolyline()
+                                listPolylineSelected = UserInput.SelectMultiPolyline()
                                 If listPolylineSelected Is Nothing OrElse listPolylineSelected.Count = 0 Then
                                     Exit Sub
                                 Else

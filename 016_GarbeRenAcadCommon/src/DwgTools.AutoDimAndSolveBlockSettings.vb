@@ -257,9 +257,9 @@ Partial Public Module DwgTools
                         If sb.IsSolveBlock Then
                             ' The marker is an empty dictionary; GetSolveBlocks checks only that
                             ' the key exists, not its contents.
-                            Dim soveBlockObj As New DBDictionary
-                            lotObj.SetAt(SolveBlockDictName, soveBlockObj)
-                            tr.AddNewlyCreatedDBObject(soveBlockObj, True)
+                            Dim solveBlockObj As New DBDictionary
+                            lotObj.SetAt(SolveBlockDictName, solveBlockObj)
+                            tr.AddNewlyCreatedDBObject(solveBlockObj, True)
                         End If
 
                     Next

@@ -260,8 +260,8 @@ Partial Public Module DwgTools
 
         For i As Integer = 0 To SelectedRoofs.Count - 1
 
-            Dim ExtentionDict As DBDictionary
-            Dim ExtentionDict2 As DBDictionary
+            Dim ExtensionDict As DBDictionary
+            Dim ExtensionDict2 As DBDictionary
 
 
             Dim oRoofSlab1 As Autodesk.Aec.Arch.DatabaseServices.RoofSlab
@@ -310,12 +310,12 @@ Partial Public Module DwgTools
                     ' The extension dictionary is created only after the Xline has been added to
                     ' the database and the transaction.
                     line3DsectionRev.CreateExtensionDictionary()
-                    ExtentionDict = trans.GetObject(line3DsectionRev.ExtensionDictionary, OpenMode.ForWrite)
+                    ExtensionDict = trans.GetObject(line3DsectionRev.ExtensionDictionary, OpenMode.ForWrite)
 
                     Dim RoofTile As New DBDictionary
                     ' The empty subdictionary under RoofLineDictName is only a marker.
                     ' GetRoofLines and GetEntities test for its key, not its contents.
-                    ExtentionDict.SetAt(GarbeRenDefaults.RoofLineDictName, RoofTile)
+                    ExtensionDict.SetAt(GarbeRenDefaults.RoofLineDictName, RoofTile)
                     trans.AddNewlyCreatedDBObject(RoofTile, True)
 
                     trans.Commit()

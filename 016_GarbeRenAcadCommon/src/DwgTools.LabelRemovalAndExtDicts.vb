@@ -220,10 +220,10 @@ Partial Public Module DwgTools
                     Dim childDict As DBDictionary = DirectCast(trans.GetObject(dicID, OpenMode.ForRead), DBDictionary)
                     Dim childID As ObjectId = childDict.GetAt(GarbeRenDefaults.PolyOptionTitleDictName)
 
-                    Dim childXRecrod As Xrecord = DirectCast(trans.GetObject(childID, OpenMode.ForRead), Xrecord)
+                    Dim childXRecord As Xrecord = DirectCast(trans.GetObject(childID, OpenMode.ForRead), Xrecord)
                     ' Only the first value is read. This matches the single pointer written by
                     ' AddDontMirrorLabel.
-                    Dim objId As ObjectId = childXRecrod.Data.AsArray.ElementAt(0).Value
+                    Dim objId As ObjectId = childXRecord.Data.AsArray.ElementAt(0).Value
 
                     ' ObjectId equality compares database ids, so pl must be the resident
                     ' polyline, not a copy outside the database.

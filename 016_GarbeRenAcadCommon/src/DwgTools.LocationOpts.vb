@@ -33,14 +33,14 @@ Partial Public Module DwgTools
                         ' Conditions is attached before the loop, so a failure part way
                         ' through leaves the conditions read so far in place.
                         locOpt.Conditions = conditions
-                        Dim locatonOptDictId As ObjectId = extDc.GetAt(GarbeRenDefaults.LocationOptDictName)
-                        Dim locatonOptDict As DBDictionary = tr.GetObject(locatonOptDictId, OpenMode.ForRead)
+                        Dim locationOptDictId As ObjectId = extDc.GetAt(GarbeRenDefaults.LocationOptDictName)
+                        Dim locationOptDict As DBDictionary = tr.GetObject(locationOptDictId, OpenMode.ForRead)
                         ' The dictionary holds one common record plus condition records named
                         ' with suffixes 1 to N, so Count - 1 equals N. For example, 3
                         ' conditions give a Count of 4, and j runs 1 to 3.
-                        For j As Integer = 1 To locatonOptDict.Count - 1
+                        For j As Integer = 1 To locationOptDict.Count - 1
                             Dim cond As New LocationOptCond(locOpt)
-                            Dim condXrecId As ObjectId = locatonOptDict.GetAt(GarbeRenDefaults.LocationOptConditionXrecName & j)
+                            Dim condXrecId As ObjectId = locationOptDict.GetAt(GarbeRenDefaults.LocationOptConditionXrecName & j)
                             Dim condXrec As Xrecord = tr.GetObject(condXrecId, OpenMode.ForRead)
                             cond.Rule = condXrec.Data.AsArray.ElementAt(0).Value
                             ' If the origin link can't be opened, the failure is logged and
@@ -55,16 +55,16 @@ Partial Public Module DwgTools
                             ' The destination is handled the same way as the origin: a failure
                             ' is logged and the condition is kept.
                             Try
-                                Dim desinId As ObjectId = condXrec.Data.AsArray.ElementAt(2).Value
-                                Dim desinObj As DBObject = tr.GetObject(desinId, OpenMode.ForRead)
-                                cond.DestinationHandle = desinObj.Handle.ToString
+                                Dim destId As ObjectId = condXrec.Data.AsArray.ElementAt(2).Value
+                                Dim destObj As DBObject = tr.GetObject(destId, OpenMode.ForRead)
+                                cond.DestinationHandle = destObj.Handle.ToString
                             Catch ex As Exception
                                 _logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}")
                             End Try
 
                             conditions.Add(cond)
                         Next
-                        Dim delXrecId As ObjectId = locatonOptDict.GetAt(GarbeRenDefaults.LocationOptCommonXrecName)
+                        Dim delXrecId As ObjectId = locationOptDict.GetAt(GarbeRenDefaults.LocationOptCommonXrecName)
                         Dim delXrec As Xrecord = tr.GetObject(delXrecId, OpenMode.ForRead)
                         Dim dataBuffer As TypedValue = delXrec.Data.AsArray.ElementAt(0)
                         locOpt.Delete = dataBuffer.Value

@@ -46,7 +46,7 @@ Partial Public Module DwgTools
                 Dim VerticalOpposite As Boolean = False
                 Dim HorizontalOpposite As Boolean = False
                 Dim VerticalClosest As Boolean = False
-                Dim HorizonalClosest As Boolean = False
+                Dim HorizontalClosest As Boolean = False
 
                 ' Compares BrLoc1's distance to the top and bottom of the polyline extents; the
                 ' next test does the same for right and left.
@@ -57,7 +57,7 @@ Partial Public Module DwgTools
                 End If
 
                 If po.Polyline.GeometricExtents.MaxPoint.X - BrLoc1.X < BrLoc1.X - po.Polyline.GeometricExtents.MinPoint.X Then
-                    HorizonalClosest = True
+                    HorizontalClosest = True
                 Else
                     HorizontalOpposite = True
                 End If
@@ -66,7 +66,7 @@ Partial Public Module DwgTools
                 ' down and right.
                 Dim currentAngle As Double = CurrentSecantline.Angle * 180 / Math.PI
                 If (currentAngle > 45 AndAlso currentAngle < 135) Then
-                    If HorizonalClosest Then ArcBending = False
+                    If HorizontalClosest Then ArcBending = False
                 ElseIf (currentAngle >= 135 AndAlso currentAngle <= 225) Then
                     If VerticalOpposite Then ArcBending = False
                 ElseIf (currentAngle > 225 AndAlso currentAngle < 315) Then

@@ -81,7 +81,7 @@ Public Module PreviewDrawingTool
 
         ' The question about invalid handles is asked at most once per call. After Yes, later
         ' invalid handles pass without asking.
-        Dim isPromt As Boolean = False
+        Dim isPrompted As Boolean = False
 
         ' Loop through each polyline option to analyze entities and prepare the preview data
         For Each polyOpt As PolyOpt In listPolyOpt
@@ -111,11 +111,11 @@ Public Module PreviewDrawingTool
                 ListPolyReview.Add(previewRefs)
                 ' Handles are checked only when an actual condition was found. A partial-mode
                 ' outline with no conditions skips the check.
-                If Not isPromt AndAlso isRuleSolve AndAlso ruleSolve IsNot Nothing Then
+                If Not isPrompted AndAlso isRuleSolve AndAlso ruleSolve IsNot Nothing Then
                     Dim originId = DwgTools.GetObjectIdByHandle(ruleSolve.OriginHandle, Nothing)
                     Dim destId = DwgTools.GetObjectIdByHandle(ruleSolve.DestinationHandle, Nothing)
                     If (Not originId.IsValid OrElse Not destId.IsValid) AndAlso MessageBox.Show("There are Poly options with invalid OriginID or DestID, Would you like to proceed?", "Poly Preview", MessageBoxButton.YesNo, MessageBoxImage.Exclamation) = MessageBoxResult.Yes Then
-                        isPromt = True
+                        isPrompted = True
                     ElseIf Not originId.IsValid OrElse Not destId.IsValid Then
                         ' ListPolyReview keeps the reviews added so far when this returns False.
                         Return False

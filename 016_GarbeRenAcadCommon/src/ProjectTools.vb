@@ -767,10 +767,10 @@ Public Module ProjectTools
     ''' <returns>List(Of SolveItem)</returns>
     Public Function GetAllSheetSolveItems() As List(Of SolveItem)
         GarbeRen.Logging.LogService._logger.LogInformation(String.Format("{0}.{1} START", NameOf(ProjectTools), NameOf(GetAllSheetSolveItems)), Nothing)
-        Dim solveItmes As New List(Of SolveItem)
+        Dim solveItems As New List(Of SolveItem)
         'get flattened projfiles
         Dim prj As Project = GetActiveProject()
-        If prj Is Nothing Then Return solveItmes
+        If prj Is Nothing Then Return solveItems
 
         Dim fi As New FileInfo(ProjectBaseServices.Service.ProjectManager.CurrentProjectFileName.Path)
         Dim xmlFile As String = fi.DirectoryName & "\garberen.xml"
@@ -794,7 +794,7 @@ Public Module ProjectTools
                                                                 New Dictionary(Of String, String) From {{"Sheet", pfSheet.Name},
                                                                                                         {"Category", pfSheet.Category},
                                                                                                         {"DrawingFullPath", pfSheet.DrawingFullPath}})
-                    GetNestedSolveItems(docXml, prj, pfSheet, solveItmes, True)
+                    GetNestedSolveItems(docXml, prj, pfSheet, solveItems, True)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                     MsgBox(ex.Message)
                     'logging breadcrumb error
@@ -804,7 +804,7 @@ Public Module ProjectTools
         Next
         pmTmp.Stop()
         GarbeRen.Logging.LogService._logger.LogInformation(String.Format("{0}.{1} END", NameOf(ProjectTools), NameOf(GetAllSheetSolveItems)), Nothing)
-        Return solveItmes
+        Return solveItems
     End Function
 
     ''' <summary>Iteratively get nested solve items</summary>
@@ -900,9 +900,9 @@ Public Module ProjectTools
                                                                                                                         {"SolvedFile", sourceFM.FilePath}})
                                     Dim xFile As FileModel = New FileModel(xFileName, xFileRelCat, xPath, XREFcategory, False)
 
-                                    Dim soveItm As SolveItem = New SolveItem(optset, xFile, sourceFM, Nothing) 'set the solve data before adding it
-                                    soveItm.IsValid = IsValid
-                                    SolveItems.Add(soveItm)
+                                    Dim solveItm As SolveItem = New SolveItem(optset, xFile, sourceFM, Nothing) 'set the solve data before adding it
+                                    solveItm.IsValid = IsValid
+                                    SolveItems.Add(solveItm)
 
                                     'Continue walking down the tree.
                                     If Recursive = True Then

@@ -322,7 +322,7 @@ Partial Public Module SolveTools
         '-----------------------------------------------------------------------------------------------------
         '  firt check for copied PolyLines would solve the problem when the copied PolyLine need to be moved
         '-----------------------------------------------------------------------------------------------------
-        SolveCopyiedPolyOpts(btr, polyOpts, OptSels, showProgression, titleBoxMessage)
+        SolveCopiedPolyOpts(btr, polyOpts, OptSels, showProgression, titleBoxMessage)
         '-----------------------------------------------------------------------------------------------------
         '  check for Moved Polylines
         '-----------------------------------------------------------------------------------------------------

@@ -71,9 +71,9 @@ Partial Public Module SolveTools
     ''' <param name="btr"></param>
     ''' <param name="pos"></param>
     ''' <param name="OptSels"></param>
-    Private Sub SolveCopyiedPolyOpts(btr As BlockTableRecord, pos As List(Of PolyOpt), OptSels As List(Of OptSel), Optional ByRef showProgression As Boolean = False, Optional titleBoxMessage As String = "")
+    Private Sub SolveCopiedPolyOpts(btr As BlockTableRecord, pos As List(Of PolyOpt), OptSels As List(Of OptSel), Optional ByRef showProgression As Boolean = False, Optional titleBoxMessage As String = "")
 
-        LogService._logger.LogInformation($"{NameOf(SolveTools)}.{NameOf(SolveCopyiedPolyOpts)} START", Nothing)
+        LogService._logger.LogInformation($"{NameOf(SolveTools)}.{NameOf(SolveCopiedPolyOpts)} START", Nothing)
         Dim polyLines = pos.Where(Function(po) Not po.Stretch AndAlso po.IsCopy).OrderBy(Function(po) po.Area).ToList
         ' With no copy polylines there is nothing to prepare, so no transaction is opened.
         If polyLines Is Nothing OrElse polyLines.Count = 0 Then Return
@@ -108,9 +108,9 @@ Partial Public Module SolveTools
             ' Copy conditions are applied once per condition, and each one produces its own set of
             ' clones.
             If po.Polyline?.IsErased = True Then Continue For
-            Dim addCopiedEntityInsideOPtionOrPoly As Boolean = False
+            Dim addCopiedEntityInsideOptionOrPoly As Boolean = False
             For Each copyCond In po.Conditions.Where(Function(pc) GarbeRen.Common.OptionRule.SolveRule(OptSels, pc.Rule))
-                addCopiedEntityInsideOPtionOrPoly = True
+                addCopiedEntityInsideOptionOrPoly = True
 
                 GetKeywordFromUser(showProgression, "5.Solve Copy Options")
 
@@ -124,7 +124,7 @@ Partial Public Module SolveTools
             ' After every copy condition of this polyline has been applied, everything still
             ' inside the boundary except the PolyOpt's own datums is erased, and then the boundary
             ' itself.
-            If addCopiedEntityInsideOPtionOrPoly Then
+            If addCopiedEntityInsideOptionOrPoly Then
                 Using tr = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
                     Dim pl = CType(tr.GetObject(po.Polyline.ObjectId, OpenMode.ForRead), Polyline)
                     'Get the new copy entities and add them to polyopt.
@@ -141,7 +141,7 @@ Partial Public Module SolveTools
             End If
         Next
 
-        LogService._logger.LogInformation($"{NameOf(SolveTools)}.{NameOf(SolveCopyiedPolyOpts)} END", Nothing)
+        LogService._logger.LogInformation($"{NameOf(SolveTools)}.{NameOf(SolveCopiedPolyOpts)} END", Nothing)
     End Sub
 
     ''' <summary>

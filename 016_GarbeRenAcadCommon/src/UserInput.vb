@@ -820,14 +820,14 @@ Public Module UserInput
     ''' Returns every picked closed lightweight polyline with nonzero area, or Nothing as soon
     ''' as one fails that test.
     ''' </summary>
-    Public Function SelectMutilPolyline() As List(Of Polyline)
-        GarbeRen.Logging.LogService._logger.LogInformation($"{NameOf(UserInput)}.{NameOf(SelectMutilPolyline)} START")
+    Public Function SelectMultiPolyline() As List(Of Polyline)
+        GarbeRen.Logging.LogService._logger.LogInformation($"{NameOf(UserInput)}.{NameOf(SelectMultiPolyline)} START")
 
         Dim doc = Application.DocumentManager.MdiActiveDocument
         doc.Window.Focus()
         Dim ed = Application.DocumentManager.MdiActiveDocument.Editor
         Dim objPolyline As New List(Of Polyline)
-        Dim plooly As Polyline = Nothing
+        Dim closedPolyline As Polyline = Nothing
 
         Dim prOption = New PromptSelectionOptions()
         prOption.MessageForAdding = "Select polyline(s):"
@@ -854,8 +854,8 @@ Public Module UserInput
                 ' those already collected. A cancelled selection instead returns an empty
                 ' list, so callers see three distinct outcomes.
                 If polyline.Closed And polyline.Area Then
-                    plooly = polyline
-                    objPolyline.Add(plooly)
+                    closedPolyline = polyline
+                    objPolyline.Add(closedPolyline)
                 Else
                     MsgBox("Selected polyline is not closed.")
                     Return Nothing
@@ -867,7 +867,7 @@ Public Module UserInput
             Return objPolyline
         End If
 
-        GarbeRen.Logging.LogService._logger.LogInformation($"{NameOf(UserInput)}.{NameOf(SelectMutilPolyline)} END")
+        GarbeRen.Logging.LogService._logger.LogInformation($"{NameOf(UserInput)}.{NameOf(SelectMultiPolyline)} END")
 
         Return objPolyline
 

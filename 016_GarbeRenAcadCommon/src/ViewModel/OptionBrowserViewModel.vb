@@ -296,7 +296,7 @@ Namespace ViewModel
                         'get SOLVE ROUTINES OPTION in SETTING DIALOG
                         If optionType.IsChecked Then
                             If optionType.Name = TxtSolveRoutinesOption Then
-                                GetListSolveRoutiesOption(xdoc)
+                                GetListSolveRoutinesOption(xdoc)
                             End If
                         End If
                         'get LOT JOB OPTION in SETTING DIALOG
@@ -419,8 +419,8 @@ Namespace ViewModel
         ''' Get solve routines options in world. This will be commit in Setting dialog
         ''' </summary>
         ''' <remarks></remarks>
-        Public Sub GetListSolveRoutiesOption(xdoc As System.Xml.Linq.XDocument)
-            LogService._logger.LogInformation($"{NameOf(OptionBrowserViewModel)}.{NameOf(GetListSolveRoutiesOption)} START", Nothing)
+        Public Sub GetListSolveRoutinesOption(xdoc As System.Xml.Linq.XDocument)
+            LogService._logger.LogInformation($"{NameOf(OptionBrowserViewModel)}.{NameOf(GetListSolveRoutinesOption)} START", Nothing)
             Dim listSolveRoutines As List(Of AcadSolveRoutine) = GarbeRenXml.GetSolveRoutines(LspecFile)
             For Each solveRoutine As AcadSolveRoutine In listSolveRoutines
                 ' Here the filter is matched against the raw rule before validation, so routines
@@ -438,7 +438,7 @@ Namespace ViewModel
                 ListOption.Add(optTool)
                 CountOptionInSettingsProject += 1
             Next
-            LogService._logger.LogInformation($"{NameOf(OptionBrowserViewModel)}.{NameOf(GetListSolveRoutiesOption)} END", Nothing)
+            LogService._logger.LogInformation($"{NameOf(OptionBrowserViewModel)}.{NameOf(GetListSolveRoutinesOption)} END", Nothing)
         End Sub
 
         ''' <summary>

@@ -419,13 +419,13 @@ Namespace ViewModel
 
             RemoveHandler Application.DocumentManager.DocumentCreated, AddressOf Me.Document_DocumentActivated
             RemoveHandler Application.DocumentManager.DocumentActivated, AddressOf Me.Document_DocumentActivated
-            RemoveHandler_newLyActivatedDocs()
+            RemoveHandler_newlyActivatedDocs()
             GarbeRen.Logging.LogService._logger.LogInformation($"{NameOf(PreviewDrawingViewModel)}.{NameOf(ExitPreviewDrawing)} END")
 
         End Sub
 
-        Private Sub RemoveHandler_newLyActivatedDocs()
-            GarbeRen.Logging.LogService._logger.LogInformation($"{NameOf(PreviewDrawingViewModel)}.{NameOf(RemoveHandler_newLyActivatedDocs)} START")
+        Private Sub RemoveHandler_newlyActivatedDocs()
+            GarbeRen.Logging.LogService._logger.LogInformation($"{NameOf(PreviewDrawingViewModel)}.{NameOf(RemoveHandler_newlyActivatedDocs)} START")
 
             If newlyActivatedDocs.Any() Then
                 For Each doc In newlyActivatedDocs
@@ -435,7 +435,7 @@ Namespace ViewModel
                     RemoveHandler doc.Editor.PointMonitor, AddressOf NewlyCreatedEditor_PointMonitor
                 Next
             End If
-            GarbeRen.Logging.LogService._logger.LogInformation($"{NameOf(PreviewDrawingViewModel)}.{NameOf(RemoveHandler_newLyActivatedDocs)} END")
+            GarbeRen.Logging.LogService._logger.LogInformation($"{NameOf(PreviewDrawingViewModel)}.{NameOf(RemoveHandler_newlyActivatedDocs)} END")
 
         End Sub
 
