@@ -156,8 +156,8 @@ Public Class Commands
                         If pcDlg.PublishOnServer = True Then
 
                             'create dispatch queue if needed
-                            Dim GarbeRenDispatchQueueFilder As String = GarbeRen.Acad.Common.GarbeRenDefaults.GetAcadSetting(GarbeRen.Acad.Common.GarbeRenDefaults.ServerSectionName, GarbeRen.Acad.Common.GarbeRenDefaults.DispatchQueueFolderSettingName)
-                            Dim dispatchFolder As DirectoryInfo = New DirectoryInfo(GarbeRenDispatchQueueFilder)
+                            Dim GarbeRenDispatchQueueFolder As String = GarbeRen.Acad.Common.GarbeRenDefaults.GetAcadSetting(GarbeRen.Acad.Common.GarbeRenDefaults.ServerSectionName, GarbeRen.Acad.Common.GarbeRenDefaults.DispatchQueueFolderSettingName)
+                            Dim dispatchFolder As DirectoryInfo = New DirectoryInfo(GarbeRenDispatchQueueFolder)
                             If dispatchFolder.Exists = False Then dispatchFolder.Create()
 
                             ' The same GUID goes into the note and its file name, so jobs queued
@@ -200,7 +200,7 @@ Public Class Commands
 
                             ' The file name follows the pattern garberen.dispatch.note.<jobId>.xml
                             ' in the queue folder.
-                            dispatchNoteXml.Save(GarbeRenDispatchQueueFilder & "\" & "garberen.dispatch.note." & jobId & ".xml")
+                            dispatchNoteXml.Save(GarbeRenDispatchQueueFolder & "\" & "garberen.dispatch.note." & jobId & ".xml")
                             MessageBox.Show("Publish job sent to server.", "GarbeRen", MessageBoxButton.OK, MessageBoxImage.Information)
                         Else
                             'generate default PDF filename incrementing if needed
@@ -350,8 +350,8 @@ Public Class Commands
                     If pcDlg.PublishOnServer = True Then
 
                         'create dispatch queue if needed
-                        Dim GarbeRenDispatchQueueFilder As String = GarbeRen.Acad.Common.GarbeRenDefaults.GetAcadSetting(GarbeRen.Acad.Common.GarbeRenDefaults.ServerSectionName, GarbeRen.Acad.Common.GarbeRenDefaults.DispatchQueueFolderSettingName)
-                        Dim dispatchFolder As DirectoryInfo = New DirectoryInfo(GarbeRenDispatchQueueFilder)
+                        Dim GarbeRenDispatchQueueFolder As String = GarbeRen.Acad.Common.GarbeRenDefaults.GetAcadSetting(GarbeRen.Acad.Common.GarbeRenDefaults.ServerSectionName, GarbeRen.Acad.Common.GarbeRenDefaults.DispatchQueueFolderSettingName)
+                        Dim dispatchFolder As DirectoryInfo = New DirectoryInfo(GarbeRenDispatchQueueFolder)
                         If dispatchFolder.Exists = False Then dispatchFolder.Create()
 
                         Dim jobId As String = Guid.NewGuid().ToString()
@@ -377,7 +377,7 @@ Public Class Commands
                         PublishTools.AddProjectDetailsToDispatchNote(Autodesk.Aec.Project.ProjectBaseServices.Service.ProjectManager.CurrentProjectFileName.Path, dispatchNote)
                         dispatchNoteXml.Add(dispatchNote)
 
-                        dispatchNoteXml.Save(GarbeRenDispatchQueueFilder & "\" & "garberen.dispatch.note." & jobId & ".xml")
+                        dispatchNoteXml.Save(GarbeRenDispatchQueueFolder & "\" & "garberen.dispatch.note." & jobId & ".xml")
                         MessageBox.Show("Publish job sent to server.", "GarbeRen", MessageBoxButton.OK, MessageBoxImage.Information)
                     Else
                         'generate default PDF filename incrementing if needed

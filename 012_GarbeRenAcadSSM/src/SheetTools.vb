@@ -565,8 +565,8 @@ Public Module SheetTools
     ''' <param name="isSheet"></param>
     ''' <param name="findViewName"></param>
     ''' <param name="replaceViewName"></param>
-    Sub FindeReplaceSheetOptSet(Of T As {FileModel})(ByVal FindOptSets As List(Of OptSet), ByVal ReplaceOptSets As List(Of OptSet), ByVal fms As IEnumerable(Of FileModel), Optional ByVal isSheet As Boolean = True, Optional ByVal findViewName As String = "", Optional ByVal replaceViewName As String = "")
-        LogService._logger.LogInformation($"SheetTools.FindeReplaceSheetOptSet START")
+    Sub FindReplaceSheetOptSet(Of T As {FileModel})(ByVal FindOptSets As List(Of OptSet), ByVal ReplaceOptSets As List(Of OptSet), ByVal fms As IEnumerable(Of FileModel), Optional ByVal isSheet As Boolean = True, Optional ByVal findViewName As String = "", Optional ByVal replaceViewName As String = "")
+        LogService._logger.LogInformation($"SheetTools.FindReplaceSheetOptSet START")
 
         Dim projectManager As ProjectBaseManager = ProjectBaseServices.Service.ProjectManager
         Dim prj = projectManager.OpenProject(OpenMode.ForRead, projectManager.CurrentProjectFileName.Path, True)
@@ -847,7 +847,7 @@ Public Module SheetTools
             LockDatabase(db, False)
         End If
 
-        LogService._logger.LogInformation($"SheetTools.FindeReplaceSheetOptSet END")
+        LogService._logger.LogInformation($"SheetTools.FindReplaceSheetOptSet END")
     End Sub
 
 
@@ -878,13 +878,13 @@ Public Module SheetTools
         ' has 2 backslashes and the FilePath "C:\P\Sheets\A\S1.dwg" has 4, giving 2. A path
         ' relative to the sheet then needs "..\..\" to reach the project root. For this reason
         ' fm.FilePath must be a full path written in the same form as the project Location.
-        Dim numOfUpDir As Integer = ((GetNoOfOccurranceOf("\", fm.FilePath)) - (GetNoOfOccurranceOf("\", mgr.CurrentProjectFileName.Location)))
+        Dim numOfUpDir As Integer = ((GetNoOfOccurrenceOf("\", fm.FilePath)) - (GetNoOfOccurrenceOf("\", mgr.CurrentProjectFileName.Location)))
         Dim numOfUpDirSaved As Object
 
         ' Only drawings below the project folder are adjusted. A depth of 0 or less leaves the
         ' saved path as it is.
         If numOfUpDir >= 1 Then
-            numOfUpDirSaved = GetNoOfOccurranceOf("..\", brec.PathName)
+            numOfUpDirSaved = GetNoOfOccurrenceOf("..\", brec.PathName)
             If numOfUpDir <> numOfUpDirSaved Then
 
                 Dim strTemp As New StringBuilder
@@ -919,20 +919,20 @@ Public Module SheetTools
     ''' <param name="subStringToFind"></param>
     ''' <param name="strReference"></param>
     ''' <returns></returns>
-    Private Function GetNoOfOccurranceOf(ByVal subStringToFind As String, ByVal strReference As String)
-        LogService._logger.LogInformation($"SheetTools.GetNoOfOccurranceOf START")
+    Private Function GetNoOfOccurrenceOf(ByVal subStringToFind As String, ByVal strReference As String)
+        LogService._logger.LogInformation($"SheetTools.GetNoOfOccurrenceOf START")
 
         ' Counts non-overlapping occurrences by removing them all and dividing the lost length by
         ' the search length. Example: "C:\P\S\x.dwg" has 12 characters and 9 without its
         ' backslashes, so (12 - 9) / 1 = 3. The "/" operator gives a Double, which is returned as
         ' Object. subStringToFind must not be empty, because its length is the divisor.
-        Dim numOfOccurance As Object = Len(strReference)
+        Dim referenceLength As Object = Len(strReference)
         Dim tempString As Object = Replace(strReference, subStringToFind, "")
-        Dim tempNumOfOccurance As Object = (numOfOccurance - Len(tempString)) / (Len(subStringToFind))
+        Dim numOfOccurrence As Object = (referenceLength - Len(tempString)) / (Len(subStringToFind))
 
-        LogService._logger.LogInformation($"SheetTools.GetNoOfOccurranceOf END")
+        LogService._logger.LogInformation($"SheetTools.GetNoOfOccurrenceOf END")
 
-        Return tempNumOfOccurance
+        Return numOfOccurrence
     End Function
 
     ''' <summary>
@@ -1530,7 +1530,7 @@ Public Module SheetTools
                                     For Each findViewId As ObjectId In viewTable
                                         'This function could be merged into the Step 2 function for processing the open and closed drawings
                                         Dim findViewRecord As ViewTableRecord = CType(DrawingTransaction.GetObject(findViewId, OpenMode.ForRead), ViewTableRecord)
-                                        ' Unlike FindeReplaceSheetOptSet, a view here must contain
+                                        ' Unlike FindReplaceSheetOptSet, a view here must contain
                                         ' the view name plus the code, not just "-code". The sheet
                                         ' view titles below follow the same rule.
                                         If findViewRecord.Name.Length > findOptSetC.Length AndAlso findViewRecord.Name.Contains(findViewName & "-" & findOptSetC) Then
@@ -1634,7 +1634,7 @@ Public Module SheetTools
                                 ' CloneSheets as soon as the first view is processed. On later
                                 ' views the sheet set is no longer locked locally, so this call
                                 ' returns False and does nothing. Once the lock is released,
-                                ' FindeReplaceSheetOptSet further down can take its own lock,
+                                ' FindReplaceSheetOptSet further down can take its own lock,
                                 ' which it needs because LockDatabase only locks a sheet set that
                                 ' is unlocked.
                                 LockDatabase(db, False)
@@ -1700,7 +1700,7 @@ Public Module SheetTools
 
                             ' isSheet is left True, so this call takes the sheet set lock itself
                             ' and exits with a warning if it cannot.
-                            FindeReplaceSheetOptSet(Of SheetModel)(findOptSet, replaceOptSet, newDrawings)
+                            FindReplaceSheetOptSet(Of SheetModel)(findOptSet, replaceOptSet, newDrawings)
 
                         End If
                     Else
@@ -1809,17 +1809,17 @@ Public Module SheetTools
     ''' <param name="findText"></param>
     ''' <param name="replaceText"></param>
     ''' <param name="fms"></param>
-    ''' <param name="lockDatabse"></param>
-    Sub FindReplaceSheetText(Of T As {FileModel})(ByVal findText As String, ByVal replaceText As String, ByVal fms As IEnumerable(Of FileModel), ByVal lockDatabse As Boolean)
+    ''' <param name="lockSheetSet"></param>
+    Sub FindReplaceSheetText(Of T As {FileModel})(ByVal findText As String, ByVal replaceText As String, ByVal fms As IEnumerable(Of FileModel), ByVal lockSheetSet As Boolean)
         LogService._logger.LogInformation($"SheetTools.FindReplaceSheetText START")
 
         Dim projectManager As ProjectBaseManager = ProjectBaseServices.Service.ProjectManager
         Dim prj = projectManager.OpenProject(OpenMode.ForRead, projectManager.CurrentProjectFileName.Path, True)
         Dim ssm As New AcSmSheetSetMgr()
         Dim db As AcSmDatabase = ssm.FindOpenDatabase(Replace(projectManager.CurrentProjectFileName.Path, ".apj", ".dst"))
-        ' The sheet set is locked only when lockDatabse is True. CloneSheets and CloneDrawings
+        ' The sheet set is locked only when lockSheetSet is True. CloneSheets and CloneDrawings
         ' pass False.
-        If lockDatabse AndAlso LockDatabase(db, True) = False Then
+        If lockSheetSet AndAlso LockDatabase(db, True) = False Then
             MessageBox.Show("Unable to lock Sheet Set for editing.", "Could not lock.", MessageBoxButton.OK, MessageBoxImage.Warning)
             Exit Sub
         End If
@@ -1876,7 +1876,7 @@ Public Module SheetTools
             End If
 
         Next
-        If lockDatabse Then LockDatabase(db, False)
+        If lockSheetSet Then LockDatabase(db, False)
 
         LogService._logger.LogInformation($"SheetTools.FindReplaceSheetText END")
     End Sub
@@ -2002,7 +2002,7 @@ Public Module SheetTools
 
         ' isSheet is False, so no sheet set lock is taken, but SheetModel items still get their
         ' sheet view titles updated.
-        FindeReplaceSheetOptSet(Of FileModel)(FindOptSets, ReplaceOptSets, fms, False, findViewName, replaceViewName)
+        FindReplaceSheetOptSet(Of FileModel)(FindOptSets, ReplaceOptSets, fms, False, findViewName, replaceViewName)
 
         LogService._logger.LogInformation($"SheetTools.FindReplaceDrawingOptSet END")
     End Sub
@@ -2016,7 +2016,7 @@ Public Module SheetTools
         LogService._logger.LogInformation($"SheetTools.FindReplaceOptSel START")
 
         ' Both lists are appended to only together, so listFindOptSets(i) and
-        ' listReplaceOptSets(i) always form a pair, as FindeReplaceSheetOptSet expects. A solve
+        ' listReplaceOptSets(i) always form a pair, as FindReplaceSheetOptSet expects. A solve
         ' item adds nothing when its option set lacks findOptSel or when the new combination has
         ' no option set.
         For Each sill As SolveItem In fm.SolveItems
@@ -2300,13 +2300,13 @@ Public Module SheetTools
                         ProjectTools.GetNestedSolveItems(doc, prj, dwgFile, lstSolveItems, False)
                         NewDrawing.SolveItems = New ObservableCollection(Of SolveItem)(lstSolveItems)
 
-                        ' The two lists come back paired by index. FindeReplaceSheetOptSet is then
+                        ' The two lists come back paired by index. FindReplaceSheetOptSet is then
                         ' called with isSheet left True, so it takes the sheet set lock even for a
                         ' plain drawing.
                         FindReplaceOptSel(selOptSel, newSelOptSel, lspecFile, NewDrawing, findOptSet, replaceOptSet)
                         newDrawings.Add(NewDrawing)
                         'stays for drawing only for the case
-                        FindeReplaceSheetOptSet(Of FileModel)(findOptSet, replaceOptSet, newDrawings)
+                        FindReplaceSheetOptSet(Of FileModel)(findOptSet, replaceOptSet, newDrawings)
                     End If
                 Else
                 End If

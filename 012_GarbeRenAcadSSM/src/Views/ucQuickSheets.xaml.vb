@@ -395,7 +395,7 @@ Partial Public Class ucQuickSheets
             Dim repl As New List(Of OptSet)
             repl.Add(bpOptSet.SelReplaceOptSet)
             ''do the replace
-            SheetTools.FindeReplaceSheetOptSet(Of SheetModel)(find, repl, Sheets.GetSelectedSheets, True, "", "")
+            SheetTools.FindReplaceSheetOptSet(Of SheetModel)(find, repl, Sheets.GetSelectedSheets, True, "", "")
 
             RefreshAll(False)
         End If
@@ -467,7 +467,7 @@ Partial Public Class ucQuickSheets
             Next
             ' The selection is read again here, after the dialog closed, not reused from before it
             ' opened.
-            SheetTools.FindeReplaceSheetOptSet(Of SheetModel)(find, repl, Sheets.GetSelectedSheets, True, "", "")
+            SheetTools.FindReplaceSheetOptSet(Of SheetModel)(find, repl, Sheets.GetSelectedSheets, True, "", "")
             RefreshAll(False)
         End If
     End Sub
