@@ -18,7 +18,7 @@ Public Class MyMessageFilter
 
    'Returns true for every key press, and turns bCanceled variable to True when the escape key has been pressed
    Private Function IMessageFilter_PreFilterMessage(ByRef m As System.Windows.Forms.Message) As Boolean Implements System.Windows.Forms.IMessageFilter.PreFilterMessage
-      If (m.Msg = &H100) Then
+      If (m.Msg = WM_KEYDOWN) Then
          ' Masking with KeyCode drops modifier bits, so Shift+Escape still counts as Escape.
          Dim keyPressed As System.Windows.Forms.Keys = (CType(CInt(m.WParam), System.Windows.Forms.Keys) And System.Windows.Forms.Keys.KeyCode)
 
