@@ -294,8 +294,7 @@ Partial Public Module DwgTools
         If oid.IsValid Then
             Using trx = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction
                 Dim oLayers As LayerTable = trx.GetObject(HostApplicationServices.WorkingDatabase.LayerTableId, OpenMode.ForRead)
-                Dim lay As LayerTableRecord = trx.GetObject(oid, OpenMode.ForRead)
-                Return lay
+                Return trx.GetObject(oid, OpenMode.ForRead)
             End Using
         Else
             LogService._logger.LogInformation($"{NameOf(DwgTools)}.{NameOf(GetLayer)} END", Nothing)

@@ -229,8 +229,7 @@ Public Module GarbeRenDefaults
             Dim liCurrentProject As Autodesk.Aec.Project.Project = projectManager.OpenProject(OpenMode.ForRead, projectManager.CurrentProjectFileName.Path)
 
             Dim liPFI = New IO.FileInfo(ProjectBaseServices.Service.ProjectManager.CurrentProjectFileName.Path)
-            Dim liFP As String = liPFI.DirectoryName & "\garberen.xml"
-            Return liFP
+            Return liPFI.DirectoryName & "\garberen.xml"
         End If
         Return Nothing
 
