@@ -352,10 +352,10 @@ Public Module ProjectTools
                             If fc = FileCategory.Elements OrElse fc = FileCategory.Systems OrElse fc = FileCategory.Views Then
 
                                 Dim projectfileS As ProjectFile() = prj.GetFiles(fc)
-                                Dim querry = From pf As ProjectFile In projectfileS
+                                Dim query = From pf As ProjectFile In projectfileS
                                              Where pf.DrawingFullPath.IndexOf(xrefPath) >= 0
-                                If querry.Count > 0 Then
-                                    Dim pfFile As ProjectFile = querry(0)
+                                If query.Count > 0 Then
+                                    Dim pfFile As ProjectFile = query(0)
                                     Dim fmNew As New FileModel(pfFile.Name,
                                                           pfFile.Category,
                                                           pfFile.DrawingFullPath,
@@ -366,13 +366,13 @@ Public Module ProjectTools
                                 End If
                             Else
                                 Dim projFileS As ProjectFile() = prj.GetAllFiles(False)
-                                Dim querry = From pf As ProjectFile In projFileS
+                                Dim query = From pf As ProjectFile In projFileS
                                              Where pf.DrawingFullPath.IndexOf(xrefPath) >= 0 _
                                                     AndAlso (pf.FileCategory = FileCategory.Elements _
                                                              OrElse pf.FileCategory = FileCategory.Systems _
                                                              OrElse pf.FileCategory = FileCategory.Views)
-                                If querry.Count > 0 Then
-                                    Dim pfFile As ProjectFile = querry(0)
+                                If query.Count > 0 Then
+                                    Dim pfFile As ProjectFile = query(0)
                                     Dim fmNew As New FileModel(pfFile.Name,
                                                           pfFile.Category,
                                                           pfFile.DrawingFullPath,
@@ -741,9 +741,9 @@ Public Module ProjectTools
                                 Continue For
                             End If
                             'Skip files that were already collected
-                            Dim querry = From fiTmp As FileInfo In xrefs
+                            Dim query = From fiTmp As FileInfo In xrefs
                                          Where fiTmp.FullName.ToLower = xPath.ToLower
-                            If querry.Count > 0 Then Continue For
+                            If query.Count > 0 Then Continue For
                             'logging breadcrumb debug
                             GarbeRen.Logging.LogService._logger.LogDebug(String.Format("{0}", NameOf(GetNestedXrefs)),
                                                                         New Dictionary(Of String, String) From {{"xPath", xPath}})
