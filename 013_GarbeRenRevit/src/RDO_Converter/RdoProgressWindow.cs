@@ -2,7 +2,6 @@ using Microsoft.VisualBasic.CompilerServices;
 using System;
 using System.Windows;
 using System.Windows.Controls;
-using System.Windows.Controls.Primitives;
 using System.Windows.Media;
 using System.Windows.Threading;
 using Color = System.Windows.Media.Color;
@@ -50,7 +49,7 @@ namespace GarbeRen.Revit.RDO_Converter
             ShowInTaskbar = false;
 
             StackPanel stack = new StackPanel();
-            ((FrameworkElement)stack).Margin = new Thickness(20.0, 16.0, 20.0, 16.0);
+            stack.Margin = new Thickness(20.0, 16.0, 20.0, 16.0);
             stack.Orientation = Orientation.Vertical;
             _optionLabel = new TextBlock
             {
@@ -59,32 +58,32 @@ namespace GarbeRen.Revit.RDO_Converter
                 TextTrimming = TextTrimming.CharacterEllipsis,
                 Text = "Starting…"
             };
-            ((FrameworkElement)_optionLabel).Margin = new Thickness(0.0, 0.0, 0.0, 10.0);
-            ((Panel)stack).Children.Add(_optionLabel);
+            _optionLabel.Margin = new Thickness(0.0, 0.0, 0.0, 10.0);
+            stack.Children.Add(_optionLabel);
 
             TextBlock label1 = new TextBlock();
             label1.Text = "Overall";
             label1.FontSize = 10.0;
             label1.Foreground = new SolidColorBrush(Color.FromRgb(100, 100, 100));
-            ((FrameworkElement)label1).Margin = new Thickness(0.0, 0.0, 0.0, 3.0);
-            ((Panel)stack).Children.Add(label1);
+            label1.Margin = new Thickness(0.0, 0.0, 0.0, 3.0);
+            stack.Children.Add(label1);
 
             _overallBar = new ProgressBar();
-            ((RangeBase)_overallBar).Minimum = 0.0;
-            ((RangeBase)_overallBar).Maximum = (double)Math.Max(totalOptions, 1);
-            ((RangeBase)_overallBar).Value = 0.0;
-            ((FrameworkElement)_overallBar).Height = 14.0;
-            ((FrameworkElement)_overallBar).Margin = new Thickness(0.0, 0.0, 0.0, 4.0);
-            ((Panel)stack).Children.Add(_overallBar);
+            _overallBar.Minimum = 0.0;
+            _overallBar.Maximum = Math.Max(totalOptions, 1);
+            _overallBar.Value = 0.0;
+            _overallBar.Height = 14.0;
+            _overallBar.Margin = new Thickness(0.0, 0.0, 0.0, 4.0);
+            stack.Children.Add(_overallBar);
 
             _overallCountLabel = new TextBlock
             {
                 FontSize = 10.0,
                 Foreground = new SolidColorBrush(Color.FromRgb(120, 120, 120)),
-                Text = string.Format("0 of {0} options", (object)totalOptions)
+                Text = string.Format("0 of {0} options", totalOptions)
             };
-            ((FrameworkElement)_overallCountLabel).Margin = new Thickness(0.0, 0.0, 0.0, 12.0);
-            ((Panel)stack).Children.Add(_overallCountLabel);
+            _overallCountLabel.Margin = new Thickness(0.0, 0.0, 0.0, 12.0);
+            stack.Children.Add(_overallCountLabel);
 
             _stepLabel = new TextBlock
             {
@@ -93,17 +92,17 @@ namespace GarbeRen.Revit.RDO_Converter
                 TextTrimming = TextTrimming.CharacterEllipsis,
                 Text = ""
             };
-            ((FrameworkElement)_stepLabel).Margin = new Thickness(0.0, 0.0, 0.0, 3.0);
-            ((Panel)stack).Children.Add(_stepLabel);
+            _stepLabel.Margin = new Thickness(0.0, 0.0, 0.0, 3.0);
+            stack.Children.Add(_stepLabel);
 
             _stepBar = new ProgressBar();
-            ((RangeBase)_stepBar).Minimum = 0.0;
-            ((RangeBase)_stepBar).Maximum = StepCount;
-            ((RangeBase)_stepBar).Value = 0.0;
-            ((FrameworkElement)_stepBar).Height = 14.0;
-            ((Panel)stack).Children.Add(_stepBar);
+            _stepBar.Minimum = 0.0;
+            _stepBar.Maximum = StepCount;
+            _stepBar.Value = 0.0;
+            _stepBar.Height = 14.0;
+            stack.Children.Add(_stepBar);
 
-            ((ContentControl)this).Content = (object)stack;
+            this.Content = stack;
         }
         /// <summary>
         /// Updates the option name and resets the step bar/label for a new option.
@@ -117,9 +116,9 @@ namespace GarbeRen.Revit.RDO_Converter
             // example, starting option 3 shows 2. An optionNumber of 0 or below shows 0, and
             // checked throws on int.MinValue.
             int completed = Math.Max(0, checked(optionNumber - 1));
-            ((RangeBase)_overallBar).Value = (double)completed;
+            _overallBar.Value = completed;
             _overallCountLabel.Text = $"{completed} of {_total} options complete";
-            ((RangeBase)_stepBar).Value = 0.0;
+            _stepBar.Value = 0.0;
             _stepLabel.Text = "";
             DoEvents();
         }
@@ -133,9 +132,9 @@ namespace GarbeRen.Revit.RDO_Converter
         public void CompleteOption(int optionNumber)
         {
             Logger.LogDebug($"RdoProgressWindow.CompleteOption");
-            ((RangeBase)_overallBar).Value = (double)Math.Min(optionNumber, _total);
+            _overallBar.Value = Math.Min(optionNumber, _total);
             _overallCountLabel.Text = $"{Math.Min(optionNumber, _total)} of {_total} options complete";
-            ((RangeBase)_stepBar).Value = (double)StepCount;
+            _stepBar.Value = StepCount;
             DoEvents();
         }
 
@@ -144,7 +143,7 @@ namespace GarbeRen.Revit.RDO_Converter
         {
             Logger.LogDebug($"RdoProgressWindow.SetStep");
             _stepLabel.Text = stepText;
-            ((RangeBase)_stepBar).Value = (double)Math.Min(stepNumber, StepCount);
+            _stepBar.Value = Math.Min(stepNumber, StepCount);
             DoEvents();
         }
 
@@ -170,9 +169,9 @@ namespace GarbeRen.Revit.RDO_Converter
             // never aborts the caller.
             try
             {
-                ((RangeBase)_overallBar).Value = (double)_total;
+                _overallBar.Value = _total;
                 _overallCountLabel.Text = $"{_total} of {_total} options complete";
-                ((RangeBase)_stepBar).Value = (double)StepCount;
+                _stepBar.Value = StepCount;
                 DoEvents();
                 Close();
             }
@@ -201,7 +200,7 @@ namespace GarbeRen.Revit.RDO_Converter
                 // A synchronous Invoke at Background priority returns only after higher-priority
                 // dispatcher work, including layout and render, has run. That is what lets the
                 // bars repaint during a long synchronous operation on the UI thread.
-                current.Dispatcher.Invoke(DispatcherPriority.Background, (Delegate)(Action)(() => { }));
+                current.Dispatcher.Invoke(DispatcherPriority.Background, (Action)(() => { }));
             }
             catch (Exception ex)
             {

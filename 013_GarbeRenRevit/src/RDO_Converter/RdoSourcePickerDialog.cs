@@ -3,10 +3,8 @@ using System.Collections.Generic;
 using System.IO;
 using System.Windows;
 using System.Windows.Controls;
-using System.Windows.Controls.Primitives;
 using System.Windows.Interop;
 using Microsoft.Win32;
-using FileDialog = Microsoft.Win32.FileDialog;
 using Grid = System.Windows.Controls.Grid;
 
 namespace GarbeRen.Revit.RDO_Converter
@@ -71,7 +69,7 @@ namespace GarbeRen.Revit.RDO_Converter
             ResizeMode = ResizeMode.CanResize;
 
             Grid root = new Grid();
-            ((FrameworkElement)root).Margin = new Thickness(12.0);
+            root.Margin = new Thickness(12.0);
             root.RowDefinitions.Add(new RowDefinition{ Height = GridLength.Auto });
             root.RowDefinitions.Add(new RowDefinition{ Height = new GridLength(1.0, GridUnitType.Star) });
             root.RowDefinitions.Add(new RowDefinition{ Height = GridLength.Auto });
@@ -80,123 +78,123 @@ namespace GarbeRen.Revit.RDO_Converter
             TextBlock label = new TextBlock();
             label.Text = "Source .rvt files to convert (in order):";
             label.FontWeight = FontWeights.SemiBold;
-            ((FrameworkElement)label).Margin = new Thickness(0.0, 0.0, 0.0, 6.0);
-            Grid.SetRow((UIElement)label, 0);
-            ((Panel)root).Children.Add((UIElement)label);
+            label.Margin = new Thickness(0.0, 0.0, 0.0, 6.0);
+            Grid.SetRow(label, 0);
+            root.Children.Add(label);
 
             _listBox = new ListBox();
             _listBox.SelectionMode = SelectionMode.Single;
-            ((FrameworkElement)_listBox).Margin = new Thickness(0.0, 0.0, 0.0, 6.0);
-            ScrollViewer.SetHorizontalScrollBarVisibility((DependencyObject)_listBox, ScrollBarVisibility.Auto);
-            Grid.SetRow((UIElement)_listBox, 1);
-            ((Panel)root).Children.Add((UIElement)_listBox);
+            _listBox.Margin = new Thickness(0.0, 0.0, 0.0, 6.0);
+            ScrollViewer.SetHorizontalScrollBarVisibility(_listBox, ScrollBarVisibility.Auto);
+            Grid.SetRow(_listBox, 1);
+            root.Children.Add(_listBox);
 
             // Seed the open-in-memory document first (shown at top)
             if (((!string.IsNullOrEmpty(activeDocPath)) && File.Exists(activeDocPath)))
             {
-                ((ItemCollection)_listBox.Items).Add((object)new ListBoxItem
+                _listBox.Items.Add(new ListBoxItem
                 {
-                    Content = (object)(Path.GetFileName(activeDocPath) + "  (current)"),
-                    Tag = (object)activeDocPath,
-                    ToolTip = (object)activeDocPath
+                    Content = Path.GetFileName(activeDocPath) + "  (current)",
+                    Tag = activeDocPath,
+                    ToolTip = activeDocPath
                 });
             }
             // Seed all other already-open documents
             foreach (string openPath in _openDocPaths)
             {
-                ((ItemCollection)_listBox.Items).Add((object)new ListBoxItem
+                _listBox.Items.Add(new ListBoxItem
                 {
-                    Content = (object)(Path.GetFileName(openPath) + "  (open)"),
-                    Tag = (object)openPath,
-                    ToolTip = (object)openPath
+                    Content = Path.GetFileName(openPath) + "  (open)",
+                    Tag = openPath,
+                    ToolTip = openPath
                 });
             }
 
             StackPanel actionsRow = new StackPanel();
             actionsRow.Orientation = Orientation.Horizontal;
-            ((FrameworkElement)actionsRow).Margin = new Thickness(0.0, 0.0, 0.0, 10.0);
-            Grid.SetRow((UIElement)actionsRow, 2);
+            actionsRow.Margin = new Thickness(0.0, 0.0, 0.0, 10.0);
+            Grid.SetRow(actionsRow, 2);
             Button addBtn = new Button();
-            ((ContentControl)addBtn).Content = (object)"Add File…";
-            ((FrameworkElement)addBtn).Width = 90.0;
-            ((FrameworkElement)addBtn).Margin = new Thickness(0.0, 0.0, 6.0, 0.0);
+            addBtn.Content = "Add File…";
+            addBtn.Width = 90.0;
+            addBtn.Margin = new Thickness(0.0, 0.0, 6.0, 0.0);
 
-            ((ButtonBase)addBtn).Click += new RoutedEventHandler(AddFile_Click);
-            ((Panel)actionsRow).Children.Add((UIElement)addBtn);
+            addBtn.Click += new RoutedEventHandler(AddFile_Click);
+            actionsRow.Children.Add(addBtn);
             Button addCloudBtn = new Button();
-            ((ContentControl)addCloudBtn).Content = (object)"Add Cloud Model…";
-            ((FrameworkElement)addCloudBtn).Width = 130.0;
-            ((FrameworkElement)addCloudBtn).Margin = new Thickness(0.0, 0.0, 6.0, 0.0);
-            ((UIElement)addCloudBtn).IsEnabled = (AutoDesk_Platform_Services.TokenHandler.CurrentToken != null);
+            addCloudBtn.Content = "Add Cloud Model…";
+            addCloudBtn.Width = 130.0;
+            addCloudBtn.Margin = new Thickness(0.0, 0.0, 6.0, 0.0);
+            addCloudBtn.IsEnabled = (AutoDesk_Platform_Services.TokenHandler.CurrentToken != null);
 
-            ((ButtonBase)addCloudBtn).Click += new RoutedEventHandler(AddCloudModel_Click);
-            ((Panel)actionsRow).Children.Add((UIElement)addCloudBtn);
+            addCloudBtn.Click += new RoutedEventHandler(AddCloudModel_Click);
+            actionsRow.Children.Add(addCloudBtn);
 
             Button removeBtn = new Button();
-            ((ContentControl)removeBtn).Content = (object)"Remove";
-            ((FrameworkElement)removeBtn).Width = 80.0;
-            ((FrameworkElement)removeBtn).Margin = new Thickness(0.0, 0.0, 6.0, 0.0);
+            removeBtn.Content = "Remove";
+            removeBtn.Width = 80.0;
+            removeBtn.Margin = new Thickness(0.0, 0.0, 6.0, 0.0);
 
-            ((ButtonBase)removeBtn).Click += new RoutedEventHandler(Remove_Click);
-            ((Panel)actionsRow).Children.Add((UIElement)removeBtn);
+            removeBtn.Click += new RoutedEventHandler(Remove_Click);
+            actionsRow.Children.Add(removeBtn);
             Button upBtn = new Button();
-            ((ContentControl)upBtn).Content = (object)"Move Up";
-            ((FrameworkElement)upBtn).Width = 80.0;
-            ((FrameworkElement)upBtn).Margin = new Thickness(0.0, 0.0, 6.0, 0.0);
+            upBtn.Content = "Move Up";
+            upBtn.Width = 80.0;
+            upBtn.Margin = new Thickness(0.0, 0.0, 6.0, 0.0);
 
-            ((ButtonBase)upBtn).Click += new RoutedEventHandler(MoveUp_Click);
-            ((Panel)actionsRow).Children.Add((UIElement)upBtn);
+            upBtn.Click += new RoutedEventHandler(MoveUp_Click);
+            actionsRow.Children.Add(upBtn);
             Button downBtn = new Button();
-            ((ContentControl)downBtn).Content = (object)"Move Down";
-            ((FrameworkElement)downBtn).Width = 90.0;
+            downBtn.Content = "Move Down";
+            downBtn.Width = 90.0;
 
-            ((ButtonBase)downBtn).Click += new RoutedEventHandler(MoveDown_Click);
-            ((Panel)actionsRow).Children.Add((UIElement)downBtn);
-            ((Panel)root).Children.Add((UIElement)actionsRow);
+            downBtn.Click += new RoutedEventHandler(MoveDown_Click);
+            actionsRow.Children.Add(downBtn);
+            root.Children.Add(actionsRow);
 
             StackPanel okRow = new StackPanel();
             okRow.Orientation = Orientation.Horizontal;
-            ((FrameworkElement)okRow).HorizontalAlignment = HorizontalAlignment.Right;
-            Grid.SetRow((UIElement)okRow, 3);
+            okRow.HorizontalAlignment = HorizontalAlignment.Right;
+            Grid.SetRow(okRow, 3);
             Button okBtn = new Button();
-            ((ContentControl)okBtn).Content = (object)"OK";
-            ((FrameworkElement)okBtn).Width = 80.0;
-            ((FrameworkElement)okBtn).Margin = new Thickness(0.0, 0.0, 8.0, 0.0);
+            okBtn.Content = "OK";
+            okBtn.Width = 80.0;
+            okBtn.Margin = new Thickness(0.0, 0.0, 8.0, 0.0);
             // IsDefault makes Enter trigger OK, and IsCancel makes Escape trigger Cancel.
             okBtn.IsDefault = true;
 
-            ((ButtonBase)okBtn).Click += new RoutedEventHandler(Ok_Click);
-            ((Panel)okRow).Children.Add((UIElement)okBtn);
+            okBtn.Click += new RoutedEventHandler(Ok_Click);
+            okRow.Children.Add(okBtn);
             Button cancelBtn = new Button();
-            ((ContentControl)cancelBtn).Content = (object)"Cancel";
-            ((FrameworkElement)cancelBtn).Width = 80.0;
+            cancelBtn.Content = "Cancel";
+            cancelBtn.Width = 80.0;
             cancelBtn.IsCancel = true;
 
-            ((ButtonBase)cancelBtn).Click += new RoutedEventHandler((object s, RoutedEventArgs args) =>
+            cancelBtn.Click += new RoutedEventHandler((object s, RoutedEventArgs args) =>
             {
                 DialogResult = new bool?(false);
                 Close();
             });
-            ((Panel)okRow).Children.Add((UIElement)cancelBtn);
-            ((Panel)root).Children.Add((UIElement)okRow);
+            okRow.Children.Add(cancelBtn);
+            root.Children.Add(okRow);
 
-            ((ContentControl)this).Content = (object)root;
+            this.Content = root;
         }
         private void AddFile_Click(object? sender, RoutedEventArgs? e)
         {
             Logger.LogDebug($"RdoSourcePickerDialog.AddFile_Click");
             OpenFileDialog openDlg = new OpenFileDialog();
-            ((FileDialog)openDlg).Title = "Select Source Revit File";
-            ((FileDialog)openDlg).Filter = "Revit Files (*.rvt)|*.rvt";
-            ((FileDialog)openDlg).CheckFileExists = true;
+            openDlg.Title = "Select Source Revit File";
+            openDlg.Filter = "Revit Files (*.rvt)|*.rvt";
+            openDlg.CheckFileExists = true;
             openDlg.Multiselect = true;
 
-            bool? result = ((CommonDialog)openDlg).ShowDialog();
+            bool? result = openDlg.ShowDialog();
             // Only an explicit false stops here. A null result falls through to an empty FileNames
             // array, and the loop then does nothing.
             if (result == false)
                 return;
-            string[] fileNames = ((FileDialog)openDlg).FileNames;
+            string[] fileNames = openDlg.FileNames;
             for (int i = 0; i < fileNames.Length; i++)
             {
                 string newPath = fileNames[i];
@@ -205,10 +203,10 @@ namespace GarbeRen.Revit.RDO_Converter
                 if (this.IsAlreadyAdded(newPath))
                     continue;
                 ListBoxItem item = new ListBoxItem();
-                ((ContentControl)item).Content = (object)Path.GetFileName(newPath);
-                ((FrameworkElement)item).Tag = (object)newPath;
-                ((FrameworkElement)item).ToolTip = (object)newPath;
-                ((ItemCollection)_listBox.Items).Add((object)item);
+                item.Content = Path.GetFileName(newPath);
+                item.Tag = newPath;
+                item.ToolTip = newPath;
+                _listBox.Items.Add(item);
             }
         }
 
@@ -225,10 +223,10 @@ namespace GarbeRen.Revit.RDO_Converter
             vm.FilterItemType = AutoDesk_Platform_Services.Models.APSFileType.Revit_CloudModel;
             Views.HubsBrowser browser = new Views.HubsBrowser(vm);
 
-            WindowInteropHelper hbrOwner = new WindowInteropHelper((Window)browser);
+            WindowInteropHelper hbrOwner = new WindowInteropHelper(browser);
             // Setting the owner through the native handle keeps the browser modal over and in
             // front of this dialog.
-            hbrOwner.Owner = new WindowInteropHelper((Window)this).Handle;
+            hbrOwner.Owner = new WindowInteropHelper(this).Handle;
 
             bool? result = browser.ShowDialog();
             if (result == false || vm.SelItem == null)
@@ -239,7 +237,7 @@ namespace GarbeRen.Revit.RDO_Converter
                 return;
             RdoCloudSourceItem srcData = new RdoCloudSourceItem { DisplayName = cloudModel.NameWithoutExtension, ProjectGuid = cloudModel.ProjectGuid, ModelGuid = cloudModel.ModelGuid, ProjectId = cloudModel.ProjectId, FolderId = cloudModel.FolderId };
 
-            foreach (object obj in (ItemCollection)_listBox.Items)
+            foreach (object obj in _listBox.Items)
             {
                 ListBoxItem item = (ListBoxItem)obj;
                 RdoCloudSourceItem srctag = item.Tag as RdoCloudSourceItem;
@@ -249,17 +247,17 @@ namespace GarbeRen.Revit.RDO_Converter
                     return;
             }
             ListBoxItem newItem = new ListBoxItem();
-            ((ContentControl)newItem).Content = (object)(cloudModel.NameWithoutExtension + "  [ACC]");
-            ((FrameworkElement)newItem).Tag = (object)srcData;
-            ((FrameworkElement)newItem).ToolTip = (object)("ACC cloud model - Project: " + cloudModel.ProjectId);
+            newItem.Content = cloudModel.NameWithoutExtension + "  [ACC]";
+            newItem.Tag = srcData;
+            newItem.ToolTip = "ACC cloud model - Project: " + cloudModel.ProjectId;
 
-            ((ItemCollection)_listBox.Items).Add((object)newItem);
+            _listBox.Items.Add(newItem);
         }
 
         private bool IsAlreadyAdded(string path)
         {
             Logger.LogDebug($"RdoSourcePickerDialog.IsAlreadyAdded");
-            foreach (object item in (ItemCollection)_listBox.Items)
+            foreach (object item in _listBox.Items)
             {
                 // Cloud entries have non-string tags, which become null here and so never match a
                 // file path.
@@ -273,36 +271,36 @@ namespace GarbeRen.Revit.RDO_Converter
         private void Remove_Click(object? sender, RoutedEventArgs? e)
         {
             Logger.LogDebug($"RdoSourcePickerDialog.Remove_Click");
-            ListBoxItem selected = ((Selector)_listBox).SelectedItem as ListBoxItem;
+            ListBoxItem selected = _listBox.SelectedItem as ListBoxItem;
             if (selected == null)
                 return;
-            ((ItemCollection)_listBox.Items).Remove((object)selected);
+            _listBox.Items.Remove(selected);
         }
 
         private void MoveUp_Click(object? sender, RoutedEventArgs? e)
         {
             Logger.LogDebug($"RdoSourcePickerDialog.MoveUp_Click");
-            int idx = ((Selector)_listBox).SelectedIndex;
+            int idx = _listBox.SelectedIndex;
             // Covers both no selection (-1) and the first item, which cannot move higher.
             if (idx <= 0)
                 return;
             object item = _listBox.Items[idx];
-            ((ItemCollection)_listBox.Items).RemoveAt(idx);
-            ((ItemCollection)_listBox.Items).Insert(checked(idx - 1), item);
-            ((Selector)_listBox).SelectedIndex = checked(idx - 1);
+            _listBox.Items.RemoveAt(idx);
+            _listBox.Items.Insert(checked(idx - 1), item);
+            _listBox.SelectedIndex = checked(idx - 1);
         }
 
         private void MoveDown_Click(object? sender, RoutedEventArgs? e)
         {
             Logger.LogDebug($"RdoSourcePickerDialog.MoveDown_Click");
-            int idx = ((Selector)_listBox).SelectedIndex;
+            int idx = _listBox.SelectedIndex;
             // Covers no selection and the last item, which cannot move lower.
-            if ((idx < 0) || (idx >= checked(((ItemCollection)_listBox.Items).Count - 1)))
+            if ((idx < 0) || (idx >= checked(_listBox.Items.Count - 1)))
                 return;
             object item = _listBox.Items[idx];
-            ((ItemCollection)_listBox.Items).RemoveAt(idx);
-            ((ItemCollection)_listBox.Items).Insert(checked(idx + 1), item);
-            ((Selector)_listBox).SelectedIndex = checked(idx + 1);
+            _listBox.Items.RemoveAt(idx);
+            _listBox.Items.Insert(checked(idx + 1), item);
+            _listBox.SelectedIndex = checked(idx + 1);
         }
 
         private void Ok_Click(object? sender, RoutedEventArgs? e)
@@ -313,7 +311,7 @@ namespace GarbeRen.Revit.RDO_Converter
             SelectedSourcePaths.Clear();
             SelectedCloudSources.Clear();
             SelectedSourcesInOrder.Clear();
-            foreach (object item in (ItemCollection)_listBox.Items)
+            foreach (object item in _listBox.Items)
             {
                 ListBoxItem listBoxItem = (ListBoxItem)item;
                 string path = listBoxItem.Tag as string;
