@@ -97,7 +97,7 @@ namespace GarbeRen.Revit
 
                             // EditOpt and OriginalOpt are loaded separately so the window edits
                             // one object while the other stays as the unchanged baseline.
-                            edit.EditOpt = (Models.ExtOpeningAutoDim)AutoDimTools.GetExtOpeningAutoDim(doc, el);
+                            edit.EditOpt = AutoDimTools.GetExtOpeningAutoDim(doc, el);
                             edit.EditOpt.Elems.Add(el);
                             edit.EditOpt.PrepareForEdit(doc);
 
@@ -156,7 +156,7 @@ namespace GarbeRen.Revit
 
                 // The baseline is reloaded from the document after the save, so the editor
                 // compares against what was stored.
-                ExtApp.thisApp.EditExtOpeningAutoDim.OriginalOpt = (Models.ExtOpeningAutoDim)AutoDimTools.GetExtOpeningAutoDim(doc, EditOpt.Elem);
+                ExtApp.thisApp.EditExtOpeningAutoDim.OriginalOpt = AutoDimTools.GetExtOpeningAutoDim(doc, EditOpt.Elem);
                 ExtApp.thisApp.EditExtOpeningAutoDim.OriginalOpt.PrepareForEdit(doc);
 
                 List<ElementId> iIds = new List<ElementId>();
