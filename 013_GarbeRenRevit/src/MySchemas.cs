@@ -142,8 +142,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("GarbeRenGlobal");
         schemaBuilder.AddSimpleField("JSON", typeof(string));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("GarbeRenProjectFolderSchema is deprecated, please use SchemaProvider.GarbeRenProjectFolderSchema instead.")]
@@ -158,8 +157,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("GarbeRenProjectFolder");
         schemaBuilder.AddSimpleField("Value", typeof(string));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     /// <summary>
@@ -184,8 +182,7 @@ public sealed class MySchemas
         schemaBuilder.AddSimpleField("GroupID", typeof(long));
         schemaBuilder.AddSimpleField("GroupName", typeof(string));
         schemaBuilder.AddSimpleField("IsOriginal", typeof(bool));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     /// <summary>
@@ -207,8 +204,7 @@ public sealed class MySchemas
         // Every entity placed in Groups must be built from the long-id group layout with this
         // GUID. Int-id group entities belong in the older container.
         fieldBuilder.SetSubSchemaGUID(new Guid("{851963E9-E73A-45E1-B5E8-1C2C5DD85F71}"));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     /// <summary>
@@ -231,8 +227,7 @@ public sealed class MySchemas
         schemaBuilder.AddSimpleField("GroupID", typeof(int));
         schemaBuilder.AddSimpleField("GroupName", typeof(string));
         schemaBuilder.AddSimpleField("IsOriginal", typeof(bool));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     /// <summary>
@@ -254,8 +249,7 @@ public sealed class MySchemas
         // Points at the int-id group layout. This container and the long-id one are not
         // interchangeable, even though both are named GarbeRenSolveInPlaceGroups.
         fieldBuilder.SetSubSchemaGUID(new Guid("{e8110349-96ec-4d57-8ca1-353878f43695}"));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("OptionsBarSolveInPlaceSchema is deprecated, please use SchemaProvider.OptionsBarSolveInPlaceSchema instead.")]
@@ -270,8 +264,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("OptionsBarSolveInPlace3d");
         schemaBuilder.AddSimpleField("ThreeD", typeof(bool));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("PurgeAfterSolveSchema is deprecated, please use SchemaProvider.PurgeAfterSolveSchema instead.")]
@@ -286,8 +279,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("PurgeAfterSolveSchema");
         schemaBuilder.AddSimpleField("Value", typeof(bool));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     /// <summary>
@@ -329,8 +321,7 @@ public sealed class MySchemas
         schemaBuilder.SetSchemaName("LotJobSheetSet");
         schemaBuilder.AddSimpleField("ExportPDFSettings", typeof(ElementId));
         schemaBuilder.AddSimpleField("Rule", typeof(string));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("LotJobExportPDFSettingSchema is deprecated, please use SchemaProvider.LotJobExportPDFSettingSchema instead.")]
@@ -345,8 +336,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("LotJobExportPDFSettings");
         schemaBuilder.AddSimpleField("Value", typeof(ElementId));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("QcPdfExportSettingSchema is deprecated, please use SchemaProvider.QcPdfExportSettingSchema instead.")]
@@ -362,8 +352,7 @@ public sealed class MySchemas
         schemaBuilder.SetSchemaName("QcPdfExportSetting");
         schemaBuilder.AddSimpleField("ViewSheetSet", typeof(ElementId));
         schemaBuilder.AddSimpleField("ExportPDFSettings", typeof(ElementId));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("PrimarySolveViewSchema is deprecated, please use SchemaProvider.PrimarySolveViewSchema instead.")]
@@ -378,8 +367,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("PrimarySolveView");
         schemaBuilder.AddSimpleField("Value", typeof(ElementId));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     /// <summary>
@@ -476,8 +464,7 @@ public sealed class MySchemas
         schemaBuilder.SetSchemaName("MasterSetView");
         // A long field holds view ids beyond the int range (above 2,147,483,647).
         schemaBuilder.AddSimpleField("SourceViewId", typeof(long));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     /// <summary>
@@ -498,8 +485,7 @@ public sealed class MySchemas
         // This field's type is part of the saved definition. Switching it to long here would
         // change a fixed layout, which is why the long version has its own GUID.
         schemaBuilder.AddSimpleField("SourceViewId", typeof(int));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("MasterSetDataSchema is deprecated, please use SchemaProvider.MasterSetDataSchema instead.")]
@@ -515,8 +501,7 @@ public sealed class MySchemas
         schemaBuilder.SetSchemaName("MasterSetData");
         schemaBuilder.AddSimpleField("OptionSetCode", typeof(string));
         schemaBuilder.AddSimpleField("SourceViewName", typeof(string));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     /// <summary>
@@ -538,8 +523,7 @@ public sealed class MySchemas
         // The sub-schema is the long-id MasterSetViewMap layout. The older mapping points at the
         // int-id map instead, and entities of the two map layouts cannot be mixed.
         fieldBuilder.SetSubSchemaGUID(new Guid("{60854FD4-A09B-4B5F-8F31-D7F362E3FEC4}"));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     /// <summary>
@@ -563,8 +547,7 @@ public sealed class MySchemas
         // Parameter ids stored here may exceed int.MaxValue, which the older int field cannot
         // hold.
         schemaBuilder.AddSimpleField("TargetParameterId", typeof(long));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     /// <summary>
@@ -584,8 +567,7 @@ public sealed class MySchemas
         FieldBuilder fieldBuilder = schemaBuilder.AddArrayField("ViewMaps", typeof(Entity));
         // Items must be built from the int-id MasterSetViewMap layout with this GUID.
         fieldBuilder.SetSubSchemaGUID(new Guid("{724DCC5F-1832-4C76-A6C5-3EA0D83D5C23}"));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     /// <summary>
@@ -607,8 +589,7 @@ public sealed class MySchemas
         schemaBuilder.AddSimpleField("SourceViewType", typeof(int));
         schemaBuilder.AddSimpleField("SourceValue", typeof(string));
         schemaBuilder.AddSimpleField("TargetParameterId", typeof(int));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("ExportViewOptionSetsSchema is deprecated, please use SchemaProvider.ExportViewOptionSetsSchema instead.")]
@@ -623,8 +604,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("ExportViewOptionSets");
         schemaBuilder.AddArrayField("OptionSets", typeof(string));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("SolvedProjectOptionsSchema is deprecated, please use SchemaProvider.SolvedProjectOptionsSchema instead.")]
@@ -639,8 +619,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("SolvedProjectOptions");
         schemaBuilder.AddArrayField("Options", typeof(string));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("ExportDWGSettingsSchema is deprecated, please use SchemaProvider.ExportDWGSettingsSchema instead.")]
@@ -655,8 +634,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("ExportDWGSettings");
         schemaBuilder.AddSimpleField("Value", typeof(ElementId));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("OptionSetViewTemplateSchema is deprecated, please use SchemaProvider.OptionSetViewTemplateSchema instead.")]
@@ -671,8 +649,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("OptionSetViewTemplate");
         schemaBuilder.AddSimpleField("Value", typeof(ElementId));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("OptionSetScopeBoxSchema is deprecated, please use SchemaProvider.OptionSetScopeBoxSchema instead.")]
@@ -687,8 +664,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("OptionSetScopeBox");
         schemaBuilder.AddSimpleField("Value", typeof(ElementId));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("OptionLabelTextTypeSchema is deprecated, please use SchemaProvider.OptionLabelTextTypeSchema instead.")]
@@ -703,8 +679,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("OptionLabelTextType");
         schemaBuilder.AddSimpleField("Value", typeof(ElementId));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("OptionLabelLineStlyeSchema is deprecated, please use SchemaProvider.OptionLabelLineStlyeSchema instead.")]
@@ -719,8 +694,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("OptionLabelLineStlye");
         schemaBuilder.AddSimpleField("Value", typeof(ElementId));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("IntAutoDimReferenceLineStlyeSchema is deprecated, please use SchemaProvider.IntAutoDimReferenceLineStlyeSchema instead.")]
@@ -735,8 +709,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("IntAutoDimReferenceLineStlye");
         schemaBuilder.AddSimpleField("Value", typeof(ElementId));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("IntAutoDimOffsetLineStlyeSchema is deprecated, please use SchemaProvider.IntAutoDimOffsetLineStlyeSchema instead.")]
@@ -751,8 +724,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("IntAutoDimOffsetLineStlye");
         schemaBuilder.AddSimpleField("Value", typeof(ElementId));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("IntAutoDimWallModeSchema is deprecated, please use SchemaProvider.IntAutoDimWallModeSchema instead.")]
@@ -767,8 +739,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("IntAutoDimWallMode");
         schemaBuilder.AddSimpleField("Value", typeof(int));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("IntAutoDimHideDimensionsSchema is deprecated, please use SchemaProvider.IntAutoDimHideDimensionsSchema instead.")]
@@ -783,8 +754,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("IntAutoDimHideDimensions");
         schemaBuilder.AddSimpleField("Value", typeof(string));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("ExtOpgAutoDimHideDimensionsSchema is deprecated, please use SchemaProvider.ExtOpgAutoDimHideDimensionsSchema instead.")]
@@ -799,8 +769,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("ExtOpgAutoDimHideDimensions");
         schemaBuilder.AddSimpleField("Value", typeof(string));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("ExtWallAutoDimHideDimensionsSchema is deprecated, please use SchemaProvider.ExtWallAutoDimHideDimensionsSchema instead.")]
@@ -815,8 +784,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("ExtWallAutoDimHideDimensions");
         schemaBuilder.AddSimpleField("Value", typeof(string));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("IntAutoDimRelocateDimensionsSchema is deprecated, please use SchemaProvider.IntAutoDimRelocateDimensionsSchema instead.")]
@@ -831,8 +799,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("IntAutoDimRelocateDimensions");
         schemaBuilder.AddSimpleField("Value", typeof(string));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("ExtOpgAutoDimRelocateDimensionsSchema is deprecated, please use SchemaProvider.ExtOpgAutoDimRelocateDimensionsSchema instead.")]
@@ -847,8 +814,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("ExtOpgAutoDimRelocateDimensions");
         schemaBuilder.AddSimpleField("Value", typeof(string));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("ExtWallAutoDimRelocateDimensionsSchema is deprecated, please use SchemaProvider.ExtWallAutoDimRelocateDimensionsSchema instead.")]
@@ -863,8 +829,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("ExtWallAutoDimRelocateDimensions");
         schemaBuilder.AddSimpleField("Value", typeof(string));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("IntAutoDimWallTypeOverridesSchema is deprecated, please use SchemaProvider.IntAutoDimWallTypeOverridesSchema instead.")]
@@ -883,8 +848,7 @@ public sealed class MySchemas
         // Each item must be an IntAutoDimWallTypeOverride entity, which pairs a WallTypeId with an
         // int Value.
         fieldBuilder.SetSubSchemaGUID(new Guid("{2f86826d-d3d1-4bdf-b138-7f402918bcce}"));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("IntAutoDimWallTypeOverrideSchema is deprecated, please use SchemaProvider.IntAutoDimWallTypeOverrideSchema instead.")]
@@ -900,8 +864,7 @@ public sealed class MySchemas
         schemaBuilder.SetSchemaName("IntAutoDimWallTypeOverride");
         schemaBuilder.AddSimpleField("WallTypeId", typeof(ElementId));
         schemaBuilder.AddSimpleField("Value", typeof(int));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("IntAutoDimWallInstanceOverridesSchema is deprecated, please use SchemaProvider.IntAutoDimWallInstanceOverridesSchema instead.")]
@@ -919,8 +882,7 @@ public sealed class MySchemas
         // Each item must be an IntAutoDimWallInstanceOverride entity, which pairs a ViewId with an
         // int Value.
         fieldBuilder.SetSubSchemaGUID(new Guid("{5a76dd5e-9668-4388-b742-5ae18e9dd5e0}"));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("IntAutoDimWallInstanceOverrideSchema is deprecated, please use SchemaProvider.IntAutoDimWallInstanceOverrideSchema instead.")]
@@ -936,8 +898,7 @@ public sealed class MySchemas
         schemaBuilder.SetSchemaName("IntAutoDimWallInstanceOverride");
         schemaBuilder.AddSimpleField("ViewId", typeof(ElementId));
         schemaBuilder.AddSimpleField("Value", typeof(int));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("AutoDimWallTypeSchema is deprecated, please use SchemaProvider.AutoDimWallTypeSchema instead.")]
@@ -952,8 +913,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("AutoDimWallType");
         schemaBuilder.AddSimpleField("Value", typeof(ElementId));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("AutoDimWallInstanceSchema is deprecated, please use SchemaProvider.AutoDimWallInstanceSchema instead.")]
@@ -968,8 +928,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("AutoDimOpeningType");
         schemaBuilder.AddSimpleField("Value", typeof(ElementId));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("AutoDimIntTypeSchema is deprecated, please use SchemaProvider.AutoDimIntTypeSchema instead.")]
@@ -984,8 +943,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("AutoDimIntType");
         schemaBuilder.AddSimpleField("Value", typeof(ElementId));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("AutoDimSpacingSchema is deprecated, please use SchemaProvider.AutoDimSpacingSchema instead.")]
@@ -1020,8 +978,7 @@ public sealed class MySchemas
         fieldBuilder.SetSpec(SpecTypeId.Length);
         fieldBuilder = schemaBuilder.AddSimpleField("RightSpacing", typeof(double));
         fieldBuilder.SetSpec(SpecTypeId.Length);
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("ExtAutoDimHideOverallSchema is deprecated, please use SchemaProvider.ExtAutoDimHideOverallSchema instead.")]
@@ -1044,8 +1001,7 @@ public sealed class MySchemas
         fieldBuilder = schemaBuilder.AddSimpleField("HideBackRule", typeof(string));
         fieldBuilder = schemaBuilder.AddSimpleField("HideLeftRule", typeof(string));
         fieldBuilder = schemaBuilder.AddSimpleField("HideRightRule", typeof(string));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("ExtOpeningAutoDimSchema is deprecated, please use SchemaProvider.ExtOpeningAutoDimSchema instead.")]
@@ -1063,8 +1019,7 @@ public sealed class MySchemas
         // Each item in Conditions must be built from the ExtOpeningAutoDimCondition layout with
         // this GUID. An entity of any other layout does not belong in this array.
         fieldBuilder.SetSubSchemaGUID(new Guid("{E58FF566-D3D9-4A8E-BE3C-59FFAE2F3EFA}"));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("ExtOpeningAutoDimConditionSchema is deprecated, please use SchemaProvider.ExtOpeningAutoDimConditionSchema instead.")]
@@ -1087,8 +1042,7 @@ public sealed class MySchemas
         schemaBuilder.AddSimpleField("DimRight", typeof(bool));
         schemaBuilder.AddSimpleField("DimCenter", typeof(bool));
         schemaBuilder.AddSimpleField("Rule", typeof(string));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("InteriorAutoDimLineSchema is deprecated, please use SchemaProvider.InteriorAutoDimLineSchema instead.")]
@@ -1104,8 +1058,7 @@ public sealed class MySchemas
         schemaBuilder.SetSchemaName("InteriorAutoDimLine");
         schemaBuilder.AddSimpleField("OffsetLineId", typeof(ElementId));
         schemaBuilder.AddSimpleField("ExteriorOrientation", typeof(int));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("ReferencePlaneSubCategorySchema is deprecated, please use SchemaProvider.ReferencePlaneSubCategorySchema instead.")]
@@ -1120,8 +1073,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("ReferencePlaneSubCategory");
         schemaBuilder.AddSimpleField("Value", typeof(ElementId));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("GlobalParameterOptionSchema is deprecated, please use SchemaProvider.GlobalParameterOptionSchema instead.")]
@@ -1139,8 +1091,7 @@ public sealed class MySchemas
         // Each item must be a GlobalParameterOptionCondition entity holding a Rule and a
         // ValueAsString.
         fieldBuilder.SetSubSchemaGUID(new Guid("{0E993A60-7C95-47B3-9B53-BA7ED3529568}"));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("GlobalParameterOptionConditionSchema is deprecated, please use SchemaProvider.GlobalParameterOptionConditionSchema instead.")]
@@ -1156,8 +1107,7 @@ public sealed class MySchemas
         schemaBuilder.SetSchemaName("GlobalParameterOptionCondition");
         schemaBuilder.AddSimpleField("Rule", typeof(string));
         schemaBuilder.AddSimpleField("ValueAsString", typeof(string));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("WorksetOptionsSchema is deprecated, please use SchemaProvider.WorksetOptionsSchema instead.")]
@@ -1174,8 +1124,7 @@ public sealed class MySchemas
         FieldBuilder fieldBuilder = schemaBuilder.AddArrayField("Options", typeof(Entity));
         // Each item must be a WorksetOption entity with this GUID.
         fieldBuilder.SetSubSchemaGUID(new Guid("{3a54da8e-87f8-4099-b272-7143fe4aba92}"));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("WorksetOptionSchema is deprecated, please use SchemaProvider.WorksetOptionSchema instead.")]
@@ -1192,8 +1141,7 @@ public sealed class MySchemas
         // Stored as int, the integer form a workset id uses.
         schemaBuilder.AddSimpleField("WorksetId", typeof(int));
         schemaBuilder.AddSimpleField("Rule", typeof(string));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("ObjectOptionSchema is deprecated, please use SchemaProvider.ObjectOptionSchema instead.")]
@@ -1208,8 +1156,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("ObjectOption");
         schemaBuilder.AddSimpleField("Rule", typeof(string));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("FlattenedSheetSchema is deprecated, please use SchemaProvider.FlattenedSheetSchema instead.")]
@@ -1224,8 +1171,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("FlattenedSheets");
         schemaBuilder.AddSimpleField("Value", typeof(bool));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("SheetsByElementSchema is deprecated, please use SchemaProvider.SheetsByElementSchema instead.")]
@@ -1240,8 +1186,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("SheetsByElements");
         schemaBuilder.AddSimpleField("Value", typeof(bool));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("TransformOptionSchema is deprecated, please use SchemaProvider.TransformOptionSchema instead.")]
@@ -1259,8 +1204,7 @@ public sealed class MySchemas
         // Each item must be a TransformOptionCondition entity. That layout carries lengths and an
         // angle, which must be written with units.
         fieldBuilder.SetSubSchemaGUID(new Guid("{E2786AD9-62B9-42A2-B005-E22D72B9E990}"));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("TransformOptionConditionSchema is deprecated, please use SchemaProvider.TransformOptionConditionSchema instead.")]
@@ -1295,8 +1239,7 @@ public sealed class MySchemas
         schemaBuilder.AddSimpleField("Mirror", typeof(bool));
         schemaBuilder.AddSimpleField("MirrorPlane", typeof(ElementId));
         schemaBuilder.AddSimpleField("Copy", typeof(bool));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("ViewSectionMarkerSchema is deprecated, please use SchemaProvider.ViewSectionMarkerSchema instead.")]
@@ -1314,8 +1257,7 @@ public sealed class MySchemas
         // An XYZ field must carry a spec before Finish. Custom gives the point no length meaning,
         // so reads and writes pass UnitTypeId.Custom rather than a length unit.
         fieldBuilder.SetSpec(SpecTypeId.Custom);
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("AuthoredViewOriginSchema is deprecated, please use SchemaProvider.AuthoredViewOriginSchema instead.")]
@@ -1333,8 +1275,7 @@ public sealed class MySchemas
         // This field has the same XYZ shape and Custom spec as ViewSectionMarker, under its own
         // GUID, so the two stored points are never confused.
         fieldBuilder.SetSpec(SpecTypeId.Custom);
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("PropertyOptionSchema is deprecated, please use SchemaProvider.PropertyOptionSchema instead.")]
@@ -1352,8 +1293,7 @@ public sealed class MySchemas
         // Each item must be a PropertyOptionCondition entity with this GUID. BatchPropertyOption
         // nests this same PropertyOption layout.
         fieldBuilder.SetSubSchemaGUID(new Guid("{796E958A-EEC3-49BC-8A94-51540AAF6D9E}"));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("PropertyOptionConditionSchema is deprecated, please use SchemaProvider.PropertyOptionConditionSchema instead.")]
@@ -1371,8 +1311,7 @@ public sealed class MySchemas
         schemaBuilder.AddSimpleField("ParameterId", typeof(ElementId));
         schemaBuilder.AddSimpleField("AsElementId", typeof(ElementId));
         schemaBuilder.AddSimpleField("AsString", typeof(string));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("LinkedFileOptionSchema is deprecated, please use SchemaProvider.LinkedFileOptionSchema instead.")]
@@ -1389,8 +1328,7 @@ public sealed class MySchemas
         FieldBuilder fieldBuilder = schemaBuilder.AddArrayField("Conditions", typeof(Entity));
         // Each item must be a LinkedFileOptionCondition entity with this GUID.
         fieldBuilder.SetSubSchemaGUID(new Guid("{f5d6ea7d-94fd-4039-987e-df1085beba32}"));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("LinkedFileOptionConditionSchema is deprecated, please use SchemaProvider.LinkedFileOptionConditionSchema instead.")]
@@ -1410,8 +1348,7 @@ public sealed class MySchemas
         // Field names are matched exactly when an entity is read, so spellings such as Ischecked
         // must stay as they are for saved data to be found.
         schemaBuilder.AddSimpleField("Ischecked", typeof(bool));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("BatchPropertyOptionsSchema is deprecated, please use SchemaProvider.BatchPropertyOptionsSchema instead.")]
@@ -1429,8 +1366,7 @@ public sealed class MySchemas
         // Each item must be a BatchPropertyOption entity, the layout that nests PropertyOption and
         // the filters.
         fieldBuilder.SetSubSchemaGUID(new Guid("{1817DAEC-7C55-4374-BC9F-013750219941}"));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("BatchPropertyOptionSchema is deprecated, please use SchemaProvider.BatchPropertyOptionSchema instead.")]
@@ -1458,8 +1394,7 @@ public sealed class MySchemas
         // Filters nest two levels deep. Each filter holds Conditions entities built from
         // BatchPropertyOptionFilterCondition.
         fieldBuilder.SetSubSchemaGUID(new Guid("{E13E0843-BB6D-4362-9B76-9D2CCDA158A5}"));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("BatchPropertyOptionFilterSchema is deprecated, please use SchemaProvider.BatchPropertyOptionFilterSchema instead.")]
@@ -1476,8 +1411,7 @@ public sealed class MySchemas
         FieldBuilder fieldBuilder = schemaBuilder.AddArrayField("Conditions", typeof(Entity));
         // Each item must be a BatchPropertyOptionFilterCondition entity with this GUID.
         fieldBuilder.SetSubSchemaGUID(new Guid("{4EEC1D08-BBB0-4ED9-82C7-F4DBFD8C7790}"));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("BatchPropertyOptionFilterConditionSchema is deprecated, please use SchemaProvider.BatchPropertyOptionFilterConditionSchema instead.")]
@@ -1495,8 +1429,7 @@ public sealed class MySchemas
         schemaBuilder.AddSimpleField("IsEqual", typeof(bool));
         schemaBuilder.AddSimpleField("AsElementId", typeof(ElementId));
         schemaBuilder.AddSimpleField("AsString", typeof(string));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("IncludeBatchOptionsSchema is deprecated, please use SchemaProvider.IncludeBatchOptionsSchema instead.")]
@@ -1511,8 +1444,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("IncludeBatchOptions");
         schemaBuilder.AddArrayField("GUIDS", typeof(Guid));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("ExcludeBatchOptionsSchema is deprecated, please use SchemaProvider.ExcludeBatchOptionsSchema instead.")]
@@ -1527,8 +1459,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("ExcludeBatchOptions");
         schemaBuilder.AddArrayField("GUIDS", typeof(Guid));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("TextOptionSchema is deprecated, please use SchemaProvider.TextOptionSchema instead.")]
@@ -1545,8 +1476,7 @@ public sealed class MySchemas
         FieldBuilder fieldBuilder = schemaBuilder.AddArrayField("Conditions", typeof(Entity));
         // Each item must be a TextOptionCondition entity with this GUID.
         fieldBuilder.SetSubSchemaGUID(new Guid("{68F77979-3722-4F19-8E00-224946416A8B}"));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("TextOptionConditionSchema is deprecated, please use SchemaProvider.TextOptionConditionSchema instead.")]
@@ -1565,8 +1495,7 @@ public sealed class MySchemas
         schemaBuilder.AddSimpleField("Text", typeof(string));
         schemaBuilder.AddSimpleField("Suffix", typeof(string));
         schemaBuilder.AddSimpleField("ReplaceText", typeof(bool));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     /// <summary>
@@ -1744,8 +1673,7 @@ public sealed class MySchemas
         // Each item must be a ScopeBoxOptionCondition entity holding a Rule and four ElementId
         // planes.
         fieldBuilder.SetSubSchemaGUID(new Guid("{93273BEA-8D81-4086-AFE8-0FB0784312C1}"));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("ScopeBoxOptionConditionSchema is deprecated, please use SchemaProvider.ScopeBoxOptionConditionSchema instead.")]
@@ -1764,8 +1692,7 @@ public sealed class MySchemas
         schemaBuilder.AddSimpleField("FromPlane2", typeof(ElementId));
         schemaBuilder.AddSimpleField("ToPlane1", typeof(ElementId));
         schemaBuilder.AddSimpleField("ToPlane2", typeof(ElementId));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("AutoGenerateCodeSchema is deprecated, please use SchemaProvider.AutoGenerateCodeSchema instead.")]
@@ -1780,8 +1707,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("AutoGenerateCodeSchema");
         schemaBuilder.AddSimpleField("Value", typeof(string));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     [Obsolete("RdoConverterSettingsSchema is deprecated, please use SchemaProvider.RdoConverterSettingsSchema instead.")]
@@ -1830,8 +1756,7 @@ public sealed class MySchemas
         schemaBuilder.SetWriteAccessLevel(AccessLevel.Public);
         schemaBuilder.SetSchemaName("MultiFamilySolveData");
         schemaBuilder.AddSimpleField("Value", typeof(string));
-        Schema result = schemaBuilder.Finish();
-        return result;
+        return schemaBuilder.Finish();
     }
 
     /// <summary>
