@@ -74,8 +74,7 @@ namespace GarbeRen.Revit.Services
             double deltaY = SignedDeltaAxis(trueOrigin.Y, translationFromOrigin.Y);
 
             // Z is forced to 0, so any vertical offset between the points is discarded.
-            var displacement = new XYZ(deltaX, deltaY, 0.0);
-            return displacement;
+            return new XYZ(deltaX, deltaY, 0.0);
         }
 
         /// <summary>
@@ -116,8 +115,7 @@ namespace GarbeRen.Revit.Services
                 }
             }
 
-            var truePt = GetCommonContentFromScopeTo(optPts);
-            return truePt;
+            return GetCommonContentFromScopeTo(optPts);
         }
 
         /// <summary>
@@ -158,8 +156,7 @@ namespace GarbeRen.Revit.Services
                 // A winning bucket needs at least two members. When every bucket holds one point,
                 // no two points agree and the global fallback runs instead. The result is a real
                 // input point, not the rounded key.
-                var bestPt = PickL1CentralFromBucket(clean, buckets[bestKey]);
-                return bestPt;
+                return PickL1CentralFromBucket(clean, buckets[bestKey]);
             }
 
             // No frequency winner → fall back to the L1-median across all sanitized points.
@@ -595,8 +592,7 @@ namespace GarbeRen.Revit.Services
                 ScopeBoxRectInView(bb, view);
 
             // Do the refplane line convert to the normal form & does it pass through the SB rectangle?
-            bool crosses = RefLineCrossesSB(p0World, dirWorld, view, (minX, maxX, minY, maxY));
-            return crosses;
+            return RefLineCrossesSB(p0World, dirWorld, view, (minX, maxX, minY, maxY));
         }
 
         /// <summary>
@@ -792,9 +788,8 @@ namespace GarbeRen.Revit.Services
         {
             Logger.LogDebug($"{nameof(LocationService)}.{nameof(PointInSB)}", null);
 
-            bool res = x >= rect.minX && x <= rect.maxX
+            return x >= rect.minX && x <= rect.maxX
                 && y >= rect.minY && y <= rect.maxY;
-            return res;
         }
 
         /// <summary>
