@@ -150,41 +150,37 @@ namespace GarbeRen.Revit
         {
             Logger.LogDebug($"{nameof(PCONTools)}.{nameof(GetPipelineAssetId)}", null);
 
-            long piNum = SettingTools.GetFieldValueRelatedToElementId(
+            return SettingTools.GetFieldValueRelatedToElementId(
                 pinfo,
                 CreateField(SchemaProvider.PipelineAssetSchema(), "PipelineAssetID")
             );
-            return piNum;
         }
 
         public static string? GetPipelineAssetCode(IEntityDao pinfo)
         {
             Logger.LogDebug($"{nameof(PCONTools)}.{nameof(GetPipelineAssetCode)}", null);
 
-            var piStr = pinfo.Get<string>(
+            return pinfo.Get<string>(
                 CreateField(SchemaProvider.PipelineAssetSchema(), "PipelineAssetCode")
             );
-            return piStr;
         }
 
         public static string? GetPipelineAssetName(IEntityDao pinfo)
         {
             Logger.LogDebug($"{nameof(PCONTools)}.{nameof(GetPipelineAssetName)}", null);
 
-            var piStr = pinfo.Get<string>(
+            return pinfo.Get<string>(
                 CreateField(SchemaProvider.PipelineAssetSchema(), "PipelineAssetName")
             );
-            return piStr;
         }
 
         public static string? GetPipelineAssetType(IEntityDao pinfo)
         {
             Logger.LogDebug($"{nameof(PCONTools)}.{nameof(GetPipelineAssetType)}", null);
 
-            var piStr = pinfo.Get<string>(
+            return pinfo.Get<string>(
                 CreateField(SchemaProvider.PipelineAssetSchema(), "PipelineAssetType")
             );
-            return piStr;
         }
 
         /// <summary>
