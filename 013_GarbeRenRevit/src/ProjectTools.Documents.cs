@@ -42,8 +42,7 @@ namespace GarbeRen.Revit
 
             string modelPath = ModelPathUtils.ConvertModelPathToUserVisiblePath(path);
 
-            string modelName = System.IO.Path.GetFileNameWithoutExtension(modelPath);
-            return modelName;
+            return System.IO.Path.GetFileNameWithoutExtension(modelPath);
 
         }   // End: GetRevitModelName
 

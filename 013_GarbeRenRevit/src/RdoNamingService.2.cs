@@ -138,8 +138,7 @@ internal static class RdoNamingService
 
         // The combined name is not added to seenNames, so two options with the same name in the
         // same set still get the same result.
-        string result = $"{sanitized}_{SanitizeOptionName(setName)}";
-        return result;
+        return $"{sanitized}_{SanitizeOptionName(setName)}";
     }
 
     // ------------------------------------------------------------------
