@@ -184,8 +184,7 @@ namespace GarbeRen.Revit
             {
                 // On failure, w and h keep whatever values the caller passed in.
                 ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
-                Logger.LogWarning(ex2);
+                Logger.LogWarning(ex);
                 ProjectData.ClearProjectError();
             }
         }
@@ -290,8 +289,7 @@ namespace GarbeRen.Revit
                     catch (Exception ex4)
                     {
                         ProjectData.SetProjectError(ex4);
-                        Exception ex5 = ex4;
-                        Logger.LogWarning(ex5);
+                        Logger.LogWarning(ex4);
                         ProjectData.ClearProjectError();
                     }
                 }
@@ -299,8 +297,7 @@ namespace GarbeRen.Revit
             catch (Exception ex2)
             {
                 ProjectData.SetProjectError(ex2);
-                Exception ex3 = ex2;
-                Logger.LogWarning(ex3);
+                Logger.LogWarning(ex2);
                 ProjectData.ClearProjectError();
             }
         }
@@ -461,8 +458,7 @@ namespace GarbeRen.Revit
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
-                Logger.LogWarning(ex2);
+                Logger.LogWarning(ex);
                 ProjectData.ClearProjectError();
             }
         }
@@ -601,8 +597,7 @@ namespace GarbeRen.Revit
                 catch (Exception ex)
                 {
                     ProjectData.SetProjectError(ex);
-                    Exception ex2 = ex;
-                    Logger.LogInfo(string.Format("Error when trying to retrieve view {0}. Error: {1}", viewPlan.Id, ex2.Message));
+                    Logger.LogInfo(string.Format("Error when trying to retrieve view {0}. Error: {1}", viewPlan.Id, ex.Message));
                     ProjectData.ClearProjectError();
                     continue;
                 }

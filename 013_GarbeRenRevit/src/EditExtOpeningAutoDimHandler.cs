@@ -116,8 +116,7 @@ namespace GarbeRen.Revit
                         catch (Exception ex)
                         {
                             ProjectData.SetProjectError(ex);
-                            Exception ex2 = ex;
-                            Logger.LogWarning(ex2);
+                            Logger.LogWarning(ex);
                             ProjectData.ClearProjectError();
                         }
                         edit.Visibility = System.Windows.Visibility.Visible;
@@ -128,8 +127,7 @@ namespace GarbeRen.Revit
             catch (Exception exOuter)
             {
                 ProjectData.SetProjectError(exOuter);
-                Exception ex = exOuter;
-                Logger.LogCritical("Error in " + nameof(EditExtOpeningAutoDimHandler) + ".Execute", ex);
+                Logger.LogCritical("Error in " + nameof(EditExtOpeningAutoDimHandler) + ".Execute", exOuter);
                 ProjectData.ClearProjectError();
             }
             // Runs after every request, failed ones included, so the window is never left waiting

@@ -64,8 +64,7 @@ public partial class EditIntAutoDimLineHandler : IExternalEventHandler
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                var e = ex;
-                Logger.LogWarning(e);
+                Logger.LogWarning(ex);
                 ProjectData.ClearProjectError();
             }
         }

@@ -45,8 +45,7 @@ namespace GarbeRen.Revit
             catch (Exception exOuter)
             {
                 ProjectData.SetProjectError(exOuter);
-                Exception ex = exOuter;
-                Logger.LogCritical("Error in " + nameof(EditIntAutoDimWallOverrideHandler) + ".Execute", ex);
+                Logger.LogCritical("Error in " + nameof(EditIntAutoDimWallOverrideHandler) + ".Execute", exOuter);
                 ProjectData.ClearProjectError();
             }
             // Runs after every request, failed ones included, so the window is never left waiting

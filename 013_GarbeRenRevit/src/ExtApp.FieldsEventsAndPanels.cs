@@ -206,8 +206,7 @@ public partial class ExtApp : IExternalApplication
                 catch (Exception ex)
                 {
                     ProjectData.SetProjectError(ex);
-                    Exception ex2 = ex;
-                    Logger.LogWarning(ex2);
+                    Logger.LogWarning(ex);
                     ProjectData.ClearProjectError();
                 }
             }
@@ -361,8 +360,7 @@ public partial class ExtApp : IExternalApplication
         catch (Exception ex)
         {
             ProjectData.SetProjectError(ex);
-            Exception ex2 = ex;
-            Logger.LogWarning(ex2);
+            Logger.LogWarning(ex);
             ProjectData.ClearProjectError();
         }
     }
@@ -384,8 +382,7 @@ public partial class ExtApp : IExternalApplication
         catch (Exception ex)
         {
             ProjectData.SetProjectError(ex);
-            Exception ex2 = ex;
-            Logger.LogWarning(ex2);
+            Logger.LogWarning(ex);
             ProjectData.ClearProjectError();
         }
     }
@@ -400,8 +397,7 @@ public partial class ExtApp : IExternalApplication
         catch (Exception ex)
         {
             ProjectData.SetProjectError(ex);
-            Exception ex2 = ex;
-            Logger.LogWarning(ex2);
+            Logger.LogWarning(ex);
             ProjectData.ClearProjectError();
         }
     }
@@ -454,8 +450,7 @@ public partial class ExtApp : IExternalApplication
         catch (Exception ex)
         {
             ProjectData.SetProjectError(ex);
-            Exception ex2 = ex;
-            Logger.LogWarning(ex2);
+            Logger.LogWarning(ex);
             ProjectData.ClearProjectError();
         }
     }
@@ -612,8 +607,7 @@ public partial class ExtApp : IExternalApplication
         catch (Exception ex)
         {
             ProjectData.SetProjectError(ex);
-            Exception ex2 = ex;
-            Logger.LogWarning(ex2);
+            Logger.LogWarning(ex);
             ProjectData.ClearProjectError();
         }
 
@@ -630,8 +624,7 @@ public partial class ExtApp : IExternalApplication
         catch (Exception ex3)
         {
             ProjectData.SetProjectError(ex3);
-            Exception ex2 = ex3;
-            Logger.LogWarning(ex2);
+            Logger.LogWarning(ex3);
             ProjectData.ClearProjectError();
         }
 
@@ -739,8 +732,7 @@ public partial class ExtApp : IExternalApplication
         catch (Exception ex)
         {
             ProjectData.SetProjectError(ex);
-            Exception ex2 = ex;
-            Logger.LogWarning(ex2);
+            Logger.LogWarning(ex);
             ProjectData.ClearProjectError();
         }
 
@@ -753,8 +745,7 @@ public partial class ExtApp : IExternalApplication
         catch (Exception ex3)
         {
             ProjectData.SetProjectError(ex3);
-            Exception ex2 = ex3;
-            Logger.LogWarning(ex2);
+            Logger.LogWarning(ex3);
             ProjectData.ClearProjectError();
         }
 
@@ -767,8 +758,7 @@ public partial class ExtApp : IExternalApplication
         catch (Exception ex4)
         {
             ProjectData.SetProjectError(ex4);
-            Exception ex2 = ex4;
-            Logger.LogWarning(ex2);
+            Logger.LogWarning(ex4);
             ProjectData.ClearProjectError();
         }
     }

@@ -1152,8 +1152,7 @@ namespace GarbeRen.Revit
                     // logged as a warning and startup carries on. The exception is recorded in the
                     // Visual Basic project error state and cleared straight away.
                     ProjectData.SetProjectError(ex);
-                    var exe = ex;
-                    Logger.LogWarning(exe);
+                    Logger.LogWarning(ex);
                     ProjectData.ClearProjectError();
                 }
             }

@@ -134,8 +134,7 @@ namespace GarbeRen.Revit
             }
             catch (Exception ex)
             {
-                Exception ex2 = ex;
-                Logger.LogWarning(ex2);
+                Logger.LogWarning(ex);
                 ProjectData.ClearProjectError();
             }
         }
@@ -302,8 +301,7 @@ namespace GarbeRen.Revit
             }
             catch (Exception ex)
             {
-                Exception ex2 = ex;
-                Logger.LogWarning(ex2);
+                Logger.LogWarning(ex);
                 ProjectData.ClearProjectError();
             }
         }
@@ -355,8 +353,7 @@ namespace GarbeRen.Revit
                 }
                 catch (Exception ex)
                 {
-                    Exception ex2 = ex;
-                    Logger.LogWarning(ex2);
+                    Logger.LogWarning(ex);
                     ProjectData.ClearProjectError();
                     continue;
                 }
@@ -388,8 +385,7 @@ namespace GarbeRen.Revit
             }
             catch (Exception ex2)
             {
-                Exception ex3 = ex2;
-                Logger.LogWarning(ex3);
+                Logger.LogWarning(ex2);
                 ProjectData.ClearProjectError();
             }
         }
@@ -425,8 +421,7 @@ namespace GarbeRen.Revit
             }
             catch (Exception ex)
             {
-                Exception ex2 = ex;
-                Logger.LogWarning(ex2);
+                Logger.LogWarning(ex);
                 ProjectData.ClearProjectError();
             }
 

@@ -76,8 +76,7 @@ public static class LinkTools
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                var e = ex;
-                Logger.LogWarning(e);
+                Logger.LogWarning(ex);
                 ProjectData.ClearProjectError();
             }
         }
@@ -172,8 +171,7 @@ public static class LinkTools
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                var argEx = ex;
-                Logger.LogWarning(argEx);
+                Logger.LogWarning(ex);
                 ProjectData.ClearProjectError();
             }
         }
