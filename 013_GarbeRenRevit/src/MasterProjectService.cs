@@ -104,8 +104,7 @@ internal static class MasterProjectService
         {
             // Any failure is logged and swallowed, so PlaceQuadrant goes on to ExecutePlacement.
             ProjectData.SetProjectError(ex);
-            Exception ex2 = ex;
-            Logger.LogWarning($"{(nameof(MasterProjectService))}.{(nameof(EnsureOptSelsExist))}: {ex2.Message}");
+            Logger.LogWarning($"{(nameof(MasterProjectService))}.{(nameof(EnsureOptSelsExist))}: {ex.Message}");
             ProjectData.ClearProjectError();
         }
     }
@@ -271,8 +270,7 @@ internal static class MasterProjectService
         catch (Exception ex)
         {
             ProjectData.SetProjectError(ex);
-            Exception ex2 = ex;
-            Logger.LogWarning($"{(nameof(MasterProjectService))}.{(nameof(AdoptScopeBoxPlaneAsFromPlane))}: Could not classify plane Id={plane.Id.Value} — {ex2.Message}");
+            Logger.LogWarning($"{(nameof(MasterProjectService))}.{(nameof(AdoptScopeBoxPlaneAsFromPlane))}: Could not classify plane Id={plane.Id.Value} — {ex.Message}");
             ProjectData.ClearProjectError();
         }
     }
@@ -821,8 +819,7 @@ internal static class MasterProjectService
         catch (Exception ex)
         {
             ProjectData.SetProjectError(ex);
-            Exception ex2 = ex;
-            Logger.LogWarning(ex2);
+            Logger.LogWarning(ex);
             axis = 0;
             ProjectData.ClearProjectError();
         }
@@ -1029,8 +1026,7 @@ internal static class MasterProjectService
         catch (Exception ex)
         {
             ProjectData.SetProjectError(ex);
-            Exception ex2 = ex;
-            Logger.LogWarning(ex2);
+            Logger.LogWarning(ex);
             ProjectData.ClearProjectError();
         }
         if (childScopeBoxId != null)
@@ -1039,8 +1035,7 @@ internal static class MasterProjectService
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
-                Logger.LogWarning(ex2);
+                Logger.LogWarning(ex);
                 ProjectData.ClearProjectError();
             }
         }
@@ -1224,8 +1219,7 @@ internal static class MasterProjectService
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
-                Logger.LogDebug($"{(nameof(MasterProjectService))}.{(nameof(DisjoinWallEnds))}: Could not disjoin wall {wallId.Value} end {end} — {ex2.Message}");
+                Logger.LogDebug($"{(nameof(MasterProjectService))}.{(nameof(DisjoinWallEnds))}: Could not disjoin wall {wallId.Value} end {end} — {ex.Message}");
                 ProjectData.ClearProjectError();
             }
             end = checked(end + 1);
@@ -1364,8 +1358,7 @@ internal static class MasterProjectService
                 catch (Exception ex)
                 {
                     ProjectData.SetProjectError(ex);
-                    Exception ex2 = ex;
-                    Logger.LogInfo($"{(nameof(MasterProjectService))}.{(nameof(CreateFromPlanes))}: Could not classify plane Id={id.Value} — {ex2.Message}");
+                    Logger.LogInfo($"{(nameof(MasterProjectService))}.{(nameof(CreateFromPlanes))}: Could not classify plane Id={id.Value} — {ex.Message}");
                     ProjectData.ClearProjectError();
                 }
             }
@@ -1432,8 +1425,7 @@ internal static class MasterProjectService
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
-                Logger.LogInfo($"{(nameof(MasterProjectService))}.{(nameof(ConfigureScopeBoxAndPlanes))}: Could not rename FromPlaneX — {ex2.Message}");
+                Logger.LogInfo($"{(nameof(MasterProjectService))}.{(nameof(ConfigureScopeBoxAndPlanes))}: Could not rename FromPlaneX — {ex.Message}");
                 ProjectData.ClearProjectError();
             }
         }
@@ -1447,8 +1439,7 @@ internal static class MasterProjectService
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
-                Logger.LogInfo($"{(nameof(MasterProjectService))}.{(nameof(ConfigureScopeBoxAndPlanes))}: Could not rename FromPlaneY — {ex2.Message}");
+                Logger.LogInfo($"{(nameof(MasterProjectService))}.{(nameof(ConfigureScopeBoxAndPlanes))}: Could not rename FromPlaneY — {ex.Message}");
                 ProjectData.ClearProjectError();
             }
         }

@@ -179,8 +179,7 @@ namespace GarbeRen.Revit
             {
                 // Any failure is logged and then swallowed. The caller gets no signal, and the
                 // output lists and Elems may be left partly filled.
-                var exception = ex;
-                Logger.LogError($"{nameof(OptionTools)}.{nameof(GetScopeBoxOptElems)}", exception);
+                Logger.LogError($"{nameof(OptionTools)}.{nameof(GetScopeBoxOptElems)}", ex);
             }
         }
     }

@@ -65,8 +65,7 @@ namespace GarbeRen.Revit
             }
             catch (Autodesk.Revit.Exceptions.FileNotFoundException ex)
             {
-                var fileNotFoundException = ex;
-                Logger.LogWarning(fileNotFoundException);
+                Logger.LogWarning(ex);
                 
                 if (showMessage)
                     MessageBox.Show(string.Format("The document file was not found: {0}", documentPath), 
@@ -75,8 +74,7 @@ namespace GarbeRen.Revit
             }
             catch (Autodesk.Revit.Exceptions.FileArgumentNotFoundException ex)
             {
-                var fileArgumentNotFoundException = ex;
-                Logger.LogWarning(fileArgumentNotFoundException);
+                Logger.LogWarning(ex);
                 
                 if (showMessage)
                     MessageBox.Show(string.Format("Invalid file path specified: {0}", documentPath), 
@@ -85,8 +83,7 @@ namespace GarbeRen.Revit
             }
             catch (Autodesk.Revit.Exceptions.FileAccessException ex)
             {
-                var fileAccessException = ex;
-                Logger.LogWarning(fileAccessException);
+                Logger.LogWarning(ex);
                 
                 if (showMessage)
                     MessageBox.Show(string.Format("Cannot access the document file. It may be open in another instance or you may not have permissions: {0}", documentPath), 
@@ -142,8 +139,7 @@ namespace GarbeRen.Revit
                     }
                     catch (Exception ex)
                     {
-                        Exception e = ex;
-                        Logger.LogWarning(e);
+                        Logger.LogWarning(ex);
                     }
                 }
             }
@@ -181,8 +177,7 @@ namespace GarbeRen.Revit
             }
             catch (Exception ex)
             {
-                Exception e = ex;
-                Logger.LogWarning(e);
+                Logger.LogWarning(ex);
                 return Result.Failed;
             }
         }   // End: ExecuteDynamo
@@ -233,8 +228,7 @@ namespace GarbeRen.Revit
                     }
                     catch (Exception ex)
                     {
-                        Exception e = ex;
-                        Logger.LogWarning(e);
+                        Logger.LogWarning(ex);
                     }
                     try
                     {
@@ -242,8 +236,7 @@ namespace GarbeRen.Revit
                     }
                     catch (Exception ex)
                     {
-                        Exception e = ex;
-                        Logger.LogWarning(e);
+                        Logger.LogWarning(ex);
                     }
                     try
                     {
@@ -252,16 +245,14 @@ namespace GarbeRen.Revit
                     }
                     catch (Exception ex)
                     {
-                        Exception e = ex;
-                        Logger.LogWarning(e);
+                        Logger.LogWarning(ex);
                     }
                     t.Commit();
                 }
             }
             catch (Exception ex)
             {
-                Exception e = ex;
-                Logger.LogWarning(e);
+                Logger.LogWarning(ex);
             }
             // If the line style was not found and creating it threw, cat is still null here and
             // null is returned, so the caller saves no setting and the next run tries again. When
@@ -517,8 +508,7 @@ namespace GarbeRen.Revit
             }
             catch (Exception ex)
             {
-                Exception e = ex;
-                Logger.LogWarning(e);
+                Logger.LogWarning(ex);
                 return;
             }
 

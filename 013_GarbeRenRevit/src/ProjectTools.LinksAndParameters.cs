@@ -259,8 +259,7 @@ namespace GarbeRen.Revit
 							// parameter does not stop the others from being collected. The outer
 							// catch keeps any partial list.
 							ProjectData.SetProjectError(ex);
-							Exception ex2 = ex;
-							Logger.LogWarning(ex2);
+							Logger.LogWarning(ex);
 							ProjectData.ClearProjectError();
 						}
 					}
@@ -279,8 +278,7 @@ namespace GarbeRen.Revit
 								catch (Exception ex3)
 								{
 									ProjectData.SetProjectError(ex3);
-									Exception ex2 = ex3;
-									Logger.LogWarning(ex2);
+									Logger.LogWarning(ex3);
 									ProjectData.ClearProjectError();
 								}
 							}
@@ -290,8 +288,7 @@ namespace GarbeRen.Revit
 				catch (Exception ex4)
 				{
 					ProjectData.SetProjectError(ex4);
-					Exception ex2 = ex4;
-					Logger.LogWarning(ex2);
+					Logger.LogWarning(ex4);
 					ProjectData.ClearProjectError();
 				}
 			}
@@ -337,8 +334,7 @@ namespace GarbeRen.Revit
 							catch (Exception ex)
 							{
 								ProjectData.SetProjectError(ex);
-								Exception ex2 = ex;
-								Logger.LogWarning(ex2);
+								Logger.LogWarning(ex);
 								ProjectData.ClearProjectError();
 							}
 						}
@@ -351,8 +347,7 @@ namespace GarbeRen.Revit
 							catch (Exception ex)
 							{
 								ProjectData.SetProjectError(ex);
-								Exception ex2 = ex;
-								Logger.LogWarning(ex2);
+								Logger.LogWarning(ex);
 								ProjectData.ClearProjectError();
 							}
 						}
@@ -388,8 +383,7 @@ namespace GarbeRen.Revit
 										catch (Exception ex)
 										{
 											ProjectData.SetProjectError(ex);
-											Exception ex2 = ex;
-											Logger.LogWarning(ex2);
+											Logger.LogWarning(ex);
 											ProjectData.ClearProjectError();
 										}
 									}
@@ -404,8 +398,7 @@ namespace GarbeRen.Revit
 								catch (Exception ex)
 								{
 									ProjectData.SetProjectError(ex);
-									Exception ex2 = ex;
-									Logger.LogWarning(ex2);
+									Logger.LogWarning(ex);
 									ProjectData.ClearProjectError();
 								}
 							}
@@ -413,8 +406,7 @@ namespace GarbeRen.Revit
 						catch (Exception ex)
 						{
 							ProjectData.SetProjectError(ex);
-							Exception ex2 = ex;
-							Logger.LogWarning(ex2);
+							Logger.LogWarning(ex);
 							ProjectData.ClearProjectError();
 						}
 					}
@@ -423,8 +415,7 @@ namespace GarbeRen.Revit
 			catch (Exception ex)
 			{
 				ProjectData.SetProjectError(ex);
-				Exception ex2 = ex;
-				Logger.LogWarning(ex2);
+				Logger.LogWarning(ex);
 				ProjectData.ClearProjectError();
 			}
 			return list;

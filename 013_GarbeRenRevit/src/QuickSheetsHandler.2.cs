@@ -94,8 +94,7 @@ public class QuickSheetsHandler : IExternalEventHandler
         }
         catch (Exception ex)
         {
-            Exception e = ex;
-            Logger.LogCritical($"Error in {nameof(QuickSheetsHandler)}.{nameof(Execute)}", e);
+            Logger.LogCritical($"Error in {nameof(QuickSheetsHandler)}.{nameof(Execute)}", ex);
         }
 
         // Always cleared after the request, including after logged errors.

@@ -120,8 +120,7 @@ public partial class RdoConverterService
                     catch (Exception ex)
                     {
                         ProjectData.SetProjectError(ex);
-                        var exception = ex;
-                        Logger.LogInfo($"{"RdoConverterService"}.{"CollectViewDetailElements"}: Failed to set VIEWER_OPTION_VISIBILITY on view — {exception.Message}");
+                        Logger.LogInfo($"{"RdoConverterService"}.{"CollectViewDetailElements"}: Failed to set VIEWER_OPTION_VISIBILITY on view — {ex.Message}");
                         ProjectData.ClearProjectError();
                     }
                 }
@@ -146,8 +145,7 @@ public partial class RdoConverterService
                             catch (Exception ex2)
                             {
                                 ProjectData.SetProjectError(ex2);
-                                var exception2 = ex2;
-                                Logger.LogInfo($"{"RdoConverterService"}.{"CollectViewDetailElements"}: Could not restore option visibility param on skipped facade view '{vp.Name}' — {exception2.Message}");
+                                Logger.LogInfo($"{"RdoConverterService"}.{"CollectViewDetailElements"}: Could not restore option visibility param on skipped facade view '{vp.Name}' — {ex2.Message}");
                                 ProjectData.ClearProjectError();
                             }
 
@@ -187,8 +185,7 @@ public partial class RdoConverterService
                     catch (Exception ex3)
                     {
                         ProjectData.SetProjectError(ex3);
-                        var exception3 = ex3;
-                        Logger.LogInfo($"{"RdoConverterService"}.{"CollectViewDetailElements"}: Could not restore option visibility param on view '{vp.Name}' — {exception3.Message}");
+                        Logger.LogInfo($"{"RdoConverterService"}.{"CollectViewDetailElements"}: Could not restore option visibility param on view '{vp.Name}' — {ex3.Message}");
                         ProjectData.ClearProjectError();
                     }
 

@@ -329,8 +329,7 @@ public partial class RdoConverterService
         catch (Exception diagEx)
         {
             ProjectData.SetProjectError(diagEx);
-            Exception diagException = diagEx;
-            Logger.LogWarning($"{ClassName}.{MethodName}: [{targetOptionName}] DIAG-D failed — {diagException.Message}");
+            Logger.LogWarning($"{ClassName}.{MethodName}: [{targetOptionName}] DIAG-D failed — {diagEx.Message}");
             ProjectData.ClearProjectError();
         }
     }

@@ -98,8 +98,7 @@ namespace GarbeRen.Revit
             {
                 // These paired calls keep the VB Err state set only while the failure is logged.
                 ProjectData.SetProjectError(ex);
-                var e = ex;
-                Logger.LogInfo($"{nameof(RdoSettings)}.{nameof(Load)}: failed - {e.Message}");
+                Logger.LogInfo($"{nameof(RdoSettings)}.{nameof(Load)}: failed - {ex.Message}");
                 ProjectData.ClearProjectError();
             }
             return new RdoSettings();
@@ -121,8 +120,7 @@ namespace GarbeRen.Revit
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                var e = ex;
-                Logger.LogInfo($"{nameof(RdoSettings)}.{nameof(Save)}: failed - {e.Message}");
+                Logger.LogInfo($"{nameof(RdoSettings)}.{nameof(Save)}: failed - {ex.Message}");
                 ProjectData.ClearProjectError();
             }
         }

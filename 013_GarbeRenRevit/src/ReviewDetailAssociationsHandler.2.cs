@@ -49,8 +49,7 @@ public class ReviewDetailAssociationsHandler : IExternalEventHandler
         }
         catch (Exception ex)
         {
-            Exception e = ex;
-            Logger.LogCritical($"Error in {nameof(ReviewDetailAssociationsHandler)}.{nameof(Execute)}", e);
+            Logger.LogCritical($"Error in {nameof(ReviewDetailAssociationsHandler)}.{nameof(Execute)}", ex);
         }
     }
 

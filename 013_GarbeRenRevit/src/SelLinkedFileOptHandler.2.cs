@@ -145,8 +145,7 @@ namespace GarbeRen.Revit
                 // Errors are logged and swallowed, so the flag reset below still runs after a
                 // failure.
                 ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
-                Logger.LogCritical($"Error in {nameof(SelLinkedFileOptHandler)}.Execute", ex2);
+                Logger.LogCritical($"Error in {nameof(SelLinkedFileOptHandler)}.Execute", ex);
                 ProjectData.ClearProjectError();
             }
             // The window may already be gone, as RefreshSelection can close it.

@@ -39,8 +39,7 @@
                     // Cancellation is logged as a warning only, while other failures also add an
                     // entry to the shared failure message list.
                     ProjectData.SetProjectError(ex);
-                    Autodesk.Revit.Exceptions.OperationCanceledException oce = ex;
-                    Logger.LogWarning("User canceled the operation while opening the solved model. Exception: " + oce.Message);
+                    Logger.LogWarning("User canceled the operation while opening the solved model. Exception: " + ex.Message);
                     ProjectData.ClearProjectError();
                 }
                 catch (Exception ex)
@@ -142,8 +141,7 @@
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
-                Logger.LogWarning(ex2);
+                Logger.LogWarning(ex);
                 ProjectData.ClearProjectError();
             }
         }
@@ -429,8 +427,7 @@
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
-                Logger.LogWarning(ex2);
+                Logger.LogWarning(ex);
                 ProjectData.ClearProjectError();
             }
         }
@@ -535,8 +532,7 @@
                 catch (Exception ex)
                 {
                     ProjectData.SetProjectError(ex);
-                    Exception ex2 = ex;
-                    Logger.LogWarning(ex2);
+                    Logger.LogWarning(ex);
                     ProjectData.ClearProjectError();
                 }
                 // Overflow checking cannot trip here since i stops at the array length.

@@ -357,8 +357,7 @@ namespace GarbeRen.Revit
             }
             catch (Exception ex)
             {
-                var e = ex;
-                Logger.LogWarning(e);
+                Logger.LogWarning(ex);
             }
         }
 
@@ -500,18 +499,15 @@ namespace GarbeRen.Revit
             }
             catch (Autodesk.Revit.Exceptions.OperationCanceledException ex)
             {
-                var e = ex;
-                Logger.LogWarning($"User canceled the operation while opening the solved model '{filePath}'. Exception: {e.Message}");
+                Logger.LogWarning($"User canceled the operation while opening the solved model '{filePath}'. Exception: {ex.Message}");
             }
             catch (Autodesk.Revit.Exceptions.FileNotFoundException ex)
             {
-                var e = ex;
-                Logger.LogWarning(e);
+                Logger.LogWarning(ex);
             }
             catch (Autodesk.Revit.Exceptions.FileAccessException ex)
             {
-                var e = ex;
-                Logger.LogWarning(e);
+                Logger.LogWarning(ex);
             }
             catch (Exception ex)
             {

@@ -224,8 +224,7 @@ namespace GarbeRen.Revit
 						catch (Exception ex4)
 						{
 							ProjectData.SetProjectError(ex4);
-							Exception ex5 = ex4;
-							Logger.LogWarning(ex5);
+							Logger.LogWarning(ex4);
 							ProjectData.ClearProjectError();
 						}
 					}

@@ -91,8 +91,7 @@ public sealed partial class SolveTools
 					catch (Exception ex)
 					{
 						ProjectData.SetProjectError(ex);
-                        Exception ex2 = ex;
-						Exception ex3 = ex2;
+						Exception ex3 = ex;
 						if (!suppressBackgroundSolve)
 						{
 							SolveHandler.HandleExceptionWhenCreatingSolvedFile(ex3, "SolveEachProjectFile");
@@ -119,8 +118,7 @@ public sealed partial class SolveTools
 					catch (Exception ex4)
 					{
 						ProjectData.SetProjectError(ex4);
-						Exception ex5 = ex4;
-						Exception ex6 = ex5;
+						Exception ex6 = ex4;
 						ExtApp.thisApp.sl.Failed = true;
 						ExtApp.thisApp.sl.GarbeRenFailureMessages.Add(new FailureMessage(ex6.Message, "Unexpected failure."));
 						Logger.LogError("SolveLot", ex6);
@@ -250,8 +248,7 @@ public sealed partial class SolveTools
 				catch (Exception ex2)
 				{
 					ProjectData.SetProjectError(ex2);
-					Exception ex3 = ex2;
-					Exception ex4 = ex3;
+					Exception ex4 = ex2;
 					// A save failure is recorded but the upload queue and close still run.
 					ExtApp.thisApp.sl.GarbeRenFailureMessages.Add(new FailureMessage(ex4.StackTrace, "An error occurred while saving the solved model"));
 					Logger.LogDebug("Failed to save document. Exception: " + ex4.Message);

@@ -356,8 +356,7 @@ namespace GarbeRen.Revit
                 {
                     // A failed create is only logged. Solving goes on, and later writes to this
                     // folder may fail instead.
-                    var fm = ex;
-                    Logger.LogWarning(fm);
+                    Logger.LogWarning(ex);
                 }
             }
 

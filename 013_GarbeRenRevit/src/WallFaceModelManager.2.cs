@@ -299,8 +299,7 @@ namespace GarbeRen.Revit
                     // These calls set and then clear the Visual Basic runtime's Err state around
                     // the logging.
                     ProjectData.SetProjectError(ex);
-                    Exception faultingException = ex;
-                    Logger.LogWarning(faultingException);
+                    Logger.LogWarning(ex);
                     ProjectData.ClearProjectError();
                 }
             }
