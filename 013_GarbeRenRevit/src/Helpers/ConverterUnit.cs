@@ -77,8 +77,7 @@ namespace GarbeRen.Revit.Helpers
                 // A parse failure, a regex timeout or null input lands here. The text is returned
                 // unchanged and a warning is logged.
                 Microsoft.VisualBasic.CompilerServices.ProjectData.SetProjectError(ex);
-                Exception e = ex;
-                Logger.LogWarning(e);
+                Logger.LogWarning(ex);
                 var outputStr = inputStr;
                 Microsoft.VisualBasic.CompilerServices.ProjectData.ClearProjectError();
                 return outputStr;

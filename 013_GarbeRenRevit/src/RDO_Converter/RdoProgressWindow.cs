@@ -178,8 +178,7 @@ namespace GarbeRen.Revit.RDO_Converter
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception error = ex;
-                Logger.LogInfo($"RdoProgressWindow.CloseWindow: failed - {error.Message}");
+                Logger.LogInfo($"RdoProgressWindow.CloseWindow: failed - {ex.Message}");
                 ProjectData.ClearProjectError();
             }
         }
@@ -205,8 +204,7 @@ namespace GarbeRen.Revit.RDO_Converter
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception error = ex;
-                Logger.LogInfo($"RdoProgressWindow.DoEvents: dispatcher pump failed - {error.Message}");
+                Logger.LogInfo($"RdoProgressWindow.DoEvents: dispatcher pump failed - {ex.Message}");
                 ProjectData.ClearProjectError();
             }
         }

@@ -129,8 +129,7 @@ public class EditDetailBubbleViewModel : DependencyObject
           catch (Exception ex)
           {
             ProjectData.SetProjectError(ex);
-            Exception exception1 = ex;
-            Logger.LogWarning(exception1);
+            Logger.LogWarning(ex);
             ProjectData.ClearProjectError();
           }
         }

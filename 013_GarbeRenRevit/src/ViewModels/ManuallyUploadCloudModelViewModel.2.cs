@@ -154,8 +154,7 @@ public class ManuallyUploadCloudModelViewModel : DependencyObject
         catch (Exception ex)
         {
             ProjectData.SetProjectError(ex);
-            var ex2 = ex;
-            Logger.LogWarning(ex2);
+            Logger.LogWarning(ex);
             ProjectData.ClearProjectError();
         }
 
@@ -359,8 +358,7 @@ public class ManuallyUploadCloudModelViewModel : DependencyObject
         catch (Exception ex)
         {
             ProjectData.SetProjectError(ex);
-            var ex2 = ex;
-            Logger.LogWarning(ex2);
+            Logger.LogWarning(ex);
             ProjectData.ClearProjectError();
         }
 

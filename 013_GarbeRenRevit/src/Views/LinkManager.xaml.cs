@@ -1546,8 +1546,7 @@ namespace GarbeRen.Revit.Views
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception ast = ex;
-                Logger.LogWarning(ast);
+                Logger.LogWarning(ex);
                 ProjectData.ClearProjectError();
                 return WalkDirectoryTreeRet;
             }

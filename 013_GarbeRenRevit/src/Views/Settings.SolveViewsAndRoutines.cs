@@ -225,32 +225,27 @@ namespace GarbeRen.Revit.Views
             }
             catch (System.IO.FileNotFoundException ex1)
             {
-                var ex = ex1;
-                Logger.HandleXmlFileError(lspecFile, "read", ex);
+                Logger.HandleXmlFileError(lspecFile, "read", ex1);
                 ProjectData.ClearProjectError();
             }
             catch (System.IO.IOException ex2)
             {
-                var ex = ex2;
-                Logger.HandleXmlFileError(lspecFile, "read", ex);
+                Logger.HandleXmlFileError(lspecFile, "read", ex2);
                 ProjectData.ClearProjectError();
             }
             catch (System.UnauthorizedAccessException ex3)
             {
-                var ex = ex3;
-                Logger.HandleXmlFileError(lspecFile, "read", ex);
+                Logger.HandleXmlFileError(lspecFile, "read", ex3);
                 ProjectData.ClearProjectError();
             }
             catch (XmlException ex4)
             {
-                var ex = ex4;
-                Logger.HandleXmlFileError(lspecFile, "read", ex);
+                Logger.HandleXmlFileError(lspecFile, "read", ex4);
                 ProjectData.ClearProjectError();
             }
             catch (Exception ex5)
             {
-                var ex2 = ex5;
-                Logger.LogWarning($"Unexpected error in {nameof(Settings)}.{nameof(RefreshViewSettings)}: {ex2.Message}");
+                Logger.LogWarning($"Unexpected error in {nameof(Settings)}.{nameof(RefreshViewSettings)}: {ex5.Message}");
                 Logger.messageLogProvider.ShowErrorDialogWhenUnhandledExceptionWithErrorLevel("loading view settings");
                 ProjectData.ClearProjectError();
             }

@@ -393,8 +393,7 @@ public partial class SolveInPlacePartialView : StackPanel
         catch (Exception ex5)
         {
             ProjectData.SetProjectError(ex5);
-            Exception ex6 = ex5;
-            Logger.LogWarning($"Unexpected error in {nameof(SolveInPlacePartialView)}.{nameof(RefreshViewSettings)}: {ex6.Message}");
+            Logger.LogWarning($"Unexpected error in {nameof(SolveInPlacePartialView)}.{nameof(RefreshViewSettings)}: {ex5.Message}");
             Logger.messageLogProvider.ShowErrorDialogWhenUnhandledExceptionWithErrorLevel("loading view settings");
             ProjectData.ClearProjectError();
         }
