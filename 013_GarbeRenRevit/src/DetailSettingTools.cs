@@ -402,7 +402,6 @@ namespace GarbeRen.Revit
         private static int ReplaceDraftingViews(Document fromDocument, IEnumerable<ViewDrafting> fromViews, IEnumerable<Element> toViews, Document toDocument)
         {
            Logger.LogDebug($"{nameof(DetailSettingTools)}.{nameof(ReplaceDraftingViews)}");
-            int num;
             int count = 0;
 
            List<ElementId> fromElementIds = fromViews.AsEnumerable().ToList().ConvertAll(view => view.Id);
@@ -415,8 +414,7 @@ namespace GarbeRen.Revit
                 count = checked(count + ReplaceDetailingAcrossViews(fromDocument.GetElement(key) as View, toDocument.GetElement(views[key]) as View));
             }
              
-            num = count;
-           return num;
+            return count;
         }
         /// <summary>
         /// Copies the views themselves in one transaction, then copies each view's contents, view
@@ -427,7 +425,6 @@ namespace GarbeRen.Revit
         public static int DuplicateDraftingViews(Document fromDocument, IEnumerable<ViewDrafting> views, Document toDocument)
         {
             Logger.LogDebug($"{nameof(DetailSettingTools)}.{nameof(DuplicateDraftingViews)}");
-            int num;
             int count = 0;
 
             List<ElementId> fromElementIds = views.AsEnumerable().ToList().ConvertAll(view => view.Id);
@@ -462,8 +459,7 @@ namespace GarbeRen.Revit
             }
 
 
-            num = count;
-            return num;
+            return count;
         }
         private static Dictionary<ElementId, ElementId> DuplicateElementsAcrossDocuments(Document fromDocument, ICollection <ElementId> elementIds, Document toDocument)
         {
@@ -660,7 +656,6 @@ namespace GarbeRen.Revit
 
             ICollection<ElementId> elementIds = filteredElementCollector.ToElementIds();
 
-            int num = 0;
             if (elementIds.Count > 0)
             {
                 using (Transaction transaction = new Transaction(toView.Document, "Delete view detailing"))
@@ -671,8 +666,7 @@ namespace GarbeRen.Revit
                 }
             }
             // DuplicateDetailingAcrossViews filters out non-copyable elements and handles copy failures
-            num = DuplicateDetailingAcrossViews(fromView, toView);
-            return num;
+            return DuplicateDetailingAcrossViews(fromView, toView);
         }
 
         /// <summary>
@@ -2070,7 +2064,6 @@ namespace GarbeRen.Revit
         public static Document OpenAndActivateDestinationProject(UIApplication uiapp, string lspecfile, DetailSettingsViewModel viewModel)
         {
             Logger.LogDebug($"{nameof(DetailSettingTools)}.{nameof(OpenAndActivateDestinationProject)}");
-            Document currentProject;
 
             System.IO.DirectoryInfo projectDirectoryInfo = GarbeRenDefaults.GetProjectDir(lspecfile);
 
@@ -2086,8 +2079,7 @@ namespace GarbeRen.Revit
             }
            
 
-            currentProject = uiapp.ActiveUIDocument.Document;
-            return currentProject;
+            return uiapp.ActiveUIDocument.Document;
         }
         /// <summary>
         /// Opens the destination .rvt without activating it. Returns the active document when the
