@@ -332,7 +332,6 @@ public class DocumentSettingDao : IDocumentSettingDao
     
     public IList<ViewModel> GetSolveViews(bool ForEdit) {
         Logger.LogDebug($"{nameof(DocumentSettingDao)}.{nameof(GetSolveViews)}");
-        IList<ViewModel> ret;
         List<ViewModel> vms = new List<ViewModel>();
         SchemaDto schema = SchemaProvider.MasterSetViewSchema();
         FilteredElementCollector col = new FilteredElementCollector(doc)
@@ -362,13 +361,11 @@ public class DocumentSettingDao : IDocumentSettingDao
 
         // Views are ordered by title for the settings list.
         vms = vms.OrderBy(vm => vm.ViewTitle).ToList();
-        ret = vms;
-        return ret;
+        return vms;
     }
     
     public IList<ViewModel> GetSolveElevationViews(bool ForEdit) {
         Logger.LogDebug($"{nameof(DocumentSettingDao)}.{nameof(GetSolveElevationViews)}");
-        IList<ViewModel> ret;
         List<ViewModel> vms = new List<ViewModel>();
         SchemaDto schema = SchemaProvider.MasterSetViewSchema();
         FilteredElementCollector col = new FilteredElementCollector(doc)
@@ -392,13 +389,11 @@ public class DocumentSettingDao : IDocumentSettingDao
         }
 
         vms = vms.OrderBy(vm => vm.ViewTitle).ToList();
-        ret = vms;
-        return ret;
+        return vms;
     }
 
     public IList<ViewModel> GetExportViews(bool ForEdit) {
         Logger.LogDebug($"{nameof(DocumentSettingDao)}.{nameof(GetExportViews)}");
-        IList<ViewModel> ret;
         List<ViewModel> vms = new List<ViewModel>();
         SchemaDto schema = SchemaProvider.MasterSetViewSchema();
         FilteredElementCollector col = new FilteredElementCollector(doc).WhereElementIsNotElementType();
@@ -431,13 +426,11 @@ public class DocumentSettingDao : IDocumentSettingDao
         }
 
         vms = vms.OrderBy(vm => vm.ViewTitle).ToList();
-        ret = vms;
-        return ret;
+        return vms;
     }
 
     public IList<ViewModel> GetExport3DViews() {
         Logger.LogDebug($"{nameof(DocumentSettingDao)}.{nameof(GetExport3DViews)}");
-        IList<ViewModel> ret;
         List<ViewModel> vms = new List<ViewModel>();
         SchemaDto schema = SchemaProvider.MasterSetViewSchema();
         FilteredElementCollector col = new FilteredElementCollector(doc).WhereElementIsNotElementType();
@@ -468,13 +461,11 @@ public class DocumentSettingDao : IDocumentSettingDao
         }
 
         vms = vms.OrderBy(vm => vm.ViewTitle).ToList();
-        ret = vms;
-        return ret;
+        return vms;
     }
 
     public IList<LotJobSheetSet> GetFilteredLotJobSheetSets() {
         Logger.LogDebug($"{nameof(DocumentSettingDao)}.{nameof(GetFilteredLotJobSheetSets)}");
-        IList<LotJobSheetSet> ret;
         List<LotJobSheetSet> ljss = new List<LotJobSheetSet>();
         SchemaDto schema = SchemaProvider.LotJobSheetSetSchema();
         FilteredElementCollector col = new FilteredElementCollector(doc)
@@ -507,13 +498,11 @@ public class DocumentSettingDao : IDocumentSettingDao
 
         // Sheet sets are ordered by name for the settings screen.
         ljss = ljss.OrderBy(ljssTemp => ljssTemp.ViewSheetSet.Name).ToList();
-        ret = ljss;
-        return ret;
+        return ljss;
     }
 
     public IList<LotJobSheetSet> GetLotJobSheetSets() {
         Logger.LogDebug($"{nameof(DocumentSettingDao)}.{nameof(GetLotJobSheetSets)}");
-        IList<LotJobSheetSet> ret;
         List<LotJobSheetSet> ljss = new List<LotJobSheetSet>();
         SchemaDto schema = SchemaProvider.LotJobSheetSetSchema();
         FilteredElementCollector col = new FilteredElementCollector(doc)
@@ -559,13 +548,11 @@ public class DocumentSettingDao : IDocumentSettingDao
 
         // Sheet sets are ordered by name for the settings screen.
         ljss = ljss.OrderBy(ljssTemp => ljssTemp.ViewSheetSet.Name).ToList();
-        ret = ljss;
-        return ret;
+        return ljss;
     }
 
     public IList<LinkedFile> GetRevitLinkedFiles() {
         Logger.LogDebug($"{nameof(DocumentSettingDao)}.{nameof(GetRevitLinkedFiles)}");
-        IList<LinkedFile> ret;
         List<LinkedFile> rlfs = new List<LinkedFile>();
         SchemaDto schema = SchemaProvider.LinkedFileOptionSchema();
         SchemaDto schemaCondition = SchemaProvider.LinkedFileOptionConditionSchema();
@@ -600,13 +587,11 @@ public class DocumentSettingDao : IDocumentSettingDao
 
         // Entries are ordered by link type name, so conditions of the same link stay grouped.
         rlfs = rlfs.OrderBy(rltTemp => rltTemp.RevitLinkType.Name).ToList();
-        ret = rlfs;
-        return ret;
+        return rlfs;
     }
 
     public IList<LinkedFile> GetIFCLinkedFiles() {
         Logger.LogDebug($"{nameof(DocumentSettingDao)}.{nameof(GetIFCLinkedFiles)}");
-        IList<LinkedFile> ret;
         List<LinkedFile> rlfs = new List<LinkedFile>();
         SchemaDto schema = SchemaProvider.LinkedFileOptionSchema();
         SchemaDto schemaCondition = SchemaProvider.LinkedFileOptionConditionSchema();
@@ -639,13 +624,11 @@ public class DocumentSettingDao : IDocumentSettingDao
         }
 
         rlfs = rlfs.OrderBy(rltTemp => rltTemp.RevitLinkType.Name).ToList();
-        ret = rlfs;
-        return ret;
+        return rlfs;
     }
 
     public IList<CADLinkedFile> GetCADLinkedFiles() {
         Logger.LogDebug($"{nameof(DocumentSettingDao)}.{nameof(GetCADLinkedFiles)}");
-        IList<CADLinkedFile> ret;
         List<CADLinkedFile> clfs = new List<CADLinkedFile>();
         SchemaDto schema = SchemaProvider.LinkedFileOptionSchema();
         SchemaDto schemaCondition = SchemaProvider.LinkedFileOptionConditionSchema();
@@ -674,13 +657,11 @@ public class DocumentSettingDao : IDocumentSettingDao
         }
 
         clfs = clfs.OrderBy(cltTemp => cltTemp.CADLinkType.Name).ToList();
-        ret = clfs;
-        return ret;
+        return clfs;
     }
 
     public IList<WallTypeModel> GetWallTypes() {
         Logger.LogDebug($"{nameof(DocumentSettingDao)}.{nameof(GetWallTypes)}");
-        IList<WallTypeModel> ret;
         List<WallTypeModel> wtms = new List<WallTypeModel>();
         FilteredElementCollector col = new FilteredElementCollector(doc)
             .OfClass(typeof(WallType));
@@ -693,7 +674,6 @@ public class DocumentSettingDao : IDocumentSettingDao
 
         // Wall types are ordered by name for display.
         wtms = wtms.OrderBy(wtm => wtm.WallType.Name).ToList();
-        ret = wtms;
-        return ret;
+        return wtms;
     }
 }
