@@ -367,15 +367,13 @@ namespace GarbeRen.Revit
             Logger.LogDebug($"{this.GetType().Name}.{methodName}");
 
             // Find Matching Template View Model
-            m.ViewModel TemplateViewModel = null;
             foreach(m.ViewGroup vgn in this.v.ViewGroups)
             {
                 if(vgn.Name.ToLower() == vg.Name.ToLower())
                     foreach(m.ViewModel vmn in vgn.Views)
                         if(vmn.View.Name.ToLower() == vm.View.Name.ToLower() && vmn.IsChecked == true)
                         {
-                            TemplateViewModel = vmn;
-                            return TemplateViewModel;
+                            return vmn;
                         }
             }
 

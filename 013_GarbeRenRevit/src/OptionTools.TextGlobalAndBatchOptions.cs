@@ -18,7 +18,6 @@ namespace GarbeRen.Revit
             Logger.LogDebug($"{nameof(OptionTools)}.{nameof(GetTextOptions)}");
             SchemaDto schema = SchemaProvider.TextOptionSchema();
 
-            List<TextOpt> ret;
             List<TextOpt> opts = new List<TextOpt>();
             // Passing a view limits the search to notes visible in that view. With no view, the
             // whole document is searched.
@@ -41,8 +40,7 @@ namespace GarbeRen.Revit
                     }
                 }
             }
-            ret = opts;
-            return ret;
+            return opts;
         }
         public static TextOpt GetTextOption(Document doc, Element elem)
         {

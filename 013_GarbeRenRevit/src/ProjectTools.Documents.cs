@@ -320,7 +320,6 @@ namespace GarbeRen.Revit
         /// <returns>A collection of element IDs to delete</returns>
         public static object DeleteMasterSetViews(Document doc, bool IsPreviewSolve)
         {
-            object DeleteMasterSetViewsRet = default;
             var deletedElementIds = new List<ElementId>();
             Logger.LogDebug("ProjectTools.DeleteMasterSetViews");
 
@@ -384,8 +383,7 @@ namespace GarbeRen.Revit
                 }
             }
 
-            DeleteMasterSetViewsRet = deletedElementIds;
-            return DeleteMasterSetViewsRet;
+            return deletedElementIds;
         }   // End: DeleteMasterSetViews
 
         #endregion  // "Revit model tools"

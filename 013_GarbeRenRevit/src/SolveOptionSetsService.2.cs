@@ -405,7 +405,6 @@ namespace GarbeRen.Revit
         private static IEnumerable<OptSet> GetFilteredUsedOptSets(IEnumerable<OptSet> optSets, IEnumerable<string> optSetCodes)
         {
             Logger.LogDebug($"{nameof(SolveOptionSetsService)}.{nameof(GetFilteredUsedOptSets)}");
-            IEnumerable<OptSet> fOptSets;
             // Duplicate codes from many views are collapsed first, so each used option set appears
             // once, unless the option set list itself repeats a code.
             var optSetCodesList = optSetCodes.Distinct().ToList();
@@ -428,14 +427,12 @@ namespace GarbeRen.Revit
                     }
                 }
             }
-            fOptSets = new ObservableCollection<OptSet>(usedOptSets.OrderBy(ostTmp => ostTmp.Code));
-            return fOptSets;
+            return new ObservableCollection<OptSet>(usedOptSets.OrderBy(ostTmp => ostTmp.Code));
         }
 
         private static IEnumerable<ViewModel> GetFilteredSourceView(IEnumerable<string> sourceViews)
         {
             Logger.LogDebug($"{nameof(SolveOptionSetsService)}.{nameof(GetFilteredSourceView)}");
-            IEnumerable<ViewModel> fViews;
             // Source view names are de-duplicated; each becomes a checked filter entry, sorted by
             // name.
             var sourceViewsList = sourceViews.Distinct().ToList();
@@ -447,15 +444,13 @@ namespace GarbeRen.Revit
                 vm.IsChecked = true;
                 usedSourceOptSets.Add(vm);
             }
-            fViews = new ObservableCollection<ViewModel>(usedSourceOptSets.OrderBy(vmTmp => vmTmp.SourceViewName));
-            return fViews;
+            return new ObservableCollection<ViewModel>(usedSourceOptSets.OrderBy(vmTmp => vmTmp.SourceViewName));
         }
 
         private static IEnumerable<SheetSortGroup> BuildSheetSortGroups(IEnumerable<ViewSheetModel> viewSheets)
         
         {
             Logger.LogDebug($"{nameof(SolveOptionSetsService)}.{nameof(BuildSheetSortGroups)}");
-            IEnumerable<SheetSortGroup> retVal;
             var tmpGroups = new ObservableCollection<SheetSortGroup>();
             // Sorting by title before grouping keeps sheets in title order inside each group,
             // because GroupBy preserves source order. The groups themselves are then ordered by
@@ -496,8 +491,7 @@ namespace GarbeRen.Revit
                     tmpGroups.Add(tmp);
                 }
             }
-            retVal = tmpGroups;
-            return retVal;
+            return tmpGroups;
         }
 
 
