@@ -1205,7 +1205,6 @@ namespace GarbeRen.Revit.ViewModels
 
             string InvalidViewDC = "Invalid View Drafting";
 
-            List<ViewDraftingModel> retVal;
             var query = from vdm in detailsInProject
                         where Operators.CompareString(vdm.ViewDraftingName, InvalidViewDC, false) == 0
                         select vdm;
@@ -1229,8 +1228,7 @@ namespace GarbeRen.Revit.ViewModels
                 }
             }
 
-            retVal = temp;
-            return retVal;
+            return temp;
         }
 
         /// <summary>

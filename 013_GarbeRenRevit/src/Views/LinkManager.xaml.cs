@@ -1006,7 +1006,6 @@ namespace GarbeRen.Revit.Views
         public APSItem GetAPSItemLink(string linkName, List<APSItem> items)
         {
             Logger.LogDebug($"{nameof(LinkManager)}.{MethodInfo.GetCurrentMethod().Name}");
-            APSItem GetAPSItemLinkRet = default;
             APSItem itm = null;
             var baseItems = items.Where(x => x is APSRevitCloudModel).ToList();
             if (LatestLSV)
@@ -1044,8 +1043,7 @@ namespace GarbeRen.Revit.Views
             {
                 itm = baseItems.Where(x => Operators.CompareString(x.NameWithoutExtension, linkName.Replace(".rvt", ""), false) == 0).FirstOrDefault();
             }
-            GetAPSItemLinkRet = itm;
-            return GetAPSItemLinkRet;
+            return itm;
         }
 
         /// <summary>
