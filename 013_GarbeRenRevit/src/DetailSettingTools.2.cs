@@ -322,8 +322,8 @@ namespace GarbeRen.Revit
                 // The import is split into views that already exist by name, which are replaced,
                 // and views that do not, which are copied. Except uses ViewDraftingComparer so
                 // that views from different documents can be compared.
-                var targExisitngDetails = importingDetails.Where(dv1 => viewDraftingCollector.Any(dv2 => string.Compare(dv1.Name, dv2.Name, false) == 0));
-                List<ViewDrafting> existingDetails = targExisitngDetails.ToList();
+                var targExistingDetails = importingDetails.Where(dv1 => viewDraftingCollector.Any(dv2 => string.Compare(dv1.Name, dv2.Name, false) == 0));
+                List<ViewDrafting> existingDetails = targExistingDetails.ToList();
                 List<ViewDrafting> newDetails = importingDetails.Except(existingDetails, new ViewDraftingComparer()).ToList();
 
                 if (newDetails.Count > 0)
@@ -766,7 +766,7 @@ namespace GarbeRen.Revit
                         continue;
 
                     FamilySymbol familySymbol = titleBlock.Symbol;
-                    bool macthTemplate = false;
+                    bool matchTemplate = false;
 
                     ElementId defaultIdTemplateSheet = viewModel.SelTemplateSheet.Id;
                     // This runs once per title block. The lookup repeats each time but always
@@ -774,7 +774,7 @@ namespace GarbeRen.Revit
                     HandleMissingTemplateSheetDuringLotJob(doc, viewModel, ref defaultIdTemplateSheet);
 
                     if (familySymbol.Id == defaultIdTemplateSheet)
-                        macthTemplate = true;
+                        matchTemplate = true;
 
                     string sheetNumber = "";
                     string templateSheetNumber = "";
@@ -790,7 +790,7 @@ namespace GarbeRen.Revit
 
                     GetNumberAndLetterFromInitialNumber(initialSheetNumber, ref letter, ref templateSheetNumber);
 
-                    if (prSheetName.AsValueString().Equals(viewModel.DefaultSortSubData.SheetName) && sheetNumber.Equals(templateSheetNumber) && macthTemplate)
+                    if (prSheetName.AsValueString().Equals(viewModel.DefaultSortSubData.SheetName) && sheetNumber.Equals(templateSheetNumber) && matchTemplate)
                     {
                         existingSheets.Add(viewSheet);
                         continue;
@@ -816,7 +816,7 @@ namespace GarbeRen.Revit
                             letter = "";
                             GetNumberAndLetterFromInitialNumber(initialNumber2, ref letter, ref templateSheetNumber);
 
-                            if (prSheetName.AsValueString().Equals(sheetName) && sheetNumber.Equals(templateSheetNumber) && macthTemplate)
+                            if (prSheetName.AsValueString().Equals(sheetName) && sheetNumber.Equals(templateSheetNumber) && matchTemplate)
                             {
                                 existingSheets.Add(viewSheet);
                                 break;
@@ -923,7 +923,7 @@ namespace GarbeRen.Revit
             if (sortDataList.Any())
             {
                 List<ViewDraftingModel> doneDetail = new List<ViewDraftingModel>();
-                List<ViewDraftingModel> undoneDetailFromNoExisitngSheets = new List<ViewDraftingModel>();
+                List<ViewDraftingModel> undoneDetailFromNoExistingSheets = new List<ViewDraftingModel>();
 
                 foreach (SortSubSortRowDataModel sortData in sortDataList)
                 {
@@ -967,7 +967,7 @@ namespace GarbeRen.Revit
                         continue;
 
                     if (correspondingExistingSheets.Any() is false)
-                        undoneDetailFromNoExisitngSheets.AddRange(detailFiltered.ToList());
+                        undoneDetailFromNoExistingSheets.AddRange(detailFiltered.ToList());
                     else
                     {
                         List<ViewDraftingModel> groupOfDetailToInsert = detailFiltered.ToList();
@@ -978,7 +978,7 @@ namespace GarbeRen.Revit
                 }
 
                 List<ViewDraftingModel> groupOfNotMatchDetailsToInsert = details.Except(doneDetail, new ViewDraftingModelComparer()).ToList();
-                groupOfNotMatchDetailsToInsert = groupOfNotMatchDetailsToInsert.Except(undoneDetailFromNoExisitngSheets, new ViewDraftingModelComparer()).ToList();
+                groupOfNotMatchDetailsToInsert = groupOfNotMatchDetailsToInsert.Except(undoneDetailFromNoExistingSheets, new ViewDraftingModelComparer()).ToList();
                 if (details.Any())
                     detailsGrids.AddRange(InsertDetailsToExistingSheetsFollowingGroupSort(doc, groupOfNotMatchDetailsToInsert, settingsViewModel, existingSheets));
             }
@@ -1583,8 +1583,8 @@ namespace GarbeRen.Revit
             Logger.LogDebug($"{nameof(DetailSettingTools)}.{nameof(HandleMissingViewportTitleDuringLotJob)}");
 
             List<ElementType> viewTitles = ProjectTools.GetViewTitles(doc);
-            IEnumerable<ElementType> matchViewTities = viewTitles.Where(vt => string.Compare(vt.Name, settingsViewModel.SelTemplateViewTitle.Name, false) == 0);
-            if (matchViewTities.Any() is false)
+            IEnumerable<ElementType> matchViewTitles = viewTitles.Where(vt => string.Compare(vt.Name, settingsViewModel.SelTemplateViewTitle.Name, false) == 0);
+            if (matchViewTitles.Any() is false)
                 selViewportTitleElementId = viewTitles.FirstOrDefault().Id;
 
             return selViewportTitleElementId;
@@ -1918,11 +1918,11 @@ namespace GarbeRen.Revit
             List<ViewDraftingModel> details = GetDetailsFromSourceDocument(doc, bubbles, linkDoc);
 
             closedViews = new List<ViewDrafting>();
-            bool vaildBubble = false;
+            bool validBubble = false;
             if (ImportDetailsFromRevitLink(doc, viewModel, details, closedViews, IsSolvingProcess) is false)
-                vaildBubble = true;
+                validBubble = true;
 
-            return vaildBubble;
+            return validBubble;
         }
 
         /// <summary>
