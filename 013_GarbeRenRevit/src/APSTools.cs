@@ -391,9 +391,9 @@ public static class APSTools
         }
     }
 
-    public static APSFolder? CreateAPSJobFoler(string hubId, string projectId, string startingFolderId, string jobName)
+    public static APSFolder? CreateAPSJobFolder(string hubId, string projectId, string startingFolderId, string jobName)
     {
-        Logger.LogDebug($"{nameof(APSTools)}.{nameof(CreateAPSJobFoler)}");
+        Logger.LogDebug($"{nameof(APSTools)}.{nameof(CreateAPSJobFolder)}");
 
         // Uniqueness is checked only among direct children of startingFolderId, while the lookup
         // that follows searches every level below it. A deeper folder that already has the chosen

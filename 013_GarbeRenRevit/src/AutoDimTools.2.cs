@@ -167,7 +167,7 @@ public static partial class AutoDimTools
         return existingExteriorDimensions.Count;
     }
 
-    public static void AddAutoDimAnotationSymbol(List<ElementId> DelIds, List<AutoDimModel> AutoDims, List<AnnotationSymbol> chunk)
+    public static void AddAutoDimAnnotationSymbol(List<ElementId> DelIds, List<AutoDimModel> AutoDims, List<AnnotationSymbol> chunk)
     {
         // Every symbol in the chunk is queued for deletion, even those that produce no model.
         foreach (var autoDim in chunk)

@@ -349,7 +349,7 @@ public static partial class ProjectTools
                     FindAndReplaceScopeBoxOpts(doc, ref ReportMessages, lspecfile, v);
 
                     // Global Parameter Options ---------------------------------------
-                    FindAndReplaceGlobalParamerterOpts(doc, ref ReportMessages, lspecfile, v);
+                    FindAndReplaceGlobalParameterOpts(doc, ref ReportMessages, lspecfile, v);
 
                     //Exteriuor Opening Auto Dimension Settings
                     FindAndReplaceExtAutoDimSettings(doc, ref ReportMessages, lspecfile, v);

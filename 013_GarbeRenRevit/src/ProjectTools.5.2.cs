@@ -121,9 +121,9 @@ namespace GarbeRen.Revit
             }
         }
 
-        private static void FindAndReplaceGlobalParamerterOpts(Autodesk.Revit.DB.Document doc, ref List<string> ReportMessages, string lspecfile, GarbeRen.Common.Views.FindAndReplace v)
+        private static void FindAndReplaceGlobalParameterOpts(Autodesk.Revit.DB.Document doc, ref List<string> ReportMessages, string lspecfile, GarbeRen.Common.Views.FindAndReplace v)
         {
-            GarbeRen.Revit.Logger.LogDebug(string.Concat(nameof(ProjectTools), ".", nameof(FindAndReplaceGlobalParamerterOpts)), null);
+            GarbeRen.Revit.Logger.LogDebug(string.Concat(nameof(ProjectTools), ".", nameof(FindAndReplaceGlobalParameterOpts)), null);
 
 
             ReportMessages.Add("");
@@ -163,7 +163,7 @@ namespace GarbeRen.Revit
                         var ex2 = ex;
                         ReportMessages.Add(string.Concat("**ERROR**: ", ex2.Message));
                         ReportMessages.Add("");
-                        GarbeRen.Revit.Logger.LogError("FindAndReplaceGlobalParamerterOpts", ex2);
+                        GarbeRen.Revit.Logger.LogError("FindAndReplaceGlobalParameterOpts", ex2);
                         ProjectData.ClearProjectError();
                     }
                 }

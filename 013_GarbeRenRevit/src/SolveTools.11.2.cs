@@ -232,14 +232,14 @@ namespace GarbeRen.Revit
     /// Drains the same shared upload queue as UploadAsCloudModelForSolvedModelOnly, so running both
     /// at once would make them compete for items. Every model is closed after upload.
     /// </summary>
-    private static void ExportCloudModelToSpecfificFolder(
+    private static void ExportCloudModelToSpecificFolder(
       string lspecfile,
       UIApplication app,
       Document sourceDoc,
       string targetFolderId,
       bool modifyRevitProjectFiles = false)
     {
-      Logger.LogDebug(string.Format("{0}.{1}", (object) nameof (SolveTools), (object) nameof (ExportCloudModelToSpecfificFolder)));
+      Logger.LogDebug(string.Format("{0}.{1}", (object) nameof (SolveTools), (object) nameof (ExportCloudModelToSpecificFolder)));
       SolveTools.ManageAllLinksOfOpeningDocuments(app, true);
       string autodeskDocsSelHubSettings = GarbeRenXml.GetAutodeskDocsSelHubSettings(lspecfile);
       string selProjectSettings = GarbeRenXml.GetAutodeskDocsSelProjectSettings(lspecfile);

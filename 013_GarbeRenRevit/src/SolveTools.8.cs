@@ -469,7 +469,7 @@ namespace GarbeRen.Revit
                     otherFiles.Add(current);
                 }
             }
-            ExportCloudModelToSpecfificFolder(lspecfile, app, doc, folder.Id, true);
+            ExportCloudModelToSpecificFolder(lspecfile, app, doc, folder.Id, true);
             otherFiles.ForEach(fi => { APSTools.UploadAPSFileFromExistingFile(fi.FullName, folder.ProjectId, folder.Id); });
         }
 

@@ -345,7 +345,7 @@ namespace GarbeRen.Revit
             string sProjectId = GarbeRenXml.GetAutodeskDocsSelProjectSettings(lspecfile);
             string sParentFolderId = GarbeRenXml.GetAutodeskDocsSelFolderSettings(lspecfile);
 
-            APSFolder jobFolder = APSTools.CreateAPSJobFoler(sHubId, sProjectId, sParentFolderId, JobName);
+            APSFolder jobFolder = APSTools.CreateAPSJobFolder(sHubId, sProjectId, sParentFolderId, JobName);
             // The new folder id is written back into the copied settings so later uploads target
             // the job folder.
             if (jobFolder != null)

@@ -149,14 +149,14 @@ public class UpgradeProjectHandler : IExternalEventHandler
                             // IndexOf gives a one-based position only while the paths in the list
                             // are distinct.
                             var done = files.IndexOf(file) + 1;
-                            pg.Update(GetIncremnet(ref total, ref done), $"Upgrading {file}");
+                            pg.Update(GetIncrement(ref total, ref done), $"Upgrading {file}");
                         }
                         catch (Autodesk.Revit.Exceptions.OperationCanceledException oce)
                         {
                             Logger.LogDebug($"User cancelled opening file: {file}");
                             var total = files.Count;
                             var done = files.IndexOf(file) + 1;
-                            pg.Update(GetIncremnet(ref total, ref done), $"Cancelled: {file}");
+                            pg.Update(GetIncrement(ref total, ref done), $"Cancelled: {file}");
                         }
                         catch (Exception ex)
                         {
@@ -171,7 +171,7 @@ public class UpgradeProjectHandler : IExternalEventHandler
                             Logger.LogWarning(ex);
                             var total = files.Count;
                             var done = files.IndexOf(file) + 1;
-                            pg.Update(GetIncremnet(ref total, ref done), $"Failed: {file}");
+                            pg.Update(GetIncrement(ref total, ref done), $"Failed: {file}");
                             if (isMemoryError)
                             {
                                 GC.Collect();
@@ -368,7 +368,7 @@ public class UpgradeProjectHandler : IExternalEventHandler
         TaskDialog.Show(messageType, message);
     }
 
-    public int GetIncremnet(ref int total, ref int done)
+    public int GetIncrement(ref int total, ref int done)
     {
         // A zero total would divide by zero, so progress stays at 0.
         if (total <= 0)
