@@ -30,25 +30,25 @@ namespace GarbeRen.Revit
             DWGExportOptions predefinedOptions = null)
         {
             Logger.LogDebug($"{nameof(DwgExporter)}.{nameof(ProcessExportedView)}");
-            bool FlattendSheet = SettingTools.GetBoolProjectSetting(doc, SchemaProvider.FlattenedSheetSchema());
+            bool FlattenedSheet = SettingTools.GetBoolProjectSetting(doc, SchemaProvider.FlattenedSheetSchema());
             bool SheetByElement = SettingTools.GetSheetByElementSetting(doc);
 
             DWGExportOptions dwgOptions = predefinedOptions ?? new DWGExportOptions();
             (bool exportDwges, bool exportDwgs) = ExportViewToDWG(
-                doc, v, ExportView, ExportFileName, fiDoc.DirectoryName, deo, FlattendSheet, SheetByElement, dwgOptions);
+                doc, v, ExportView, ExportFileName, fiDoc.DirectoryName, deo, FlattenedSheet, SheetByElement, dwgOptions);
 
             // The XML files are written only when the matching export reports success. A failed
             // export leaves no metadata beside it.
             if (exportDwges)
-                SaveExportedViewMetadataXml(v, rpf, ExportFileName, fiDoc, FlattendSheet);
+                SaveExportedViewMetadataXml(v, rpf, ExportFileName, fiDoc, FlattenedSheet);
             if (exportDwgs)
                 SaveExportedViewMetadataXml2(v, rpf, ExportFileName, fiDoc);
 
             // The path is recorded even if both exports failed.
-            AddExportedDwgFileModel(v, ExportFileName, fiDoc, FlattendSheet, ost, dwgLinks);
+            AddExportedDwgFileModel(v, ExportFileName, fiDoc, FlattenedSheet, ost, dwgLinks);
         }
 
-        public static void AddExportedDwgFileModel(View v, string ExportFileName, System.IO.FileInfo fiDoc, bool FlattendSheet, OptSet ost, List<FileModel> dwgLinks)
+        public static void AddExportedDwgFileModel(View v, string ExportFileName, System.IO.FileInfo fiDoc, bool FlattenedSheet, OptSet ost, List<FileModel> dwgLinks)
         {
             Logger.LogDebug($"{nameof(DwgExporter)}.{nameof(AddExportedDwgFileModel)}");
             string sheetName = GetSheetExportName(v);
@@ -61,7 +61,7 @@ namespace GarbeRen.Revit
                 // recorded path must follow it or the link points at a file that was never
                 // written.
                 if (v.GetType().Name == "ViewSheet")
-                    if (FlattendSheet)
+                    if (FlattenedSheet)
                         fm.FilePath = fiDoc.DirectoryName + "\\" + sheetName + ".dwg";
                 dwgLinks.Add(fm);
             }
@@ -91,7 +91,7 @@ namespace GarbeRen.Revit
         /// The XML takes the same base name as its DWG so the two sit side by side: the sheet name
         /// for flattened sheets, ExportFileName otherwise.
         /// </summary>
-        public static void SaveExportedViewMetadataXml(View v, RevitProjectFile rpf, string ExportFileName, System.IO.FileInfo fiDoc, bool FlattendSheet)
+        public static void SaveExportedViewMetadataXml(View v, RevitProjectFile rpf, string ExportFileName, System.IO.FileInfo fiDoc, bool FlattenedSheet)
         {
             Logger.LogDebug($"{nameof(DwgExporter)}.{nameof(SaveExportedViewMetadataXml)}");
             string sheetName = GetSheetExportName(v);
@@ -100,7 +100,7 @@ namespace GarbeRen.Revit
             XDocument doc = exportedViewXml.BuildExportedViewXDocument(viewModel, rpf, ExportFileName);
 
             string xmlName;
-            if (v.GetType().Name == "ViewSheet" && FlattendSheet)
+            if (v.GetType().Name == "ViewSheet" && FlattenedSheet)
                 xmlName = fiDoc.DirectoryName + "\\" + sheetName + ".xml";
             else
             {

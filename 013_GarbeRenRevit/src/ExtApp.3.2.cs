@@ -656,8 +656,8 @@ namespace GarbeRen.Revit
             addPropLbl.ToolTip = "Add property option labels.";
             addPropLbl.SetContextualHelp( contextHelp );
 
-            PushButtonData deleteAllOptionPropertylLabels = new PushButtonData( "Delete Property Option Labels", "Property", assemblyName, "GarbeRen.Revit.Commands.DeletePropertyOptionLabels" );
-            var deletePropLbl = btnOff.AddPushButton( deleteAllOptionPropertylLabels );
+            PushButtonData deleteAllOptionPropertyLabels = new PushButtonData( "Delete Property Option Labels", "Property", assemblyName, "GarbeRen.Revit.Commands.DeletePropertyOptionLabels" );
+            var deletePropLbl = btnOff.AddPushButton( deleteAllOptionPropertyLabels );
             deletePropLbl.AvailabilityClassName = "GarbeRen.Revit.Commands.InPlaceOptionLabelsAvailability";
             deletePropLbl.LargeImage = GetEmbeddedImage( "GarbeRen.Revit.Edit Property_16.png" );
             deletePropLbl.ToolTip = "Delete property option labels.";

@@ -165,17 +165,17 @@ public class SelPropertyOptHandler : IExternalEventHandler
         List<Models.ObjectOptBase> TakeOut = new List<Models.ObjectOptBase>();
         foreach (var item in Opts)
         {
-            List<Element> Sweap = new List<Element>();
+            List<Element> Sweep = new List<Element>();
             foreach (var elem in item.Elems)
             {
                 var IsOnView = elem.IsValidObject && elem.Location != null;
 
                 if (!IsOnView)
-                    Sweap.Add(elem);
+                    Sweep.Add(elem);
             }
             // Removal runs in a second pass because changing item.Elems while enumerating it would
             // throw.
-            foreach (var elem in Sweap)
+            foreach (var elem in Sweep)
             {
                 item.Elems.Remove(elem);
             }
@@ -377,15 +377,15 @@ public class SelTextOptHandler : IExternalEventHandler
         List<Models.ObjectOptBase> TakeOut = new List<Models.ObjectOptBase>();
         foreach (var item in Opts)
         {
-            List<Element> Sweap = new List<Element>();
+            List<Element> Sweep = new List<Element>();
             foreach (var elem in item.Elems)
             {
                 var IsOnView = elem.IsValidObject && elem.Location != null;
 
                 if (!IsOnView)
-                    Sweap.Add(elem);
+                    Sweep.Add(elem);
             }
-            foreach (var elem in Sweap)
+            foreach (var elem in Sweep)
             {
                 item.Elems.Remove(elem);
             }

@@ -270,7 +270,7 @@ namespace GarbeRen.Revit
                 options = new List<Entity>();
             }
 
-            var wantedOptonEntity = EntityDao.EntityDaoFactory.CreateFromSchema(batchPropertySchema);
+            var wantedOptionEntity = EntityDao.EntityDaoFactory.CreateFromSchema(batchPropertySchema);
             var propOptEntity = EntityDao.EntityDaoFactory.CreateFromSchema(propertyOptSchema);
             // add condition array
             IList<Entity> conditionsArray = new List<Entity>();
@@ -304,14 +304,14 @@ namespace GarbeRen.Revit
                 conditionsArray.Add(new Entity(wrappedObject));
             }
             propOptEntity.Set<IList<Entity>>("Conditions", conditionsArray);
-            wantedOptonEntity.Set<System.Guid>("GUID", bpo.Id);
-            wantedOptonEntity.Set<string>("Name", bpo.Name);
+            wantedOptionEntity.Set<System.Guid>("GUID", bpo.Id);
+            wantedOptionEntity.Set<string>("Name", bpo.Name);
             // The option is keyed to the category of the element in PropertyOpt, so that element
             // must have a category.
-            wantedOptonEntity.Set<ElementId>("Category", bpo.PropertyOpt.Elem.Category.Id);
-            wantedOptonEntity.Set<bool>("IsDisabled", bpo.IsDisabled);
+            wantedOptionEntity.Set<ElementId>("Category", bpo.PropertyOpt.Elem.Category.Id);
+            wantedOptionEntity.Set<bool>("IsDisabled", bpo.IsDisabled);
             var wrappedObject1 = (Entity)propOptEntity.WrappedObject;
-            wantedOptonEntity.Set<Entity>("PropertyOption", wrappedObject1);
+            wantedOptionEntity.Set<Entity>("PropertyOption", wrappedObject1);
 
             IList<Entity> filtArray = new List<Entity>();
             foreach (var batchFilt in bpo.Filters)
@@ -348,8 +348,8 @@ namespace GarbeRen.Revit
                 var batchFilterWrapped = (Entity)batchFiltEntity.WrappedObject;
                 filtArray.Add(batchFilterWrapped);
             }
-            wantedOptonEntity.Set<IList<Entity>>("Filters", filtArray);
-            var wrappedObject2 = (Entity)wantedOptonEntity.WrappedObject;
+            wantedOptionEntity.Set<IList<Entity>>("Filters", filtArray);
+            var wrappedObject2 = (Entity)wantedOptionEntity.WrappedObject;
             // The new option is appended without looking for an existing entry with the same GUID.
             // Calling this twice with one option stores two entries, and DeleteBatchPropertyOption
             // removes only the first match.

@@ -232,14 +232,14 @@ namespace GarbeRen.Revit
                 var folderId = rootAPSFolder.Id;
                 //1. Get the ACC Hub, Project ACC Target directory, and ACC Destination remediation
 
-                var uploadNonRevitFilesToACCAsAdditonalModels = GarbeRenXml.GetAutodeskDocsIncludeNonRevitFileInACCUploadSettings(lspecfile);
+                var uploadNonRevitFilesToACCAsAdditionalModels = GarbeRenXml.GetAutodeskDocsIncludeNonRevitFileInACCUploadSettings(lspecfile);
 
                 //2. Set files to be upload to the cloud
 
                 var di_projectDir = new FileInfo(lspecfile).Directory;
 
                 // Nothing is uploaded unless the lspec setting to include non-Revit files is on.
-                if (uploadNonRevitFilesToACCAsAdditonalModels)
+                if (uploadNonRevitFilesToACCAsAdditionalModels)
                 {
                     List<FileInfo> filesToUpload;
 
@@ -428,9 +428,9 @@ namespace GarbeRen.Revit
             var hubId = GarbeRenXml.GetAutodeskDocsSelHubSettings(lspecfile);
             var projectId = GarbeRenXml.GetAutodeskDocsSelProjectSettings(lspecfile);
             var folderId = GarbeRenXml.GetAutodeskDocsSelFolderSettings(lspecfile);
-            var uploadNonRevitFilesToACCAsAdditonalModels = GarbeRenXml.GetAutodeskDocsIncludeNonRevitFileInACCUploadSettings(lspecfile);
+            var uploadNonRevitFilesToACCAsAdditionalModels = GarbeRenXml.GetAutodeskDocsIncludeNonRevitFileInACCUploadSettings(lspecfile);
 
-            if (uploadNonRevitFilesToACCAsAdditonalModels)
+            if (uploadNonRevitFilesToACCAsAdditionalModels)
             {
                 var filesToUpload = APSTools.GetNonRevitModelFilesToUpload(diProj, includedSolvedCategory, optSets, includedXrayCategory);
 

@@ -388,7 +388,7 @@ namespace GarbeRen.Revit
                 if (! saveAsCloudModel && uiapp.Application.UseSimultaneousLinkModeUpdate)
                 {
                     // check if there are any links
-                    var allLinks = SimultaniousLinkIterations.GetAllLinkedModelsChain(tempDoc ?? doc, new HashSet<string>());
+                    var allLinks = SimultaneousLinkIterations.GetAllLinkedModelsChain(tempDoc ?? doc, new HashSet<string>());
                     if (allLinks.Count > 0)
                         isUploadDeferred = true;
                 }

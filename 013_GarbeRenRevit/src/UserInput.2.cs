@@ -24,7 +24,7 @@ namespace GarbeRen.Revit
 
             Autodesk.Revit.DB.Document doc = uidoc.Document;
             var elements = new List<Element>();
-            var pestels = new List<Reference>();
+            var preSelRefs = new List<Reference>();
 
             if (IncludePreSel)
                 foreach (var elementId in uidoc.Selection.GetElementIds())
@@ -34,7 +34,7 @@ namespace GarbeRen.Revit
                     // preselection and are never passed to PickObjects.
                     if (oElem.get_BoundingBox(doc.ActiveView) is null)
                         continue;
-                    pestels.Add(new Reference(oElem));
+                    preSelRefs.Add(new Reference(oElem));
                 }
 
             IList<Reference> selection = new List<Reference>();
@@ -42,7 +42,7 @@ namespace GarbeRen.Revit
             {
                 // The final selection comes only from PickObjects. Preselected items the user
                 // deselects during the pick are dropped.
-                selection = uidoc.Selection.PickObjects(Autodesk.Revit.UI.Selection.ObjectType.Element, selFilter, prompt, pestels);
+                selection = uidoc.Selection.PickObjects(Autodesk.Revit.UI.Selection.ObjectType.Element, selFilter, prompt, preSelRefs);
             }
             catch (Exception ex)
             {
@@ -74,7 +74,7 @@ namespace GarbeRen.Revit
 
             Autodesk.Revit.DB.Document doc = uidoc.Document;
             var elements = new List<Element>();
-            var pestels = new List<Reference>();
+            var preSelRef = new List<Reference>();
 
             Reference selection;
             try

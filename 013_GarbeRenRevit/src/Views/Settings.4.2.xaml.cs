@@ -29,7 +29,7 @@ namespace GarbeRen.Revit.Views
             string anEnum = "";
             string anEnum2 = "";
 
-            ObservableCollection<FileInfo> lotExludeFilesAndFoldersForProject = new ObservableCollection<FileInfo>();
+            ObservableCollection<FileInfo> lotExcludeFilesAndFoldersForProject = new ObservableCollection<FileInfo>();
 
             if (this.LotExcludeFilesAndFolders != null)
             {
@@ -50,21 +50,21 @@ namespace GarbeRen.Revit.Views
                             // kept in the exclusion list alongside the model itself.
                             if (LikeOperator.LikeString(fileInfo2.Name, anEnum6 + "####.rvt", CompareMethod.Binary))
                             {
-                                lotExludeFilesAndFoldersForProject.Add(new FileInfo(fileInfo2.FullName));
+                                lotExcludeFilesAndFoldersForProject.Add(new FileInfo(fileInfo2.FullName));
                                 // Stops checking further entries once a backup has matched, so
                                 // that file is added only once for this match.
                                 break;
                             }
                             else if (fileInfo2.Name == fileInfo3.Name)
                             {
-                                lotExludeFilesAndFoldersForProject.Add(new FileInfo(fileInfo2.FullName));
+                                lotExcludeFilesAndFoldersForProject.Add(new FileInfo(fileInfo2.FullName));
                             }
                         }
                         else
                         {
                             if (fileInfo2.Name == fileInfo3.Name)
                             {
-                                lotExludeFilesAndFoldersForProject.Add(new FileInfo(fileInfo2.FullName));
+                                lotExcludeFilesAndFoldersForProject.Add(new FileInfo(fileInfo2.FullName));
                             }
                         }
                     }
@@ -75,14 +75,14 @@ namespace GarbeRen.Revit.Views
                     {
                         if (directoryInfo2.Name == fileInfo.Name)
                         {
-                            lotExludeFilesAndFoldersForProject.Add(new FileInfo(directoryInfo2.FullName));
+                            lotExcludeFilesAndFoldersForProject.Add(new FileInfo(directoryInfo2.FullName));
                         }
                     }
                 }
                 // The collection is cleared and refilled rather than replaced, so anything bound
                 // to this same instance sees the rebuilt contents.
                 this.LotExcludeFilesAndFolders.Clear();
-                foreach (FileInfo fileInfo in lotExludeFilesAndFoldersForProject)
+                foreach (FileInfo fileInfo in lotExcludeFilesAndFoldersForProject)
                 {
                     this.LotExcludeFilesAndFolders.Add(new FileInfo(fileInfo.FullName));
                 }

@@ -43,7 +43,7 @@ namespace GarbeRen.Revit.EditLinkedProject.Services
             if (!TryPrepareSourceForEditing(linkType, sourceDoc))
                 return;
 
-            Autodesk.Revit.DB.Document? linkedDoc = ProjectTools.SafelyOpenDocument(uiApp, linkedDocPath, isObjectInTrangle: false);
+            Autodesk.Revit.DB.Document? linkedDoc = ProjectTools.SafelyOpenDocument(uiApp, linkedDocPath, isObjectInTriangle: false);
             if (linkedDoc == null)
             {
                 MessageBox.Show($"Failed to open the linked project: {linkedDocPath}", DialogTitle, MessageBoxButton.OK, MessageBoxImage.Error);
@@ -210,7 +210,7 @@ namespace GarbeRen.Revit.EditLinkedProject.Services
                     viewModel._linkedDoc.Save();
 
                 // 3. Reopen the original source document
-                Autodesk.Revit.DB.Document? sourceDoc = ProjectTools.SafelyOpenDocument(app, viewModel._sourceDocPath, isObjectInTrangle: false);
+                Autodesk.Revit.DB.Document? sourceDoc = ProjectTools.SafelyOpenDocument(app, viewModel._sourceDocPath, isObjectInTriangle: false);
                 if (sourceDoc == null)
                 {
                     MessageBox.Show($"Failed to reopen the source project: {viewModel._sourceDocPath}", DialogTitle, MessageBoxButton.OK, MessageBoxImage.Error);

@@ -35,7 +35,7 @@ namespace GarbeRen.Revit.EditLinkedProject.ViewModels
                 _linkName = session.LinkName;
                 // The linked document is already open from BeginSession, so this is expected to
                 // return that document rather than a second copy.
-                _linkedDoc = ProjectTools.SafelyOpenDocument(uiApp, _linkedDocPath, isObjectInTrangle: false);
+                _linkedDoc = ProjectTools.SafelyOpenDocument(uiApp, _linkedDocPath, isObjectInTriangle: false);
                 if (_linkedDoc == null)
                 {
                     Logger.LogWarning($"{nameof(EditLinkedProjectViewModel)}: Failed to open linked document: {_linkedDocPath}");
