@@ -22,10 +22,10 @@ namespace GarbeRen.Revit
             if (iadl.DimensionLineId is null) return;
             // get styles
             GraphicsStyle modelPerimeterLineStyle = null;
-            var elemIdModelPerimeterStyle = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.IntAutoDimReferenceLineStlyeSchema());
+            var elemIdModelPerimeterStyle = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.IntAutoDimReferenceLineStyleSchema());
             if (elemIdModelPerimeterStyle is not null) modelPerimeterLineStyle = (GraphicsStyle)doc.GetElement(elemIdModelPerimeterStyle);
             GraphicsStyle modelOffsetLineStyle = null;
-            var elemIdOffsetStyle = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.IntAutoDimOffsetLineStlyeSchema());
+            var elemIdOffsetStyle = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.IntAutoDimOffsetLineStyleSchema());
             if (elemIdOffsetStyle is not null) modelOffsetLineStyle = (GraphicsStyle)doc.GetElement(elemIdOffsetStyle);
             Element modelThinLines = null;
             var lstyles = ProjectTools.GetLineStyles(doc);

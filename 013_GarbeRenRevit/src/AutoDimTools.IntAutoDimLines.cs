@@ -25,11 +25,11 @@ public sealed partial class AutoDimTools
         if (iadl.DimensionLineId is null)
             return;
         global::Autodesk.Revit.DB.GraphicsStyle? gsRef = null;
-        ElementId? referenceLineStyleId = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.IntAutoDimReferenceLineStlyeSchema());
+        ElementId? referenceLineStyleId = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.IntAutoDimReferenceLineStyleSchema());
         if (referenceLineStyleId is not null)
             gsRef = (GraphicsStyle)doc.GetElement(referenceLineStyleId);
         GraphicsStyle? gsOffset = null;
-        ElementId? offsetLineStyleId = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.IntAutoDimOffsetLineStlyeSchema());
+        ElementId? offsetLineStyleId = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.IntAutoDimOffsetLineStyleSchema());
         if (offsetLineStyleId is not null)
             gsOffset = (GraphicsStyle)doc.GetElement(offsetLineStyleId);
         Element? gsThin = null;

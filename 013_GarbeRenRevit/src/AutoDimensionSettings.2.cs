@@ -481,7 +481,7 @@ namespace GarbeRen.Revit
             Logger.LogDebug(string.Format("{0}.{1}", nameof(AutoDimensionSettings), nameof(GetOrCreateIntAutoDimOffsetLineStyleId)));
 
             // Saved Setting
-            ElementId SelIntAutoDimOffsetLineStyleId = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.IntAutoDimOffsetLineStlyeSchema());
+            ElementId SelIntAutoDimOffsetLineStyleId = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.IntAutoDimOffsetLineStyleSchema());
 
             // Only a null saved id triggers creation; a saved id is returned as is, even if it no
             // longer refers to a line style.
@@ -490,7 +490,7 @@ namespace GarbeRen.Revit
                 // Default settings
                 SelIntAutoDimOffsetLineStyleId = ProjectTools.CreateLineStyle(doc, "Interior Auto Dimension Offset Line", 2, new Color(255, 0, 255), "");
                 // Save setting
-                SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.IntAutoDimOffsetLineStlyeSchema(), SelIntAutoDimOffsetLineStyleId);
+                SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.IntAutoDimOffsetLineStyleSchema(), SelIntAutoDimOffsetLineStyleId);
             }
 
             return SelIntAutoDimOffsetLineStyleId;
@@ -511,7 +511,7 @@ namespace GarbeRen.Revit
             Logger.LogDebug(string.Format("{0}.{1}", nameof(AutoDimensionSettings), nameof(GetOrCreateIntAutoDimReferenceLineLineStyleId)));
 
             // Saved Setting
-            ElementId SelIntAutoDimReferenceLineStyleId = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.IntAutoDimReferenceLineStlyeSchema());
+            ElementId SelIntAutoDimReferenceLineStyleId = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.IntAutoDimReferenceLineStyleSchema());
 
             // Only a null saved id triggers creation; a saved id is returned as is, even if it no
             // longer refers to a line style.
@@ -520,7 +520,7 @@ namespace GarbeRen.Revit
                 // Default settings
                 SelIntAutoDimReferenceLineStyleId = ProjectTools.CreateLineStyle(doc, "Interior Auto Dimension Line", 2, new Color(255, 0, 255), "Dash dot");
                 // Save setting
-                SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.IntAutoDimReferenceLineStlyeSchema(), SelIntAutoDimReferenceLineStyleId);
+                SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.IntAutoDimReferenceLineStyleSchema(), SelIntAutoDimReferenceLineStyleId);
             }
             return SelIntAutoDimReferenceLineStyleId;
         }
@@ -541,12 +541,12 @@ namespace GarbeRen.Revit
             object? lineStyleId = null;
             if (v.IntAutoDimReferenceLineStyle is not null)
                 lineStyleId = v.IntAutoDimReferenceLineStyle.Id;
-            SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.IntAutoDimReferenceLineStlyeSchema(), (ElementId)lineStyleId);
+            SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.IntAutoDimReferenceLineStyleSchema(), (ElementId)lineStyleId);
 
             object? offsetLineStyleId = null;
             if (v.IntAutoDimOffsetLineStyle is not null)
                 offsetLineStyleId = v.IntAutoDimOffsetLineStyle.Id;
-            SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.IntAutoDimOffsetLineStlyeSchema(), (ElementId)offsetLineStyleId);
+            SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.IntAutoDimOffsetLineStyleSchema(), (ElementId)offsetLineStyleId);
 
             // Hide-dimension values are typed in display units and converted to an inch string
             // before saving, with millimeters given as the unit argument to the converter.

@@ -311,7 +311,7 @@ public class AutoDimensionSettings
         Logger.LogDebug($"{nameof(AutoDimensionSettings)}.{nameof(GetOrCreateIntAutoDimOffsetLineStyleId)}");
 
         // reference line - int auto dim offset line style
-        var intAutoDimOffsetLineStyleId = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.IntAutoDimOffsetLineStlyeSchema());
+        var intAutoDimOffsetLineStyleId = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.IntAutoDimOffsetLineStyleSchema());
         // Only a null id creates a new style. An id that is set but no longer resolves is returned
         // unchanged.
         if (intAutoDimOffsetLineStyleId is null)
@@ -320,7 +320,7 @@ public class AutoDimensionSettings
             intAutoDimOffsetLineStyleId = ProjectTools.CreateLineStyle(doc, "Interior Auto Dimension Offset Line", 2, new Color((byte)255, (byte)0, (byte)255), "");
             // The new id is saved straight away, so later calls reuse this style and do not create
             // another one.
-            SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.IntAutoDimOffsetLineStlyeSchema(), intAutoDimOffsetLineStyleId);
+            SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.IntAutoDimOffsetLineStyleSchema(), intAutoDimOffsetLineStyleId);
         }
         return intAutoDimOffsetLineStyleId;
     }
@@ -330,11 +330,11 @@ public class AutoDimensionSettings
         Logger.LogDebug($"{nameof(AutoDimensionSettings)}.{nameof(GetOrCreateIntAutoDimReferenceLineLineStyleId)}");
 
         // reference line - int auto dim reference line style
-        var intAutoDimReferenceLineStyleId = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.IntAutoDimReferenceLineStlyeSchema());
+        var intAutoDimReferenceLineStyleId = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.IntAutoDimReferenceLineStyleSchema());
         if (intAutoDimReferenceLineStyleId is null)
         {
             intAutoDimReferenceLineStyleId = ProjectTools.CreateLineStyle(doc, "Interior Auto Dimension Line", 2, new Color((byte)255, (byte)0, (byte)255), "Dash dot");
-            SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.IntAutoDimReferenceLineStlyeSchema(), intAutoDimReferenceLineStyleId);
+            SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.IntAutoDimReferenceLineStyleSchema(), intAutoDimReferenceLineStyleId);
         }
         return intAutoDimReferenceLineStyleId;
     }
@@ -351,11 +351,11 @@ public class AutoDimensionSettings
         // new style.
         ElementId? selIntAutoDimReferenceLineStyleId = null;
         if (v.IntAutoDimReferenceLineStyle != null) selIntAutoDimReferenceLineStyleId = v.IntAutoDimReferenceLineStyle.Id;
-        SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.IntAutoDimReferenceLineStlyeSchema(), selIntAutoDimReferenceLineStyleId);
+        SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.IntAutoDimReferenceLineStyleSchema(), selIntAutoDimReferenceLineStyleId);
 
         ElementId? selIntAutoDimOffsetLineStyleId = null;
         if (v.IntAutoDimOffsetLineStyle != null) selIntAutoDimOffsetLineStyleId = v.IntAutoDimOffsetLineStyle.Id;
-        SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.IntAutoDimOffsetLineStlyeSchema(), selIntAutoDimOffsetLineStyleId);
+        SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.IntAutoDimOffsetLineStyleSchema(), selIntAutoDimOffsetLineStyleId);
 
         // Hide distances are entered in display units and stored as inch strings, whatever unit
         // system the project uses.

@@ -705,8 +705,8 @@ public static class MySchemas
         }
     }
 
-    [Obsolete("OptionLabelLineStlyeSchema is deprecated, please use SchemaProvider.OptionLabelLineStlyeSchema instead.")]
-    public static Schema OptionLabelLineStlyeSchema()
+    [Obsolete("OptionLabelLineStyleSchema is deprecated, please use SchemaProvider.OptionLabelLineStyleSchema instead.")]
+    public static Schema OptionLabelLineStyleSchema()
     {
         Guid v_guid = new Guid("{2D4A784F-4FA4-40A6-88BE-B6C3E97760B5}");
         if ((Schema.Lookup(v_guid) is Schema))
@@ -725,8 +725,8 @@ public static class MySchemas
         }
     }
 
-    [Obsolete("IntAutoDimReferenceLineStlyeSchema is deprecated, please use SchemaProvider.IntAutoDimReferenceLineStlyeSchema instead.")]
-    public static Schema IntAutoDimReferenceLineStlyeSchema()
+    [Obsolete("IntAutoDimReferenceLineStyleSchema is deprecated, please use SchemaProvider.IntAutoDimReferenceLineStyleSchema instead.")]
+    public static Schema IntAutoDimReferenceLineStyleSchema()
     {
         Guid v_guid = new Guid("{72C548DF-2DDD-4E59-9235-AB056CCE4EF4}");
         if ((Schema.Lookup(v_guid) is Schema))
@@ -745,8 +745,8 @@ public static class MySchemas
         }
     }
 
-    [Obsolete("IntAutoDimOffsetLineStlyeSchema is deprecated, please use SchemaProvider.IntAutoDimOffsetLineStlyeSchema instead.")]
-    public static Schema IntAutoDimOffsetLineStlyeSchema()
+    [Obsolete("IntAutoDimOffsetLineStyleSchema is deprecated, please use SchemaProvider.IntAutoDimOffsetLineStyleSchema instead.")]
+    public static Schema IntAutoDimOffsetLineStyleSchema()
     {
         Guid v_guid = new Guid("{3bcdaaee-24f5-4e20-a04d-aaaeb4612ba8}");
         if ((Schema.Lookup(v_guid) is Schema))

@@ -682,8 +682,8 @@ public sealed class MySchemas
         return schemaBuilder.Finish();
     }
 
-    [Obsolete("OptionLabelLineStlyeSchema is deprecated, please use SchemaProvider.OptionLabelLineStlyeSchema instead.")]
-    public static Schema OptionLabelLineStlyeSchema()
+    [Obsolete("OptionLabelLineStyleSchema is deprecated, please use SchemaProvider.OptionLabelLineStyleSchema instead.")]
+    public static Schema OptionLabelLineStyleSchema()
     {
         if (Schema.Lookup(new Guid("{2D4A784F-4FA4-40A6-88BE-B6C3E97760B5}")) != null)
         {
@@ -697,8 +697,8 @@ public sealed class MySchemas
         return schemaBuilder.Finish();
     }
 
-    [Obsolete("IntAutoDimReferenceLineStlyeSchema is deprecated, please use SchemaProvider.IntAutoDimReferenceLineStlyeSchema instead.")]
-    public static Schema IntAutoDimReferenceLineStlyeSchema()
+    [Obsolete("IntAutoDimReferenceLineStyleSchema is deprecated, please use SchemaProvider.IntAutoDimReferenceLineStyleSchema instead.")]
+    public static Schema IntAutoDimReferenceLineStyleSchema()
     {
         if (Schema.Lookup(new Guid("{72C548DF-2DDD-4E59-9235-AB056CCE4EF4}")) != null)
         {
@@ -712,8 +712,8 @@ public sealed class MySchemas
         return schemaBuilder.Finish();
     }
 
-    [Obsolete("IntAutoDimOffsetLineStlyeSchema is deprecated, please use SchemaProvider.IntAutoDimOffsetLineStlyeSchema instead.")]
-    public static Schema IntAutoDimOffsetLineStlyeSchema()
+    [Obsolete("IntAutoDimOffsetLineStyleSchema is deprecated, please use SchemaProvider.IntAutoDimOffsetLineStyleSchema instead.")]
+    public static Schema IntAutoDimOffsetLineStyleSchema()
     {
         if (Schema.Lookup(new Guid("{3bcdaaee-24f5-4e20-a04d-aaaeb4612ba8}")) != null)
         {

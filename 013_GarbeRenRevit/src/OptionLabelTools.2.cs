@@ -1048,7 +1048,7 @@ public static class OptionLabelTools
         if (OptLabelTextTypeId is null)
             OptLabelTextTypeId = doc.GetDefaultElementTypeId(ElementTypeGroup.TextNoteType);
         GraphicsStyle OptLabelLineStyle = null;
-        var lineStyleId = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.OptionLabelLineStlyeSchema());
+        var lineStyleId = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.OptionLabelLineStyleSchema());
         if (lineStyleId is not null)
             OptLabelLineStyle = (GraphicsStyle)doc.GetElement(lineStyleId);
         var view = doc.ActiveView;
@@ -1219,7 +1219,7 @@ public static class OptionLabelTools
         if (typeId is null)
             typeId = doc.GetDefaultElementTypeId(ElementTypeGroup.TextNoteType);
         GraphicsStyle lineStyle = null;
-        var lineStyleId = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.OptionLabelLineStlyeSchema());
+        var lineStyleId = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.OptionLabelLineStyleSchema());
         if (lineStyleId is not null)
             lineStyle = (GraphicsStyle)doc.GetElement(lineStyleId);
         var view = doc.ActiveView;

@@ -1181,7 +1181,7 @@ public static class OptionLabelTools
 
         GraphicsStyle? gstyle = null;
         // The line style is optional. Without it, gstyle stays null and is passed on as null.
-        ElementId? gstyleId = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.OptionLabelLineStlyeSchema());
+        ElementId? gstyleId = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.OptionLabelLineStyleSchema());
         if (gstyleId is not null)
             gstyle = (GraphicsStyle)doc.GetElement(gstyleId);
 
@@ -1357,7 +1357,7 @@ public static class OptionLabelTools
             OptLabelTextTypeId = doc.GetDefaultElementTypeId(ElementTypeGroup.TextNoteType);
 
         GraphicsStyle? CurrentLineStyle = null;
-        ElementId? OptLabelLineStyleId = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.OptionLabelLineStlyeSchema());
+        ElementId? OptLabelLineStyleId = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.OptionLabelLineStyleSchema());
         if (OptLabelLineStyleId is not null)
             CurrentLineStyle = (GraphicsStyle)doc.GetElement(OptLabelLineStyleId);
 

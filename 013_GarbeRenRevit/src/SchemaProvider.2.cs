@@ -452,33 +452,29 @@ namespace GarbeRen.Revit
             return schemaMapper.MapToDto(schemaObj);
         }
 
-        /// <summary>
-        /// "Stlye" is spelled as in the MySchemas method it calls and in the logged name.
-        /// Correcting it here alone would break the match with MySchemas.
-        /// </summary>
-        public static SchemaDto OptionLabelLineStlyeSchema()
+        public static SchemaDto OptionLabelLineStyleSchema()
         {
-            string item = "OptionLabelLineStlyeSchema";
+            string item = "OptionLabelLineStyleSchema";
             Logger.LogDebug(string.Format("{0}.{1}", nameof(SchemaProvider), item));
-            var schemaObj = MySchemas.OptionLabelLineStlyeSchema();
+            var schemaObj = MySchemas.OptionLabelLineStyleSchema();
 
             return schemaMapper.MapToDto(schemaObj);
         }
 
-        public static SchemaDto IntAutoDimReferenceLineStlyeSchema()
+        public static SchemaDto IntAutoDimReferenceLineStyleSchema()
         {
-            string item = "IntAutoDimReferenceLineStlyeSchema";
+            string item = "IntAutoDimReferenceLineStyleSchema";
             Logger.LogDebug(string.Format("{0}.{1}", nameof(SchemaProvider), item));
-            var schemaObj = MySchemas.IntAutoDimReferenceLineStlyeSchema();
+            var schemaObj = MySchemas.IntAutoDimReferenceLineStyleSchema();
 
             return schemaMapper.MapToDto(schemaObj);
         }
 
-        public static SchemaDto IntAutoDimOffsetLineStlyeSchema()
+        public static SchemaDto IntAutoDimOffsetLineStyleSchema()
         {
-            string item = "IntAutoDimOffsetLineStlyeSchema";
+            string item = "IntAutoDimOffsetLineStyleSchema";
             Logger.LogDebug(string.Format("{0}.{1}", nameof(SchemaProvider), item));
-            var schemaObj = MySchemas.IntAutoDimOffsetLineStlyeSchema();
+            var schemaObj = MySchemas.IntAutoDimOffsetLineStyleSchema();
 
             return schemaMapper.MapToDto(schemaObj);
         }

@@ -427,27 +427,27 @@ namespace GarbeRen.Revit
             return schemaMapper.MapToDto(schema);
         }
 
-        public static SchemaDto OptionLabelLineStlyeSchema()
+        public static SchemaDto OptionLabelLineStyleSchema()
         {
-            Logger.LogDebug($"{nameof(SchemaProvider)}.{nameof(OptionLabelLineStlyeSchema)}");
+            Logger.LogDebug($"{nameof(SchemaProvider)}.{nameof(OptionLabelLineStyleSchema)}");
 
-            var schema = MySchemas.OptionLabelLineStlyeSchema();
+            var schema = MySchemas.OptionLabelLineStyleSchema();
             return schemaMapper.MapToDto(schema);
         }
 
-        public static SchemaDto IntAutoDimReferenceLineStlyeSchema()
+        public static SchemaDto IntAutoDimReferenceLineStyleSchema()
         {
-            Logger.LogDebug($"{nameof(SchemaProvider)}.{nameof(IntAutoDimReferenceLineStlyeSchema)}");
+            Logger.LogDebug($"{nameof(SchemaProvider)}.{nameof(IntAutoDimReferenceLineStyleSchema)}");
 
-            var schema = MySchemas.IntAutoDimReferenceLineStlyeSchema();
+            var schema = MySchemas.IntAutoDimReferenceLineStyleSchema();
             return schemaMapper.MapToDto(schema);
         }
 
-        public static SchemaDto IntAutoDimOffsetLineStlyeSchema()
+        public static SchemaDto IntAutoDimOffsetLineStyleSchema()
         {
-            Logger.LogDebug($"{nameof(SchemaProvider)}.{nameof(IntAutoDimOffsetLineStlyeSchema)}");
+            Logger.LogDebug($"{nameof(SchemaProvider)}.{nameof(IntAutoDimOffsetLineStyleSchema)}");
 
-            var schema = MySchemas.IntAutoDimOffsetLineStlyeSchema();
+            var schema = MySchemas.IntAutoDimOffsetLineStyleSchema();
             return schemaMapper.MapToDto(schema);
         }
 

@@ -26,22 +26,22 @@ public class AddEditInteriorAutoDimension : IExternalCommand
             Logger.LogEvent("Auto Dimension - Int Dimension");
 
             // Check to ensure Line Styles are present (Add if not)
-            var intAutoDimReference = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.IntAutoDimReferenceLineStlyeSchema());
+            var intAutoDimReference = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.IntAutoDimReferenceLineStyleSchema());
             // Null means no style id is stored for this project. The style is created once and its
             // id saved, so later runs reuse it.
             if (intAutoDimReference is null)
             {
                 intAutoDimReference = ProjectTools.CreateLineStyle(doc, "Interior Auto Dimension Line", 2, new Color(255, 0, 255), "Dash dot");
-                SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.IntAutoDimReferenceLineStlyeSchema(), intAutoDimReference);
+                SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.IntAutoDimReferenceLineStyleSchema(), intAutoDimReference);
             }
 
-            var intAutoDimOffset = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.IntAutoDimOffsetLineStlyeSchema());
+            var intAutoDimOffset = SettingTools.GetElemIdProjectSetting(doc, SchemaProvider.IntAutoDimOffsetLineStyleSchema());
             if (intAutoDimOffset is null)
             {
                 // Same weight and colour as the reference style, but it is given an empty pattern
                 // name.
                 intAutoDimOffset = ProjectTools.CreateLineStyle(doc, "Interior Auto Dimension Offset Line", 2, new Color(255, 0, 255), "");
-                SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.IntAutoDimOffsetLineStlyeSchema(), intAutoDimOffset);
+                SettingTools.SaveElemIdProjectSetting(doc, SchemaProvider.IntAutoDimOffsetLineStyleSchema(), intAutoDimOffset);
             }
 
             // Get Detail Line to edit

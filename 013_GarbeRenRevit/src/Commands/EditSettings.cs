@@ -118,7 +118,7 @@ public class EditSettings : IExternalCommand
             if (qTmp.Count() > 0) settingsView.OptionLabelTextType = qTmp.ElementAtOrDefault(0);
 
             settingsView.LineStyles = new(ProjectTools.GetLineStyles(project));
-            ElementId styleId = SettingTools.GetElemIdProjectSetting(project, SchemaProvider.OptionLabelLineStlyeSchema());
+            ElementId styleId = SettingTools.GetElemIdProjectSetting(project, SchemaProvider.OptionLabelLineStyleSchema());
             if (styleId != null) foreach (Element elem in settingsView.LineStyles) if (elem.Id.Value == styleId.Value) { settingsView.OptionLabelLineStyle = elem; break; }
 
             // Add "None" to the front of the list
@@ -331,7 +331,7 @@ public class EditSettings : IExternalCommand
                     //option label line style
                     ElementId elmID = null;
                     if (settingsView.OptionLabelLineStyle != null) elmID = settingsView.OptionLabelLineStyle.Id;
-                    SettingTools.SaveElemIdProjectSetting(project, SchemaProvider.OptionLabelLineStlyeSchema(), elmID);
+                    SettingTools.SaveElemIdProjectSetting(project, SchemaProvider.OptionLabelLineStyleSchema(), elmID);
 
                     tg.Assimilate();
                 }
