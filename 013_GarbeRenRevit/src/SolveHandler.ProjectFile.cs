@@ -262,9 +262,9 @@ namespace GarbeRen.Revit
       }
       // Expects feet and inches separated by an apostrophe. A value without one, or without
       // inches, is read as whole feet; non-numeric parts make double.Parse throw.
-      var splittedValueFtNInch = value.Split('\'');
-      var valueFt = splittedValueFtNInch[0].Trim();
-      var valueInch = splittedValueFtNInch.Length > 1 ? splittedValueFtNInch[1].Replace("\"", "").Trim() : "";
+      var splitValueFtNInch = value.Split('\'');
+      var valueFt = splitValueFtNInch[0].Trim();
+      var valueInch = splitValueFtNInch.Length > 1 ? splitValueFtNInch[1].Replace("\"", "").Trim() : "";
 
       var valueFtDouble = double.Parse(valueFt);
       var valueInchDouble = valueInch.Length > 0 ? double.Parse(valueInch) : 0d;
