@@ -201,7 +201,7 @@ namespace GarbeRen.Revit
             // in doc itself.
             Dictionary<ElementId, List<AnnotationSymbol>> bubblesByDetailId = GroupBubblesByDetailId(bubbles, sourceDoc);
 
-            ViewDraftingModel notfoundedDetail = new ViewDraftingModel() { ViewDraftingName = InvalidViewName };
+            ViewDraftingModel notFoundDetail = new ViewDraftingModel() { ViewDraftingName = InvalidViewName };
             List<DetailBubbleModel> listOfnotGroupedBubbles = new List<DetailBubbleModel>();
 
             foreach (var bubblesOfaDetail in bubblesByDetailId)
@@ -221,11 +221,11 @@ namespace GarbeRen.Revit
                 details.Add(detail);
             }
 
-            notfoundedDetail.DetailBubbles = new ObservableCollection<DetailBubbleModel>(listOfnotGroupedBubbles);
+            notFoundDetail.DetailBubbles = new ObservableCollection<DetailBubbleModel>(listOfnotGroupedBubbles);
 
             // The invalid-detail group is added last, and only when some bubble failed to match.
-            if (notfoundedDetail.DetailBubbles.Any())
-                details.Add(notfoundedDetail);
+            if (notFoundDetail.DetailBubbles.Any())
+                details.Add(notFoundDetail);
 
             return details;
         }
@@ -267,12 +267,12 @@ namespace GarbeRen.Revit
 
                 if (viewDraftingMatch.Any() is false)
                 {
-                    ElementId notfoundedDetailElementId = ElementId.InvalidElementId;
-                    if (bubblesByDetailId.ContainsKey(notfoundedDetailElementId) is false)
-                        bubblesByDetailId.Add(notfoundedDetailElementId, new List<AnnotationSymbol>());
+                    ElementId notFoundDetailElementId = ElementId.InvalidElementId;
+                    if (bubblesByDetailId.ContainsKey(notFoundDetailElementId) is false)
+                        bubblesByDetailId.Add(notFoundDetailElementId, new List<AnnotationSymbol>());
 
-                    if (bubblesByDetailId.ContainsKey(notfoundedDetailElementId))
-                        bubblesByDetailId[notfoundedDetailElementId].Add(bubble);
+                    if (bubblesByDetailId.ContainsKey(notFoundDetailElementId))
+                        bubblesByDetailId[notFoundDetailElementId].Add(bubble);
 
                     continue;
                 }

@@ -145,11 +145,11 @@ public static partial class ProjectTools
         }
 
         // Rule-based Global Parameter Values
-        foreach (var guldOpt in OptionTools.GetGlobalParameterOptions(doc))
+        foreach (var gParamOpt in OptionTools.GetGlobalParameterOptions(doc))
         {
-            foreach (var guldOptCond in guldOpt.Conditions)
+            foreach (var gParamOptCond in gParamOpt.Conditions)
             {
-                OptRule gparamRule = new OptRule(lspecXDocument, guldOptCond.Rule);
+                OptRule gparamRule = new OptRule(lspecXDocument, gParamOptCond.Rule);
                 RulePart rt = gparamRule.ValidRule(lspecXDocument);
                 if (rt != null)
                 {

@@ -606,9 +606,9 @@ namespace GarbeRen.Revit
             Logger.LogDebug($"{nameof(ViewSelectorHandler)}.{System.Reflection.MethodBase.GetCurrentMethod().Name}");
             try
             {
-                var ylibne = CreateCurveFromReferencePlane(view, yplane);
-                var xlibne = CreateCurveFromReferencePlane(view, xplanes);
-                return ProjectTools.GetIntersect(ylibne, xlibne);
+                var yline = CreateCurveFromReferencePlane(view, yplane);
+                var xline = CreateCurveFromReferencePlane(view, xplanes);
+                return ProjectTools.GetIntersect(yline, xline);
             }
             catch (Exception ex)
             {
