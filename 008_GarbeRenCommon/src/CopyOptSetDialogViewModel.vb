@@ -330,7 +330,7 @@ Public Class CopyOptSetDialogViewModel
     ''' </summary>
     Public Shared Function GetNewOptionSetCode(view As Views.CopyOptSet, optSet As OptSet) As String
         If view.UseAbbr Then
-            Return CStr(view.GetOptSetCode(optSet))
+            Return view.GetOptSetCode(optSet)
         Else
             Return optSet.Code.Replace(view.tbFind3.Text, view.tbReplace3.Text)
         End If

@@ -313,7 +313,7 @@ Namespace ViewModels
             ' when it is not Nothing.
             Dim menuTabContent As UserControl = CType(tabHeaderPanel.Items(tabHeaderPanel.Items.Count - 1), TabViewModel).Content
             If menuTabContent IsNot Nothing Then
-                contextMenu.PlacementTarget = CType(menuTabContent, FrameworkElement).FindName("ReviewHamburgerMenu")
+                contextMenu.PlacementTarget = menuTabContent.FindName("ReviewHamburgerMenu")
                 contextMenu.Placement = PlacementMode.Bottom
                 contextMenu.IsOpen = True
             End If
