@@ -378,7 +378,7 @@ Public Class ucQuickDrawings
 
             f.SolveItems = New ObservableCollection(Of SolveItem)(solveList)
             For Each si In f.SolveItems
-                Dim olst = From os In matchl Where os.Code = CType(si, SolveItem).OptSet.Code
+                Dim olst = From os In matchl Where os.Code = si.OptSet.Code
                 If olst.Count < 1 Then
                     matchl.Add(si.OptSet)
                 End If
