@@ -455,7 +455,7 @@ Module SolvePropertyOptsTool
 
         Try
             ' The text is stored verbatim, including any leading "@".
-            Dim convertedValue As String = CType(poc.OptValue, String)
+            Dim convertedValue As String = poc.OptValue
             prop.SetValue(ent, convertedValue)
         Catch ex As Autodesk.AutoCAD.Runtime.Exception
             GarbeRen.Logging.LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}", Nothing)

@@ -50,8 +50,8 @@ Public Class SolveHistory
 
             'Get path of garberen.xml
             Dim projInfo As New FileInfo(ProjectBaseServices.Service.ProjectManager.CurrentProjectFileName.Path)
-            Dim configPath As String = CType(projInfo.DirectoryName & "\garberen.xml", String)
-            Dim solveHistoryPath As String = CType(projInfo.DirectoryName & "\SolveHistory.xml", String)
+            Dim configPath As String = projInfo.DirectoryName & "\garberen.xml"
+            Dim solveHistoryPath As String = projInfo.DirectoryName & "\SolveHistory.xml"
 
             LogService._logger.LogDebug($"{NameOf(RefreshAll)}", New Dictionary(Of String, String) From {
                 {"SolveHistoryPath", solveHistoryPath},
