@@ -85,9 +85,7 @@ namespace PipelineIntegrator
 
             // Null is returned if the reply is the JSON literal null; a reply that is not JSON
             // throws from the deserializer.
-            var myActiveJobs = JsonConvert.DeserializeObject<ObservableCollection<SharedJob>>(response);
-
-            return myActiveJobs;
+            return JsonConvert.DeserializeObject<ObservableCollection<SharedJob>>(response);
         }
 
         public ObservableCollection<SharedHouse> GetAllHousesFromPipeline(string PipelineSitePath, string PipelineSignature)
@@ -101,9 +99,7 @@ namespace PipelineIntegrator
                 throw new PipelineShellExecutionException("Error getting all houses from PipelineShell.exe", -1);
             }
 
-            var houses = JsonConvert.DeserializeObject<ObservableCollection<SharedHouse>>(response);
-
-            return houses;
+            return JsonConvert.DeserializeObject<ObservableCollection<SharedHouse>>(response);
         }
 
         public ObservableCollection<SharedBIMImportFile> GetBIMImportFiles(string PipelineSitePath, string PipelineSignature, string houseId)
@@ -117,9 +113,7 @@ namespace PipelineIntegrator
                 throw new PipelineShellExecutionException("Error getting BIM import files from PipelineShell.exe", -1);
             }
 
-            var bimImportFiles = JsonConvert.DeserializeObject<ObservableCollection<SharedBIMImportFile>>(response);
-
-            return bimImportFiles;
+            return JsonConvert.DeserializeObject<ObservableCollection<SharedBIMImportFile>>(response);
         }
 
         public SharedBIMImportPreview GetBIMImportPreview(string PipelineSitePath, string PipelineSignature, string importId)
@@ -133,9 +127,7 @@ namespace PipelineIntegrator
                 throw new PipelineShellExecutionException("Error getting BIM import preview from PipelineShell.exe", -1);
             }
 
-            var preview = JsonConvert.DeserializeObject<SharedBIMImportPreview>(response);
-
-            return preview;
+            return JsonConvert.DeserializeObject<SharedBIMImportPreview>(response);
         }
 
         public string GetDeltaAsBuiltMaximumLevelComparison(string PipelineSitePath, string PipelineSignature)
@@ -164,9 +156,7 @@ namespace PipelineIntegrator
                 throw new PipelineShellExecutionException("Error getting house comparison groups from PipelineShell.exe", -1);
             }
 
-            var comparisonGroups = JsonConvert.DeserializeObject<ObservableCollection<SharedComparisonGroup>>(response);
-
-            return comparisonGroups;
+            return JsonConvert.DeserializeObject<ObservableCollection<SharedComparisonGroup>>(response);
         }
 
         public string GetResourceClientManagerSignature(string rootUri, string userName, string password)
@@ -196,9 +186,7 @@ namespace PipelineIntegrator
                 throw new PipelineShellExecutionException("Error getting structural house options from PipelineShell.exe", -1);
             }
 
-            var structuralOptions = JsonConvert.DeserializeObject<ObservableCollection<SharedStructuralHouseOption>>(response);
-
-            return structuralOptions;
+            return JsonConvert.DeserializeObject<ObservableCollection<SharedStructuralHouseOption>>(response);
         }
 
         public string GetVersion(string PipelineSitePath, string PipelineSignature)
