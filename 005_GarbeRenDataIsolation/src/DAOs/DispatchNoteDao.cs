@@ -503,7 +503,7 @@ namespace GarbeRen.DataIsolation.DAOs
                 // still null here and this dereference throws.
                 jobDirectory = jobfile.Directory;
 
-                DispatchNoteDto d = new DispatchNoteDto
+                return new DispatchNoteDto
                 {
                     JobId = jobId,
                     JobName = jobName,
@@ -530,8 +530,6 @@ namespace GarbeRen.DataIsolation.DAOs
                     CreatedBy = createdBy,
                     DateCreated = new FileInfo(Path).CreationTime.ToString("G")
                 };
-
-                return d;
             }
             else if (jobType == JobType.MasterSet || jobType == JobType.QcMasterSet)
             {
@@ -631,7 +629,7 @@ namespace GarbeRen.DataIsolation.DAOs
             }
             else if (jobType == JobType.PublishAcad)
             {
-                DispatchNoteDto d = new DispatchNoteDto
+                return new DispatchNoteDto
                 {
                     JobId = jobId,
                     JobName = jobName,
@@ -645,8 +643,6 @@ namespace GarbeRen.DataIsolation.DAOs
                     CreatedBy = createdBy,
                     DateCreated = new FileInfo(Path).CreationTime.ToString("G")
                 };
-
-                return d;
             }
             else if (jobType == JobType.Multifamily)
             {
@@ -802,7 +798,7 @@ namespace GarbeRen.DataIsolation.DAOs
                     }
                 }
 
-                DispatchNoteDto d = new DispatchNoteDto
+                return new DispatchNoteDto
                 {
                     JobId = jobId,
                     JobName = jobName,
@@ -839,8 +835,6 @@ namespace GarbeRen.DataIsolation.DAOs
                     IsSolveOnLspRemote = isSolveOnLspRemote,
                     IsJobPriorityHigh = isJobPriorityHigh
                 };
-
-                return d;
             }
 
             return null;
@@ -942,11 +936,9 @@ namespace GarbeRen.DataIsolation.DAOs
             }
             xelmDispatchNodeRoot.Add(xelmExportViews);
 
-            XDocument xdocDispatchNote = new XDocument(
+            return new XDocument(
                 new XDeclaration("1.0", null, null),
                 new object[] { xelmDispatchNodeRoot });
-
-            return xdocDispatchNote;
         }
 
         public void SaveDispatchNote(XDocument xdocDispatchNote)

@@ -151,9 +151,7 @@ namespace GarbeRen.DataIsolation.DAOs
                 // so an entry they would replace may not be found here.
                 if (attribute == null || attribute.Value != guid) { continue; }
 
-                var cfileOpt = xFileOpt;
-
-                PopulateFileOptFromElement(fileOpt, cfileOpt);
+                PopulateFileOptFromElement(fileOpt, xFileOpt);
 
                 break;
             }

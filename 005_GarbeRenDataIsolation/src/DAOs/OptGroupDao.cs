@@ -413,9 +413,7 @@ namespace GarbeRen.DataIsolation.DAOs
 
             // Final order is by Sort as a string, so "10" comes before "9"; linked groups appended
             // at the end are sorted in with local ones.
-            IList<OptGroupDto> OrderedOptGroups =
-                new List<OptGroupDto>(optgroups.OrderBy(og => og.Sort).ToList<OptGroupDto>());
-            return OrderedOptGroups;
+            return new List<OptGroupDto>(optgroups.OrderBy(og => og.Sort).ToList<OptGroupDto>());
         }
 
         public IList<OptGroupDto> GetOptGroups()

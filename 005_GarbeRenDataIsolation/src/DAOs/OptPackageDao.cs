@@ -316,13 +316,11 @@ namespace GarbeRen.DataIsolation.DAOs
                             }
 
                             // build op package
-                            OptPackageDto packageFound = new OptPackageDto(
+                            return new OptPackageDto(
                                 opxelem.Attribute("Name")?.Value,
                                 opxelem.Attribute("Color")?.Value,
                                 Boolean.Parse(opxelem.Attribute("IsDefault")?.Value),
                                 opg);
-
-                            return packageFound;
                         }
                     }
                 }
