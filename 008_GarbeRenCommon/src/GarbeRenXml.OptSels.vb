@@ -65,9 +65,7 @@ Partial Public Module GarbeRenXml
 
             If xelems.Count > 0 Then
 
-                Dim osgs = xelems
-
-                For Each osg In osgs
+                For Each osg In xelems
 
                     Dim osls = osg.Element("OptSels").Elements
                     For Each osl In osls
@@ -142,9 +140,7 @@ Partial Public Module GarbeRenXml
 
             If xelems.Count > 0 Then
 
-                Dim osgs = xelems
-
-                For Each osg In osgs
+                For Each osg In xelems
 
                     Dim osls = osg.Element("OptSels").Elements
                     For Each osl In osls
@@ -207,9 +203,7 @@ Partial Public Module GarbeRenXml
 
             If xelems.Count > 0 Then
 
-                Dim osgs = xelems
-
-                For Each osg In osgs
+                For Each osg In xelems
 
                     Dim osls = osg.Element("OptSels").Elements
                     For Each osl In osls
@@ -274,9 +268,7 @@ Partial Public Module GarbeRenXml
 
             If xelems.Count > 0 Then
 
-                Dim osgs = xelems
-
-                For Each osg In osgs
+                For Each osg In xelems
 
                     Dim osls = osg.Element("OptSels").Elements
                     For Each osl In osls
