@@ -85,9 +85,7 @@ Partial Public Module DwgTools
 
 
                     ' Each entry must have a non-null SelLevel, or the comparison fails.
-                    Dim listGroupAuto As Models.GroupAutoDimension = listGroupAutoDimension.Where(Function(x) x.SelGroup = groupName AndAlso x.SelLevel.Name = levelName).FirstOrDefault()
-
-                    Return listGroupAuto
+                    Return listGroupAutoDimension.Where(Function(x) x.SelGroup = groupName AndAlso x.SelLevel.Name = levelName).FirstOrDefault()
 
                 End If
 

@@ -17,9 +17,8 @@ Namespace Converters
         Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
             Try
                 Dim doc As Document = DirectCast(value, Document)
-                Dim relativeFileName As String = Tools.GetRelativePath(doc.Name, Service.ProjectManager.CurrentProjectFileName.Path) _
+                Return Tools.GetRelativePath(doc.Name, Service.ProjectManager.CurrentProjectFileName.Path) _
                     .TrimEnd({"."c})
-                Return relativeFileName
             Catch ex As Exception
                 _logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}")
                 Return ""

@@ -266,8 +266,7 @@ Namespace Models
         ''' Nothing throws.
         ''' </summary>
         Private Shared Function RemoveInvalidXmlChars(text As String) As String
-            Dim tmpText As String = text
-            Dim validXmlChars As Char() = tmpText.Where(Function(ch) System.Xml.XmlConvert.IsXmlChar(ch)).ToArray()
+            Dim validXmlChars As Char() = text.Where(Function(ch) System.Xml.XmlConvert.IsXmlChar(ch)).ToArray()
             Return New String(validXmlChars)
         End Function
         ''' <summary>
