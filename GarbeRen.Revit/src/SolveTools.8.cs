@@ -535,7 +535,7 @@ namespace GarbeRen.Revit
         public static string GetCleanupFolderId(string lspecfile, FileInfo fi)
         {
             Logger.LogDebug(nameof(SolveTools) + "." + nameof(GetCleanupFolderId));
-            string jobJustFolderId = "";
+            string targetSolvedFolderId = "";
             try
             {
                 var maxSlvProjToKeep = GarbeRenXml.GetAutodeskDocsMaxSolvedProjectsToKeepSettings(lspecfile);
@@ -543,7 +543,7 @@ namespace GarbeRen.Revit
                 string hubId = GarbeRenXml.GetAutodeskDocsSelHubSettings(lspecfile);
                 string projectId = GarbeRenXml.GetAutodeskDocsSelProjectSettings(lspecfile);
                 string folderId = GarbeRenXml.GetAutodeskDocsSelFolderSettings(lspecfile);
-                jobJustFolderId = APSTools.GetTargetSolvedFolderId(fi, hubId, projectId, folderId, SearchOption.TopDirectoryOnly);
+                targetSolvedFolderId = APSTools.GetTargetSolvedFolderId(fi, hubId, projectId, folderId, SearchOption.TopDirectoryOnly);
             }
             catch (Exception ex)
             {
@@ -557,7 +557,7 @@ namespace GarbeRen.Revit
             // An APS error is added to the current shared log. No new failed entry is started.
             if (APSTools.IsError()) ExtApp.thisApp.sl.GarbeRenFailureMessages.Add(new FailureMessage("An error occurred during cleanup process.", "Error encountered during cleanup process: " + APSTools.GetErrorMessage()));
 
-            return jobJustFolderId;
+            return targetSolvedFolderId;
         }
 
         /// <summary>
