@@ -789,7 +789,7 @@ namespace GarbeRen.Revit.Views
                         {
                             var mpath = oDoc.GetCloudModelPath();
                             var oguid = mpath.GetModelGUID();
-                            var model = oguid.ToString();
+                            var modelGuid = oguid.ToString();
 
                             var nProj = mpath.GetProjectGUID();
                             var proj = nProj.ToString();
@@ -797,11 +797,11 @@ namespace GarbeRen.Revit.Views
                             // Several instances of the same cloud model are listed once, keyed by
                             // model GUID with case ignored.
                             var existing = cloud_svo.SolvedRevitFiles.Select(srf => (SolvedRevitCloudFile)srf)
-                                .Where(srfTmp => srfTmp.ModelGuid.ToLower() == model.ToLower());
+                                .Where(srfTmp => srfTmp.ModelGuid.ToLower() == modelGuid.ToLower());
 
                             if (existing.Count() < 1)
                             {
-                                var srf_cloud = new SolvedRevitCloudFile(proj, model, oDoc.PathName);
+                                var srf_cloud = new SolvedRevitCloudFile(proj, modelGuid, oDoc.PathName);
                                 cloud_svo.SolvedRevitFiles.Add(srf_cloud);
                                 FilterAndGroupLinkedDocumentViews(filterList, cAllView, cloud_svo, rli, srf_cloud);
                             }
