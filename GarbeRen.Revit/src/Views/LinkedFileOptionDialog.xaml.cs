@@ -261,8 +261,7 @@ namespace GarbeRen.Revit.Views
         }
 
         /// <summary>
-        /// The static field is named with "Liste", but the registered property name is
-        /// "RevitLinksList".
+        /// Registered under the name "RevitLinksList", the same name as the CLR wrapper below.
         /// </summary>
         public static readonly System.Windows.DependencyProperty RevitLinksListProperty = System.Windows.DependencyProperty.Register("RevitLinksList", typeof(ObservableCollection<RevitLinkModel>), typeof(LinkedFileOptionDialog));
 

@@ -29,8 +29,8 @@ namespace GarbeRen.Revit.Views
         public static readonly DependencyProperty IsProjectInfoEditableProperty =
         DependencyProperty.Register("IsProjectInfoEditable", typeof(bool), typeof(MasterSetSettings));
         /// <summary>
-        /// The registered name is FlattenedSheetIsChecked, matching the CLR property rather than
-        /// this field's name. Bindings must use the registered spelling.
+        /// Registered under the name FlattenedSheetIsChecked, the same name as the CLR property that
+        /// the bindings use.
         /// </summary>
         public static readonly DependencyProperty FlattenedSheetIsCheckedProperty =
         DependencyProperty.Register("FlattenedSheetIsChecked", typeof(bool), typeof(MasterSetSettings));
