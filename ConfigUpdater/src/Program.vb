@@ -13,8 +13,8 @@ Module Program
         Dim acadConfigPath As String = args(0)
         Dim dllConfigPath As String = args(1)
 
-        ' Errors inside ModifyAcadConfig are caught and printed there, so this handler rarely runs
-        ' and the exit code then stays 0.
+        ' Errors inside ModifyAcadConfig are printed there and passed on, so this handler sets
+        ' exit code 1.
         Try
             ModifyAcadConfig(acadConfigPath, dllConfigPath)
         Catch ex As Exception
@@ -147,8 +147,10 @@ Module Program
 
         Catch exUA As UnauthorizedAccessException
             Console.WriteLine($"Access denied: {exUA.Message}")
+            Throw
         Catch ex As Exception
             Console.WriteLine($"An error occurred: {ex.Message}")
+            Throw
         End Try
     End Sub
 End Module
