@@ -60,10 +60,10 @@ Public Class ApplicationLogger(Of T)
         Me._customDimensions = customDimensions
 
         ' Read the log level configuration from appsettings.json
-        Me._localFileLogLevelConfig = configuration.GetSection("Logging:LocalFileLevel").Get(Of Dictionary(Of String, Boolean))()
+        Me._localFileLogLevelConfig = If(configuration.GetSection("Logging:LocalFileLevel").Get(Of Dictionary(Of String, Boolean))(), New Dictionary(Of String, Boolean)())
         ' Each section maps a level name to a Boolean, e.g. "Information": true. A key being
         ' present admits the level. Its value decides whether that destination receives it.
-        Me._applicationInsightsLogLevelConfig = configuration.GetSection("Logging:ApplicationInsightsLevel").Get(Of Dictionary(Of String, Boolean))()
+        Me._applicationInsightsLogLevelConfig = If(configuration.GetSection("Logging:ApplicationInsightsLevel").Get(Of Dictionary(Of String, Boolean))(), New Dictionary(Of String, Boolean)())
 
     End Sub
 
