@@ -19,7 +19,7 @@ Public Class UserSessionInitializer
     ''' <param name="telemetry">The telemetry item to initialize.</param>
     Public Sub Initialize(telemetry As ITelemetry) Implements ITelemetryInitializer.Initialize
         If _sessionId Is Nothing Then
-            _sessionId = Guid.NewGuid().ToString()
+            System.Threading.Interlocked.CompareExchange(Of String)(_sessionId, Guid.NewGuid().ToString(), Nothing)
         End If
         telemetry.Context.Session.Id = _sessionId
     End Sub
