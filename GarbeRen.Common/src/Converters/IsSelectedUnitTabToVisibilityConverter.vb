@@ -10,6 +10,7 @@ Public Class IsSelectedUnitTabToVisibilityConverter
         ' element.
         If values.Length < 2 Then Return Visibility.Collapsed
 
+        If values(0) Is DependencyProperty.UnsetValue OrElse values(0) Is BindingOperations.DisconnectedSource Then Return Visibility.Collapsed
         Dim isSelected As Boolean = CBool(values(0))
         Dim unitName As String = TryCast(values(1), String)
 
