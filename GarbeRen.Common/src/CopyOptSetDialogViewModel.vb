@@ -187,8 +187,8 @@ Public Class CopyOptSetDialogViewModel
         Return False
     End Function
     ''' <summary>
-    ''' Nothing when there is no list or abbreviation. Returns True at the first set whose
-    ''' generated code is empty or already in the spec file.
+    ''' Nothing when there is no list or abbreviation. Returns True at the first set that already
+    ''' has the abbreviation or whose generated code is empty or already in the spec file.
     ''' </summary>
     Public Shared Function AnyDuplicateOptSelAbbrOrInvalidCode(optSets As List(Of OptSet),
             replaceAbbr As String, findCode As String, replaceCode As String, lspecFile As String) As Boolean?
@@ -198,6 +198,9 @@ Public Class CopyOptSetDialogViewModel
 
         For Each os As OptSet In optSets
             Dim hasDuplicate As Boolean = HasDuplicateOptSelAbbr(os, replaceAbbr)
+            If hasDuplicate Then
+                Return True
+            End If
             Dim newOptSetCode As String = GenerateNewOptSetCode(os, findCode, replaceCode)
 
             If String.IsNullOrEmpty(newOptSetCode) Then
@@ -350,7 +353,7 @@ Public Class CopyOptSetDialogViewModel
             End If
             Return newOptSetName
         Else
-            Return optSet.Name.Replace(view.tbFind1.Text, view.tbReplace1.Text)
+            Return If(String.IsNullOrEmpty(view.tbFind1.Text), optSet.Name, optSet.Name.Replace(view.tbFind1.Text, view.tbReplace1.Text))
         End If
     End Function
 
@@ -376,8 +379,9 @@ Public Class CopyOptSetDialogViewModel
         If listOfOptName.Count = 1 Then
             newOptSetName = replaceName
         Else
-            For Each name As String In listOfOptName
-                If name = listOfOptName(listOfOptName.Count - 1) Then
+            For i As Integer = 0 To listOfOptName.Count - 1
+                Dim name As String = listOfOptName(i)
+                If i = listOfOptName.Count - 1 Then
                     newOptSetName &= name
                 Else
                     newOptSetName &= name & ","
@@ -389,8 +393,9 @@ Public Class CopyOptSetDialogViewModel
 
     Private Shared Function BuildOptSetNameFromOptSels(optSet As OptSet, findName As String, replaceName As String) As String
         Dim newOptSetName As String = ""
-        For Each os As OptSel In optSet.OptSels
-            If os.Name = optSet.OptSels.Item(optSet.OptSels.Count - 1).Name Then
+        For i As Integer = 0 To optSet.OptSels.Count - 1
+            Dim os As OptSel = optSet.OptSels(i)
+            If i = optSet.OptSels.Count - 1 Then
                 If os.Name = findName Then
                     newOptSetName &= replaceName
                 Else
