@@ -403,7 +403,7 @@ Partial Public Module GarbeRenXml
 
             Dim xdoc = XDocument.Load(path)
 
-            Dim xelems = From xelem In xdoc.Root.Element("OptGroups").Elements("OptGroup") Where xelem.Attribute("Code").Value = og.Code
+            Dim xelems = From xelem In xdoc.Root.Element("OptGroups").Elements("OptGroup") Where xelem.Attribute("Code") IsNot Nothing AndAlso xelem.Attribute("Code").Value = og.Code
 
             If xelems.Count > 0 Then
 
