@@ -258,10 +258,11 @@ Partial Public Module GarbeRenXml
                     End If
                 Next
             Next
-            ' If anything throws before this point, nothing is saved, and the pairs gathered so
-            ' far are still returned.
+            ' If anything throws before this point, nothing is saved, and an empty list is
+            ' returned.
             SaveXdoc(xdoc, path, True)
         Catch ex As Exception
+            findcodes.Clear()
         End Try
 
         Return findcodes
@@ -291,6 +292,7 @@ Partial Public Module GarbeRenXml
             Next
             SaveXdoc(xdoc, path, True)
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
 #End Region
