@@ -116,7 +116,7 @@ Public Class Server
 				' Enum.Parse throws for a type name the enum lacks. The exception is caught below,
 				' so such a server reads as Nothing.
 				Dim newtype As ServerType = [Enum].Parse(GetType(ServerType), serversc.ServerTypeString)
-				serversc._serverTypeString = newtype
+				serversc._ServerType = newtype
 				Return serversc
 			End Using
 		Catch ex As Exception
