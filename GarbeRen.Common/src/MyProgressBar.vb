@@ -3,9 +3,9 @@ Public Class MyProgressBar
     Inherits System.Windows.Forms.ProgressBar
 
     Public Sub New(ByVal min As Integer, ByVal max As Integer, ByVal val As Integer)
-        min = 0
-        max = 100
-        val = 0
+        Me.Minimum = min
+        Me.Maximum = max
+        Me.Value = val
     End Sub
 
     ''' <summary>
