@@ -74,7 +74,7 @@ Public Class OptGroupPostProcessFactory
             dto.OptSels.ToList.ForEach(Sub(s) s.IsDefault = False)
             ' Update default selection
             dto.DefaultSel = dto.OptSels.FirstOrDefault(Function(s) s.Code = domain.DefaultSel.Code)
-            dto.DefaultSel.IsDefault = True
+            If dto.DefaultSel IsNot Nothing Then dto.DefaultSel.IsDefault = True
         End If
 
     End Sub
