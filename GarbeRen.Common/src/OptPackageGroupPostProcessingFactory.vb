@@ -66,8 +66,8 @@ Public Class OptPackageGroupPostProcessingFactory
         ' IsDefault flags are not cleared and keep the values the mapper copied.
         If domain.DefaultPackage IsNot Nothing Then
             ' Update default selection
-            dto.DefaultPackage = dto.OptPackages.FirstOrDefault(Function(p) p.Name = domain.DefaultPackage.Name)
-            dto.DefaultPackage.IsDefault = True
+            dto.DefaultPackage = dto.OptPackages?.FirstOrDefault(Function(p) p.Name = domain.DefaultPackage.Name)
+            If dto.DefaultPackage IsNot Nothing Then dto.DefaultPackage.IsDefault = True
         End If
 
     End Sub
