@@ -480,7 +480,7 @@ Public Class GeneralTabViewModel
         End If
 
         ' This mirrors the test in OnAssemblyTemplateChanged, but never triggers the metric check.
-        If File.Exists(currentAssemblyTemplate) AndAlso Path.GetExtension(currentAssemblyTemplate) = ".rvt" Then
+        If File.Exists(currentAssemblyTemplate) AndAlso String.Equals(Path.GetExtension(currentAssemblyTemplate), ".rvt", StringComparison.OrdinalIgnoreCase) Then
             ClearErrors("AssemblyTemplate")
             Return
         End If
@@ -506,7 +506,7 @@ Public Class GeneralTabViewModel
         If String.IsNullOrEmpty(newAssemblyTemplate) Then
             currentViewModel.AddError("AssemblyTemplate", msgAssemblyTemplateEmpty)
         Else
-            If File.Exists(newAssemblyTemplate) AndAlso Path.GetExtension(newAssemblyTemplate) = ".rvt" Then
+            If File.Exists(newAssemblyTemplate) AndAlso String.Equals(Path.GetExtension(newAssemblyTemplate), ".rvt", StringComparison.OrdinalIgnoreCase) Then
                 currentViewModel.ClearErrors("AssemblyTemplate")
                 ' Runs only after the error is cleared, so the metric setting is updated only for
                 ' a template that passed both the existence and ".rvt" checks.
@@ -591,14 +591,15 @@ Public Class GeneralTabViewModel
 #Region "Errors"
 
     ''' <summary>
-    ''' Messages build up per property. Going from an empty path to a missing path leaves both
-    ''' messages in place until ClearErrors drops the whole list. A repeated message is not added
+    ''' Each property keeps only its latest message. Going from an empty path to a missing path
+    ''' replaces the earlier message. A repeated message is not added
     ''' twice, and in that case ErrorsChanged is not raised.
     ''' </summary>
     Private Sub AddError(ByVal propertyName As String, ByVal errorMessage As String)
         ' Add error to list
         If Not _errors.ContainsKey(propertyName) Then _errors(propertyName) = New List(Of String)
         If Not _errors(propertyName).Contains(errorMessage) Then
+            _errors(propertyName).Clear()
             _errors(propertyName).Add(errorMessage)
             RaiseEvent ErrorsChanged(Me, New System.ComponentModel.DataErrorsChangedEventArgs(propertyName))
         End If
