@@ -837,7 +837,12 @@ Namespace ViewModels
             Dim unitNumber = CInt(tab.Header.Replace("Unit ", ""))
 
             ' Reset the UnitTabViewModel
-            unitTab.DataContext = New UnitTabViewModel(unitNumber)
+            Dim newViewModel As New UnitTabViewModel(unitNumber)
+            unitTab.DataContext = newViewModel
+            AddHandler newViewModel.ErrorsChanged, Sub()
+                                                       ' Update the button state when tab entry changes 
+                                                       IsInputErrors()
+                                                   End Sub
 
             ' Reinitialize the control
             TryCast(tab.Content, UnitTabContent).ucSelOpts.lspecFile = String.Empty
@@ -1289,6 +1294,7 @@ Namespace ViewModels
         ''' </summary>
         Public Sub New(Optional msgBoxService As IMessageBoxService = Nothing)
             Me.messageBoxService = If(msgBoxService, New MessageBoxService())
+            Me.Tabs = New ObservableCollection(Of TabViewModel)
         End Sub
 
 
