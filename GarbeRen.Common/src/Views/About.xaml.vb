@@ -296,15 +296,18 @@ Public Class About
     End Sub
 
     ''' <summary>
-    ''' Unlike the other link handlers, this one has no Try, so a failure to start the handler
-    ''' propagates to the caller.
+    ''' Like the other link handlers, a failure to start the handler is shown as a message.
     ''' </summary>
     Private Sub EmailSupport(sender As Object, e As System.Windows.Navigation.RequestNavigateEventArgs)
-        Dim psi As System.Diagnostics.ProcessStartInfo
-        psi = New System.Diagnostics.ProcessStartInfo(e.Uri.AbsoluteUri)
-        psi.UseShellExecute = True
-        System.Diagnostics.Process.Start(psi)
-        e.Handled = True
+        Try
+            Dim psi As System.Diagnostics.ProcessStartInfo
+            psi = New System.Diagnostics.ProcessStartInfo(e.Uri.AbsoluteUri)
+            psi.UseShellExecute = True
+            System.Diagnostics.Process.Start(psi)
+            e.Handled = True
+        Catch ex As Exception
+            MessageBox.Show(ex.Message, Me.ProductTitle, MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
     End Sub
 
 #End Region
