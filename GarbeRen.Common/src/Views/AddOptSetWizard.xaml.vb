@@ -473,6 +473,8 @@ Public Class AddOptSetWizard
         Dim tmpList = (From ost In OptSets Where ost.IsSelected = False)
         tmpOptSets = New ObservableCollection(Of OptSet)(tmpList)
         OptSets = tmpOptSets
+        DefaultList = New ObservableCollection(Of OptSet)(CType(DefaultList, ObservableCollection(Of OptSet)).Except(checkedOsts))
+        SelOptSets = OptSets
     End Sub
 #End Region
 #Region " Command Cancel "
@@ -675,7 +677,9 @@ Public Class AddOptSetWizard
             OptSetGroups.RemoveAt(OptSetGroups.Count - 1)
         End If
         ' Regenerating replaces OptSets and DefaultList, so any check marks and filters are lost.
-        GenerateOptSets()
+        If OptSelTrees.Count > 0 Then
+            GenerateOptSets()
+        End If
 
     End Sub
     Public ReadOnly Property OptSetGroupClickCommand() As ICommand
@@ -831,6 +835,7 @@ Public Class AddOptSetWizard
         InitializeComponent()
 
         ' Add any initialization after the InitializeComponent() call.
+        Me.IsRevit = IsRevit
         Me.OptSets = New ObservableCollection(Of OptSet)
         Me.OptSetGroups = New ObservableCollection(Of OptGroup)
         Me.OptSetsGrouped = New OptSetGroup
