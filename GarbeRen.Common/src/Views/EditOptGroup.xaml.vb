@@ -198,7 +198,7 @@ Public Class EditOptGroup
                     End If
                 End If
                 'check for duplicated elevations optgroup
-                If tmpOptGroup.Elevations = True AndAlso CheckDuplicateElevationOptGroup(Me.lspecFile, tmpOptGroup.Name) = True Then
+                If tmpOptGroup.Elevations = True AndAlso CheckDuplicateElevationOptGroup(Me.lspecFile, If(OriginalOptGroup.Name.Length > 0, OriginalOptGroup.Name, tmpOptGroup.Name)) = True Then
                     ErrorMessage = "Group Elevations already exists."
                     Return False
                 End If
