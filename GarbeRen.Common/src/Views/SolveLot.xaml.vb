@@ -468,7 +468,7 @@ Public Class SolveLot
             If Not String.IsNullOrEmpty(GarbeRenFile) Then
                 Dim fiGarbeRen As New System.IO.FileInfo(GarbeRenFile)
                 Dim diBase As System.IO.DirectoryInfo = fiGarbeRen.Directory
-                If fld.SelectedPath.ToLower.Contains(diBase.FullName.ToLower) Then
+                If (fld.SelectedPath.TrimEnd("\"c) & "\").ToLower.Contains(diBase.FullName.TrimEnd("\"c).ToLower & "\") Then
                     MessageBox.Show("Job folder cannot be inside Source Project folder.", "GarbeRen", MessageBoxButton.OK, MessageBoxImage.Exclamation)
                 Else
                     JobLocation = fld.SelectedPath
@@ -714,14 +714,14 @@ Public Class SolveLot
             Try
                 'Check that job dir doesn't exist, if it does, add sequence number 
                 Dim diExisting = From di In diCustomer.GetDirectories()
-                            Where di.Name = JobName
+                            Where String.Equals(di.Name, JobName, StringComparison.OrdinalIgnoreCase)
                 If diExisting.Count > 0 Then
                     Dim Seq As Integer = 2
                     Dim LoopDone As Boolean = False
 
                     Do
                         Dim diExisting2 = From di In diCustomer.GetDirectories()
-                                    Where di.Name = JobName & "(" & Seq & ")"
+                                    Where String.Equals(di.Name, JobName & "(" & Seq & ")", StringComparison.OrdinalIgnoreCase)
                         If diExisting2.Count < 1 Then
                             JobName &= "(" & Seq & ")"
                             LoopDone = True
@@ -783,10 +783,9 @@ Public Class SolveLot
                     End If
                 Else
 
-                    ' DialogResult is set before the job file is written, so the caller sees True
-                    ' even if the write below fails and only shows a message. Setting DialogResult
+                    ' DialogResult is set to True only after the job file is written; if the write
+                    ' below fails, a message is shown and fiJob is cleared. Setting DialogResult
                     ' requires the window to have been opened with ShowDialog.
-                    Me.DialogResult = True
 
                     'Write job file
                     Try
@@ -912,8 +911,10 @@ Public Class SolveLot
                         xJob.Add(xPdf)
                         xdoc.Add(xJob)
                         xdoc.Save(fiJob.FullName)
+                        Me.DialogResult = True
 
                     Catch ex As Exception
+                        fiJob = Nothing
                         MessageBox.Show(ex.Message, "GarbeRen", MessageBoxButton.OK, MessageBoxImage.Error)
                     End Try
                     redo = False
@@ -1004,9 +1005,10 @@ Public Class SolveLot
         Dim fiGarbeRen As New System.IO.FileInfo(GarbeRenFile)
         Dim diBase As DirectoryInfo = fiGarbeRen.Directory
 
-        ' This is a case-insensitive substring test on the full paths. For example, with source
-        ' file C:\Lots\Lot1\garberen.xml, a job location of C:\Lots\Lot1\Jobs is rejected.
-        If JobLocation.ToLower.Contains(diBase.FullName.ToLower) Then
+        ' This is a case-insensitive substring test on the full paths, each ending in a separator.
+        ' For example, with source file C:\Lots\Lot1\garberen.xml, a job location of
+        ' C:\Lots\Lot1\Jobs is rejected.
+        If (JobLocation.TrimEnd("\"c) & "\").ToLower.Contains(diBase.FullName.TrimEnd("\"c).ToLower & "\") Then
             ErrorMessage = "Job Location cannot be inside Source Project"
             tiSubmit.IsEnabled = False
             Return False
