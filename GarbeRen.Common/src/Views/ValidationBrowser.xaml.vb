@@ -191,8 +191,8 @@ Public Class ValidationBrowser
         Dim resPath As String = New FileInfo(lspecFile).ToString().Substring(0, (lspecFile.Length - 12)) & "\SOLVED SETS"
         Dim di As DirectoryInfo = New DirectoryInfo(resPath)
         Dim clist As List(Of String) = New List(Of String)()
-        ' GetDirectories throws if the SOLVED SETS folder does not exist.
-        Dim DirList As DirectoryInfo() = di.GetDirectories()
+        ' A missing SOLVED SETS folder is treated as one with no subfolders.
+        Dim DirList As DirectoryInfo() = If(di.Exists, di.GetDirectories(), New DirectoryInfo() {})
         For Each d As DirectoryInfo In DirList
             clist.Add(d.Name)
         Next
@@ -296,16 +296,12 @@ Public Class ValidationBrowser
                     If data IsNot Nothing Then
                         os.OptSels.Add(data)
                     Else
-                        ' No separator is added when the faulty codes found so far number the
-                        ' element count minus one. Example: with A, B and C all faulty, the result
-                        ' is "A, B, C".
-                        If xelem(0).Element("OptSels").Elements.Count - 1 = OptSelsNull Then
-                            s.TempString &= x1.Value
-                        ElseIf xelem(0).Element("OptSels").Elements.Count > 1 Then
-                            s.TempString &= x1.Value & ", "
-                        Else
-                            s.TempString = x1.Value
+                        ' A separator is added before every faulty code except the first.
+                        ' Example: with A, B and C all faulty, the result is "A, B, C".
+                        If s.TempString.Length > 0 Then
+                            s.TempString &= ", "
                         End If
+                        s.TempString &= x1.Value
                         ' The set is added once per faulty code. The grouping below leaves one
                         ' entry per code.
                         ValOptionSetsContainingFaultyOptions.Add(s)
@@ -387,6 +383,9 @@ Public Class ValidationBrowser
                     count += 1
                 Next
                 If Not String.IsNullOrEmpty(errOsel) Then
+                    If o.TempString.Length > 0 AndAlso Not o.TempString.EndsWith(", ") Then
+                        o.TempString &= ", "
+                    End If
                     o.TempString &= errOsel
                 End If
                 ' Strips a trailing separator left when the last options had no rule. Example:
