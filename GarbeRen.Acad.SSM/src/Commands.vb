@@ -62,6 +62,7 @@ Public Class Commands
                     pm.Start("Validating " & selectedSheets.Count & " sheets")
                     pm.SetLimit(selectedSheets.Count)
                     Dim dsdEntries As New Autodesk.AutoCAD.PlottingServices.DsdEntryCollection
+                    Try
                     For Each sheet As Models.SheetModel In selectedSheets
                         pm.MeterProgress()
 
@@ -98,7 +99,9 @@ Public Class Commands
                         dsdEntry.NpsSourceDwg = ""
                         dsdEntries.Add(dsdEntry)
                     Next
-                    pm.Stop()
+                    Finally
+                        pm.Stop()
+                    End Try
 
                     'write errors to report file
                     If sheetReportInfo.Count > 0 Then
@@ -274,6 +277,7 @@ Public Class Commands
                     pm.Start("Validating " & dsdEntries.Count & " sheets")
                     pm.SetLimit(dsdEntries.Count)
 
+                    Try
                     For Each dsdEntry As DsdEntry In dsdData.GetDsdEntryCollection
                         pm.MeterProgress()
 
@@ -303,8 +307,9 @@ Public Class Commands
                             sheetErrors.Add("") 'add a blank line
                         End If
                     Next
-
-                    pm.Stop()
+                    Finally
+                        pm.Stop()
+                    End Try
                 End Using
 
                 If sheetErrors.Count > 0 Then
@@ -374,7 +379,9 @@ Public Class Commands
                         outputNode.Add(New XElement("DSD", dsdFileInfo.FullName))
 
                         dispatchNote.Add(outputNode)
-                        PublishTools.AddProjectDetailsToDispatchNote(Autodesk.Aec.Project.ProjectBaseServices.Service.ProjectManager.CurrentProjectFileName.Path, dispatchNote)
+                        If aecProjectMgr.HasCurrentProject Then
+                            PublishTools.AddProjectDetailsToDispatchNote(Autodesk.Aec.Project.ProjectBaseServices.Service.ProjectManager.CurrentProjectFileName.Path, dispatchNote)
+                        End If
                         dispatchNoteXml.Add(dispatchNote)
 
                         dispatchNoteXml.Save(GarbeRenDispatchQueueFolder & "\" & "garberen.dispatch.note." & jobId & ".xml")
