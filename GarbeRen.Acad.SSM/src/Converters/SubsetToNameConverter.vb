@@ -7,7 +7,7 @@ Namespace Converters
     Implements IValueConverter
 
     Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
-      MessageBox.Show("I processed!")
+      System.Diagnostics.Debug.WriteLine("I processed!")
       ' Returns the subset's name only for an AcSmSubset instance; Nothing or any other type gives
       ' an empty string instead of failing the binding.
       If Not value Is Nothing AndAlso TypeOf value Is ACSMCOMPONENTSLib.AcSmSubset Then
