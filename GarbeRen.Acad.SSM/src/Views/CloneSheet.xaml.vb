@@ -291,7 +291,7 @@ Public Class CloneSheet
                 End If
             Next
 
-            If selected AndAlso v.Views.Count > 0 Then
+            If selected AndAlso v.IsNotRemoved AndAlso v.Views.Count > 0 Then
                 v.NewSourceViewName = v.Views(0)
             End If
 
@@ -328,11 +328,13 @@ Public Class CloneSheet
         For Each d As Document In docCollection
             If d.Database.Filename.ToLower = OriginalSheet.FilePath.ToLower Then
                 docOpen = True
+                nd.Dispose()
                 nd = d.Database
                 doc = d
                 Exit For
             End If
         Next
+        Try
         If docOpen Then
             docCollection.MdiActiveDocument = doc
             docLock = doc.LockDocument
@@ -343,7 +345,7 @@ Public Class CloneSheet
 
         Dim ModelSpaceIds As New ObjectIdCollection
 
-        Dim tx As Transaction = nd.TransactionManager.StartTransaction
+        Using tx As Transaction = nd.TransactionManager.StartTransaction
         Dim hostDrawingXrefGraph As XrefGraph = nd.GetHostDwgXrefGraph(True)
 
         Dim bt As BlockTable = tx.GetObject(nd.BlockTableId, OpenMode.ForWrite)
@@ -405,6 +407,11 @@ Public Class CloneSheet
         Next
 
         tx.Commit()
+        End Using
+        Finally
+            If docLock IsNot Nothing Then docLock.Dispose()
+            If Not docOpen Then nd.Dispose()
+        End Try
 
         ' The grid stays disabled unless at least one xref matched an option set suffix.
         If OriginalViews.Count > 0 Then
@@ -489,6 +496,9 @@ Public Class CloneSheet
         End If
 
         sheetsPath = New DirectoryInfo(sheetLoc)
+        If Not sheetsPath.Exists Then
+            Return False
+        End If
         sheets = sheetsPath.GetFiles("*.dwg")
 
         For Each sh In sheets
