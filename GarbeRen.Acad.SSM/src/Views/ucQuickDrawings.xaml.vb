@@ -82,7 +82,7 @@ Public Class ucQuickDrawings
                         Files = fldr
                     End If
                     'now get the xrefs if requested
-                    If IncludeXrefs Then
+                    If IncludeXrefs AndAlso Files IsNot Nothing Then
                         ' Ticks every drawing so that GetSelectedFiles covers the whole list while
                         ' nested solve items are gathered.
                         Files.SelAllFiles(True)
@@ -98,7 +98,7 @@ Public Class ucQuickDrawings
                         Next
                     End If
 
-                    Files.SelAllFiles(False)
+                    If Files IsNot Nothing Then Files.SelAllFiles(False)
                 End If
             End If
 
@@ -142,8 +142,8 @@ Public Class ucQuickDrawings
         End Get
     End Property
     Private Function CloneCheckedDrawingsCommand_CanExecute(ByVal obj As Object) As Boolean
-        ' Reads Files, which must already be assigned by a refresh.
-        If Me.Files.GetSelectedFiles.Count > 0 Then Return True Else Return False
+        ' Reads Files, which stays Nothing until a refresh assigns it.
+        If Me.Files IsNot Nothing AndAlso Me.Files.GetSelectedFiles.Count > 0 Then Return True Else Return False
     End Function
     Private Sub CloneCheckedDrawingsCommand_Execute(ByVal obj As Object)
         ' Each drawing is cloned through its own one-item CloneDrawings collection. The panel and
@@ -240,7 +240,7 @@ Public Class ucQuickDrawings
         End Get
     End Property
     Private Function CopyCheckedCommand_CanExecute(ByVal obj As Object) As Boolean
-        If Me.Files.GetSelectedFiles.Count > 0 Then Return True Else Return False
+        If Me.Files IsNot Nothing AndAlso Me.Files.GetSelectedFiles.Count > 0 Then Return True Else Return False
     End Function
     Private Sub CopyCheckedCommand_Execute(ByVal obj As Object)
         Clipboard = New ObservableCollection(Of FileModel)(Me.Files.GetSelectedFiles)
@@ -330,7 +330,7 @@ Public Class ucQuickDrawings
         End Get
     End Property
     Private Function DeleteCheckedCommand_CanExecute(ByVal obj As Object) As Boolean
-        If Me.Files.GetSelectedFiles.Count > 0 Then Return True Else Return False
+        If Me.Files IsNot Nothing AndAlso Me.Files.GetSelectedFiles.Count > 0 Then Return True Else Return False
     End Function
     Private Sub DeleteCheckedCommand_Execute(ByVal obj As Object)
         Dim l As List(Of FileModel) = Me.Files.GetSelectedFiles
@@ -355,7 +355,7 @@ Public Class ucQuickDrawings
         End Get
     End Property
     Private Function FindReplaceOptSetCommand_CanExecute(ByVal obj As Object) As Boolean
-        If Me.Files.GetSelectedFiles.Count > 0 Then Return True Else Return False
+        If Me.Files IsNot Nothing AndAlso Me.Files.GetSelectedFiles.Count > 0 Then Return True Else Return False
     End Function
 
 
@@ -427,7 +427,7 @@ Public Class ucQuickDrawings
         End Get
     End Property
     Private Function FindReplaceOptSelCommand_CanExecute(ByVal obj As Object) As Boolean
-        If Me.Files.GetSelectedFiles.Count > 0 Then Return True Else Return False
+        If Me.Files IsNot Nothing AndAlso Me.Files.GetSelectedFiles.Count > 0 Then Return True Else Return False
     End Function
 
 
@@ -524,7 +524,7 @@ Public Class ucQuickDrawings
     End Property
 
     Private Function FindReplaceTextCheckedDrawingsCommand_CanExecute(ByVal obj As Object) As Boolean
-        If Me.Files.GetSelectedFiles.Count > 0 Then Return True Else Return False
+        If Me.Files IsNot Nothing AndAlso Me.Files.GetSelectedFiles.Count > 0 Then Return True Else Return False
     End Function
 
     Private Sub FindReplaceTextCheckedDrawingsCommand_Execute(ByVal obj As Object)
