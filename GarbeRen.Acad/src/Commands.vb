@@ -48,7 +48,7 @@ Public Class Commands
 
             System.Diagnostics.Process.Start(psi)
 
-        Catch ex As Autodesk.AutoCAD.Runtime.Exception
+        Catch ex As System.Exception
             MyPlugin.thisApp.LogCriticalException("Unhandled exception in tortetorResources", ex)
         End Try
     End Sub
@@ -910,12 +910,12 @@ Public Class Commands
                         If counter = 1 OrElse pt1.Y < minY Then minY = pt1.Y
                         If counter = 1 OrElse pt2.X > maxX Then maxX = pt2.X
                         If counter = 1 OrElse pt2.Y > maxY Then maxY = pt2.Y
+
+                        counter = counter + 1
                     Catch ex As Autodesk.AutoCAD.Runtime.Exception
                         MsgBox(ex.Message, MsgBoxStyle.OkOnly, "Error")
                         GarbeRen.Logging.LogService._logger.LogError($"Error in {NameOf(tortetorShowObjectExtents)}", ex)
                     End Try
-
-                    counter = counter + 1
                 Next
 
                 Dim extPoly As New Polyline()
@@ -1797,6 +1797,7 @@ Public Class Commands
             ' The filter stays registered while the miter repeats and is removed right after the
             ' loop, before layouts and viewports are restored.
             System.Windows.Forms.Application.AddMessageFilter(filterMiter)
+            Try
 
             Dim statusSpace As Boolean = False
             Dim layoutCur As String = ""
@@ -1881,6 +1882,10 @@ Public Class Commands
             End If
 
             lspRoofMiterRunning = False
+            Finally
+                System.Windows.Forms.Application.RemoveMessageFilter(filterMiter)
+                lspRoofMiterRunning = False
+            End Try
         Catch ex As System.Exception
             MyPlugin.thisApp.LogCriticalException("Unhandled exception in RslvRoofMiter", ex)
         End Try
