@@ -113,7 +113,7 @@ Public Class TortetorSolveDrawingCommand
             ' Example: category path "P\Plans" and name "A1" give "P\Plans\" & SolvedCategory &
             ' "\A1" & SolvedExtension & ".dwg". The comparison below ignores case.
             Dim solvedfilepath As String = prj.GetFullPath(x.Category) & "\" & GarbeRen.Common.GarbeRenDefaults.SolvedCategory & "\" & x.Name & GarbeRen.Common.GarbeRenDefaults.SolvedExtension & ".dwg"
-            For Each doc As Document In Application.DocumentManager
+            For Each doc As Document In Application.DocumentManager.Cast(Of Document)().ToList()
                 If doc.Name.ToLower = solvedfilepath.ToLower Then
                     doc.CloseAndSave(doc.Name)
                 End If
