@@ -161,6 +161,7 @@ Public Class TortetorSolveProjectCommand
         ' The backups filled in here by reference must reach RestoreSystemVariables at the end
         ' of this method.
         _common.HandleProgression(v, ClipPromptLines_bk, statusBarAutoWrap_bk, spp)
+        Try
 
         'Retrieve Currently Selected Options Packs
         Dim OptPacks As List(Of OptPackage) = GetSelectedOptPackages(v)
@@ -213,7 +214,12 @@ Public Class TortetorSolveProjectCommand
         ' restored only afterwards.
         Application.ShowModalWindow(spp)
 
-        _common.RestoreSystemVariables(ClipPromptLines_bk, statusBarAutoWrap_bk)
+        Catch
+            spp.Close()
+            Throw
+        Finally
+            _common.RestoreSystemVariables(ClipPromptLines_bk, statusBarAutoWrap_bk)
+        End Try
     End Sub
     Private Function GetSelectedOptPackages(v As SolveDrawing) As List(Of OptPackage)
         LogService._logger.LogDebug($"{NameOf(TortetorSolveProjectCommand)}.{NameOf(GetSelectedOptPackages)}")
