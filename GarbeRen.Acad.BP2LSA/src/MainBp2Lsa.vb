@@ -36,7 +36,7 @@ Public Module MainBp2Lsa
             MigrateSingleOptionsToObjectOptions()
         Catch ex As Autodesk.AutoCAD.Runtime.Exception
             ' Only AutoCAD runtime exceptions are caught here; IO and parse errors from
-            ' RemapOptionSet reach the caller.
+            ' RemapOptionSel and RemapOptionSet reach the caller.
             MsgBox(ex.Message)
         End Try
     End Sub
@@ -155,6 +155,7 @@ Public Module MainBp2Lsa
 
         Catch ex As System.Exception
             MsgBox(ex.Message)
+            Throw
         End Try
 
 
@@ -267,6 +268,7 @@ Public Module MainBp2Lsa
             End If
             Dim pm As Autodesk.Aec.Project.ProjectBaseManager = Autodesk.Aec.Project.ProjectBaseServices.Service.ProjectManager
             Dim prj As Autodesk.Aec.Project.Project = pm.OpenProject(OpenMode.ForRead, apjFile.FullName)
+            Try
 
             'get the Files via project pallet
 
@@ -351,6 +353,9 @@ Public Module MainBp2Lsa
 
                 End Using
             Next
+            Finally
+                pm.CloseProject(prj, False)
+            End Try
 
         Catch ex As Autodesk.AutoCAD.Runtime.Exception
             MsgBox(ex.Message)
