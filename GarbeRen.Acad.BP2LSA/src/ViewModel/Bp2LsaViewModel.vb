@@ -55,6 +55,7 @@ Namespace ViewModel
         ''' remapping was chosen.
         ''' </summary>
         Private _codeMapping As Dictionary(Of String, String)
+        Private _remapOptionSelFailed As Boolean
 
         Public bp2LsaDlg As Bp2LsaDlg
         Public MessageboxService As IMessageBoxService = New MessageBoxService()
@@ -299,6 +300,11 @@ Namespace ViewModel
 
             If CkRemapOptionName Then
                 RemapOptionSel()
+                If _remapOptionSelFailed Then
+                    MouseService.OverrideCursor(Nothing)
+                    LogService._logger.LogInformation($"{NameOf(Bp2LsaViewModel)}.{NameOf(MigrateCommand_Execute)} END")
+                    Exit Sub
+                End If
             End If
             ProgressBarCnt += 3
             ProgressBarPercent = ProgressBarCnt & "%"
@@ -457,19 +463,21 @@ Namespace ViewModel
             End If
 
             Dim result As String = rule
+            If _codeMapping.Count = 0 Then
+                Return result
+            End If
 
-            ' Mappings are applied one after another to the running result. A later key can match
-            ' text produced by an earlier replacement: with A->B then B->C, "A" ends as "C".
-            For Each kvp As KeyValuePair(Of String, String) In _codeMapping
-                ' \b anchors only next to a word character (letter, digit, underscore). A mapping
-                ' for da_1 therefore leaves da_10 and xda_1 alone but matches da_1 in "da_1)".
-                Dim pattern As String = "\b" & System.Text.RegularExpressions.Regex.Escape(kvp.Key) & "\b"
-                ' The value is a regex replacement pattern, so a "$" in a new code is read as a
-                ' group reference. Matching ignores case, so "DA_1" in a rule is also replaced.
-                result = System.Text.RegularExpressions.Regex.Replace(
-                    result, pattern, kvp.Value,
-                    System.Text.RegularExpressions.RegexOptions.IgnoreCase)
-            Next
+            ' All keys are matched in a single pass over the original rule, so text produced by
+            ' one replacement is never matched again: with A->B and B->A the two codes swap.
+            ' \b anchors only next to a word character (letter, digit, underscore). A mapping
+            ' for da_1 therefore leaves da_10 and xda_1 alone but matches da_1 in "da_1)".
+            Dim pattern As String = "\b(?:" & String.Join("|", _codeMapping.Keys.Select(Function(k) System.Text.RegularExpressions.Regex.Escape(k))) & ")\b"
+            ' The new code is inserted as plain text. Matching ignores case, so "DA_1" in a rule
+            ' is also replaced.
+            result = System.Text.RegularExpressions.Regex.Replace(
+                result, pattern,
+                Function(m) _codeMapping.First(Function(kvp) String.Equals(kvp.Key, m.Value, StringComparison.OrdinalIgnoreCase)).Value,
+                System.Text.RegularExpressions.RegexOptions.IgnoreCase)
 
             Return result
         End Function
@@ -500,7 +508,7 @@ Namespace ViewModel
                             codes.Add(name)
                         End If
                     Next
-                Catch ex As Autodesk.AutoCAD.Runtime.Exception
+                Catch ex As System.Xml.XmlException
                     LogService._logger.LogWarning($"Error reading {modelOptsPath}: {ex.Message}")
                 End Try
             End If
@@ -521,7 +529,7 @@ Namespace ViewModel
                             End If
                         End If
                     Next
-                Catch ex As Autodesk.AutoCAD.Runtime.Exception
+                Catch ex As System.Xml.XmlException
                     LogService._logger.LogWarning($"Error reading {masterOptSetsPath}: {ex.Message}")
                 End Try
             End If
@@ -604,6 +612,7 @@ Namespace ViewModel
 
 #Region "Remap OptionSel"
         Public Sub RemapOptionSel()
+            _remapOptionSelFailed = False
             Try
 
                 LogService._logger.LogInformation($"{NameOf(Bp2LsaViewModel)}.{NameOf(RemapOptionSel)} START")
@@ -693,6 +702,7 @@ Namespace ViewModel
             Catch ex As Exception
                 MsgBox(ex.Message)
                 LogService._logger.LogError($"Error in {NameOf(RemapOptionSel)}", ex)
+                _remapOptionSelFailed = True
             End Try
 
             LogService._logger.LogInformation($"{NameOf(Bp2LsaViewModel)}.{NameOf(RemapOptionSel)} END")
@@ -834,6 +844,7 @@ Namespace ViewModel
             LogService._logger.LogInformation($"{NameOf(Bp2LsaViewModel)}.{NameOf(MigrateAllOption)} START")
 
             Dim xFilePath As String = PathProjectLsa & "\" & GarbeRenXmlFileName
+            Dim prj As Project = Nothing
             Try
                 ' Works on the .apj and drawings of the copy, never on the source project.
                 Dim dirInf As New DirectoryInfo(PathProjectLsa)
@@ -847,7 +858,7 @@ Namespace ViewModel
                 ' The project is opened read-only. Drawings are read and saved directly as side
                 ' databases.
                 Dim prjMang As ProjectBaseManager = ProjectBaseServices.Service.ProjectManager
-                Dim prj As Project = prjMang.OpenProject(OpenMode.ForRead, ApjInf.FullName)
+                prj = prjMang.OpenProject(OpenMode.ForRead, ApjInf.FullName)
                 Dim listFile = New ObservableCollection(Of FileModel)(GetProjectFiles(prj))
                 Dim CountStyleOption As Integer = 0
                 Dim CountSingleOption As Integer = 0
@@ -870,7 +881,12 @@ Namespace ViewModel
                         ' Drawing paths are stored relative to the .apj with a leading ".\". That
                         ' prefix is removed before joining with the project location.
                         Dim FilePath As String = prj.Configuration.ProjectLocation & Replace(fileItem.FilePath, ".\", "")
-                        db.ReadDwgFile(FilePath, FileOpenMode.OpenForReadAndAllShare, False, Nothing)
+                        Try
+                            db.ReadDwgFile(FilePath, FileOpenMode.OpenForReadAndAllShare, False, Nothing)
+                        Catch exRead As Autodesk.AutoCAD.Runtime.Exception
+                            LogService._logger.LogWarning($"Error Details: {exRead.Message} | StackTrace: {exRead.StackTrace}")
+                            Continue For
+                        End Try
 
                         ' Reset per drawing, so never-box coloring only considers polylines of the
                         ' drawing being processed.
@@ -954,6 +970,10 @@ Namespace ViewModel
             Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 MsgBox(ex.Message)
                 LogService._logger.LogError($"Error in {NameOf(MigrateAllOption)}", ex)
+            Finally
+                If prj IsNot Nothing Then
+                    ProjectBaseServices.Service.ProjectManager.CloseProject(prj, False)
+                End If
             End Try
 
             LogService._logger.LogInformation($"{NameOf(Bp2LsaViewModel)}.{NameOf(MigrateAllOption)} END")
@@ -1244,8 +1264,11 @@ Namespace ViewModel
 
             Dim PolyOption As New PolyOpt
 
-            ' CType throws InvalidCastException for any entity carrying OptionConnections that is
-            ' not a Polyline. That exception is not an AutoCAD runtime exception.
+            ' Only a Polyline can hold a poly option. Any other entity carrying OptionConnections
+            ' is left unmigrated.
+            If Not TypeOf ent Is Polyline Then
+                Exit Sub
+            End If
             PolyOption.Polyline = CType(ent, Polyline)
             PolyOption.Area = CType(ent, Polyline).Area
 
