@@ -14,6 +14,7 @@ Partial Public Class Help
         ' Load the XPS document parts
         Dim doc As New XpsDocument(MyPlugin.thisApp.Bp2LsaHelpPath, FileAccess.Read)
         viewer.Document = doc.GetFixedDocumentSequence()
+        AddHandler Unloaded, Sub(s, e) doc.Close()
 
     End Sub
 
