@@ -59,6 +59,8 @@ Friend Module AddLocationOptLabelTool
 
         AddMTextExtensionDictionary(tr, mtext)
 
+        halfLine1.Dispose()
+        TmpLine.Dispose()
     End Sub
 
     ''' <summary>
@@ -178,6 +180,8 @@ Friend Module AddLocationOptLabelTool
             End If
         End If
 
+        arc3dStartLine.Dispose()
+        arc3dEndLine.Dispose()
     End Sub
 
     ''' <summary>
