@@ -92,10 +92,10 @@ Public Class AutoDim
 
             Using tr As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
                 Dim ms As BlockTableRecord =
-                    tr.GetObject(HostApplicationServices.WorkingDatabase.CurrentSpaceId, OpenMode.ForWrite)
+                    tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(HostApplicationServices.WorkingDatabase), OpenMode.ForWrite)
 
-                ' This scans the current space, which is paper space when a layout is active,
-                ' while dimensions are always written to model space.
+                ' This scans model space, where dimensions are always written, whichever space is
+                ' current.
                 For Each objId As ObjectId In ms
 
                     Dim ent As Entity = TryCast(tr.GetObject(objId, OpenMode.ForRead), BlockReference)
@@ -560,11 +560,10 @@ Public Class AutoDim
                 Catch ex As Exception
                     'errore se layer non già esistente
                     LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}")
-                    ' Returning inside the Using skips Commit, so dimensions already added for
-                    ' earlier groups on this side are discarded, and later groups are not
-                    ' processed. GenerateAutoDims still continues with the next side and restores
+                    ' Only this group is skipped. Dimensions of the other groups on this side are
+                    ' still committed. GenerateAutoDims continues with the next side and restores
                     ' Clayer.
-                    Return
+                    Continue For
                 End Try
 
                 'Lista di Selblock del gruppo BrecGroup
@@ -782,9 +781,9 @@ Public Class AutoDim
                 Catch ex As Exception
                     'errore se layer non già esistente
                     LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}")
-                    ' Same as the horizontal case: the whole side is dropped, and no group on this
-                    ' side keeps its dimensions.
-                    Return
+                    ' Same as the horizontal case: only this group is skipped, and the other
+                    ' groups on this side keep their dimensions.
+                    Continue For
                 End Try
 
                 'Lista di Selblock del gruppo BrecGroup
