@@ -115,6 +115,7 @@ Public Module BatchFindAndReplaceOptionRuleTool
                 Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Database.SaveAs(Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Name, True, DwgVersion.AC1027, Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Database.SecurityParameters)
             Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}", Nothing)
+                ReportMessages.Add("Unable to save file, changes above were not saved: " & ex.Message)
             End Try
 
         End Using
@@ -150,6 +151,7 @@ Public Module BatchFindAndReplaceOptionRuleTool
                     tempDb.SaveAs(filePath, DwgVersion.AC1027)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                     LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}", Nothing)
+                    ReportMessages.Add("Unable to save file, changes above were not saved: " & ex.Message)
                 End Try
             End Using
         End If
@@ -217,8 +219,8 @@ Public Module BatchFindAndReplaceOptionRuleTool
             End If
             ' The time stamp has seconds and uses hyphens, because Windows file names can't
             ' contain colons or slashes. For example: "3-05-24 14-07-09". FindWhat and ReplaceWith
-            ' become part of the file name.
-            lspecfile = apjFile.DirectoryName() & "\GARBEREN.LOGS\Find and Replace Report (Find " & v.FindWhat & ", Replace " & v.ReplaceWith & ") " & DateTime.Now.ToString("M-dd-yy HH-mm-ss") & ".txt"
+            ' become part of the file name, each character a file name can't hold turned into "_".
+            lspecfile = apjFile.DirectoryName() & "\GARBEREN.LOGS\Find and Replace Report (Find " & String.Join("_", v.FindWhat.Split(Path.GetInvalidFileNameChars())) & ", Replace " & String.Join("_", v.ReplaceWith.Split(Path.GetInvalidFileNameChars())) & ") " & DateTime.Now.ToString("M-dd-yy HH-mm-ss") & ".txt"
 
             ' A report that already exists with the same name, meaning the same terms in the same
             ' second, is not overwritten. The prompt below still opens that existing file.
