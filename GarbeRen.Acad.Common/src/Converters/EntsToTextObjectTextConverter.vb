@@ -12,9 +12,13 @@ Namespace Converters
         ''' </summary>
         Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
             If value IsNot Nothing Then
-                ' Expects an ObservableCollection(Of Entity) holding at least one item, because
-                ' ents(0) is read next.
-                Dim ents As List(Of Entity) = (TryCast(value, ObservableCollection(Of Entity))).ToList
+                ' Anything but an ObservableCollection(Of Entity) holding at least one item gives
+                ' an empty string, because ents(0) is read next.
+                Dim coll As ObservableCollection(Of Entity) = TryCast(value, ObservableCollection(Of Entity))
+                If coll Is Nothing OrElse coll.Count = 0 Then
+                    Return ""
+                End If
+                Dim ents As List(Of Entity) = coll.ToList
                 Dim ent As Entity = ents(0)
 
                 Dim eText As String = ""
