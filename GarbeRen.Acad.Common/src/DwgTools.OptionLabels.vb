@@ -27,8 +27,8 @@ Partial Public Module DwgTools
                 If Not GetObjectIdByHandle(pc.OriginHandle, Nothing).IsValid OrElse Not GetObjectIdByHandle(pc.DestinationHandle, Nothing).IsValid Then
                     GoTo NextCond
                 End If
-                Dim br1 As BlockReference = tr.GetObject(GetObjectIdByHandle(pc.OriginHandle, Nothing), OpenMode.ForWrite)
-                Dim br2 As BlockReference = tr.GetObject(GetObjectIdByHandle(pc.DestinationHandle, Nothing), OpenMode.ForWrite)
+                Dim br1 As BlockReference = tr.GetObject(GetObjectIdByHandle(pc.OriginHandle, Nothing), OpenMode.ForRead)
+                Dim br2 As BlockReference = tr.GetObject(GetObjectIdByHandle(pc.DestinationHandle, Nothing), OpenMode.ForRead)
 
                 If Not br1.ObjectId.IsValid OrElse Not br2.ObjectId.IsValid Then GoTo NextCond
                 Dim BrLoc1 As Point3d = br1.Position
