@@ -202,6 +202,7 @@ Partial Public Module DwgTools
         symbolDatum.AddVertexAt(2, New Point2d(4, 4), 0, 0, 0)
         symbolDatum.AddVertexAt(3, New Point2d(-4, 4), 0, 0, 0)
         symbolDatum.Closed = True
+        symbolDatum.LayerId = layerId
         ' The plus arms reach ±7, which is 3 beyond the square's edges at ±4.
         Dim Line1 As Line = New Line(New Point3d(0, -7, 0), New Point3d(0, 7, 0))
         Line1.LayerId = layerId
@@ -292,7 +293,7 @@ Partial Public Module DwgTools
 
             If brIds IsNot Nothing AndAlso brIds.Count > 0 Then
                 For Each brId As ObjectId In brIds
-                    Dim br As BlockReference = tr.GetObject(brId, OpenMode.ForWrite)
+                    Dim br As BlockReference = tr.GetObject(brId, OpenMode.ForRead)
                     ' Only model-space references count. References in paper space or inside other
                     ' block definitions are skipped.
                     If br.OwnerId = ms.Id Then
