@@ -194,6 +194,7 @@ Partial Public Module DwgTools
 
             For Each objId In objIds
                 Dim obj As Entity = trx.GetObject(objId, OpenMode.ForRead)
+                If obj.ExtensionDictionary.IsNull Then Continue For
                 Dim obj_dict As DBDictionary = trx.GetObject(obj.ExtensionDictionary, OpenMode.ForRead)
 
                 If obj_dict.Contains(GarbeRenDefaults.OldLayerDictName) Then
