@@ -142,7 +142,7 @@ Partial Public Module DwgTools
                 cmdstr &= "wp "
                 For i As Integer = 0 To pline.NumberOfVertices - 1
                     ' Coordinates are written as "x,y " pairs, one for each vertex of the outline.
-                    cmdstr &= pline.GetPoint2dAt(i).X & "," & pline.GetPoint2dAt(i).Y & " "
+                    cmdstr &= pline.GetPoint2dAt(i).X.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & pline.GetPoint2dAt(i).Y.ToString(System.Globalization.CultureInfo.InvariantCulture) & " "
                 Next
                 ' The extra blank acts as Enter and closes this window polygon before the next
                 ' "wp" or the mirror points.
