@@ -302,7 +302,7 @@ Partial Public Module DwgTools
                     line3DsectionRev.BasePoint = New Point3d(line3DsectionRev.BasePoint.X, line3DsectionRev.BasePoint.Y, 0)
                     line3DsectionRev.SecondPoint = New Point3d(line3DsectionRev.SecondPoint.X, line3DsectionRev.SecondPoint.Y, 0)
 
-                    Dim trans As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
+                    Using trans As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
                     Dim bt As BlockTableRecord = trans.GetObject(HostApplicationServices.WorkingDatabase.CurrentSpaceId, OpenMode.ForWrite)
                     bt.AppendEntity(line3DsectionRev)
                     trans.AddNewlyCreatedDBObject(line3DsectionRev, True)
@@ -319,6 +319,7 @@ Partial Public Module DwgTools
                     trans.AddNewlyCreatedDBObject(RoofTile, True)
 
                     trans.Commit()
+                    End Using
 
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                     LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}")
@@ -384,8 +385,8 @@ Partial Public Module DwgTools
             For Each oEnt As Entity In RoofLines
                 ' Each entity is opened for write in this transaction before being erased. An
                 ' empty list commits an empty transaction.
-                trans.GetObject(oEnt.ObjectId, OpenMode.ForWrite)
-                oEnt.Erase()
+                Dim oEntW As Entity = trans.GetObject(oEnt.ObjectId, OpenMode.ForWrite)
+                oEntW.Erase()
             Next
             trans.Commit()
         End Using
@@ -445,8 +446,8 @@ Partial Public Module DwgTools
             For Each oEnt As Entity In Entities
                 ' Each entity is opened for write in this transaction before being erased. An
                 ' empty list commits an empty transaction.
-                trans.GetObject(oEnt.ObjectId, OpenMode.ForWrite)
-                oEnt.Erase()
+                Dim oEntW As Entity = trans.GetObject(oEnt.ObjectId, OpenMode.ForWrite)
+                oEntW.Erase()
             Next
             trans.Commit()
         End Using
