@@ -304,7 +304,7 @@ Partial Public Module DwgTools
                     'Rules are pre-validated.
                     layerOpt.Rule = (New OptRule(lspecfile, newRule)).GetRuleString()
 
-                    ReportMessages.Add(String.Format("(" & layer.Name & ") : Old = {0}    New = {1}", oldRule, layerOpt.Rule))
+                    ReportMessages.Add(String.Format("({2}) : Old = {0}    New = {1}", oldRule, layerOpt.Rule, layer.Name))
 
                 End If
 
@@ -320,7 +320,7 @@ Partial Public Module DwgTools
                     'Rules are pre-validated.
                     layerOpt.ElseIfRule = (New OptRule(lspecfile, newElseIfRule)).GetRuleString()
 
-                    ReportMessages.Add(String.Format("(" & layer.Name & ") : Old = {0}    New = {1}", oldElseIfRule, layerOpt.ElseIfRule))
+                    ReportMessages.Add(String.Format("({2}) : Old = {0}    New = {1}", oldElseIfRule, layerOpt.ElseIfRule, layer.Name))
 
                 End If
 
