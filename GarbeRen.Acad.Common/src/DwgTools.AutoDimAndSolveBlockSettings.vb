@@ -213,11 +213,12 @@ Partial Public Module DwgTools
                 End If
 
             Next
+            ' Sorting by name gives a stable order regardless of block table order.
+            solveBlocksTemp = solveBlocksTemp.OrderBy(Function(sb) sb.BlockTableRecord.Name).ToList()
         End Using
 
         _logger.LogInformation($"{NameOf(DwgTools)}.{NameOf(GetSolveBlocks)} END", Nothing)
-        ' Sorting by name gives a stable order regardless of block table order.
-        Return solveBlocksTemp.OrderBy(Function(sb) sb.BlockTableRecord.Name).ToList()
+        Return solveBlocksTemp
     End Function
 
     Public Sub SaveSolveBlocks(sbs As Models.SolveBlockSettings)
