@@ -140,12 +140,12 @@ Partial Public Module DwgTools
           ' The file is written only when some path changed. It is saved in AC1027 format whatever
           ' format it had before.
           If modified Then
+            tr.Commit()
             Try
               db.SaveAs(dwgFileName, DwgVersion.AC1027)
             Catch ex As Autodesk.AutoCAD.Runtime.Exception
               LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}")
             End Try
-            tr.Commit()
           End If
         End Using
       End Using
@@ -202,17 +202,20 @@ Partial Public Module DwgTools
       'modeless show
       Dim win2 As SolveProjectProgress = New SolveProjectProgress()
       Autodesk.AutoCAD.ApplicationServices.Core.Application.ShowModelessWindow(win2)
+      Try
       BatchFindAndReplaceOptionRuleTool.ProcessSelectedFiles(obj, proj, lspecFile, reportmessages, lockedFiles, msgfilter, pm, _findWhats)
 
       BatchFindAndReplaceOptionRuleTool.ProcessGarbeRenSettings(obj, di, lspecFile, reportmessages, _findWhats)
 
       BatchFindAndReplaceOptionRuleTool.HandleLockedFiles(lockedFiles, reportmessages)
 
+      Finally
       pm.Stop()
       System.Windows.Forms.Application.RemoveMessageFilter(msgfilter)
 
       'turn off modeless
       win2.Close()
+      End Try
       ' The modeless window is replaced by a modal one with IsSolving False. The report is written
       ' only after the user closes it.
       win2 = New SolveProjectProgress()
