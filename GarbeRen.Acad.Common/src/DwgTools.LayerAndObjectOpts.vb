@@ -193,7 +193,7 @@ Partial Public Module DwgTools
         values.Add(New TypedValue(DxfCode.Text, ""))
         values.Add(New TypedValue(DxfCode.Bool, False))
       Else
-        If Not String.IsNullOrEmpty(lo.ElseIfRule) AndAlso GetLayerId(db, lo.ElseIfLayer.Name).IsValid Then
+        If Not String.IsNullOrEmpty(lo.ElseIfRule) AndAlso lo.ElseIfLayer IsNot Nothing AndAlso GetLayerId(db, lo.ElseIfLayer.Name).IsValid Then
           ' Stored as a hard pointer so the readers see an ObjectId in slot 2 and resolve it to a
           ' layer.
           values.Add(New TypedValue(DxfCode.HardPointerId, GetLayerId(db, lo.ElseIfLayer.Name)))
