@@ -229,6 +229,7 @@ Partial Public Module DwgTools
                             ' and 2.
                             For i = 1 To lco_dict.Count - 1
                                 Dim lco As New LocationOptCond(locOpt, "")
+                                hasError = False
                                 Dim lco_xrec_id As ObjectId = lco_dict.GetAt(GarbeRenDefaults.LocationOptConditionXrecName & i)
                                 Dim lco_xrec As Xrecord = tr.GetObject(lco_xrec_id, OpenMode.ForRead)
                                 lco.Rule = lco_xrec.Data.AsArray(0).Value
