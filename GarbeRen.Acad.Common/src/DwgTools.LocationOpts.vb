@@ -42,6 +42,7 @@ Partial Public Module DwgTools
                             Dim cond As New LocationOptCond(locOpt)
                             Dim condXrecId As ObjectId = locationOptDict.GetAt(GarbeRenDefaults.LocationOptConditionXrecName & j)
                             Dim condXrec As Xrecord = tr.GetObject(condXrecId, OpenMode.ForRead)
+                            If condXrec.Data Is Nothing OrElse condXrec.Data.AsArray.Length = 0 Then Continue For
                             cond.Rule = condXrec.Data.AsArray.ElementAt(0).Value
                             ' If the origin link can't be opened, the failure is logged and
                             ' the condition is still added without an origin handle.
