@@ -101,6 +101,7 @@ Partial Public Module DwgTools
                     ' the outer Catch ends the whole scan with a partial result.
                     For I As Integer = 1 To ConditionCount
                         Dim poc As New PropertyOptCond(po, "")
+                        ErrorsPresent = False
 
                         Dim PODictXRecCondOID As ObjectId =
                             PODictXRec.GetAt(CStr(GarbeRenDefaults.PropertyOptConditionXrecName & I))
@@ -252,10 +253,8 @@ Partial Public Module DwgTools
                             End If
                         End If
 
-                        ' ErrorsPresent belongs to the entity and is never reset between its
-                        ' conditions. Once one rule fails, that condition and every later
-                        ' condition of the same entity are kept, while earlier passing ones are
-                        ' already dropped.
+                        ' ErrorsPresent is reset for each condition, so with ErrorsOnly only the
+                        ' conditions whose own rule fails are kept.
                         If Not ErrorsOnly OrElse (ErrorsOnly AndAlso ErrorsPresent = True) Then
                             Conds.Add(poc)
                         End If
