@@ -258,10 +258,10 @@ Partial Public Module DwgTools
                     ' them by index. The object id flag wins over the colour flag, matching the
                     ' reader.
                     If optCond.SelProperty.IsObjectId Then
-                        ' Needs OptValueAsObjectIdModel to be set when IsObjectId is true.
+                        ' A null object id is written when OptValueAsObjectIdModel is not set.
                         optCondRb = New ResultBuffer(New TypedValue(1, optCond.Rule),
                                                          New TypedValue(1, optCond.SelProperty.Name),
-                                                         New TypedValue(340, optCond.OptValueAsObjectIdModel.ObjectId),
+                                                         New TypedValue(340, If(optCond.OptValueAsObjectIdModel Is Nothing, ObjectId.Null, optCond.OptValueAsObjectIdModel.ObjectId)),
                                                          New TypedValue(290, optCond.SelProperty.IsDynamicBlockProperty),
                                                          New TypedValue(290, optCond.SelProperty.IsAttribute),
                                                          New TypedValue(290, optCond.SelProperty.IsObjectId),
