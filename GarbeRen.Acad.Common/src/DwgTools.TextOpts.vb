@@ -96,7 +96,7 @@ Partial Public Module DwgTools
                                 If ErrorsOnly Then
                                     Dim fakeRule As New OptRule(_garbeRenXML, tOpt.Rule)
                                     Dim validRule As RulePart = fakeRule.ValidRule(_garbeRenXML)
-                                    If validRule IsNot Nothing Then benable = True
+                                    benable = validRule IsNot Nothing
                                 End If
 
                                 If (ErrorsOnly = False) OrElse ((ErrorsOnly) AndAlso benable) Then
@@ -199,7 +199,9 @@ Partial Public Module DwgTools
                 ' list can survive.
                 If extDict.Contains(TextOptDictName) Then
                     'If we already have some TEXTOPT associated with the object - remove it
-                    extDict.Remove(extDict.GetAt(TextOptDictName))
+                    Dim oldTextOptDictId As ObjectId = extDict.GetAt(TextOptDictName)
+                    extDict.Remove(oldTextOptDictId)
+                    tr.GetObject(oldTextOptDictId, OpenMode.ForWrite).Erase()
                 End If
 
 
