@@ -103,6 +103,7 @@ Partial Public Module DwgTools
                                     If ErrorsOnly Then
                                         Dim oOptRule As New OptRule(strLSXML, oPolyOptCondition.Rule)
                                         Dim oInvalidRule = oOptRule.ValidRule(strLSXML)
+                                        bIsValid = False
                                         ' bIsValid is set to True when ValidRule returns an
                                         ' object, and in errors-only mode only those conditions
                                         ' are kept.
@@ -308,7 +309,9 @@ Partial Public Module DwgTools
                 If acExtDict.Contains(GarbeRenDefaults.PolyOptDictName) Then
                     ' Existing data is dropped first, so conditions removed from po do not linger
                     ' under old names.
-                    acExtDict.Remove(acExtDict.GetAt(GarbeRenDefaults.PolyOptDictName))
+                    Dim oOldPolyOptId As ObjectId = acExtDict.GetAt(GarbeRenDefaults.PolyOptDictName)
+                    acExtDict.Remove(oOldPolyOptId)
+                    acTrans.GetObject(oOldPolyOptId, OpenMode.ForWrite).Erase()
                 End If
 
                 Dim oPolyOptDict As New DBDictionary
