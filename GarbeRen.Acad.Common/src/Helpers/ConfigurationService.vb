@@ -53,9 +53,11 @@ Namespace Helpers
             SyncLock _configReloadLock
                 ' Nested settings use colon-separated keys, e.g. "Section:Name".
                 Dim value As String = _config.GetSection(key).Value
-                ' Missing, empty or non-numeric values return defaultValue.
-                If Not String.IsNullOrEmpty(value) AndAlso IsNumeric(value) Then
-                    Return Convert.ToInt32(value)
+                ' Missing, empty or non-integer values, or values outside the Integer range, return
+                ' defaultValue.
+                Dim parsed As Integer
+                If Not String.IsNullOrEmpty(value) AndAlso Integer.TryParse(value, parsed) Then
+                    Return parsed
                 Else
                     Return defaultValue
                 End If
