@@ -9,10 +9,10 @@ Namespace Models
         Inherits DependencyObject
 
         ''' <summary>
-        ''' The registered name starts with a space. A binding must use that exact string when it
+        ''' The registered name matches the wrapper property name. A binding can use that name when it
         ''' refers to the property by registered name.
         ''' </summary>
-        Public Shared BlockReferenceObjectProperty As DependencyProperty = DependencyProperty.Register(" BlockReferenceObject", GetType(BlockReference), GetType(BlockReferenceGroup))
+        Public Shared BlockReferenceObjectProperty As DependencyProperty = DependencyProperty.Register("BlockReferenceObject", GetType(BlockReference), GetType(BlockReferenceGroup))
 
         Public Shared GroupNameProperty As DependencyProperty = DependencyProperty.Register("GroupName", GetType(String), GetType(BlockReferenceGroup))
 
