@@ -52,6 +52,7 @@ Public Module OptionBrowserTool
             ' Matching ignores case, since the same file can be spelled with different casing.
             If doctmp.Database.Filename.ToLower = dwgFile.ToLower Then
                 alreadyOpen = True
+                tmpDb.Dispose()
                 tmpDb = doctmp.Database
                 doc = doctmp
                 Exit For ' Stop searching once we find the first match
@@ -74,7 +75,10 @@ Public Module OptionBrowserTool
         End If
 
         ' With no elements there is nothing to remove.
-        If listElement.Count < 1 Then Exit Sub
+        If listElement.Count < 1 Then
+            If Not alreadyOpen Then tmpDb.Dispose()
+            Exit Sub
+        End If
 
         For Each el As ElementModel In listElement
             ' Handles are resolved in the target database, which may differ from the active one.
@@ -179,6 +183,7 @@ Public Module OptionBrowserTool
         For Each doctmp As Document In dm
             If doctmp.Database.Filename.ToLower = dwgFile.ToLower Then
                 alreadyOpen = True
+                tmpDb.Dispose()
                 tmpDb = doctmp.Database
                 doc = doctmp
                 Exit For ' Stop searching once we find the first match
@@ -243,6 +248,7 @@ Public Module OptionBrowserTool
         For Each doctmp As Document In dm
             If doctmp.Database.Filename.ToLower = dwgFile.ToLower Then
                 alreadyOpen = True
+                tmpDb.Dispose()
                 tmpDb = doctmp.Database
                 doc = doctmp
                 Exit For
@@ -306,9 +312,12 @@ Public Module OptionBrowserTool
                 Dim freshData = False
                 SaveObjectOptEntities(v, selEnts, tmpDb, actDoc, alreadyOpen, ld, freshData)
                 If freshData Then optionBrowserViewModel.RefreshAll()
+            ElseIf Not alreadyOpen Then
+                tmpDb.Dispose()
             End If
         Catch ex As Autodesk.AutoCAD.Runtime.Exception
             LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}")
+            If ld IsNot Nothing Then ld.Dispose()
         End Try
     End Sub
 
@@ -530,9 +539,12 @@ Public Module OptionBrowserTool
                 ' The browser refresh follows any confirmed dialog.
                 SavePropertyOptEntities(v, tmpDb, actDoc, alreadyOpen, ld)
                 optionBrowserViewModel.RefreshAll()
+            ElseIf Not alreadyOpen Then
+                tmpDb.Dispose()
             End If
         Catch ex As Autodesk.AutoCAD.Runtime.Exception
             LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}")
+            If ld IsNot Nothing Then ld.Dispose()
         End Try
     End Sub
 
@@ -838,9 +850,12 @@ Public Module OptionBrowserTool
 
                 Next
                 If freshData Then optionBrowserViewModel.RefreshAll()
+            ElseIf Not alreadyOpen Then
+                tmpDb.Dispose()
             End If
         Catch ex As Autodesk.AutoCAD.Runtime.Exception
             LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}")
+            If ld IsNot Nothing Then ld.Dispose()
         End Try
     End Sub
 
@@ -860,7 +875,10 @@ Public Module OptionBrowserTool
         }
         Dim pOpt = DwgTools.GetPolyOpt(pl, tmpDb)
         ' Polylines with no stored conditions are not opened in this dialog.
-        If pOpt.Conditions.Count < 1 Then Exit Sub
+        If pOpt.Conditions.Count < 1 Then
+            If Not alreadyOpen Then tmpDb.Dispose()
+            Exit Sub
+        End If
 
         v.PolyOpt = pOpt
         Try
@@ -868,9 +886,12 @@ Public Module OptionBrowserTool
                 ValidatePolyOptStretch(v.PolyOpt)
                 SavePolyOptAndRefresh(v, pl, tmpDb, actDoc, alreadyOpen, ld)
                 optionBrowserViewModel.RefreshAll()
+            ElseIf Not alreadyOpen Then
+                tmpDb.Dispose()
             End If
         Catch ex As Autodesk.AutoCAD.Runtime.Exception
             LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}")
+            If ld IsNot Nothing Then ld.Dispose()
         End Try
     End Sub
 
@@ -967,9 +988,12 @@ Public Module OptionBrowserTool
                     tmpDb.Dispose()
                 End If
                 optionBrowserViewModel.RefreshAll()
+            ElseIf Not alreadyOpen Then
+                tmpDb.Dispose()
             End If
         Catch ex As Autodesk.AutoCAD.Runtime.Exception
             LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}")
+            If ld IsNot Nothing Then ld.Dispose()
         End Try
     End Sub
 
@@ -992,6 +1016,7 @@ Public Module OptionBrowserTool
         For Each doctmp As Document In dm
             If doctmp.Database.Filename.ToLower = dwgFile.ToLower Then
                 alreadyOpen = True
+                tmpDb.Dispose()
                 tmpDb = doctmp.Database
                 doc = doctmp
                 Exit For ' Stop searching once we find the first match
@@ -1061,9 +1086,12 @@ Public Module OptionBrowserTool
                             tmpDb.Dispose()
                         End If
                         optionBrowserViewModel.RefreshAll()
+                    ElseIf Not alreadyOpen Then
+                        tmpDb.Dispose()
                     End If
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                     LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}")
+                    If docLock IsNot Nothing Then docLock.Dispose()
                 End Try
         End Select
         LogService._logger.LogInformation($"{NameOf(OptionBrowserTool)}.{NameOf(EditLayerOptionInSettingDialog)} END")
@@ -1077,11 +1105,11 @@ Public Module OptionBrowserTool
         LogService._logger.LogInformation($"{NameOf(OptionBrowserTool)}.{NameOf(FindElement)} START")
         Try
             Dim pjMgr As ProjectBaseManager = ProjectBaseServices.Service.ProjectManager
-            Dim pj As Project = pjMgr.OpenProject(Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead, pjMgr.CurrentProjectFileName.Path)
             If Not pjMgr.HasCurrentProject Then
                 MessageBox.Show("Please open a project.", "No active project.", MessageBoxButton.OK, MessageBoxImage.Exclamation)
                 Return
             End If
+            Dim pj As Project = pjMgr.OpenProject(Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead, pjMgr.CurrentProjectFileName.Path)
 
             Dim dwgFile = pj.Configuration.ProjectLocation & Replace(filePath, ".\", String.Empty)
 
