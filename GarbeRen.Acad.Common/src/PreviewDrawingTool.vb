@@ -161,8 +161,9 @@ Public Module PreviewDrawingTool
 
         LogService._logger.LogInformation($"{NameOf(PreviewDrawingTool)}.{NameOf(PromptUserToSelectDestPoly)} START", Nothing)
 
-        ' Any exception ends the loop for all remaining options. It is only logged, and the
-        ' options already narrowed keep their new conditions.
+        ' A picked label that cannot be read skips only that choice. Any other exception ends the
+        ' loop for all remaining options. It is only logged, and the options already narrowed
+        ' keep their new conditions.
         Try
             ' Retrieve the list of PolyOpt objects that have more than one condition and are ready for rule solving
             Dim listPolyOpt As List(Of PolyOpt) = ListPolyReview.Where(Function(x) x.PolyOption.Conditions.Count > 1 AndAlso x.RuleSolve).Select(Function(y) y.PolyOption).ToList()
@@ -218,10 +219,11 @@ Public Module PreviewDrawingTool
                     Dim defDestinationHandle As String = ""
 
                     ' Read the option stored on the selected label
+                    Try
                     Using tr As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
                         ' The picked label must carry the label dictionary and condition xrecord.
-                        ' If either is missing, GetAt throws and the catch below ends the whole
-                        ' prompt loop.
+                        ' If either is missing, GetAt throws and the catch below skips only this
+                        ' choice.
                         Dim selObj As DBObject = tr.GetObject(userSelPolyId, OpenMode.ForRead)
                         Dim dictExt As DBDictionary = tr.GetObject(selObj.ExtensionDictionary, OpenMode.ForRead)
                         Dim labelDictId As ObjectId = dictExt.GetAt(GarbeRenDefaults.PolyOptionLabelDictName)
@@ -244,6 +246,9 @@ Public Module PreviewDrawingTool
                             defDestinationHandle = destObj.Handle.ToString()
                         End If
                     End Using
+                    Catch ex As Exception
+                        LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}", Nothing)
+                    End Try
 
                     ' Find the first option that matches the selected option from the user input
                     Dim firstOption = polyOpt.Conditions.Where(Function(x) x.Rule = defRule AndAlso x.OriginHandle = defOriginHandle AndAlso x.DestinationHandle = defDestinationHandle).FirstOrDefault()
@@ -286,8 +291,8 @@ Public Module PreviewDrawingTool
 
         LogService._logger.LogInformation($"{NameOf(PreviewDrawingTool)}.{NameOf(CollectEntityMoveAndNotMove)} START", Nothing)
 
-        ' An exception partway leaves polyReview holding only the entities classified up to that
-        ' point.
+        ' An entity whose classification throws is kept fixed, and the remaining entities are
+        ' still classified.
         Try
 
             If ruleSolve Then
@@ -295,6 +300,7 @@ Public Module PreviewDrawingTool
                 ' without changing the drawing.
                 Using tr As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction
                     For Each entity As Entity In entities
+                        Try
                         ' Stays Nothing when the entity carries no object option data, and such an
                         ' entity is free to move.
                         Dim po As ObjectOpt = Nothing
@@ -358,6 +364,10 @@ Public Module PreviewDrawingTool
                         Else
                             polyReview.ListEntityMove.Add(entity)
                         End If
+                        Catch ex As Exception
+                            LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}", Nothing)
+                            polyReview.ListEntityNotMove.Add(entity)
+                        End Try
 
                     Next
 
@@ -500,8 +510,8 @@ Public Module PreviewDrawingTool
                 Dim ruleSolve = GetRuleSolve(polyReview.PolyOption, PreviewListOptSel, mode)
 
                 ' Get the origin and destination object IDs based on their handles
-                Dim originId = DwgTools.GetObjectIdByHandle(ruleSolve.OriginHandle, Nothing)
-                Dim destId = DwgTools.GetObjectIdByHandle(ruleSolve.DestinationHandle, Nothing)
+                Dim originId = If(ruleSolve Is Nothing, ObjectId.Null, DwgTools.GetObjectIdByHandle(ruleSolve.OriginHandle, Nothing))
+                Dim destId = If(ruleSolve Is Nothing, ObjectId.Null, DwgTools.GetObjectIdByHandle(ruleSolve.DestinationHandle, Nothing))
 
                 ' Proceed if both object IDs are valid
                 If originId.IsValid AndAlso destId.IsValid Then
