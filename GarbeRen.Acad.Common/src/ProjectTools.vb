@@ -21,9 +21,9 @@ Public Module ProjectTools
         GarbeRen.Logging.LogService._logger.LogInformation(String.Format("{0}.{1} START", NameOf(ProjectTools), NameOf(GetAllDrawingFiles)), Nothing)
         Dim fileList As New List(Of FileInfo)
         Call GetDirFiles(dir, fileList)
-        ' With binary string comparison, which is the default, a file ending in ".DWG" is also
-        ' removed.
-        fileList.RemoveAll(Function(x) x.Extension <> ".dwg")
+        ' The extension is compared ignoring case, so a file ending in ".DWG" is also
+        ' kept.
+        fileList.RemoveAll(Function(x) Not String.Equals(x.Extension, ".dwg", StringComparison.OrdinalIgnoreCase))
         GarbeRen.Logging.LogService._logger.LogInformation(String.Format("{0}.{1} END", NameOf(ProjectTools), NameOf(GetAllDrawingFiles)), Nothing)
         Return fileList
     End Function
@@ -189,8 +189,8 @@ Public Module ProjectTools
         If rpqFile.Exists = True Then
             Try
                 Dim xdoc As XDocument = XDocument.Load(rpqFile.FullName)
-                ' The file must have a RepathQueueItems element under its root. Only Autodesk
-                ' runtime exceptions are caught here.
+                ' The file must have a RepathQueueItems element under its root. Any error
+                ' while reading it is logged.
                 Dim xelems = From xelem In xdoc.Root.Element("RepathQueueItems").Elements()
                              Select xelem
                 Dim itemCount As Integer = xelems.Count
@@ -198,7 +198,7 @@ Public Module ProjectTools
                 If itemCount > 0 Then
                     MessageBox.Show("Please check the 'Repath Que' in Project Navigator.", "Project Files Have Been Renamed", MessageBoxButton.OK, MessageBoxImage.Information)
                 End If
-            Catch ex As Autodesk.AutoCAD.Runtime.Exception
+            Catch ex As Exception
                 GarbeRen.Logging.LogService._logger.LogWarning(String.Format("Error Details: {0} | StackTrace: {1}", ex.Message, ex.StackTrace), Nothing)
             End Try
         End If
@@ -297,6 +297,7 @@ Public Module ProjectTools
                 Next
             Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 Dim errorMessage As String = String.Format("Error while processing FileCategory '{0}': {1}", pfCat, ex.Message)
+                projectMgr.CloseProject(lsprojProj, False)
                 Throw New HandleException.GetFilesException(errorMessage)
             End Try
         Next
@@ -341,46 +342,46 @@ Public Module ProjectTools
                     End If
                     'Handle unresolved or mis-located xref.
                     If xrefStatus = XrefStatus.FileNotFound OrElse xrefStatus = XrefStatus.Unreferenced Then
-                        If xrefPath.IndexOf(GarbeRen.Common.GarbeRenDefaults.SolvedCategory & "\") < 0 Then
+                        If xrefPath.IndexOf(GarbeRen.Common.GarbeRenDefaults.SolvedCategory & "\") >= 0 Then
                             xrefPath = Replace(xrefPath, GarbeRen.Common.GarbeRenDefaults.SolvedCategory & "\", "")
                             xrefPath = Replace(xrefPath, GarbeRen.Common.GarbeRenDefaults.SolvedExtension & ".dwg", ".dwg")
-                            ' Leading "." and "\" characters are removed, so
-                            ' "..\Elements\Wall.dwg" becomes "Elements\Wall.dwg".
-                            xrefPath = xrefPath.TrimStart({"."c, "\"c})
+                        End If
+                        ' Leading "." and "\" characters are removed, so
+                        ' "..\Elements\Wall.dwg" becomes "Elements\Wall.dwg".
+                        xrefPath = xrefPath.TrimStart({"."c, "\"c})
 
-                            Dim fc As FileCategory = prj.GetCategory(xrefPath)
-                            If fc = FileCategory.Elements OrElse fc = FileCategory.Systems OrElse fc = FileCategory.Views Then
+                        Dim fc As FileCategory = prj.GetCategory(xrefPath)
+                        If fc = FileCategory.Elements OrElse fc = FileCategory.Systems OrElse fc = FileCategory.Views Then
 
-                                Dim projectfileS As ProjectFile() = prj.GetFiles(fc)
-                                Dim query = From pf As ProjectFile In projectfileS
-                                             Where pf.DrawingFullPath.IndexOf(xrefPath) >= 0
-                                If query.Count > 0 Then
-                                    Dim pfFile As ProjectFile = query(0)
-                                    Dim fmNew As New FileModel(pfFile.Name,
-                                                          pfFile.Category,
-                                                          pfFile.DrawingFullPath,
-                                                          pfFile.FileCategory,
-                                                          False)
-                                    'add to return
-                                    proj_xrefs.Add(fmNew)
-                                End If
-                            Else
-                                Dim projFileS As ProjectFile() = prj.GetAllFiles(False)
-                                Dim query = From pf As ProjectFile In projFileS
-                                             Where pf.DrawingFullPath.IndexOf(xrefPath) >= 0 _
-                                                    AndAlso (pf.FileCategory = FileCategory.Elements _
-                                                             OrElse pf.FileCategory = FileCategory.Systems _
-                                                             OrElse pf.FileCategory = FileCategory.Views)
-                                If query.Count > 0 Then
-                                    Dim pfFile As ProjectFile = query(0)
-                                    Dim fmNew As New FileModel(pfFile.Name,
-                                                          pfFile.Category,
-                                                          pfFile.DrawingFullPath,
-                                                          pfFile.FileCategory,
-                                                          False)
-                                    'add to return
-                                    proj_xrefs.Add(fmNew)
-                                End If
+                            Dim projectfileS As ProjectFile() = prj.GetFiles(fc)
+                            Dim query = From pf As ProjectFile In projectfileS
+                                         Where pf.DrawingFullPath.IndexOf(xrefPath) >= 0
+                            If query.Count > 0 Then
+                                Dim pfFile As ProjectFile = query(0)
+                                Dim fmNew As New FileModel(pfFile.Name,
+                                                      pfFile.Category,
+                                                      pfFile.DrawingFullPath,
+                                                      pfFile.FileCategory,
+                                                      False)
+                                'add to return
+                                proj_xrefs.Add(fmNew)
+                            End If
+                        Else
+                            Dim projFileS As ProjectFile() = prj.GetAllFiles(False)
+                            Dim query = From pf As ProjectFile In projFileS
+                                         Where pf.DrawingFullPath.IndexOf(xrefPath) >= 0 _
+                                                AndAlso (pf.FileCategory = FileCategory.Elements _
+                                                         OrElse pf.FileCategory = FileCategory.Systems _
+                                                         OrElse pf.FileCategory = FileCategory.Views)
+                            If query.Count > 0 Then
+                                Dim pfFile As ProjectFile = query(0)
+                                Dim fmNew As New FileModel(pfFile.Name,
+                                                      pfFile.Category,
+                                                      pfFile.DrawingFullPath,
+                                                      pfFile.FileCategory,
+                                                      False)
+                                'add to return
+                                proj_xrefs.Add(fmNew)
                             End If
                         End If
                     Else
@@ -547,13 +548,16 @@ Public Module ProjectTools
                                                                                                             {"Path", pfSheet.DrawingFullPath}})
                         ' Every sheet's option-set xrefs must be collected before anything
                         ' below is removed, because any option-set file missing from this list
-                        ' gets deleted. If a sheet cannot be read, its xrefs are not
-                        ' collected, so the files only it uses are treated as unused.
+                        ' gets deleted. If a sheet cannot be read, the purge stops before
+                        ' anything is removed.
                         GetNestedXrefs(pfSheet.DrawingFullPath, xrefs)
                     Catch ex As Autodesk.AutoCAD.Runtime.Exception
                         MsgBox(ex.Message)
                         'logging breadcrumb error
                         GarbeRen.Logging.LogService._logger.LogError(String.Format("Error in {0}", NameOf(PurgeSolvedSets)), ex)
+                        pmTmp.Stop()
+                        ProjectBaseServices.Service.ProjectManager.CloseProject(prj, False)
+                        Exit Sub
                     End Try
                 End If
             Next
@@ -704,6 +708,7 @@ Public Module ProjectTools
             Loop
             pmTmp.Stop()
         End Using
+        ProjectBaseServices.Service.ProjectManager.CloseProject(prj, True)
         MessageBox.Show("(" & cntPf & ") project files deleted." & vbCrLf & vbCrLf & "(" & cntBackupFiles & ") backup files deleted." & vbCrLf & vbCrLf & "(" & cntFolders & ") folders deleted.", "Purge results", MessageBoxButton.OK, MessageBoxImage.Information)
         GarbeRen.Logging.LogService._logger.LogInformation(String.Format("{0}.{1} END", NameOf(ProjectTools), NameOf(PurgeSolvedSets)), Nothing)
     End Sub
@@ -756,9 +761,9 @@ Public Module ProjectTools
                 End Using
             End Using
         Catch ex As Autodesk.AutoCAD.Runtime.Exception
-            MsgBox(ex.Message)
             'logging breadcrumb error
             GarbeRen.Logging.LogService._logger.LogError(String.Format("Error in {0}", NameOf(GetNestedXrefs)), ex)
+            Throw
         End Try
         GarbeRen.Logging.LogService._logger.LogInformation(String.Format("{0}.{1} END", NameOf(ProjectTools), NameOf(GetNestedXrefs)), Nothing)
     End Sub
@@ -803,6 +808,7 @@ Public Module ProjectTools
             End If
         Next
         pmTmp.Stop()
+        ProjectBaseServices.Service.ProjectManager.CloseProject(prj, False)
         GarbeRen.Logging.LogService._logger.LogInformation(String.Format("{0}.{1} END", NameOf(ProjectTools), NameOf(GetAllSheetSolveItems)), Nothing)
         Return solveItems
     End Function
@@ -943,7 +949,10 @@ Public Module ProjectTools
         Dim fi As New FileInfo(ProjectBaseServices.Service.ProjectManager.CurrentProjectFileName.Path)
         Dim needToRefreshApj As Boolean = False
         ' With no list given, nothing is deleted and no refresh is sent.
-        If OptSets Is Nothing Then Exit Sub
+        If OptSets Is Nothing Then
+            projectMgr.CloseProject(lsprojProj, False)
+            Exit Sub
+        End If
         'Loop through the OptSets.
         For Each optset As OptSet In OptSets
             ' The XML entry is deleted before any folder is looked for. It is removed even
@@ -984,6 +993,7 @@ Public Module ProjectTools
                 End If
             Next
         Next
+        projectMgr.CloseProject(lsprojProj, False)
         ' The project is refreshed only when at least one folder was actually deleted.
         If needToRefreshApj Then
             RefreshActiveProject()
@@ -1098,12 +1108,16 @@ Public Module ProjectTools
                 ' For example, "D:\P\Wall.dwg" becomes "D:\P\Wall.xml". The .xml file is only
                 ' removed once the drawing no longer exists.
                 Dim pathXml As String = path.Replace(".dwg", ".xml")
-                Microsoft.VisualBasic.FileIO.FileSystem.DeleteFile(pathXml, Microsoft.VisualBasic.FileIO.UIOption.OnlyErrorDialogs, Microsoft.VisualBasic.FileIO.RecycleOption.SendToRecycleBin, Microsoft.VisualBasic.FileIO.UICancelOption.DoNothing)
+                If System.IO.File.Exists(pathXml) Then
+                    Microsoft.VisualBasic.FileIO.FileSystem.DeleteFile(pathXml, Microsoft.VisualBasic.FileIO.UIOption.OnlyErrorDialogs, Microsoft.VisualBasic.FileIO.RecycleOption.SendToRecycleBin, Microsoft.VisualBasic.FileIO.UICancelOption.DoNothing)
+                End If
+            Else
+                deleted = False
             End If
         Catch ex As Autodesk.AutoCAD.Runtime.Exception
             GarbeRen.Logging.LogService._logger.LogWarning(String.Format("Error Details: {0} | StackTrace: {1}", ex.Message, ex.StackTrace), Nothing)
-            ' False is returned only for Autodesk runtime exceptions. A cancelled delete still
-            ' returns True.
+            ' False is also returned for Autodesk runtime exceptions, as it is when the
+            ' drawing still exists.
             deleted = False
         End Try
         GarbeRen.Logging.LogService._logger.LogInformation(String.Format("{0}.{1} END", NameOf(ProjectTools), NameOf(RemoveDrawings)), Nothing)
@@ -1157,6 +1171,7 @@ Public Module ProjectTools
                 End If
             Next
         Next
+        ProjectBaseServices.Service.ProjectManager.CloseProject(prj, False)
         GarbeRen.Logging.LogService._logger.LogInformation(String.Format("{0}.{1} END", NameOf(ProjectTools), NameOf(GetMirrorOptSets)), Nothing)
         Return rtn
     End Function
