@@ -69,6 +69,7 @@ Public Module PublishTools
 
                 ' Validation stops at the first missing drawing or layout. ErrMsg names it, and
                 ' nothing is published.
+                Try
                 For Each eSheet As XElement In eSheets.Elements
                     pm.MeterProgress()
                     Dim dwgName = eSheet.Attribute("DwgName").Value
@@ -103,7 +104,9 @@ Public Module PublishTools
                         Return ""
                     End If
                 Next
+                Finally
                 pm.Stop()
+                End Try
                 ' The GUID gives each run its own temporary DSD, so concurrent or repeated
                 ' publishes do not overwrite each other's list.
                 Dim dsdFilePath As String = System.IO.Path.GetTempPath & Guid.NewGuid.ToString & ".dsd"
@@ -141,11 +144,14 @@ Public Module PublishTools
                 ' project's own Details stay replaced.
                 Dim projDetails = PrepareProjectDetails(Service.ProjectManager.CurrentProjectFileName.Path, doc)
 
-                'Publish the sheet set
-                Using PPD As New PlotProgressDialog(False, dest.Count, False)
-                    Autodesk.AutoCAD.ApplicationServices.Core.Application.Publisher.PublishDsd(dsdFilePath, PPD)
-                End Using
-                RestoreProjectDetails(Service.ProjectManager.CurrentProjectFileName.Path, projDetails.Item1, projDetails.Item2)
+                Try
+                    'Publish the sheet set
+                    Using PPD As New PlotProgressDialog(False, dest.Count, False)
+                        Autodesk.AutoCAD.ApplicationServices.Core.Application.Publisher.PublishDsd(dsdFilePath, PPD)
+                    End Using
+                Finally
+                    RestoreProjectDetails(Service.ProjectManager.CurrentProjectFileName.Path, projDetails.Item1, projDetails.Item2)
+                End Try
 
                 Try
                     System.IO.File.Delete(dsdFilePath)
@@ -164,6 +170,7 @@ Public Module PublishTools
                     Dim pm As New ProgressMeter
                     pm.Start("Validating " & dsdEntries.Count & " sheets")
                     pm.SetLimit(dsdEntries.Count)
+                    Try
                     For Each e As DsdEntry In ds.GetDsdEntryCollection
                         pm.MeterProgress()
                         If File.Exists(e.DwgName) Then
@@ -182,7 +189,9 @@ Public Module PublishTools
                             Return ""
                         End If
                     Next
+                    Finally
                     pm.Stop()
+                    End Try
                 End Using
                 DwfPdfName = sLocation & "\" & sName & sheetTypeExt
                 Tools.IncrementFileName(DwfPdfName)
@@ -197,8 +206,11 @@ Public Module PublishTools
                 ' This follows the same order as the Sheets branch: write the note's details,
                 ' publish, then restore.
                 Dim projDetails = PrepareProjectDetails(Service.ProjectManager.CurrentProjectFileName.Path, doc)
-                SolveTools.Publish(publishFileName, dsdEnt, DwfPdfName, sheetTypeBase, DateTime.MinValue)
-                RestoreProjectDetails(Service.ProjectManager.CurrentProjectFileName.Path, projDetails.Item1, projDetails.Item2)
+                Try
+                    SolveTools.Publish(publishFileName, dsdEnt, DwfPdfName, sheetTypeBase, DateTime.MinValue)
+                Finally
+                    RestoreProjectDetails(Service.ProjectManager.CurrentProjectFileName.Path, projDetails.Item1, projDetails.Item2)
+                End Try
 
                 Try
                     System.IO.File.Delete(publishFileName)
@@ -211,7 +223,7 @@ Public Module PublishTools
                 Return ""
             End If
 
-        Catch ex As Autodesk.AutoCAD.Runtime.Exception
+        Catch ex As System.Exception
             LogService._logger.LogError(String.Format("Error in {0}", "PublishJob"), ex)
             ErrMsg = ex.Message
             Return ""
@@ -262,7 +274,7 @@ Public Module PublishTools
                         Dim newDetails As New XElement("Details", New XAttribute("Name", categoryName))
                         For Each entry In group
                             Dim entryName As String = entry.Attribute("Name")?.Value
-                            Dim entryValue As String = entry.Attribute("Value")?.Value
+                            Dim entryValue As String = If(entry.Attribute("Value")?.Value, "")
                             If Not String.IsNullOrEmpty(entryName) Then
                                 newDetails.Add(New XElement("Entry",
                                     New XAttribute("Name", entryName),
@@ -340,10 +352,10 @@ Public Module PublishTools
             For Each detailsGroup In details
                 For Each entry In detailsGroup.Elements("Entry")
                     Dim entryName As String = entry.Attribute("Name")?.Value
-                    Dim entryValue As String = entry.Attribute("Value")?.Value
+                    Dim entryValue As String = If(entry.Attribute("Value")?.Value, "")
                     If Not String.IsNullOrEmpty(entryName) Then
                         xProjectDetails.Add(New XElement("Detail",
-                            New XAttribute("Category", detailsGroup.Attribute("Name")?.Value),
+                            New XAttribute("Category", If(detailsGroup.Attribute("Name")?.Value, "")),
                             New XAttribute("Name", entryName),
                             New XAttribute("Value", entryValue)))
                     End If
