@@ -2,6 +2,7 @@ Imports Autodesk.AecBase
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Application = Autodesk.AutoCAD.ApplicationServices.Core.Application
 Imports System.Text
+Imports System.Linq
 Imports System.Net.Mail
 Imports GarbeRen.Common
 Imports GarbeRen.Common.Models
@@ -237,7 +238,7 @@ Public Module ServerTools
                           Try
                               ' Every open document is closed and any unsaved changes are
                               ' discarded.
-                              For Each d As Autodesk.AutoCAD.ApplicationServices.Document In Application.DocumentManager
+                              For Each d As Autodesk.AutoCAD.ApplicationServices.Document In Application.DocumentManager.Cast(Of Autodesk.AutoCAD.ApplicationServices.Document)().ToList()
                                   d.CloseAndDiscard()
                               Next
                               Dim doc As Autodesk.AutoCAD.ApplicationServices.Document =
@@ -246,7 +247,7 @@ Public Module ServerTools
                               ' it.
                               Application.DocumentManager.MdiActiveDocument = doc
                               ' vbCr ends the command the way Enter would.
-                              Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication.ActiveDocument.SendCommand("_AECSETCURRENTPROJECT " & projectPath & vbCr)
+                              Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication.ActiveDocument.SendCommand("_AECSETCURRENTPROJECT """ & projectPath & """" & vbCr)
 
                           Catch ex As Exception
                               LogService._logger.LogWarning($"OpenDefaultProject deferred failed: {ex.Message} | StackTrace: {ex.StackTrace}")
