@@ -100,7 +100,7 @@ Module SolvePropertyOptsTool
                                 prop.Value = poc.OptValue
 
                         End Select
-                    Catch ex As Autodesk.AutoCAD.Runtime.Exception
+                    Catch ex As Exception When TypeOf ex Is Autodesk.AutoCAD.Runtime.Exception OrElse TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                         Dim errorMsg As New ErrorMessageModel("Property Option failed to set Dynamic Block Property '" & prop.PropertyName & "' to '" & poc.OptValue & "'.", ex.Message, ex.StackTrace)
                         errorMsg.Entities.Add(New EntityModel(ent))
                         slf.ErrorMessages.Add(errorMsg)
