@@ -233,7 +233,8 @@ Partial Public Module SolveTools
                                         _logger.LogWarning($"Error Details: {exAc.Message} | StackTrace: {exAc.StackTrace}", Nothing)
 
                                         ' A rename that fails is retried with a counter until
-                                        ' accepted, e.g. "Plan (2)", then "Plan (3)".
+                                        ' accepted or the failure is not a name clash, e.g.
+                                        ' "Plan (2)", then "Plan (3)".
                                         Dim _count = 2
                                         While True
                                             Try
@@ -244,6 +245,7 @@ Partial Public Module SolveTools
 
                                             Catch ex As Autodesk.AutoCAD.Runtime.Exception
                                                 _logger.LogError($"Error in {NameOf(SolveDrawing)}", ex)
+                                                If ex.ErrorStatus <> Autodesk.AutoCAD.Runtime.ErrorStatus.DuplicateRecordName Then Exit While
                                                 _count += 1
                                             End Try
 
@@ -301,9 +303,9 @@ Partial Public Module SolveTools
 
                             acTrans.GetObject(objId, OpenMode.ForWrite)
 
-                            ' The part after "!" is rebuilt from the workbook name, e.g.
+                            ' The part after "!" is kept as it was, e.g.
                             ' "..\..\Data\Rooms.xlsx!Rooms".
-                            _dataLink.ConnectionString = _relativePath & "!" & System.IO.Path.GetFileNameWithoutExtension(_relativePath)
+                            _dataLink.ConnectionString = _relativePath & "!" & _t
 
                             _wasRemoved = True
 
