@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports System.Reflection
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.EditorInput
@@ -230,11 +231,11 @@ Partial Public Module SolveTools
                         ' cp 0,0 10,0 10,5   2,3 8,3 ".
                         For i = 0 To ent1.NumberOfVertices - 1
                             Dim v = ent1.GetPoint2dAt(i)
-                            cmd = cmd & v.X & "," & v.Y & " "
+                            cmd = cmd & v.X.ToString(CultureInfo.InvariantCulture) & "," & v.Y.ToString(CultureInfo.InvariantCulture) & " "
                         Next
                         ' The spaces act as Enter: the first two close the polygon and end
                         ' selection, and the last one ends the second point.
-                        cmd = cmd & "  " & br1.Position.X & "," & br1.Position.Y & " " & br2.Position.X & "," & br2.Position.Y & " "
+                        cmd = cmd & "  " & br1.Position.X.ToString(CultureInfo.InvariantCulture) & "," & br1.Position.Y.ToString(CultureInfo.InvariantCulture) & " " & br2.Position.X.ToString(CultureInfo.InvariantCulture) & "," & br2.Position.Y.ToString(CultureInfo.InvariantCulture) & " "
                         ' The boundary is erased before the command is sent, so it is not caught
                         ' by its own crossing polygon.
                         EraseEntity(ent1)
