@@ -225,11 +225,12 @@ Partial Public Module SolveTools
             If isCopy Then
                 'This is a copy operation
 
-                'On copy mode, the DefaultBlockRecordID should be used ModelSpace.
-                Dim blockTableRecId As ObjectId = SymbolUtilityServices.GetBlockModelSpaceId(HostApplicationServices.WorkingDatabase)
+                'On copy mode, the record being solved owns the clones (model space when btr is Nothing).
+                Dim blockTableRecId As ObjectId = If(btr Is Nothing, SymbolUtilityServices.GetBlockModelSpaceId(HostApplicationServices.WorkingDatabase), btr.ObjectId)
                 Dim idMap As New IdMapping()
-                ' Clones are always owned by model space, whatever btr is being solved. idMap
-                ' links each original ID to its clone's ID.
+                ' Clones are owned by the btr being solved, or by model space when no btr is
+                ' given, as GetAllInsidePline searches. idMap links each original ID to its
+                ' clone's ID.
                 HostApplicationServices.WorkingDatabase.DeepCloneObjects(copyEnts, blockTableRecId, idMap, False)
 
                 'Now All the copied entities are also inserted in current btr However
