@@ -399,7 +399,7 @@ Partial Public Module SolveTools
         Else
             Try
                 scr = CType(CInt(scrs), Enums.SourceDrawingCleanup)
-            Catch ex As Exception
+            Catch ex As System.Exception
                 LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}")
             End Try
         End If
