@@ -98,7 +98,7 @@ Partial Public Module SolveTools
         If Not Directory.Exists(OutputLocation) Then
             Try
                 Directory.CreateDirectory(OutputLocation)
-            Catch ex As Autodesk.AutoCAD.Runtime.Exception
+            Catch ex As System.Exception
                 LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}")
             End Try
         End If
@@ -238,7 +238,7 @@ Partial Public Module SolveTools
 
                 runningVersions.Add(version)
             Next
-        Catch ex As Autodesk.AutoCAD.Runtime.Exception
+        Catch ex As System.Exception
         End Try
 
         Return runningVersions
@@ -288,7 +288,7 @@ Partial Public Module SolveTools
                 ' Takes the first .apj returned from the GarbeRen file's folder. With several
                 ' projects there, the pick follows GetFiles order.
                 fiApj = dn.GarbeRenFile.Directory.GetFiles("*.apj")(0)
-            Catch ex As Autodesk.AutoCAD.Runtime.Exception
+            Catch ex As System.Exception
                 LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}")
             End Try
 
@@ -354,15 +354,15 @@ Partial Public Module SolveTools
                     ' the history write.
                     sl.UpdateSolveHistory(fiProject.DirectoryName & "\SolveHistory.xml", True)
                 Catch ex As RetryFailedException
-                    ' A rethrown RetryFailedException leaves without reaching pm.Stop or
-                    ' RemoveMessageFilter.
+                    ' A rethrown RetryFailedException still reaches pm.Stop and
+                    ' RemoveMessageFilter in the Finally block.
                     Throw
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                     LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}")
+                Finally
+                    pm.Stop()
+                    System.Windows.Forms.Application.RemoveMessageFilter(myFilter)
                 End Try
-
-                pm.Stop()
-                System.Windows.Forms.Application.RemoveMessageFilter(myFilter)
             Else
                 Application.DocumentManager.MdiActiveDocument.Editor.WriteMessage(vbCrLf & "GarbeRen job Failed: No active project." & vbCrLf)
             End If
