@@ -269,9 +269,11 @@ Partial Public Module SolveTools
                             tr.GetObject(LayerTableRecordId, OpenMode.ForWrite)
                             LayerTableRecord.IsOff = CBool(dr("Off"))
                             LayerTableRecord.IsLocked = CBool(dr("Locked"))
-                            ' Unlike RestoreAllLayerData, this sets Frozen with no check
-                            ' against the current layer.
-                            LayerTableRecord.IsFrozen = CBool(dr("Frozen"))
+                            ' As in RestoreAllLayerData, the current layer's Frozen value
+                            ' is skipped, since AutoCAD refuses to freeze the current layer.
+                            If Not HostApplicationServices.WorkingDatabase.Clayer.Handle = LayerTableRecord.ObjectId.Handle Then
+                                LayerTableRecord.IsFrozen = CBool(dr("Frozen"))
+                            End If
                             LayerTableRecord.Color = CType(dr("Color"), Autodesk.AutoCAD.Colors.Color)
                             LayerTableRecord.IsPlottable = CBool(dr("Plot"))
 
@@ -346,9 +348,10 @@ Partial Public Module SolveTools
                 ' overwriting the drawing that was opened.
                 Application.DocumentManager.MdiActiveDocument.Database.SaveAs(Application.DocumentManager.MdiActiveDocument.Name, True, DwgVersion.Current, Application.DocumentManager.MdiActiveDocument.Database.SecurityParameters)
             Catch eInvalid As Autodesk.AutoCAD.Runtime.Exception
-                ' A failed save is only logged. Execution goes on to the discard below, so the
-                ' mirrored changes are then lost.
+                ' A failed save is logged and passed on to the caller. The discard below is then
+                ' skipped, so the mirrored drawing stays open.
                 LogService._logger.LogWarning($"Error Details: {eInvalid.Message} | StackTrace: {eInvalid.StackTrace}")
+                Throw
             End Try
         End Using
         ' The save above has already written the file, so discarding here only closes the
