@@ -35,7 +35,6 @@ Public Module UserInput
                 Dim polyline As Polyline
                 Using trans As Transaction = WorkingDatabase.TransactionManager.StartTransaction
                     polyline = CType(trans.GetObject(entityResult.ObjectId, OpenMode.ForRead), Polyline)
-                End Using
 
                 ' Closed must be set and the area, converted to Boolean, must be nonzero, so a
                 ' closed polyline that encloses nothing is rejected and the prompt repeats.
@@ -46,6 +45,7 @@ Public Module UserInput
                 Else
                     MsgBox("Selected polyline is not closed.")
                 End If
+                End Using
             Else
 
                 Exit While
@@ -143,9 +143,6 @@ Public Module UserInput
 
                         polyline = CType(trans.GetObject(objResults1.ObjectId, OpenMode.ForRead), Polyline)
 
-
-                    End Using
-
                     If polyline.Closed And polyline.Area Then
 
                         objPolyline = polyline
@@ -155,6 +152,7 @@ Public Module UserInput
                         MsgBox("Selected polyline is not closed.")
 
                     End If
+                    End Using
 
                 End If
 
@@ -256,7 +254,6 @@ Public Module UserInput
                         Dim blockReference As BlockReference
                         Using trans As Transaction = WorkingDatabase.TransactionManager.StartTransaction
                             blockReference = CType(trans.GetObject(selectionResult.ObjectId, OpenMode.ForRead), BlockReference)
-                        End Using
 
                         ' String.Equals compares ordinally and case-sensitively against the
                         ' name of the record the reference points at. A mismatch writes the
@@ -267,6 +264,7 @@ Public Module UserInput
                         Else
                             ed.WriteMessage(rejectMsg)
                         End If
+                        End Using
                     Else
 
                         Exit While
@@ -409,7 +407,6 @@ Public Module UserInput
                 Dim BlkRef As BlockReference
                 Using trans As Transaction = WorkingDatabase.TransactionManager.StartTransaction
                     BlkRef = CType(trans.GetObject(objResults1.ObjectId, OpenMode.ForRead), BlockReference)
-                End Using
 
                 If BlkRef.Name.Equals(BlockName) Then
                     BlockId_Msg = BlkRef.Handle.ToString
@@ -417,6 +414,7 @@ Public Module UserInput
                 Else
                     Ed.WriteMessage(rejectMsg)
                 End If
+                End Using
             Else
 
                 Exit While
@@ -848,7 +846,6 @@ Public Module UserInput
                 Dim polyline As Polyline
                 Using trans As Transaction = WorkingDatabase.TransactionManager.StartTransaction
                     polyline = CType(trans.GetObject(objId, OpenMode.ForRead), Polyline)
-                End Using
 
                 ' One open or zero-area polyline ends the whole call with Nothing and discards
                 ' those already collected. A cancelled selection instead returns an empty
@@ -860,6 +857,7 @@ Public Module UserInput
                     MsgBox("Selected polyline is not closed.")
                     Return Nothing
                 End If
+                End Using
 
             Next
 
