@@ -239,7 +239,9 @@ Namespace ViewModel
                 End If
                 For Each projFile As FileModel In files
                     If IncludeDrawing(projFile.FilePath, prj) Then
-                        ' Scan this file.
+                        ' Scan this file. A drawing that fails to read or process is logged and
+                        ' skipped, so the remaining drawings are still scanned.
+                        Try
                         Using db = New Database(False, True)
                             ' The drawing path is ProjectLocation plus the relative path with
                             ' every ".\" removed. IncludeDrawing and ActiveViewOnly_Click build
@@ -267,6 +269,9 @@ Namespace ViewModel
                                 End If
                             Next
                         End Using
+                        Catch ex As Autodesk.AutoCAD.Runtime.Exception
+                            LogService._logger.LogWarning($"Error Details: {projFile.FilePath} | {ex.Message} | StackTrace: {ex.StackTrace}", Nothing)
+                        End Try
                     End If
                 Next projFile
 
