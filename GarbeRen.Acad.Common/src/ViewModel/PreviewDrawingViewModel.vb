@@ -398,24 +398,28 @@ Namespace ViewModel
         End Function
 
         ''' <summary>
-        ''' Detaches handlers from whichever drawing is active, not from acDocInPolyPreview, so it
-        ''' must run while the preview drawing is active to detach the ones added in the
-        ''' constructor.
+        ''' Detaches the handlers added in the constructor from acDocInPolyPreview, whichever
+        ''' drawing is active.
         ''' </summary>
         Public Sub ExitPreviewDrawing(Optional cancel As Boolean = False)
             GarbeRen.Logging.LogService._logger.LogInformation($"{NameOf(PreviewDrawingViewModel)}.{NameOf(ExitPreviewDrawing)} START")
 
             ' On cancel, UNDO BACK goes before UNDO END so the previewed changes are rolled back
             ' before the undo group is closed.
-            If (cancel) Then
-                Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication.ActiveDocument.SendCommand("UNDO BACK" & vbCr)
+            If Application.DocumentManager.MdiActiveDocument IsNot Nothing Then
+                If (cancel) Then
+                    Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication.ActiveDocument.SendCommand("UNDO BACK" & vbCr)
+                End If
+                Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication.ActiveDocument.SendCommand("UNDO END" & vbCr)
             End If
-            Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication.ActiveDocument.SendCommand("UNDO END" & vbCr)
             PreviewDrawingTool.HidePaletteSetPreviewDrawing()
             PreviewDrawingTool.ClearData()
 
-            RemoveHandler Application.DocumentManager.MdiActiveDocument.BeginDocumentClose, AddressOf Me.ActiveDocument_BeginDocumentClose
-            RemoveHandler Application.DocumentManager.MdiActiveDocument.Editor.PointMonitor, AddressOf Me.editor_PointMonitor
+            ' A preview drawing that was closed meanwhile has no editor left to detach from.
+            If Application.DocumentManager.Cast(Of Document)().Contains(acDocInPolyPreview) Then
+                RemoveHandler acDocInPolyPreview.BeginDocumentClose, AddressOf Me.ActiveDocument_BeginDocumentClose
+                RemoveHandler acDocInPolyPreview.Editor.PointMonitor, AddressOf Me.editor_PointMonitor
+            End If
 
             RemoveHandler Application.DocumentManager.DocumentCreated, AddressOf Me.Document_DocumentActivated
             RemoveHandler Application.DocumentManager.DocumentActivated, AddressOf Me.Document_DocumentActivated
@@ -429,7 +433,7 @@ Namespace ViewModel
 
             If newlyActivatedDocs.Any() Then
                 For Each doc In newlyActivatedDocs
-                    If doc Is Nothing Then
+                    If doc Is Nothing OrElse Not Application.DocumentManager.Cast(Of Document)().Contains(doc) Then
                         Continue For
                     End If
                     RemoveHandler doc.Editor.PointMonitor, AddressOf NewlyCreatedEditor_PointMonitor
@@ -484,10 +488,12 @@ Namespace ViewModel
 
             Dim doc As Document = Application.DocumentManager.MdiActiveDocument
 
-            AddHandler doc.Editor.PointMonitor, AddressOf Me.NewlyCreatedEditor_PointMonitor
             ' Each drawing is listed once so ExitPreviewDrawing can detach the handler from it.
             ' Null entries are skipped there.
-            If Not newlyActivatedDocs.Contains(doc) Then newlyActivatedDocs.Add(doc)
+            If Not newlyActivatedDocs.Contains(doc) Then
+                AddHandler doc.Editor.PointMonitor, AddressOf Me.NewlyCreatedEditor_PointMonitor
+                newlyActivatedDocs.Add(doc)
+            End If
 
             GarbeRen.Logging.LogService._logger.LogInformation($"{NameOf(PreviewDrawingViewModel)}.{NameOf(Document_DocumentActivated)} END")
 
