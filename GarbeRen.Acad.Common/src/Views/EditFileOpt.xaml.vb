@@ -200,6 +200,7 @@ Namespace Views
                 End If
             Next
 
+            ErrorMessage = ""
             Return True
         End Function
 
