@@ -176,6 +176,7 @@ Namespace Views
                 End If
             End If
 
+            ErrorMessage = String.Empty
             Return True
         End Function
 
