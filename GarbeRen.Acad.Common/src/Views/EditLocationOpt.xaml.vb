@@ -147,6 +147,7 @@ Namespace Views
                 End If
             Next
 
+            ErrorMessage = Nothing
             Return True
 
         End Function
