@@ -133,6 +133,7 @@ Public Class EditObjectOpt
             End If
         End If
 
+        ErrorMessage = String.Empty
         Return True
     End Function
 
