@@ -77,6 +77,7 @@ Public Class EditPolyOpt
     ''' destination handle.
     ''' </summary>
     Private Function AddCondCommand_CanExecute(obj As Object) As Boolean
+        If PolyOpt Is Nothing Then Return False
         If String.IsNullOrEmpty(PolyOpt.Conditions(0).OriginHandle) OrElse
            String.IsNullOrEmpty(PolyOpt.Conditions(0).DestinationHandle) Then
             Return False
@@ -107,7 +108,7 @@ Public Class EditPolyOpt
     ''' At least one condition must always remain.
     ''' </summary>
     Private Function DelCondCommand_CanExecute(obj As Object) As Boolean
-        If (PolyOpt.Conditions.Count > 1) Then
+        If PolyOpt IsNot Nothing AndAlso (PolyOpt.Conditions.Count > 1) Then
             Return True
         End If
 
@@ -143,6 +144,8 @@ Public Class EditPolyOpt
         Dim r As OptRule
         Dim rp As RulePart
         Dim condSel As PolyOptCond
+
+        If PolyOpt Is Nothing Then Return False
 
         For Each cond As PolyOptCond In PolyOpt.Conditions
             If String.IsNullOrEmpty(cond.Rule) Then
