@@ -27,8 +27,8 @@ Public Class MainOptionType
 
         For Each elem As ElementModel In dgOptionToolElements.SelectedItems
             vm.SelOptionToolElements.Add(elem)
-            vm.CountSelectedItem = vm.SelOptionToolElements.Count
         Next
+        vm.CountSelectedItem = vm.SelOptionToolElements.Count
     End Sub
 
     '########################################################################################################################
