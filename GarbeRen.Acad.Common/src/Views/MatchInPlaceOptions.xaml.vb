@@ -111,8 +111,8 @@ Public Class MatchInPlaceOptions
         End Get
     End Property
     ''' <summary>
-    ''' OK is enabled only when object or property matching is chosen; MatchTextOpt is not
-    ''' consulted. Both flags start False because their dependency properties are registered without
+    ''' OK is enabled only when object, property or text matching is chosen.
+    ''' All three flags start False because their dependency properties are registered without
     ''' metadata.
     ''' </summary>
     Private Function OkCommand_CanExecute() As Boolean
@@ -121,7 +121,7 @@ Public Class MatchInPlaceOptions
             Return True
         End If
 
-        If MatchPropertyOpt Then
+        If MatchPropertyOpt OrElse MatchTextOpt Then
             Return True
         End If
 
