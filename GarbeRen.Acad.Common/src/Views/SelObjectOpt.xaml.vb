@@ -135,7 +135,7 @@ Public Class SelObjectOpt
     Private Function DeleteCommand_CanExecute(ByVal obj As Object) As Boolean
         ' A group with a null or empty Rule is the unassigned group. It has no option data to
         ' remove, so Delete stays disabled for it.
-        If String.IsNullOrEmpty(SelObjOpt.Rule) Then
+        If SelObjOpt Is Nothing OrElse String.IsNullOrEmpty(SelObjOpt.Rule) Then
             Return False
         End If
 
