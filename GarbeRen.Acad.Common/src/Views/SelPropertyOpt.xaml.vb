@@ -134,7 +134,7 @@ Public Class SelPropertyOpt
 
     Private Function DeleteCommand_CanExecute(ByVal obj As Object) As Boolean
         ' A group with no Conditions is an unassigned group, so Delete stays disabled for it.
-        If SelPropertyOpt.Conditions.Count < 1 Then
+        If SelPropertyOpt Is Nothing OrElse SelPropertyOpt.Conditions.Count < 1 Then
             Return False
         End If
 
