@@ -392,8 +392,12 @@ Namespace Views
             LogService._logger.LogInformation($"{NameOf(ucAutoDimBlocks)}.{NameOf(SelGroup_SelectionChanged)} START")
 
             ' SelGroup must already hold the new selection and be a key loaded by the last
-            ' settings read. Any other value throws here.
-            Levels = New ObservableCollection(Of ProjectLevel)(GroupsToLevels(SelGroup))
+            ' settings read. Any other value leaves the level list empty.
+            Dim groupLevels As List(Of ProjectLevel) = Nothing
+            If SelGroup Is Nothing OrElse Not GroupsToLevels.TryGetValue(SelGroup, groupLevels) Then
+                groupLevels = New List(Of ProjectLevel)
+            End If
+            Levels = New ObservableCollection(Of ProjectLevel)(groupLevels)
             SelLevel = Levels.FirstOrDefault()
 
             LogService._logger.LogInformation($"{NameOf(ucAutoDimBlocks)}.{NameOf(SelGroup_SelectionChanged)} END")
@@ -591,6 +595,7 @@ Namespace Views
             '' Loop until the user cancels the operation
             Do
                 Using doc.LockDocument()
+                    Try
                     Using Tr As Transaction = db.TransactionManager.StartTransaction()
                         ' A cancelled selection returns the null ObjectId, which ends the loop.
                         Dim brID As ObjectId = UserInput.SelectAutoDimBlockRef()
@@ -637,6 +642,10 @@ Namespace Views
                         ' Regenerates the view so the swapped definition is redrawn right away.
                         ed.Regen()
                     End Using
+                    Catch ex As Exception
+                        LogService._logger.LogError($"Error in {NameOf(ModifyWallCommand_Execute)}", ex)
+                        ed.WriteMessage(ex.ToString)
+                    End Try
                 End Using
             Loop
 
@@ -806,6 +815,7 @@ Namespace Views
             '' Loop until the user cancels the operation
             Do
                 Using doc.LockDocument()
+                    Try
                     Using Tr As Transaction = db.TransactionManager.StartTransaction()
                         ' A null ObjectId means the selection was cancelled, and the loop ends.
                         Dim brID As ObjectId = UserInput.SelectAutoDimBlockRef()
@@ -840,6 +850,10 @@ Namespace Views
                         ' later redraw.
                         ed.Regen()
                     End Using
+                    Catch ex As Exception
+                        ed.WriteMessage(ex.ToString)
+                        LogService._logger.LogError($"Error in {NameOf(ModifyOpeningCommand_Execute)}", ex)
+                    End Try
                 End Using
             Loop
 
