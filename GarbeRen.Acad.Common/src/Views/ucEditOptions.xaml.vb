@@ -62,6 +62,7 @@ Namespace Views
             ' instance. With no current project or no spec file, the panel stays empty.
             OptGroups = New ObservableCollection(Of OptGroup)
             OptSets = New ObservableCollection(Of OptSet)
+            ucEditOptionsViewModel.lspecFile = String.Empty
 
             If Autodesk.Aec.Project.ProjectBaseServices.Service.ProjectManager.HasCurrentProject Then
                 Dim di As FileInfo = New FileInfo(Autodesk.Aec.Project.ProjectBaseServices.Service.ProjectManager.CurrentProjectFileName.Path)
@@ -190,7 +191,12 @@ Namespace Views
 
         Private Sub AddOptGroupCommand_Execute(obj As Object)
             _logger.LogInformation($"{NameOf(ucEditOptions)}.{NameOf(AddOptGroupCommand_Execute)} START")
-            EditOptionTools.AddOptGroup(ucEditOptionsViewModel.lspecFile)
+            ' Refreshed first so the path is the current project's; with no project it is empty,
+            ' and GarbeRenXml would write an empty path to the file it used last.
+            RefreshAll()
+            If ucEditOptionsViewModel.lspecFile <> "" Then
+                EditOptionTools.AddOptGroup(ucEditOptionsViewModel.lspecFile)
+            End If
 
             RefreshAll()
             _logger.LogInformation($"{NameOf(ucEditOptions)}.{NameOf(AddOptGroupCommand_Execute)} END")
@@ -290,7 +296,10 @@ Namespace Views
             _logger.LogInformation($"{NameOf(ucEditOptions)}.{NameOf(ImportOptCommand_Execute)} START")
             ' The existing groups are read fresh from the file rather than from the bound
             ' collection.
-            EditOptionTools.ImportOpt(GarbeRenXml.GetOptGroups(ucEditOptionsViewModel.lspecFile).ToList, ucEditOptionsViewModel.lspecFile)
+            RefreshAll()
+            If ucEditOptionsViewModel.lspecFile <> "" Then
+                EditOptionTools.ImportOpt(GarbeRenXml.GetOptGroups(ucEditOptionsViewModel.lspecFile).ToList, ucEditOptionsViewModel.lspecFile)
+            End If
             RefreshAll()
             _logger.LogInformation($"{NameOf(ucEditOptions)}.{NameOf(ImportOptCommand_Execute)} END")
         End Sub
