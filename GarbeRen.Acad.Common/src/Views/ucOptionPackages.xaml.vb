@@ -125,7 +125,10 @@ Public Class ucOptionPackages
 
     Private Sub AddOptPackageGroupCommand_Execute(obj As Object)
         _logger.LogInformation($"{TypeName(Me)}.{System.Reflection.MethodBase.GetCurrentMethod().Name} START", Nothing)
-        EditOptionTools.AddOptPackageGroup(lspecFile)
+        RefreshAll()
+        If Autodesk.Aec.Project.ProjectBaseServices.Service.ProjectManager.HasCurrentProject Then
+            EditOptionTools.AddOptPackageGroup(lspecFile)
+        End If
         RefreshAll()
         _logger.LogInformation($"{TypeName(Me)}.{System.Reflection.MethodBase.GetCurrentMethod().Name} END", Nothing)
     End Sub
