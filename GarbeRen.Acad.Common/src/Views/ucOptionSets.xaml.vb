@@ -77,8 +77,8 @@ Public Class ucOptionSets
 
     ''' <summary>
     ''' All four collections are replaced with empty ones first, so with no current project or no
-    ''' spec file the panel shows an empty tree. lspecFile is reassigned only when a project is
-    ''' open.
+    ''' spec file the panel shows an empty tree. lspecFile is cleared too and set again only when
+    ''' a project is open.
     ''' </summary>
     Public Sub RefreshAll()
         _logger.LogInformation($"{NameOf(ucOptionSets)}.{NameOf(RefreshAll)} START")
@@ -88,6 +88,7 @@ Public Class ucOptionSets
         OptSetsGrouped = New OptSetGroup
         OptGroups = New ObservableCollection(Of OptGroup)
         OptSets = New ObservableCollection(Of OptSet)
+        lspecFile = Nothing
 
         If ProjectBaseServices.Service.ProjectManager.HasCurrentProject Then
             ' The spec file lives in the project file's folder: "...\Proj\Proj.apj" gives
@@ -168,7 +169,7 @@ Public Class ucOptionSets
                     _logger.LogWarning($"Error Details: {Ex.Message} | StackTrace: {Ex.StackTrace}")
                 End Try
             End If
-        Catch ex As Autodesk.AutoCAD.Runtime.Exception
+        Catch ex As System.Exception
             MsgBox(ex.Message)
             _logger.LogError($"Error in {NameOf(AddOptSet)}", ex)
         End Try
@@ -252,6 +253,7 @@ Public Class ucOptionSets
                         ProjectTools.RenameProjectFiles(codeList)
                     End If
                 Catch Ex As Autodesk.AutoCAD.Runtime.Exception
+                    MsgBox("The option set was saved, but the project files were not renamed: " & Ex.Message)
                     _logger.LogWarning($"Error Details: {Ex.Message} | StackTrace: {Ex.StackTrace}")
                 End Try
             End If
@@ -658,6 +660,9 @@ Public Class ucOptionSets
     ''' </summary>
     Private Sub OptSetWizard()
         _logger.LogInformation($"{NameOf(ucOptionSets)}.{NameOf(OptSetWizard)} START")
+        If String.IsNullOrEmpty(lspecFile) OrElse Not IO.File.Exists(lspecFile) Then
+            MsgBox("No option set file found.") : Exit Sub
+        End If
         Dim lspecXml As XDocument = XDocument.Load(lspecFile)
         Dim wnd As New AddOptSetWizard(False)
         wnd.lspecFile = lspecFile
@@ -1050,6 +1055,9 @@ Public Class ucOptionSets
     ''' </summary>
     Private Sub ImportOptSetCommand_Execute(obj As Object)
         _logger.LogInformation($"{NameOf(ucOptionSets)}.{NameOf(ImportOptSetCommand_Execute)} START")
+        If String.IsNullOrEmpty(lspecFile) OrElse Not IO.File.Exists(lspecFile) Then
+            MsgBox("No option set file found.") : Exit Sub
+        End If
         EditOptionTools.ImportOptSet(lspecFile)
         RefreshAll()
         _logger.LogInformation($"{NameOf(ucOptionSets)}.{NameOf(ImportOptSetCommand_Execute)} END")
