@@ -79,6 +79,19 @@ Public Class LoggingTests
         Assert.Equal({"Information: written", "Error: failed. Error Details: boom | StackTrace: "}, capture.Lines)
     End Sub
 
+    <Fact>
+    Public Sub ApplicationLogger_WithoutLevelSections_LogsNothingAndDoesNotThrow()
+        Dim capture As New CaptureLogger()
+        Dim config = New ConfigurationBuilder().Build()
+        Dim logger As New ApplicationLogger(Of LoggingTests)(capture, Nothing, New Dictionary(Of String, String), config)
+
+        logger.LogInformation("info")
+        logger.LogDebug("debug")
+        logger.LogError("failed", New InvalidOperationException("boom"))
+
+        Assert.Empty(capture.Lines)
+    End Sub
+
     <Theory>
     <InlineData("10", True)>
     <InlineData("not a number", False)>
