@@ -124,7 +124,7 @@ Public Class TortetorSolveProjectCommand
             ' files the user was asked about would not be matched here.
             SolveFile = prj.GetFullPath(Xref.Category) & "\" & GarbeRen.Common.GarbeRenDefaults.SolvedCategory & "\" & Xref.Name & GarbeRen.Common.GarbeRenDefaults.SolvedExtension & ".dwg"
             Try
-                For Each doc As Document In Application.DocumentManager
+                For Each doc As Document In Application.DocumentManager.Cast(Of Document)().ToList()
                     'ToLower() is required, as it failed to close because of different case.
                     If doc.Name.ToLower = SolveFile.ToLower Then
                         doc.CloseAndSave(doc.Name)
