@@ -132,6 +132,7 @@ Public Class TortetorSolveDrawingCommand
         ' HasSched and HasWalls go back to RestoreSystemVariables only after the final progress
         ' dialog closes.
         _common.HandleProgression(v, HasSched, HasWalls, sp)
+        Try
         'save selections
         Dim OptionPackages As List(Of OptPackage) = GetSelectedOptPackages(v)
         Dim OptSels As List(Of OptSel) = GetSelectedOptSels(v)
@@ -174,8 +175,13 @@ Public Class TortetorSolveDrawingCommand
         sp = New SolveProjectProgress
         sp.IsSolving = False
         Application.ShowModalWindow(sp)
-        'restore
-        _common.RestoreSystemVariables(HasSched, HasWalls)
+        Catch
+            sp.Close()
+            Throw
+        Finally
+            'restore
+            _common.RestoreSystemVariables(HasSched, HasWalls)
+        End Try
     End Sub
 
     Private Function GetSelectedOptPackages(ByVal v As SolveDrawing) As List(Of OptPackage)
