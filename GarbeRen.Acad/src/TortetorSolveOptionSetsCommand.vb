@@ -82,6 +82,7 @@ Public Class TortetorSolveOptionSetsCommand
         DwgTools.EnsureActiveDocument()
         Dim spp As New SolveProjectProgress
         Application.ShowModelessWindow(spp)
+        Try
 
         SolveOptionSetItems(v.lspecFile, v.Mirror, prj, apjFile, solveItems)
 
@@ -93,6 +94,10 @@ Public Class TortetorSolveOptionSetsCommand
         spp = New SolveProjectProgress
         spp.IsSolving = False
         Application.ShowModalWindow(spp)
+        Catch
+            spp.Close()
+            Throw
+        End Try
     End Sub
 
     ''' <summary>
