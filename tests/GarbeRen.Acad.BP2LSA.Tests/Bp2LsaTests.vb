@@ -93,4 +93,14 @@ Public Class Bp2LsaTests
         Assert.Equal("DS_2", Assert.Single(mapping).Value)
         Assert.Equal("DS_2", mapping("DA_1"))
     End Sub
+
+    <Fact>
+    Public Sub AMalformedOptionsFileStillLetsTheRemapDialogOfferTheOptionSetCodes()
+        Dim bp = NewBpProject()
+        File.WriteAllText(Path.Combine(bp, "ModelOptions.xml"), "<ModelOptions><Option>ds_1</Option>")
+
+        Dim codes = New Bp2LsaViewModel(Nothing, New MessageBoxService(), New MouseService()).ExtractBpOptionCodes(bp)
+
+        Assert.Equal({"da_1", "ds_1"}, codes)
+    End Sub
 End Class
