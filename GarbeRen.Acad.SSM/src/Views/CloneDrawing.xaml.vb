@@ -246,8 +246,7 @@ Public Class CloneDrawing
                 GetOptSetViews(dvm.NewOptSet.Code, dvm) 'update Views list based on new OptSet
             End If
 
-            ' This check sits outside the IsNotRemoved test, so it also runs for removed rows
-            ' against their existing Views. NewSourceViewName is overwritten only when the
+            ' Removed rows are left alone. NewSourceViewName is overwritten only when the
             ' original SourceViewName is absent from the list; otherwise the current choice is
             ' kept.
             Dim r As Boolean = True 'default to true, then search
@@ -257,7 +256,7 @@ Public Class CloneDrawing
                 End If
             Next
 
-            If r Then 'reset NewSourceView selection if that Drawing does not have that available from the newOptSet
+            If r AndAlso dvm.IsNotRemoved Then 'reset NewSourceView selection if that Drawing does not have that available from the newOptSet
                 dvm.NewSourceViewName = dvm.Views(0)
             End If
         Next
@@ -332,11 +331,13 @@ Public Class CloneDrawing
             ' active and locked, and its database is used instead of loading the file again.
             If d.Database.Filename.ToLower = OriginalDrawing.FilePath.ToLower Then
                 tt = True
+                db.Dispose()
                 db = d.Database
                 doc = d
                 Exit For
             End If
         Next
+        Try
         If tt Then
             Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument = doc
             l = doc.LockDocument()
@@ -348,7 +349,7 @@ Public Class CloneDrawing
         End If
 
         Dim oids As New Autodesk.AutoCAD.DatabaseServices.ObjectIdCollection
-        Dim t As Autodesk.AutoCAD.DatabaseServices.Transaction = db.TransactionManager.StartTransaction
+        Using t As Autodesk.AutoCAD.DatabaseServices.Transaction = db.TransactionManager.StartTransaction
         Dim xrg As Autodesk.AutoCAD.DatabaseServices.XrefGraph = db.GetHostDwgXrefGraph(True)
         Dim bt As Autodesk.AutoCAD.DatabaseServices.BlockTable = t.GetObject(db.BlockTableId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite)
         For y = 0 To DrawingOptSets.Count - 1 'Original Drawing OptSet loop
@@ -408,6 +409,11 @@ Public Class CloneDrawing
         Next
 
         t.Commit()
+        End Using
+        Finally
+            If l IsNot Nothing Then l.Dispose()
+            If Not tt Then db.Dispose()
+        End Try
 
         ' This only ever sets True. A drawing with no matching xref leaves the value set in the
         ' constructor.
