@@ -307,7 +307,7 @@ Partial Public Module GarbeRenXml
             Dim xdoc As XDocument = XDocument.Load(path)
             Dim query As List(Of XElement) =
                     (From xgroup In xdoc.Root.Element("OptGroups").Elements("OptGroup")
-                     Where xgroup.Attribute("Code").Value = og.Code).ToList
+                     Where xgroup.Attribute("Code") IsNot Nothing AndAlso xgroup.Attribute("Code").Value = og.Code).ToList
             ' Every group with this code is removed, not just the first.
             For Each xgroup As XElement In query
                 xgroup.Remove()
