@@ -570,12 +570,12 @@ Namespace ViewModels
         End Sub
 
         ''' <summary>
-        ''' A project file is always required; the extension must be ".rvt" exactly.
+        ''' A project file is always required; the extension must be ".rvt" in any letter case.
         ''' </summary>
         Private Sub ValidateProjectFile(currentProjectFile As String)
             If String.IsNullOrEmpty(currentProjectFile) Then
                 AddError(NameOf(ProjectFile), msgProjectFileEmpty)
-            ElseIf File.Exists(currentProjectFile) AndAlso Path.GetExtension(currentProjectFile) = ".rvt" Then
+            ElseIf File.Exists(currentProjectFile) AndAlso String.Equals(Path.GetExtension(currentProjectFile), ".rvt", StringComparison.OrdinalIgnoreCase) Then
                 ClearErrors(NameOf(ProjectFile))
             Else
                 AddError(NameOf(ProjectFile), msgProjectFileNotExist)
@@ -593,6 +593,7 @@ Namespace ViewModels
         Private Sub AddError(propertyName As String, errorMessage As String)
             If Not _errors.ContainsKey(propertyName) Then _errors(propertyName) = New List(Of String)
             If Not _errors(propertyName).Contains(errorMessage) Then
+                _errors(propertyName).Clear()
                 _errors(propertyName).Add(errorMessage)
                 RaiseEvent ErrorsChanged(Me, New DataErrorsChangedEventArgs(propertyName))
             End If
