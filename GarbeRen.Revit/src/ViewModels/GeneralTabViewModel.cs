@@ -607,8 +607,8 @@ namespace GarbeRen.Revit.ViewModels
         }
 
         /// <summary>
-        /// The extension test is case-sensitive (third argument false), so "Plan.RVT" is rejected
-        /// as not existing even when the file is present.
+        /// The extension test ignores case (third argument true), so "Plan.RVT" is accepted like
+        /// "Plan.rvt" when the file is present.
         /// </summary>
         private void ValidateAssemblyTemplate(string currentAssemblyTemplate)
         {
@@ -619,7 +619,7 @@ namespace GarbeRen.Revit.ViewModels
                 AddError(nameof(AssemblyTemplate), msgAssemblyTemplateEmpty);
                 return;
             }
-            else if (File.Exists(currentAssemblyTemplate) && Operators.CompareString(Path.GetExtension(currentAssemblyTemplate), ".rvt", false) == 0)
+            else if (File.Exists(currentAssemblyTemplate) && Operators.CompareString(Path.GetExtension(currentAssemblyTemplate), ".rvt", true) == 0)
             {
                 ClearErrors(nameof(AssemblyTemplate));
 
@@ -663,7 +663,7 @@ namespace GarbeRen.Revit.ViewModels
                 generalTabViewModel.AddError(nameof(AssemblyTemplate), msgAssemblyTemplateEmpty);
                 return;
             }
-            else if (File.Exists(newAssemblyTemplate) && Operators.CompareString(Path.GetExtension(newAssemblyTemplate), ".rvt", false) == 0)
+            else if (File.Exists(newAssemblyTemplate) && Operators.CompareString(Path.GetExtension(newAssemblyTemplate), ".rvt", true) == 0)
             {
                 generalTabViewModel.ClearErrors(nameof(AssemblyTemplate));
                 // The errors are cleared before the document is opened, so the field shows as
@@ -800,9 +800,8 @@ namespace GarbeRen.Revit.ViewModels
         }
 
         /// <summary>
-        /// Duplicate messages are ignored and raise no event. A property can still hold both the
-        /// empty and not-exist messages if the value moves between those states without a valid
-        /// value in between.
+        /// Duplicate messages are ignored and raise no event. A new message replaces the earlier
+        /// one, so a property never holds both the empty and not-exist messages.
         /// </summary>
         private void AddError(string propertyName, string errorMessage)
         {
@@ -810,6 +809,7 @@ namespace GarbeRen.Revit.ViewModels
                 _errors[propertyName] = new List<string>();
             if (!_errors[propertyName].Contains(errorMessage))
             {
+                _errors[propertyName].Clear();
                 _errors[propertyName].Add(errorMessage);
                 ErrorsChanged?.Invoke(this, new DataErrorsChangedEventArgs(propertyName));
             }
