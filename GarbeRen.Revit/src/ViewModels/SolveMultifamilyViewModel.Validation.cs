@@ -539,9 +539,8 @@ namespace GarbeRen.Revit.ViewModels
             }
             else
             {
-                // The extension is compared with a plain string equality, so "plan.rvt" passes and
-                // "plan.RVT" does not.
-                if (File.Exists(newValue) && Path.GetExtension(newValue) == ".rvt")
+                // The extension is compared ignoring case, so "plan.rvt" and "plan.RVT" both pass.
+                if (File.Exists(newValue) && string.Equals(Path.GetExtension(newValue), ".rvt", StringComparison.OrdinalIgnoreCase))
                 {
                     vm.ClearErrors(nameof(vm.ProjectFile));
                 }
@@ -773,7 +772,7 @@ namespace GarbeRen.Revit.ViewModels
 
         /// <summary>
         /// A message already held for the property is not added again, and ErrorsChanged is raised
-        /// only when the list actually grows. A property can hold more than one distinct message.
+        /// only when the message changes. A new message replaces the earlier one.
         /// </summary>
         void AddError(string propertyName, string errorMessage)
         {
@@ -782,6 +781,7 @@ namespace GarbeRen.Revit.ViewModels
 
             if (!_errors[propertyName].Contains(errorMessage))
             {
+                _errors[propertyName].Clear();
                 _errors[propertyName].Add(errorMessage);
                 ErrorsChanged?.Invoke(this, new System.ComponentModel.DataErrorsChangedEventArgs(propertyName));
             }
@@ -890,7 +890,7 @@ namespace GarbeRen.Revit.ViewModels
 
             if (string.IsNullOrEmpty(currentProjectFile))
                 this.AddError(nameof(this.ProjectFile), msgProjectFileEmpty);
-            else if (File.Exists(currentProjectFile) && Path.GetExtension(currentProjectFile) == ".rvt")
+            else if (File.Exists(currentProjectFile) && string.Equals(Path.GetExtension(currentProjectFile), ".rvt", StringComparison.OrdinalIgnoreCase))
                 this.ClearErrors(nameof(this.ProjectFile));
             else
             {
