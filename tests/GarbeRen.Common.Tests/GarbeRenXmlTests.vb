@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Runtime.Serialization
 Imports System.Xml.Linq
 Imports GarbeRen.Common
 Imports GarbeRen.Common.Models
@@ -76,6 +77,53 @@ Public Class GarbeRenXmlTests
         Dim groups = GarbeRenXml.GetOptGroups(spec)
         EvalSelections.LoadUserOptSels(userFile, groups)
         Assert.Equal({"B", "G3"}, groups.SelectMany(Function(g) g.OptSels).Where(Function(o) o.IsSelected).Select(Function(o) o.Code))
+    End Sub
+
+    <Fact>
+    Public Sub GroupWithoutCode_DoesNotHideTheGroupsWithOne()
+        Dim spec = TestFiles.NewSpec(TestFiles.NewDir())
+        Dim xdoc = XDocument.Load(spec)
+        xdoc.Root.Element("OptGroups").Add(New XElement("OptGroup", New XAttribute("Sort", "3"), New XAttribute("Name", "Roof"),
+            New XAttribute("Rule", ""), New XAttribute("MultiSel", "False"), New XAttribute("RequireSel", "False"), New XElement("OptSels")))
+        xdoc.Save(spec)
+
+        Dim gar As New OptGroup(False) With {.Code = "GAR"}
+        Assert.Equal("Garage", GarbeRenXml.GetOptGroup(spec, gar, False).Name)
+        Assert.True(GarbeRenXml.DelOptGroup(spec, gar))
+        Assert.Equal({"Exterior", "Roof"}, XDocument.Load(spec).Root.Element("OptGroups").Elements().Select(Function(g) g.Attribute("Name").Value))
+    End Sub
+
+    <Fact>
+    Public Sub FindReplaceOptSet_ReportsNoRenamesWhenNothingIsSaved()
+        Dim spec = TestFiles.NewSpec(TestFiles.NewDir())
+        Dim xdoc = XDocument.Load(spec)
+        xdoc.Root.Element("OptSets").Add(New XElement("OptSet", New XAttribute("Code", "B"), New XAttribute("Name", "Siding")))
+        xdoc.Save(spec)
+
+        ' The set without options stops the pass, so the file keeps A.G2 and no rename is reported.
+        Dim renames = GarbeRenXml.FindReplaceOptSet(spec, New OptSel("A", "Brick", "", "A", False), New OptSel("C", "Stone", "", "C", False))
+        Assert.Empty(renames)
+        Assert.Equal("A.G2", XDocument.Load(spec).Root.Element("OptSets").Elements().First().Attribute("Code").Value)
+    End Sub
+
+    <Fact>
+    Public Sub CopiedSetName_KeepsEverySeparatorWhenANameRepeats()
+        Dim view = CType(FormatterServices.GetUninitializedObject(GetType(Views.CopyOptSet)), Views.CopyOptSet)
+        view.UseName = True
+        view.SelCopyOptSetFindName = "Two car"
+        view.SelCopyOptSetReplaceName = "Three car"
+        Dim ext As New OptGroup("1", "Exterior", "", False, False)
+        Dim gar As New OptGroup("2", "Garage", "", False, False)
+        Dim fp As New OptGroup("3", "Fireplace", "", False, False)
+
+        ' A name in parts is rebuilt from its parts; a one-part name from the options' names.
+        Dim ost As New OptSet("S.G2.B", "Stucco, Brick, Two car, Brick")
+        Assert.Equal("Stucco, Brick, Three car, Brick", CopyOptSetDialogViewModel.GetNewOptionSetName(view, ost))
+        ost = New OptSet("B.G2.B", "Custom")
+        ost.OptSels.Add(New OptSel("B", "Brick", "", "B", False, ext))
+        ost.OptSels.Add(New OptSel("G2", "Two car", "", "G2", False, gar))
+        ost.OptSels.Add(New OptSel("FB", "Brick", "", "B", False, fp))
+        Assert.Equal("Brick, Three car, Brick", CopyOptSetDialogViewModel.GetNewOptionSetName(view, ost))
     End Sub
 
 End Class
