@@ -104,7 +104,9 @@ Partial Public Module DwgTools
                 If ext_dict.Contains(GarbeRenDefaults.ObjectOptDictName) Then
                     ' Drops the existing option so none of its old records survive alongside the
                     ' new one.
-                    ext_dict.Remove(ext_dict.GetAt(GarbeRenDefaults.ObjectOptDictName))
+                    Dim oldObjectOptDictId As ObjectId = ext_dict.GetAt(GarbeRenDefaults.ObjectOptDictName)
+                    ext_dict.Remove(oldObjectOptDictId)
+                    tr.GetObject(oldObjectOptDictId, OpenMode.ForWrite).Erase()
                 End If
 
                 ' create the new object option
@@ -232,6 +234,7 @@ Partial Public Module DwgTools
                                 hasError = False
                                 Dim lco_xrec_id As ObjectId = lco_dict.GetAt(GarbeRenDefaults.LocationOptConditionXrecName & i)
                                 Dim lco_xrec As Xrecord = tr.GetObject(lco_xrec_id, OpenMode.ForRead)
+                                If lco_xrec.Data Is Nothing OrElse lco_xrec.Data.AsArray.Length = 0 Then Continue For
                                 lco.Rule = lco_xrec.Data.AsArray(0).Value
 
                                 If ErrorsOnly Then
