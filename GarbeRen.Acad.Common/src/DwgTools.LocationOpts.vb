@@ -106,7 +106,9 @@ Partial Public Module DwgTools
                 ' The old rule dictionary is removed first, so conditions no longer in opt
                 ' don't survive the save.
                 If extDc.Contains(GarbeRenDefaults.LocationOptDictName) Then
-                    extDc.Remove(extDc.GetAt(GarbeRenDefaults.LocationOptDictName))
+                    Dim oldLocationOptDictId As ObjectId = extDc.GetAt(GarbeRenDefaults.LocationOptDictName)
+                    extDc.Remove(oldLocationOptDictId)
+                    tr.GetObject(oldLocationOptDictId, OpenMode.ForWrite).Erase()
                 End If
                 Dim mDic As New DBDictionary
                 mDic.TreatElementsAsHard = True
