@@ -229,7 +229,9 @@ Partial Public Module DwgTools
                 ' numbered above the new count cannot survive and the reader's 1-to-Count loop
                 ' stays valid.
                 If propOptDict.Contains(GarbeRenDefaults.PropertyOptDictName) Then
-                    propOptDict.Remove(propOptDict.GetAt(GarbeRenDefaults.PropertyOptDictName))
+                    Dim oldPropertyOptDictId As ObjectId = propOptDict.GetAt(GarbeRenDefaults.PropertyOptDictName)
+                    propOptDict.Remove(oldPropertyOptDictId)
+                    tr.GetObject(oldPropertyOptDictId, OpenMode.ForWrite).Erase()
                 End If
                 Dim optCondDict As New DBDictionary()
                 ' Entries are held as hard references by this dictionary.
