@@ -170,7 +170,9 @@ Partial Public Module DwgTools
       ' Any earlier entry is dropped, so each save rewrites the whole option instead of merging
       ' with it.
       If dbObjectDict.Contains(GarbeRenDefaults.LayerOptDictName) Then
-        dbObjectDict.Remove(dbObjectDict.GetAt(GarbeRenDefaults.LayerOptDictName))
+        Dim oldLayerOptDictId As ObjectId = dbObjectDict.GetAt(GarbeRenDefaults.LayerOptDictName)
+        dbObjectDict.Remove(oldLayerOptDictId)
+        t.GetObject(oldLayerOptDictId, OpenMode.ForWrite).Erase()
       End If
 
       Dim LayerFltrLkupDict As New DBDictionary
