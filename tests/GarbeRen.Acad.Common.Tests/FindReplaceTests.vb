@@ -3,6 +3,7 @@ Imports Autodesk.Aec.Project
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Runtime
 Imports GarbeRen.Acad.Common
+Imports GarbeRen.Acad.Common.Models
 Imports GarbeRen.Common
 Imports GarbeRen.Common.Models
 Imports Xunit
@@ -42,5 +43,33 @@ Public Class FindReplaceTests
         Assert.Equal("G3", GarbeRenXml.GetFileOpts(spec).Single().Rule)
         Assert.Equal("NOT G3", GarbeRenXml.GetSolveRoutines(spec).Single().Rule)
         Assert.Empty(locked)
+    End Sub
+
+    <Fact>
+    Public Sub FindAndReplaceGetsPastABraceInALayerNameAndAPropertyValueThatNoLongerOpens()
+        Dim spec = NewProject()
+        Dim db = NewDrawing("B")
+        Dim ln As Entity = DwgTools.GetAllObjectOpts(Nothing, False, db)(0).Ent
+        ' A property option that puts the line on layer Old, a layer erased since.
+        Dim old = DwgTools.CreateLayer("Old", 1, db:=db)
+        Dim po As New PropertyOpt(ln)
+        po.Conditions.Add(New PropertyOptCond(po, "A") With {.SelProperty = New PropertyModel("Layer") With {.IsObjectId = True}, .OptValueAsObjectIdModel = New ObjectIdModel(old, "Old")})
+        DwgTools.SavePropertyOpt(ln, po, db)
+        Using tr = db.TransactionManager.StartTransaction()
+            tr.GetObject(old, OpenMode.ForWrite).Erase()
+            tr.Commit()
+        End Using
+        DwgTools.CreateLayer("Roof {1}", 2, db:=db)
+        Dim roof = DwgTools.GetLayers(db, True).Single(Function(l) l.Name = "Roof {1}")
+        DwgTools.SaveLayerOpt(Nothing, roof.LayerTableRecord, New LayerOpt With {.Rule = "A", .ElseIfRule = "not A", .ElseIfLayer = New LayerModel() With {.Name = "0"}}, db)
+        Dim file = Path.Combine(Path.GetDirectoryName(spec), "Elements", "Roof.dwg")
+        db.SaveAs(file, DwgVersion.Current)
+
+        Dim report As New List(Of String)
+        DwgTools.FindAndReplaceOptionRule(" a ", " g3 ", New FileModel("Roof", "Elements", file, FileCategory.Elements), Nothing, spec, report, db)
+
+        Assert.Equal("G3", DwgTools.GetAllPropertyOpts(Nothing, False, db).Single().Conditions.Single().Rule)
+        Assert.Contains("(Roof {1}) : Old = A    New = G3", report)
+        Assert.Contains("(Roof {1}) : Old = not A    New = NOT G3", report)
     End Sub
 End Class

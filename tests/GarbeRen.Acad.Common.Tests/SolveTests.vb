@@ -109,4 +109,64 @@ Public Class SolveTests
             End Using
         End Using
     End Sub
+
+    <Fact>
+    Public Sub XrefsMovedAsideForASectionGoBackToTheirLayersPastObjectsWithNoExtensionDictionary()
+        NewProject()
+        Dim db As New Database(True, True)
+        DwgTools.CreateLayer("Walls", 1, db:=db)
+        Dim hidden = DwgTools.CreateLayer("Hidden", 2, db:=db)
+        Dim site = db.AttachXref("Site.dwg", "Site")
+        Dim br As New BlockReference(Point3d.Origin, site)
+        Using tr = db.TransactionManager.StartTransaction()
+            Dim ms As BlockTableRecord = tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(db), OpenMode.ForWrite)
+            For Each ent As Entity In {New Line(New Point3d(0, 0, 0), New Point3d(10, 0, 0)), br}
+                ms.AppendEntity(ent)
+                tr.AddNewlyCreatedDBObject(ent, True)
+            Next
+            br.Layer = "Walls"
+            tr.Commit()
+        End Using
+
+        ' What the solve of a section drawing does around its post-mirror routines.
+        Dim prev = DwgTools.SetWorkingDatabase(db)
+        DwgTools.FreezeXrefs(hidden)
+        Assert.Equal("Hidden", br.Layer)
+        DwgTools.RestoreOldLayers()
+        DwgTools.SetWorkingDatabase(prev)
+
+        Assert.Equal("Walls", br.Layer)
+    End Sub
+
+    <Fact>
+    Public Sub MirroringLeavesOutWhatADontMirrorOutlineHoldsWhateverTheDecimalSeparator()
+        Dim spec = NewProject()
+        Dim doc = OpenDrawing("Floor", "A")
+        Dim pl As New Polyline()
+        Using tr = doc.Database.TransactionManager.StartTransaction()
+            Dim ms As BlockTableRecord = tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(doc.Database), OpenMode.ForWrite)
+            For Each p In {New Point2d(0.5, 0), New Point2d(40.25, 0), New Point2d(40.25, 30.5)}
+                pl.AddVertexAt(pl.NumberOfVertices, p, 0, 0, 0)
+            Next
+            pl.Closed = True
+            ms.AppendEntity(pl)
+            tr.AddNewlyCreatedDBObject(pl, True)
+            pl.CreateExtensionDictionary()
+            Dim ext As DBDictionary = tr.GetObject(pl.ExtensionDictionary, OpenMode.ForWrite)
+            Dim marker As New DBDictionary()
+            ext.SetAt(GarbeRen.Acad.Common.GarbeRenDefaults.DontMirrorDictName, marker)
+            tr.AddNewlyCreatedDBObject(marker, True)
+            tr.Commit()
+        End Using
+
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            DwgTools.MirrorAll(spec)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+
+        Assert.Equal("mirror ALL r wp 0.5,0 40.25,0 40.25,30.5   0,0 0,100 y ", doc.CommandLog.Last())
+    End Sub
 End Class
