@@ -54,6 +54,8 @@ Module AddPolyOptLabelTool
 
         AddMTextForCondition(poc, po, TmpLine, PointOnArc3d, ms, tr, LabelLayerId, ErrorsOnly, arc, md)
 
+        halfLine1.Dispose()
+        TmpLine.Dispose()
     End Sub
 
 
@@ -261,6 +263,8 @@ Module AddPolyOptLabelTool
             End If
         End If
 
+        l2center.Dispose()
+        l2center2.Dispose()
     End Sub
 
 #End Region
