@@ -450,6 +450,7 @@ Public Module SheetTools
         ' The sheet's layout file must be a project file, because the walk reads pfXref.IsCategory
         ' first.
         GetNestedSolveItems(GarbeRenXmlFile, prj, pf, Results, Recursive)
+        ProjectBaseServices.Service.ProjectManager.CloseProject(prj, False)
 
         LogService._logger.LogInformation($"SheetTools.GetSheetSolveItems END")
 
@@ -2407,6 +2408,7 @@ Public Module SheetTools
         '  Get the Layout.ToDwgName for the AcSmSheet
         Dim pf As ProjectFile = prj.GetFile(OriginalDrawing.FilePath)
         ProjectTools.GetNestedSolveItems(doc, prj, pf, Results, False)
+        ProjectBaseServices.Service.ProjectManager.CloseProject(prj, False)
 
         LogService._logger.LogInformation($"SheetTools.GetDrawingSolveItems END")
 
