@@ -72,4 +72,16 @@ Public Class FindReplaceTests
         Assert.Contains("(Roof {1}) : Old = A    New = G3", report)
         Assert.Contains("(Roof {1}) : Old = not A    New = NOT G3", report)
     End Sub
+
+    <Fact>
+    Public Sub TheDrawingsWhoseXrefsARenameRepathsAreFoundWhateverTheCaseOfTheirExtension()
+        Dim spec = NewProject()
+        Dim elements = Path.Combine(Path.GetDirectoryName(spec), "Elements")
+        NewDrawing("A").SaveAs(Path.Combine(elements, "Floor.dwg"), DwgVersion.Current)
+        NewDrawing("B").SaveAs(Path.Combine(elements, "Porch.DWG"), DwgVersion.Current)
+        File.WriteAllText(Path.Combine(elements, "Notes.txt"), "")
+        ' The files Rename Project Files walks to repath their xrefs.
+        Dim found = ProjectTools.GetAllDrawingFiles(New DirectoryInfo(elements)).Select(Function(f) f.Name).OrderBy(Function(n) n)
+        Assert.Equal({"Floor.dwg", "Porch.DWG"}, found)
+    End Sub
 End Class

@@ -100,4 +100,20 @@ Public Class ServerTests
         Dim failed = XDocument.Load(Path.Combine(queue, "Failed", "garberen.dispatch.note.8.xml")).Root
         Assert.Equal("File not found: " & sheet, failed.Element("FailedMessages").Value)
     End Sub
+    <Fact>
+    Public Sub ProjectDetailsWithoutAValueTravelThroughThePublishNoteAsEmptyValues()
+        Dim spec = NewProject()
+        Dim apj = Path.Combine(Path.GetDirectoryName(spec), "Plan.apj")
+        File.WriteAllText(apj, "<Project><Details Name=""General""><Entry Name=""Client"" Value=""Smith""/><Entry Name=""Phone""/></Details></Project>")
+        Dim note As New XElement("GarbeRenDispatchNote")
+        PublishTools.AddProjectDetailsToDispatchNote(apj, note)
+        Assert.Equal({"Client=Smith", "Phone="}, note.Descendants("Detail").Select(Function(d) d.Attribute("Name").Value & "=" & d.Attribute("Value").Value))
+
+        ' The server writes the note's details into the project for the publish, then restores them.
+        note.Descendants("Detail").Last().Attribute("Value").Remove()
+        Dim backup = PublishTools.PrepareProjectDetails(apj, New XDocument(note))
+        Assert.Equal({"Smith", ""}, XDocument.Load(apj).Descendants("Entry").Select(Function(e) e.Attribute("Value").Value))
+        PublishTools.RestoreProjectDetails(apj, backup.Item1, backup.Item2)
+        Assert.Null(XDocument.Load(apj).Descendants("Entry").Last().Attribute("Value"))
+    End Sub
 End Class
