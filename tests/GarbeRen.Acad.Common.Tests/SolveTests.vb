@@ -169,4 +169,65 @@ Public Class SolveTests
 
         Assert.Equal("mirror ALL r wp 0.5,0 40.25,0 40.25,30.5   0,0 0,100 y ", doc.CommandLog.Last())
     End Sub
+
+    <Fact>
+    Public Sub ACopyPolyOptionCopiesWhatItBoundsWithinTheSpaceItIsIn()
+        Dim spec = NewProject()
+        Dim mgr = ProjectBaseServices.Service.ProjectManager
+        Dim prj = mgr.OpenProject(OpenMode.ForRead, mgr.CurrentProjectFileName.Path)
+        Dim src = Path.Combine(prj.GetFullPath("Elements"), "Bay.dwg")
+
+        ' The same copy option, in model space and in block Bay marked for solving: a 100 x 100
+        ' boundary around a circle, copied up by 150 for "A".
+        Dim db As New Database(True, True)
+        Dim prev = DwgTools.SetWorkingDatabase(db)
+        Dim datum = DwgTools.CreateBlockId(GarbeRen.Acad.Common.GarbeRenDefaults.DatumBlockName)
+        Dim bay As New BlockTableRecord With {.Name = "Bay"}
+        Using tr = db.TransactionManager.StartTransaction()
+            CType(tr.GetObject(db.BlockTableId, OpenMode.ForWrite), BlockTable).Add(bay)
+            tr.AddNewlyCreatedDBObject(bay, True)
+            bay.CreateExtensionDictionary()
+            Dim mark As New DBDictionary()
+            CType(tr.GetObject(bay.ExtensionDictionary, OpenMode.ForWrite), DBDictionary).SetAt(GarbeRen.Acad.Common.GarbeRenDefaults.SolveBlockDictName, mark)
+            tr.AddNewlyCreatedDBObject(mark, True)
+            tr.Commit()
+        End Using
+        For Each owner In {SymbolUtilityServices.GetBlockModelSpaceId(db), bay.ObjectId}
+            Dim pl As New Polyline()
+            Dim refs As New List(Of BlockReference)
+            Using tr = db.TransactionManager.StartTransaction()
+                Dim btr As BlockTableRecord = tr.GetObject(owner, OpenMode.ForWrite)
+                For Each p In {New Point2d(0, 0), New Point2d(100, 0), New Point2d(100, 100), New Point2d(0, 100)}
+                    pl.AddVertexAt(pl.NumberOfVertices, p, 0, 0, 0)
+                Next
+                pl.Closed = True
+                For Each ent As Entity In {pl, New Circle(New Point3d(20, 20, 0), Vector3d.ZAxis, 5), New BlockReference(New Point3d(-10, -10, 0), datum), New BlockReference(New Point3d(-10, 140, 0), datum)}
+                    btr.AppendEntity(ent)
+                    tr.AddNewlyCreatedDBObject(ent, True)
+                    If TypeOf ent Is BlockReference Then refs.Add(ent)
+                Next
+                tr.Commit()
+            End Using
+            Dim po As New PolyOpt With {.Polyline = pl, .IsCopy = True}
+            po.Conditions.Add(New PolyOptCond(po, "A") With {.OriginHandle = refs(0).Handle.ToString(), .DestinationHandle = refs(1).Handle.ToString()})
+            Assert.True(DwgTools.SavePolyOpt(pl, po, db))
+        Next
+        DwgTools.SetWorkingDatabase(prev)
+        db.SaveAs(src, DwgVersion.Current)
+
+        SolveTools.SolveOptionSet(spec, New SolveItem(GarbeRenXml.GetOptSets(spec)(0), New FileModel("Bay", "Elements", src, FileCategory.Elements)), prj, New SolveLogFile())
+
+        Using solved As New Database(False, True)
+            solved.ReadDwgFile(Path.Combine(prj.GetFullPath("Elements"), GarbeRen.Common.GarbeRenDefaults.OptionSetsCategory, "A.G2", "Bay-A.G2.dwg"), FileOpenMode.OpenForReadAndAllShare, False, Nothing)
+            Using tr = solved.TransactionManager.StartTransaction()
+                Dim bt As BlockTable = tr.GetObject(solved.BlockTableId, OpenMode.ForRead)
+                For Each owner In {SymbolUtilityServices.GetBlockModelSpaceId(solved), bt("Bay")}
+                    Dim btr As BlockTableRecord = tr.GetObject(owner, OpenMode.ForRead)
+                    Dim circles = btr.Cast(Of ObjectId).Select(Function(id) tr.GetObject(id, OpenMode.ForRead)).OfType(Of Circle).Where(Function(c) Not c.IsErased)
+                    ' Each space keeps one circle, the copy, 150 up.
+                    Assert.Equal(New Point3d(20, 170, 0), Assert.Single(circles).Center)
+                Next
+            End Using
+        End Using
+    End Sub
 End Class
