@@ -277,7 +277,7 @@ Partial Public Module SolveTools
                                 Try
                                     ' Renaming fails when the block name is already taken. The
                                     ' retry adds " (2)", " (3)" and so on until a name is
-                                    ' accepted.
+                                    ' accepted or the failure is not a name clash.
                                     xbr.Name = nfn
                                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                                     LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}")
@@ -290,6 +290,7 @@ Partial Public Module SolveTools
                                         Catch ex1 As Autodesk.AutoCAD.Runtime.Exception
                                             icnt += 1
                                             LogService._logger.LogError($"Error in {NameOf(SolveOptionSet)}", ex1)
+                                            If ex1.ErrorStatus <> Autodesk.AutoCAD.Runtime.ErrorStatus.DuplicateRecordName Then Exit Do
                                         End Try
                                     Loop
                                 End Try
@@ -357,10 +358,9 @@ Partial Public Module SolveTools
 
                                     Dim nxls = npf.GetRelativePath(pfb.CategoryFullPath, False)
                                     ' The relative path is given the original spreadsheet
-                                    ' extension. The table part is set to the new workbook name
-                                    ' without its extension.
+                                    ' extension. The table part after "!" is kept as it was.
                                     nxls = nxls.Replace(System.IO.Path.GetExtension(nxls), xle)
-                                    dl.ConnectionString = nxls & "!" & System.IO.Path.GetFileNameWithoutExtension(nxls)
+                                    dl.ConnectionString = nxls & "!" & tbl
                                     k = True
                                 End If
 
