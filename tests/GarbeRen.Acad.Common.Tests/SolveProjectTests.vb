@@ -54,4 +54,36 @@ Public Class SolveProjectTests
         Assert.Equal({"Elements\Floor", "Constructs\Garage"}, run.SolveLogFiles.Select(Function(f) f.SourceFilePath))
         Assert.All(run.SolveLogFiles, Sub(f) Assert.Empty(f.ErrorMessages))
     End Sub
+
+    <Fact>
+    Public Sub SolvingADrawingRepathsItsSpreadsheetLinkAndKeepsTheLinkedSheet()
+        Dim spec = NewProject()
+        Dim mgr = ProjectBaseServices.Service.ProjectManager
+        Dim prj = mgr.OpenProject(OpenMode.ForRead, mgr.CurrentProjectFileName.Path)
+        Dim src = Path.Combine(Path.GetDirectoryName(spec), "Elements", "Floor.dwg")
+        ' A link to sheet Areas of a workbook in the project's Data folder, kept in the drawing.
+        Dim db = NewDrawing("A")
+        Using tr = db.TransactionManager.StartTransaction()
+            Dim links As New DBDictionary()
+            CType(tr.GetObject(db.NamedObjectsDictionaryId, OpenMode.ForWrite), DBDictionary).SetAt("ACAD_DATALINK", links)
+            tr.AddNewlyCreatedDBObject(links, True)
+            Dim dl As New DataLink With {.Name = "Rooms", .DataAdapterId = "AcExcel", .ConnectionString = "..\Data\Rooms.xlsx!Areas"}
+            links.SetAt("Rooms", dl)
+            tr.AddNewlyCreatedDBObject(dl, True)
+            db.DataLinkManager.AddDataLink(dl)
+            tr.Commit()
+        End Using
+        db.SaveAs(src, DwgVersion.Current)
+
+        SolveTools.SolveDrawing(spec, GarbeRenXml.GetOptSets(spec)(0).OptSels.ToList(), prj.GetFile(src), prj, False, New SolveLogFile())
+
+        Using solved As New Database(False, True)
+            solved.ReadDwgFile(Path.Combine(Path.GetDirectoryName(spec), "Elements", GarbeRen.Common.GarbeRenDefaults.SolvedCategory, "Floor" & GarbeRen.Common.GarbeRenDefaults.SolvedExtension & ".dwg"), FileOpenMode.OpenForReadAndAllShare, False, Nothing)
+            Using tr = solved.TransactionManager.StartTransaction()
+                Dim link As DataLink = tr.GetObject(Assert.Single(solved.DataLinkManager.GetDataLink().Cast(Of ObjectId)), OpenMode.ForRead)
+                ' The copy sits one folder deeper; the sheet stays Areas.
+                Assert.Equal("..\..\Data\Rooms.xlsx!Areas", link.ConnectionString)
+            End Using
+        End Using
+    End Sub
 End Class
