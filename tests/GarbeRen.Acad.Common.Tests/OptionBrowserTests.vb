@@ -61,4 +61,18 @@ Public Class OptionBrowserTests
         Assert.Equal({"Keep If B and G2", "G2"}, vm.Options.OptionTools.Select(Function(t) t.Condition))
         Assert.Equal("Plan project", vm.SearchScope)
     End Sub
+
+    <Fact>
+    Public Sub ADrawingThatCannotBeReadIsSkippedAndTheOthersAreStillListed()
+        Dim spec = NewProject()
+        Dim dir = Path.GetDirectoryName(spec)
+        File.WriteAllText(Path.Combine(dir, "Elements", "Broken.dwg"), "not a drawing")
+        NewDrawing("A").SaveAs(Path.Combine(dir, "Elements", "Floor.dwg"), DwgVersion.Current)
+        GarbeRenXml.AddSolveRoutine(spec, New AcadSolveRoutine With {.Rule = "G2", .ActionString = "ZOOM E", .IsEnabled = True, .GUID = Guid.NewGuid().ToString()})
+
+        Dim vm As New OptionBrowserViewModel()
+
+        Assert.Equal({"Keep If A", "G2"}, vm.Options.OptionTools.Select(Function(t) t.Condition))
+        Assert.Equal("Plan project", vm.SearchScope)
+    End Sub
 End Class
