@@ -200,7 +200,8 @@ Partial Public Module GarbeRenXml
     Public Function GetOptSetsContaining(path As String, os As OptSel) As List(Of OptSet)
         UseFile(path)
         Dim mapper As New OptSetMapper()
-        Return optSetDao.GetOptSetsContaining(OptSelFactory.CreateOptSelDto(os)).Select(Function(d) mapper.MapToDomain(d)).ToList()
+        ' The DAO gives Nothing when the file has no OptSets section: no set contains os then.
+        Return If(optSetDao.GetOptSetsContaining(OptSelFactory.CreateOptSelDto(os)), New List(Of OptSetDto)).Select(Function(d) mapper.MapToDomain(d)).ToList()
     End Function
 
     Public Function AddOptSet(path As String, ost As OptSet) As Boolean
@@ -231,7 +232,8 @@ Partial Public Module GarbeRenXml
 
     Public Function GetOptPackagesContaining(path As String, os As OptSel) As List(Of OptPackage)
         UseFile(path)
-        Return optPackageDao.GetOptPackagesContaining(OptSelFactory.CreateOptSelDto(os)).Select(Function(d) OptPackageFactory.CreateOptPackage(d)).ToList()
+        ' Nothing from the DAO (no OptPackageGroups section) means no package contains os.
+        Return If(optPackageDao.GetOptPackagesContaining(OptSelFactory.CreateOptSelDto(os)), New List(Of OptPackageDto)).Select(Function(d) OptPackageFactory.CreateOptPackage(d)).ToList()
     End Function
 
     Public Function AddOptPackage(path As String, op As OptPackage) As Boolean
