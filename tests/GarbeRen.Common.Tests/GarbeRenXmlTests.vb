@@ -126,4 +126,18 @@ Public Class GarbeRenXmlTests
         Assert.Equal("Brick, Three car, Brick", CopyOptSetDialogViewModel.GetNewOptionSetName(view, ost))
     End Sub
 
+    <Fact>
+    Public Sub OptionLookups_GiveNoSetOrPackageWhenTheFileHasNone()
+        ' A project with options but no option set or package yet: deleting an option looks up
+        ' the sets and packages that contain it, and must find none rather than throw.
+        Dim spec = Path.Combine(TestFiles.NewDir(), "garberen.xml")
+        GarbeRenXml.CreateNewFileIfDontExist(spec)
+        Dim ext As New OptGroup("1", "Exterior", "", False, False) With {.Code = "EXT"}
+        GarbeRenXml.AddOptGroup(spec, ext)
+        GarbeRenXml.AddOptSel(spec, New OptSel("A", "Brick", "", "A", False, ext))
+
+        Assert.Empty(GarbeRenXml.GetOptSetsContaining(spec, New OptSel("A")))
+        Assert.Empty(GarbeRenXml.GetOptPackagesContaining(spec, New OptSel("A")))
+    End Sub
+
 End Class
