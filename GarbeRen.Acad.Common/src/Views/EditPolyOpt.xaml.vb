@@ -176,6 +176,7 @@ Public Class EditPolyOpt
             End If
         Next
 
+        ErrorMessage = String.Empty
         Return True
     End Function
 
