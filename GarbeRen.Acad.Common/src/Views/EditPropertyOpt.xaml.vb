@@ -146,6 +146,7 @@ Public Class EditPropertyOpt
                 End If
             End If
         Next
+        ErrorMessage = ""
         Return True
     End Function
     Private Sub OkCommand_Execute()
