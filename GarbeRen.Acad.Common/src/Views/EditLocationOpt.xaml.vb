@@ -93,7 +93,7 @@ Namespace Views
         ''' passes as CommandParameter.
         ''' </summary>
         Private Function DelCondCommand_CanExecute(obj As Object) As Boolean
-            If (LocationOpt.Conditions.Count > 0) Then
+            If (LocationOpt IsNot Nothing AndAlso LocationOpt.Conditions.Count > 0) Then
                 Return True
             End If
             Return False
@@ -122,6 +122,7 @@ Namespace Views
         ''' condition.
         ''' </summary>
         Private Function OkCommand_CanExecute() As Boolean
+            If LocationOpt Is Nothing Then Return False
 
             'validate conditions
             For Each cond As LocationOptCond In LocationOpt.Conditions
