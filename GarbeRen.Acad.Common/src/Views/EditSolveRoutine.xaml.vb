@@ -76,6 +76,7 @@ Public Class EditSolveRoutine
     ''' over a rule error.
     ''' </summary>
     Private Function OkCommand_CanExecute(obj As Object) As Boolean
+        If tmpSolveRoutine Is Nothing Then Return False
         If String.IsNullOrEmpty(tmpSolveRoutine.ActionString) Then
             ErrorMessage = "Action String cannot be empty."
             Return False
