@@ -140,7 +140,7 @@ Public Class SelTextOpt
   ''' objects are moved into.
   ''' </summary>
   Private Function DeleteCommand_CanExecute(obj As Object) As Boolean
-    If SelOpt.Conditions.Count < 1 Then
+    If SelOpt Is Nothing OrElse SelOpt.Conditions.Count < 1 Then
       Return False
     Else
       Return True
