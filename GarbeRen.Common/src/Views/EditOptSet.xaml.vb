@@ -10,7 +10,8 @@ Namespace Views
 ''' <summary>
 ''' Dialog that edits tmpOptSet in place through bindings. The caller must set tmpOptSet,
 ''' OriginalOptSet and OptGroups before showing it, because Window_Loaded and OkCommand_CanExecute
-''' read them without checks. DialogResult tells the caller whether OK was pressed.
+''' read them without checks (OK only stays disabled while tmpOptSet is unset). DialogResult tells
+''' the caller whether OK was pressed.
 ''' </summary>
 Public Class EditOptSet
     ''' <summary>
@@ -177,6 +178,7 @@ Public Class EditOptSet
     Private Function OkCommand_CanExecute(obj As Object) As Boolean
         ' WPF requeries CanExecute repeatedly, and the first failing rule sets ErrorMessage.
         ' Reordering these checks changes which message is shown.
+        If Me.tmpOptSet Is Nothing Then Return False
         If String.IsNullOrEmpty(Me.tmpOptSet.Code) Then
             Me.ErrorMessage = "'Code' cannot be empty."
             Return False
