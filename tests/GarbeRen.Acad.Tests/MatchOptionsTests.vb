@@ -28,4 +28,11 @@ Public Class MatchOptionsTests
         Assert.Null(DwgTools.GetObjectOpt(ents(3), doc.Database))
         Assert.Equal(5, doc.Editor.Prompts.Count)
     End Sub
+
+    <Fact>
+    Public Sub MatchInPlaceOptionsCanBeConfirmedForTextAlone()
+        ' Only the text option chosen in the Match In Place Options window: OK confirms it.
+        Dim v As New Views.MatchInPlaceOptions(Nothing) With {.MatchTextOpt = True}
+        Assert.True(v.OkCommand.CanExecute(Nothing))
+    End Sub
 End Class
