@@ -186,6 +186,11 @@ Partial Public Module DwgTools
                 ldrSubDict = New DBDictionary
                 ldrExtnsnDict.SetAt(GarbeRenDefaults.PolyOptionLabelDictName, ldrSubDict)
                 tr.AddNewlyCreatedDBObject(ldrSubDict, True)
+                CurrentSecantline.Dispose()
+                startVector.Dispose()
+                endVector.Dispose()
+                ldrChord.Dispose()
+                NewArc.Dispose()
             Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}", Nothing)
             End Try
