@@ -278,7 +278,7 @@ Public Module BatchFindAndReplaceOptionRuleTool
             If Trim(fileOpt.Rule.ToLower) <> Trim(replaced.ToLower()) Then
                 notSame = True
                 fileOpt.Rule = New OptRule(lspecfile, replaced).GetRuleString()
-                ReportMessages.Add(String.Format("(" & fileOpt.FileModel.FilePath & ") : Old = {0}    New = {1}", old, fileOpt.Rule))
+                ReportMessages.Add(String.Format("({2}) : Old = {0}    New = {1}", old, fileOpt.Rule, fileOpt.FileModel.FilePath))
             End If
 
             ' Changes to the rule and its conditions are collected, and the option is written once
@@ -292,7 +292,7 @@ Public Module BatchFindAndReplaceOptionRuleTool
                     old = fileOptCond.Rule
                     notSame = True
                     fileOptCond.Rule = New OptRule(lspecfile, replaced).GetRuleString()
-                    ReportMessages.Add(String.Format("(" & fileOpt.FileModel.FilePath & ") : Old = {0}    New = {1}", old, fileOptCond.Rule))
+                    ReportMessages.Add(String.Format("({2}) : Old = {0}    New = {1}", old, fileOptCond.Rule, fileOpt.FileModel.FilePath))
                 End If
             Next
 
@@ -340,7 +340,7 @@ Public Module BatchFindAndReplaceOptionRuleTool
             If Trim(optionLink.Rule.ToLower) <> Trim(replaced.ToLower) Then
                 notSame = True
                 optionLink.Rule = New OptRule(lspecfile, replaced).GetRuleString()
-                ReportMessages.Add(String.Format("(" & optionLink.FilePath & ") : Old = {0}    New = {1}", old, optionLink.Rule))
+                ReportMessages.Add(String.Format("({2}) : Old = {0}    New = {1}", old, optionLink.Rule, optionLink.FilePath))
             End If
 
             If notSame Then
@@ -389,7 +389,7 @@ Public Module BatchFindAndReplaceOptionRuleTool
                 If Trim(lotSheets(i).Rule.ToLower) <> Trim(replaced.ToLower) Then
                     notSame = True
                     lotSheets(i).Rule = New OptRule(lspecfile, replaced).GetRuleString()
-                    ReportMessages.Add(String.Format("(" & lotSheets(i).FileModel.FilePath & ") : Old = {0}    New = {1}", old, lotSheets(i).Rule))
+                    ReportMessages.Add(String.Format("({2}) : Old = {0}    New = {1}", old, lotSheets(i).Rule, lotSheets(i).FileModel.FilePath))
                 End If
             Next
 
@@ -435,7 +435,7 @@ Public Module BatchFindAndReplaceOptionRuleTool
             If Trim(solveRoutine.Rule.ToLower) <> Trim(replaced.ToLower()) Then
                 notSame = True
                 solveRoutine.Rule = New OptRule(lspecfile, replaced).GetRuleString()
-                ReportMessages.Add(String.Format("(" & solveRoutine.Trigger.ToString & "/" & solveRoutine.Action.ToString & "/" & solveRoutine.ActionString & ") : Old = {0}    New = {1}", old, solveRoutine.Rule))
+                ReportMessages.Add(String.Format("({2}/{3}/{4}) : Old = {0}    New = {1}", old, solveRoutine.Rule, solveRoutine.Trigger.ToString, solveRoutine.Action.ToString, solveRoutine.ActionString))
             End If
 
             If notSame Then
