@@ -371,14 +371,11 @@ Public Class ucOptionSets
             ProjectProgress.MaxValue = ostCnt
             Application.ShowModelessWindow(ProjectProgress)
 
+            Try
             For Each ost As OptSet In ostList
                 If BatchOvrdWnd.RePath Then
                     If appFilter.bCanceled Then
                         If MessageBox.Show("Stop Processing?", "Cancel Process", MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.Yes Then
-                            pm_ATC.Stop()
-                            WindowsApplication.RemoveMessageFilter(appFilter)
-                            ProjectProgress.Close()
-
                             ' Leaving here skips ReloadOptSets and RefreshActiveProject. Files
                             ' already renamed for earlier sets stay renamed.
                             Exit Sub
@@ -419,9 +416,11 @@ Public Class ucOptionSets
             ReloadOptSets()
             BatchOvrdWnd.ShowCompletionMessage(True)
             ProjectTools.ShowWarningAboutRepathQueueItems(rpq)
+            Finally
             If BatchOvrdWnd.RePath Then pm_ATC.Stop()
             WindowsApplication.RemoveMessageFilter(appFilter)
             ProjectProgress.Close()
+            End Try
 
             ' The final count is captured before the modeless window is replaced. A modal window
             ' then shows the end state with IsSolving False, and the project refresh runs only
