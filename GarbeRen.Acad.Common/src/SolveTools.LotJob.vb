@@ -202,7 +202,7 @@ Partial Public Module SolveTools
         'Switch Current Project to the Job APJ file. Make sure the job is expanding in the Project Browser
         LogService._logger.LogDebug($"SendCommand(""_AECSETCURRENTPROJECT "" + fiApj.FullName & Chr(13)")
         ' vbCr ends the command as Enter would.
-        Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication.ActiveDocument.SendCommand("_AECSETCURRENTPROJECT " & fiApj.FullName & vbCr)
+        Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication.ActiveDocument.SendCommand("_AECSETCURRENTPROJECT """ & fiApj.FullName & """" & vbCr)
 
         Return (xdocJob, JobName, JobNumber, fiApj, lspecfile)
     End Function
