@@ -298,7 +298,7 @@ Partial Public Module SolveTools
             End If
 
             ' Open GarbeRen Project
-            Application.AcadApplication.ActiveDocument.SendCommand($"_AECSETCURRENTPROJECT {fiApj.FullName}" & vbCr)
+            Application.AcadApplication.ActiveDocument.SendCommand($"_AECSETCURRENTPROJECT ""{fiApj.FullName}""" & vbCr)
 
             Dim ProjectMgr As ProjectBaseManager = ProjectBaseServices.Service.ProjectManager
             Dim wdb As Database = HostApplicationServices.WorkingDatabase
