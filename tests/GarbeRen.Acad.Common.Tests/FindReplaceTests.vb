@@ -74,6 +74,22 @@ Public Class FindReplaceTests
     End Sub
 
     <Fact>
+    Public Sub FindAndReplaceGetsPastABraceInTheDrawingPathOfAFileOption()
+        Dim spec = NewProject()
+        Dim apj = ProjectBaseServices.Service.ProjectManager.CurrentProjectFileName.Path
+        Dim porch = Path.Combine(Path.GetDirectoryName(spec), "Elements", "Porch {Draft}.dwg")
+        NewDrawing("B").SaveAs(porch, DwgVersion.Current)
+        GarbeRenXml.EditFileOpt(spec, apj, New FileOpt(New FileModel("Porch {Draft}", "Elements", porch, FileCategory.Elements)) With {.Rule = "A"})
+
+        Dim v As New Views.BatchFindReplaceOptRule("a", "G3") With {.lspecFile = spec}
+        Dim report As New List(Of String)
+        BatchFindAndReplaceOptionRuleTool.ProcessGarbeRenSettings(v, New FileInfo(apj), spec, report, Nothing)
+
+        Assert.Equal("G3", GarbeRenXml.GetFileOpts(spec).Single().Rule)
+        Assert.Contains("(.\Elements\Porch {Draft}.dwg) : Old = A    New = G3", report)
+    End Sub
+
+    <Fact>
     Public Sub TheDrawingsWhoseXrefsARenameRepathsAreFoundWhateverTheCaseOfTheirExtension()
         Dim spec = NewProject()
         Dim elements = Path.Combine(Path.GetDirectoryName(spec), "Elements")
