@@ -1059,7 +1059,9 @@ Namespace ViewModel
 
                 'create OptionDict
                 If dictWrite.Contains(GarbeRen.Acad.Common.GarbeRenDefaults.ObjectOptDictName) Then
-                    dictWrite.Remove(dictWrite.GetAt(GarbeRen.Acad.Common.GarbeRenDefaults.ObjectOptDictName))
+                    Dim oldObjectOptDictId As ObjectId = dictWrite.GetAt(GarbeRen.Acad.Common.GarbeRenDefaults.ObjectOptDictName)
+                    dictWrite.Remove(oldObjectOptDictId)
+                    tr.GetObject(oldObjectOptDictId, OpenMode.ForWrite).Erase()
                 End If
                 Dim dict As New DBDictionary
                 ' Entries of the new dictionary are held by hard references.
@@ -1153,7 +1155,9 @@ Namespace ViewModel
                 countStyleOption += 1
 
                 If dictWrite.Contains(GarbeRen.Acad.Common.GarbeRenDefaults.PropertyOptDictName) Then
-                    dictWrite.Remove(dictWrite.GetAt(GarbeRen.Acad.Common.GarbeRenDefaults.PropertyOptDictName))
+                    Dim oldPropertyOptDictId As ObjectId = dictWrite.GetAt(GarbeRen.Acad.Common.GarbeRenDefaults.PropertyOptDictName)
+                    dictWrite.Remove(oldPropertyOptDictId)
+                    tr.GetObject(oldPropertyOptDictId, OpenMode.ForWrite).Erase()
                 End If
 
                 Dim dict As New DBDictionary
@@ -1370,7 +1374,9 @@ Namespace ViewModel
                 ent.LayerId = OptionPolyLayerId
 
                 If dictWrite.Contains(GarbeRen.Acad.Common.GarbeRenDefaults.PolyOptDictName) Then
-                    dictWrite.Remove(dictWrite.GetAt(GarbeRen.Acad.Common.GarbeRenDefaults.PolyOptDictName))
+                    Dim oldPolyOptDictId As ObjectId = dictWrite.GetAt(GarbeRen.Acad.Common.GarbeRenDefaults.PolyOptDictName)
+                    dictWrite.Remove(oldPolyOptDictId)
+                    tr.GetObject(oldPolyOptDictId, OpenMode.ForWrite).Erase()
                 End If
 
                 Dim dict As New DBDictionary
