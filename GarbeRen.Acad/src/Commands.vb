@@ -576,6 +576,8 @@ Public Class Commands
 
                 Dim dlg = New Acad.Common.Views.EditPolyOpt()
                 dlg.lspecFile = fi.DirectoryName & "\garberen.xml"
+                Using polyT As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
+                    polyT.GetObject(selPolyline.ObjectId, OpenMode.ForRead)
                 Dim curPolyOpt As Common.Models.PolyOpt = DwgTools.GetPolyOpt(selPolyline)
 
                 ' Empty Conditions means the polyline has no saved option. A fresh PolyOpt then
@@ -587,6 +589,8 @@ Public Class Commands
                 End If
                 dlg.PolyOpt = curPolyOpt
                 DwgTools.RefreshPolyOptLabel(dlg.PolyOpt)
+                    polyT.Commit()
+                End Using
 
                 If Core.Application.ShowModalWindow(dlg) Then
                     ' Stretch is kept only when every condition has both an origin and a
@@ -601,11 +605,19 @@ Public Class Commands
                         Next
                     End If
 
+                    Using polyT As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
+                        polyT.GetObject(selPolyline.ObjectId, OpenMode.ForRead)
                     DwgTools.SavePolyOpt(selPolyline, dlg.PolyOpt)
                     DwgTools.RefreshPolyOptLabel(dlg.PolyOpt)
+                        polyT.Commit()
+                    End Using
                 Else
                     ' Cancelling redraws the label from the data saved on the polyline.
+                    Using polyT As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
+                        polyT.GetObject(selPolyline.ObjectId, OpenMode.ForRead)
                     DwgTools.RefreshPolyOptLabel(DwgTools.GetPolyOpt(selPolyline))
+                        polyT.Commit()
+                    End Using
                 End If
             Else
                 System.Windows.MessageBox.Show("Please open a project.", "No active project.", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Exclamation)
@@ -860,11 +872,10 @@ Public Class Commands
                     ' The polyline moves to the don't-mirror layer, created above when missing.
                     selPolyline.LayerId = garberenLayerId
 
+                    ' The label is added while the polyline is still open, after the marker is in the database.
+                    DwgTools.AddDontMirrorLabel(selPolyline)
                     lockT.Commit()
                 End Using
-
-                ' The label is added after Commit, so the marker is already in the database.
-                DwgTools.AddDontMirrorLabel(selPolyline)
             Else
                 System.Windows.MessageBox.Show("Please open a project.", "No active project.", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Exclamation)
             End If
