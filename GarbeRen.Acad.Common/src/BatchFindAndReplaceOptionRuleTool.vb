@@ -115,6 +115,7 @@ Public Module BatchFindAndReplaceOptionRuleTool
                 Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Database.SaveAs(Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Name, True, DwgVersion.AC1027, Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Database.SecurityParameters)
             Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}", Nothing)
+                ReportMessages.Add("Unable to save file, changes above were not saved: " & ex.Message)
             End Try
 
         End Using
@@ -150,6 +151,7 @@ Public Module BatchFindAndReplaceOptionRuleTool
                     tempDb.SaveAs(filePath, DwgVersion.AC1027)
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                     LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}", Nothing)
+                    ReportMessages.Add("Unable to save file, changes above were not saved: " & ex.Message)
                 End Try
             End Using
         End If
@@ -217,8 +219,8 @@ Public Module BatchFindAndReplaceOptionRuleTool
             End If
             ' The time stamp has seconds and uses hyphens, because Windows file names can't
             ' contain colons or slashes. For example: "3-05-24 14-07-09". FindWhat and ReplaceWith
-            ' become part of the file name.
-            lspecfile = apjFile.DirectoryName() & "\GARBEREN.LOGS\Find and Replace Report (Find " & v.FindWhat & ", Replace " & v.ReplaceWith & ") " & DateTime.Now.ToString("M-dd-yy HH-mm-ss") & ".txt"
+            ' become part of the file name, each character a file name can't hold turned into "_".
+            lspecfile = apjFile.DirectoryName() & "\GARBEREN.LOGS\Find and Replace Report (Find " & String.Join("_", v.FindWhat.Split(Path.GetInvalidFileNameChars())) & ", Replace " & String.Join("_", v.ReplaceWith.Split(Path.GetInvalidFileNameChars())) & ") " & DateTime.Now.ToString("M-dd-yy HH-mm-ss") & ".txt"
 
             ' A report that already exists with the same name, meaning the same terms in the same
             ' second, is not overwritten. The prompt below still opens that existing file.
@@ -276,7 +278,7 @@ Public Module BatchFindAndReplaceOptionRuleTool
             If Trim(fileOpt.Rule.ToLower) <> Trim(replaced.ToLower()) Then
                 notSame = True
                 fileOpt.Rule = New OptRule(lspecfile, replaced).GetRuleString()
-                ReportMessages.Add(String.Format("(" & fileOpt.FileModel.FilePath & ") : Old = {0}    New = {1}", old, fileOpt.Rule))
+                ReportMessages.Add(String.Format("({2}) : Old = {0}    New = {1}", old, fileOpt.Rule, fileOpt.FileModel.FilePath))
             End If
 
             ' Changes to the rule and its conditions are collected, and the option is written once
@@ -290,7 +292,7 @@ Public Module BatchFindAndReplaceOptionRuleTool
                     old = fileOptCond.Rule
                     notSame = True
                     fileOptCond.Rule = New OptRule(lspecfile, replaced).GetRuleString()
-                    ReportMessages.Add(String.Format("(" & fileOpt.FileModel.FilePath & ") : Old = {0}    New = {1}", old, fileOptCond.Rule))
+                    ReportMessages.Add(String.Format("({2}) : Old = {0}    New = {1}", old, fileOptCond.Rule, fileOpt.FileModel.FilePath))
                 End If
             Next
 
@@ -338,7 +340,7 @@ Public Module BatchFindAndReplaceOptionRuleTool
             If Trim(optionLink.Rule.ToLower) <> Trim(replaced.ToLower) Then
                 notSame = True
                 optionLink.Rule = New OptRule(lspecfile, replaced).GetRuleString()
-                ReportMessages.Add(String.Format("(" & optionLink.FilePath & ") : Old = {0}    New = {1}", old, optionLink.Rule))
+                ReportMessages.Add(String.Format("({2}) : Old = {0}    New = {1}", old, optionLink.Rule, optionLink.FilePath))
             End If
 
             If notSame Then
@@ -387,7 +389,7 @@ Public Module BatchFindAndReplaceOptionRuleTool
                 If Trim(lotSheets(i).Rule.ToLower) <> Trim(replaced.ToLower) Then
                     notSame = True
                     lotSheets(i).Rule = New OptRule(lspecfile, replaced).GetRuleString()
-                    ReportMessages.Add(String.Format("(" & lotSheets(i).FileModel.FilePath & ") : Old = {0}    New = {1}", old, lotSheets(i).Rule))
+                    ReportMessages.Add(String.Format("({2}) : Old = {0}    New = {1}", old, lotSheets(i).Rule, lotSheets(i).FileModel.FilePath))
                 End If
             Next
 
@@ -433,7 +435,7 @@ Public Module BatchFindAndReplaceOptionRuleTool
             If Trim(solveRoutine.Rule.ToLower) <> Trim(replaced.ToLower()) Then
                 notSame = True
                 solveRoutine.Rule = New OptRule(lspecfile, replaced).GetRuleString()
-                ReportMessages.Add(String.Format("(" & solveRoutine.Trigger.ToString & "/" & solveRoutine.Action.ToString & "/" & solveRoutine.ActionString & ") : Old = {0}    New = {1}", old, solveRoutine.Rule))
+                ReportMessages.Add(String.Format("({2}/{3}/{4}) : Old = {0}    New = {1}", old, solveRoutine.Rule, solveRoutine.Trigger.ToString, solveRoutine.Action.ToString, solveRoutine.ActionString))
             End If
 
             If notSame Then

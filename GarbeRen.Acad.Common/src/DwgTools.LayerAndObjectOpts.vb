@@ -170,7 +170,9 @@ Partial Public Module DwgTools
       ' Any earlier entry is dropped, so each save rewrites the whole option instead of merging
       ' with it.
       If dbObjectDict.Contains(GarbeRenDefaults.LayerOptDictName) Then
-        dbObjectDict.Remove(dbObjectDict.GetAt(GarbeRenDefaults.LayerOptDictName))
+        Dim oldLayerOptDictId As ObjectId = dbObjectDict.GetAt(GarbeRenDefaults.LayerOptDictName)
+        dbObjectDict.Remove(oldLayerOptDictId)
+        t.GetObject(oldLayerOptDictId, OpenMode.ForWrite).Erase()
       End If
 
       Dim LayerFltrLkupDict As New DBDictionary
@@ -193,7 +195,7 @@ Partial Public Module DwgTools
         values.Add(New TypedValue(DxfCode.Text, ""))
         values.Add(New TypedValue(DxfCode.Bool, False))
       Else
-        If Not String.IsNullOrEmpty(lo.ElseIfRule) AndAlso GetLayerId(db, lo.ElseIfLayer.Name).IsValid Then
+        If Not String.IsNullOrEmpty(lo.ElseIfRule) AndAlso lo.ElseIfLayer IsNot Nothing AndAlso GetLayerId(db, lo.ElseIfLayer.Name).IsValid Then
           ' Stored as a hard pointer so the readers see an ObjectId in slot 2 and resolve it to a
           ' layer.
           values.Add(New TypedValue(DxfCode.HardPointerId, GetLayerId(db, lo.ElseIfLayer.Name)))

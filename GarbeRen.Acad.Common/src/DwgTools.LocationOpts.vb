@@ -42,6 +42,7 @@ Partial Public Module DwgTools
                             Dim cond As New LocationOptCond(locOpt)
                             Dim condXrecId As ObjectId = locationOptDict.GetAt(GarbeRenDefaults.LocationOptConditionXrecName & j)
                             Dim condXrec As Xrecord = tr.GetObject(condXrecId, OpenMode.ForRead)
+                            If condXrec.Data Is Nothing OrElse condXrec.Data.AsArray.Length = 0 Then Continue For
                             cond.Rule = condXrec.Data.AsArray.ElementAt(0).Value
                             ' If the origin link can't be opened, the failure is logged and
                             ' the condition is still added without an origin handle.
@@ -105,7 +106,9 @@ Partial Public Module DwgTools
                 ' The old rule dictionary is removed first, so conditions no longer in opt
                 ' don't survive the save.
                 If extDc.Contains(GarbeRenDefaults.LocationOptDictName) Then
-                    extDc.Remove(extDc.GetAt(GarbeRenDefaults.LocationOptDictName))
+                    Dim oldLocationOptDictId As ObjectId = extDc.GetAt(GarbeRenDefaults.LocationOptDictName)
+                    extDc.Remove(oldLocationOptDictId)
+                    tr.GetObject(oldLocationOptDictId, OpenMode.ForWrite).Erase()
                 End If
                 Dim mDic As New DBDictionary
                 mDic.TreatElementsAsHard = True

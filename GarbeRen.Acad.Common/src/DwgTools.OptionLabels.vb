@@ -27,8 +27,8 @@ Partial Public Module DwgTools
                 If Not GetObjectIdByHandle(pc.OriginHandle, Nothing).IsValid OrElse Not GetObjectIdByHandle(pc.DestinationHandle, Nothing).IsValid Then
                     GoTo NextCond
                 End If
-                Dim br1 As BlockReference = tr.GetObject(GetObjectIdByHandle(pc.OriginHandle, Nothing), OpenMode.ForWrite)
-                Dim br2 As BlockReference = tr.GetObject(GetObjectIdByHandle(pc.DestinationHandle, Nothing), OpenMode.ForWrite)
+                Dim br1 As BlockReference = tr.GetObject(GetObjectIdByHandle(pc.OriginHandle, Nothing), OpenMode.ForRead)
+                Dim br2 As BlockReference = tr.GetObject(GetObjectIdByHandle(pc.DestinationHandle, Nothing), OpenMode.ForRead)
 
                 If Not br1.ObjectId.IsValid OrElse Not br2.ObjectId.IsValid Then GoTo NextCond
                 Dim BrLoc1 As Point3d = br1.Position
@@ -186,6 +186,11 @@ Partial Public Module DwgTools
                 ldrSubDict = New DBDictionary
                 ldrExtnsnDict.SetAt(GarbeRenDefaults.PolyOptionLabelDictName, ldrSubDict)
                 tr.AddNewlyCreatedDBObject(ldrSubDict, True)
+                CurrentSecantline.Dispose()
+                startVector.Dispose()
+                endVector.Dispose()
+                ldrChord.Dispose()
+                NewArc.Dispose()
             Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}", Nothing)
             End Try

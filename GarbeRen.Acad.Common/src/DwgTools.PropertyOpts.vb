@@ -229,7 +229,9 @@ Partial Public Module DwgTools
                 ' numbered above the new count cannot survive and the reader's 1-to-Count loop
                 ' stays valid.
                 If propOptDict.Contains(GarbeRenDefaults.PropertyOptDictName) Then
-                    propOptDict.Remove(propOptDict.GetAt(GarbeRenDefaults.PropertyOptDictName))
+                    Dim oldPropertyOptDictId As ObjectId = propOptDict.GetAt(GarbeRenDefaults.PropertyOptDictName)
+                    propOptDict.Remove(oldPropertyOptDictId)
+                    tr.GetObject(oldPropertyOptDictId, OpenMode.ForWrite).Erase()
                 End If
                 Dim optCondDict As New DBDictionary()
                 ' Entries are held as hard references by this dictionary.
@@ -258,10 +260,10 @@ Partial Public Module DwgTools
                     ' them by index. The object id flag wins over the colour flag, matching the
                     ' reader.
                     If optCond.SelProperty.IsObjectId Then
-                        ' Needs OptValueAsObjectIdModel to be set when IsObjectId is true.
+                        ' A null object id is written when OptValueAsObjectIdModel is not set.
                         optCondRb = New ResultBuffer(New TypedValue(1, optCond.Rule),
                                                          New TypedValue(1, optCond.SelProperty.Name),
-                                                         New TypedValue(340, optCond.OptValueAsObjectIdModel.ObjectId),
+                                                         New TypedValue(340, If(optCond.OptValueAsObjectIdModel Is Nothing, ObjectId.Null, optCond.OptValueAsObjectIdModel.ObjectId)),
                                                          New TypedValue(290, optCond.SelProperty.IsDynamicBlockProperty),
                                                          New TypedValue(290, optCond.SelProperty.IsAttribute),
                                                          New TypedValue(290, optCond.SelProperty.IsObjectId),

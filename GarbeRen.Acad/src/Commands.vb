@@ -48,7 +48,7 @@ Public Class Commands
 
             System.Diagnostics.Process.Start(psi)
 
-        Catch ex As Autodesk.AutoCAD.Runtime.Exception
+        Catch ex As System.Exception
             MyPlugin.thisApp.LogCriticalException("Unhandled exception in tortetorResources", ex)
         End Try
     End Sub
@@ -576,6 +576,8 @@ Public Class Commands
 
                 Dim dlg = New Acad.Common.Views.EditPolyOpt()
                 dlg.lspecFile = fi.DirectoryName & "\garberen.xml"
+                Using polyT As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
+                    polyT.GetObject(selPolyline.ObjectId, OpenMode.ForRead)
                 Dim curPolyOpt As Common.Models.PolyOpt = DwgTools.GetPolyOpt(selPolyline)
 
                 ' Empty Conditions means the polyline has no saved option. A fresh PolyOpt then
@@ -587,6 +589,8 @@ Public Class Commands
                 End If
                 dlg.PolyOpt = curPolyOpt
                 DwgTools.RefreshPolyOptLabel(dlg.PolyOpt)
+                    polyT.Commit()
+                End Using
 
                 If Core.Application.ShowModalWindow(dlg) Then
                     ' Stretch is kept only when every condition has both an origin and a
@@ -601,11 +605,19 @@ Public Class Commands
                         Next
                     End If
 
+                    Using polyT As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
+                        polyT.GetObject(selPolyline.ObjectId, OpenMode.ForRead)
                     DwgTools.SavePolyOpt(selPolyline, dlg.PolyOpt)
                     DwgTools.RefreshPolyOptLabel(dlg.PolyOpt)
+                        polyT.Commit()
+                    End Using
                 Else
                     ' Cancelling redraws the label from the data saved on the polyline.
+                    Using polyT As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
+                        polyT.GetObject(selPolyline.ObjectId, OpenMode.ForRead)
                     DwgTools.RefreshPolyOptLabel(DwgTools.GetPolyOpt(selPolyline))
+                        polyT.Commit()
+                    End Using
                 End If
             Else
                 System.Windows.MessageBox.Show("Please open a project.", "No active project.", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Exclamation)
@@ -860,11 +872,10 @@ Public Class Commands
                     ' The polyline moves to the don't-mirror layer, created above when missing.
                     selPolyline.LayerId = garberenLayerId
 
+                    ' The label is added while the polyline is still open, after the marker is in the database.
+                    DwgTools.AddDontMirrorLabel(selPolyline)
                     lockT.Commit()
                 End Using
-
-                ' The label is added after Commit, so the marker is already in the database.
-                DwgTools.AddDontMirrorLabel(selPolyline)
             Else
                 System.Windows.MessageBox.Show("Please open a project.", "No active project.", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Exclamation)
             End If
@@ -910,12 +921,12 @@ Public Class Commands
                         If counter = 1 OrElse pt1.Y < minY Then minY = pt1.Y
                         If counter = 1 OrElse pt2.X > maxX Then maxX = pt2.X
                         If counter = 1 OrElse pt2.Y > maxY Then maxY = pt2.Y
+
+                        counter = counter + 1
                     Catch ex As Autodesk.AutoCAD.Runtime.Exception
                         MsgBox(ex.Message, MsgBoxStyle.OkOnly, "Error")
                         GarbeRen.Logging.LogService._logger.LogError($"Error in {NameOf(tortetorShowObjectExtents)}", ex)
                     End Try
-
-                    counter = counter + 1
                 Next
 
                 Dim extPoly As New Polyline()
@@ -1797,6 +1808,7 @@ Public Class Commands
             ' The filter stays registered while the miter repeats and is removed right after the
             ' loop, before layouts and viewports are restored.
             System.Windows.Forms.Application.AddMessageFilter(filterMiter)
+            Try
 
             Dim statusSpace As Boolean = False
             Dim layoutCur As String = ""
@@ -1881,6 +1893,10 @@ Public Class Commands
             End If
 
             lspRoofMiterRunning = False
+            Finally
+                System.Windows.Forms.Application.RemoveMessageFilter(filterMiter)
+                lspRoofMiterRunning = False
+            End Try
         Catch ex As System.Exception
             MyPlugin.thisApp.LogCriticalException("Unhandled exception in RslvRoofMiter", ex)
         End Try

@@ -124,7 +124,7 @@ Public Class TortetorSolveProjectCommand
             ' files the user was asked about would not be matched here.
             SolveFile = prj.GetFullPath(Xref.Category) & "\" & GarbeRen.Common.GarbeRenDefaults.SolvedCategory & "\" & Xref.Name & GarbeRen.Common.GarbeRenDefaults.SolvedExtension & ".dwg"
             Try
-                For Each doc As Document In Application.DocumentManager
+                For Each doc As Document In Application.DocumentManager.Cast(Of Document)().ToList()
                     'ToLower() is required, as it failed to close because of different case.
                     If doc.Name.ToLower = SolveFile.ToLower Then
                         doc.CloseAndSave(doc.Name)
@@ -161,6 +161,7 @@ Public Class TortetorSolveProjectCommand
         ' The backups filled in here by reference must reach RestoreSystemVariables at the end
         ' of this method.
         _common.HandleProgression(v, ClipPromptLines_bk, statusBarAutoWrap_bk, spp)
+        Try
 
         'Retrieve Currently Selected Options Packs
         Dim OptPacks As List(Of OptPackage) = GetSelectedOptPackages(v)
@@ -213,7 +214,12 @@ Public Class TortetorSolveProjectCommand
         ' restored only afterwards.
         Application.ShowModalWindow(spp)
 
-        _common.RestoreSystemVariables(ClipPromptLines_bk, statusBarAutoWrap_bk)
+        Catch
+            spp.Close()
+            Throw
+        Finally
+            _common.RestoreSystemVariables(ClipPromptLines_bk, statusBarAutoWrap_bk)
+        End Try
     End Sub
     Private Function GetSelectedOptPackages(v As SolveDrawing) As List(Of OptPackage)
         LogService._logger.LogDebug($"{NameOf(TortetorSolveProjectCommand)}.{NameOf(GetSelectedOptPackages)}")
