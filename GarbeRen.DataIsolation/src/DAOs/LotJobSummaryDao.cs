@@ -1,4 +1,5 @@
 using GarbeRen.DataIsolation.DTOs;
+using GarbeRen.DataIsolation.Helpers;
 using GarbeRen.DataIsolation.Interfaces;
 using System;
 using System.Collections.ObjectModel;
@@ -19,8 +20,8 @@ namespace GarbeRen.DataIsolation.DAOs
         private readonly GetOptSelDelegate GetOptSel;
 
         /// <summary>
-        /// This constructor keeps a null path as given. Only this one sets GetOptSel, which
-        /// GetLotJobSummary needs for selected options.
+        /// This constructor keeps a null path as given and looks selected options up through
+        /// getOptSel.
         /// </summary>
         public LotJobSummaryDao(string path, GetOptSelDelegate getOptSel)
         {
@@ -203,6 +204,11 @@ namespace GarbeRen.DataIsolation.DAOs
         public LotJobSummaryDao(string garberensXmlPath)
         {
             this.garberenXmlPath = garberensXmlPath ?? throw new ArgumentNullException(nameof(garberensXmlPath), "GarberensXmlPath cannot be null.");
+            // Selected options are looked up in this garberen file; the lookup only reads, so the
+            // new-file defaults given to the service are not used.
+            var garbeRenXmlService = new GarbeRenXmlService(10, 10);
+            var optionLinkDao = new OptionLinkDao(garberenXmlPath, garbeRenXmlService);
+            this.GetOptSel = new OptSelDao(garberenXmlPath, optionLinkDao, new OptGroupDao(garberenXmlPath, optionLinkDao, garbeRenXmlService), garbeRenXmlService).GetOptSel;
         }
     }
 }
