@@ -148,4 +148,16 @@ public class DispatchAndJobTests
         var file = summary.ProjectDetailsSummary.Single();
         Assert.Equal(("a.rvt", "Lot"), (file.FileName, file.ProjectDetails.Single().Entries.Single().Name));
     }
+
+    [Fact]
+    public void LotJobSummaryBuiltFromThePathAloneLooksUpItsOptions()
+    {
+        using var p = new Project();
+        p.AddGroup("EL", "1", "ELA");
+        var jobFile = Path.Combine(p.Dir, "job.xml");
+        File.WriteAllText(jobFile, "<GarbeRenJob><Options><OptSel>ELA</OptSel></Options></GarbeRenJob>");
+        var dn = LotNote(p, jobFile);
+        dn.JobDirectory = new DirectoryInfo(p.Dir);
+        Assert.Equal("ELA name", new LotJobSummaryDao(p.Xml).GetLotJobSummary(dn).SelectedOptions.Single().Name);
+    }
 }
