@@ -40,7 +40,8 @@ Namespace Models
         ''' <summary>
         ''' Returns the first part that breaks the rule, or Nothing when none does. The checks run
         ''' in a fixed order: unknown codes, repeated part types, disallowed successors, paren
-        ''' totals, then the first and last part. Reordering them changes which part is reported.
+        ''' totals and nesting, then the first and last part. Reordering them changes which part is
+        ''' reported.
         ''' </summary>
         Public Function ValidRule(lspecfile As String) As RulePart
             ' An empty rule also returns Nothing, the same result as a valid rule.
@@ -116,6 +117,16 @@ Namespace Models
                     Return closeparens(0)
                 End If
             End If
+
+            ' With equal totals, a ")" that comes before its matching "(" is returned, as in
+            ' "A ) OR ( B".
+            Dim depth As Integer = 0
+            For Each part As RulePart In Parts
+                depth += If(part.PartType = RulePart.RulePartType.OpenParen, 1, If(part.PartType = RulePart.RulePartType.CloseParen, -1, 0))
+                If (depth < 0) Then
+                    Return part
+                End If
+            Next
 
             Dim firstpart As RulePart = Parts(0)
             ' A rule must start with NOT, "(" or a code.
@@ -201,6 +212,16 @@ Namespace Models
                     Return closeparens(0)
                 End If
             End If
+
+            ' With equal totals, a ")" that comes before its matching "(" is returned, as in
+            ' "A ) OR ( B".
+            Dim depth As Integer = 0
+            For Each part As RulePart In Parts
+                depth += If(part.PartType = RulePart.RulePartType.OpenParen, 1, If(part.PartType = RulePart.RulePartType.CloseParen, -1, 0))
+                If (depth < 0) Then
+                    Return part
+                End If
+            Next
 
             Dim firstpart As RulePart = Parts(0)
             If (firstpart.PartType <> RulePart.RulePartType.Neg AndAlso firstpart.PartType <> RulePart.RulePartType.OpenParen AndAlso firstpart.PartType <> RulePart.RulePartType.OptSel) Then
