@@ -73,4 +73,11 @@ Public Class RuleTests
         Assert.True(ogs(0).OptSels(0).IsSelected)
     End Sub
 
+    <Fact>
+    Public Sub ValidRule_ReportsACloseParenBeforeItsOpenParen()
+        Dim spec = NewSpec(NewDir())
+        Dim rule As New OptRule(spec, "A ) or ( B")
+        Assert.Same(rule.Parts(1), rule.ValidRule(spec))
+    End Sub
+
 End Class
