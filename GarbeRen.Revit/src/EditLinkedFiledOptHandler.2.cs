@@ -190,7 +190,7 @@ public class EditLinkedFiledOptHandler : IExternalEventHandler
                     linkName2 = parts[0];
                     var elemId = 0;
                     // Takes the first link type whose name matches and reads its stored entity. If
-                    // no type matches, dao stays null.
+                    // no type matches, dao stays null and the add path below is taken.
                     foreach (RevitLinkType item in collector)
                     {
                         if (item.Name == linkName2)
@@ -215,7 +215,7 @@ public class EditLinkedFiledOptHandler : IExternalEventHandler
                     // A valid stored entity means this link type already has rules, so they are
                     // opened for editing. Otherwise the add dialog is built from an empty option
                     // on the active view.
-                    if (dao.IsValid())
+                    if (dao != null && dao.IsValid())
                     {
                         EditRevitLink(uidoc, doc, uiapp, elemId);
                         form.Visibility = Visibility.Visible;

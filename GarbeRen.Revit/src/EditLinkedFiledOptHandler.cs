@@ -209,8 +209,8 @@ namespace GarbeRen.Revit
 						string[] nameParts = selectedRevitLink.Split(separators, 2, StringSplitOptions.RemoveEmptyEntries);
 						selectedRevitLink = nameParts[0];
 						long selItemElemId = 0;
-						// The first type whose name matches wins. The IsValid check below needs a
-						// match here; without one, selItemElemId stays 0.
+						// The first type whose name matches wins. Without one, the dao stays null,
+						// selItemElemId stays 0 and the add path below is taken.
 						foreach (RevitLinkType revitLink in fec)
 						{
 							if (revitLink.Name == selectedRevitLink)
@@ -234,7 +234,7 @@ namespace GarbeRen.Revit
 
 						// An entity already stored on the link type sends this pick to the edit
 						// path, which loads the saved rules. Otherwise a new option is set up.
-						if (linkedLotJobSheetSetDao.IsValid())
+						if (linkedLotJobSheetSetDao != null && linkedLotJobSheetSetDao.IsValid())
 						{
 							EditRevitLink(uidoc, doc, uiapp, selItemElemId);
 
