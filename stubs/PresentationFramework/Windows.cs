@@ -56,6 +56,7 @@ namespace System.Windows.Controls.Primitives
     public class Selector : ItemsControl
     {
         public int SelectedIndex { get; set; }
+        public object SelectedItem { get; set; }
     }
 
     /// <summary>The items the user selected in a grid (the test host selects them).</summary>

@@ -4,6 +4,7 @@ using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
 using GarbeRen.Revit.Commands;
 using LinkManager = GarbeRen.Revit.Views.LinkManager;
+using LinkedFileOptionDialog = GarbeRen.Revit.Views.LinkedFileOptionDialog;
 using Xunit;
 
 /// <summary>
@@ -81,5 +82,21 @@ public class LinkJobTests
         window.UnloadLinksCommand.Execute(null);
 
         Assert.Equal(LinkedFileStatus.Unloaded, site.GetExternalFileReference().GetLinkedFileStatus());
+    }
+
+    [Fact]
+    public void AddingALinkedFileOptionToALinkWhoseNameMatchesNoLinkTypeTakesTheAddPath()
+    {
+        var f = new SolveFixture();
+        f.UiApp.Activate(f.Doc);
+        var link = RevitLinkInstance.Create(f.Doc, Link(f, "Garage.rvt").Id);
+        link.Name = "Garage";
+        var dialog = new LinkedFileOptionDialog(f.Doc) { revitLinkedFilePath = "Garage.rvt" };
+        f.UiApp.QueuePicks(link);
+
+        new GarbeRen.Revit.EditLinkedFiledOptHandler { request = GarbeRen.Revit.EditLinkedFileOptRequest.AddRevitLink, vLinkedFileOptionDialog = dialog }.Execute(f.UiApp);
+
+        // The add path sets the dialog up for the picked link before it opens the add window.
+        Assert.Equal("Garage.rvt", dialog.revitLinkedFilePathName);
     }
 }
