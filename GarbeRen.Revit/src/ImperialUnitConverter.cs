@@ -55,9 +55,9 @@ public class ImperialUnitConverter : IUnitConverter
             else
             {
                 // After a successful parse, the value TryParse produced is replaced. Val reads the
-                // leading number of the input, so "12.5" gives 12.5, and that number is converted
-                // from displayed inches.
-                output = Helpers.ConverterUnit.FromDisplayToInchesDouble(Convert.ToDouble(Microsoft.VisualBasic.Conversion.Val(input)), DisplayUnit.IMPERIAL, UnitType);
+                // leading number of the input, so "12.5" gives 12.5, and that number is kept in
+                // inches.
+                output = Helpers.ConverterUnit.FromDisplayToInchesDouble(Convert.ToDouble(Microsoft.VisualBasic.Conversion.Val(input)), DisplayUnit.METRIC, UnitType);
             }
 
             return retVal;
