@@ -180,4 +180,16 @@ public class AutoDimJobTests
         Assert.True(row.IsCheckedProjectLevel);
         Assert.Same(viewMode, row.IntAutoDimWallMode);
     }
+
+    [Fact]
+    public void AnExteriorOffsetSavedInAnImperialProjectIsReadBackInInches()
+    {
+        var f = new SolveFixture();
+        var spacing = new AutoDimSpacing("", f.Doc);
+        spacing.FrontOffset.UserInputTypeDouble = 24;
+        SettingTools.SaveProjectAutoDimSpacing(f.Doc, spacing);
+
+        // The exterior auto dims take the offset in inches and divide it by 12: a row 2 ft out.
+        Assert.Equal(24, SettingTools.GetProjectAutoDimSpacing(f.Doc, true).FrontOffset.ValueInternalUnit);
+    }
 }
