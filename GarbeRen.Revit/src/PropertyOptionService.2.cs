@@ -75,9 +75,10 @@ namespace GarbeRen.Revit
                         // Read before the write below, because that write overwrites the value.
                         double valOrig = opt.Elem.get_Parameter((BuiltInParameter)cond.ParameterId.Value).AsDouble(); //Value of Parameter Before updating wiith Offset
                         // The offset is parsed through the value-string path so its display units
-                        // are converted to internal units. The returned success flag is not
-                        // checked.
+                        // are converted to internal units. Text that does not parse leaves the
+                        // value unchanged.
                         bool success = opt.Elem.get_Parameter((BuiltInParameter)cond.ParameterId.Value).SetValueString(cond.OptValue.Substring(1)); //Sets New Value of Parameter with Offset
+                        if (!success) break;
                         // Without this regenerate, the read below could return a value that has
                         // not been recalculated yet.
                         doc.Regenerate(); //Forcing Revit to Recalculate Formula Parameters

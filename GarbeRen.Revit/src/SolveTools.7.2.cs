@@ -330,8 +330,9 @@ namespace GarbeRen.Revit {
                     var currVal = elem.get_Parameter((BuiltInParameter)cond.ParameterId.Value).AsDouble();
                     // SetValueString is used only to convert the text into internal units; the
                     // real value is written by the Set below, so the order of reading currVal
-                    // first matters.
-                    elem.get_Parameter((BuiltInParameter)cond.ParameterId.Value).SetValueString(cond.OptValue.Substring(1));
+                    // first matters. Text that does not parse leaves the value unchanged.
+                    if (!elem.get_Parameter((BuiltInParameter)cond.ParameterId.Value).SetValueString(cond.OptValue.Substring(1)))
+                        return;
                     var newVal = elem.get_Parameter((BuiltInParameter)cond.ParameterId.Value).AsDouble();
                     var tgtVal = currVal + newVal;
                     elem.get_Parameter((BuiltInParameter)cond.ParameterId.Value).Set(tgtVal);

@@ -203,9 +203,10 @@ public sealed partial class SolveTools
                 {
                     // The parameter is briefly set to the user value so that `SetValueString`
                     // converts its text into internal units. For example, a stored value of 10.0
-                    // plus a parsed value of 0.5 gives 10.5.
+                    // plus a parsed value of 0.5 gives 10.5. Text that does not parse leaves the
+                    // value unchanged.
                     double originalValue = elem.get_Parameter((BuiltInParameter)cond.ParameterId.Value).AsDouble();
-                    elem.get_Parameter((BuiltInParameter)cond.ParameterId.Value).SetValueString(cond.OptValue.Substring(1));
+                    if (!elem.get_Parameter((BuiltInParameter)cond.ParameterId.Value).SetValueString(cond.OptValue.Substring(1))) return;
                     double userValue = elem.get_Parameter((BuiltInParameter)cond.ParameterId.Value).AsDouble();
                     double result = originalValue + userValue;
                     elem.get_Parameter((BuiltInParameter)cond.ParameterId.Value).Set(result);
