@@ -103,6 +103,21 @@ public class SolveJobTests
     }
 
     [Fact]
+    public void PropertyOffsetThatDoesNotParseLeavesTheValue()
+    {
+        var f = new SolveFixture();
+        var wall = f.Doc.AddElement(new Wall(), BuiltInCategory.OST_Walls);
+        var height = wall.AddParameter("Height", StorageType.Double, 10.0, (BuiltInParameter)(-2001));
+        f.PropertyOption(wall, ("A", height, "@x", null));
+
+        SolveTools.SolvePropertyOptions(f.Doc, new List<OptSel> { new OptSel("A") }, null);
+        Assert.Equal(10.0, height.AsDouble());
+        var opt = new PropertyOpt(wall);
+        PropertyOptionService.ApplyPropertyOptionConditionToElement(f.Doc, opt, new PropertyOptCond(opt, "A") { ParameterId = height.Id, OptValue = "@x" });
+        Assert.Equal(10.0, height.AsDouble());
+    }
+
+    [Fact]
     public void TextOptionsStackPrefixesAndSuffixesOfEachHoldingCondition()
     {
         var f = new SolveFixture();
