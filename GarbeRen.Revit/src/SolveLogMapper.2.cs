@@ -91,8 +91,6 @@ namespace GarbeRen.Revit
                 throw new ArgumentNullException(nameof(domain), "Domain object cannot be null.");
             }
 
-            // Selected options are not written back, so they are lost when a log is saved and
-            // loaded again.
             var log = new SolveLogRevitDto(Convert.ToInt32(domain.SolveType).ToString())
             {
                 Failed = domain.Failed,
@@ -110,6 +108,14 @@ namespace GarbeRen.Revit
                 ExportPDF = domain.ExportPDF,
                 OptionSet = domain.OptionSet,
             };
+            if (domain.SelectedOptions != null)
+            {
+                foreach (var o in domain.SelectedOptions)
+                {
+                    log.SelectedOptions.Add(OptSelFactory.CreateOptSelDto(o));
+                }
+            }
+
             if (domain.RevitFailureMessages != null)
             {
                 foreach (var fm in domain.RevitFailureMessages)

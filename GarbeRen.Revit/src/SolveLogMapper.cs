@@ -118,6 +118,13 @@ namespace GarbeRen.Revit
             Result.ExportPDF = domain.ExportPDF;
             Result.OptionSet = domain.OptionSet;
 
+            if (domain.SelectedOptions is not null)
+            {
+                foreach (var item in domain.SelectedOptions)
+                {
+                    Result.SelectedOptions.Add(GarbeRen.Common.OptSelFactory.CreateOptSelDto(item));
+                }
+            }
             if (domain.RevitFailureMessages is not null)
             {
                 foreach (var item in domain.RevitFailureMessages)
