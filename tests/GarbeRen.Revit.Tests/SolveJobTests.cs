@@ -333,6 +333,23 @@ public class SolveJobTests
     }
 
     [Fact]
+    public void SolveHistoryRewrittenByAPurgeKeepsTheSelectedOptions()
+    {
+        var f = new SolveFixture();
+        var solved = new FileInfo(Path.Combine(f.Dir, "SOLVED", "House-SOLVED.rvt"));
+        SolveTools.WriteSolveLog(new DirectoryInfo(f.Dir), null, new RevitProjectFile { FileName = "House" }, solved, new List<OptSel> { new OptSel("A", "Brick") }, false, false, false, true, false);
+        GarbeRen.Revit.GarbeRenDefaults.GetLspecSolveHistoryFilePath(f.Doc);
+        var mapper = MapperFactory.GetSolveLogMapper();
+
+        // What the history window's purge writes back for the logs it keeps.
+        var kept = mapper.MapToDomain(Assert.Single(GarbeRenXml.solveHistoryDao.GetSolveLogs()));
+        GarbeRenXml.solveHistoryDao.PurgeSolveHistory(new List<GarbeRen.DataIsolation.DTOs.SolveLogRevitDto> { mapper.MapToDto(kept) });
+
+        var log = mapper.MapToDomain(Assert.Single(GarbeRenXml.solveHistoryDao.GetSolveLogs()));
+        Assert.Equal("A", Assert.Single(log.SelectedOptions).Code);
+    }
+
+    [Fact]
     public void AnUnsavedProjectHasNoSolveHistoryFile()
     {
         var f = new SolveFixture();
