@@ -266,7 +266,11 @@ namespace GarbeRen.Revit
         {
             Logger.LogDebug($"{nameof(WallFaceModelManager)}.{nameof(GetCoincidentWallFaceModels)}");
 
-            List<WallFaceModel> coincidentWallFaceModels = new List<WallFaceModel>();
+            // The chunk size must be non-zero, because AddWallFaceModelsIfNotCoincident runs the
+            // coincidence check, which throws on zero. One manager serves all the walls, so a wall
+            // whose face lies where an earlier wall's face lies is left out.
+            WallFaceModelManager WfManagerC = new WallFaceModelManager(15);
+            List<WallFaceModel> coincidentWallFaceModels = WfManagerC.WallFaceModels;
 
             foreach (WallModel wm in qWallModels)
             {
@@ -285,12 +289,7 @@ namespace GarbeRen.Revit
                     // point are ignored.
                     if (CurvesOverlap(ceRefLine.GeometryCurve, wallLine))
                     {
-                        // The chunk size must be non-zero, because
-                        // AddWallFaceModelsIfNotCoincident runs the coincidence check, which
-                        // throws on zero.
-                        WallFaceModelManager WfManagerC = new WallFaceModelManager(15);
                         WfManagerC.AddWallFaceModelsIfNotCoincident(doc, wm, WallTypeDimModes, vm, Horz);
-                        coincidentWallFaceModels.AddRange(WfManagerC.WallFaceModels);
                     }
                 }
 

@@ -145,7 +145,10 @@ public class WallFaceModelManager
     {
         Logger.LogDebug($"{nameof(WallFaceModelManager)}.{nameof(GetCoincidentWallFaceModels)}");
 
-        var coincidentWallFaceModels = new List<WallFaceModel>();
+        // One manager serves all the walls, so a wall whose face lies where an earlier wall's face
+        // lies is left out.
+        var wfmMgr = new WallFaceModelManager(15);
+        var coincidentWallFaceModels = wfmMgr.WallFaceModels;
 
         // A failure on one wall, such as Line.CreateBound rejecting ends that are too close
         // together, is logged and that wall is skipped.
@@ -162,9 +165,7 @@ public class WallFaceModelManager
 
                 if (CurvesOverlap(ceRefLine.GeometryCurve, flatCurve))
                 {
-                    var wfmMgr = new WallFaceModelManager(15);
                     wfmMgr.AddWallFaceModelsIfNotCoincident(doc, wallModel, WallTypeDimModes, vm, Horz);
-                    coincidentWallFaceModels.AddRange(wfmMgr.WallFaceModels);
                 }
             }
             catch (Exception ex)
