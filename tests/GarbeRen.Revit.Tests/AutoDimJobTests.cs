@@ -73,6 +73,23 @@ public class AutoDimJobTests
     }
 
     [Fact]
+    public void AWallLyingOnAnotherWallsFacesIsDimensionedOnceWhenTheLineHasAnOffset()
+    {
+        var p = new SolvePlan();
+        var left = p.Wall(0, 0, 0, 10, new XYZ(-1, 0, 0));
+        var right = p.Wall(10, 0, 10, 10, XYZ.BasisX);
+        var stacked = p.Wall(10, 2, 10, 8, XYZ.BasisX);
+        var line = p.DimLine(-5, 5, 15, 5);
+        DetailCurve offset;
+        using (var t = new Transaction(p.F.Doc, "offset")) { t.Start(); offset = p.F.Doc.Create.NewDetailCurve(p.F.Plan, Line.CreateBound(new XYZ(-5, 12, 0), new XYZ(15, 12, 0))); t.Commit(); }
+        AutoDimTools.SaveIntAutoDimLine(p.F.Doc, new IntAutoDimLine { DimensionLineId = line.Id, OffsetLineId = offset.Id, ExteriorOrientation = Orientation.None });
+
+        var dim = Assert.Single(p.Solve());
+
+        Assert.Equal(new[] { left.UniqueId + ":-9999:2", left.UniqueId + ":-9999:3", right.UniqueId + ":-9999:3", right.UniqueId + ":-9999:2" }, SolvePlan.Faces(dim));
+    }
+
+    [Fact]
     public void AWallsOverrideForTheViewDecidesWhichCoresItsDimensionsTake()
     {
         var p = new SolvePlan();
