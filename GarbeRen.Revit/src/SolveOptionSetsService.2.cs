@@ -169,9 +169,8 @@ namespace GarbeRen.Revit
             }
 
             // Open documents matching the selected files are saved before dispatch, so the solve
-            // works on what the user sees, but only when the active document has unsaved changes.
-            if (doc.IsModified)
-                SolveTools.SaveAnyOpenDocumentsMatchingSelectedProjectFiles(app, SelProjFiles, false);
+            // works on what the user sees.
+            SolveTools.SaveAnyOpenDocumentsMatchingSelectedProjectFiles(app, SelProjFiles, false);
             DispatchSolve(v, commandData, garberenfile, SelOptSets, SelProjFiles, ExportViews);
         }
 
