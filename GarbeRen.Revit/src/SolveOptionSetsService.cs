@@ -178,11 +178,9 @@ public class SolveOptionSetsService
         if (v.tabs.SelectedIndex == (int)SolveDialogTabIndex.QC)        
             GarbeRenXml.SaveUserQcOptSetSels(lspecfileUser, selOptSets);
 
-        // Open documents for the selected files are saved only when the active document is
-        // modified. This happens before dispatch, so a solve does not start while those edits
-        // exist only in memory.
-        if (doc.IsModified)
-            SolveTools.SaveAnyOpenDocumentsMatchingSelectedProjectFiles(app, selectedProjectFiles);
+        // Open documents for the selected files are saved before dispatch, so a solve does not
+        // start while their edits exist only in memory.
+        SolveTools.SaveAnyOpenDocumentsMatchingSelectedProjectFiles(app, selectedProjectFiles);
 
         // Distpatch Solve
         DispatchSolve(v, commandData, lspecFile, selOptSets, selectedProjectFiles, exportViews);
