@@ -312,6 +312,21 @@ public class SolveJobTests
     }
 
     [Fact]
+    public void SolvingOptionSetsSavesAnOpenSelectedProjectFirstWhenTheActiveOneHasNoChanges()
+    {
+        var f = new SolveFixture();
+        var annex = f.Doc.Application.OpenDocumentFile(Path.Combine(f.Dir, "Annex.rvt"));
+        annex.AddElement(new Wall(), BuiltInCategory.OST_Walls);
+        f.Doc.Save();
+        var v = new GarbeRen.Revit.Views.SolveOptionSets(f.Doc) { OptSets = GarbeRenXml.GetOptSets(f.Spec) };
+        v.ProjectFiles.Add(new RevitProjectFile("1", "Annex", "", "", false, "a") { IsChecked = true });
+
+        SolveOptionSetsService.FinalizeAndPrepareSolve(v, f.Doc, f.Doc.Application, null);
+
+        Assert.False(annex.IsModified);
+    }
+
+    [Fact]
     public void SolveHistoryKeepsEachSolveBesideTheProject()
     {
         var f = new SolveFixture();
