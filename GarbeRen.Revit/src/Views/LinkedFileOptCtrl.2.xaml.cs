@@ -258,10 +258,10 @@ namespace GarbeRen.Revit.Views
 				foreach (RevitLinkModel revitLinkModel in this.RevitLinks)
 				{
 					// A text-compare flag of false means a binary, exact-case comparison. Every
-					// link whose path matches is reloaded, not just the first.
+					// link whose path matches is loaded from the chosen new file, not just the first.
 					if (Operators.CompareString(this.revitLinkedFilePath, revitLinkModel.FilePath, false) == 0)
 					{
-						revitLinkModel.RevitLinkType.Reload();
+						revitLinkModel.RevitLinkType.LoadFrom(ModelPathUtils.ConvertUserVisiblePathToModelPath(this.NewLinkedFileName), null);
 					}
 				}
 				// The refresh runs after all reloads so the rebuilt list reflects their new state.

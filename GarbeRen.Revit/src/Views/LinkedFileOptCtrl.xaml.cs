@@ -321,9 +321,9 @@ namespace GarbeRen.Revit.Views
                 foreach (var oLink in RevitLinks)
                 {
                     // The full path must match exactly, case included. Every link sharing that
-                    // path is reloaded, not just the first.
+                    // path is loaded from the chosen new file, not just the first.
                     if (Operators.CompareString(revitLinkedFilePath, oLink.FilePath, false) == 0)
-                        oLink.RevitLinkType.Reload();
+                        oLink.RevitLinkType.LoadFrom(ModelPathUtils.ConvertUserVisiblePathToModelPath(NewLinkedFileName), null);
                 }
                 // This runs once after all reloads, so the document is saved a single time.
                 RefreshRevitLinks();
