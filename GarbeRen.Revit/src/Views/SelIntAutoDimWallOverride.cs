@@ -25,7 +25,7 @@ public class SelIntAutoDimWallOverride : Window, IComponentConnector
     public ExternalEvent m_ExEvent;
     public Autodesk.Revit.DB.View ActiveView;
     public static readonly DependencyProperty WaitingForRevitProperty = DependencyProperty.Register("WaitingForRevit", typeof (bool), typeof (SelIntAutoDimWallOverride));
-    public static readonly DependencyProperty SelElemCountProperty = DependencyProperty.Register("SelEntCount", typeof (int), typeof (SelIntAutoDimWallOverride));
+    public static readonly DependencyProperty SelElemCountProperty = DependencyProperty.Register("SelElemCount", typeof (int), typeof (SelIntAutoDimWallOverride));
     public static readonly DependencyProperty OptsProperty = DependencyProperty.Register("Opts", typeof (ObservableCollection<IntAutoDimWallOverride>), typeof (SelIntAutoDimWallOverride));
     public static readonly DependencyProperty SelOptProperty = DependencyProperty.Register("SelOpt", typeof (IntAutoDimWallOverride), typeof (SelIntAutoDimWallOverride), (PropertyMetadata) new FrameworkPropertyMetadata(new PropertyChangedCallback(SelIntAutoDimWallOverride.OnSelOptChanged)));
     [DebuggerBrowsable(DebuggerBrowsableState.Never)]
