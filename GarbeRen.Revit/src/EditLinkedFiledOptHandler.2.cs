@@ -417,6 +417,12 @@ public class EditLinkedFiledOptHandler : IExternalEventHandler
                 SettingTools.DeleteRevitLinkedFiles(doc, form.SelRevitLinkedFile);
                 form.RevitLinkedFiles.Remove(form.SelRevitLinkedFile);
             }
+            else if (request == EditLinkedFileOptRequest.SaveRevitLink)
+            {
+                // The link dialog's Save button saves the document here, in the API context.
+                doc.Save();
+                vLinkedFileOptionDialog.WaitingForRevit = false;
+            }
             else if (request == EditLinkedFileOptRequest.AddCADLink)
             {
                 string xmlFileName = "";

@@ -463,6 +463,12 @@ namespace GarbeRen.Revit
 					SettingTools.DeleteRevitLinkedFiles(doc, win_LinkedFileOptionDialog.SelRevitLinkedFile);
 					win_LinkedFileOptionDialog.RevitLinkedFiles.Remove(win_LinkedFileOptionDialog.SelRevitLinkedFile);
 				}
+				else if (request == EditLinkedFileOptRequest.SaveRevitLink)
+				{
+					// The link dialog's Save button saves the document here, in the API context.
+					doc.Save();
+					vLinkedFileOptionDialog.WaitingForRevit = false;
+				}
 				else if (request == EditLinkedFileOptRequest.AddCADLink)
 				{
 					string category = "";

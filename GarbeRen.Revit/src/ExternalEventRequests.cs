@@ -30,7 +30,8 @@ namespace GarbeRen.Revit
         DeleteRevitLink,
         AddCADLink,
         EditCADLink,
-        DeleteCADLink
+        DeleteCADLink,
+        SaveRevitLink
     }
 
     public enum EditScopeBoxOptRequest

@@ -301,9 +301,12 @@ public partial class LinkedFileOptionDialog : Window
     private void SaveRevitLink_Execute()
     {
         Logger.LogDebug("LinkedFileOptionDialog.SaveRevitLink_Execute");
-        // This calls the Revit API directly on the dialog's thread instead of going through the
-        // external event like the other actions.
-        doc.Save();
+        // Saving the document is Revit API work, so like the other actions it goes through the
+        // external event.
+        WaitingForRevit = true;
+        this.m_Handler.vLinkedFileOptionDialog = this;
+        this.m_Handler.request = EditLinkedFileOptRequest.SaveRevitLink;
+        this.m_ExEvent.Raise();
     }
 
     private void RefreshLabels()

@@ -506,9 +506,12 @@ namespace GarbeRen.Revit.Views
         private void SaveRevitLink_Execute()
         {
             Logger.LogDebug($"{nameof(LinkedFileOptionDialog)}.{nameof(SaveRevitLink_Execute)}");
-            // Unlike the other actions, this calls the Revit API directly from the dialog rather
-            // than through the external event.
-            doc.Save();
+            // Saving the document is Revit API work, so like the other actions it goes through the
+            // external event.
+            WaitingForRevit = true;
+            m_Handler.vLinkedFileOptionDialog = this;
+            m_Handler.request = EditLinkedFileOptRequest.SaveRevitLink;
+            m_ExEvent.Raise();
         }
 
         private void RefreshLabels()
