@@ -209,8 +209,8 @@ namespace GarbeRen.Revit
 						string[] nameParts = selectedRevitLink.Split(separators, 2, StringSplitOptions.RemoveEmptyEntries);
 						selectedRevitLink = nameParts[0];
 						long selItemElemId = 0;
-						// The first type whose name matches wins. The IsValid check below needs a
-						// match here; without one, selItemElemId stays 0.
+						// The first type whose name matches wins. Without one, the dao stays null,
+						// selItemElemId stays 0 and the add path below is taken.
 						foreach (RevitLinkType revitLink in fec)
 						{
 							if (revitLink.Name == selectedRevitLink)
@@ -234,7 +234,7 @@ namespace GarbeRen.Revit
 
 						// An entity already stored on the link type sends this pick to the edit
 						// path, which loads the saved rules. Otherwise a new option is set up.
-						if (linkedLotJobSheetSetDao.IsValid())
+						if (linkedLotJobSheetSetDao != null && linkedLotJobSheetSetDao.IsValid())
 						{
 							EditRevitLink(uidoc, doc, uiapp, selItemElemId);
 
@@ -462,6 +462,12 @@ namespace GarbeRen.Revit
 					// bound collection so the grid updates without a reload.
 					SettingTools.DeleteRevitLinkedFiles(doc, win_LinkedFileOptionDialog.SelRevitLinkedFile);
 					win_LinkedFileOptionDialog.RevitLinkedFiles.Remove(win_LinkedFileOptionDialog.SelRevitLinkedFile);
+				}
+				else if (request == EditLinkedFileOptRequest.SaveRevitLink)
+				{
+					// The link dialog's Save button saves the document here, in the API context.
+					doc.Save();
+					vLinkedFileOptionDialog.WaitingForRevit = false;
 				}
 				else if (request == EditLinkedFileOptRequest.AddCADLink)
 				{

@@ -103,6 +103,21 @@ public class SolveJobTests
     }
 
     [Fact]
+    public void PropertyOffsetThatDoesNotParseLeavesTheValue()
+    {
+        var f = new SolveFixture();
+        var wall = f.Doc.AddElement(new Wall(), BuiltInCategory.OST_Walls);
+        var height = wall.AddParameter("Height", StorageType.Double, 10.0, (BuiltInParameter)(-2001));
+        f.PropertyOption(wall, ("A", height, "@x", null));
+
+        SolveTools.SolvePropertyOptions(f.Doc, new List<OptSel> { new OptSel("A") }, null);
+        Assert.Equal(10.0, height.AsDouble());
+        var opt = new PropertyOpt(wall);
+        PropertyOptionService.ApplyPropertyOptionConditionToElement(f.Doc, opt, new PropertyOptCond(opt, "A") { ParameterId = height.Id, OptValue = "@x" });
+        Assert.Equal(10.0, height.AsDouble());
+    }
+
+    [Fact]
     public void TextOptionsStackPrefixesAndSuffixesOfEachHoldingCondition()
     {
         var f = new SolveFixture();
@@ -297,6 +312,21 @@ public class SolveJobTests
     }
 
     [Fact]
+    public void SolvingOptionSetsSavesAnOpenSelectedProjectFirstWhenTheActiveOneHasNoChanges()
+    {
+        var f = new SolveFixture();
+        var annex = f.Doc.Application.OpenDocumentFile(Path.Combine(f.Dir, "Annex.rvt"));
+        annex.AddElement(new Wall(), BuiltInCategory.OST_Walls);
+        f.Doc.Save();
+        var v = new GarbeRen.Revit.Views.SolveOptionSets(f.Doc) { OptSets = GarbeRenXml.GetOptSets(f.Spec) };
+        v.ProjectFiles.Add(new RevitProjectFile("1", "Annex", "", "", false, "a") { IsChecked = true });
+
+        SolveOptionSetsService.FinalizeAndPrepareSolve(v, f.Doc, f.Doc.Application, null);
+
+        Assert.False(annex.IsModified);
+    }
+
+    [Fact]
     public void SolveHistoryKeepsEachSolveBesideTheProject()
     {
         var f = new SolveFixture();
@@ -315,6 +345,23 @@ public class SolveJobTests
         Assert.True(log.Mirror);
         Assert.Equal("A", Assert.Single(log.SelectedOptions).Code);
         Assert.Equal("Wall 7 not solved", Assert.Single(log.GarbeRenFailureMessages).Message);
+    }
+
+    [Fact]
+    public void SolveHistoryRewrittenByAPurgeKeepsTheSelectedOptions()
+    {
+        var f = new SolveFixture();
+        var solved = new FileInfo(Path.Combine(f.Dir, "SOLVED", "House-SOLVED.rvt"));
+        SolveTools.WriteSolveLog(new DirectoryInfo(f.Dir), null, new RevitProjectFile { FileName = "House" }, solved, new List<OptSel> { new OptSel("A", "Brick") }, false, false, false, true, false);
+        GarbeRen.Revit.GarbeRenDefaults.GetLspecSolveHistoryFilePath(f.Doc);
+        var mapper = MapperFactory.GetSolveLogMapper();
+
+        // What the history window's purge writes back for the logs it keeps.
+        var kept = mapper.MapToDomain(Assert.Single(GarbeRenXml.solveHistoryDao.GetSolveLogs()));
+        GarbeRenXml.solveHistoryDao.PurgeSolveHistory(new List<GarbeRen.DataIsolation.DTOs.SolveLogRevitDto> { mapper.MapToDto(kept) });
+
+        var log = mapper.MapToDomain(Assert.Single(GarbeRenXml.solveHistoryDao.GetSolveLogs()));
+        Assert.Equal("A", Assert.Single(log.SelectedOptions).Code);
     }
 
     [Fact]
