@@ -85,7 +85,7 @@ Public Class Server
 		Return New Server(serverType, dirDispatchQueue)
 	End Function
 
-	Public Shared Function GetServer(dirDispatchQueue As DirectoryInfo, id As Integer) As Server
+	Public Shared Function GetServer(dirDispatchQueue As DirectoryInfo, id As String) As Server
 		Dim file As New FileInfo(Path.Combine(dirDispatchQueue.FullName, $"{SERVER_FILE_PREFIX}{id}.xml"))
 		If file.Exists Then
 			Return DeserializeFromFile(file)
