@@ -350,7 +350,7 @@ Public Module Tools
                 FileCat = FolderType.ViewLocation
             End If
 
-            GetRecursiveProjectFiles(lspecfile, fiApj.FullName, FileCat, diCat, diCat, fm.Folders(iType), ps)
+            GetRecursiveProjectFiles(lspecfile, fiApj.FullName, FileCat, diCat, diCat, fm.Folders(iType), ps, IgnoreSolvedFiles, IgnoreSolvedSetFiles, OnlyInclude)
         Next iType
 
         Dim diRevit = New DirectoryInfo(diJob.FullName & "\Revit")
@@ -390,7 +390,7 @@ Public Module Tools
             Dim subFld As New FolderModel(subDir.Name)
             ' Subfolders are added even when they end up holding no files.
             fld.Folders.Add(subFld)
-            GetRecursiveProjectFiles(lspecfile, apj, FileCat, diCat, subDir, subFld, ps)
+            GetRecursiveProjectFiles(lspecfile, apj, FileCat, diCat, subDir, subFld, ps, IgnoreSolvedFiles, IgnoreSolvedSetFiles, OnlyInclude)
         Next
 
         For Each fiXml As FileInfo In di.GetFiles("*.xml")
