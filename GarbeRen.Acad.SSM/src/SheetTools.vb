@@ -2312,7 +2312,7 @@ Public Module SheetTools
                 Else
                 End If
 
-                If Not String.IsNullOrEmpty(v.tbFind.Text) Then
+                If NewDrawing IsNot Nothing AndAlso Not String.IsNullOrEmpty(v.tbFind.Text) Then
                     Dim lshts As New List(Of FileModel)(New FileModel() {NewDrawing})
                     FindReplaceSheetText(Of FileModel)(v.tbFind.Text, v.tbReplace.Text, lshts, False)
                 End If
