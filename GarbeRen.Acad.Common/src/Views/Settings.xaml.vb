@@ -618,7 +618,7 @@ Namespace Views
                                     {"LayerName", els.LayerOpt.LayerTableRecord.Name},
                                     {NameOf(LayerOpt.Rule), els.LayerOpt.Rule},
                                     {NameOf(LayerOpt.ElseIfRule), els.LayerOpt.ElseIfRule},
-                                    {NameOf(LayerOpt.ElseIfLayer), els.LayerOpt.ElseIfLayer.Name}
+                                    {NameOf(LayerOpt.ElseIfLayer), els.LayerOpt.ElseIfLayer?.Name}
                             })
                     ' An empty Keep If rule removes the layer's stored option entry entirely
                     ' instead of saving an empty one, so any else-if part is removed too.
