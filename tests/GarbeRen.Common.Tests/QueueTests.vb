@@ -112,4 +112,13 @@ Public Class QueueTests
         Assert.True(SolveLotFactory.Create(Claim().JobFile.FullName).GetJob(False).CloudModel)
     End Sub
 
+    <Fact>
+    Public Sub Server_RegisteredWithCreateIsFoundByItsId()
+        queue.Create()
+        Server.Create(queue)
+        Dim name = Path.GetFileNameWithoutExtension(Assert.Single(queue.GetFiles(Server.SERVER_FILE_PREFIX & "*.xml")).Name)
+
+        Assert.NotNull(Server.GetServer(queue, name.Substring(Server.SERVER_FILE_PREFIX.Length)))
+    End Sub
+
 End Class
