@@ -140,4 +140,18 @@ Public Class GarbeRenXmlTests
         Assert.Empty(GarbeRenXml.GetOptPackagesContaining(spec, New OptSel("A")))
     End Sub
 
+    <Fact>
+    Public Sub ProjectFiles_ListTheSolvedFolderWhenAskedTo()
+        Dim dir = TestFiles.NewDir()
+        Dim spec = TestFiles.NewSpec(dir)
+        File.WriteAllText(Path.Combine(dir, "Lot.apj"), "<Project><FileLocations><ElementLocation>Elements</ElementLocation>" &
+                          "<ConstructLocation>Constructs</ConstructLocation><ViewLocation>Views</ViewLocation></FileLocations></Project>")
+        Directory.CreateDirectory(Path.Combine(dir, "Elements", "Walls", GarbeRenDefaults.SolvedCategory))
+        Directory.CreateDirectory(Path.Combine(dir, "Constructs"))
+        Directory.CreateDirectory(Path.Combine(dir, "Views"))
+
+        Dim elements = Assert.Single(Tools.GetProjectFiles(spec, IgnoreSolvedFiles:=False).Folders)
+        Assert.Equal(GarbeRenDefaults.SolvedCategory, Assert.Single(Assert.Single(elements.Folders).Folders).Name)
+    End Sub
+
 End Class
