@@ -257,7 +257,7 @@ namespace GarbeRen.Revit.Views
         private void PrivateSetSetUserInformation()
         {
             Logger.LogDebug($"{nameof(LinkManager)}.{MethodInfo.GetCurrentMethod().Name}");
-            AuthenticationButtonLabel = APSTools.GetAuthenticationButtonLabel();
+            APSUserInformation = APSTools.GetUserInformation();
         }
 
         public ExternalEvent exEvent;
