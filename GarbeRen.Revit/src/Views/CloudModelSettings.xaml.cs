@@ -96,13 +96,13 @@ namespace GarbeRen.Revit.Views
         {
             Logger.LogDebug($"{nameof(CloudModelSettings)}.{nameof(ProjectFolder_Click)}");
             var folderBrowserDialog = new System.Windows.Forms.FolderBrowserDialog();
-            // The dialog opens at the current combined folder only when one of the two parts is
-            // set. A relative or invalid combination can make GetFullPath throw here, outside the
-            // try block.
-            if (!string.IsNullOrEmpty(this.WorkspaceLocation + this.ProjectFolder))
-                folderBrowserDialog.SelectedPath = Path.GetFullPath(this.WorkspaceLocation + this.ProjectFolder);
             try
             {
+                // The dialog opens at the current combined folder only when one of the two parts
+                // is set. An invalid combination makes GetFullPath throw, and the catch below
+                // shows the error.
+                if (!string.IsNullOrEmpty(this.WorkspaceLocation + this.ProjectFolder))
+                    folderBrowserDialog.SelectedPath = Path.GetFullPath(this.WorkspaceLocation + this.ProjectFolder);
                 if (folderBrowserDialog.ShowDialog() == System.Windows.Forms.DialogResult.OK)
                 {
                     // The trailing backslash makes the result relative to the workspace folder
