@@ -42,8 +42,8 @@ namespace GarbeRen.Revit.Views
         }
 
         /// <summary>
-        /// A new root folder model is created only on OK. RefreshAll runs even when the dialog is
-        /// cancelled.
+        /// A new root folder model is created and filled only on OK. A cancelled dialog leaves the
+        /// tree as it is.
         /// </summary>
         private void SelFolder_Click(object sender, RoutedEventArgs e)
         {
@@ -56,9 +56,8 @@ namespace GarbeRen.Revit.Views
                 System.IO.DirectoryInfo di = new DirectoryInfo(fbd.SelectedPath);
                 SelFolder = new FolderModel(di.Name);
                 SelFolder.DirInfo = new DirectoryInfo(fbd.SelectedPath);
-
+                RefreshAll();
             }
-            RefreshAll();
         }
 
         public void RefreshAll()
