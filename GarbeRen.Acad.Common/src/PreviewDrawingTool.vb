@@ -335,6 +335,8 @@ Public Module PreviewDrawingTool
 
                                 ' Get the first value which is rule string
                                 po.Rule = xrec.Data.AsArray.ElementAt(0).Value
+                                ' The second value, when stored, is the else-if rule
+                                If xrec.Data.AsArray.Count > 1 Then po.ElseIfRule = xrec.Data.AsArray.ElementAt(1).Value
 
                             End If
 
