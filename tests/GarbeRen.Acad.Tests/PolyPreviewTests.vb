@@ -8,6 +8,35 @@ Public Class PolyPreviewTests
 
     <Fact>
     Public Sub APartialPreviewMovesWhatThePickedPolylineBoundsAndRestoresIt()
+        Dim circle As New Circle(New Point3d(20, 20, 0), Vector3d.ZAxis, 5)
+        Dim pl = DrawPolyOption(circle)
+        ' What the command does for the picked polyline once it has opened its undo group, then
+        ' the Next and Restore buttons of its palette (WPF, which cannot be shown here; the
+        ' palette's view model would also stay hooked to the documents without it).
+        Dim noOptions As New List(Of GarbeRen.Common.Models.OptSel)
+        PreviewDrawingTool.PreviewListOptSel = noOptions
+        Assert.True(PreviewDrawingTool.PrepareData(New List(Of Polyline) From {pl}, noOptions, Enums.PreviewMode.PreviewPartial))
+        Dim review = PreviewDrawingTool.ListPolyReview.Single(Function(r) r.RuleSolve)
+        Assert.Equal(circle.ObjectId, Assert.Single(review.ListEntityMove).ObjectId)
+        PreviewDrawingTool.NextPreview(review, Enums.PreviewMode.PreviewPartial)
+        Assert.Equal(New Point3d(170, 20, 0), CenterOf(circle))
+        PreviewDrawingTool.RestorePreview(Enums.PreviewMode.PreviewPartial)
+        Assert.Equal(New Point3d(20, 20, 0), CenterOf(circle))
+    End Sub
+
+    <Fact>
+    Public Sub AFullPreviewMovesAnEntityWhoseRuleFailsButWhoseElseIfRuleSolves()
+        Dim circle As New Circle(New Point3d(20, 20, 0), Vector3d.ZAxis, 5)
+        Dim pl = DrawPolyOption(circle)
+        DwgTools.SaveObjectOpt(circle, New ObjectOpt With {.Rule = "A", .ElseIfRule = "B", .ElseIfLayer = New LayerModel() With {.Name = "0"}}, circle.Database)
+        Dim optB As New List(Of GarbeRen.Common.Models.OptSel) From {New GarbeRen.Common.Models.OptSel("B")}
+        PreviewDrawingTool.PreviewListOptSel = optB
+        Assert.True(PreviewDrawingTool.PrepareData(New List(Of Polyline) From {pl}, optB, Enums.PreviewMode.PreviewAll))
+        Dim review = PreviewDrawingTool.ListPolyReview.Single(Function(r) r.RuleSolve)
+        Assert.Equal(circle.ObjectId, Assert.Single(review.ListEntityMove).ObjectId)
+    End Sub
+
+    Private Shared Function DrawPolyOption(circle As Circle) As Polyline
         Dim doc = OpenDrawing()
         GarbeRen.Common.GarbeRenXml.CreateNewFileIfDontExist(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(doc.Name), "..", "garberen.xml"))
         ' A 100 x 100 poly option whose condition moves what it bounds from one datum to another,
@@ -15,7 +44,6 @@ Public Class PolyPreviewTests
         Dim db = doc.Database
         Dim datum = DwgTools.CreateBlockId(GarbeRenDefaults.DatumBlockName)
         Dim pl As New Polyline()
-        Dim circle As New Circle(New Point3d(20, 20, 0), Vector3d.ZAxis, 5)
         Dim origin As New BlockReference(New Point3d(10, 10, 0), datum)
         Dim dest As New BlockReference(New Point3d(160, 10, 0), datum)
         Using tr = db.TransactionManager.StartTransaction()
@@ -33,19 +61,8 @@ Public Class PolyPreviewTests
         Dim po As New PolyOpt With {.Polyline = pl}
         po.Conditions.Add(New PolyOptCond(po, "B") With {.OriginHandle = origin.Handle.ToString(), .DestinationHandle = dest.Handle.ToString()})
         Assert.True(DwgTools.SavePolyOpt(pl, po, db))
-        ' What the command does for the picked polyline once it has opened its undo group, then
-        ' the Next and Restore buttons of its palette (WPF, which cannot be shown here; the
-        ' palette's view model would also stay hooked to the documents without it).
-        Dim noOptions As New List(Of GarbeRen.Common.Models.OptSel)
-        PreviewDrawingTool.PreviewListOptSel = noOptions
-        Assert.True(PreviewDrawingTool.PrepareData(New List(Of Polyline) From {pl}, noOptions, Enums.PreviewMode.PreviewPartial))
-        Dim review = PreviewDrawingTool.ListPolyReview.Single(Function(r) r.RuleSolve)
-        Assert.Equal(circle.ObjectId, Assert.Single(review.ListEntityMove).ObjectId)
-        PreviewDrawingTool.NextPreview(review, Enums.PreviewMode.PreviewPartial)
-        Assert.Equal(New Point3d(170, 20, 0), CenterOf(circle))
-        PreviewDrawingTool.RestorePreview(Enums.PreviewMode.PreviewPartial)
-        Assert.Equal(New Point3d(20, 20, 0), CenterOf(circle))
-    End Sub
+        Return pl
+    End Function
 
     Private Shared Function CenterOf(c As Circle) As Point3d
         Using tr = c.Database.TransactionManager.StartTransaction()
