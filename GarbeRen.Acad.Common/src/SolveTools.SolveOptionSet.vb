@@ -155,7 +155,7 @@ Partial Public Module SolveTools
                     xDoc.Save(pfb.FileFullPath)
 
 
-                Catch ex As Autodesk.AutoCAD.Runtime.Exception
+                Catch ex As System.Exception When TypeOf ex Is Autodesk.AutoCAD.Runtime.Exception OrElse TypeOf ex Is System.Xml.XmlException OrElse TypeOf ex Is IOException
                     ' Ignore errors loading drawings as XDocument
                     LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}")
                 End Try
