@@ -573,7 +573,7 @@ Namespace Views
         End Sub
         Private Sub LayerOption_MouseDoubleClick(sender As Object, e As Input.MouseButtonEventArgs)
             LogService._logger.LogInformation($"{NameOf(Settings)}.{NameOf(LayerOption_MouseDoubleClick)} START")
-            EditLayerOption()
+            If EditLayerOptionCommand_CanExecute(Nothing) Then EditLayerOption()
             LogService._logger.LogInformation($"{NameOf(Settings)}.{NameOf(LayerOption_MouseDoubleClick)} END")
         End Sub
         Private Sub EditLayerOption()
@@ -659,10 +659,10 @@ Namespace Views
             ' Setting Handled stops the DataGrid from also acting on Delete and Enter, for example
             ' Enter moving the selection to the next row.
             If e.Key = Input.Key.Delete Then
-                RemoveLayerOption()
+                If RemoveLayerOptionCommand_CanExecute(Nothing) Then RemoveLayerOption()
                 e.Handled = True
             ElseIf e.Key = Input.Key.Enter Then
-                EditLayerOption()
+                If EditLayerOptionCommand_CanExecute(Nothing) Then EditLayerOption()
                 e.Handled = True
             End If
             LogService._logger.LogInformation($"{NameOf(Settings)}.{NameOf(LayerOption_PreviewKeyDown)} END")
