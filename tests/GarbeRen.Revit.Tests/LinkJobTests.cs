@@ -49,6 +49,8 @@ public class LinkJobTests
         var pool = Link(f, "Pool.rvt");
         Link(f, "Deck.rvt").IsNestedLink = true;
         var window = new LinkManager(f.Doc, f.UiApp);
+        // No one is signed in, and the user line says so.
+        Assert.Equal(GarbeRen.Revit.APSTools.NotAvailableContent, window.APSUserInformation);
         // Nested links are left to their host.
         Assert.Equal(new[] { "Garage.rvt", "Pool.rvt" }, window.RevitLinks.Select(l => l.LinkName));
 
