@@ -156,7 +156,7 @@ Partial Public Module SolveTools
 
 
                 Catch ex As System.Exception When TypeOf ex Is Autodesk.AutoCAD.Runtime.Exception OrElse TypeOf ex Is System.Xml.XmlException OrElse TypeOf ex Is IOException
-                    ' Ignore errors loading drawings as XDocument
+                    ' Ignore errors loading or saving the copied XML as XDocument
                     LogService._logger.LogWarning($"Error Details: {ex.Message} | StackTrace: {ex.StackTrace}")
                 End Try
             End If
