@@ -38,12 +38,12 @@ public class IdleSolveHandler : IExternalEventHandler
             return;
         }
 
-        var uiapp = app.ActiveUIDocument.Application;
+        var uiapp = app.ActiveUIDocument?.Application;
         var uidoc = app.ActiveUIDocument;
-        Document doc = uidoc.Document;
+        Document doc = uidoc?.Document;
 
-        // Runs after the active document is read, so the first guard must have already ruled out a
-        // missing ActiveUIDocument.
+        // A missing ActiveUIDocument (the last project closed while the server runs without
+        // auto-start) passes the first guard; this one stops the server then.
         if (IdleSolveGuard.IsNoDocumentPath(app))
         {
             return;
