@@ -74,6 +74,22 @@ public class ServerJobTests
     }
 
     [Fact]
+    public void AServerStartedByHandStopsWhenTheLastProjectCloses()
+    {
+        var f = new SolveFixture();
+        f.UiApp.Activate(f.Doc);
+        SettingTools.SaveAppSetting("AutoStartRemote", "False");
+        f.App.Server = Server.Create(Directory.CreateDirectory(Path.Combine(f.Dir, "Queue")), ServerType.Revit);
+        f.App.ServerPanel = new GarbeRen.Revit.Views.ServerPanel { IsOn = true };
+        f.Doc.Close(false);
+
+        new IdleSolveHandler().Execute(f.UiApp);
+
+        Assert.Null(f.App.Server);
+        Assert.False(f.App.ServerPanel.IsOn);
+    }
+
+    [Fact]
     public void StoppingTheServerKeepsAClaimedJobThatCannotGoBackToTheQueue()
     {
         var f = new SolveFixture();
