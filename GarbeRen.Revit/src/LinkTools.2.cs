@@ -157,10 +157,10 @@ public static class LinkTools
             var rltExtRef = rltTmp.GetExternalFileReference();
             var rltPath = ModelPathUtils.ConvertModelPathToUserVisiblePath(rltExtRef.GetAbsolutePath());
 
-            // Plain substring replace, so every occurrence of the old code in the path changes,
-            // directory names included, and the match is case-sensitive unlike the code comparison
-            // above.
-            var updatedPath = rltPath.Replace(oldOptionSet.Code, newOptionSet.Code);
+            // The code is replaced in the option set's own folder and file names only, as the
+            // rename on disk does, and the match is case-sensitive unlike the code comparison above.
+            var rltDir = Path.GetDirectoryName(rltPath);
+            var updatedPath = Path.Combine(Path.GetDirectoryName(rltDir), Path.GetFileName(rltDir).Replace(oldOptionSet.Code, newOptionSet.Code), Path.GetFileName(rltPath).Replace(oldOptionSet.Code, newOptionSet.Code));
 
             try
             {
