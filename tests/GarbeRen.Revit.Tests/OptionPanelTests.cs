@@ -92,6 +92,13 @@ public class OptionPanelTests
         Assert.Equal("House-B1.rvt", link.Name);
         Assert.Equal(newFile, ModelPathUtils.ConvertModelPathToUserVisiblePath(link.GetExternalFileReference().GetAbsolutePath()));
         Assert.Equal(LinkedFileStatus.Loaded, link.GetLinkedFileStatus());
+
+        // A code that is also in the solved sets folder's name changes only in the set's own folder and file.
+        string sFile = Path.Combine(Directory.CreateDirectory(Path.Combine(solved, "S")).FullName, "House-S.rvt");
+        File.WriteAllText(sFile, "");
+        var sLink = Tagged((RevitLinkType)f.Doc.GetElement(RevitLinkType.Create(f.Doc, ModelPathUtils.ConvertUserVisiblePathToModelPath(sFile), new RevitLinkOptions(false)).ElementId), "S");
+        new EditOptionPanelHandler { dpEditOptions = panel, request = EditOptionsPanelRequest.RenameOptionSet, OldOptSet = new OptSet("S", "Plan S"), NewOptSet = new OptSet("T", "Plan S") }.Execute(f.UiApp);
+        Assert.Equal(Path.Combine(solved, "T", "House-T.rvt"), ModelPathUtils.ConvertModelPathToUserVisiblePath(sLink.GetExternalFileReference().GetAbsolutePath()));
     }
 
     [Fact]
